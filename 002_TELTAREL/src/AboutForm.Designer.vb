@@ -1,0 +1,4 @@
+Partial Class AboutForm
+    Inherits System.Windows.Forms.Form
+
+End Class

@@ -1,0 +1,4 @@
+Partial Class AltaProveedorTactilForm
+    Inherits Form
+
+End Class

@@ -1,0 +1,4 @@
+Partial Class AltaSurtidorTactilForm
+    Inherits System.Windows.Forms.Form
+
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class BitacoraGeneralForm
+    Inherits Form
+
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class BitacoraReplicaForm
+    Inherits Form
+
+End Class

@@ -1,0 +1,2 @@
+Partial Class BuscarRefaccionForm
+End Class

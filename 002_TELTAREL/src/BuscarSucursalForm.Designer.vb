@@ -1,0 +1,2 @@
+Partial Class BuscarSucursalForm
+End Class

@@ -1,0 +1,2 @@
+Partial Class BuscarTipoDocumentoForm
+End Class

@@ -1,0 +1,5 @@
+Partial Class ChoferesForm
+
+    Private ReadOnly dtpLicenciaVigencia As New DateTimePicker() With {.Format = DateTimePickerFormat.Short}
+
+End Class

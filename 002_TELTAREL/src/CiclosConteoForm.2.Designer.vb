@@ -1,0 +1,3 @@
+Partial Class CiclosConteoForm
+
+End Class

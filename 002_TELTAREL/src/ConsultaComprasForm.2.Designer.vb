@@ -1,0 +1,4 @@
+Partial Class ConsultaComprasForm
+    Inherits System.Windows.Forms.Form
+
+End Class

@@ -1,0 +1,11 @@
+Partial Class ConsultaMovimientosInventarioForm
+    Inherits Form
+
+    Private ReadOnly cboAlmacen As New ComboBox()
+    Private ReadOnly cboEstatus As New ComboBox()
+    Private ReadOnly dtpDesde As New DateTimePicker() With {.Format = DateTimePickerFormat.Short}
+    Private ReadOnly dtpHasta As New DateTimePicker() With {.Format = DateTimePickerFormat.Short}
+    Private ReadOnly grid As New DataGridView()
+    Private ReadOnly gridDetalle As New DataGridView()
+    Private ReadOnly txtMotivo As New TextBox()
+End Class

@@ -1,0 +1,4 @@
+Partial Class ConsultaTraspasosForm
+    Inherits Form
+
+End Class

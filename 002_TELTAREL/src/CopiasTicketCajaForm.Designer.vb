@@ -1,0 +1,6 @@
+Partial Class CopiasTicketCajaForm
+    Inherits Form
+
+    Private ReadOnly grid As New DataGridView()
+
+End Class

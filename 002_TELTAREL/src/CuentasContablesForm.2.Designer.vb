@@ -1,0 +1,4 @@
+Partial Class CuentasContablesForm
+    Inherits System.Windows.Forms.Form
+
+End Class

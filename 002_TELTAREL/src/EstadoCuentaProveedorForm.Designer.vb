@@ -1,0 +1,7 @@
+Public Class EstadoCuentaProveedorForm
+    Inherits EstadoCuentaTerceroForm
+
+    Public Sub New(Optional proveedorId As Integer? = Nothing)
+        MyBase.New(True, proveedorId)
+    End Sub
+End Class

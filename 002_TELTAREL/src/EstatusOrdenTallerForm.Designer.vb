@@ -1,0 +1,4 @@
+Partial Class EstatusOrdenTallerForm
+    Inherits Form
+
+End Class

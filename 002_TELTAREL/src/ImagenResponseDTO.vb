@@ -1,0 +1,6 @@
+Class ImagenResponseDTO
+    ''' <summary>
+    ''' No default is set, so Contenido is Nothing until assigned.
+    ''' </summary>
+    Property Contenido As Byte()
+End Class

@@ -1,0 +1,4 @@
+Partial Class KardexForm
+    Inherits Form
+
+End Class

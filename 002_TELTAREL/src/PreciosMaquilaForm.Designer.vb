@@ -1,0 +1,4 @@
+Partial Class PreciosMaquilaForm
+    Inherits Form
+
+End Class

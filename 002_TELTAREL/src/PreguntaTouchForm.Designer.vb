@@ -1,0 +1,4 @@
+Partial Class PreguntaTouchForm
+    Inherits Form
+
+End Class

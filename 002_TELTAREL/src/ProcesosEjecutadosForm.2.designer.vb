@@ -1,0 +1,5 @@
+Partial Class ProcesosEjecutadosForm
+    Inherits System.Windows.Forms.Form
+
+
+End Class

@@ -1,0 +1,38 @@
+''' <summary>
+''' Holds only DocumentoId, which stays 0 when deserialized from a reply that lacks it.
+''' </summary>
+Class RegistrarVentaResponseDTO
+    Public Property DocumentoId As Long
+End Class
+
+Class ErrorResponseDTO
+    Public Property Mensaje As String
+    Public Property Codigo As String
+End Class
+
+''' <summary>
+''' The caller's original failure is kept as InnerException.
+''' </summary>
+Public Class VentaResultadoDesconocidoException
+    Inherits Exception
+    Public Sub New(mensaje As String, interna As Exception)
+        MyBase.New(mensaje, interna)
+    End Sub
+End Class
+
+Public Class OperacionSinConfirmarException
+    Inherits Exception
+    Public Sub New(mensaje As String, interna As Exception)
+        MyBase.New(mensaje, interna)
+    End Sub
+End Class
+
+Public Class SesionExpiradaException
+    Inherits Exception
+    ''' <summary>
+    ''' Always raises the same fixed message with no InnerException.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New("Tu sesion expiro o el servidor se reinicio. Vuelve a iniciar sesion.")
+    End Sub
+End Class

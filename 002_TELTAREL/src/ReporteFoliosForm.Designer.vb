@@ -1,0 +1,3 @@
+Partial Class ReporteFoliosForm
+
+End Class

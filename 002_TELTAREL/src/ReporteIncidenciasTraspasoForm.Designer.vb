@@ -1,0 +1,3 @@
+Partial Class ReporteIncidenciasTraspasoForm
+
+End Class

@@ -1,0 +1,4 @@
+Partial Class RepositoriosFinancierosForm
+    Inherits Form
+
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class TalleresExternosForm
+    Inherits Form
+
+End Class

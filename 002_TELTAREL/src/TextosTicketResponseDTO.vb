@@ -1,0 +1,4 @@
+Public Class TextosTicketResponseDTO
+    Public Property Textos As List(Of String)
+    Public Property EnlaceAutofactura As String = ""
+End Class

@@ -1,0 +1,9 @@
+namespace TELTAREL;
+
+public class CancelarVentaRequestDTO
+{
+    public long DocumentoId { get; set; }
+    public int UsuarioId { get; set; }
+    public string Motivo { get; set; }
+    public long? CajaSesionId { get; set; }
+}

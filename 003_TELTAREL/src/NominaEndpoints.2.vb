@@ -1,0 +1,4 @@
+Namespace TELTAREL
+Partial Public Module NominaEndpoints
+End Module
+End Namespace

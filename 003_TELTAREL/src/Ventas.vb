@@ -1,0 +1,3 @@
+Namespace TELTAREL
+
+End Namespace

@@ -1,0 +1,7 @@
+Partial Public Class EnlacesEmpresa
+
+    '''<summary>
+    '''hdnID control.
+    '''</summary>
+    Protected WithEvents hdnID As Global.System.Web.UI.WebControls.HiddenField
+End Class

@@ -1,0 +1,4 @@
+#Region "Formas de Pago - Sistemas & IDs"
+
+
+#End Region

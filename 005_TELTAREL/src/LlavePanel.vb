@@ -1,0 +1,83 @@
+Imports System.IO
+Imports System.Security.AccessControl
+Imports System.Security.Cryptography
+Imports System.Security.Principal
+
+''' <summary>Llave compartida entre el Panel (agente del servicio, proceso
+''' SYSTEM) y la aplicación. Ambos corren bajo permisos distintos, por lo que
+''' la llave vive en un archivo de la carpeta compartida del equipo, accesible
+''' sólo por SYSTEM y Administradores.</summary>
+Public NotInheritable Class LlavePanel
+    ''' <summary>
+    ''' Header name under which the shared key is presented; Coincide checks its value.
+    ''' </summary>
+    Public Const Encabezado As String = "X-TELTAREL-Panel"
+
+    ''' <summary>
+    ''' Set only by Asegurar. While it is Nothing, Coincide rejects every key.
+    ''' </summary>
+    Private Shared _llave As Byte()
+
+    Private Sub New()
+    End Sub
+
+    Public Shared ReadOnly Property Archivo As String
+        Get
+            Return CarpetaMaquina.Archivo("panel.llave")
+        End Get
+    End Property
+
+    ''' <summary>El agente (servicio) crea la llave si no existe y le restringe
+    ''' el acceso. Corre como SYSTEM: tiene permiso para reparar el ACL.</summary>
+    Public Shared Sub Asegurar()
+        ' The ACL calls are Windows-only, so elsewhere no key is loaded.
+        If Not OperatingSystem.IsWindows() Then Return
+        Try
+            Directory.CreateDirectory(Path.GetDirectoryName(Archivo))
+            If Not File.Exists(Archivo) Then
+                ' 32 random bytes are stored as base64, which is 44 characters. An existing key is
+                ' kept.
+                File.WriteAllText(Archivo, Convert.ToBase64String(RandomNumberGenerator.GetBytes(32)))
+            End If
+
+            Dim seguridad As New FileSecurity()
+            ' Drops inherited entries so only SYSTEM and Administrators keep access. It is
+            ' reapplied on every call.
+            seguridad.SetAccessRuleProtection(True, False)
+            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing),
+                                                             FileSystemRights.FullControl, AccessControlType.Allow))
+            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing),
+                                                             FileSystemRights.FullControl, AccessControlType.Allow))
+            Call New FileInfo(Archivo).SetAccessControl(seguridad)
+
+            ' Read back from disk so the key in memory matches what Leer returns to the
+            ' application.
+            _llave = Convert.FromBase64String(File.ReadAllText(Archivo).Trim())
+        Catch ex As Exception
+            _llave = Nothing
+            Console.Error.WriteLine("LlavePanel: no se pudo asegurar la llave -- " & ex.Message)
+        End Try
+    End Sub
+
+    Public Shared Function Leer() As String
+        Try
+            ' Returns the base64 text undecoded, or Nothing when the file is absent or unreadable.
+            If File.Exists(Archivo) Then Return File.ReadAllText(Archivo).Trim()
+        Catch
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>Comparación en tiempo constante de la llave presentada.</summary>
+    Public Shared Function Coincide(presentada As String) As Boolean
+        If _llave Is Nothing OrElse String.IsNullOrWhiteSpace(presentada) Then Return False
+        Dim bytes As Byte()
+        Try
+            bytes = Convert.FromBase64String(presentada.Trim())
+        Catch
+            Return False
+        End Try
+        ' Only the byte comparison runs in constant time.
+        Return bytes.Length = _llave.Length AndAlso CryptographicOperations.FixedTimeEquals(bytes, _llave)
+    End Function
+End Class

@@ -1,0 +1,444 @@
+Imports Npgsql
+
+Partial Public Module LogisticaPos
+
+    ''' <summary>
+    ''' Registra un embarque de reparto (status PENDIENTE), ligando varios documentos de venta.
+    ''' Cada documento solo puede estar en un embarque activo (no cancelado).
+    ''' </summary>
+    Public Function RegistrarEmbarque(sucursalId As Integer, vehiculoId As Integer, choferId As Integer,
+                                      fecha As Date, documentoIds As List(Of Long), observaciones As String,
+                                      usuarioId As Integer,
+                                      Optional ubicaciones As List(Of UbicacionEmbarqueDTO) = Nothing,
+                                      Optional tipoViaje As String = "SOLO_IDA",
+                                      Optional transportistaTipo As String = "PROPIO",
+                                      Optional proveedorId As Integer? = Nothing,
+                                      Optional costoFleteTercero As Decimal = 0,
+                                      Optional gastos As List(Of GastoEmbarqueDTO) = Nothing) As Integer
+        ' An empty or missing list is rejected before any connection is opened.
+        If documentoIds Is Nothing OrElse documentoIds.Count = 0 Then
+            Throw New InvalidOperationException("El embarque no tiene documentos.")
+        End If
+
+        ' Blank values fall back to the defaults. Others are trimmed and upper-cased, so "
+        ' ida_vuelta " is accepted and stored as "IDA_VUELTA".
+        tipoViaje = If(String.IsNullOrWhiteSpace(tipoViaje), "SOLO_IDA", tipoViaje.Trim().ToUpperInvariant())
+        transportistaTipo = If(String.IsNullOrWhiteSpace(transportistaTipo), "PROPIO", transportistaTipo.Trim().ToUpperInvariant())
+        If tipoViaje <> "SOLO_IDA" AndAlso tipoViaje <> "IDA_VUELTA" Then
+            Throw New ArgumentException("Tipo de viaje invalido: " & tipoViaje)
+        End If
+        If transportistaTipo <> "PROPIO" AndAlso transportistaTipo <> "TERCERO" Then
+            Throw New ArgumentException("Tipo de transportista invalido: " & transportistaTipo)
+        End If
+
+        Dim derivadoTercero As Boolean = (transportistaTipo = "TERCERO")
+
+        ' Flotilla propia: requiere vehiculo y chofer. Derivado a tercero: requiere fletero y costo.
+        If derivadoTercero Then
+            If Not proveedorId.HasValue Then
+                Throw New InvalidOperationException("Un embarque derivado a un tercero necesita el fletero (proveedor).")
+            End If
+            ' A zero or negative freight cost is rejected for third-party shipments.
+            If costoFleteTercero <= 0 Then
+                Throw New InvalidOperationException("Un embarque derivado a un tercero necesita el costo del flete que se le va a pagar.")
+            End If
+        Else
+            ' For own fleet, an id of 0 or less counts as missing. For third-party shipments these
+            ' ids are ignored.
+            If vehiculoId <= 0 OrElse choferId <= 0 Then
+                Throw New InvalidOperationException("Un embarque con flotilla propia necesita vehiculo y chofer.")
+            End If
+        End If
+
+        Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
+            cn.Open()
+            Using tx As NpgsqlTransaction = cn.BeginTransaction()
+                Try
+                    ' Derivar a tercero genera una cuenta por pagar: se exige permiso dedicado.
+                    If derivadoTercero AndAlso Not Sesion.UsuarioTienePermiso(cn, usuarioId, "logEmbarqueTercero") Then
+                        Throw New InvalidOperationException("No tienes permiso para derivar embarques a un tercero (genera CxP).")
+                    End If
+
+                    ' Vehicle and driver availability only matters for own fleet. Third-party
+                    ' shipments store NULL in both columns.
+                    If Not derivadoTercero Then
+                        ' Valida que el vehiculo y el chofer esten disponibles.
+                        ValidarVehiculoYChoferDisponibles(cn, tx, vehiculoId, choferId)
+                    End If
+
+                    Dim embarqueId As Integer
+                    Using cmdE As New NpgsqlCommand("INSERT INTO log_embarques " &
+                        "(sucursal_id, vehiculo_id, chofer_id, fecha, tipo_viaje, transportista_tipo, proveedor_id, costo_flete_tercero, " &
+                        "estatus, observaciones, usuario_id) " &
+                        "VALUES (@suc,@veh,@cho,@fecha,@tipoViaje,@transp,@prov,@costo,'PENDIENTE',@obs,@usr)", cn)
+                        cmdE.Transaction = tx
+                        cmdE.Parameters.AddWithValue("@suc", sucursalId)
+                        cmdE.Parameters.AddWithValue("@veh", If(derivadoTercero, DirectCast(DBNull.Value, Object), vehiculoId))
+                        cmdE.Parameters.AddWithValue("@cho", If(derivadoTercero, DirectCast(DBNull.Value, Object), choferId))
+                        cmdE.Parameters.AddWithValue("@fecha", fecha.Date)
+                        cmdE.Parameters.AddWithValue("@tipoViaje", tipoViaje)
+                        cmdE.Parameters.AddWithValue("@transp", transportistaTipo)
+                        ' The provider is stored whenever it is given, even for PROPIO. The cost,
+                        ' however, is forced to 0 unless the shipment goes to a third party.
+                        cmdE.Parameters.AddWithValue("@prov", If(proveedorId.HasValue, DirectCast(proveedorId.Value, Object), DirectCast(DBNull.Value, Object)))
+                        cmdE.Parameters.AddWithValue("@costo", If(derivadoTercero, costoFleteTercero, 0D))
+                        cmdE.Parameters.AddWithValue("@obs", If(Not String.IsNullOrWhiteSpace(observaciones), DirectCast(observaciones.Trim(), Object), DBNull.Value))
+                        cmdE.Parameters.AddWithValue("@usr", usuarioId)
+                        cmdE.ExecuteNonQuery()
+                        ' This id is needed for the CxP description and for every child row below.
+                        embarqueId = CInt(CompatibilidadPg.LastInsertedId(cmdE))
+                    End Using
+
+                    ' Derivar a tercero: genera la CxP del flete.
+                    If derivadoTercero Then
+                        ' The charge is created with the open transaction. Its id is saved on the
+                        ' shipment so a later cancellation can void it.
+                        Dim cxpId As Long = CxPPos.RegistrarCargoProveedor(cn, tx, proveedorId.Value, sucursalId, usuarioId,
+                            costoFleteTercero, "Flete de terceros - embarque #" & embarqueId, Nothing, Nothing, Nothing)
+                        Using cmdDoc As New NpgsqlCommand("UPDATE log_embarques SET documento_cxp_id=@doc WHERE id=@id", cn)
+                            cmdDoc.Transaction = tx
+                            cmdDoc.Parameters.AddWithValue("@doc", cxpId)
+                            cmdDoc.Parameters.AddWithValue("@id", embarqueId)
+                            cmdDoc.ExecuteNonQuery()
+                        End Using
+                    End If
+
+                    ' Gastos del embarque (carpeta de viaje): combustible, casetas, etc.
+                    ' Un gasto con proveedor elegido genera su cargo.
+                    If gastos IsNot Nothing Then
+                        For Each gto In gastos
+                            ' Null entries, blank concepts and amounts of 0 or less are skipped
+                            ' silently, not rejected.
+                            If gto Is Nothing OrElse String.IsNullOrWhiteSpace(gto.Concepto) OrElse gto.Importe <= 0 Then Continue For
+                            Dim gastoId As Integer
+                            Using cmdG As New NpgsqlCommand("INSERT INTO log_embarques_gastos " &
+                                "(embarque_id, concepto, proveedor_id, importe, observaciones, usuario_id) " &
+                                "VALUES (@emb,@con,@prov,@imp,@obs,@usr)", cn)
+                                cmdG.Transaction = tx
+                                cmdG.Parameters.AddWithValue("@emb", embarqueId)
+                                cmdG.Parameters.AddWithValue("@con", gto.Concepto.Trim())
+                                cmdG.Parameters.AddWithValue("@prov", If(gto.ProveedorId.HasValue, DirectCast(gto.ProveedorId.Value, Object), DirectCast(DBNull.Value, Object)))
+                                cmdG.Parameters.AddWithValue("@imp", gto.Importe)
+                                cmdG.Parameters.AddWithValue("@obs", If(Not String.IsNullOrWhiteSpace(gto.Observaciones), DirectCast(gto.Observaciones.Trim(), Object), DBNull.Value))
+                                cmdG.Parameters.AddWithValue("@usr", usuarioId)
+                                cmdG.ExecuteNonQuery()
+                                gastoId = CInt(CompatibilidadPg.LastInsertedId(cmdG))
+                            End Using
+                            ' A gasto without a provider is only recorded and creates no supplier
+                            ' charge.
+                            If gto.ProveedorId.HasValue Then
+                                Dim cargoId As Long = CxPPos.RegistrarCargoProveedor(cn, tx, gto.ProveedorId.Value, sucursalId, usuarioId,
+                                    gto.Importe, "Embarque #" & embarqueId & " - " & gto.Concepto.Trim(), Nothing, Nothing, Nothing)
+                                Using cmdCg As New NpgsqlCommand("UPDATE log_embarques_gastos SET documento_cxp_id=@doc WHERE id=@id", cn)
+                                    cmdCg.Transaction = tx
+                                    cmdCg.Parameters.AddWithValue("@doc", cargoId)
+                                    cmdCg.Parameters.AddWithValue("@id", gastoId)
+                                    cmdCg.ExecuteNonQuery()
+                                End Using
+                            End If
+                        Next
+                    End If
+
+                    ' Each document is checked against every shipment that is not cancelled, and
+                    ' this transaction sees its own inserts. So a document id repeated in
+                    ' documentoIds fails with "ya esta en otro embarque" and rolls back the whole
+                    ' shipment.
+                    For Each dId In documentoIds
+                        InsertarDocumentoEmbarque(cn, tx, embarqueId, dId)
+                    Next
+
+                    ' Carta Porte: si la unidad de reparto ampara, la mercancia y las
+                    ' ubicaciones se resuelven aqui. No se puede crear el embarque si la
+                    ' unidad ampara y no esta completa.
+                    If Not derivadoTercero AndAlso VehiculoAplicaCartaPorte(cn, tx, vehiculoId) Then
+                        Dim faltantes As New List(Of String)
+                        For Each f In FaltantesCartaPorteVehiculo(cn, tx, vehiculoId)
+                            faltantes.Add("Vehiculo: " & f)
+                        Next
+                        For Each f In FaltantesCartaPorteChofer(cn, tx, choferId)
+                            faltantes.Add("Operador: " & f)
+                        Next
+                        ' Debe haber al menos un origen, un destino, y cada ubicacion
+                        ' debe traer RFC con forma valida y codigo postal del domicilio fiscal.
+                        Dim uOrigen As Integer = 0, uDestino As Integer = 0, uIncompletas As Integer = 0
+                        If ubicaciones IsNot Nothing Then
+                            For Each uCp In ubicaciones
+                                ' Any TipoUbicacion other than exactly "ORIGEN" counts as a
+                                ' destination, and the comparison is case-sensitive.
+                                If uCp.TipoUbicacion = "ORIGEN" Then uOrigen += 1 Else uDestino += 1
+                                ' A location counts once even if both the RFC and the postal code
+                                ' are wrong.
+                                If Not RfcConFormaValida(uCp.Rfc) OrElse String.IsNullOrWhiteSpace(uCp.CodigoPostal) Then uIncompletas += 1
+                            Next
+                        End If
+                        If uOrigen = 0 Then faltantes.Add("Ubicaciones: falta al menos un Origen")
+                        If uDestino = 0 Then faltantes.Add("Ubicaciones: falta al menos un Destino")
+                        If uIncompletas > 0 Then faltantes.Add("Ubicaciones: " & uIncompletas & " sin RFC valido o sin codigo postal")
+                        ' Mercancia con datos SAT incompletos para el nodo BienesTransp.
+                        Dim mercSinDatos As New List(Of String)
+                        ' documentoIds holds Long values and was checked to be non-empty, so the
+                        ' IN list is never empty. For example, ids 5 and 9 give "IN (5,9)". At
+                        ' most 10 distinct articles are reported.
+                        Using cmdMerc As New NpgsqlCommand("
+SELECT DISTINCT a.codigo, a.descripcion, COALESCE(a.clave_prod_serv_sat,'') clave, COALESCE(a.clave_unidad_sat,'') unidad, COALESCE(a.peso,0) peso
+FROM ven_documentos_detalle dd
+INNER JOIN cat_articulos a ON a.id = dd.articulo_id
+WHERE dd.documento_id IN (" & String.Join(",", documentoIds) & ")
+  AND (COALESCE(a.clave_prod_serv_sat,'')='' OR COALESCE(a.clave_unidad_sat,'')='' OR COALESCE(a.peso,0) <= 0)
+ORDER BY a.codigo LIMIT 10", cn)
+                            cmdMerc.Transaction = tx
+                            Using rMerc As NpgsqlDataReader = cmdMerc.ExecuteReader()
+                                While rMerc.Read()
+                                    Dim falta As New List(Of String)
+                                    ' COALESCE turns NULL into '' and 0, so GetString and
+                                    ' GetDecimal never read a DBNull here.
+                                    If rMerc.GetString(2).Trim() = "" Then falta.Add("clave SAT")
+                                    If rMerc.GetString(3).Trim() = "" Then falta.Add("clave de unidad SAT")
+                                    If rMerc.GetDecimal(4) <= 0 Then falta.Add("peso")
+                                    ' Each entry reads like "A100 (clave SAT, peso)".
+                                    mercSinDatos.Add(rMerc.GetString(0) & " (" & String.Join(", ", falta) & ")")
+                                End While
+                            End Using
+                        End Using
+                        ' This lists the articles that were found, up to 10, separated by "; ".
+                        If mercSinDatos.Count > 0 Then faltantes.Add("Mercancia sin datos para el nodo BienesTransp: " & String.Join("; ", mercSinDatos))
+                        If faltantes.Count > 0 Then
+                            Throw New InvalidOperationException("Este embarque va en una unidad marcada para Carta Porte y no se puede timbrar asi. Falta:" & vbCrLf & " - " & String.Join(vbCrLf & " - ", faltantes) & vbCrLf & vbCrLf & "Captura lo que falta, o usa una unidad que no ampare con Carta Porte.")
+                        End If
+                    End If
+
+                    ' Locations are saved for every shipment, including third-party ones and
+                    ' vehicles that do not need Carta Porte.
+                    If ubicaciones IsNot Nothing Then
+                        For Each u In ubicaciones
+                            Using cmdCp As New NpgsqlCommand("INSERT INTO log_embarques_ubicaciones " &
+                                "(embarque_id, tipo_ubicacion, orden, sucursal_id, cliente_id, nombre, rfc, codigo_postal, distancia_recorrida) " &
+                                "VALUES (@emb,@tipo,@orden,@suc,@cli,@nom,@rfc,@cp,@dist)", cn)
+                                cmdCp.Transaction = tx
+                                cmdCp.Parameters.AddWithValue("@emb", embarqueId)
+                                cmdCp.Parameters.AddWithValue("@tipo", u.TipoUbicacion)
+                                cmdCp.Parameters.AddWithValue("@orden", u.Orden)
+                                cmdCp.Parameters.AddWithValue("@suc", If(u.SucursalId.HasValue, DirectCast(u.SucursalId.Value, Object), DirectCast(DBNull.Value, Object)))
+                                cmdCp.Parameters.AddWithValue("@cli", If(u.ClienteId.HasValue, DirectCast(u.ClienteId.Value, Object), DirectCast(DBNull.Value, Object)))
+                                cmdCp.Parameters.AddWithValue("@nom", If(Not String.IsNullOrWhiteSpace(u.Nombre), DirectCast(u.Nombre.Trim(), Object), DBNull.Value))
+                                cmdCp.Parameters.AddWithValue("@rfc", u.Rfc)
+                                cmdCp.Parameters.AddWithValue("@cp", u.CodigoPostal)
+                                cmdCp.Parameters.AddWithValue("@dist", If(u.DistanciaRecorrida.HasValue, DirectCast(u.DistanciaRecorrida.Value, Object), DBNull.Value))
+                                cmdCp.ExecuteNonQuery()
+                            End Using
+                        Next
+                    End If
+
+                    tx.Commit()
+                    ' The log entry is written after the commit. Its detail reads like "3
+                    ' documentos, SOLO_IDA, TERCERO (flete 1,250.00)", with the amount formatted
+                    ' in the current culture.
+                    RegistrarBitacora("CREAR_EMBARQUE", "embarques", embarqueId, documentoIds.Count & " documentos, " & tipoViaje & ", " & transportistaTipo & If(derivadoTercero, " (flete " & costoFleteTercero.ToString("N2") & ")", ""))
+                    Return embarqueId
+                Catch
+                    tx.Rollback()
+                    Throw
+                End Try
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>Ubicaciones del itinerario de un embarque (para re-editarlo).</summary>
+    Public Function ObtenerUbicacionesEmbarque(embarqueId As Integer) As DataTable
+        Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim dt As New DataTable()
+            Using da As New NpgsqlDataAdapter("SELECT tipo_ubicacion, orden, sucursal_id, cliente_id, nombre, " &
+                "rfc, codigo_postal, distancia_recorrida " &
+                "FROM log_embarques_ubicaciones WHERE embarque_id=@id ORDER BY tipo_ubicacion DESC, orden", cn)
+                da.SelectCommand.Parameters.AddWithValue("@id", embarqueId)
+                da.Fill(dt)
+            End Using
+            Return dt
+        End Using
+    End Function
+
+    Private Sub InsertarDocumentoEmbarque(cn As NpgsqlConnection, tx As NpgsqlTransaction, embarqueId As Integer, documentoId As Long)
+        Using checkCmd As New NpgsqlCommand("SELECT COUNT(*) FROM log_embarques_documentos ed " &
+            "INNER JOIN log_embarques e ON e.id=ed.embarque_id " &
+            "WHERE ed.documento_id=@doc AND e.estatus<>'CANCELADO'", cn)
+            checkCmd.Transaction = tx
+            checkCmd.Parameters.AddWithValue("@doc", documentoId)
+            ' Only CANCELADO frees a document. A document in an ENTREGADO or RETORNADO shipment
+            ' still blocks, and so does one already in this same shipment.
+            If Convert.ToInt32(checkCmd.ExecuteScalar()) > 0 Then
+                Throw New InvalidOperationException("El documento " & documentoId & " ya esta en otro embarque.")
+            End If
+        End Using
+
+        Using cmd As New NpgsqlCommand("INSERT INTO log_embarques_documentos (embarque_id, documento_id) VALUES (@emb,@doc)", cn)
+            cmd.Transaction = tx
+            cmd.Parameters.AddWithValue("@emb", embarqueId)
+            cmd.Parameters.AddWithValue("@doc", documentoId)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>Agrega un documento de venta a un embarque ya registrado (solo PENDIENTE).</summary>
+    Public Sub AgregarDocumentoEmbarque(embarqueId As Integer, documentoId As Long, usuarioId As Integer)
+        Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
+            cn.Open()
+            Using tx As NpgsqlTransaction = cn.BeginTransaction()
+                Try
+                    ' The status is checked inside the same transaction that then inserts the
+                    ' document.
+                    ValidarEmbarquePendiente(cn, tx, embarqueId)
+                    InsertarDocumentoEmbarque(cn, tx, embarqueId, documentoId)
+                    tx.Commit()
+                    RegistrarBitacora("AGREGAR_DOCUMENTO_EMBARQUE", "embarques", embarqueId, "Documento " & documentoId)
+                Catch
+                    tx.Rollback()
+                    Throw
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>Quita un documento de venta de un embarque ya registrado (solo PENDIENTE).</summary>
+    Public Sub QuitarDocumentoEmbarque(embarqueId As Integer, documentoId As Long, usuarioId As Integer)
+        Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
+            cn.Open()
+            Using tx As NpgsqlTransaction = cn.BeginTransaction()
+                Try
+                    ValidarEmbarquePendiente(cn, tx, embarqueId)
+                    ' A document that is not linked to this shipment deletes no rows and raises no
+                    ' error.
+                    Using cmd As New NpgsqlCommand("DELETE FROM log_embarques_documentos WHERE embarque_id=@emb AND documento_id=@doc", cn)
+                        cmd.Transaction = tx
+                        cmd.Parameters.AddWithValue("@emb", embarqueId)
+                        cmd.Parameters.AddWithValue("@doc", documentoId)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                    tx.Commit()
+                    RegistrarBitacora("QUITAR_DOCUMENTO_EMBARQUE", "embarques", embarqueId, "Documento " & documentoId)
+                Catch
+                    tx.Rollback()
+                    Throw
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    Private Sub ValidarEmbarquePendiente(cn As NpgsqlConnection, tx As NpgsqlTransaction, embarqueId As Integer)
+        Using cmd As New NpgsqlCommand("SELECT estatus FROM log_embarques WHERE id=@id", cn)
+            cmd.Transaction = tx
+            cmd.Parameters.AddWithValue("@id", embarqueId)
+            Dim est = cmd.ExecuteScalar()
+            ' ExecuteScalar returns Nothing when no row matches the id.
+            If est Is Nothing Then Throw New InvalidOperationException("Embarque no encontrado.")
+            If est.ToString() <> "PENDIENTE" Then
+                Throw New InvalidOperationException("Solo se pueden agregar/quitar documentos mientras el embarque esta PENDIENTE.")
+            End If
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Cambia el estatus de un embarque: PENDIENTE -> EN_RUTA -> ENTREGADO -> RETORNADO.
+    ''' Tambien permite CANCELADO desde PENDIENTE/EN_RUTA.
+    ''' Un embarque de SOLO IDA cierra en ENTREGADO; solo el de IDA_VUELTA pasa por RETORNADO.
+    ''' </summary>
+    Public Sub ActualizarEstatusEmbarque(embarqueId As Integer, nuevoEstatus As String, usuarioId As Integer, Optional motivo As String = "")
+        ' The status must match exactly in upper case. Unlike tipoViaje at registration, it is not
+        ' trimmed or upper-cased.
+        If Not {"PENDIENTE", "EN_RUTA", "ENTREGADO", "RETORNADO", "CANCELADO"}.Contains(nuevoEstatus) Then
+            Throw New ArgumentException("Estatus invalido: " & nuevoEstatus)
+        End If
+        Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
+            cn.Open()
+            Using tx As NpgsqlTransaction = cn.BeginTransaction()
+                Try
+                    Dim estatusActual As String
+                    Dim tipoViaje As String
+                    Dim cxpIdEmbarque, ventaIdEmbarque As Long?
+                    Using cmdA As New NpgsqlCommand("SELECT estatus, tipo_viaje, documento_cxp_id, documento_venta_id FROM log_embarques WHERE id=@id", cn)
+                        cmdA.Transaction = tx
+                        cmdA.Parameters.AddWithValue("@id", embarqueId)
+                        Using rA As NpgsqlDataReader = cmdA.ExecuteReader()
+                            If Not rA.Read() Then Throw New InvalidOperationException("Embarque no encontrado.")
+                            estatusActual = rA.GetString(0)
+                            tipoViaje = rA.GetString(1)
+                            cxpIdEmbarque = If(rA.IsDBNull(2), CType(Nothing, Long?), rA.GetInt64(2))
+                            ventaIdEmbarque = If(rA.IsDBNull(3), CType(Nothing, Long?), rA.GetInt64(3))
+                        End Using
+                    End Using
+
+                    ' Secuencia lineal de avance. Un viaje SOLO_IDA cierra su servicio al
+                    ' entregar; solo el IDA_VUELTA regresa y pasa por el estatus RETORNADO.
+                    Dim transicionOk As Boolean =
+                        (estatusActual = "PENDIENTE" AndAlso (nuevoEstatus = "EN_RUTA" OrElse nuevoEstatus = "CANCELADO")) OrElse
+                        (estatusActual = "EN_RUTA" AndAlso (nuevoEstatus = "ENTREGADO" OrElse nuevoEstatus = "CANCELADO")) OrElse
+                        (estatusActual = "ENTREGADO" AndAlso nuevoEstatus = "RETORNADO" AndAlso tipoViaje = "IDA_VUELTA")
+                    If Not transicionOk Then
+                        ' A RETORNADO request on a SOLO_IDA shipment gets this message from any
+                        ' current status, not only from ENTREGADO.
+                        If nuevoEstatus = "RETORNADO" AndAlso tipoViaje <> "IDA_VUELTA" Then
+                            Throw New InvalidOperationException("Este embarque es de SOLO IDA: no tiene retorno que registrar.")
+                        End If
+                        Throw New InvalidOperationException("No se puede pasar de " & estatusActual & " a " & nuevoEstatus & ".")
+                    End If
+
+                    ' Cancelar un embarque revierte gastos y anula la CxP del flete si el
+                    ' embarque fue derivado a un tercero. Requiere su propio permiso.
+                    If nuevoEstatus = "CANCELADO" Then
+                        ' Permission is checked only after the transition is known to be valid, so
+                        ' an invalid move reports the transition error first.
+                        If Not Sesion.UsuarioTienePermiso(cn, usuarioId, "logEmbarqueCancelar") Then
+                            Throw New InvalidOperationException("No tienes permiso para cancelar embarques.")
+                        End If
+                        ' If a sales document already charges the freight, it must be cancelled
+                        ' before the shipment.
+                        If ventaIdEmbarque.HasValue Then
+                            Throw New InvalidOperationException("Este embarque ya tiene el flete cobrado con el documento " & ventaIdEmbarque.Value & ". Cancela primero ese documento de venta.")
+                        End If
+                        ' Revierte los gastos APLICADOS.
+                        Dim gastosIds As New List(Of Integer)
+                        ' The ids are read into a list first, and the reader is closed before any
+                        ' gasto is cancelled. Npgsql does not allow a second command on a
+                        ' connection while a reader is still open on it.
+                        Using cmdGl As New NpgsqlCommand("SELECT id FROM log_embarques_gastos WHERE embarque_id=@id AND estatus='APLICADO'", cn)
+                            cmdGl.Transaction = tx
+                            cmdGl.Parameters.AddWithValue("@id", embarqueId)
+                            Using rGl As NpgsqlDataReader = cmdGl.ExecuteReader()
+                                While rGl.Read()
+                                    gastosIds.Add(rGl.GetInt32(0))
+                                End While
+                            End Using
+                        End Using
+                        For Each gastoId In gastosIds
+                            CancelarGastoEmbarqueInterno(cn, tx, gastoId, usuarioId, motivo)
+                        Next
+                        ' El flete derivado a tercero deja la CxP anulada.
+                        If cxpIdEmbarque.HasValue Then
+                            ' When motivo is empty, the description ends in ". ".
+                            CxPPos.CancelarCargoProveedor(cn, tx, cxpIdEmbarque.Value, usuarioId, "Cancelacion de embarque #" & embarqueId & ". " & motivo)
+                        End If
+                    End If
+
+                    ' Solo el retorno de un viaje IDA_VUELTA marca la fecha_retorno.
+                    Dim sqlUpd = "UPDATE log_embarques SET estatus=@est" &
+                        If(nuevoEstatus = "RETORNADO", ", fecha_retorno=NOW()", "") &
+                        " WHERE id=@id"
+                    Using cmdU As New NpgsqlCommand(sqlUpd, cn)
+                        cmdU.Transaction = tx
+                        cmdU.Parameters.AddWithValue("@est", nuevoEstatus)
+                        cmdU.Parameters.AddWithValue("@id", embarqueId)
+                        cmdU.ExecuteNonQuery()
+                    End Using
+
+                    tx.Commit()
+                Catch
+                    tx.Rollback()
+                    Throw
+                End Try
+            End Using
+        End Using
+        ' The log is written only after a successful commit. A failed change leaves no entry.
+        RegistrarBitacora("ACTUALIZAR_ESTATUS_EMBARQUE", "embarques", embarqueId, nuevoEstatus & If(String.IsNullOrWhiteSpace(motivo), "", ". Motivo: " & motivo))
+    End Sub
+
+End Module
