@@ -73,9 +73,11 @@ Public Class RelojZKTeco
     ''' no esta registrado en esta computadora.</summary>
     Public Function Conectar(ip As String, puerto As Integer) As Boolean
         Try
-            Dim tZk As Type = Type.GetTypeFromProgID("zkemkeeper.ZKEM")
-            If tZk Is Nothing Then Throw New InvalidOperationException(AyudaSdkNoRegistrado)
-            zk = Activator.CreateInstance(tZk)
+            Try
+                zk = CreateObject("zkemkeeper.ZKEM")
+            Catch ex As Exception
+                Throw New InvalidOperationException(AyudaSdkNoRegistrado, ex)
+            End Try
             ' A new COM instance is created on every call.
             conectado = zk.Connect_Net(ip, puerto)
             Return conectado
