@@ -194,7 +194,7 @@ Public Module GenerarPdfCfdi
         Dim yA = lz.Y
         yA = FilaEtiqueta(gfx, x, yA, anchoCol, fEtiqueta, fValor, "Folio fiscal (UUID):", Atrib(timbre, "UUID"))
         yA = FilaEtiqueta(gfx, x, yA, anchoCol, fEtiqueta, fValor, "Fecha y hora de emisión:",
-                          FormatoFecha(Atrib(doc, "Fecha")))
+                          FechaCfdi(Atrib(doc, "Fecha")))
         yA = FilaEtiqueta(gfx, x, yA, anchoCol, fEtiqueta, fValor, "No. de certificado del emisor:", Atrib(doc, "NoCertificado"))
         yA = FilaEtiqueta(gfx, x, yA, anchoCol, fEtiqueta, fValor, "Tipo de comprobante:",
                           $"{tipo} - {DescripcionTipo(tipo)}")
@@ -291,7 +291,7 @@ Public Module GenerarPdfCfdi
         lz.Y = Math.Max(yCert + lado + 4, ySello)
         Dim yC = lz.Y
         yC = FilaEtiqueta(gfx, x, yC, anchoCol, fEtiqueta, fValor, "Fecha y hora de certificación:",
-                          FormatoFecha(Atrib(timbre, "FechaTimbrado")))
+                          FechaCfdi(Atrib(timbre, "FechaTimbrado")))
         yC = FilaEtiqueta(gfx, x, yC, anchoCol, fEtiqueta, fValor, "RFC del proveedor de certificación:", Atrib(timbre, "RfcProvCertif"))
         Dim yC2 = FilaEtiqueta(gfx, xDer, lz.Y, anchoCol, fEtiqueta, fValor, "No. de certificado del SAT:", Atrib(timbre, "NoCertificadoSAT"))
         lz.Y = Math.Max(yC, yC2)
@@ -357,9 +357,9 @@ Public Module GenerarPdfCfdi
                            Cantidad(Atrib(concepto, "Cantidad")),
                            unidadTexto.Trim(),
                            Atrib(concepto, "Descripcion"),
-                           $"${Moneda(Atrib(concepto, "ValorUnitario"), 4)}",
-                           If(Atrib(concepto, "Descuento") = "", "", $"${Moneda(Atrib(concepto, "Descuento"), 2)}"),
-                           $"${Moneda(Atrib(concepto, "Importe"), 2)}",
+                           $"${MonedaCfdi(Atrib(concepto, "ValorUnitario"), 4)}",
+                           If(Atrib(concepto, "Descuento") = "", "", $"${MonedaCfdi(Atrib(concepto, "Descuento"), 2)}"),
+                           $"${MonedaCfdi(Atrib(concepto, "Importe"), 2)}",
                            Atrib(concepto, "ObjetoImp")}
 
             ' Right-aligned columns (amounts) stay on a single line. Left-aligned columns wrap
@@ -424,15 +424,15 @@ Public Module GenerarPdfCfdi
         Dim traslados = impuestos.Element(nsCfdi + "Traslados")
         For Each t In If(traslados?.Elements(nsCfdi + "Traslado"), Enumerable.Empty(Of XElement))
             lineas.Add("Traslado " & NombreImpuesto(Atrib(t, "Impuesto")) & DetalleTasa(t) &
-                " · Base $" & Moneda(Atrib(t, "Base"), 2) &
-                If(Atrib(t, "Importe") <> "", " · Importe $" & Moneda(Atrib(t, "Importe"), 2), ""))
+                " · Base $" & MonedaCfdi(Atrib(t, "Base"), 2) &
+                If(Atrib(t, "Importe") <> "", " · Importe $" & MonedaCfdi(Atrib(t, "Importe"), 2), ""))
         Next
 
         Dim retenciones = impuestos.Element(nsCfdi + "Retenciones")
         For Each r In If(retenciones?.Elements(nsCfdi + "Retencion"), Enumerable.Empty(Of XElement))
             lineas.Add("Retención " & NombreImpuesto(Atrib(r, "Impuesto")) & DetalleTasa(r) &
-                " · Base $" & Moneda(Atrib(r, "Base"), 2) &
-                " · Importe $" & Moneda(Atrib(r, "Importe"), 2))
+                " · Base $" & MonedaCfdi(Atrib(r, "Base"), 2) &
+                " · Importe $" & MonedaCfdi(Atrib(r, "Importe"), 2))
         Next
 
         Return lineas
@@ -463,9 +463,9 @@ Public Module GenerarPdfCfdi
     ' Desglose de importes justificado a la derecha.
     Private Sub DibujarTotales(lz As Lienzo, cn As NpgsqlConnection, comprobante As XElement, fEtiqueta As XFont, fValor As XFont)
         Dim filas As New List(Of (Etiqueta As String, Valor As String))
-        filas.Add(("Subtotal:", "$" & Moneda(Atrib(comprobante, "SubTotal"), 2)))
+        filas.Add(("Subtotal:", "$" & MonedaCfdi(Atrib(comprobante, "SubTotal"), 2)))
         If Atrib(comprobante, "Descuento") <> "" Then
-            filas.Add(("Descuento:", "-$" & Moneda(Atrib(comprobante, "Descuento"), 2)))
+            filas.Add(("Descuento:", "-$" & MonedaCfdi(Atrib(comprobante, "Descuento"), 2)))
         End If
         Dim impuestos = comprobante.Element(nsCfdi + "Impuestos")
         If impuestos IsNot Nothing Then
@@ -474,12 +474,12 @@ Public Module GenerarPdfCfdi
                     filas.Add((NombreImpuesto(Atrib(t, "Impuesto")) & " exento:", "$0.00"))
                 Else
                     filas.Add((NombreImpuesto(Atrib(t, "Impuesto")) & DetalleTasa(t) & ":",
-                               "$" & Moneda(Atrib(t, "Importe"), 2)))
+                               "$" & MonedaCfdi(Atrib(t, "Importe"), 2)))
                 End If
             Next
             For Each r In If(impuestos.Element(nsCfdi + "Retenciones")?.Elements(nsCfdi + "Retencion"), Enumerable.Empty(Of XElement))
                 filas.Add(("Retención " & NombreImpuesto(Atrib(r, "Impuesto")) & ":",
-                           "-$" & Moneda(Atrib(r, "Importe"), 2)))
+                           "-$" & MonedaCfdi(Atrib(r, "Importe"), 2)))
             Next
         End If
 
@@ -506,7 +506,7 @@ Public Module GenerarPdfCfdi
         gfx.DrawLine(New XPen(XColor.FromArgb(120, 120, 120), 0.6), xIzq, yy + 1, xDer, yy + 1)
         yy += 3
         gfx.DrawString("Total:", fTotal, XBrushes.Black, New XPoint(xIzq, yy + 10))
-        DibujarDerecha(gfx, "$" & Moneda(Atrib(comprobante, "Total"), 2), fTotal, XBrushes.Black, xDer, yy + 10)
+        DibujarDerecha(gfx, "$" & MonedaCfdi(Atrib(comprobante, "Total"), 2), fTotal, XBrushes.Black, xDer, yy + 10)
         yy += 14
 
         ' Importe total con letra, a la izquierda del desglose.
@@ -535,13 +535,13 @@ Public Module GenerarPdfCfdi
         Dim totales = pagos.Element(nsPago20 + "Totales")
 
         For Each pago In pagos.Elements(nsPago20 + "Pago")
-            y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Fecha de pago:", FormatoFecha(Atrib(pago, "FechaPago")))
+            y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Fecha de pago:", FechaCfdi(Atrib(pago, "FechaPago")))
             y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Forma de pago:", CatDesc(cn, "cat_sat_forma_pago", Atrib(pago, "FormaDePagoP")))
             y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Moneda del pago:",
                              Atrib(pago, "MonedaP") &
                              If(Atrib(pago, "TipoCambioP") <> "" AndAlso Atrib(pago, "MonedaP") <> "MXN",
                                 " · Tipo de cambio " & Atrib(pago, "TipoCambioP"), ""))
-            y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Monto del pago:", "$" & Moneda(Atrib(pago, "Monto"), 2))
+            y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Monto del pago:", "$" & MonedaCfdi(Atrib(pago, "Monto"), 2))
             If Atrib(pago, "NumOperacion") <> "" Then
                 y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Número de operación:", Atrib(pago, "NumOperacion"))
             End If
@@ -555,8 +555,8 @@ Public Module GenerarPdfCfdi
             For Each dr In pago.Elements(nsPago20 + "DoctoRelacionado")
                 y = FilaTabla(gfx, x, y, anchoUtil, fFila,
                               {Atrib(dr, "IdDocumento"), $"{Atrib(dr, "Serie")} {Atrib(dr, "Folio")}".Trim(),
-                               Atrib(dr, "NumParcialidad"), "$" & Moneda(Atrib(dr, "ImpSaldoAnt"), 2),
-                               "$" & Moneda(Atrib(dr, "ImpPagado"), 2), "$" & Moneda(Atrib(dr, "ImpSaldoInsoluto"), 2),
+                               Atrib(dr, "NumParcialidad"), "$" & MonedaCfdi(Atrib(dr, "ImpSaldoAnt"), 2),
+                               "$" & MonedaCfdi(Atrib(dr, "ImpPagado"), 2), "$" & MonedaCfdi(Atrib(dr, "ImpSaldoInsoluto"), 2),
                                Atrib(dr, "ObjetoImpDR")},
                               anchos, {False, False, True, True, True, True, False})
             Next
@@ -564,11 +564,11 @@ Public Module GenerarPdfCfdi
         Next
 
         If totales IsNot Nothing Then
-            y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Monto total de pagos:", "$" & Moneda(Atrib(totales, "MontoTotalPagos"), 2))
+            y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Monto total de pagos:", "$" & MonedaCfdi(Atrib(totales, "MontoTotalPagos"), 2))
             ' The IVA 16% row appears only when its base total is present.
             If Atrib(totales, "TotalTrasladosBaseIVA16") <> "" Then
                 y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Base IVA 16%:",
-                                 "$" & Moneda(Atrib(totales, "TotalTrasladosBaseIVA16"), 2) & " · IVA 16% $" & Moneda(Atrib(totales, "TotalTrasladosImpuestoIVA16"), 2))
+                                 "$" & MonedaCfdi(Atrib(totales, "TotalTrasladosBaseIVA16"), 2) & " · IVA 16% $" & MonedaCfdi(Atrib(totales, "TotalTrasladosImpuestoIVA16"), 2))
             End If
         End If
 
@@ -705,7 +705,7 @@ Public Module GenerarPdfCfdi
     End Function
 
     ' Fecha del CFDI con el formato de fecha y hora con segundos del sistema.
-    Friend Function FormatoFecha(iso As String) As String
+    Friend Function FechaCfdi(iso As String) As String
         Dim d As DateTime
         ' The ISO date is parsed with the invariant culture; text that does not parse is shown
         ' as it came.
@@ -716,7 +716,7 @@ Public Module GenerarPdfCfdi
     End Function
 
     ' Importe con separador de miles, con al menos dos decimales y como máximo los pedidos.
-    Friend Function Moneda(valor As String, Optional decimales As Integer = 2) As String
+    Friend Function MonedaCfdi(valor As String, Optional decimales As Integer = 2) As String
         Dim d As Decimal
         If Decimal.TryParse(valor, NumberStyles.Any, CultureInfo.InvariantCulture, d) Then
             ' Picks the shown decimals from the XML text: at least 2, at most `decimales`,

@@ -94,7 +94,7 @@ Public Module GenerarTicketCfdi
         Dim n_tfd As XNamespace = GenerarPdfCfdi.nsTfd
         Dim n_pago As XNamespace = GenerarPdfCfdi.nsPago20
         Dim A = Function(e As XElement, name As String) GenerarPdfCfdi.Atrib(e, name)
-        Dim m = Function(v As String) "$" & GenerarPdfCfdi.Moneda(v, 2)
+        Dim m = Function(v As String) "$" & GenerarPdfCfdi.MonedaCfdi(v, 2)
         ' Malformed XML makes Parse throw. Nothing here catches it, so the exception reaches the
         ' caller.
         Dim xml As XElement = XDocument.Parse(xmlCfdi).Root
@@ -129,7 +129,7 @@ Public Module GenerarTicketCfdi
         End If
         renglones.Add(Nuevo(TipoRenglon.Separador))
         renglones.Add(Nuevo(TipoRenglon.Par, "Folio fiscal (UUID)", A(tfd, "UUID")))
-        renglones.Add(Nuevo(TipoRenglon.Par, "Fecha de emisión", GenerarPdfCfdi.FormatoFecha(A(xml, "Fecha"))))
+        renglones.Add(Nuevo(TipoRenglon.Par, "Fecha de emisión", GenerarPdfCfdi.FechaCfdi(A(xml, "Fecha"))))
         renglones.Add(Nuevo(TipoRenglon.Par, "Tipo de comprobante",
             tipo & " - " & GenerarPdfCfdi.DescripcionTipo(tipo)))
         renglones.Add(Nuevo(TipoRenglon.Par, "No. de certificado del emisor", A(xml, "NoCertificado")))
@@ -176,7 +176,7 @@ Public Module GenerarTicketCfdi
                 For Each pago In pagos.Elements(n_pago + "Pago")
                     renglones.Add(Nuevo(TipoRenglon.Texto, "PAGO", negrita:=True))
                     renglones.Add(Nuevo(TipoRenglon.Par, "Fecha de pago",
-                        GenerarPdfCfdi.FormatoFecha(A(pago, "FechaPago"))))
+                        GenerarPdfCfdi.FechaCfdi(A(pago, "FechaPago"))))
                     renglones.Add(Nuevo(TipoRenglon.Par, "Forma de pago",
                         GenerarPdfCfdi.CatDesc(cn, "cat_sat_forma_pago", A(pago, "FormaDePagoP"), Nothing)))
                     renglones.Add(Nuevo(TipoRenglon.Par, "Moneda del pago",
@@ -224,7 +224,7 @@ Public Module GenerarTicketCfdi
                         GenerarPdfCfdi.CatSoloDesc(cn, "cat_sat_clave_unidad", A(con, "ClaveUnidad")))).Trim()
                     renglones.Add(Nuevo(TipoRenglon.Texto, A(con, "Descripcion"), negrita:=True))
                     renglones.Add(Nuevo(TipoRenglon.Derecha,
-                        GenerarPdfCfdi.Cantidad(A(con, "Cantidad")) & " " & unidad & " x $" & GenerarPdfCfdi.Moneda(A(con, "ValorUnitario"), 4),
+                        GenerarPdfCfdi.Cantidad(A(con, "Cantidad")) & " " & unidad & " x $" & GenerarPdfCfdi.MonedaCfdi(A(con, "ValorUnitario"), 4),
                         m(A(con, "Importe"))))
                     renglones.Add(Nuevo(TipoRenglon.Texto,
                         "Clave SAT " & A(con, "ClaveProdServ") &
@@ -301,7 +301,7 @@ Public Module GenerarTicketCfdi
 
         ' Certificacion (timbre fiscal digital) y sellos.
         renglones.Add(Nuevo(TipoRenglon.Par, "No. de certificado del SAT", A(tfd, "NoCertificadoSAT")))
-        renglones.Add(Nuevo(TipoRenglon.Par, "Fecha de certificación", GenerarPdfCfdi.FormatoFecha(A(tfd, "FechaTimbrado"))))
+        renglones.Add(Nuevo(TipoRenglon.Par, "Fecha de certificación", GenerarPdfCfdi.FechaCfdi(A(tfd, "FechaTimbrado"))))
         renglones.Add(Nuevo(TipoRenglon.Par, "RFC del proveedor de certificación", A(tfd, "RfcProvCertif")))
         renglones.Add(Nuevo(TipoRenglon.Blanco))
         renglones.Add(Nuevo(TipoRenglon.Texto, "Sello digital del CFDI:", negrita:=True))

@@ -176,7 +176,7 @@ Public Module OrigenDatosCfdiPos
         ' nómina nodes, a missing Domicilio), so Atrib must accept Nothing.
         Dim at = Function(e As XElement, a As String) GenerarPdfCfdi.Atrib(e, a)
         ' Blank amounts print as empty text. Moneda is never called with a blank value.
-        Dim m = Function(v As String) If(String.IsNullOrWhiteSpace(v), "", GenerarPdfCfdi.Moneda(v))
+        Dim m = Function(v As String) If(String.IsNullOrWhiteSpace(v), "", GenerarPdfCfdi.MonedaCfdi(v))
 
         Dim emisor = comp.Element(nsCfdi + "Emisor")
         Dim receptor = comp.Element(nsCfdi + "Receptor")
@@ -221,7 +221,7 @@ Public Module OrigenDatosCfdiPos
         d("serie_folio") = serieFolio
         d("folio") = serieFolio               ' alias: clave {folio} del editor
         Dim fechaEmision = at(comp, "Fecha")
-        d("fecha_emision") = GenerarPdfCfdi.FormatoFecha(fechaEmision)
+        d("fecha_emision") = GenerarPdfCfdi.FechaCfdi(fechaEmision)
         Dim dtFecha As Date
         ' The raw CFDI Fecha is parsed with the invariant culture. If parsing fails, "fecha" keeps
         ' the raw text and "hora" is empty.
@@ -310,8 +310,8 @@ Public Module OrigenDatosCfdiPos
                 {"unidad_nombre", uniDesc},
                 {"unidad", (uniClave & " " & uniDesc).Trim()},
                 {"descripcion", at(it, "Descripcion")},
-                {"valor_unitario", GenerarPdfCfdi.Moneda(at(it, "ValorUnitario"), 4)},      ' 4 decimales: lo que trae el XML
-                {"precio", GenerarPdfCfdi.Moneda(at(it, "ValorUnitario"), 4)},      ' alias: {^conceptos.precio}
+                {"valor_unitario", GenerarPdfCfdi.MonedaCfdi(at(it, "ValorUnitario"), 4)},      ' 4 decimales: lo que trae el XML
+                {"precio", GenerarPdfCfdi.MonedaCfdi(at(it, "ValorUnitario"), 4)},      ' alias: {^conceptos.precio}
                 {"descuento", m(at(it, "Descuento"))},
                 {"importe", m(at(it, "Importe"))},
                 {"objeto_imp", at(it, "ObjetoImp")},                                        ' objeto de impuesto del concepto
@@ -391,7 +391,7 @@ Public Module OrigenDatosCfdiPos
                 cp += 1
                 Dim monedaP = at(pg, "MonedaP")
                 pagos.Add(Fila({"pago", cp.ToString()},
-                    {"fecha_pago", GenerarPdfCfdi.FormatoFecha(at(pg, "FechaPago"))},
+                    {"fecha_pago", GenerarPdfCfdi.FechaCfdi(at(pg, "FechaPago"))},
                     {"forma_pago", GenerarPdfCfdi.CatDesc(cn, "cat_sat_forma_pago", at(pg, "FormaDePagoP"))},
                     {"formapago", GenerarPdfCfdi.CatDesc(cn, "cat_sat_forma_pago", at(pg, "FormaDePagoP"))},    ' alias legado
                     {"moneda_pago", monedaP & If(at(pg, "TipoCambioP") <> "" AndAlso monedaP <> "MXN",
@@ -454,7 +454,7 @@ Public Module OrigenDatosCfdiPos
         LeerNomina12(cn, complemento, d, o.Listas, m)
 
         ' Timbre
-        d("fecha_certificacion") = GenerarPdfCfdi.FormatoFecha(at(tfd, "FechaTimbrado"))
+        d("fecha_certificacion") = GenerarPdfCfdi.FechaCfdi(at(tfd, "FechaTimbrado"))
         d("rfc_pac") = at(tfd, "RfcProvCertif")
         d("no_certificado_sat") = at(tfd, "NoCertificadoSAT")
         d("sello_cfd") = at(tfd, "SelloCFD")
@@ -545,7 +545,7 @@ Public Module OrigenDatosCfdiPos
                 {"concepto", at(p, "Concepto")},
                 {"gravado", m(at(p, "ImporteGravado"))},
                 {"exento", m(at(p, "ImporteExento"))},
-                {"importe", GenerarPdfCfdi.Moneda((gr + ex).ToString(CultureInfo.InvariantCulture))}))
+                {"importe", GenerarPdfCfdi.MonedaCfdi((gr + ex).ToString(CultureInfo.InvariantCulture))}))
         Next
         listas("percepciones") = percepciones
 

@@ -2,7 +2,6 @@ Imports Npgsql
 
 Partial Public Module SincronizacionPos
 
-    Public ReadOnly TablasCatalogo As (String, String)()
 
     ''' <summary>
     ''' Si la base tiene una sola empresa y con otro numero que el que dicta el

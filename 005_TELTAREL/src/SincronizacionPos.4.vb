@@ -4,10 +4,6 @@ Imports Npgsql
 
 Partial Public Module SincronizacionPos
 
-    Public Const TamanoBloque As Long = 100000000L
-    Public Const VentanaReenvio As Long = 500L
-    Public Const VentanaReenvioVersion As Long = 5000L
-    Public ReadOnly TablasCatalogo As (String, String)()
 
 #Region "Marcas y paquete catalogo"
 

@@ -3,13 +3,6 @@ Imports Serilog
 
 Partial Public Module SincronizacionPos
 
-    Public Const TamanoBloque As Long = 100000000L
-
-    ''' <summary>
-    ''' Referencias que un filtro opcional puede saltarse, y que al aplicar aterrizan en
-    ''' null cuando el renglon al que apuntan no aterriza.
-    ''' </summary>
-    Private ReadOnly ReferenciasOpcionales As (Tabla As String, Columna As String, TablaPadre As String)()
 
     ''' <summary>Resuelve un filtro simbolico ({EMPRESA}, {SUCURSALES}, {LINEAS}, ...)
     ''' contra la tabla y el sitio que llama, dejando el SQL listo como WHERE.

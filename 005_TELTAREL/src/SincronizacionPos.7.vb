@@ -14,7 +14,6 @@ Partial Public Module SincronizacionPos
     '   ObtenerMarca, TieneColumna, Activa, SitioLocal, SitioCentral.
     ' ============================================================
 
-    Public Const TamanoBloque As Long = 100000000L
 
     ' ====================== ESTADO PARA LA PANTALLA ======================
 

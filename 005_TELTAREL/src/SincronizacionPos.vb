@@ -348,7 +348,7 @@ Partial Public Module SincronizacionPos
     ''' Referencias opcionales de una tabla HACIA una tabla identidad:
     ''' triadas (tabla con la referencia, columna de id, tabla identidad).
     ''' </summary>
-    Private ReadOnly ReferenciasOpcionales As (tabla As String, columna As String, identidad As String)() = {
+    Private ReadOnly ReferenciasOpcionales As (tabla As String, columna As String, TablaPadre As String)() = {
         ("tes_repositorios_financieros", "entrega_a_repositorio_id", "tes_repositorios_financieros"),
         ("cat_cajas", "entrega_a_repositorio_id", "tes_repositorios_financieros"),
         ("nom_empleados", "periodo_id", "nom_periodos"),

@@ -33,7 +33,7 @@ Public Partial Module SistemaBootstrap
 
     ' Errores producidos durante la inicializacion del esquema (DDL).
     ' Cada fila registra el paso, la sentencia, el mensaje y un flag.
-    Private ReadOnly _erroresArranque As New List(Of (Paso As String, Sql As String, Mensaje As String, EsCritico As Boolean))
+    Private ReadOnly _erroresArranque As New List(Of (Contexto As String, Comando As String, Detalle As String, Tolerado As Boolean))
 
     ' Paso que se esta ejecutando ahora mismo en AsegurarBase, y si sus
     ' errores se toleran.
@@ -510,11 +510,11 @@ siguiente:
                     AsegurarBase()
                     Dim cuantos = _erroresArranque.Skip(antes).ToList()
                     If cuantos.Count > 0 Then _erroresArranque.RemoveRange(antes, cuantos.Count)
-                    Dim criticos = cuantos.Where(Function(e) Not e.EsCritico).ToList()
+                    Dim criticos = cuantos.Where(Function(e) Not e.Tolerado).ToList()
                     If criticos.Count > 0 Then
                         ' Throwing here sends the failure to the Catch below, so the schema gets
                         ' its warning and VersionPos.SellarVersionBD is not reached.
-                        Throw New InvalidOperationException(criticos.Count & " sentencia(s) de esquema fallaron; la primera: " & Left(criticos(0).Mensaje, 300))
+                        Throw New InvalidOperationException(criticos.Count & " sentencia(s) de esquema fallaron; la primera: " & Left(criticos(0).Detalle, 300))
                     End If
                     ' The version is stamped only after the schema step has finished without
                     ' throwing.

@@ -2,7 +2,7 @@ Imports Npgsql
 
 ''' <summary>Catálogo de usuarios del sistema. Cada usuario se liga a un empleado.
 ''' Con IdentidadesPos, los cambios se reflejan en la vista corporativa de usuarios.</summary>
-Public Module UsuariosPos
+Partial Public Module UsuariosPos
 
     ''' <summary>Empleados disponibles para ligar un usuario (activos).</summary>
     Public Function ObtenerEmpleadosParaUsuario() As List(Of EmpleadoLigableDTO)
