@@ -7,6 +7,7 @@ comentarios TEXT,
 concepto TEXT,
 empresa_id INTEGER,
 inventario_folio TEXT,
+lote_id INTEGER,
 origen TEXT,
 registrado TIMESTAMP,
 usuario TEXT
@@ -21,8 +22,8 @@ area TEXT,
 empleado_id INTEGER,
 empresa_id INTEGER,
 fecha TIMESTAMP,
-hora TIME,
-numero INTEGER,
+hora TEXT,
+numero TEXT,
 origen TEXT,
 puesto TEXT,
 rancho TEXT,
@@ -37,9 +38,12 @@ articulo_id INTEGER,
 codigo TEXT,
 comentarios TEXT,
 empresa_id INTEGER,
+fecha_cierre TIMESTAMP,
+fecha_pronosticada TIMESTAMP,
+fecha_siembra TIMESTAMP,
 origen TEXT,
 presupuesto TEXT,
-superficie_ha TEXT,
+superficie_ha NUMERIC(18,6) DEFAULT 0,
 unidad_productiva_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS agr_conceptos_gasto (
@@ -51,20 +55,22 @@ nombre TEXT
 CREATE TABLE IF NOT EXISTS agr_configuracion (
 id SERIAL PRIMARY KEY,
 actualizado TIMESTAMP,
+corte_agronline TEXT,
+costo_arriba NUMERIC(18,6) DEFAULT 0,
 empresa_id INTEGER,
 usuario TEXT
 );
 CREATE TABLE IF NOT EXISTS agr_destajos (
 id SERIAL PRIMARY KEY,
 area TEXT,
-atipico TEXT,
+atipico BOOLEAN DEFAULT FALSE,
 cantidad NUMERIC(18,6) DEFAULT 0,
 empleado_id INTEGER,
 empresa_id INTEGER,
 fecha TIMESTAMP,
 importe NUMERIC(18,6) DEFAULT 0,
 labor TEXT,
-numero INTEGER,
+numero TEXT,
 origen TEXT,
 puesto TEXT,
 rancho TEXT,
@@ -74,12 +80,13 @@ usuario TEXT
 );
 CREATE TABLE IF NOT EXISTS agr_gastos_ciclo (
 id SERIAL PRIMARY KEY,
-acumulado TEXT,
+acumulado NUMERIC(18,6) DEFAULT 0,
+ciclo_id INTEGER,
 concepto TEXT,
 empresa_id INTEGER,
 fecha DATE,
 origen TEXT,
-presupuesto TEXT,
+presupuesto NUMERIC(18,6) DEFAULT 0,
 unidad_productiva TEXT,
 usuario TEXT
 );
@@ -92,43 +99,52 @@ ajuste INTEGER,
 comentarios TEXT,
 estatus TEXT,
 flete_nacional INTEGER,
+flete_nacional_factura TEXT,
 flete_nacional_moneda TEXT,
 freight INTEGER,
 liquidada TEXT,
 origen TEXT,
 remision_id INTEGER,
+tipo_cambio NUMERIC(18,6) DEFAULT 0,
 usuario TEXT,
-venta_reportada INTEGER
+venta_reportada NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS agr_liquidaciones_det (
 id SERIAL PRIMARY KEY,
 articulo_id INTEGER,
-cajas TEXT,
+cajas NUMERIC(18,6) DEFAULT 0,
 liquidacion_id INTEGER,
-merma NUMERIC(18,6) DEFAULT 0,
+merma BOOLEAN DEFAULT FALSE,
+merma_motivo TEXT,
 precio_venta NUMERIC(18,6) DEFAULT 0,
 remision_det_id INTEGER,
 remision_id INTEGER,
 renglon INTEGER DEFAULT 0,
-tarimas TEXT,
+tarimas NUMERIC(18,6) DEFAULT 0,
 total NUMERIC(18,6) DEFAULT 0,
 unidad TEXT
 );
 CREATE TABLE IF NOT EXISTS agr_lote_pesadas (
 id SERIAL PRIMARY KEY,
 comentarios TEXT,
+lote_id INTEGER,
+peso_bruto NUMERIC(18,6) DEFAULT 0,
+peso_neto NUMERIC(18,6) DEFAULT 0,
+peso_tara NUMERIC(18,6) DEFAULT 0,
 renglon INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS agr_lotes (
 id SERIAL PRIMARY KEY,
 articulo_id INTEGER,
-cajas TEXT,
+cajas NUMERIC(18,6) DEFAULT 0,
+ciclo_id INTEGER,
 comentarios TEXT,
 empresa_id INTEGER,
 estatus TEXT,
-fecha TIMESTAMP,
+fecha DATE,
 folio TEXT,
 origen TEXT,
+peso_neto NUMERIC(18,6) DEFAULT 0,
 proveedor_id INTEGER,
 registrado TIMESTAMP,
 tipo TEXT,
@@ -149,16 +165,20 @@ folio TEXT,
 moneda TEXT,
 origen TEXT,
 responsable TEXT,
+tipo_cambio NUMERIC(18,6) DEFAULT 0,
 total NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS agr_remisiones_det (
 id SERIAL PRIMARY KEY,
 articulo_id INTEGER,
-cajas TEXT,
+cajas NUMERIC(18,6) DEFAULT 0,
+lote_codigo TEXT,
+lote_folio TEXT,
+lote_id INTEGER,
 precio NUMERIC(18,6) DEFAULT 0,
 remision_id INTEGER,
 renglon INTEGER DEFAULT 0,
-tarimas TEXT,
+tarimas NUMERIC(18,6) DEFAULT 0,
 total NUMERIC(18,6) DEFAULT 0,
 unidad TEXT
 );
@@ -171,8 +191,9 @@ empresa_id INTEGER,
 encargado TEXT,
 nombre TEXT,
 origen TEXT,
+padre_id INTEGER,
 superficie_disponible_ha TEXT,
-superficie_ha TEXT,
+superficie_ha NUMERIC(18,6) DEFAULT 0,
 tipo TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_almacenes (
@@ -189,6 +210,8 @@ tipo TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_arqueos (
 id SERIAL PRIMARY KEY,
+fecha_apertura TIMESTAMP,
+fecha_cierre TIMESTAMP,
 folio TEXT,
 sucursal_id INTEGER,
 usuario_id INTEGER
@@ -207,6 +230,7 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 cantidad NUMERIC(18,6) DEFAULT 0,
 componente_articulo_id INTEGER,
+kit_articulo_id INTEGER,
 renglon INTEGER DEFAULT 0,
 unidad_id INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
@@ -215,6 +239,7 @@ CREATE TABLE IF NOT EXISTS cat_articulo_precios (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 articulo_id INTEGER,
+lista_precio_id INTEGER,
 moneda_id INTEGER,
 precio NUMERIC(18,6) DEFAULT 0
 );
@@ -235,6 +260,7 @@ CREATE TABLE IF NOT EXISTS cat_articulo_precios_sucursal (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 articulo_id INTEGER,
+lista_precio_id INTEGER,
 precio NUMERIC(18,6) DEFAULT 0,
 sucursal_id INTEGER
 );
@@ -243,7 +269,9 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 articulo_id INTEGER,
 asignado_en timestamp,
+clave_proveedor TEXT,
 compras int DEFAULT 0,
+costo_pactado NUMERIC(18,6) DEFAULT 0,
 documento_id bigint,
 es_principal BOOLEAN DEFAULT FALSE,
 notas TEXT,
@@ -260,8 +288,13 @@ CREATE TABLE IF NOT EXISTS cat_articulos (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 agrupador_id INT,
+alto_cm NUMERIC(18,6) DEFAULT 0,
+ancho_cm NUMERIC(18,6) DEFAULT 0,
 articulos TEXT,
 clasificacion_inventario VARCHAR(20) DEFAULT 'NORMAL',
+clave_prod_serv_sat TEXT,
+clave_unidad_sat TEXT,
+clave_unidad_sat_secundaria TEXT,
 codigo CITEXT,
 codigo_barras CITEXT,
 comentarios TEXT,
@@ -269,13 +302,19 @@ controla_lote BOOLEAN DEFAULT FALSE,
 controla_serie BOOLEAN DEFAULT FALSE,
 controla_talla_modelo_color BOOLEAN DEFAULT FALSE,
 controla_ubicacion BOOLEAN DEFAULT FALSE,
+costo_promedio NUMERIC(18,6) DEFAULT 0,
+costo_ultimo NUMERIC(18,6) DEFAULT 0,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 desactivado_por_impuestos BOOLEAN DEFAULT false,
 descripcion TEXT,
 descripcion_pais_origen TEXT,
 empresa_id INTEGER,
+es_importado BOOLEAN DEFAULT FALSE,
+es_principal BOOLEAN DEFAULT FALSE,
 factor_conversion NUMERIC(18,6) DEFAULT 0,
+fondo_cm NUMERIC(18,6) DEFAULT 0,
 fraccion_arancelaria TEXT,
+grupo_id INTEGER,
 imagen_contenido BYTEA,
 imagen_hash TEXT,
 impuesto TEXT,
@@ -288,12 +327,15 @@ inventario_maximo NUMERIC(18,6) DEFAULT 0,
 inventario_minimo NUMERIC(18,6) DEFAULT 0,
 inventario_reorden NUMERIC(18,6) DEFAULT 0,
 iva_exento BOOLEAN DEFAULT FALSE,
+linea_id INTEGER,
+marca_id INTEGER,
 material_peligroso boolean DEFAULT false,
 moneda_compra_id INTEGER,
 moneda_venta_id INTEGER,
 nombre_corto TEXT,
 objeto_impuesto TEXT,
 orden_pos int DEFAULT 0,
+pais_origen TEXT,
 permite_existencia_negativa BOOLEAN DEFAULT FALSE,
 permite_fraccion boolean DEFAULT TRUE,
 peso NUMERIC(18,6) DEFAULT 0,
@@ -320,8 +362,12 @@ ubicacion_almacen TEXT,
 unidad_alterna_id INTEGER,
 unidad_base_id INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+usa_bascula BOOLEAN DEFAULT FALSE,
+v_art TEXT,
 venta_minima numeric(18,6) DEFAULT 0,
-venta_minima_importe numeric(18,2) DEFAULT 0
+venta_minima_importe numeric(18,2) DEFAULT 0,
+vida_util_unidad TEXT,
+vida_util_valor NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS cat_articulos_conversion (
 id SERIAL PRIMARY KEY,
@@ -330,13 +376,15 @@ articulo_id INTEGER,
 consumidor_articulo_id INTEGER,
 factor_exacto NUMERIC(18,6) DEFAULT 0,
 factor_nominal NUMERIC(18,6) DEFAULT 0,
-fuente_articulo_id INTEGER
+fuente_articulo_id INTEGER,
+orden_surtido INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS cat_bancos (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 clave_sat CITEXT,
-nombre TEXT
+nombre TEXT,
+razon_social TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_cajas (
 id SERIAL PRIMARY KEY,
@@ -378,6 +426,7 @@ exige_autorizacion_cambio_precio BOOLEAN DEFAULT FALSE,
 exige_autorizacion_cancelar_movimiento boolean DEFAULT FALSE,
 fondo_fijo numeric(18,2) DEFAULT 0,
 formato_factura varchar(10) DEFAULT 'CARTA',
+foto_ticket BOOLEAN DEFAULT FALSE,
 grupo varchar(20) DEFAULT 'MOSTRADOR',
 hora_auto_cierre time,
 horario_apertura time,
@@ -409,7 +458,10 @@ sucursal_id INTEGER,
 ticket_logo boolean DEFAULT FALSE,
 ticket_qr boolean DEFAULT FALSE,
 tickets_por_default integer,
+tipo_merma_codigo TEXT,
+tipo_sobrante_codigo TEXT,
 turno_cruza_dia BOOLEAN DEFAULT FALSE,
+turno_horas_maximas NUMERIC(18,6) DEFAULT 0,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usa_bascula BOOLEAN DEFAULT FALSE,
 ve_clientes_otras_sucursales boolean DEFAULT TRUE,
@@ -418,6 +470,7 @@ vende_sin_servidor boolean DEFAULT FALSE
 );
 CREATE TABLE IF NOT EXISTS cat_cajas_camaras (
 id SERIAL PRIMARY KEY,
+caja_id INTEGER,
 canal TEXT,
 grabador_id INTEGER,
 nombre TEXT,
@@ -426,6 +479,7 @@ updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS cat_cajas_copias_ticket (
 id SERIAL PRIMARY KEY,
+caja_id INTEGER,
 leyenda TEXT,
 orden INTEGER DEFAULT 0
 );
@@ -442,9 +496,12 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 bloquear TEXT,
 bloquear_venta BOOLEAN DEFAULT FALSE,
+calle_numero TEXT,
 codigo CITEXT,
 codigo_postal TEXT,
 colonia TEXT,
+cp TEXT,
+cp_fiscal TEXT,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 cuenta_pago_default TEXT,
 curp TEXT,
@@ -458,7 +515,9 @@ empresa_id INTEGER,
 es_extranjero BOOLEAN DEFAULT FALSE,
 estado TEXT,
 facturar_tickets BOOLEAN DEFAULT FALSE,
+forma_pago_default TEXT,
 formato_factura varchar(10),
+grupo_cliente_id INTEGER,
 hermana_costo_base varchar(10) DEFAULT 'PROMEDIO',
 hermana_pagos_automatico BOOLEAN DEFAULT FALSE,
 hermana_pagos_banco_id int,
@@ -469,15 +528,21 @@ hermana_surtido_parcial boolean DEFAULT TRUE,
 hermana_vende_al_costo boolean DEFAULT FALSE,
 limite_credito NUMERIC(18,6) DEFAULT 0,
 limite_pago_efectivo NUMERIC(18,6) DEFAULT 0,
+lista_precio_id INTEGER,
+lugar_entrega TEXT,
 moroso_desde timestamp,
 moroso_motivo varchar(300),
 moroso_perdon date,
 nombre TEXT,
+pais_residencia TEXT,
+plazo_credito_dias INTEGER DEFAULT 0,
 poblacion TEXT,
+razon_social TEXT,
 reg TEXT,
 regimen_fiscal TEXT,
 rfc CITEXT,
 sat_validacion_resultado varchar(300),
+sat_validado TEXT,
 sat_validado_datos varchar(400),
 sat_validado_en timestamp,
 telefono TEXT,
@@ -485,7 +550,8 @@ telefono2 TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 uso TEXT,
 uso_cfdi_default VARCHAR(4),
-vendedor_id INTEGER
+vendedor_id INTEGER,
+zona_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS cat_conceptos_cobranza (
 id SERIAL PRIMARY KEY,
@@ -500,6 +566,9 @@ codigo CITEXT,
 cuenta_contable_id INTEGER,
 empresa_id int DEFAULT '1',
 familia_id int,
+monto_maximo_sin_autorizacion NUMERIC(18,6) DEFAULT 0,
+nom_concepto_id INTEGER,
+nom_modalidad TEXT,
 nombre TEXT,
 requiere_autorizacion BOOLEAN DEFAULT FALSE,
 sin_empleado boolean DEFAULT FALSE
@@ -521,12 +590,13 @@ precio NUMERIC(18,6) DEFAULT 0
 CREATE TABLE IF NOT EXISTS cat_existencias_articulo (
 id SERIAL PRIMARY KEY,
 almacen_id INTEGER,
-apartado INTEGER,
+apartado NUMERIC(18,6) DEFAULT 0,
 articulo_id INTEGER,
 existencia NUMERIC(18,6) DEFAULT 0,
 factor_real_promedio DECIMAL(18,6),
 maximo NUMERIC(18,6) DEFAULT 0,
 minimo NUMERIC(18,6) DEFAULT 0,
+punto_reorden NUMERIC(18,6) DEFAULT 0,
 ubicacion TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
@@ -587,6 +657,7 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 codigo CITEXT,
 empresa_id INTEGER NOT NULL DEFAULT 1,
+es_default BOOLEAN DEFAULT FALSE,
 nombre TEXT,
 orden INTEGER DEFAULT 0
 );
@@ -609,6 +680,7 @@ bloquear_compra BOOLEAN DEFAULT FALSE,
 capturar_sin_impuestos boolean DEFAULT false,
 codigo CITEXT,
 codigo_postal TEXT,
+cp_fiscal TEXT,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 curp TEXT,
 descripcion TEXT,
@@ -623,18 +695,22 @@ empresa_id INTEGER,
 es_maquilador boolean DEFAULT false,
 es_transportista boolean DEFAULT false,
 estado TEXT,
+grupo_proveedor_id INTEGER,
 limite_credito NUMERIC(18,6) DEFAULT 0,
+lugar_entrega TEXT,
 moneda_id INTEGER,
 nacionalidad TEXT,
 nombre TEXT,
-numero_registro_id_trib INTEGER,
+numero_registro_id_trib TEXT,
 plazo_credito_dias INTEGER DEFAULT 0,
 poblacion TEXT,
+razon_social TEXT,
 rfc CITEXT,
 telefono TEXT,
 telefono2 TEXT,
 telefono3 TEXT,
-updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
+updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+zona_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS cat_puestos (
 id SERIAL PRIMARY KEY,
@@ -650,8 +726,8 @@ descripcion TEXT,
 incluye_ieps BOOLEAN DEFAULT FALSE,
 incluye_iva BOOLEAN DEFAULT FALSE,
 palabras_similares TEXT,
-vigencia_fin INTEGER DEFAULT 0,
-vigencia_inicio INTEGER DEFAULT 0
+vigencia_fin TEXT,
+vigencia_inicio TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_sat_clave_unidad (
 id SERIAL PRIMARY KEY,
@@ -743,6 +819,7 @@ activo BOOLEAN DEFAULT TRUE,
 aplica_fisica BOOLEAN DEFAULT FALSE,
 aplica_moral BOOLEAN DEFAULT FALSE,
 clave TEXT,
+del_cliente TEXT,
 descripcion TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_surtidores (
@@ -758,10 +835,12 @@ CREATE TABLE IF NOT EXISTS cat_terminales_bancarias (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 afiliacion TEXT,
+caja_id INTEGER,
 comision_fija NUMERIC(18,6) DEFAULT 0,
 comision_iva_tasa NUMERIC(18,6) DEFAULT 0,
 comision_porcentaje NUMERIC(18,6) DEFAULT 0,
 es_default boolean DEFAULT FALSE,
+forma_pago_id INTEGER,
 proveedor TEXT,
 repositorio_id INTEGER,
 serial_pos TEXT
@@ -773,7 +852,8 @@ concepto TEXT,
 cuenta_contable_id INTEGER,
 naturaleza TEXT,
 orden INTEGER DEFAULT 0,
-origen_monto NUMERIC(18,6) DEFAULT 0
+origen_monto NUMERIC(18,6) DEFAULT 0,
+tipo_documento_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS cat_tipos_producto (
 id SERIAL PRIMARY KEY,
@@ -822,6 +902,10 @@ usuario TEXT
 );
 CREATE TABLE IF NOT EXISTS chk_adms_dispositivos (
 id SERIAL PRIMARY KEY,
+ip_origen TEXT,
+reloj_id INTEGER,
+sn CITEXT,
+total_registros NUMERIC(18,6) DEFAULT 0,
 ultima_checada TIMESTAMP,
 ultima_conexion TIMESTAMP,
 ultimo_heartbeat TIMESTAMP
@@ -837,15 +921,24 @@ updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 CREATE TABLE IF NOT EXISTS chk_checadas (
 id SERIAL PRIMARY KEY,
 empleado_id INTEGER,
-numero_checada INTEGER,
+es_excepcion BOOLEAN DEFAULT FALSE,
+fecha_descarga TIMESTAMP,
+fecha_hora TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+numero_checada TEXT,
 origen_registro TEXT,
-sucursal_reloj_id INTEGER
+reloj_id INTEGER,
+sucursal_reloj_id INTEGER,
+tipo_marca NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS chk_checadas_adms (
 id SERIAL PRIMARY KEY,
+fecha_hora TIME,
 pin TEXT,
 recibido_at TIMESTAMP,
+sn CITEXT,
 tipo TEXT,
+tipo_marca TEXT,
+tipo_verificacion TEXT,
 ver TEXT
 );
 CREATE TABLE IF NOT EXISTS chk_empleados_reloj (
@@ -854,7 +947,8 @@ activo BOOLEAN DEFAULT TRUE,
 empleado_id INTEGER,
 existe_en_varios_checadores TEXT,
 nombre TEXT,
-numero_checada INTEGER,
+numero_checada TEXT,
+reloj_origen_id INTEGER,
 sucursal_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS chk_encargados_apertura (
@@ -866,20 +960,12 @@ sucursal_id INTEGER
 CREATE TABLE IF NOT EXISTS chk_relojes (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+ip TEXT,
 nombre TEXT,
 puerto INTEGER DEFAULT 0,
 serial TEXT,
 sucursal_id INTEGER,
 ultima_descarga TIMESTAMP
-);
-CREATE TABLE IF NOT EXISTS cob_documentos_aplicaciones (
-id SERIAL PRIMARY KEY,
-documento_cargo_id INTEGER,
-documento_pago_id INTEGER,
-familia TEXT,
-fecha TIMESTAMP,
-importe_aplicado NUMERIC(18,6) DEFAULT 0,
-usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS conf_instalacion (
 id SERIAL PRIMARY KEY,
@@ -919,6 +1005,11 @@ documento_pago_id INTEGER,
 fecha TIMESTAMP,
 importe_aplicado NUMERIC(18,6) DEFAULT 0,
 linea INTEGER DEFAULT 0,
+pago_doc TEXT,
+pago_fecha TIMESTAMP,
+pago_folio TEXT,
+pago_importe NUMERIC(18,6) DEFAULT 0,
+pago_llave TEXT,
 usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS cxp_movimientos (
@@ -930,7 +1021,8 @@ saldo NUMERIC(18,6) DEFAULT 0
 CREATE TABLE IF NOT EXISTS fin_pagos_programados_documentos (
 id SERIAL PRIMARY KEY,
 documento_id INTEGER,
-programado_id INTEGER
+programado_id INTEGER,
+saldo_al_ligar NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS fin_pagos_programados_parcialidades (
 id SERIAL PRIMARY KEY,
@@ -942,6 +1034,7 @@ CREATE TABLE IF NOT EXISTS fin_promesas_pago (
 id SERIAL PRIMARY KEY,
 descartado BOOLEAN DEFAULT FALSE,
 documento_id INTEGER,
+fecha_promesa TIMESTAMP,
 nota TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usuario_id INTEGER
@@ -950,38 +1043,54 @@ CREATE TABLE IF NOT EXISTS fin_promesas_pago_historial (
 id SERIAL PRIMARY KEY,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 documento_id INTEGER,
+fecha_anterior TIMESTAMP,
+fecha_nueva TIMESTAMP,
 nota TEXT,
 usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS fis_cfdi_conceptos (
 id SERIAL PRIMARY KEY,
 cantidad NUMERIC(18,6) DEFAULT 0,
+cfdi_id INTEGER,
+clave_prod_serv TEXT,
+clave_unidad TEXT,
 descripcion TEXT,
 descuento NUMERIC(18,6) DEFAULT 0,
 importe NUMERIC(18,6) DEFAULT 0,
+no_identificacion TEXT,
 objeto_impuesto TEXT,
-unidad TEXT
+tasa_iva NUMERIC(18,6) DEFAULT 0,
+unidad TEXT,
+valor_unitario NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS fis_cfdi_descargados (
 id SERIAL PRIMARY KEY,
 descuento NUMERIC(18,6) DEFAULT 0,
 empresa_id INTEGER,
+en_sistema BOOLEAN DEFAULT FALSE,
 estatus TEXT,
 fecha TIMESTAMP,
+fecha_descarga TIMESTAMP,
 fecha_estatus TIMESTAMP,
 folio TEXT,
+forma_pago TEXT,
 impuestos_retenidos TEXT,
-impuestos_trasladados TEXT,
-metodo_pago NUMERIC(18,6) DEFAULT 0,
+impuestos_trasladados NUMERIC(18,6) DEFAULT 0,
+metodo_pago TEXT,
 moneda TEXT,
 nombre_emisor TEXT,
 nombre_receptor TEXT,
+rfc_emisor TEXT,
+rfc_receptor TEXT,
 serie TEXT,
 subtotal NUMERIC(18,6) DEFAULT 0,
 tipo TEXT,
+tipo_cambio NUMERIC(18,6) DEFAULT 0,
+tipo_comprobante TEXT,
 total NUMERIC(18,6) DEFAULT 0,
+uso_cfdi TEXT,
 uuid TEXT,
-version INTEGER DEFAULT 0,
+version TEXT,
 xml TEXT
 );
 CREATE TABLE IF NOT EXISTS fis_efirma (
@@ -989,22 +1098,31 @@ id SERIAL PRIMARY KEY,
 cer TEXT,
 contrasena_cifrada TEXT,
 empresa_id INTEGER,
+fecha_registro TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+key_cifrada TEXT,
 llave_fecha TIMESTAMP,
-numero_serie INTEGER,
+llave_guardada_por TEXT,
+numero_serie TEXT,
 rfc TEXT,
+ruta_key TEXT,
 titular TEXT,
-vigencia_desde INTEGER DEFAULT 0,
-vigencia_hasta INTEGER DEFAULT 0
+vigencia_desde DATE,
+vigencia_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS fis_movimientos_cfdi (
 id SERIAL PRIMARY KEY,
+cfdi_facturama_id TEXT,
+cfdi_uuid TEXT,
+cfdi_xml TEXT,
 documento_id INTEGER,
 estatus_resultante TEXT,
 evento TEXT,
 fecha TIMESTAMP,
 motivo TEXT,
+tipo_comprobante TEXT,
 total NUMERIC(18,6) DEFAULT 0,
-usuario_id INTEGER
+usuario_id INTEGER,
+uuid_sustitucion TEXT
 );
 CREATE TABLE IF NOT EXISTS fis_sat_rangos (
 id SERIAL PRIMARY KEY,
@@ -1012,8 +1130,10 @@ comprobantes TEXT,
 desde TEXT,
 empresa_id INTEGER,
 estado TEXT,
+fecha_solicitud TIMESTAMP,
 fecha_terminada TIMESTAMP,
 hasta TEXT,
+id_solicitud TEXT,
 mensaje TEXT,
 tipo TEXT,
 usuario_id INTEGER
@@ -1026,7 +1146,7 @@ comprados TEXT,
 consumidos TEXT,
 control_activo BOOLEAN DEFAULT FALSE,
 disponibles TEXT,
-nivel INTEGER DEFAULT 0,
+nivel TEXT,
 rfc TEXT,
 vence TIMESTAMP,
 vencidos TEXT,
@@ -1038,6 +1158,7 @@ cantidad NUMERIC(18,6) DEFAULT 0,
 documento_id INTEGER,
 empresa_id INTEGER,
 fecha TIMESTAMP,
+http_status NUMERIC(18,6) DEFAULT 0,
 intento_id INTEGER,
 mensaje TEXT,
 operacion TEXT,
@@ -1050,9 +1171,10 @@ CREATE TABLE IF NOT EXISTS inv_contadores (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 codigo TEXT,
+es_temporal BOOLEAN DEFAULT FALSE,
 nombre TEXT,
 usuario_id INTEGER,
-vigencia_hasta INTEGER DEFAULT 0
+vigencia_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS inv_existencia_auxiliar (
 id SERIAL PRIMARY KEY,
@@ -1072,6 +1194,8 @@ id SERIAL PRIMARY KEY,
 almacen_id INTEGER,
 bloquea_movimientos BOOLEAN DEFAULT FALSE,
 estatus TEXT,
+fecha_cierre TIMESTAMP,
+fecha_inicio TIMESTAMP,
 filtro_descripcion TEXT,
 sucursal_id INTEGER,
 tipo TEXT
@@ -1085,7 +1209,7 @@ estatus TEXT,
 existencia_teorica NUMERIC(18,6) DEFAULT 0,
 inventario_fisico_id INTEGER,
 motivo_resolucion TEXT,
-numero_marbete INTEGER,
+numero_marbete TEXT,
 ubicacion TEXT
 );
 CREATE TABLE IF NOT EXISTS inv_marbetes_conteos (
@@ -1110,6 +1234,7 @@ cantidad_unidad_original NUMERIC(18,6) DEFAULT 0,
 concepto TEXT,
 costo NUMERIC(18,6) DEFAULT 0,
 costo_promedio_posterior numeric(18,4),
+costo_unitario NUMERIC(18,6) DEFAULT 0,
 documento_id INTEGER,
 exis TEXT,
 existencia_posterior NUMERIC(18,6) DEFAULT 0,
@@ -1151,7 +1276,9 @@ motivo TEXT,
 movimientos TEXT,
 origen TEXT,
 renglones_venta TEXT,
-usuario_id INTEGER
+usuario_id INTEGER,
+valor_antes NUMERIC(18,6) DEFAULT 0,
+valor_despues NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS inv_recalculos_costo_cambios (
 id SERIAL PRIMARY KEY,
@@ -1159,6 +1286,7 @@ antes TEXT,
 articulo_id INTEGER,
 campo TEXT,
 despues TEXT,
+fila_id INTEGER,
 recalculo_id INTEGER,
 tabla TEXT
 );
@@ -1176,12 +1304,15 @@ url_base TEXT
 CREATE TABLE IF NOT EXISTS kep_envios (
 id SERIAL PRIMARY KEY,
 almacen_kepler TEXT,
-created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+created_at DATE,
 empresa_id INTEGER,
 enviado_at TIMESTAMP,
+error_mensaje TEXT,
 estado TEXT,
+fecha_documento TIMESTAMP,
 importe NUMERIC(18,6) DEFAULT 0,
 intentos INTEGER DEFAULT 0,
+kep_tipo_id INTEGER,
 kepler_doc TEXT,
 kepler_folio TEXT,
 kepler_genero TEXT,
@@ -1202,14 +1333,18 @@ usuario_id INTEGER
 CREATE TABLE IF NOT EXISTS kep_envios_intentos (
 id SERIAL PRIMARY KEY,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+envio_id INTEGER,
+http_status TEXT,
 intento INTEGER DEFAULT 0,
 milisegundos TEXT,
+ok TEXT,
 peticion TEXT,
 respuesta TEXT
 );
 CREATE TABLE IF NOT EXISTS kep_equivalencias (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+clave_kepler TEXT,
 descripcion TEXT,
 empresa_id INTEGER,
 entidad TEXT,
@@ -1249,23 +1384,27 @@ chofer TEXT,
 clase TEXT,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 destinos TEXT,
-detalle TEXT,
+detalle JSONB,
 embarque_id INTEGER,
 embarque_origen TEXT,
 emisor_rfc TEXT,
 error TEXT,
 estatus TEXT,
-facturama_id INTEGER,
+facturama_id TEXT,
 fecha TIMESTAMP,
 folio TEXT,
+km NUMERIC(18,6) DEFAULT 0,
 mercancia TEXT,
 origen_dato TEXT,
+peso_kg NUMERIC(18,6) DEFAULT 0,
 placa TEXT,
 receptor_nombre TEXT,
 receptor_rfc TEXT,
 remolques TEXT,
 serie TEXT,
+tipo_cfdi TEXT,
 total NUMERIC(18,6) DEFAULT 0,
+tramo_id INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usuario_id INTEGER,
 uuid TEXT,
@@ -1276,6 +1415,7 @@ id SERIAL PRIMARY KEY,
 chofer_id INTEGER,
 estatus TEXT,
 fecha_cierre TIMESTAMP,
+fecha_inicio TIMESTAMP,
 kilometraje NUMERIC(18,6) DEFAULT 0,
 observaciones TEXT,
 sucursal_id INTEGER,
@@ -1289,6 +1429,7 @@ concepto TEXT,
 estatus TEXT,
 fecha_captura TIMESTAMP,
 observaciones TEXT,
+punto_revision_id INTEGER,
 resultado TEXT,
 usuario_captura_id INTEGER
 );
@@ -1296,10 +1437,18 @@ CREATE TABLE IF NOT EXISTS log_choferes (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 calle TEXT,
+carta_porte TEXT,
 cod TEXT,
 codigo CITEXT,
 col TEXT,
+cp TEXT,
 cve TEXT,
+dias_licencia INTEGER DEFAULT 0,
+dom_calle TEXT,
+dom_codigo_postal TEXT,
+dom_colonia TEXT,
+dom_numero_exterior TEXT,
+dom_pais TEXT,
 lic TEXT,
 licencia_numero TEXT,
 licencia_vigencia_hasta TEXT,
@@ -1316,6 +1465,7 @@ updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 CREATE TABLE IF NOT EXISTS log_embarques (
 id SERIAL PRIMARY KEY,
 chofer_id INTEGER,
+costo_flete_tercero NUMERIC(18,6) DEFAULT 0,
 documento_cxp_id INTEGER,
 documento_destino_id INTEGER,
 documento_origen_id INTEGER,
@@ -1328,6 +1478,7 @@ importe_flete NUMERIC(18,6) DEFAULT 0,
 observaciones TEXT,
 proveedor_id INTEGER,
 sucursal_id INTEGER,
+tipo_viaje TEXT,
 transportista_tipo TEXT,
 usuario_id INTEGER,
 vehiculo_id INTEGER
@@ -1335,7 +1486,9 @@ vehiculo_id INTEGER
 CREATE TABLE IF NOT EXISTS log_embarques_documentos (
 id SERIAL PRIMARY KEY,
 documento_id INTEGER,
-embarque_id INTEGER
+embarque_id INTEGER,
+es_flete BOOLEAN DEFAULT FALSE,
+tramo_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS log_embarques_gastos (
 id SERIAL PRIMARY KEY,
@@ -1362,7 +1515,8 @@ embarque_id INTEGER,
 nombre TEXT,
 orden INTEGER DEFAULT 0,
 rfc TEXT,
-sucursal_id INTEGER
+sucursal_id INTEGER,
+tipo_ubicacion TEXT
 );
 CREATE TABLE IF NOT EXISTS log_estatus_orden_taller (
 id SERIAL PRIMARY KEY,
@@ -1379,6 +1533,9 @@ updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 CREATE TABLE IF NOT EXISTS log_mercancias_cp (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+clave_material_peligroso TEXT,
+clave_sat TEXT,
+clave_unidad TEXT,
 descripcion TEXT,
 embalaje TEXT,
 material_peligroso BOOLEAN DEFAULT FALSE,
@@ -1389,6 +1546,7 @@ CREATE TABLE IF NOT EXISTS log_ordenes_taller (
 id SERIAL PRIMARY KEY,
 almacen_refacciones_id INTEGER,
 chofer_id INTEGER,
+costo_servicio_externo NUMERIC(18,6) DEFAULT 0,
 descripcion_servicio TEXT,
 documento_cxp_id INTEGER,
 documento_pedido_id INTEGER,
@@ -1410,11 +1568,15 @@ id SERIAL PRIMARY KEY,
 articulo_id INTEGER,
 cantidad NUMERIC(18,6) DEFAULT 0,
 codigo_articulo TEXT,
+costo_unitario NUMERIC(18,6) DEFAULT 0,
 descripcion_articulo TEXT,
 es_vida_util BOOLEAN DEFAULT FALSE,
+fecha_instalacion TIMESTAMP,
 kilometraje_instalacion NUMERIC(18,6) DEFAULT 0,
+orden_id INTEGER DEFAULT 0,
 posicion_vehiculo TEXT,
-renglon INTEGER DEFAULT 0
+renglon INTEGER DEFAULT 0,
+vida_util TEXT
 );
 CREATE TABLE IF NOT EXISTS log_ordenes_taller_documentos (
 id SERIAL PRIMARY KEY,
@@ -1422,6 +1584,7 @@ created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 documento_id INTEGER,
 estatus_al_generar TEXT,
 observaciones TEXT,
+orden_id INTEGER DEFAULT 0,
 rol TEXT,
 usuario_id INTEGER
 );
@@ -1432,6 +1595,8 @@ concepto TEXT
 );
 CREATE TABLE IF NOT EXISTS log_receptores_cp (
 id SERIAL PRIMARY KEY,
+cp TEXT,
+cp_fiscal TEXT,
 nombre TEXT,
 reg TEXT,
 regimen_fiscal TEXT,
@@ -1439,6 +1604,7 @@ rfc TEXT,
 ultimo_uso TIMESTAMP,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 uso TEXT,
+uso_cfdi TEXT,
 usos INTEGER
 );
 CREATE TABLE IF NOT EXISTS log_remolques (
@@ -1453,6 +1619,7 @@ updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 CREATE TABLE IF NOT EXISTS log_rutas_cp (
 id SERIAL PRIMARY KEY,
 destino_id INTEGER,
+km NUMERIC(18,6) DEFAULT 0,
 origen_id INTEGER,
 ultimo_uso DATE,
 usos INTEGER
@@ -1461,7 +1628,7 @@ CREATE TABLE IF NOT EXISTS log_talleres_externos (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 atiende_en_carretera BOOLEAN DEFAULT FALSE,
-carretera_km NUMERIC(18,6) DEFAULT 0,
+carretera_km TEXT,
 ciudad TEXT,
 codigo CITEXT,
 contacto TEXT,
@@ -1487,7 +1654,7 @@ estado TEXT,
 localidad TEXT,
 municipio TEXT,
 nombre TEXT,
-numero_exterior INTEGER,
+numero_exterior TEXT,
 rfc TEXT,
 ultimo_uso TIMESTAMP,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
@@ -1501,15 +1668,18 @@ aplica_carta_porte boolean DEFAULT false,
 aseguradora TEXT,
 config_vehicular_clave TEXT,
 descripcion TEXT,
+dias_poliza INTEGER DEFAULT 0,
+dias_verificacion INTEGER DEFAULT 0,
 eco TEXT,
 kilometraje_actual NUMERIC(18,6) DEFAULT 0,
 marca TEXT,
 modelo TEXT,
-numero_economico INTEGER,
-numero_poliza INTEGER,
-numero_serie INTEGER,
+numero_economico TEXT,
+numero_poliza TEXT,
+numero_serie TEXT,
 permiso_sct_numero TEXT,
 permiso_sct_tipo TEXT,
+peso_bruto_vehicular NUMERIC(18,6) DEFAULT 0,
 placa TEXT,
 poliza_vigencia_desde TEXT,
 poliza_vigencia_hasta TEXT,
@@ -1531,6 +1701,7 @@ documento_salida_id INTEGER,
 estatus TEXT,
 maquilador_id INTEGER,
 observaciones TEXT,
+orden_id INTEGER DEFAULT 0,
 sucursal_id INTEGER,
 usuario_id INTEGER
 );
@@ -1539,6 +1710,7 @@ id SERIAL PRIMARY KEY,
 articulo_id INTEGER,
 cantidad NUMERIC(18,6) DEFAULT 0,
 codigo_articulo TEXT,
+costo_unitario NUMERIC(18,6) DEFAULT 0,
 descripcion_articulo TEXT,
 devolucion_id INTEGER,
 renglon INTEGER DEFAULT 0,
@@ -1554,6 +1726,7 @@ estatus TEXT,
 fecha TIMESTAMP,
 maquilador_id INTEGER,
 observaciones TEXT,
+orden_id INTEGER DEFAULT 0,
 sucursal_id INTEGER,
 usuario_id INTEGER
 );
@@ -1563,7 +1736,9 @@ articulo_destino_id INTEGER,
 articulo_id INTEGER,
 cantidad NUMERIC(18,6) DEFAULT 0,
 codigo_articulo TEXT,
+costo_unitario NUMERIC(18,6) DEFAULT 0,
 descripcion_articulo TEXT,
+envio_id INTEGER,
 renglon INTEGER DEFAULT 0,
 unidad_id INTEGER
 );
@@ -1572,12 +1747,16 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 almacen_id INTEGER,
 aplica_iva BOOLEAN DEFAULT FALSE,
+costo_maquila_default NUMERIC(18,6) DEFAULT 0,
 impuesto_id INTEGER,
 observaciones TEXT,
 proveedor_id INTEGER,
 sucursal_id INTEGER,
 tolerancia_variacion_pct INTEGER DEFAULT 0,
 unidad_cobro_id INTEGER
+);
+CREATE TABLE IF NOT EXISTS maq_ordenes (
+id SERIAL PRIMARY KEY
 );
 CREATE TABLE IF NOT EXISTS maq_precios (
 id SERIAL PRIMARY KEY,
@@ -1594,6 +1773,9 @@ almacen_maquila_id INTEGER,
 almacen_pt_id INTEGER,
 articulo_id INTEGER,
 cantidad_recibida NUMERIC(18,6) DEFAULT 0,
+costo_maquila_unitario NUMERIC(18,6) DEFAULT 0,
+costo_materiales NUMERIC(18,6) DEFAULT 0,
+costo_unitario_pt NUMERIC(18,6) DEFAULT 0,
 documento_consumo_id INTEGER,
 documento_cxp_id INTEGER,
 documento_entrada_id INTEGER,
@@ -1604,6 +1786,7 @@ importe_iva NUMERIC(18,6) DEFAULT 0,
 importe_maquila NUMERIC(18,6) DEFAULT 0,
 maquilador_id INTEGER,
 observaciones TEXT,
+orden_id INTEGER DEFAULT 0,
 presentacion TEXT,
 receta_id INTEGER,
 sucursal_id INTEGER,
@@ -1616,7 +1799,9 @@ id SERIAL PRIMARY KEY,
 cantidad_declarada NUMERIC(18,6) DEFAULT 0,
 cantidad_teorica NUMERIC(18,6) DEFAULT 0,
 codigo_insumo TEXT,
+costo_unitario NUMERIC(18,6) DEFAULT 0,
 descripcion_insumo TEXT,
+envio_detalle_id INTEGER,
 importe NUMERIC(18,6) DEFAULT 0,
 insumo_articulo_id INTEGER,
 producto_articulo_id INTEGER,
@@ -1628,6 +1813,9 @@ CREATE TABLE IF NOT EXISTS maq_recepciones_productos (
 id SERIAL PRIMARY KEY,
 articulo_id INTEGER,
 cantidad NUMERIC(18,6) DEFAULT 0,
+costo_maquila_unitario NUMERIC(18,6) DEFAULT 0,
+costo_materiales NUMERIC(18,6) DEFAULT 0,
+costo_unitario_pt NUMERIC(18,6) DEFAULT 0,
 importe_iva NUMERIC(18,6) DEFAULT 0,
 importe_maquila NUMERIC(18,6) DEFAULT 0,
 presentacion TEXT,
@@ -1640,10 +1828,14 @@ CREATE TABLE IF NOT EXISTS nom_adelantos (
 id SERIAL PRIMARY KEY,
 aplicado BOOLEAN DEFAULT FALSE,
 aplicado_at TIMESTAMP,
+caja_movimiento_id INTEGER,
+caja_sesion_id INTEGER,
 cantidad NUMERIC(18,6) DEFAULT 0,
 empleado_id INTEGER,
 estado TEXT,
 fecha DATE,
+fecha_nomina_fin TIMESTAMP,
+fecha_nomina_inicio TIMESTAMP,
 observaciones TEXT,
 origen TEXT,
 postergado BOOLEAN DEFAULT FALSE,
@@ -1669,6 +1861,8 @@ factor NUMERIC(18,6) DEFAULT 0,
 nombre TEXT,
 periodicidad TEXT,
 periodo_id INTEGER,
+regla_codigo TEXT,
+regla_id INTEGER,
 removible BOOLEAN DEFAULT FALSE,
 requiere_aprobacion BOOLEAN DEFAULT FALSE,
 tipo TEXT,
@@ -1686,7 +1880,10 @@ CREATE TABLE IF NOT EXISTS nom_empleado_conceptos (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 concepto_id INTEGER,
-empleado_id INTEGER
+empleado_id INTEGER,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
+valor_override NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS nom_empleados (
 id SERIAL PRIMARY KEY,
@@ -1696,27 +1893,45 @@ banco TEXT,
 beneficiario_seguro TEXT,
 calcula_horas_extras TEXT,
 calcula_turnos_incompletos TEXT,
-checa TEXT,
+checa BOOLEAN DEFAULT TRUE,
+checa_en_varios_checadores TEXT,
+checa_movil BOOLEAN DEFAULT FALSE,
 cuenta_bancaria TEXT,
 curp TEXT,
+datos_familiares TEXT,
+dia_descanso INTEGER,
+dias_trabajados_periodo INTEGER DEFAULT 0,
 direccion TEXT,
 email TEXT,
 empresa_id INTEGER,
+fecha_alta TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+fecha_baja TIMESTAMP,
+fecha_ingreso TIMESTAMP,
+fecha_nacimiento TIMESTAMP,
+fecha_reingreso TIMESTAMP,
+fecha_salida_laboral TIMESTAMP,
 foto BYTEA,
 genero TEXT,
+hora_entrada TIME,
+hora_salida TIME,
+jefe_id INTEGER,
 nom TEXT,
 nombre TEXT,
 nss TEXT,
 num TEXT,
-numero_empleado INTEGER,
+numero_empleado TEXT,
 periodo_id INTEGER,
 puesto TEXT,
 puesto_id INTEGER,
 rfc TEXT,
+solo_dias_trabajados BOOLEAN DEFAULT FALSE,
 sucursal_id INTEGER,
 sueldo NUMERIC(18,6) DEFAULT 0,
 telefono TEXT,
 telefono_emergencia TEXT,
+tipo_contrato TEXT,
+tipo_empleado_checada_id INTEGER,
+tipo_pago TEXT,
 tolerancia_min INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_catalogos (
@@ -1744,13 +1959,17 @@ CREATE TABLE IF NOT EXISTS nom_fiscal_config (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 codigo_postal_expedicion TEXT,
+csd_cargado_fecha TIMESTAMP,
+curp_emisor TEXT,
 es_default BOOLEAN DEFAULT FALSE,
 facturama_password TEXT,
-facturama_sandbox TEXT,
+facturama_sandbox BOOLEAN DEFAULT FALSE,
 facturama_usuario TEXT,
+forma_pago NUMERIC(18,6) DEFAULT 0,
 nombre_emisor TEXT,
 regimen_fiscal_emisor TEXT,
 registro_patronal TEXT,
+rfc_emisor TEXT,
 serie TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 updated_by TEXT
@@ -1764,6 +1983,7 @@ updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 CREATE TABLE IF NOT EXISTS nom_fiscal_empleados (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+cfdi_use TEXT,
 codigo_postal TEXT,
 contrato_tipo_sat TEXT,
 empleado_id INTEGER,
@@ -1771,24 +1991,31 @@ entidad_federativa TEXT,
 regime_type TEXT,
 regimen_fiscal_receptor TEXT,
 riesgo_puesto TEXT,
+tipo_jornada TEXT,
 unionizado TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_exencion_consumo (
 id SERIAL PRIMARY KEY,
+clave_sat TEXT,
 ejercicio INTEGER DEFAULT 0,
 empleado_id INTEGER,
+fecha_pago TIMESTAMP,
+monto_exento NUMERIC(18,6) DEFAULT 0,
 timbre_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_exenciones (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+clave_sat TEXT,
 descripcion TEXT,
 fundamento TEXT,
 nota TEXT,
 periodo_tope TEXT,
 porcentaje_exento BOOLEAN DEFAULT FALSE,
 requiere_forma_general BOOLEAN DEFAULT FALSE,
+tipo_regla TEXT,
+veces_uma_diaria INTEGER DEFAULT 0,
 vigente_desde TEXT,
 vigente_hasta TEXT
 );
@@ -1796,6 +2023,7 @@ CREATE TABLE IF NOT EXISTS nom_fiscal_imss_tasas (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 articulo_fundamento TEXT,
+base_calculo TEXT,
 concepto TEXT,
 descripcion TEXT,
 porcentaje NUMERIC(18,6) DEFAULT 0,
@@ -1804,6 +2032,7 @@ vigente_desde TEXT
 CREATE TABLE IF NOT EXISTS nom_fiscal_isr_tablas (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+cuota_fija NUMERIC(18,6) DEFAULT 0,
 limite_inferior NUMERIC(18,6) DEFAULT 0,
 limite_superior NUMERIC(18,6) DEFAULT 0,
 periodicidad TEXT,
@@ -1813,6 +2042,7 @@ vigente_desde TEXT
 CREATE TABLE IF NOT EXISTS nom_fiscal_salario_minimo (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+valor_diario NUMERIC(18,6) DEFAULT 0,
 vigente_desde TEXT
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_sbc_historico (
@@ -1837,14 +2067,17 @@ CREATE TABLE IF NOT EXISTS nom_fiscal_timbres (
 id SERIAL PRIMARY KEY,
 config_id INTEGER,
 empleado_id INTEGER,
+error_detalle TEXT,
 estado TEXT,
-facturama_id INTEGER,
+facturama_id TEXT,
 fecha_timbrado TIMESTAMP,
 folio TEXT,
 pdf TEXT,
 prenomina_id INTEGER,
 request_json JSONB,
 serie TEXT,
+total_deducciones NUMERIC(18,6) DEFAULT 0,
+total_percepciones NUMERIC(18,6) DEFAULT 0,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usuario TEXT,
 uuid TEXT,
@@ -1853,6 +2086,9 @@ xml TEXT
 CREATE TABLE IF NOT EXISTS nom_fiscal_uma_valores (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+valor_anual NUMERIC(18,6) DEFAULT 0,
+valor_diario NUMERIC(18,6) DEFAULT 0,
+valor_mensual NUMERIC(18,6) DEFAULT 0,
 vigente_desde TEXT
 );
 CREATE TABLE IF NOT EXISTS nom_jefes (
@@ -1869,9 +2105,12 @@ dias NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS nom_permisos_empleados (
 id SERIAL PRIMARY KEY,
+con_goce_sueldo BOOLEAN DEFAULT FALSE,
 dias NUMERIC(18,6) DEFAULT 0,
 empleado_id INTEGER,
 estado TEXT,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
 motivo_cancelacion TEXT,
 observaciones TEXT,
 sucursal_id INTEGER,
@@ -1882,6 +2121,9 @@ usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS nom_politica_caja (
 id SERIAL PRIMARY KEY,
+bono_lo_tumba_el_faltante TEXT,
+bono_monto NUMERIC(18,6) DEFAULT 0,
+bono_tickets_dia TEXT,
 faltante_concepto_id INTEGER,
 faltante_minimo_descuento NUMERIC(18,6) DEFAULT 0,
 faltante_solo_excedente NUMERIC(18,6) DEFAULT 0,
@@ -1903,15 +2145,18 @@ cancelado_usuario TEXT,
 concepto_id INTEGER,
 empleado_id INTEGER,
 factor NUMERIC(18,6) DEFAULT 0,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 valor NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS nom_prenomina_detalle (
 id SERIAL PRIMARY KEY,
 adelantos TEXT,
-bonos TEXT,
+bonos NUMERIC(18,6) DEFAULT 0,
 deducciones NUMERIC(18,6) DEFAULT 0,
 descuento_faltas NUMERIC(18,6) DEFAULT 0,
+dias_trabajados INTEGER DEFAULT 0,
 empleado TEXT,
 empleado_id INTEGER,
 faltas TEXT,
@@ -1924,6 +2169,7 @@ retardos TEXT,
 sucursal TEXT,
 sucursal_id INTEGER,
 sueldo_base NUMERIC(18,6) DEFAULT 0,
+tipo_pago TEXT,
 viajes numeric(12,2) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS nom_prenomina_detalle_conceptos (
@@ -1933,15 +2179,19 @@ captura_factor NUMERIC(18,6) DEFAULT 0,
 captura_valor TEXT,
 concepto TEXT,
 concepto_id INTEGER,
+dias_horas_extra INTEGER DEFAULT 0,
 editable_prenomina TEXT,
 empleado_id INTEGER,
 factor_base NUMERIC(18,6) DEFAULT 0,
+horas_extra NUMERIC(18,6) DEFAULT 0,
 importe NUMERIC(18,6) DEFAULT 0,
 observacion TEXT,
 origen TEXT,
 prenomina_id INTEGER,
 regla TEXT,
-tipo TEXT
+tipo TEXT,
+tipo_calculo TEXT,
+tipo_horas_sat TEXT
 );
 CREATE TABLE IF NOT EXISTS nom_prenomina_justificaciones (
 id SERIAL PRIMARY KEY,
@@ -1956,6 +2206,7 @@ usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS nom_prenomina_pagos (
 id SERIAL PRIMARY KEY,
+caja_movimiento_id INTEGER,
 cancelado BOOLEAN DEFAULT FALSE,
 cancelado_at TIMESTAMP,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
@@ -1970,6 +2221,8 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 empleado_id INTEGER,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
 motivo TEXT,
 periodo_id INTEGER,
 usuario TEXT,
@@ -1981,10 +2234,16 @@ cerrada_por_pagar BOOLEAN DEFAULT FALSE,
 cerrado_at TIMESTAMP,
 cerrado_usuario TEXT,
 cerrado_usuario_id INTEGER,
-empleados TEXT,
+empleados NUMERIC(18,6) DEFAULT 0,
 estado TEXT,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
 periodo_id INTEGER,
 sucursal_id INTEGER,
+total_bonos NUMERIC(18,6) DEFAULT 0,
+total_deducciones NUMERIC(18,6) DEFAULT 0,
+total_neto NUMERIC(18,6) DEFAULT 0,
+total_sueldo_base NUMERIC(18,6) DEFAULT 0,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usuario TEXT,
 usuario_id INTEGER
@@ -1994,12 +2253,16 @@ id SERIAL PRIMARY KEY,
 ajustado_en TIMESTAMP,
 ajustado_por TEXT,
 ajuste_pendiente BOOLEAN DEFAULT FALSE,
+caja_movimiento_id INTEGER,
+caja_sesion_id INTEGER,
 capturado_por TEXT,
 concepto_id INTEGER,
 empleado_id INTEGER,
 entrega TEXT,
 estado TEXT,
 fecha_prestamo DATE,
+monto_descuento NUMERIC(18,6) DEFAULT 0,
+monto_total NUMERIC(18,6) DEFAULT 0,
 observaciones TEXT,
 origen TEXT,
 periodicidad TEXT,
@@ -2035,6 +2298,7 @@ id SERIAL PRIMARY KEY,
 accion TEXT,
 activo BOOLEAN DEFAULT TRUE,
 orden INTEGER DEFAULT 0,
+regla_id INTEGER,
 valor NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS nom_reglas_condiciones (
@@ -2043,21 +2307,32 @@ activo BOOLEAN DEFAULT TRUE,
 campo TEXT,
 operador TEXT,
 orden INTEGER DEFAULT 0,
-valor NUMERIC(18,6) DEFAULT 0
+regla_id INTEGER,
+valor TEXT
 );
 CREATE TABLE IF NOT EXISTS nom_sucursal_config (
 id SERIAL PRIMARY KEY,
-apertura_tolerancia_min TEXT,
+abre_domingo BOOLEAN DEFAULT FALSE,
+apertura_tolerancia_min INTEGER,
 comida_minutos INTEGER DEFAULT 0,
 comida_tolerancia_min TEXT,
 decimales_nomina INTEGER DEFAULT 0,
-entrada_valida_min TEXT,
-festivo_pago_doble TEXT,
+dia_descanso INTEGER,
+dia_inicio_semana INTEGER DEFAULT 0,
+dias_minimos_asistidos_pct INTEGER DEFAULT 0,
+dias_trabajados_periodo INTEGER DEFAULT 0,
+entrada_valida_min NUMERIC(18,6) DEFAULT 0,
+festivo_pago_doble BOOLEAN DEFAULT FALSE,
+hora_entrada TIME,
+hora_salida TIME,
+modo_dias_nomina TEXT,
+modo_redondeo_nomina TEXT,
+orden_importancia INTEGER DEFAULT 0,
 periodo_default_id INTEGER,
 retardo2 TEXT,
 salida_tolerancia_min TEXT,
 sucursal_id INTEGER,
-tiempo_retardo TEXT,
+tiempo_retardo INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 valida_comida TEXT,
 valida_salida TEXT
@@ -2073,6 +2348,8 @@ _at TEXT,
 dias NUMERIC(18,6) DEFAULT 0,
 empleado_id INTEGER,
 estado TEXT,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
 monto NUMERIC(18,6) DEFAULT 0,
 motivo_cancelacion TEXT,
 observaciones TEXT,
@@ -2080,7 +2357,7 @@ pagada BOOLEAN DEFAULT FALSE,
 pagada_at TIMESTAMP,
 sucursal_id INTEGER,
 tipo TEXT,
-tomada TEXT,
+tomada BOOLEAN DEFAULT FALSE,
 tomada_at TIMESTAMP,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usuario TEXT,
@@ -2091,7 +2368,8 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 descripcion TEXT,
 nombre TEXT,
-origen TEXT
+origen TEXT,
+tipo_dato TEXT
 );
 CREATE TABLE IF NOT EXISTS pn_factor (
 id SERIAL PRIMARY KEY,
@@ -2112,6 +2390,7 @@ CREATE TABLE IF NOT EXISTS pro_centros_trabajo (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 codigo CITEXT,
+costo_hora TIME,
 descripcion TEXT,
 nombre TEXT,
 tipo TEXT
@@ -2126,6 +2405,7 @@ documento_entrada_id INTEGER,
 documento_salida_id INTEGER,
 estatus TEXT,
 fecha TIMESTAMP,
+fecha_terminada TIMESTAMP,
 merma_kg numeric(18,6) DEFAULT 0,
 observaciones TEXT,
 receta_id INTEGER,
@@ -2138,8 +2418,10 @@ id SERIAL PRIMARY KEY,
 cantidad_consumida NUMERIC(18,6) DEFAULT 0,
 cantidad_requerida NUMERIC(18,6) DEFAULT 0,
 codigo_insumo TEXT,
+costo_unitario NUMERIC(18,6) DEFAULT 0,
 descripcion_insumo TEXT,
 insumo_articulo_id INTEGER,
+orden_id INTEGER DEFAULT 0,
 renglon INTEGER DEFAULT 0,
 unidad_id INTEGER
 );
@@ -2174,12 +2456,14 @@ unidad_id INTEGER
 CREATE TABLE IF NOT EXISTS rh_adscripciones (
 id SERIAL PRIMARY KEY,
 empleado_id INTEGER,
+jefe_id INTEGER,
 motivo TEXT,
 puesto_id INTEGER,
 sucursal_id INTEGER,
+tipo_contrato TEXT,
 usuario TEXT,
-vigencia_desde INTEGER DEFAULT 0,
-vigencia_hasta INTEGER DEFAULT 0
+vigencia_desde DATE,
+vigencia_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS rh_credito_movimientos (
 id SERIAL PRIMARY KEY,
@@ -2189,16 +2473,23 @@ fecha TIMESTAMP,
 importe NUMERIC(18,6) DEFAULT 0,
 observaciones TEXT,
 prenomina_id INTEGER,
+saldo_despues NUMERIC(18,6) DEFAULT 0,
 usuario TEXT
 );
 CREATE TABLE IF NOT EXISTS rh_creditos (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 empleado_id INTEGER,
-numero_credito INTEGER,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
+numero_credito TEXT,
 observaciones TEXT,
+saldo_actual NUMERIC(18,6) DEFAULT 0,
+saldo_inicial NUMERIC(18,6) DEFAULT 0,
 tipo TEXT,
-updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
+tipo_descuento NUMERIC(18,6) DEFAULT 0,
+updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+valor_descuento NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS rh_documento_tipos (
 id SERIAL PRIMARY KEY,
@@ -2208,7 +2499,7 @@ dias_alerta INTEGER DEFAULT 0,
 nombre TEXT,
 obligatorio BOOLEAN DEFAULT FALSE,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
-vence TIMESTAMP
+vence BOOLEAN DEFAULT FALSE
 );
 CREATE TABLE IF NOT EXISTS rh_empleado_documentos (
 id SERIAL PRIMARY KEY,
@@ -2218,9 +2509,14 @@ archivo_bytes BYTEA,
 archivo_nombre TEXT,
 archivo_ruta TEXT,
 baja_at TIMESTAMP,
+baja_motivo TEXT,
+baja_usuario TEXT,
 documento_tipo_id INTEGER,
 empleado_id INTEGER,
 estado TEXT,
+fecha_emision TIMESTAMP,
+fecha_vencimiento TIMESTAMP,
+hash_sha256 TEXT,
 observaciones TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usuario TEXT,
@@ -2228,21 +2524,23 @@ usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS rh_empleado_turnos (
 id SERIAL PRIMARY KEY,
+desde TIMESTAMP,
 empleado_id INTEGER,
-vigencia_desde INTEGER DEFAULT 0,
-vigencia_hasta INTEGER DEFAULT 0
+turno_id INTEGER,
+vigencia_desde DATE,
+vigencia_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS rh_entrevistadores (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
-cargo NUMERIC(18,6) DEFAULT 0,
+cargo TEXT,
 nombre TEXT
 );
 CREATE TABLE IF NOT EXISTS rh_entrevistas (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 archivo_blob BYTEA,
-archivo_bytes BYTEA,
+archivo_bytes INTEGER DEFAULT 0,
 archivo_nombre TEXT,
 candidato TEXT,
 empleado_id INTEGER,
@@ -2251,6 +2549,7 @@ escolaridad TEXT,
 estado TEXT,
 expectativa_salarial TEXT,
 fecha TIMESTAMP,
+hash_sha256 TEXT,
 observaciones TEXT,
 puesto_id INTEGER,
 recomendacion TEXT,
@@ -2267,8 +2566,11 @@ id SERIAL PRIMARY KEY,
 created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 empleado_id INTEGER,
 estado TEXT,
+fecha_movimiento TIMESTAMP,
+lote_idse TEXT,
 sbc NUMERIC(18,6) DEFAULT 0,
-tipo TEXT
+tipo TEXT,
+tipo_salario NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS rh_incidencia_tipos (
 id SERIAL PRIMARY KEY,
@@ -2276,6 +2578,7 @@ activo BOOLEAN DEFAULT TRUE,
 afecta_asistencia BOOLEAN DEFAULT FALSE,
 afecta_imss BOOLEAN DEFAULT FALSE,
 clave TEXT,
+con_goce_sueldo BOOLEAN DEFAULT FALSE,
 concepto_id INTEGER,
 cuenta_como_dia_laborado TEXT,
 descuenta_septimo_dia BOOLEAN DEFAULT FALSE,
@@ -2291,12 +2594,13 @@ empleado_id INTEGER,
 entrada_real TEXT,
 estado TEXT,
 fecha TIMESTAMP,
-minutos_extra INTEGER DEFAULT 0,
-minutos_retardo INTEGER DEFAULT 0,
+minutos_extra NUMERIC(18,6) DEFAULT 0,
+minutos_retardo NUMERIC(18,6) DEFAULT 0,
 minutos_trabajados INTEGER DEFAULT 0,
 observaciones TEXT,
 recalculada_at TIMESTAMP,
-salida_real TEXT
+salida_real TEXT,
+turno_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS rh_minutas (
 id SERIAL PRIMARY KEY,
@@ -2309,11 +2613,14 @@ archivo_nombre TEXT,
 asistentes TEXT,
 asunto TEXT,
 baja_at TIMESTAMP,
+baja_motivo TEXT,
+baja_usuario TEXT,
 compromiso_fecha TIMESTAMP,
 desarrollo TEXT,
 empleado_id INTEGER,
 fecha TIMESTAMP,
-firmada TEXT,
+firmada BOOLEAN DEFAULT FALSE,
+hash_sha256 TEXT,
 hora TIME,
 lugar TEXT,
 tipo TEXT,
@@ -2325,9 +2632,10 @@ CREATE TABLE IF NOT EXISTS rh_preguntas (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 categoria TEXT,
-general TEXT,
+general BOOLEAN DEFAULT FALSE,
 orden INTEGER DEFAULT 0,
 renglones INTEGER DEFAULT 0,
+skill_id INTEGER,
 texto TEXT,
 tipo TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
@@ -2347,6 +2655,8 @@ puesto_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS rh_puesto_perfil (
 id SERIAL PRIMARY KEY,
+edad_maxima TEXT,
+edad_minima TEXT,
 escolaridad_min TEXT,
 experiencia_meses TEXT,
 funciones TEXT,
@@ -2364,8 +2674,10 @@ puesto_id INTEGER
 CREATE TABLE IF NOT EXISTS rh_puesto_skill (
 id SERIAL PRIMARY KEY,
 indispensable TEXT,
+nivel_requerido TEXT,
 orden INTEGER DEFAULT 0,
-puesto_id INTEGER
+puesto_id INTEGER,
+skill_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS rh_salarios (
 id SERIAL PRIMARY KEY,
@@ -2375,8 +2687,8 @@ motivo TEXT,
 salario_diario NUMERIC(18,6) DEFAULT 0,
 salario_diario_integrado NUMERIC(18,6) DEFAULT 0,
 usuario TEXT,
-vigencia_desde INTEGER DEFAULT 0,
-vigencia_hasta INTEGER DEFAULT 0
+vigencia_desde DATE,
+vigencia_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS rh_skills (
 id SERIAL PRIMARY KEY,
@@ -2389,8 +2701,14 @@ updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS rh_turno_detalle (
 id SERIAL PRIMARY KEY,
+cruza_medianoche BOOLEAN DEFAULT FALSE,
 dia INTEGER,
-minutos_comida INTEGER DEFAULT 0
+dia_semana INTEGER DEFAULT 0,
+es_descanso BOOLEAN DEFAULT FALSE,
+hora_entrada TIME,
+hora_salida TIME,
+minutos_comida INTEGER DEFAULT 0,
+turno_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS rh_turnos (
 id SERIAL PRIMARY KEY,
@@ -2415,11 +2733,21 @@ vacacion_periodo_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS rh_vacacion_periodos (
 id SERIAL PRIMARY KEY,
+anio_servicio INTEGER DEFAULT 0,
 cerrado BOOLEAN DEFAULT FALSE,
-empleado_id INTEGER
+dias_derecho NUMERIC(18,6) DEFAULT 0,
+dias_gozados NUMERIC(18,6) DEFAULT 0,
+dias_pagados NUMERIC(18,6) DEFAULT 0,
+dias_saldo NUMERIC(18,6) DEFAULT 0,
+empleado_id INTEGER,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
+fecha_prescripcion TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS rh_vacacion_tabla (
 id SERIAL PRIMARY KEY,
+anio_servicio INTEGER DEFAULT 0,
+anio_servicio_hasta INTEGER DEFAULT 0,
 dias NUMERIC(18,6) DEFAULT 0,
 prestacion_esquema_id INTEGER
 );
@@ -2427,6 +2755,8 @@ CREATE TABLE IF NOT EXISTS rh_vacantes (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 estado TEXT,
+fecha_apertura DATE,
+fecha_cierre TIMESTAMP,
 motivo TEXT,
 observaciones TEXT,
 plazas TEXT,
@@ -2440,29 +2770,41 @@ usuario_id INTEGER
 CREATE TABLE IF NOT EXISTS sis_auditoria_catalogos (
 id SERIAL PRIMARY KEY,
 campo TEXT,
+db_login TEXT,
+db_usuario TEXT,
 empresa_id INTEGER,
 fecha TIMESTAMP,
+host_cliente TEXT,
 operacion TEXT,
 origen TEXT,
 programa TEXT,
 referencia TEXT,
 registro_id INTEGER,
 tabla TEXT,
-usuario_id INTEGER
+usuario_id INTEGER,
+valor_anterior NUMERIC(18,6) DEFAULT 0,
+valor_nuevo NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS sis_auditoria_dinero (
 id SERIAL PRIMARY KEY,
 append_only BOOLEAN DEFAULT FALSE,
 campo TEXT,
 conexion_id INTEGER,
+db_login TEXT,
+db_usuario TEXT,
 fecha TIMESTAMP,
+host_cliente TEXT,
 operacion TEXT,
 origen TEXT,
+pid_cliente TEXT,
 programa TEXT,
 referencia TEXT,
 registro_id INTEGER,
+so_usuario TEXT,
 tabla TEXT,
-usuario_id INTEGER
+usuario_id INTEGER,
+valor_anterior NUMERIC(18,6) DEFAULT 0,
+valor_nuevo NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS sis_auditoria_existencias (
 id SERIAL PRIMARY KEY,
@@ -2471,17 +2813,23 @@ apartado_anterior TEXT,
 apartado_nuevo TEXT,
 articulo_id INTEGER,
 conexion_id INTEGER,
+db_login TEXT,
+db_usuario TEXT,
 existencia_anterior NUMERIC(18,6) DEFAULT 0,
 existencia_nueva NUMERIC(18,6) DEFAULT 0,
 fecha TIMESTAMP,
+host_cliente TEXT,
 operacion TEXT,
 origen TEXT,
+pid_cliente TEXT,
 programa TEXT,
+so_usuario TEXT,
 usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS sis_autorizaciones (
 id SERIAL PRIMARY KEY,
 autoautorizado boolean DEFAULT FALSE,
+caja_id INTEGER,
 detalle TEXT,
 documento_id INTEGER,
 entidad TEXT,
@@ -2489,8 +2837,12 @@ entidad_id INTEGER,
 fecha TIMESTAMP,
 ficha char(32),
 motivo TEXT,
+tipo_documento_codigo TEXT,
+tipo_documento_id INTEGER,
 usuario_autorizo_id INTEGER,
-usuario_solicito_id INTEGER
+usuario_solicito_id INTEGER,
+valor_nuevo NUMERIC(18,6) DEFAULT 0,
+valor_original NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS sis_bitacora_sistema (
 id SERIAL PRIMARY KEY,
@@ -2501,6 +2853,7 @@ entidad TEXT,
 entidad_id INTEGER,
 fecha TIMESTAMP,
 formulario VARCHAR(80),
+hasta TIMESTAMP,
 modulo TEXT,
 proceso TEXT,
 usuario TEXT,
@@ -2515,16 +2868,19 @@ valor NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS sis_claves_autorizacion (
 id SERIAL PRIMARY KEY,
-clave TEXT,
+clave CITEXT,
+fecha_generacion TIMESTAMP,
 usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS sis_conexiones_importacion (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+base_datos TEXT,
 codigo CITEXT,
 nombre TEXT,
 password TEXT,
 puerto INTEGER DEFAULT 0,
+ruta_archivo TEXT,
 server TEXT,
 tipo TEXT,
 usuario CITEXT
@@ -2535,9 +2891,13 @@ id SERIAL PRIMARY KEY
 CREATE TABLE IF NOT EXISTS sis_config_video (
 id SERIAL PRIMARY KEY,
 avisar_sin_grabar_minutos INTEGER DEFAULT 0,
+foto_ticket BOOLEAN DEFAULT FALSE,
 retencion_dias NUMERIC(18,6) DEFAULT 0,
 servidor_ntp TEXT,
-updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
+updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+video_antes_segundos INTEGER DEFAULT 0,
+video_despues_segundos INTEGER DEFAULT 0,
+zona_horaria TEXT
 );
 CREATE TABLE IF NOT EXISTS sis_documentos_borrador (
 id SERIAL PRIMARY KEY,
@@ -2548,13 +2908,20 @@ empresa_id INTEGER,
 renglones INTEGER DEFAULT 0,
 renglones_cuenta TEXT,
 sucursal_id INTEGER,
+tipo_documento_codigo TEXT,
 titulo TEXT,
 total NUMERIC(18,6) DEFAULT 0,
 usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS sis_empresa_configuracion (
 id SERIAL PRIMARY KEY,
-buscar_solo_con_saldo NUMERIC(18,6) DEFAULT 0,
+buscar_solo_con_saldo BOOLEAN DEFAULT FALSE,
+carta_porte_art_iva_clave TEXT,
+carta_porte_art_iva_desc TEXT,
+carta_porte_art_iva_sat TEXT,
+carta_porte_art_ret_clave TEXT,
+carta_porte_art_ret_desc TEXT,
+carta_porte_art_ret_sat TEXT,
 carta_porte_candado_impuestos varchar(10) DEFAULT 'AVISAR',
 carta_porte_flete_modo varchar(10) DEFAULT 'NOMINAL',
 carta_porte_flete_nominal numeric(10,2) DEFAULT 0.89,
@@ -2565,13 +2932,16 @@ carta_porte_simbolico_impuestos boolean DEFAULT true,
 decimales_fiscal INTEGER DEFAULT 0,
 decimales_general INTEGER DEFAULT 0,
 demo_otorgada date,
+dias_elegibilidad_prestamo INTEGER DEFAULT 0,
+dias_vencida INTEGER DEFAULT 0,
 direccion TEXT,
-duracion_dias_licencia INTEGER,
+duracion_dias_licencia INTEGER DEFAULT 0,
 estado_licencia TEXT,
 facturama_api_key TEXT,
 facturama_modo TEXT,
 facturama_usuario TEXT,
 fecha_inicio_licencia DATE,
+fecha_vencimiento_licencia TIMESTAMP,
 formato_fecha TIMESTAMP,
 licencia_equipo TEXT,
 licencia_firma TEXT,
@@ -2582,6 +2952,8 @@ limite_empleados NUMERIC(18,6) DEFAULT 0,
 limite_usuarios NUMERIC(18,6) DEFAULT 0,
 logo BYTEA,
 margen_modo varchar(10) DEFAULT 'VENTA',
+mas_vendidos_dias NUMERIC(18,6) DEFAULT 0,
+mas_vendidos_tope NUMERIC(18,6) DEFAULT 0,
 nombre TEXT,
 permite_fiscal BOOLEAN DEFAULT FALSE,
 permite_movil BOOLEAN DEFAULT FALSE,
@@ -2596,8 +2968,11 @@ reporte_tamano_celda TEXT,
 reporte_tamano_encabezado TEXT,
 reporte_tamano_titulo TEXT,
 rfc CITEXT,
-sustituir_con_folio_nuevo TEXT,
+serie_licencia TEXT,
+sustituir_con_folio_nuevo BOOLEAN DEFAULT TRUE,
+sync_cuarentena_dias NUMERIC(18,6) DEFAULT 0,
 telefono TEXT,
+tiene_credenciales BOOLEAN DEFAULT FALSE,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 version_licencia TEXT,
 version_sistema TEXT
@@ -2605,9 +2980,10 @@ version_sistema TEXT
 CREATE TABLE IF NOT EXISTS sis_fichas_autorizacion (
 id SERIAL PRIMARY KEY,
 entidad TEXT,
-entidad_id INTEGER,
+entidad_id TEXT,
 estado TEXT,
 fecha_consumo TIMESTAMP,
+fecha_emision TIMESTAMP,
 ficha TEXT,
 operacion TEXT,
 usuario_autorizo_id INTEGER,
@@ -2620,6 +2996,19 @@ activo BOOLEAN DEFAULT TRUE,
 categoria TEXT,
 descripcion TEXT,
 nombre_formulario CITEXT,
+opt_1024x768 TEXT,
+opt_1024x768_en TIMESTAMP,
+opt_1024x768_version TEXT,
+opt_1366x768 TEXT,
+opt_1366x768_en TIMESTAMP,
+opt_1366x768_version TEXT,
+opt_1920x1080 TEXT,
+opt_1920x1080_en TIMESTAMP,
+opt_1920x1080_version TEXT,
+opt_pantalla TEXT,
+opt_por_revisar TEXT,
+tiene_api BOOLEAN DEFAULT FALSE,
+tiene_gui BOOLEAN DEFAULT FALSE,
 tiene_web BOOLEAN DEFAULT FALSE
 );
 CREATE TABLE IF NOT EXISTS sis_funciones_menu (
@@ -2635,6 +3024,7 @@ created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 documento_generado_id INTEGER,
 estado TEXT,
 medio varchar(14) DEFAULT 'EFECTIVO',
+monto_recibido NUMERIC(18,6) DEFAULT 0,
 motivo TEXT,
 origen_documento_id INTEGER,
 origen_empresa TEXT,
@@ -2650,6 +3040,7 @@ resuelto_en TIMESTAMP,
 resuelto_por_usuario_id INTEGER,
 sucursal_id INTEGER,
 surtidos jsonb DEFAULT '[]'::jsonb,
+tipo_documento_destino_id INTEGER,
 total NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS sis_intentos_operacion (
@@ -2713,7 +3104,9 @@ codigo CITEXT,
 descripcion TEXT,
 es_administrador BOOLEAN DEFAULT FALSE,
 es_sistema boolean DEFAULT false,
-pantalla_inicio TEXT
+pantalla_inicio TEXT,
+tipo_merma_codigo TEXT,
+tipo_sobrante_codigo TEXT
 );
 CREATE TABLE IF NOT EXISTS sis_permisos (
 id SERIAL PRIMARY KEY,
@@ -2725,6 +3118,7 @@ CREATE TABLE IF NOT EXISTS sis_presentaciones_articulo (
 id SERIAL PRIMARY KEY,
 articulo_destino_id INTEGER,
 articulo_origen_id INTEGER,
+clave_sat TEXT,
 codigo TEXT,
 descripcion TEXT,
 factor_conversion NUMERIC(18,6) DEFAULT 0
@@ -2737,20 +3131,25 @@ entidad TEXT,
 entidad_id INTEGER,
 estado TEXT,
 fecha_resolucion TIMESTAMP,
+fecha_solicitud TIMESTAMP,
 motivo TEXT,
 sitio_origen_id int,
 subida_en timestamp,
 subida_intentos integer DEFAULT 0,
 subida_proximo timestamp,
 sucursal_id INTEGER,
-uid varchar(40),
+tipo_operacion_codigo TEXT,
+uid TEXT,
 usuario_resolvio_id INTEGER,
 usuario_solicito_id INTEGER,
-usuario_solicito_nombre varchar(120)
+usuario_solicito_nombre varchar(120),
+valor_nuevo NUMERIC(18,6) DEFAULT 0,
+valor_original NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS sis_soporte_equipos (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+clave_vnc TEXT,
 host TEXT,
 nombre TEXT,
 puerto INTEGER DEFAULT 0,
@@ -2758,7 +3157,8 @@ reportado_en TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS sis_soporte_remoto (
 id SERIAL PRIMARY KEY,
-activo BOOLEAN DEFAULT TRUE
+activo BOOLEAN DEFAULT TRUE,
+modo_inicial TEXT
 );
 CREATE TABLE IF NOT EXISTS sis_sucursales (
 id SERIAL PRIMARY KEY,
@@ -2771,6 +3171,11 @@ consultas_todas_las_cajas boolean DEFAULT TRUE,
 credito_siempre_pide_clave boolean DEFAULT FALSE,
 credito_sin_autoautorizar boolean DEFAULT FALSE,
 cruce_repositorio_pide_autorizacion boolean DEFAULT FALSE,
+csd_cer TEXT,
+csd_key TEXT,
+csd_password_cifrado TEXT,
+csd_vigencia_desde TEXT,
+csd_vigencia_hasta TEXT,
 devolucion_de_caja_venta boolean DEFAULT TRUE,
 direccion TEXT,
 domicilio TEXT,
@@ -2779,6 +3184,10 @@ empresa_id INTEGER,
 facturar_solo_cliente_validado_sat boolean DEFAULT FALSE,
 faltante_permitido numeric(12,2) DEFAULT 50,
 faltante_permitido_activo boolean DEFAULT TRUE,
+fiel_cer TEXT,
+fiel_key TEXT,
+fiel_vigencia_desde TEXT,
+fiel_vigencia_hasta TEXT,
 hexagono_sat TEXT,
 horario TEXT,
 kiosco_pide_precio_costo boolean DEFAULT FALSE,
@@ -2787,12 +3196,13 @@ logotipo_public_id INTEGER,
 logotipo_secure_url TEXT,
 logotipo_url TEXT,
 longitud NUMERIC(18,6) DEFAULT 0,
+mail_password_cifrado TEXT,
 moroso_automatico boolean DEFAULT FALSE,
 moroso_gracia_dias int DEFAULT 0,
 nombre TEXT,
 pos_ocultar_sin_existencia boolean,
-redondear_total NUMERIC(18,6) DEFAULT 0,
-redondeo_paso TEXT,
+redondear_total BOOLEAN DEFAULT FALSE,
+redondeo_paso NUMERIC(18,6) DEFAULT 0,
 regimen_fiscal_clave TEXT,
 repositorio_banco_id INTEGER,
 repositorio_caja_id INTEGER,
@@ -2802,13 +3212,15 @@ telefono_dos TEXT,
 telefono_tres TEXT,
 turnos_activo BOOLEAN DEFAULT FALSE,
 turnos_imprime_ticket TEXT,
-turnos_un_solo_activo_por_puesto TEXT,
+turnos_un_solo_activo_por_puesto BOOLEAN DEFAULT FALSE,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+vale_devolucion_dias NUMERIC(18,6) DEFAULT 0,
 venta_contado_default BOOLEAN DEFAULT FALSE
 );
 CREATE TABLE IF NOT EXISTS sis_sucursales_grupos (
 id SERIAL PRIMARY KEY,
-activo BOOLEAN DEFAULT TRUE
+activo BOOLEAN DEFAULT TRUE,
+grupo_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS sis_temas_visuales (
 id SERIAL PRIMARY KEY,
@@ -2820,7 +3232,7 @@ fondo_claro TEXT,
 fondo_mdi TEXT,
 nombre TEXT,
 peligro TEXT,
-primario NUMERIC(18,6) DEFAULT 0,
+primario TEXT,
 secundario TEXT,
 texto_principal TEXT
 );
@@ -2828,6 +3240,7 @@ CREATE TABLE IF NOT EXISTS sis_terminales (
 id SERIAL PRIMARY KEY,
 cambio_version_en TIMESTAMP,
 equipo TEXT,
+ip TEXT,
 primera_vez TEXT,
 terminal TEXT,
 ultima_vez TIMESTAMP,
@@ -2840,7 +3253,7 @@ CREATE TABLE IF NOT EXISTS sis_tipos_operacion_autorizacion (
 id SERIAL PRIMARY KEY,
 codigo TEXT,
 descripcion TEXT,
-nivel_minimo NUMERIC(18,6) DEFAULT 0
+nivel_minimo TEXT
 );
 CREATE TABLE IF NOT EXISTS sis_usuario_accesos (
 id SERIAL PRIMARY KEY,
@@ -2877,7 +3290,7 @@ password_hash TEXT,
 paterno TEXT,
 perfil_id INTEGER,
 puesto_id INTEGER,
-status TEXT,
+status BOOLEAN DEFAULT FALSE,
 sucursal_id INTEGER,
 username TEXT,
 usuario CITEXT,
@@ -2887,6 +3300,7 @@ CREATE TABLE IF NOT EXISTS sis_usuarios_permisos (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 funcion_id INTEGER,
+grupo_id INTEGER,
 permiso TEXT,
 usuario_id INTEGER
 );
@@ -2894,6 +3308,7 @@ CREATE TABLE IF NOT EXISTS sis_usuarios_permisos_clave (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 clave TEXT,
+grupo_id INTEGER,
 usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS sis_videos (
@@ -2905,7 +3320,9 @@ orden INTEGER DEFAULT 0,
 permiso TEXT,
 proceso TEXT,
 tambien TEXT,
-version INTEGER DEFAULT 0
+url_celular TEXT,
+url_pc TEXT,
+version TEXT
 );
 CREATE TABLE IF NOT EXISTS stg_saldos_iniciales_cxc (
 id SERIAL PRIMARY KEY,
@@ -2924,6 +3341,7 @@ referencia TEXT
 CREATE TABLE IF NOT EXISTS sync_binarios (
 id SERIAL PRIMARY KEY,
 enviado_en TIMESTAMP,
+fila_id INTEGER,
 sync_version BIGINT,
 tabla TEXT
 );
@@ -2932,8 +3350,10 @@ id SERIAL PRIMARY KEY,
 detalle TEXT,
 estado TEXT,
 fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
 operacion TEXT,
-registros TEXT
+registros NUMERIC(18,6) DEFAULT 0,
+sitio_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS sync_borrados (
 id SERIAL PRIMARY KEY,
@@ -2942,6 +3362,7 @@ borrado_en TIMESTAMP
 CREATE TABLE IF NOT EXISTS sync_cuarentena (
 id SERIAL PRIMARY KEY,
 days TEXT,
+filas_aplicadas TEXT,
 huella TEXT,
 intentos INTEGER DEFAULT 0,
 motivo TEXT,
@@ -2949,6 +3370,8 @@ operacion TEXT,
 paquete TEXT,
 primer_intento TEXT,
 resuelto_en TIMESTAMP,
+sitio_id INTEGER,
+total_filas NUMERIC(18,6) DEFAULT 0,
 ultimo_intento TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS sync_inmediatos (
@@ -2961,6 +3384,7 @@ CREATE TABLE IF NOT EXISTS sync_marcas (
 id SERIAL PRIMARY KEY,
 actualizado_en TIMESTAMP,
 direccion TEXT,
+sitio_id INTEGER,
 tabla TEXT,
 total NUMERIC(18,6) DEFAULT 0,
 ultima_fecha TIMESTAMP,
@@ -2977,6 +3401,7 @@ documento_remoto_id INTEGER,
 error TEXT,
 estado TEXT,
 resumen TEXT,
+sitio_id INTEGER,
 tipo TEXT,
 uid TEXT
 );
@@ -2991,10 +3416,12 @@ payload JSONB,
 proximo_intento TIMESTAMP,
 respuesta text,
 tipo TEXT,
+uid_doc TEXT,
 ultimo_error TEXT
 );
 CREATE TABLE IF NOT EXISTS sync_sitio_sucursales (
 id SERIAL PRIMARY KEY,
+sitio_id INTEGER,
 sucursal_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS sync_sitios (
@@ -3010,12 +3437,15 @@ intervalo_segundos INTEGER DEFAULT 0,
 lineas TEXT,
 nombre TEXT,
 token TEXT,
+token_hash TEXT,
 ultima_bajada TIMESTAMP,
 ultima_conexion TIMESTAMP,
-ultima_ip TIMESTAMP,
+ultima_ip TEXT,
 ultima_subida TIMESTAMP,
 ultimo_error TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+url_central TEXT,
+url_sitio TEXT,
 verificacion TEXT,
 verificacion_ok TEXT,
 verificado_en TIMESTAMP,
@@ -3024,6 +3454,8 @@ within TEXT
 CREATE TABLE IF NOT EXISTS sync_traslados (
 id SERIAL PRIMARY KEY,
 _sync_mapa TEXT,
+id_nuevo INTEGER,
+id_viejo INTEGER,
 nuevo TEXT,
 tabla TEXT,
 viejo TEXT
@@ -3034,10 +3466,13 @@ diferencia NUMERIC(18,6) DEFAULT 0,
 empresa_id INTEGER,
 fecha TIMESTAMP,
 fecha_ajuste TIMESTAMP,
+ip_local TEXT,
 maquina TEXT,
 movimiento_ajuste_id INTEGER,
 observaciones TEXT,
 repositorio_id INTEGER,
+saldo_contado NUMERIC(18,6) DEFAULT 0,
+saldo_sistema NUMERIC(18,6) DEFAULT 0,
 sucursal_id INTEGER,
 usuario_ajuste_id INTEGER,
 usuario_autorizo_id INTEGER,
@@ -3048,17 +3483,20 @@ id SERIAL PRIMARY KEY,
 cantidad NUMERIC(18,6) DEFAULT 0,
 denominacion TEXT,
 subtotal NUMERIC(18,6) DEFAULT 0,
+tes_arqueo_id INTEGER,
 tipo TEXT
 );
 CREATE TABLE IF NOT EXISTS tes_conciliaciones (
 id SERIAL PRIMARY KEY,
 diferencia NUMERIC(18,6) DEFAULT 0,
 fecha TIMESTAMP,
+fecha_grupo TIMESTAMP,
 importe_banco NUMERIC(18,6) DEFAULT 0,
 importe_sistema NUMERIC(18,6) DEFAULT 0,
 movimientos TEXT,
 referencia_banco TEXT,
 repositorio_id INTEGER,
+tipo_grupo TEXT,
 usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS tes_cuentas_contables (
@@ -3108,6 +3546,7 @@ slot INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS tes_movimientos_tesoreria (
 id SERIAL PRIMARY KEY,
+caja_sesion_id INTEGER,
 concepto TEXT,
 conciliacion_id INTEGER,
 conciliado BOOLEAN DEFAULT FALSE,
@@ -3119,7 +3558,7 @@ importe NUMERIC(18,6) DEFAULT 0,
 naturaleza TEXT,
 repositorio_contraparte_id INTEGER,
 repositorio_id INTEGER,
-reversa_de_uid uuid,
+reversa_de_uid TEXT,
 tipo_movimiento TEXT,
 uid TEXT,
 usuario_id INTEGER
@@ -3148,11 +3587,13 @@ id SERIAL PRIMARY KEY,
 comision_fija NUMERIC(18,6) DEFAULT 0,
 comision_iva_tasa NUMERIC(18,6) DEFAULT 0,
 comision_porcentaje NUMERIC(18,6) DEFAULT 0,
+forma_pago_id INTEGER,
 repositorio_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS tes_repositorios_financieros (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+banco_id INTEGER,
 clabe TEXT,
 codigo TEXT,
 cuenta_contable_id INTEGER,
@@ -3163,20 +3604,25 @@ etiqueta TEXT,
 faltante_recepcion_a_nomina boolean DEFAULT FALSE,
 moneda_id INTEGER,
 nombre TEXT,
-numero_cuenta INTEGER,
+numero_cuenta TEXT,
 recibe_con_validacion boolean DEFAULT TRUE,
 responsable_usuario_id INTEGER,
+saldo_actual NUMERIC(18,6) DEFAULT 0,
 solo_responsable_saca boolean DEFAULT FALSE,
 sucursal_id INTEGER,
 tipo TEXT
+);
+CREATE TABLE IF NOT EXISTS tes_sucursales (
+id SERIAL PRIMARY KEY
 );
 CREATE TABLE IF NOT EXISTS tmp_vi (
 id SERIAL PRIMARY KEY,
 alt TEXT,
 costo NUMERIC(18,6) DEFAULT 0,
 det TEXT,
+mc TEXT,
 nuevo TEXT,
-relabel TEXT
+relabel BOOLEAN DEFAULT FALSE
 );
 CREATE TABLE IF NOT EXISTS tur_botones (
 id SERIAL PRIMARY KEY,
@@ -3226,7 +3672,7 @@ tipo TEXT
 CREATE TABLE IF NOT EXISTS tur_turnos (
 id SERIAL PRIMARY KEY,
 codigo TEXT,
-creado TEXT,
+creado TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 estado TEXT,
 fecha DATE,
 fin TIMESTAMP,
@@ -3244,14 +3690,18 @@ sucursal_id INTEGER
 CREATE TABLE IF NOT EXISTS ven_caja_arqueos (
 id SERIAL PRIMARY KEY,
 a_ciegas BOOLEAN DEFAULT FALSE,
-arqueos TEXT,
+arqueos NUMERIC(18,6) DEFAULT 0,
+caja_id INTEGER,
+caja_sesion_id INTEGER,
 diferencia NUMERIC(18,6) DEFAULT 0,
 efectivo_contado NUMERIC(18,6) DEFAULT 0,
 efectivo_esperado NUMERIC(18,6) DEFAULT 0,
 faltante_arqueos NUMERIC(18,6) DEFAULT 0,
 fecha TIMESTAMP,
+ip_local TEXT,
 maquina TEXT,
 observaciones TEXT,
+peor_arqueo NUMERIC(18,6) DEFAULT 0,
 sobrante_arqueos NUMERIC(18,6) DEFAULT 0,
 sucursal_id INTEGER,
 ultimo_arqueo TEXT,
@@ -3260,6 +3710,7 @@ usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS ven_caja_arqueos_denominaciones (
 id SERIAL PRIMARY KEY,
+caja_arqueo_id INTEGER,
 cantidad NUMERIC(18,6) DEFAULT 0,
 denominacion TEXT,
 subtotal NUMERIC(18,6) DEFAULT 0,
@@ -3267,6 +3718,7 @@ tipo TEXT
 );
 CREATE TABLE IF NOT EXISTS ven_caja_movimientos (
 id SERIAL PRIMARY KEY,
+caja_sesion_id INTEGER,
 cancelado_en timestamp,
 cancelado_por_usuario_id int,
 concepto TEXT,
@@ -3281,6 +3733,7 @@ movimiento_cancelado_id bigint,
 naturaleza TEXT,
 proyecto_id int,
 recibe_nombre varchar(120),
+tipo_movimiento TEXT,
 usuario_autorizo_id INT,
 usuario_id INTEGER
 );
@@ -3288,6 +3741,7 @@ CREATE TABLE IF NOT EXISTS ven_caja_sesiones (
 id SERIAL PRIMARY KEY,
 apertura_automatica boolean DEFAULT FALSE,
 auditado_por_usuario_id int,
+caja_id INTEGER,
 candado_turno BOOLEAN DEFAULT FALSE,
 cierre_automatico boolean DEFAULT FALSE,
 diferencia NUMERIC(18,6) DEFAULT 0,
@@ -3298,8 +3752,11 @@ efectivo_auditado numeric(18,4),
 efectivo_contado NUMERIC(18,6) DEFAULT 0,
 efectivo_esperado NUMERIC(18,6) DEFAULT 0,
 estatus TEXT,
+fecha_apertura TIMESTAMP,
 fecha_auditoria timestamp,
 fecha_cierre TIMESTAMP,
+fondo_inicial NUMERIC(18,6) DEFAULT 0,
+ip_local TEXT,
 maquina TEXT,
 observaciones_auditoria text,
 observaciones_cierre TEXT,
@@ -3315,6 +3772,7 @@ usuario_cierre_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS ven_caja_sesiones_denominaciones (
 id SERIAL PRIMARY KEY,
+caja_sesion_id INTEGER,
 cantidad NUMERIC(18,6) DEFAULT 0,
 denominacion TEXT,
 subtotal NUMERIC(18,6) DEFAULT 0,
@@ -3330,13 +3788,18 @@ almacen_id INTEGER,
 aparta BOOLEAN DEFAULT FALSE,
 autorizado BOOLEAN DEFAULT FALSE,
 beneficiario varchar(150),
+caja_sesion_id INTEGER,
 cfdi_error_fecha timestamp,
 cfdi_estatus TEXT,
+cfdi_facturama_id TEXT,
 cfdi_fecha_timbrado TIMESTAMP,
-cfdi_forma_pago NUMERIC(18,6) DEFAULT 0,
+cfdi_forma_pago TEXT,
 cfdi_intentos int DEFAULT 0,
-cfdi_metodo_pago NUMERIC(18,6) DEFAULT 0,
+cfdi_metodo_pago TEXT,
+cfdi_pdf TEXT,
 cfdi_ultimo_error text,
+cfdi_uuid TEXT,
+cfdi_xml TEXT,
 cliente_id INTEGER,
 concepto_gasto_id INT,
 conversion_venta_origen_id BIGINT,
@@ -3352,20 +3815,23 @@ estatus TEXT,
 fecha TIMESTAMP,
 fecha_envio DATE,
 fecha_vencimiento DATE,
-folio TEXT,
+flete_importe NUMERIC(18,6) DEFAULT 0,
+folio INTEGER,
+forma_devolucion TEXT,
 impuesto_total NUMERIC(18,6) DEFAULT 0,
 indirectos_importe NUMERIC(18,6) DEFAULT 0,
-intento_id INTEGER,
+intento_id TEXT,
 maniobras_importe NUMERIC(18,6) DEFAULT 0,
 moneda_id INTEGER,
 motivo_incidencia TEXT,
 nota_ticket varchar(300),
 observaciones TEXT,
+orden_remota_uid TEXT,
 peso_total DECIMAL(18,4) DEFAULT 0.0000,
 proveedor_id INTEGER,
 proyecto_id int,
 redondeo NUMERIC(18,6) DEFAULT 0,
-retencion_incluida_en_total NUMERIC(18,6) DEFAULT 0,
+retencion_incluida_en_total BOOLEAN DEFAULT FALSE,
 retencion_total NUMERIC(18,6) DEFAULT 0,
 saldo NUMERIC(18,6) DEFAULT 0,
 serie VARCHAR(20) DEFAULT '',
@@ -3375,11 +3841,17 @@ sucursal_id INTEGER,
 surtidor_id int,
 sustituido_por_id INTEGER,
 sustituye_a_id INTEGER,
+tipo_cambio NUMERIC(18,6) DEFAULT 0,
+tipo_documento_id INTEGER,
 total NUMERIC(18,6) DEFAULT 0,
 traspaso_rama citext,
 uid TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
-usuario_id INTEGER
+uso_cfdi TEXT,
+usuario_id INTEGER,
+vale_importe NUMERIC(18,6) DEFAULT 0,
+vale_vence TIMESTAMP,
+veces_impreso INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS ven_documentos_detalle (
 id SERIAL PRIMARY KEY,
@@ -3446,12 +3918,15 @@ ubicacion TEXT
 CREATE TABLE IF NOT EXISTS ven_documentos_folios (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
+caja_id INTEGER,
 serie VARCHAR(20) DEFAULT '',
 sucursal_id INTEGER,
+tipo_documento_id INTEGER,
 ultimo_folio INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS ven_documentos_fotos (
 id SERIAL PRIMARY KEY,
+caja_id INTEGER,
 camara TEXT,
 canal TEXT,
 days TEXT,
@@ -3470,10 +3945,12 @@ documento_id INTEGER
 CREATE TABLE IF NOT EXISTS ven_documentos_pagos (
 id SERIAL PRIMARY KEY,
 banco TEXT,
+banco_id INTEGER,
 comision_importe NUMERIC(18,6) DEFAULT 0,
 comision_iva NUMERIC(18,6) DEFAULT 0,
 documento_id INTEGER,
 documento_vale_id INTEGER,
+forma_pago_id INTEGER,
 importe NUMERIC(18,6) DEFAULT 0,
 recibido numeric(18,4) DEFAULT 0,
 referencia TEXT,
@@ -3493,7 +3970,8 @@ impuesto3_importe NUMERIC(18,6) DEFAULT 0,
 impuesto4_importe NUMERIC(18,6) DEFAULT 0,
 impuesto5_importe NUMERIC(18,6) DEFAULT 0,
 impuesto_importe NUMERIC(18,6) DEFAULT 0,
-ticket_id INTEGER
+ticket_id INTEGER,
+total_linea NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS ven_mas_vendidos (
 id SERIAL PRIMARY KEY,
@@ -3511,12 +3989,19 @@ CREATE TABLE IF NOT EXISTS ven_promociones (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 acumulable TEXT,
+base_condicion TEXT,
 cliente_id INTEGER,
 codigo TEXT,
+dias_semana INTEGER DEFAULT 0,
 empresa_id INTEGER,
+hora_desde TIME,
+hora_hasta TIME,
+lista_precio_id INTEGER,
+max_aplicaciones_ticket TEXT,
 nombre TEXT,
 prioridad INTEGER DEFAULT 0,
 sucursal_id INTEGER,
+tope_usos TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usos TEXT,
 vigencia_indefinida BOOLEAN DEFAULT FALSE,
@@ -3529,6 +4014,8 @@ alcance TEXT,
 articulo_id INTEGER,
 cantidad_minima NUMERIC(18,6) DEFAULT 0,
 importe_minimo NUMERIC(18,6) DEFAULT 0,
+linea_id INTEGER,
+marca_id INTEGER,
 promocion_id INTEGER,
 renglon INTEGER DEFAULT 0
 );
@@ -3556,6 +4043,7 @@ genero TEXT,
 modulo_codigo TEXT,
 naturaleza TEXT,
 nombre TEXT,
+orden_proceso INTEGER DEFAULT 0,
 proceso_negocio CITEXT,
 requiere_autorizacion BOOLEAN DEFAULT FALSE,
 requiere_confirmacion_para_referenciar BOOLEAN DEFAULT FALSE,
@@ -3575,6 +4063,9 @@ ultima_grabacion TIMESTAMP
 CREATE UNIQUE INDEX IF NOT EXISTS ux_agr_configuracion_1 ON agr_configuracion (empresa_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_almacenes_1 ON cat_almacenes (codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_articulo_codigos_barras_1 ON cat_articulo_codigos_barras (codigo_barras);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_articulo_kit_detalle_1 ON cat_articulo_kit_detalle (kit_articulo_id, componente_articulo_id);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_articulo_precios_1 ON cat_articulo_precios (articulo_id, lista_precio_id);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_articulo_precios_sucursal_1 ON cat_articulo_precios_sucursal (articulo_id, sucursal_id, lista_precio_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_articulo_proveedores_1 ON cat_articulo_proveedores (articulo_id, proveedor_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_articulos_1 ON cat_articulos (empresa_id, codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_articulos_conversion_1 ON cat_articulos_conversion (consumidor_articulo_id, fuente_articulo_id);
@@ -3595,7 +4086,9 @@ CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_uso_cfdi_1 ON cat_sat_uso_cfdi (cla
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_tipos_producto_1 ON cat_tipos_producto (empresa_id, codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_unidades_medida_1 ON cat_unidades_medida (empresa_id, codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_vendedores_1 ON cat_vendedores (empresa_id, codigo);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_chk_adms_dispositivos_1 ON chk_adms_dispositivos (sn);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_chk_aperturas_diarias_1 ON chk_aperturas_diarias (sucursal_id, fecha);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_chk_checadas_adms_1 ON chk_checadas_adms (sn, pin, fecha_hora);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_fin_promesas_pago_1 ON fin_promesas_pago (documento_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_fis_cfdi_descargados_1 ON fis_cfdi_descargados (empresa_id, uuid);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_fis_efirma_1 ON fis_efirma (empresa_id, rfc);
@@ -3605,6 +4098,7 @@ CREATE UNIQUE INDEX IF NOT EXISTS ux_kep_configuracion_1 ON kep_configuracion (n
 CREATE UNIQUE INDEX IF NOT EXISTS ux_kep_tipos_documento_1 ON kep_tipos_documento (codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_log_articulo_mercancia_cp_1 ON log_articulo_mercancia_cp (articulo_clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_log_estatus_orden_taller_1 ON log_estatus_orden_taller (codigo);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_log_mercancias_cp_1 ON log_mercancias_cp (clave_sat, descripcion);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_log_receptores_cp_1 ON log_receptores_cp (rfc);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_log_remolques_1 ON log_remolques (placa);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_log_rutas_cp_1 ON log_rutas_cp (origen_id, destino_id);
@@ -3615,10 +4109,14 @@ CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_dias_festivos_1 ON nom_dias_festivos (f
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_empleado_conceptos_1 ON nom_empleado_conceptos (empleado_id, concepto_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_fiscal_emisor_sucursal_1 ON nom_fiscal_emisor_sucursal (sucursal_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_fiscal_empleados_1 ON nom_fiscal_empleados (empleado_id);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_fiscal_exencion_consumo_1 ON nom_fiscal_exencion_consumo (timbre_id, clave_sat);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_fiscal_salario_minimo_1 ON nom_fiscal_salario_minimo (vigente_desde);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_fiscal_uma_valores_1 ON nom_fiscal_uma_valores (vigente_desde);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_jefes_1 ON nom_jefes (empleado_id, sucursal_id);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_prenomina_capturas_1 ON nom_prenomina_capturas (empleado_id, concepto_id, fecha_inicio, fecha_fin);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_prenomina_justificaciones_1 ON nom_prenomina_justificaciones (empleado_id, fecha);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_prenomina_prestamos_diferidos_1 ON nom_prenomina_prestamos_diferidos (empleado_id, periodo_id, fecha_inicio, fecha_fin);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_prenominas_1 ON nom_prenominas (periodo_id, sucursal_id, fecha_inicio, fecha_fin);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_sucursal_config_1 ON nom_sucursal_config (sucursal_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_nom_variables_1 ON nom_variables (nombre);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_documento_tipos_1 ON rh_documento_tipos (clave);
@@ -3628,6 +4126,10 @@ CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_prestacion_esquemas_1 ON rh_prestacion_e
 CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_puesto_documento_requisito_1 ON rh_puesto_documento_requisito (puesto_id, documento_tipo_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_puesto_perfil_1 ON rh_puesto_perfil (puesto_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_puesto_pregunta_1 ON rh_puesto_pregunta (puesto_id, pregunta_id);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_puesto_skill_1 ON rh_puesto_skill (puesto_id, skill_id);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_turno_detalle_1 ON rh_turno_detalle (turno_id, dia_semana);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_vacacion_periodos_1 ON rh_vacacion_periodos (empleado_id, anio_servicio);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_rh_vacacion_tabla_1 ON rh_vacacion_tabla (prestacion_esquema_id, anio_servicio);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sis_casillas_iniciales_1 ON sis_casillas_iniciales (clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sis_conexiones_importacion_1 ON sis_conexiones_importacion (codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sis_fichas_autorizacion_1 ON sis_fichas_autorizacion (ficha);
@@ -3644,14 +4146,22 @@ CREATE UNIQUE INDEX IF NOT EXISTS ux_sis_usuario_accesos_1 ON sis_usuario_acceso
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sis_usuario_sucursales_1 ON sis_usuario_sucursales (usuario_id, sucursal_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sis_usuarios_2 ON sis_usuarios (usuario);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sis_videos_1 ON sis_videos (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_sync_binarios_1 ON sync_binarios (tabla, fila_id);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_sync_cuarentena_1 ON sync_cuarentena (sitio_id, huella);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sync_inmediatos_1 ON sync_inmediatos (grupo);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_sync_marcas_1 ON sync_marcas (sitio_id, tabla, direccion);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_sync_push_pendientes_1 ON sync_push_pendientes (destino_sitio_id, tipo, uid_doc);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sync_sitio_sucursales_1 ON sync_sitio_sucursales (sucursal_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_sync_sitios_1 ON sync_sitios (codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_tes_cuentas_contables_1 ON tes_cuentas_contables (codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_tes_empresas_impuestos_1 ON tes_empresas_impuestos (empresa_id, slot);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_tes_repositorio_comisiones_1 ON tes_repositorio_comisiones (repositorio_id, forma_pago_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_tur_contadores_1 ON tur_contadores (sucursal_id, servicio_id, fecha);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_tur_servicios_1 ON tur_servicios (sucursal_id, prefijo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_ven_mas_vendidos_1 ON ven_mas_vendidos (almacen_id, articulo_id);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_ven_promociones_1 ON ven_promociones (empresa_id, codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_ven_tipos_documento_1 ON ven_tipos_documento (codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_vid_estado_canales_1 ON vid_estado_canales (grabador_id, canal);
+CREATE OR REPLACE FUNCTION sin_acentos(texto text) RETURNS text LANGUAGE sql STABLE AS $$ SELECT public.unaccent(texto) $$;
+CREATE OR REPLACE FUNCTION agr_kilos(peso numeric, unidad text) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT CASE WHEN upper(trim(COALESCE(unidad,''))) IN ('KILOS','KG') THEN round(peso, 2) ELSE round(peso * 0.45359237, 2) END $$;
+CREATE OR REPLACE FUNCTION agr_libras(peso numeric, unidad text) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT CASE WHEN upper(trim(COALESCE(unidad,''))) IN ('KILOS','KG') THEN round(peso / 0.45359237, 2) ELSE round(peso, 2) END $$;
