@@ -8,6 +8,7 @@ using Microsoft.AspNetCore.Routing;
 
 namespace TELTAREL
 {
+#if !SERVIDOR_VB // AdminSistemaEndpoints stands in the VB server
     /// <summary>
     /// Endpoints de administracion del sistema y de la base de datos
     /// (/api/admin/* y /api/migraciones/*). Salvo la consulta de compatibilidad,
@@ -220,16 +221,20 @@ namespace TELTAREL
             });
         }
     }
+#endif
 
     // ============ DTOs DE requests/responses ============
 
+#if !SERVIDOR_VB // EstadoBdResponseDTO stands in the VB server
     /// <summary>Respuesta de GET /api/admin/estado-bd.</summary>
     public class EstadoBdResponseDTO
     {
         public string? Reporte { get; set; }
         public bool HayFaltantes { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // ActualizarEstructuraResponseDTO stands in the VB server
     /// <summary>Respuesta de POST /api/admin/actualizar-estructura.</summary>
     public class ActualizarEstructuraResponseDTO
     {
@@ -239,22 +244,29 @@ namespace TELTAREL
         public List<string>? Aplicados { get; set; }
         public List<string>? Omitidos { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // CrearBdRequestDTO stands in the VB server
     public class CrearBdRequestDTO
     {
         public string? NombreBD { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // InicializarSistemaRequestDTO stands in the VB server
     public class InicializarSistemaRequestDTO
     {
         public string? ClaveMaestra { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // CatalogoContableResponseDTO stands in the VB server
     /// <summary>Respuesta de POST /api/admin/catalogo-contable-basico.</summary>
     public class CatalogoContableResponseDTO
     {
         public string? Advertencia { get; set; }
     }
+#endif
 
     /// <summary>Body de POST /api/admin/restaurar. El contenido del .sql viaja como texto, evitando subir un archivo.</summary>
     public class RestaurarBdRequestDTO
@@ -263,6 +275,7 @@ namespace TELTAREL
         public string? NombreBDDestino { get; set; }
     }
 
+#if !SERVIDOR_VB // RestaurarBdResponseDTO stands in the VB server
     /// <summary>Respuesta de POST /api/admin/restaurar.</summary>
     public class RestaurarBdResponseDTO
     {
@@ -273,13 +286,17 @@ namespace TELTAREL
         public int Ejecutados { get; set; }
         public int Errores { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // AplicarMigracionRequestDTO stands in the VB server
     /// <summary>Body de POST /api/migraciones/aplicar.</summary>
     public class AplicarMigracionRequestDTO
     {
         public string? Version { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // CompatibilidadBdResponseDTO stands in the VB server
     /// <summary>Respuesta de GET /api/migraciones/compatibilidad.</summary>
     public class CompatibilidadBdResponseDTO
     {
@@ -291,7 +308,9 @@ namespace TELTAREL
         public string? VersionBD { get; set; }
         public string? Mensaje { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // LimpiarResiduosInventarioRequestDTO stands in the VB server
     /// <summary>
     /// Body de POST /api/admin/limpiar-residuos-inventario.
     /// Umbral = valor absoluto maximo de diferencia a ajustar.
@@ -303,14 +322,18 @@ namespace TELTAREL
         /// </summary>
         public decimal Umbral { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // LimpiarResiduosInventarioResponseDTO stands in the VB server
     /// <summary>Respuesta de POST /api/admin/limpiar-residuos-inventario.</summary>
     public class LimpiarResiduosInventarioResponseDTO
     {
         public int Ajustados { get; set; }
         public int Omitidos { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // ArqueoCajaRequestDTO stands in the VB server
     /// <summary>Body de POST /api/tesoreria/arqueo-caja.</summary>
     public class ArqueoCajaRequestDTO
     {
@@ -327,7 +350,9 @@ namespace TELTAREL
         /// <summary>Ficha de acceso.</summary>
         public string? Ficha { get; set; }
     }
+#endif
 
+#if !SERVIDOR_VB // ArqueoTesoreriaRequestDTO stands in the VB server
     /// <summary>Body de POST /api/tesoreria/arqueo-tesoreria.</summary>
     public class ArqueoTesoreriaRequestDTO
     {
@@ -343,4 +368,5 @@ namespace TELTAREL
         /// <summary>Ficha de acceso.</summary>
         public string? Ficha { get; set; }
     }
+#endif
 }

@@ -8,6 +8,7 @@ using Microsoft.Extensions.DependencyInjection;
 
 namespace TELTAREL
 {
+#if !SERVIDOR_VB // EliminarOBajaRequestDTO stands in the VB server
 	/// <summary>
 	/// Identifies one row by table and id for delete or deactivation, with an optional company
 	/// filter passed as text.
@@ -60,7 +61,9 @@ namespace TELTAREL
 			}
 		}
 	}
+#endif
 	
+#if !SERVIDOR_VB // DesactivarLoteRequestDTO stands in the VB server
 	/// <summary>
 	/// Same as the single-row request but carries a list of ids, so one call covers a batch. Ids
 	/// can be null if the client omits it.
@@ -113,7 +116,9 @@ namespace TELTAREL
 			}
 		}
 	}
+#endif
 	
+#if !SERVIDOR_VB // BooleanResponseDTO stands in the VB server
 	/// <summary>
 	/// Wraps a single yes/no answer so the response is a JSON object rather than a bare true or
 	/// false.
@@ -138,7 +143,9 @@ namespace TELTAREL
 			}
 		}
 	}
+#endif
 	
+#if !SERVIDOR_VB // GuardarAlmacenRequestDTO stands in the VB server
 	/// <summary>
 	/// Warehouse save data. SucursalId and ResponsableUsuarioId are nullable, so a null means the
 	/// value was not set, not zero.
@@ -247,6 +254,7 @@ namespace TELTAREL
 			}
 		}
 	}
+#endif
 	
 	/// <summary>
 	/// Article line save data. It has up to two optional tax references; the ImpuestosPorArticulo

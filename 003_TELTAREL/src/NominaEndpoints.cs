@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.CompilerServices;
 using TELTAREL;
-using TELTAREL.Eventos;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 

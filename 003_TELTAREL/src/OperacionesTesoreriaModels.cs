@@ -1,5 +1,6 @@
 namespace TELTAREL;
 
+#if !SERVIDOR_VB // GuardarRepositorioRequestDTO stands in the VB server
 /// <summary>
 /// Solicitud para crear o editar un repositorio de efectivo/bancos.
 /// </summary>
@@ -16,6 +17,7 @@ public class GuardarRepositorioRequestDTO
     public int? ResponsableUsuarioId { get; set; }
     public bool Activo { get; set; }
 }
+#endif
 
 /// <summary>
 /// Solicitud para registrar un traspaso interno entre repositorios (ej. corte de caja).

@@ -5,6 +5,7 @@ using TELTAREL;
 
 namespace TELTAREL
 {
+#if !SERVIDOR_VB // GuardarRecetaRequestDTO stands in the VB server
     public class GuardarRecetaRequestDTO
     {
         private int _ArticuloId;
@@ -32,7 +33,9 @@ namespace TELTAREL
         {
         }
     }
+#endif
 
+#if !SERVIDOR_VB // IdResponseDTO stands in the VB server
     public class IdResponseDTO
     {
         private int _Id;
@@ -42,7 +45,9 @@ namespace TELTAREL
         {
         }
     }
+#endif
 
+#if !SERVIDOR_VB // GuardarCentroTrabajoRequestDTO stands in the VB server
     public class GuardarCentroTrabajoRequestDTO
     {
         private int _Id;
@@ -70,7 +75,9 @@ namespace TELTAREL
         {
         }
     }
+#endif
 
+#if !SERVIDOR_VB // ExplotarMaterialesRequestDTO stands in the VB server
     public class ExplotarMaterialesRequestDTO
     {
         private int _ArticuloId;
@@ -86,7 +93,9 @@ namespace TELTAREL
         {
         }
     }
+#endif
 
+#if !SERVIDOR_VB // CrearOrdenRequestDTO stands in the VB server
     public class CrearOrdenRequestDTO
     {
         private int _ArticuloId;
@@ -114,6 +123,7 @@ namespace TELTAREL
         {
         }
     }
+#endif
 
     public class OrdenAccionRequestDTO
     {

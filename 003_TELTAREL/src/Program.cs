@@ -543,6 +543,7 @@ namespace TELTAREL
             }
         }
 
+#if !SERVIDOR_VB // ConteoResponseDTO stands in the VB server
         public class ConteoResponseDTO
         {
             private int _Total;
@@ -563,7 +564,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // MotivoRequestDTO stands in the VB server
         public class MotivoRequestDTO
         {
             private string _Motivo;
@@ -584,7 +587,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // PrenominaRequestDTO stands in the VB server
         public class PrenominaRequestDTO
         {
             private int _PeriodoId;
@@ -669,7 +674,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // AutorizarConceptoRequestDTO stands in the VB server
         public class AutorizarConceptoRequestDTO
         {
             private int _EmpleadoId;
@@ -750,7 +757,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // JustificacionRequestDTO stands in the VB server
         public class JustificacionRequestDTO
         {
             private int _EmpleadoId;
@@ -813,7 +822,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // DiferirRequestDTO stands in the VB server
         public class DiferirRequestDTO
         {
             private int _EmpleadoId;
@@ -908,7 +919,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // AbonoPrestamoRequestDTO stands in the VB server
         public class AbonoPrestamoRequestDTO
         {
             private DateTime _Fecha;
@@ -975,7 +988,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // AsignarConceptoRequestDTO stands in the VB server
         public class AsignarConceptoRequestDTO
         {
             private int _EmpleadoId;
@@ -1078,7 +1093,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // SbcRequestDTO stands in the VB server
         public class SbcRequestDTO
         {
             private int _EmpleadoId;
@@ -1135,7 +1152,9 @@ namespace TELTAREL
                 }
             }
         }
+#endif
 
+#if !SERVIDOR_VB // EmisorSucursalRequestDTO stands in the VB server
         public class EmisorSucursalRequestDTO
         {
             private int _SucursalId;
@@ -1174,4 +1193,5 @@ namespace TELTAREL
                 }
             }
         }
+#endif
     }

@@ -28,6 +28,7 @@ namespace TELTAREL
 
 namespace TELTAREL
 {
+#if !SERVIDOR_VB // TicketEndpoints stands in the VB server
     public static class TicketEndpoints
     {
         public static void Mapear(Microsoft.AspNetCore.Builder.WebApplication app)
@@ -174,10 +175,12 @@ namespace TELTAREL
                 (long documentoId) => Microsoft.AspNetCore.Http.Results.Ok(new BooleanResponseDTO { Valor = TicketTraspasosServerPos.MarcarImpresoYObtenerSiEsReimpresion(documentoId) }));
         }
     }
+#endif
 }
 
 namespace TELTAREL
 {
+#if !SERVIDOR_VB // TextoTicketResponseDTO stands in the VB server
     public class TextoTicketResponseDTO
     {
         #region Campos privados
@@ -192,7 +195,9 @@ namespace TELTAREL
 
         #endregion
     }
+#endif
 
+#if !SERVIDOR_VB // TextosTicketResponseDTO stands in the VB server
     public class TextosTicketResponseDTO
     {
         #region Campos privados
@@ -218,10 +223,12 @@ namespace TELTAREL
 
         #endregion
     }
+#endif
 }
 
 namespace TELTAREL
 {
+#if !SERVIDOR_VB // GenerosResponseDTO stands in the VB server
     public class GenerosResponseDTO
     {
         #region Campos privados
@@ -236,7 +243,9 @@ namespace TELTAREL
 
         #endregion
     }
+#endif
 
+#if !SERVIDOR_VB // ModulosResponseDTO stands in the VB server
     public class ModulosResponseDTO
     {
         #region Campos privados
@@ -251,7 +260,9 @@ namespace TELTAREL
 
         #endregion
     }
+#endif
 
+#if !SERVIDOR_VB // ProcesosResponseDTO stands in the VB server
     public class ProcesosResponseDTO
     {
         #region Campos privados
@@ -266,4 +277,5 @@ namespace TELTAREL
 
         #endregion
     }
+#endif
 }
