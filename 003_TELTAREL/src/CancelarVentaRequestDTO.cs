@@ -6,4 +6,5 @@ public class CancelarVentaRequestDTO
     public int UsuarioId { get; set; }
     public string Motivo { get; set; }
     public long? CajaSesionId { get; set; }
+    public bool AjustarCorte { get; set; }
 }

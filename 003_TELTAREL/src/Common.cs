@@ -36,6 +36,7 @@ public class LoginRequestDTO
             this._Password = value;
         }
     }
+    public string Empresa { get; set; }
 }
 
 public class LoginResponseDTO
@@ -279,6 +280,7 @@ public class DecimalesConfigDTO
             this._DecimalesFiscal = value;
         }
     }
+    public string FormatoFecha { get; set; }
 }
 
 // Preferencias de búsqueda por máscara (por usuario, van en el token del JWT).
@@ -454,6 +456,17 @@ public class SaludDTO
             this._HostBd = value;
         }
     }
+    public string Licencia { get; set; }
+    public string LicenciaMotivo { get; set; }
+    public int LicenciaDias { get; set; }
+    public string LicenciaCandado { get; set; }
+    public string ObligatoriaDesde { get; set; }
+    public string VersionBd { get; set; }
+    public string Empresa { get; set; }
+    public string Sucursal { get; set; }
+    public bool IdentidadDeclarada { get; set; }
+    public bool IdentidadAmbigua { get; set; }
+    public List<string> Avisos { get; set; }
 }
 
 // Equivalente del "ClaveMaestraSup": un usuario con rol de supervisor

@@ -30,6 +30,7 @@ public class RegistrarTraspasoRequestDTO
     public string Concepto { get; set; }
     public int UsuarioId { get; set; }
     public long? DocumentoReferenciaId { get; set; }
+    public string Ficha { get; set; }
 }
 
 /// <summary>
@@ -43,6 +44,7 @@ public class RegistrarDepositoRetiroRequestDTO
     public int? CuentaContableContraparteId { get; set; }
     public string Concepto { get; set; }
     public int UsuarioId { get; set; }
+    public string Ficha { get; set; }
 }
 
 /// <summary>
@@ -57,6 +59,9 @@ public class RegistrarGastoRequestDTO
     public decimal Importe { get; set; }
     public string Beneficiario { get; set; }
     public string Concepto { get; set; }
+    public int? ProyectoId { get; set; }
+    public string FichaProyecto { get; set; }
+    public bool Ampliacion { get; set; }
 }
 
 /// <summary>
@@ -90,6 +95,11 @@ public class GuardarConceptoGastoRequestDTO
     public bool Activo { get; set; }
     public bool RequiereAutorizacion { get; set; }
     public decimal? MontoMaximoSinAutorizacion { get; set; }
+    public long? CajaSesionId { get; set; }
+    public int? NomConceptoId { get; set; }
+    public int? FamiliaId { get; set; }
+    public string NomModalidad { get; set; }
+    public bool? SinEmpleado { get; set; }
 }
 
 /// <summary>

@@ -141,6 +141,8 @@ namespace TELTAREL
                     this._FechaFin = value;
                 }
             }
+            public bool Ajusta { get; set; } = true;
+            public int PeriodoDefaultId { get; set; }
         }
 
         public class RelojLecturaRequestDTO

@@ -25,6 +25,20 @@ public class RegistrarVentaRequestDTO
     public bool DejarPendientePago { get; set; }
     public string IntentoId { get; set; }
     public bool? CobrarDeContado { get; set; }
+    public int? SurtidorId { get; set; }
+    public string FichaBajoCosto { get; set; }
+    public bool? Apartar { get; set; }
+    public long? OrdenHermanaId { get; set; }
+    public string FichaCambioPrecio { get; set; }
+    public long? GenPrecios { get; set; }
+    public long? TicketAbiertoId { get; set; }
+    public string UsoCfdi { get; set; }
+    public string NotaTicket { get; set; }
+    public string FichaCredito { get; set; }
+    public ContingenciaVentaDTO Contingencia { get; set; }
+    public bool SinAfectarRepositorios { get; set; }
+    public long? ModificarDocumentoId { get; set; }
+    public long? CorrigeDocumentoId { get; set; }
 }
 
 public class RegistrarVentaResponseDTO
@@ -35,4 +49,5 @@ public class RegistrarVentaResponseDTO
 public class ErrorResponseDTO
 {
     public string Mensaje { get; set; }
+    public string Codigo { get; set; }
 }

@@ -23,6 +23,7 @@ namespace TELTAREL
         public string RutaConfiguracion { get => _RutaConfiguracion; set => _RutaConfiguracion = value; }
 
         #endregion
+        public string ElegidaHojas { get; set; }
     }
 }
 
