@@ -847,6 +847,7 @@ Public Module CopiaChecadorPos
         End If
 
         ' Una fecha cero de MySQL no es válida: llega como nulo.
+        If TypeOf valor Is Date AndAlso CDate(valor) = Date.MinValue Then Return DBNull.Value
         If TypeOf valor Is MySql.Data.Types.MySqlDateTime Then
             Dim fecha As MySql.Data.Types.MySqlDateTime = CType(valor, MySql.Data.Types.MySqlDateTime)
             If Not fecha.IsValidDateTime Then

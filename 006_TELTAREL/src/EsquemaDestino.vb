@@ -69,7 +69,7 @@ Public Class EsquemaDestino
 
         Dim sql As String = "SELECT table_name, column_name, udt_name, is_nullable, column_default, is_generated, COALESCE(identity_generation,'')" &
                         " FROM information_schema.columns" &
-                        " WHERE table_schema='public'" &
+                        " WHERE pg_table_is_visible((quote_ident(table_schema) || '.' || quote_ident(table_name))::regclass)" &
                         " AND (table_name LIKE 'nom\_%' OR table_name LIKE 'chk\_%' OR table_name LIKE 'sis\_%' OR table_name LIKE 'rh\_%')" &
                         " ORDER BY table_name, ordinal_position"
 
@@ -93,7 +93,7 @@ Public Class EsquemaDestino
                   " JOIN LATERAL unnest(c.conkey) WITH ORDINALITY AS k(num, orden) ON true" &
                   " JOIN pg_attribute a ON a.attrelid = t.oid AND a.attnum = k.num" &
                   " WHERE c.contype = 'p'" &
-                  " AND t.relname ~ '^(nom_|chk_|sis_|rh_)'" &
+                  " AND t.relname ~ '^(nom_|chk_|sis_|rh_)' AND pg_table_is_visible(t.oid)" &
                   " ORDER BY t.relname, k.orden"
 
         Using cmd As New NpgsqlCommand(sql, cn),
@@ -112,7 +112,7 @@ Public Class EsquemaDestino
                       " JOIN LATERAL unnest(c.conkey) WITH ORDINALITY AS k(num, orden) ON true" &
                       " JOIN pg_attribute a ON a.attrelid = t.oid AND a.attnum = k.num" &
                       " WHERE c.contype = 'u'" &
-                      " AND t.relname ~ '^(nom_|chk_|sis_|rh_)'" &
+                      " AND t.relname ~ '^(nom_|chk_|sis_|rh_)' AND pg_table_is_visible(t.oid)" &
                       " ORDER BY t.relname, c.conname, k.orden"
 
         Using cmd As New NpgsqlCommand(sql, cn),
@@ -141,7 +141,7 @@ Public Class EsquemaDestino
                   " JOIN pg_attribute a ON a.attrelid = t.oid AND a.attnum = c.conkey[1]" &
                   " WHERE c.contype = 'f'" &
                   " AND array_length(c.conkey,1) = 1" &
-                  " AND t.relname ~ '^(nom_|chk_|sis_|rh_)'" &
+                  " AND t.relname ~ '^(nom_|chk_|sis_|rh_)' AND pg_table_is_visible(t.oid)" &
                   " AND f.relname ~ '^(nom_|chk_|sis_|rh_)'"
 
         Using cmd As New NpgsqlCommand(sql, cn),

@@ -198,7 +198,7 @@ Public Module ImportacionChecadorPos
                 ' ResolverColumna.
                 Using cm As New NpgsqlCommand(
                     "SELECT table_name, column_name FROM information_schema.columns " &
-                    String.Format("WHERE table_schema='public' AND ({0}) " &
+                    String.Format("WHERE pg_table_is_visible((quote_ident(table_schema) || '.' || quote_ident(table_name))::regclass) AND ({0}) " &
                     "ORDER BY table_name, ordinal_position", filtro), cn)
 
                     Using dr As NpgsqlDataReader = cm.ExecuteReader()
