@@ -919,20 +919,24 @@ sucursal_id INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS chk_checadas (
-id SERIAL PRIMARY KEY,
+id BIGSERIAL PRIMARY KEY,
 empleado_id INTEGER,
 es_excepcion BOOLEAN DEFAULT FALSE,
 fecha_descarga TIMESTAMP,
 fecha_hora TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
-numero_checada TEXT,
+motivo TEXT,
+numero_checada INTEGER,
 origen_registro TEXT,
 reloj_id INTEGER,
 sucursal_reloj_id INTEGER,
-tipo_marca NUMERIC(18,6) DEFAULT 0
+tipo_marca INTEGER DEFAULT 0,
+usuario TEXT,
+verify_mode INTEGER DEFAULT 0,
+work_code INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS chk_checadas_adms (
 id SERIAL PRIMARY KEY,
-fecha_hora TIME,
+fecha_hora TIMESTAMP,
 pin TEXT,
 recibido_at TIMESTAMP,
 sn CITEXT,
@@ -947,7 +951,7 @@ activo BOOLEAN DEFAULT TRUE,
 empleado_id INTEGER,
 existe_en_varios_checadores TEXT,
 nombre TEXT,
-numero_checada TEXT,
+numero_checada INTEGER,
 reloj_origen_id INTEGER,
 sucursal_id INTEGER
 );
@@ -961,12 +965,32 @@ CREATE TABLE IF NOT EXISTS chk_relojes (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 ip TEXT,
+machine_number INTEGER DEFAULT 1,
 nombre TEXT,
 puerto INTEGER DEFAULT 0,
 serial TEXT,
 sucursal_id INTEGER,
-ultima_descarga TIMESTAMP
+tipo_checador TEXT DEFAULT 'RED',
+ultima_descarga TIMESTAMP,
+usa_adms BOOLEAN DEFAULT FALSE
 );
+CREATE TABLE IF NOT EXISTS chk_descargas_bitacora (
+id SERIAL PRIMARY KEY,
+fecha TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
+mensaje TEXT,
+registros_leidos INTEGER DEFAULT 0,
+registros_nuevos INTEGER DEFAULT 0,
+reloj_id INTEGER,
+resultado TEXT,
+usuario TEXT
+);
+CREATE TABLE IF NOT EXISTS chk_tipos_empleado (
+id SERIAL PRIMARY KEY,
+nombre TEXT
+);
+INSERT INTO chk_tipos_empleado (id, nombre) VALUES (1, 'No checa'), (2, 'Checa en reloj') ON CONFLICT (id) DO NOTHING;
 CREATE TABLE IF NOT EXISTS conf_instalacion (
 id SERIAL PRIMARY KEY,
 sucursal_id INTEGER
@@ -1874,7 +1898,7 @@ valor NUMERIC(18,6) DEFAULT 0
 CREATE TABLE IF NOT EXISTS nom_dias_festivos (
 id SERIAL PRIMARY KEY,
 descripcion TEXT,
-fecha TIMESTAMP
+fecha DATE
 );
 CREATE TABLE IF NOT EXISTS nom_empleado_conceptos (
 id SERIAL PRIMARY KEY,
@@ -2012,12 +2036,12 @@ descripcion TEXT,
 fundamento TEXT,
 nota TEXT,
 periodo_tope TEXT,
-porcentaje_exento BOOLEAN DEFAULT FALSE,
+porcentaje_exento NUMERIC(18,6),
 requiere_forma_general BOOLEAN DEFAULT FALSE,
 tipo_regla TEXT,
-veces_uma_diaria INTEGER DEFAULT 0,
-vigente_desde TEXT,
-vigente_hasta TEXT
+veces_uma_diaria NUMERIC(18,6),
+vigente_desde DATE,
+vigente_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_imss_tasas (
 id SERIAL PRIMARY KEY,
@@ -2027,7 +2051,7 @@ base_calculo TEXT,
 concepto TEXT,
 descripcion TEXT,
 porcentaje NUMERIC(18,6) DEFAULT 0,
-vigente_desde TEXT
+vigente_desde DATE
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_isr_tablas (
 id SERIAL PRIMARY KEY,
@@ -2037,13 +2061,13 @@ limite_inferior NUMERIC(18,6) DEFAULT 0,
 limite_superior NUMERIC(18,6) DEFAULT 0,
 periodicidad TEXT,
 porcentaje_excedente NUMERIC(18,6) DEFAULT 0,
-vigente_desde TEXT
+vigente_desde DATE
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_salario_minimo (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 valor_diario NUMERIC(18,6) DEFAULT 0,
-vigente_desde TEXT
+vigente_desde DATE
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_sbc_historico (
 id SERIAL PRIMARY KEY,
@@ -2052,7 +2076,7 @@ created_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 empleado_id INTEGER,
 sbc NUMERIC(18,6) DEFAULT 0,
 usuario TEXT,
-vigente_desde TEXT
+vigente_desde DATE
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_subsidio_config (
 id SERIAL PRIMARY KEY,
@@ -2060,8 +2084,8 @@ activo BOOLEAN DEFAULT TRUE,
 limite_ingreso_mensual NUMERIC(18,6) DEFAULT 0,
 nota TEXT,
 porcentaje_uma_mensual NUMERIC(18,6) DEFAULT 0,
-vigente_desde TEXT,
-vigente_hasta TEXT
+vigente_desde DATE,
+vigente_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_timbres (
 id SERIAL PRIMARY KEY,
@@ -2089,7 +2113,7 @@ activo BOOLEAN DEFAULT TRUE,
 valor_anual NUMERIC(18,6) DEFAULT 0,
 valor_diario NUMERIC(18,6) DEFAULT 0,
 valor_mensual NUMERIC(18,6) DEFAULT 0,
-vigente_desde TEXT
+vigente_desde DATE
 );
 CREATE TABLE IF NOT EXISTS nom_jefes (
 id SERIAL PRIMARY KEY,
@@ -2434,8 +2458,8 @@ notas TEXT,
 unidad_id INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 version int DEFAULT 1,
-vigente_desde date DEFAULT CURRENT_DATE,
-vigente_hasta date
+vigente_desde DATE,
+vigente_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS pro_recetas_centros_trabajo (
 id SERIAL PRIMARY KEY,
@@ -3947,8 +3971,8 @@ tope_usos TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 usos TEXT,
 vigencia_indefinida BOOLEAN DEFAULT FALSE,
-vigente_desde TEXT,
-vigente_hasta TEXT
+vigente_desde DATE,
+vigente_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS ven_promociones_condicion (
 id SERIAL PRIMARY KEY,
