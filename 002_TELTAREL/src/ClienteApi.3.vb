@@ -7,14 +7,6 @@ Imports TELTAREL.Core
 
 Partial Public Module ClienteApi
 
-    Private ReadOnly _http As HttpClient
-    Private ReadOnly _jsonOpciones As JsonSerializerOptions
-    ''' <summary>
-    ''' This field is filled by CargarUrlServidor. It must be loaded before building absolute URLs
-    ''' for the raw HttpClient calls in the backup and restore methods.
-    ''' </summary>
-    Private _urlServidor As String
-
 #Region "Integradas al servidor"
 
 

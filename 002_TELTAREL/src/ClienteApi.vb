@@ -1,13 +1,6 @@
 Partial Public Module ClienteApi
 
 
-    ''' <summary>
-    ''' Every method here returns its result directly rather than a Task, so callers wait for
-    ''' the reply. This separate client is used only by ActualizarCatalogoSatProdServ; every
-    ''' other call passes no client of its own to PostearJson or ObtenerJson.
-    ''' </summary>
-    Private ReadOnly _httpImportacionLarga As Net.Http.HttpClient
-
     ' ===== Promociones =====
 
     Public Function ObtenerPremiosPromocion(promocionId As Integer) As DataTable

@@ -184,10 +184,10 @@ Partial Public NotInheritable Class ContingenciaCliente
         OfflineStore.Transaccion(
             Sub(cx)
                 If intentoId IsNot Nothing Then
-                    OfflineStore.Exec(cx, "UPDATE cola SET intento=@i, cuerpo=@c WHERE seq=@s",
+                    OfflineStore.Ejecutar(cx, "UPDATE cola SET intento=@i, cuerpo=@c WHERE seq=@s",
                         ("@s", seq), ("@i", intentoId), ("@c", cuerpo))
                 End If
-                OfflineStore.Exec(cx,
+                OfflineStore.Ejecutar(cx,
                     "UPDATE cola SET estado='PENDIENTE', intentos=0, siguiente=NULL, nota=NULL WHERE seq=@s",
                     ("@s", seq))
             End Sub)
@@ -221,7 +221,7 @@ Partial Public NotInheritable Class ContingenciaCliente
     Public Shared Sub MarcarRevisada(seq As Long, quien As String)
         OfflineStore.Transaccion(
             Sub(cx)
-                OfflineStore.Exec(cx,
+                OfflineStore.Ejecutar(cx,
                     "UPDATE cola SET nota=COALESCE('revisada por '||@q, nota) WHERE seq=@s AND estado='RECHAZADA'",
                     ("@s", seq), ("@q", If(String.IsNullOrWhiteSpace(quien), DBNull.Value, CType(quien, Object))))
             End Sub)
@@ -273,7 +273,7 @@ Partial Public NotInheritable Class ContingenciaCliente
                     Dim rechazar = Sub(n As String)
                                        OfflineStore.Transaccion(
                                            Sub(cx)
-                                               OfflineStore.Exec(cx, "UPDATE cola SET estado='RECHAZADA', nota=@n WHERE seq=@s",
+                                               OfflineStore.Ejecutar(cx, "UPDATE cola SET estado='RECHAZADA', nota=@n WHERE seq=@s",
                                                              ("@s", seq), ("@n", n))
                                            End Sub)
                                    End Sub
@@ -299,7 +299,7 @@ Partial Public NotInheritable Class ContingenciaCliente
                     If r.Item1 >= 200 AndAlso r.Item1 < 300 Then
                         OfflineStore.Transaccion(
                             Sub(cx)
-                                OfflineStore.Exec(cx, "UPDATE cola SET estado='ENTREGADA' WHERE seq=@s",
+                                OfflineStore.Ejecutar(cx, "UPDATE cola SET estado='ENTREGADA' WHERE seq=@s",
                                                   ("@s", seq))
                             End Sub)
                         ' Only opening responses are stored through GuardarMapa.
