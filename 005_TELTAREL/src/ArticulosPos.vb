@@ -102,7 +102,7 @@ If(paraCompra, DiagnosticoImpuestosPos.SqlVisibleEnCompra("a"), "a.activo = true
 "   OR EXISTS (SELECT 1 FROM cat_articulo_codigos_barras cb WHERE cb.articulo_id = a.id AND cb.codigo_barras::text ILIKE @f))" &
 If(ocultarSinExistencia AndAlso almacenId.HasValue, " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e2.existencia - e2.apartado) FROM cat_existencias_articulo e2 WHERE e2.articulo_id = a.id AND e2.almacen_id=@alm), 0) > 0)", "") &
 FragmentoAmbito("a", amb) &
-Sesion.FragmentoFiltroEmpresa("a.empresa_id", incluirNulos:=False) & vbLf &
+Sesion.FragmentoFiltroEmpresa("a.empresa_id", permitirNulo:=False) & vbLf &
 "ORDER BY a.descripcion" & vbLf & "LIMIT 200"
             Using da As New NpgsqlDataAdapter(sql, cn)
                 ' The filter is wrapped in % for ILIKE, so % or _ typed by the user act as
@@ -330,7 +330,7 @@ LEFT JOIN precio_min pm ON pm.articulo_id = a.id
 LEFT JOIN impuesto_art ia ON ia.articulo_id = a.id
 CROSS JOIN sat_cat
 WHERE (a.codigo::text ILIKE @f OR sin_acentos(a.descripcion::text) ILIKE sin_acentos(@f) OR a.codigo_barras::text ILIKE @f)" &
-Sesion.FragmentoFiltroEmpresa("a.empresa_id", incluirNulos:=False) &
+Sesion.FragmentoFiltroEmpresa("a.empresa_id", permitirNulo:=False) &
 If(lineaId.HasValue, " AND a.linea_id = @linea", "") &
 If(soloBascula, " AND a.usa_bascula = true", "") &
 If(impuesto1Id.HasValue, " AND a.impuesto_id = @imp1", "") &
@@ -440,7 +440,7 @@ If(tamanoPagina > 0, vbLf & "LIMIT @lim OFFSET @off", "")
             cn.Open()
             Using cmd As New NpgsqlCommand(
                 "UPDATE cat_articulos SET nombre_corto=@n WHERE id=@id" &
-                Sesion.FragmentoFiltroEmpresa("empresa_id", incluirNulos:=False), cn)
+                Sesion.FragmentoFiltroEmpresa("empresa_id", permitirNulo:=False), cn)
                 ' The name is trimmed. A blank name is stored as NULL.
                 cmd.Parameters.AddWithValue("@n",
                     If(Not String.IsNullOrWhiteSpace(nombreCorto), CType(nombreCorto.Trim(), Object), DBNull.Value))
@@ -489,7 +489,7 @@ If(tamanoPagina > 0, vbLf & "LIMIT @lim OFFSET @off", "")
                 ' FOR UPDATE holds the row until the commit, so the previous values reported in
                 ' the result are the ones actually replaced. The company filter makes another
                 ' company's product look nonexistent.
-                Using cmd As New NpgsqlCommand("SELECT codigo::text, COALESCE(clave_prod_serv_sat,''), COALESCE(clave_unidad_sat,'') FROM cat_articulos WHERE id=@id" & Sesion.FragmentoFiltroEmpresa("empresa_id", incluirNulos:=False) & " FOR UPDATE", cn, tran)
+                Using cmd As New NpgsqlCommand("SELECT codigo::text, COALESCE(clave_prod_serv_sat,''), COALESCE(clave_unidad_sat,'') FROM cat_articulos WHERE id=@id" & Sesion.FragmentoFiltroEmpresa("empresa_id", permitirNulo:=False) & " FOR UPDATE", cn, tran)
                     cmd.Parameters.AddWithValue("@id", articuloId)
                     Using rd = cmd.ExecuteReader()
                         If Not rd.Read() Then Throw New InvalidOperationException($"El articulo {articuloId} no existe.")
@@ -557,7 +557,7 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
         Else
             ' The codigo assignment here is rewritten before execution so that a blank code keeps
             ' the stored one.
-            sql = "UPDATE cat_articulos SET codigo=@codigo::citext,descripcion=@descripcion,nombre_corto=@corto,codigo_barras=@barras::citext,linea_id=@linea,grupo_id=@grupo,marca_id=@marca,proveedor_principal_id=@proveedor,unidad_base_id=@unidad,unidad_alterna_id=@unidad_alt,factor_conversion=@factor,moneda_venta_id=@moneda_venta,moneda_compra_id=@moneda_compra,impuesto_id=@impuesto,impuesto2_id=@impuesto2,impuesto3_id=@impuesto3,impuesto4_id=@impuesto4,impuesto5_id=@impuesto5,costo_ultimo=@costo,costo_promedio=@costoPromedio,alto_cm=@alto,ancho_cm=@ancho,fondo_cm=@fondo,peso=@peso,tipo_producto=@tipoProducto,controla_serie=@serie,controla_lote=@lote,tiene_vida_util=@vidaUtil,vida_util_valor=@vidaUtilValor,vida_util_unidad=@vidaUtilUnidad,permite_existencia_negativa=@permiteNegativo,permite_fraccion=@permiteFraccion,producir_al_vender=@producirAlVender,venta_minima=@ventaMinima,venta_minima_importe=@ventaMinimaImporte,activo=@activo,usa_bascula=@usaBascula,clave_prod_serv_sat=@claveSat,clave_unidad_sat=@claveUnidadSat,clave_unidad_sat_secundaria=@claveUnidadSat2,iva_exento=@ivaExento,objeto_impuesto=@objetoImpuesto,fraccion_arancelaria=@fraccion,pais_origen=@paisOrigen,descripcion_pais_origen=@descPaisOrigen,es_importado=@esImportado,porcentaje_dta=@porcentajeDta,material_peligroso=@materialPeligroso WHERE id=@id" & Sesion.FragmentoFiltroEmpresa("empresa_id", incluirNulos:=False)
+            sql = "UPDATE cat_articulos SET codigo=@codigo::citext,descripcion=@descripcion,nombre_corto=@corto,codigo_barras=@barras::citext,linea_id=@linea,grupo_id=@grupo,marca_id=@marca,proveedor_principal_id=@proveedor,unidad_base_id=@unidad,unidad_alterna_id=@unidad_alt,factor_conversion=@factor,moneda_venta_id=@moneda_venta,moneda_compra_id=@moneda_compra,impuesto_id=@impuesto,impuesto2_id=@impuesto2,impuesto3_id=@impuesto3,impuesto4_id=@impuesto4,impuesto5_id=@impuesto5,costo_ultimo=@costo,costo_promedio=@costoPromedio,alto_cm=@alto,ancho_cm=@ancho,fondo_cm=@fondo,peso=@peso,tipo_producto=@tipoProducto,controla_serie=@serie,controla_lote=@lote,tiene_vida_util=@vidaUtil,vida_util_valor=@vidaUtilValor,vida_util_unidad=@vidaUtilUnidad,permite_existencia_negativa=@permiteNegativo,permite_fraccion=@permiteFraccion,producir_al_vender=@producirAlVender,venta_minima=@ventaMinima,venta_minima_importe=@ventaMinimaImporte,activo=@activo,usa_bascula=@usaBascula,clave_prod_serv_sat=@claveSat,clave_unidad_sat=@claveUnidadSat,clave_unidad_sat_secundaria=@claveUnidadSat2,iva_exento=@ivaExento,objeto_impuesto=@objetoImpuesto,fraccion_arancelaria=@fraccion,pais_origen=@paisOrigen,descripcion_pais_origen=@descPaisOrigen,es_importado=@esImportado,porcentaje_dta=@porcentajeDta,material_peligroso=@materialPeligroso WHERE id=@id" & Sesion.FragmentoFiltroEmpresa("empresa_id", permitirNulo:=False)
         End If
         Dim articuloId As Integer = dto.Id
 
@@ -806,7 +806,7 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
             ' A blank or Nothing type lists active products of every type.
             Dim sql As String = "SELECT id, CONCAT(codigo,' - ',descripcion) descripcion FROM cat_articulos " &
                                 "WHERE activo=true" & If(Not String.IsNullOrEmpty(tipoProducto), " AND tipo_producto=@tp", "") &
-                                Sesion.FragmentoFiltroEmpresa("empresa_id", incluirNulos:=False) & " ORDER BY descripcion"
+                                Sesion.FragmentoFiltroEmpresa("empresa_id", permitirNulo:=False) & " ORDER BY descripcion"
             Using da As New NpgsqlDataAdapter(sql, cn)
                 If Not String.IsNullOrEmpty(tipoProducto) Then da.SelectCommand.Parameters.AddWithValue("@tp", tipoProducto)
                 da.Fill(dt)
@@ -898,7 +898,7 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
             ' letter case.
             Using da As New NpgsqlDataAdapter(vbLf &
 "SELECT u.id, u.codigo, u.descripcion, COALESCE(u.permite_decimales, true) permite_decimales," & vbLf &
-"       (SELECT COUNT(*) FROM cat_articulos a WHERE a.unidad_base_id = u.id AND a.activo" & Sesion.FragmentoFiltroEmpresa("a.empresa_id", incluirNulos:=False) & ") usos" & vbLf &
+"       (SELECT COUNT(*) FROM cat_articulos a WHERE a.unidad_base_id = u.id AND a.activo" & Sesion.FragmentoFiltroEmpresa("a.empresa_id", permitirNulo:=False) & ") usos" & vbLf &
 "  FROM cat_unidades_medida u" & vbLf &
 " WHERE u.activo AND lower(u.codigo) <> 'act'" & vbLf &
 " ORDER BY usos DESC, u.codigo", cn)
@@ -931,7 +931,7 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
 "              WHERE a.linea_id = l.id AND a.activo = true" &
          If(ocultarSinExistencia AndAlso almacenId.HasValue,
             " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e.existencia - e.apartado) FROM cat_existencias_articulo e WHERE e.articulo_id = a.id AND e.almacen_id = @alm), 0) > 0)", "") &
-")" & Sesion.FragmentoFiltroEmpresa("l.empresa_id", incluirNulos:=False) &
+")" & Sesion.FragmentoFiltroEmpresa("l.empresa_id", permitirNulo:=False) &
                 " ORDER BY CASE WHEN COALESCE(l.orden,0) > 0 THEN 0 ELSE 1 END, COALESCE(l.orden,0), l.descripcion", cn)
                 If ocultarSinExistencia AndAlso almacenId.HasValue Then da.SelectCommand.Parameters.AddWithValue("@alm", almacenId.Value)
                 da.Fill(dt)
@@ -1019,7 +1019,7 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
             If ocultarSinExistencia AndAlso Not paraCompra AndAlso almacenId.HasValue Then
                 sql &= " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e.existencia - e.apartado) FROM cat_existencias_articulo e WHERE e.articulo_id = a.id AND e.almacen_id=@alm), 0) > 0)"
             End If
-            sql = sql & If(lineaId.HasValue, " AND a.linea_id = @linea", "") & Sesion.FragmentoFiltroEmpresa("a.empresa_id", incluirNulos:=False)
+            sql = sql & If(lineaId.HasValue, " AND a.linea_id = @linea", "") & Sesion.FragmentoFiltroEmpresa("a.empresa_id", permitirNulo:=False)
             ' Dentro de una linea manda el orden manual del PDV.
             Dim ordenLinea As String = If(lineaId.HasValue, "CASE WHEN COALESCE(a.orden_pos,0) > 0 THEN 0 ELSE 1 END, COALESCE(a.orden_pos,0), ", "")
             If almacenId.HasValue Then

@@ -519,6 +519,34 @@ Partial Public Module ImpresionTicketPos
     End Sub
 
     ''' <summary>
+    ''' Manda a la impresora, en crudo (RAW), la orden ESC/POS de corte parcial (GS V 66 0) después
+    ''' del ticket. Sin <paramref name="cortar"/> o fuera de Windows (no hay winspool) no hace nada.
+    ''' </summary>
+    Private Sub EnviarCorteCrudo(nombreImpresora As String, cortar As Boolean)
+        If Not cortar OrElse Not OperatingSystem.IsWindows() Then Return
+        Dim h As IntPtr = IntPtr.Zero
+        If Not OpenPrinter(nombreImpresora, h, IntPtr.Zero) Then Return
+        Dim datos As IntPtr = IntPtr.Zero
+        Try
+            Dim info As New DOC_INFO_1 With {.pDocName = "Corte TELTAREL", .pDataType = "RAW"}
+            If StartDocPrinter(h, 1, info) = 0 Then Return
+            StartPagePrinter(h)
+            Dim orden As Byte() = {29, 86, 66, 0}
+            datos = Marshal.AllocCoTaskMem(orden.Length)
+            Marshal.Copy(orden, 0, datos, orden.Length)
+            Dim escritos As Int32
+            WritePrinter(h, datos, orden.Length, escritos)
+            EndPagePrinter(h)
+            EndDocPrinter(h)
+        Catch ex As Exception
+            Log.Warning(ex, "No se pudo cortar el papel en {Impresora}", nombreImpresora)
+        Finally
+            If datos <> IntPtr.Zero Then Marshal.FreeCoTaskMem(datos)
+            ClosePrinter(h)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Alto máximo de página, en centésimas de pulgada, que admite la impresora indicada, leído de sus
     ''' capacidades de dispositivo (capacidad DC_MAXEXTENT, en décimas de milímetro). Devuelve 0 si
     ''' no se puede determinar (controlador que no lo informe o plataforma no Windows).

@@ -33,7 +33,7 @@ Public Module PreciosPos
     ''' menor precio de la primera lista de la empresa (o de un tramo que
     ''' arranca en 1 o menos). Primero el de la sucursal del almacen dado, si
     ''' no el general; 0 si no hay.</summary>
-    Public Function SqlPrecioPublicoTile(aliasArticulo As String, parametroAlmacen As String) As String
+    Public Function SqlPrecioPublicoTile(aliasArticulo As String, Optional parametroAlmacen As String = "") As String
         Dim listaPublico As String = "(SELECT lp.id FROM cat_listas_precios lp WHERE lp.activo AND lp.empresa_id = " & aliasArticulo & ".empresa_id ORDER BY lp.orden, lp.id LIMIT 1)"
         Dim minimo As String = "(SELECT MIN(r.precio) FROM cat_articulo_precios_rango r WHERE r.articulo_id = " & aliasArticulo & ".id AND r.activo AND r.precio > 0 AND (r.lista_precio_id = " & listaPublico & " OR (r.limite_inferior > 0 AND r.limite_inferior <= 1)) AND {suc})"
         Dim deSucursal As String = If(String.IsNullOrEmpty(parametroAlmacen), "NULL", minimo.Replace("{suc}", "r.sucursal_id = (SELECT al.sucursal_id FROM cat_almacenes al WHERE al.id = " & parametroAlmacen & ")"))

@@ -28,7 +28,7 @@ Partial Public Module TicketServerPos
         Using AlcanceAncho(AnchoDeCajaSesion(cajaSesionId))
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
-            Dim sb As New Text.StringBuilder()
+            Dim sb As New StringBuilder()
 
             '---- Datos del corte ----------------------------------
             Dim sucursal As String
@@ -99,7 +99,7 @@ Partial Public Module TicketServerPos
             Dim cfgCorte = CorteTicketConfigPos.DeSesion(cn, cajaSesionId)
             ' Sections checked through Que can be turned off per register. Sections not checked
             ' print whenever they have data.
-            Dim Que = New Func(Of String, Boolean)(AddressOf EsDeLaCaja)
+            Dim Que = New Func(Of String, Boolean)(Function(s) Not cfgCorte.Item2.Contains(s))
 
             '---- Donde empieza cada seccion del texto, para armar los
             '     bloques de la plantilla diseñada.

@@ -1061,7 +1061,7 @@ ORDER BY td.orden_proceso, d.id", cn)
     ''' clase de cada documento. Cualquier cambio en los avisos la mueve.</summary>
     Public Function GeneracionAvisos(avisos As List(Of AvisoTraspasoDTO)) As Long
         Dim hash As Long = 17L
-        For Each aviso In avisos
+        For Each aviso As AvisoTraspasoDTO In avisos
             ' Each step multiplies the running value by 31 before adding the next aviso, so the
             ' result depends on the order of the list as well as on its contents. AvisosCaja
             ' returns PEDIDO rows first, then ENVIO rows, each ordered by fecha, and callers
