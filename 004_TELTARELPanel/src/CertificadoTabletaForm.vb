@@ -106,7 +106,7 @@ Public Class CertificadoTabletaForm
         ' huella que enseña es la de la raiz de la que se fia, la buena.
         bytes = Await http.GetByteArrayAsync("http://127.0.0.1:" & puertoHttp & "/api/certificado/raiz")
       End Using
-      Dim hash = System.Security.Cryptography.SHA256.HashData(bytes)
+      Dim hash = Net48Compat.SHA256HashData(bytes)
       Dim hex = String.Join(":", hash.Select(Function(b) b.ToString("X2")))
       ' 32 bytes make 95 characters, "XX" joined by ":". The colon after the 16th byte is at index
       ' 47, so mitad is 48 and each line shows 16 bytes.

@@ -19,7 +19,9 @@ Public Module ClaveGuardada
     Guardadas.Remove(caja)
     If Not String.IsNullOrEmpty(guardada) Then Guardadas.Add(caja, guardada)
     caja.Clear()
+#If Not NETFRAMEWORK Then
     caja.PlaceholderText = If(String.IsNullOrEmpty(guardada), "", Leyenda)
+#End If
   End Sub
 
   Public Function Valor(caja As TextBox) As String

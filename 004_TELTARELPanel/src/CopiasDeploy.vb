@@ -1406,7 +1406,7 @@ Public NotInheritable Class CopiasDeploy
                 ' After 6 hours the whole process tree is killed and -1 is returned as the exit
                 ' code. Callers treat any non-zero code as a failure.
                 If sw.Elapsed.TotalHours > 6 Then
-                    Try : p.Kill(True) : Catch : End Try
+                    Try : Net48Compat.KillTree(p) : Catch : End Try
                     Return (-1, $"{Path.GetFileName(exe)} no termino en 6 horas y se detuvo.")
                 End If
             Loop
@@ -1449,7 +1449,7 @@ Public NotInheritable Class CopiasDeploy
         ' The 56-character alphabet leaves out I, O, l, o, 0 and 1 so the password can be read
         ' back without mix-ups. It has no quote characters, so CrearUsuarioLectura can place it
         ' inside a single-quoted literal without escaping.
-        For i As Integer = 1 To largo : s.Append(abc(Security.Cryptography.RandomNumberGenerator.GetInt32(abc.Length))) : Next
+        For i As Integer = 1 To largo : s.Append(abc(Net48Compat.GetInt32(abc.Length))) : Next
         Return s.ToString()
     End Function
     Private Shared Function FechaTexto(iso As String) As String

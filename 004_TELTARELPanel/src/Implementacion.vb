@@ -186,7 +186,7 @@ Public Module Implementacion
             Do While Not p.WaitForExit(3000)
                 avance?.Invoke($"Construyendo la base ({CInt(t.Elapsed.TotalSeconds)} s)...")
                 If t.Elapsed.TotalMinutes > 30 Then
-                    p.Kill(True)
+                    Net48Compat.KillTree(p)
                     Throw New ServiceProcess.TimeoutException("La construccion de la base paso de 30 minutos y se detuvo.")
                 End If
             Loop

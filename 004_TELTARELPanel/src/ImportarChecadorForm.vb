@@ -250,8 +250,8 @@ Partial Public Class ImportarChecadorForm
         ' Same criteria as filter 1 in PintarAnalisis and the red rows there. Change all three
         ' together.
         If _analisis Is Nothing Then Return 0
-        Return _analisis.Tablas.Count(
-            Function(t) t.Estado = "SIN_MAPA" OrElse t.ColumnasHuerfanas.Count > 0)
+        Return _analisis.Tablas.Where(
+            Function(t) t.Estado = "SIN_MAPA" OrElse t.ColumnasHuerfanas.Count > 0).Count()
     End Function
 
     ' ==================================================================

@@ -644,7 +644,7 @@ Public Class PanelForm
             Try
                 iconoDibujado = CType(Icon.FromHandle(hIcono).Clone(), Icon)
             Finally
-                DestroyIcon(hIcono)
+                If Net48Compat.IsWindows() Then DestroyIcon(hIcono)
             End Try
         End Using
         iconoBandeja.Icon = iconoDibujado
@@ -1255,7 +1255,7 @@ Public Class PanelForm
     ' propio. Consultar el firewall es caro (netsh): se hace a una corrida a la vez y, si el
     ' puerto no ha cambiado, se vuelve a revisar cada 5 minutos; si el puerto cambio, de inmediato.
     Private Async Function RevisarFirewall(puerto As Integer, Optional forzar As Boolean = False) As Task
-        Dim ahora As Long = Environment.TickCount64
+        Dim ahora As Long = Net48Compat.TickCount64
         ' TickCount64 counts milliseconds, so 300000 is 5 minutes. A zero firewallRevisadoEn means
         ' the firewall was never checked, and a different port skips the wait. forzar bypasses
         ' both conditions.
@@ -1274,7 +1274,7 @@ Public Class PanelForm
         ' The timestamp is taken when the run finishes, not when it starts. The 5 minutes
         ' therefore count from the last completed check.
         firewallPuertoRevisado = puerto
-        firewallRevisadoEn = Environment.TickCount64
+        firewallRevisadoEn = Net48Compat.TickCount64
         Dim hay As Boolean = perfiles.Count > 0
         lblAvisoFirewall.Visible = hay
         btnRepararFirewall.Visible = hay

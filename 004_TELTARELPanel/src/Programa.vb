@@ -24,7 +24,9 @@ Public Module Programa
         End If
         ' Display setup must run before the first Application.Run, so it is only reached when no
         ' job switch matched.
+#If Not NETFRAMEWORK Then
         Application.SetHighDpiMode(System.Windows.Forms.HighDpiMode.PerMonitorV2)
+#End If
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         ' "--abrir" with no second argument opens the main panel, while an unknown window name

@@ -1,7 +1,7 @@
 Option Strict On
 Imports System.Text.Json
 
-Namespace TELTAREL.PanelJson
+Namespace PanelJson
     ''' <summary>
     ''' Lectura defensiva de las respuestas JSON del servidor para el Panel. Evita repetir en
     ''' cada comando los mismos ayudantes de texto/entero y localizacion de propiedades.
