@@ -726,12 +726,14 @@ descripcion TEXT,
 incluye_ieps BOOLEAN DEFAULT FALSE,
 incluye_iva BOOLEAN DEFAULT FALSE,
 palabras_similares TEXT,
-vigencia_fin TEXT,
-vigencia_inicio TEXT
+vigencia_fin DATE,
+vigencia_inicio DATE
 );
 CREATE TABLE IF NOT EXISTS cat_sat_clave_unidad (
 id SERIAL PRIMARY KEY,
+activo BOOLEAN DEFAULT TRUE,
 clave TEXT,
+descripcion TEXT,
 nombre TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_sat_clave_unidad_peso (
@@ -753,7 +755,8 @@ descripcion TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_sat_embalaje (
 id SERIAL PRIMARY KEY,
-clave TEXT
+clave TEXT,
+descripcion TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_sat_estado (
 id SERIAL PRIMARY KEY,
@@ -773,9 +776,17 @@ activo BOOLEAN DEFAULT TRUE,
 clave TEXT,
 descripcion TEXT
 );
+CREATE TABLE IF NOT EXISTS cat_sat_localidad (
+id SERIAL PRIMARY KEY,
+clave TEXT,
+descripcion TEXT,
+estado TEXT
+);
 CREATE TABLE IF NOT EXISTS cat_sat_material_peligroso (
 id SERIAL PRIMARY KEY,
-clave TEXT
+clase TEXT,
+clave TEXT,
+descripcion TEXT
 );
 CREATE TABLE IF NOT EXISTS cat_sat_municipio (
 id SERIAL PRIMARY KEY,
@@ -919,24 +930,20 @@ sucursal_id INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS chk_checadas (
-id BIGSERIAL PRIMARY KEY,
+id SERIAL PRIMARY KEY,
 empleado_id INTEGER,
 es_excepcion BOOLEAN DEFAULT FALSE,
 fecha_descarga TIMESTAMP,
 fecha_hora TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
-motivo TEXT,
-numero_checada INTEGER,
+numero_checada TEXT,
 origen_registro TEXT,
 reloj_id INTEGER,
 sucursal_reloj_id INTEGER,
-tipo_marca INTEGER DEFAULT 0,
-usuario TEXT,
-verify_mode INTEGER DEFAULT 0,
-work_code INTEGER DEFAULT 0
+tipo_marca NUMERIC(18,6) DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS chk_checadas_adms (
 id SERIAL PRIMARY KEY,
-fecha_hora TIMESTAMP,
+fecha_hora TIME,
 pin TEXT,
 recibido_at TIMESTAMP,
 sn CITEXT,
@@ -951,7 +958,7 @@ activo BOOLEAN DEFAULT TRUE,
 empleado_id INTEGER,
 existe_en_varios_checadores TEXT,
 nombre TEXT,
-numero_checada INTEGER,
+numero_checada TEXT,
 reloj_origen_id INTEGER,
 sucursal_id INTEGER
 );
@@ -965,32 +972,12 @@ CREATE TABLE IF NOT EXISTS chk_relojes (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 ip TEXT,
-machine_number INTEGER DEFAULT 1,
 nombre TEXT,
 puerto INTEGER DEFAULT 0,
 serial TEXT,
 sucursal_id INTEGER,
-tipo_checador TEXT DEFAULT 'RED',
-ultima_descarga TIMESTAMP,
-usa_adms BOOLEAN DEFAULT FALSE
+ultima_descarga TIMESTAMP
 );
-CREATE TABLE IF NOT EXISTS chk_descargas_bitacora (
-id SERIAL PRIMARY KEY,
-fecha TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
-fecha_fin TIMESTAMP,
-fecha_inicio TIMESTAMP,
-mensaje TEXT,
-registros_leidos INTEGER DEFAULT 0,
-registros_nuevos INTEGER DEFAULT 0,
-reloj_id INTEGER,
-resultado TEXT,
-usuario TEXT
-);
-CREATE TABLE IF NOT EXISTS chk_tipos_empleado (
-id SERIAL PRIMARY KEY,
-nombre TEXT
-);
-INSERT INTO chk_tipos_empleado (id, nombre) VALUES (1, 'No checa'), (2, 'Checa en reloj') ON CONFLICT (id) DO NOTHING;
 CREATE TABLE IF NOT EXISTS conf_instalacion (
 id SERIAL PRIMARY KEY,
 sucursal_id INTEGER
@@ -4044,10 +4031,23 @@ CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_formas_pago_1 ON cat_formas_pago (empre
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_impuestos_1 ON cat_impuestos (empresa_id, codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_lineas_articulo_1 ON cat_lineas_articulo (empresa_id, codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_listas_precios_1 ON cat_listas_precios (empresa_id, codigo);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_clave_prod_serv_1 ON cat_sat_clave_prod_serv (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_clave_unidad_1 ON cat_sat_clave_unidad (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_clave_unidad_peso_1 ON cat_sat_clave_unidad_peso (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_codigo_postal_1 ON cat_sat_codigo_postal (codigo_postal);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_config_vehicular_1 ON cat_sat_config_vehicular (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_embalaje_1 ON cat_sat_embalaje (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_estado_1 ON cat_sat_estado (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_figura_transporte_1 ON cat_sat_figura_transporte (clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_forma_pago_1 ON cat_sat_forma_pago (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_localidad_1 ON cat_sat_localidad (estado, clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_material_peligroso_1 ON cat_sat_material_peligroso (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_municipio_1 ON cat_sat_municipio (estado, clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_objeto_impuesto_1 ON cat_sat_objeto_impuesto (clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_pais_1 ON cat_sat_pais (clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_regimen_fiscal_1 ON cat_sat_regimen_fiscal (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_subtipo_remolque_1 ON cat_sat_subtipo_remolque (clave);
+CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_tipo_permiso_1 ON cat_sat_tipo_permiso (clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_sat_uso_cfdi_1 ON cat_sat_uso_cfdi (clave);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_tipos_producto_1 ON cat_tipos_producto (empresa_id, codigo);
 CREATE UNIQUE INDEX IF NOT EXISTS ux_cat_unidades_medida_1 ON cat_unidades_medida (empresa_id, codigo);
