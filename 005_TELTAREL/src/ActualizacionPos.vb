@@ -179,7 +179,7 @@ Public Module ActualizacionPos
         Using fs As New FileStream(ruta, FileMode.Open, FileAccess.Read, FileShare.Read)
             ' Convert.ToHexString yields uppercase; it is lowercased to match the normalized
             ' published hash.
-            Return Convert.ToHexString(SHA256.HashData(fs)).ToLowerInvariant()
+            Return Net48Compat.ToHexString(Net48Compat.SHA256HashData(fs)).ToLowerInvariant()
         End Using
     End Function
 

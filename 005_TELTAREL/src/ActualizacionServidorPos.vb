@@ -19,7 +19,7 @@ Public Module ActualizacionServidorPos
     ''' </summary>
     Public ReadOnly Property Producto As String
         Get
-            If Not OperatingSystem.IsWindows() Then Return "TELTAREL Servidor Linux"
+            If Not Net48Compat.IsWindows() Then Return "TELTAREL Servidor Linux"
             Return "TELTAREL Servidor"
         End Get
     End Property
@@ -59,7 +59,7 @@ Public Module ActualizacionServidorPos
         'Que el paquete sea de este mismo sistema: un .exe en Windows y un
         '.tar.gz en Linux. Asi el operador recibe un mensaje claro en el momento
         'en lugar de un fallo posterior.
-        Dim esperados = If(OperatingSystem.IsWindows(),
+        Dim esperados = If(Net48Compat.IsWindows(),
             New String() {".exe"}, New String() {".tar.gz", ".tgz", ".gz"})
         ' A plain ".gz" is accepted, but it is still saved with a ".tar.gz" name and later
         ' extracted with tar xzf.
@@ -70,7 +70,7 @@ Public Module ActualizacionServidorPos
                 ". Revisa que se haya publicado el paquete del producto correcto.")
         End If
 
-        Dim ext = If(OperatingSystem.IsWindows(), ".exe", ".tar.gz")
+        Dim ext = If(Net48Compat.IsWindows(), ".exe", ".tar.gz")
         ' One file per version, for example "TELTAREL-Servidor-Linux-3.800.tar.gz".
         Dim destino = System.IO.Path.Combine(System.IO.Path.GetTempPath(),
             "teltarel-actualizacion", Producto.Replace(" ", "-") & "-" & info.Version & ext)
@@ -144,7 +144,7 @@ Public Module ActualizacionServidorPos
 
         ' Process.Start returns as soon as the elevated installer starts. A cancelled UAC prompt
         ' throws, and by then the marker is already written.
-        If OperatingSystem.IsWindows() Then
+        If Net48Compat.IsWindows() Then
             'Instalador silencioso y elevado (el operador acepta el UAC)
             Dim startInfo As New ProcessStartInfo(rutaPaquete, ActualizacionPos.ArgumentosInstalador) With {
                 .UseShellExecute = True,
@@ -210,7 +210,7 @@ Public Module ActualizacionServidorPos
     ''' servicio es del sistema (systemctl) y requiere root, asi que no se
     ''' reinicia desde aqui.</summary>
     Public Sub ReiniciarServicio()
-        If OperatingSystem.IsWindows() Then
+        If Net48Compat.IsWindows() Then
             Dim nombre = "TELTAREL reiniciar servicio"
             ' schtasks requires a start time for /SC ONCE; the task is started right away by /Run
             ' below. /F replaces a task left by an earlier call.

@@ -427,11 +427,11 @@ Public Module AdminSistemaPos
     ''' </summary>
     Private Function RutaHerramientaPg(nombreExe As String) As String
         ' Off Windows the ".exe" suffix is dropped, so "pg_dump.exe" becomes "pg_dump".
-        Dim archivo As String = If(OperatingSystem.IsWindows(), nombreExe,
+        Dim archivo As String = If(Net48Compat.IsWindows(), nombreExe,
                                    If(nombreExe.EndsWith(".exe", StringComparison.OrdinalIgnoreCase), nombreExe.Substring(0, nombreExe.Length - 4), nombreExe))
         ' The PATH is searched first, and its first match is used even if a newer version is
         ' installed elsewhere.
-        For Each carpeta In If(Environment.GetEnvironmentVariable("PATH"), "").Split(Path.PathSeparator, StringSplitOptions.None)
+        For Each carpeta In If(Environment.GetEnvironmentVariable("PATH"), "").Split({Path.PathSeparator}, StringSplitOptions.None)
             ' A malformed PATH entry is skipped instead of ending the search.
             Try
                 If carpeta.Trim() <> "" AndAlso File.Exists(Path.Combine(carpeta.Trim(), archivo)) Then
@@ -441,7 +441,7 @@ Public Module AdminSistemaPos
             End Try
         Next
         Dim candidatos As New List(Of String)()
-        If Not OperatingSystem.IsWindows() Then
+        If Not Net48Compat.IsWindows() Then
             Try
                 If Directory.Exists("/usr/lib/postgresql") Then
                     For Each version In Directory.GetDirectories("/usr/lib/postgresql")
@@ -503,7 +503,7 @@ Public Module AdminSistemaPos
                 Try
                     ' Kill(True) ends the whole process tree. A failure to kill is ignored, and
                     ' the timeout result is still returned.
-                    proc.Kill(True)
+                    Net48Compat.KillTree(proc)
                 Catch
                 End Try
                 Return (-1, String.Format("La herramienta {0} no termino en {1} minutos y se cancelo.", Path.GetFileName(exe), minutos))
@@ -693,7 +693,7 @@ Public Module AdminSistemaPos
             PrepararRestauracion(temporal, destino)
             ' The success count is an estimate based on semicolons: "a;b;" splits into 3 pieces,
             ' so 2 statements. Semicolons inside strings or comments count too.
-            Return RestaurarArchivoEnBase(temporal, destino, psql, contenidoSql.Split(";"c, StringSplitOptions.None).Length - 1)
+            Return RestaurarArchivoEnBase(temporal, destino, psql, contenidoSql.Split({";"c}, StringSplitOptions.None).Length - 1)
         Finally
             Try
                 If File.Exists(temporal) Then File.Delete(temporal)
@@ -795,7 +795,7 @@ Public Module AdminSistemaPos
             End Using
             ' pg_restore -l prints one table-of-contents entry per line, and its header lines
             ' start with ';'. Blank lines are skipped.
-            Return salida.Split(vbLf(0), StringSplitOptions.None).Count(Function(l) l.Length > 0 AndAlso Not l.StartsWith(";"))
+            Return salida.Split({vbLf(0)}, StringSplitOptions.None).Count(Function(l) l.Length > 0 AndAlso Not l.StartsWith(";"))
         Catch
             Return 0
         End Try

@@ -52,7 +52,7 @@ Public NotInheritable Class ApiTokenServidor
 
     Private Shared Function Hashear(token As String) As String
         Using sha As SHA256 = SHA256.Create()
-            Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(token))).ToLowerInvariant()
+            Return Net48Compat.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(token))).ToLowerInvariant()
         End Using
     End Function
 
@@ -60,7 +60,7 @@ Public NotInheritable Class ApiTokenServidor
         SyncLock _candado
             ' 30 random bytes give 40 Base64 characters with no padding; dropping + and / keeps
             ' the token header-safe, sometimes shorter.
-            Dim token As String = Convert.ToBase64String(RandomNumberGenerator.GetBytes(30)).Replace("+", "").Replace("/", "").Replace("=", "")
+            Dim token As String = Convert.ToBase64String(Net48Compat.GetBytes(30)).Replace("+", "").Replace("/", "").Replace("=", "")
             Dim lista = Cargar()
             lista.Add(New TokenInfo With {
                 .Id = Guid.NewGuid().ToString("N").Substring(0, 8),

@@ -117,7 +117,7 @@ Public NotInheritable Class CarpetaMaquina
 		Get
 			' Windows: a nivel de maquina (%ProgramData%) para que los usuarios del equipo vean lo
 			' mismo. Otros: FHS.
-			If OperatingSystem.IsWindows Then
+			If Net48Compat.IsWindows() Then
 				Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "TELTAREL")
 			End If
 			' This is a fixed path outside the user profile; writing there may need elevated

@@ -7,6 +7,6 @@ Public NotInheritable Class ClaveMaestra
     End Sub
 
     Public Shared Function Coincide(texto As String) As Boolean
-        Return CryptographicOperations.FixedTimeEquals(Encoding.UTF8.GetBytes(If(texto, "")), Encoding.UTF8.GetBytes(Valor))
+        Return Net48Compat.FixedTimeEquals(Encoding.UTF8.GetBytes(If(texto, "")), Encoding.UTF8.GetBytes(Valor))
     End Function
 End Class

@@ -1029,7 +1029,7 @@ Public Module GenerarPdfCfdi
 
         Dim actual = ""
         ' The text is split on single spaces, so runs of spaces give empty words.
-        For Each p In texto.Split(" "c, StringSplitOptions.None)
+        For Each p In texto.Split({" "c}, StringSplitOptions.None)
             Dim prueba = If(actual = "", p, actual & " " & p)
             If gfx.MeasureString(prueba, f).Width <= anchoMax Then
                 actual = prueba

@@ -49,7 +49,7 @@ Public Module LicenciaEstadoPos
                 Dim techo = LicenciaPos.ObtenerTecho(cn)
                 If techo.Item1 Then Return New EstadoSistemaLicencia()
 
-                Dim diasVencida = DiasVencida(cn)
+                Dim diasVencida As Integer? = LicenciaEstadoPos.DiasVencida(cn)
                 Dim estaVencida = diasVencida.HasValue AndAlso diasVencida.Value > 0
 
                 If techo.Item2.Count > 0 Then

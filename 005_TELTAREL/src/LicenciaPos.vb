@@ -427,7 +427,7 @@ Public Module LicenciaPos
     Public Function ImportarLicencia(contenido As String, Optional asegurarBase As Boolean = True) As ImportacionLicenciaDTO
         Dim lic As LicenciaFirmada = Nothing
         Dim motivo As String = ""
-        If Not LicenciaSeguridad.TryLeerContenido(If(contenido, "").Replace(vbCrLf, vbLf).Split(ChrW(10), StringSplitOptions.None), lic, motivo) Then
+        If Not LicenciaSeguridad.TryLeerContenido(If(contenido, "").Replace(vbCrLf, vbLf).Split({ChrW(10)}, StringSplitOptions.None), lic, motivo) Then
             Return New ImportacionLicenciaDTO With {.Exito = False, .Mensaje = motivo}
         End If
         Dim incluidos As HashSet(Of String) = lic.Modulos

@@ -31,13 +31,13 @@ Public NotInheritable Class LlavePanel
     ''' el acceso. Corre como SYSTEM: tiene permiso para reparar el ACL.</summary>
     Public Shared Sub Asegurar()
         ' The ACL calls are Windows-only, so elsewhere no key is loaded.
-        If Not OperatingSystem.IsWindows() Then Return
+        If Not Net48Compat.IsWindows() Then Return
         Try
             Directory.CreateDirectory(Path.GetDirectoryName(Archivo))
             If Not File.Exists(Archivo) Then
                 ' 32 random bytes are stored as base64, which is 44 characters. An existing key is
                 ' kept.
-                File.WriteAllText(Archivo, Convert.ToBase64String(RandomNumberGenerator.GetBytes(32)))
+                File.WriteAllText(Archivo, Convert.ToBase64String(Net48Compat.GetBytes(32)))
             End If
 
             Dim seguridad As New FileSecurity()
@@ -78,6 +78,6 @@ Public NotInheritable Class LlavePanel
             Return False
         End Try
         ' Only the byte comparison runs in constant time.
-        Return bytes.Length = _llave.Length AndAlso CryptographicOperations.FixedTimeEquals(bytes, _llave)
+        Return bytes.Length = _llave.Length AndAlso Net48Compat.FixedTimeEquals(bytes, _llave)
     End Function
 End Class

@@ -114,7 +114,7 @@ Public Module PasswordPos
     Private Function IgualesEnTiempoConstante(a() As Byte, b() As Byte) As Boolean
         ' Null or different-length arrays return False before FixedTimeEquals.
         If a Is Nothing OrElse b Is Nothing OrElse a.Length <> b.Length Then Return False
-        Return CryptographicOperations.FixedTimeEquals(a, b)
+        Return Net48Compat.FixedTimeEquals(a, b)
     End Function
 
 End Module

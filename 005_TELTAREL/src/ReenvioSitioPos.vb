@@ -298,7 +298,7 @@ END $f$")
     ''' The secret is generated when the process starts, so a header value is valid only for the
     ''' life of this process.
     ''' </summary>
-    Private ReadOnly _secreto() As Byte = RandomNumberGenerator.GetBytes(32)
+    Private ReadOnly _secreto() As Byte = Net48Compat.GetBytes(32)
 
     Public Function CoincideSecreto(presentado As String) As Boolean
         If String.IsNullOrWhiteSpace(presentado) Then Return False
@@ -309,7 +309,7 @@ END $f$")
             Return False
         End Try
         ' A length mismatch returns false before the fixed-time comparison.
-        Return bytes.Length = _secreto.Length AndAlso CryptographicOperations.FixedTimeEquals(bytes, _secreto)
+        Return bytes.Length = _secreto.Length AndAlso Net48Compat.FixedTimeEquals(bytes, _secreto)
     End Function
 
     Public Property UrlLocal As String = "http://127.0.0.1:5080"
@@ -342,7 +342,7 @@ END $f$")
             req.Headers.TryAddWithoutValidation(EncabezadoLogin, Uri.EscapeDataString(If(p.Login, "")))
             If Not String.IsNullOrWhiteSpace(p.Intento) Then req.Headers.TryAddWithoutValidation("X-TELTAREL-Intento", p.Intento)
             req.Headers.TryAddWithoutValidation("X-TELTAREL-Formulario", Left(If(p.Formulario, ""), 60) & " (desde " & Left(If(p.Origen, "el central"), 30) & ")")
-            Using resp = _http.Send(req)
+            Using resp = Net48Compat.Send(_http, req)
                 ' An error status is returned as a reply, not thrown. The body goes out as base64
                 ' so binary content survives JSON.
                 Dim bytesResp = resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()

@@ -51,12 +51,10 @@ Public NotInheritable Class SecretosServidor
         Dim nonce(11) As Byte
         ' A fresh random nonce is used on every call, because reusing a nonce under the same GCM
         ' key breaks its security.
-        RandomNumberGenerator.Fill(nonce)
+        Net48Compat.Fill(nonce)
         Dim cipher(texto.Length - 1) As Byte
         Dim tag(15) As Byte
-        Using g As New AesGcm(llave, 16)
-            g.Encrypt(nonce, texto, cipher, tag, Encoding.UTF8.GetBytes(aad))
-        End Using
+        Net48Compat.AesGcmEncrypt(llave, nonce, texto, cipher, tag, Encoding.UTF8.GetBytes(aad))
         ' The VB upper bound 27 + n gives an array of exactly 28 + n bytes.
         Dim salida(27 + cipher.Length) As Byte
         Buffer.BlockCopy(nonce, 0, salida, 0, 12)
@@ -83,9 +81,7 @@ Public NotInheritable Class SecretosServidor
             Buffer.BlockCopy(datos, 12, tag, 0, 16)
             Buffer.BlockCopy(datos, 28, cipher, 0, cipher.Length)
             Dim plano(cipher.Length - 1) As Byte
-            Using g As New AesGcm(llave, 16)
-                g.Decrypt(nonce, cipher, tag, plano, Encoding.UTF8.GetBytes(aad))
-            End Using
+            Net48Compat.AesGcmDecrypt(llave, nonce, cipher, tag, plano, Encoding.UTF8.GetBytes(aad))
             Return plano
         Catch ex As CryptographicException
             Throw New SinLlaveMaestraException(
@@ -104,7 +100,7 @@ Public NotInheritable Class SecretosServidor
                     Dim crudo = File.ReadAllBytes(ruta)
                     ' On Windows the file holds a LocalMachine DPAPI blob. Elsewhere it holds the
                     ' raw 32 bytes.
-                    Dim llave = If(OperatingSystem.IsWindows(),
+                    Dim llave = If(Net48Compat.IsWindows(),
                         ProtectedData.Unprotect(crudo, Entropia, DataProtectionScope.LocalMachine), crudo)
                     ' 32 bytes is the AES-256 key size.
                     If llave.Length <> 32 Then
@@ -121,18 +117,18 @@ Public NotInheritable Class SecretosServidor
                     "Este servidor no tiene la llave maestra con que se cifro la llave de la e.firma (posiblemente se trajo una copia de la base). Vuelve a guardar la llave de la e.firma.")
             End If
             Dim nueva(31) As Byte
-            RandomNumberGenerator.Fill(nueva)
+            Net48Compat.Fill(nueva)
             Dim dir = Path.GetDirectoryName(ruta)
             If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then
                 Directory.CreateDirectory(dir)
             End If
-            If OperatingSystem.IsWindows() Then
+            If Net48Compat.IsWindows() Then
                 File.WriteAllBytes(ruta, ProtectedData.Protect(nueva, Entropia, DataProtectionScope.LocalMachine))
             Else
                 File.WriteAllBytes(ruta, nueva)
-                If Not OperatingSystem.IsWindows() Then
+                If Not Net48Compat.IsWindows() Then
                     ' Owner read and write only (0600).
-                    File.SetUnixFileMode(ruta, UnixFileMode.UserRead Or UnixFileMode.UserWrite)
+                    Net48Compat.SetUnixFileModeOwnerOnly(ruta)
                 End If
             End If
             Return nueva

@@ -523,7 +523,7 @@ Partial Public Module SincronizacionPos
         If hashDb = "" Then Return Nothing
         Dim hashInput As String = HashToken(token)
         ''comparacion constant-time
-        If Not System.Security.Cryptography.CryptographicOperations.FixedTimeEquals(
+        If Not Net48Compat.FixedTimeEquals(
             System.Text.Encoding.UTF8.GetBytes(hashInput),
             System.Text.Encoding.UTF8.GetBytes(hashDb)) Then Return Nothing
         Return SitioPorCodigo(cn, codigo)

@@ -51,7 +51,7 @@ Partial Public Module SistemaBootstrap
             Dim contenido As Byte() = File.ReadAllBytes(archivo)
             ' MD5 gives a 16-byte digest, so the stored hash is always 32 lowercase hex
             ' characters.
-            Dim hash As String = Convert.ToHexString(MD5.HashData(contenido)).ToLowerInvariant()
+            Dim hash As String = Net48Compat.ToHexString(Net48Compat.MD5HashData(contenido)).ToLowerInvariant()
 
             ' Each file opens its own connection and there is no transaction. If a file fails
             ' midway, the articles already updated keep their new image. A rerun writes the same

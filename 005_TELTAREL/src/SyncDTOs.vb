@@ -223,3 +223,11 @@ Public Class IdentidadSitioDTO
     ''' <summary>Sucursales elegibles.</summary>
     Public Property Sucursales                    As New List(Of OpcionIdentidadDTO)
 End Class
+
+''' <summary>Una empresa o sucursal que se puede elegir para el sitio.</summary>
+Public Class OpcionIdentidadDTO
+    Public Property Id As Integer
+    Public Property Nombre As String = ""
+    ''' <summary>La empresa de la sucursal (0 en una empresa).</summary>
+    Public Property EmpresaId As Integer
+End Class
