@@ -285,7 +285,7 @@ Public Module CuadreExistenciasAbaPos
     Private Function IntentoDe(corridaId As String, almacen As String, tipo As String) As String
         ' MD5 yields exactly the 16 bytes the Guid constructor requires. The same corridaId,
         ' warehouse code and type always give the same key.
-        Dim bytes = System.Security.Cryptography.MD5.HashData(
+        Dim bytes = Net48Compat.MD5HashData(
             System.Text.Encoding.UTF8.GetBytes("cuadre-aba|" & corridaId & "|" & almacen & "|" & tipo))
         Return New Guid(bytes).ToString()
     End Function

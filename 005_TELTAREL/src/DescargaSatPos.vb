@@ -92,7 +92,7 @@ Public Module DescargaSatPos
         Dim llave = RSA.Create()
         Try
             ' The last argument receives the bytes read and is ignored.
-            llave.ImportEncryptedPkcs8PrivateKey(Encoding.UTF8.GetBytes(If(f.Contrasena, "")), f.Key, 0)
+            Net48Compat.ImportEncryptedPkcs8PrivateKey(llave, Encoding.UTF8.GetBytes(If(f.Contrasena, "")), f.Key)
         Catch ex As CryptographicException
             ' Wraps the crypto error so a wrong password or wrong key file gives a readable
             ' message and keeps the cause.

@@ -377,7 +377,7 @@ Public Module FormatoVacacionesPos
             Dim lineas As New List(Of String)()
             ' CRLF is normalised so no stray CR is kept. Each source line yields at least one
             ' output line, so blank lines stay blank.
-            For Each parrafo In (If(texto, "")).Replace(vbCrLf, vbLf).Split(vbLf)
+            For Each parrafo As String In (If(texto, "")).Replace(vbCrLf, vbLf).Split(vbLf)
                 Dim actual As String = ""
                 For Each palabra In parrafo.Split(" "c)
                     Dim prueba As String = If(actual = "", palabra, actual & " " & palabra)

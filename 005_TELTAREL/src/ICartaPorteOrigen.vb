@@ -30,13 +30,13 @@ Public Interface ICartaPorteOrigen
     Function DeRemisiones(remisiones As IList(Of (Sucursal As String, Folio As String))) As EmbarqueCartaPorteLeido
 
     ''' <summary>Foto «lo que lleva hoy» de las remisiones de la hoja: una fila
-    ''' por documento (Sucursal, Folio, ArticuloCve, ArticuloNombre, Fecha,
-    ''' Cantidad, Peso) del listado de remisiones del módulo. Se sella en el
+    ''' por documento (Sucursal, Folio, Cliente, Nombre, Fecha,
+    ''' Valor, Kilos) del listado de remisiones del módulo. Se sella en el
     ''' tramo al subirlo a Rastreo Peso.</summary>
     Function FotoRemisiones(remisiones As IList(Of (Sucursal As String, Folio As String))) _
-        As List(Of (Sucursal As String, Folio As String, ArticuloCve As String,
-                    ArticuloNombre As String, Fecha As Nullable(Of Date),
-                    Cantidad As Decimal, Peso As Decimal))
+        As List(Of (Sucursal As String, Folio As String, Cliente As String,
+                    Nombre As String, Fecha As Nullable(Of Date),
+                    Valor As Decimal, Kilos As Decimal))
 
     ''' <summary>El catálogo que ve el operador para armar el embarque: una
     ''' fila por remisión DISPONIBLE — aún no cargada a ningún embarque y de
@@ -62,9 +62,9 @@ Public Interface ICartaPorteOrigen
     ''' <summary>Operadores conocidos por RFC (sin sucursal) — gasolinera, talleres, etc.</summary>
     Function OperadoresPorRfc() As Dictionary(Of String, String)
 
-    ''' <summary>Embarques con unidad en la ventana: (placa, fecha, folio) — detsucursal
+    ''' <summary>Embarques con unidad en la ventana: (embarque, fecha, placa) — detsucursal
     ''' donde ocurra. Lectura suelta del galán canónico de operadores embarque×placa.</summary>
-    Function EmbarquesPorPlaca(desde As Date, hasta As Date) As List(Of (Placa As String, Fecha As Date, Folio As String))
+    Function EmbarquesPorPlaca(desde As Date, hasta As Date) As List(Of (Embarque As String, Fecha As Date, Placa As String))
 
     ''' <summary>Remisiones EN el Embarques_Det de un tramo — la relación es
     ''' Embarques_Det × Remisiones. RPALTA valida antes de grabar NADA: si el
@@ -91,9 +91,9 @@ Public Interface ICartaPorteOrigen
     ''' tres accesos al porteador desde el Cerebro.</summary>
     Sub LigarAEmbarque(cn As Npgsql.NpgsqlConnection, tx As Npgsql.NpgsqlTransaction,
                        embarqueId As Integer,
-                       r As (Sucursal As String, Folio As String, ArticuloCve As String,
-                             ArticuloNombre As String, Fecha As Nullable(Of Date),
-                             Cantidad As Decimal, Peso As Decimal),
+                       r As (Sucursal As String, Folio As String, Cliente As String,
+                             Nombre As String, Fecha As Nullable(Of Date),
+                             Valor As Decimal, Kilos As Decimal),
                        usuarioId As Integer)
 
 End Interface

@@ -363,7 +363,7 @@ Public Module ImportarCfdiSatPos
             Dim precio As Decimal
             Dim costo As Decimal
             Using c = Conexion.ObtenerConexion() : c.Open()
-                Dim f = ImpuestosPos.FactorDe(c, Nothing, impId, Nothing, Nothing, Nothing, Nothing)
+                Dim f = ImpuestosPos.FactorDe(c, Nothing, New Integer?() {impId, Nothing, Nothing, Nothing, Nothing})
                 precio = f.NetoUnitario(valor)
                 costo = If(a.EsVenta, 0D, f.NetoUnitario(Math.Round(a.ValorUnitario, 6)))
             End Using

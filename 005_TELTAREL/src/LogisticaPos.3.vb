@@ -441,4 +441,60 @@ ORDER BY a.codigo LIMIT 10", cn)
         RegistrarBitacora("ACTUALIZAR_ESTATUS_EMBARQUE", "embarques", embarqueId, nuevoEstatus & If(String.IsNullOrWhiteSpace(motivo), "", ". Motivo: " & motivo))
     End Sub
 
+    ''' <summary>Si la unidad ampara sus viajes con Carta Porte (log_vehiculos.aplica_carta_porte).</summary>
+    Private Function VehiculoAplicaCartaPorte(cn As NpgsqlConnection, tx As NpgsqlTransaction, vehiculoId As Integer) As Boolean
+        Using cmd As New NpgsqlCommand("SELECT COALESCE(aplica_carta_porte,false) FROM log_vehiculos WHERE id=@id", cn, tx)
+            cmd.Parameters.AddWithValue("@id", vehiculoId)
+            Dim v = cmd.ExecuteScalar()
+            Return v IsNot Nothing AndAlso v IsNot DBNull.Value AndAlso CBool(v)
+        End Using
+    End Function
+
+    ''' <summary>Lo que le falta a la unidad para el nodo Autotransporte: las mismas reglas que marcan INCOMPLETO en el catalogo de vehiculos.</summary>
+    Private Function FaltantesCartaPorteVehiculo(cn As NpgsqlConnection, tx As NpgsqlTransaction, vehiculoId As Integer) As List(Of String)
+        Dim falta As New List(Of String)
+        Using cmd As New NpgsqlCommand("SELECT COALESCE(config_vehicular_clave,''), COALESCE(permiso_sct_tipo,''), COALESCE(permiso_sct_numero,''), " &
+                                       "COALESCE(aseguradora,''), COALESCE(numero_poliza,''), COALESCE(anio,0), COALESCE(peso_bruto_vehicular,0) FROM log_vehiculos WHERE id=@id", cn, tx)
+            cmd.Parameters.AddWithValue("@id", vehiculoId)
+            Using rd = cmd.ExecuteReader()
+                If Not rd.Read() Then
+                    falta.Add("la unidad no existe")
+                    Return falta
+                End If
+                If rd.GetString(0).Trim() = "" Then falta.Add("configuracion vehicular")
+                If rd.GetString(1).Trim() = "" Then falta.Add("tipo de permiso SCT")
+                If rd.GetString(2).Trim() = "" Then falta.Add("numero de permiso SCT")
+                If rd.GetString(3).Trim() = "" Then falta.Add("aseguradora")
+                If rd.GetString(4).Trim() = "" Then falta.Add("numero de poliza")
+                If Convert.ToInt32(rd.GetValue(5)) <= 0 Then falta.Add("anio del modelo")
+                If Convert.ToDecimal(rd.GetValue(6)) <= 0 Then falta.Add("peso bruto vehicular")
+            End Using
+        End Using
+        Return falta
+    End Function
+
+    ''' <summary>Lo que le falta al chofer para la FiguraTransporte: RFC valido, licencia y tipo de figura.</summary>
+    Private Function FaltantesCartaPorteChofer(cn As NpgsqlConnection, tx As NpgsqlTransaction, choferId As Integer) As List(Of String)
+        Dim falta As New List(Of String)
+        Using cmd As New NpgsqlCommand("SELECT COALESCE(rfc,''), COALESCE(licencia_numero,''), COALESCE(tipo_figura_clave,'') FROM log_choferes WHERE id=@id", cn, tx)
+            cmd.Parameters.AddWithValue("@id", choferId)
+            Using rd = cmd.ExecuteReader()
+                If Not rd.Read() Then
+                    falta.Add("el chofer no existe")
+                    Return falta
+                End If
+                If Not RfcConFormaValida(rd.GetString(0)) Then falta.Add("RFC valido")
+                If rd.GetString(1).Trim() = "" Then falta.Add("numero de licencia")
+                If rd.GetString(2).Trim() = "" Then falta.Add("tipo de figura")
+            End Using
+        End Using
+        Return falta
+    End Function
+
+    ''' <summary>Forma de RFC: 12 (moral) o 13 (fisica) caracteres alfanumericos (Ñ y &amp; cuentan como letra).</summary>
+    Public Function RfcConFormaValida(rfc As String) As Boolean
+        Dim r = If(rfc, "").Trim()
+        Return (r.Length = 12 OrElse r.Length = 13) AndAlso r.All(Function(c) Char.IsLetterOrDigit(c) OrElse c = "&"c)
+    End Function
+
 End Module

@@ -171,4 +171,13 @@ Public NotInheritable Class Net48Compat
         End Using
 #End If
     End Sub
+
+    ''' <summary>rsa.ImportEncryptedPkcs8PrivateKey(password, key, read). .NET Framework has no PKCS#8 import.</summary>
+    Public Shared Sub ImportEncryptedPkcs8PrivateKey(llave As RSA, contrasena As Byte(), datos As Byte())
+#If NETFRAMEWORK Then
+        Throw New PlatformNotSupportedException("La llave PKCS#8 cifrada no se abre en .NET Framework.")
+#Else
+        llave.ImportEncryptedPkcs8PrivateKey(contrasena, datos, 0)
+#End If
+    End Sub
 End Class

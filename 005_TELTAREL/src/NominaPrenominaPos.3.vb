@@ -248,12 +248,12 @@ Partial Public Module NominaPrenominaPos
             End Using
         End Using
         For Each adelanto In pendientes
-            Dim periodo = PeriodoQueContiene(adelanto.Fecha, periodoBase.Frecuencia, periodoBase.DiaInicio)
+            Dim periodo = PeriodoQueContiene(adelanto.Fecha, periodoBase.TipoPeriodo, periodoBase.DiaInicio)
             Dim saltos = 0
             ' The advance moves forward one period at a time past closed prenominas. After 60
             ' steps it stops and keeps the 60th period even if that period is closed.
             While PeriodoCerrado(cn, tx, sucursalId, periodo.Inicio, periodo.Fin) AndAlso saltos < 60
-                periodo = SiguientePeriodo(periodo.Fin, periodoBase.Frecuencia, periodoBase.DiaInicio)
+                periodo = SiguientePeriodo(periodo.Fin, periodoBase.TipoPeriodo, periodoBase.DiaInicio)
                 saltos += 1
             End While
             Using cmd As New NpgsqlCommand(

@@ -417,7 +417,7 @@ Public Module NominaReportesPos
             Dim festivos = DiasFestivosPos.CargarFestivos(cn, Nothing, fecha.Date, fecha.Date)
             ' The range is a single day, and First is only reached when Count > 0. An empty label
             ' means the day is not a holiday.
-            Dim etiquetaFestivo = If(festivos.Count > 0, EtiquetaFestivo(festivos.Values.First()), "")
+            Dim etiquetaFestivo = If(festivos.Count > 0, NominaReportesPos.EtiquetaFestivo(festivos.Values.First()), "")
 
             ' Apertura de la sucursal registrada ese dia.
             Dim aperturaRegistrada = False

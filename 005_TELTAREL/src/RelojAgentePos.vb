@@ -22,7 +22,7 @@ Public Module RelojAgentePos
     End Function
 
     Public Function Estado() As EstadoAgenteRelojDTO
-        If Not OperatingSystem.IsWindows() Then
+        If Not Net48Compat.IsWindows() Then
             Return New EstadoAgenteRelojDTO With {
                 .Disponible = False,
                 .Mensaje = "Este servidor no es Windows: el SDK de ZKTeco solo existe para Windows. Los relojes se leen por ADMS (el reloj empuja sus marcas al servidor)."}
@@ -69,14 +69,15 @@ Public Module RelojAgentePos
                 Dim pedido = JsonSerializer.Serialize(solicitud, json)
                 ' The bytes are written without a byte-order mark. Closing stdin signals the end
                 ' of the request to the helper.
-                proc.StandardInput.BaseStream.Write(New UTF8Encoding(False).GetBytes(pedido))
+                Dim bytesPedido = New UTF8Encoding(False).GetBytes(pedido)
+                proc.StandardInput.BaseStream.Write(bytesPedido, 0, bytesPedido.Length)
                 proc.StandardInput.Close()
                 ' 10 minutes × 60000 = 600000 ms.
                 If Not proc.WaitForExit(MinutosMaximos * 60000) Then
                     Try
                         ' Kills the whole process tree. Any error is ignored because the process
                         ' may have exited between the check and the kill.
-                        proc.Kill(True)
+                        Net48Compat.KillTree(proc)
                     Catch
                     End Try
                     Return New RespuestaRelojDTO With {

@@ -471,7 +471,7 @@ Public Module RhReclutamientoPos
             Using sha As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
                 ' Convert.ToHexString yields uppercase, so it is lowered to keep stored hashes in
                 ' one form.
-                hash = Convert.ToHexString(sha.ComputeHash(contenido)).ToLowerInvariant()
+                hash = Net48Compat.ToHexString(sha.ComputeHash(contenido)).ToLowerInvariant()
             End Using
             ' When no interview has this id, nothing is stored and no error is raised.
             Using cmd As New NpgsqlCommand("UPDATE rh_entrevistas SET archivo_blob=@b, archivo_nombre=@n, archivo_bytes=@t, hash_sha256=@h, updated_at=CURRENT_TIMESTAMP WHERE id=@id", cn)

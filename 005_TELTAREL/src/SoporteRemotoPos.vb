@@ -243,7 +243,7 @@ Public Module SoporteRemotoPos
             Dim tirado As BoletoSoporte = Nothing
             _boletos.TryRemove(k, tirado)
         Next
-        Dim token As String = Convert.ToHexString(RandomNumberGenerator.GetBytes(24)).ToLowerInvariant
+        Dim token As String = Net48Compat.ToHexString(Net48Compat.GetBytes(24)).ToLowerInvariant
         _boletos(token) = boleto
         Return New BoletoSoporteDTO With {.Boleto = token, .Control = boleto.Control, .Equipo = boleto.Equipo}
     End Function
@@ -261,7 +261,7 @@ Public Module SoporteRemotoPos
     ' al estilo del protocolo (y cada byte de la clave con los bits en espejo).
     Public Function RespuestaRetoVnc(clave As String, reto As Byte()) As Byte()
         Dim key(7) As Byte
-        Dim pass() As Byte = Text.Encoding.Latin1.GetBytes(If(clave, ""))
+        Dim pass() As Byte = Net48Compat.Latin1.GetBytes(If(clave, ""))
         For i As Integer = 0 To Math.Min(8, pass.Length) - 1
             Dim b As Byte = pass(i)
             Dim espejo As Byte = 0

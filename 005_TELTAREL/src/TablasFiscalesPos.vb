@@ -293,7 +293,7 @@ Public Module TablasFiscalesPos
 
     Private Function HuellaItems(items As JsonElement) As String
         Using sha = SHA256.Create()
-            Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(items.GetRawText()))).ToLowerInvariant()
+            Return Net48Compat.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(items.GetRawText()))).ToLowerInvariant()
         End Using
     End Function
 End Module

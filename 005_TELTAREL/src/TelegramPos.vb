@@ -315,7 +315,7 @@ Public Module TelegramPos
         Dim c As New StringBuilder()
         For i As Integer = 1 To 6
             ' A cryptographic RNG, so codes cannot be predicted from earlier ones.
-            c.Append(letras(RandomNumberGenerator.GetInt32(letras.Length)))
+            c.Append(letras(Net48Compat.GetInt32(letras.Length)))
         Next
         Return c.ToString()
     End Function

@@ -106,7 +106,7 @@ Public Module ValidacionSatMasivaPos
             Dim lineas As String() = (If(contenido, "")).Split(New String() {vbCrLf, vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries)
             For Each ln In lineas
                 ' Field 0 is the line number and is not used.
-                Dim campos As String() = ln.Split("|"c, StringSplitOptions.None)
+                Dim campos As String() = ln.Split({"|"c}, StringSplitOptions.None)
                 If campos.Length < 3 Then Continue For
                 Dim d As New RenglonRespuestaSatDTO With {.Rfc = campos(1).Trim().ToUpperInvariant()}
                 If campos.Length >= 5 Then

@@ -1295,14 +1295,14 @@ Public Module VideoPos
                         ' Kill(True) also ends child processes. The exception leaves the loop,
                         ' so a timeout gets no second attempt, and Finally still releases the
                         ' recorder lock.
-                        Try : proc.Kill(True) : Catch : End Try
+                        Try : Net48Compat.KillTree(proc) : Catch : End Try
                         Throw New InvalidOperationException("El grabador tardo demasiado en entregar la grabacion.")
                     End If
                     detalle = errTarea.GetAwaiter().GetResult()
                     ' Success needs exit code 0 and at least 10000 bytes, the same size
                     ' threshold used when reusing a clip.
                     If proc.ExitCode = 0 AndAlso IO.File.Exists(temporal) AndAlso New IO.FileInfo(temporal).Length >= 10000 Then
-                        IO.File.Move(temporal, meta, True)
+                        Net48Compat.Move(temporal, meta, True)
                         Return meta
                     End If
                 End Using

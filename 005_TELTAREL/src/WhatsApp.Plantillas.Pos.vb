@@ -503,7 +503,7 @@ Public Module WhatsAppPlantillasPos
             Dim bytes As Byte() = sha.ComputeHash(Encoding.UTF8.GetBytes(puro))
             ' This gives 64 lowercase hex characters, the form stored in huella_fabrica and
             ' compared in Leer.
-            Return Convert.ToHexString(bytes).ToLowerInvariant()
+            Return Net48Compat.ToHexString(bytes).ToLowerInvariant()
         End Using
     End Function
 

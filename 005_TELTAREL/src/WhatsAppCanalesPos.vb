@@ -535,7 +535,7 @@ Public Module WhatsAppCanalesPos
         Using rng = System.Security.Cryptography.RandomNumberGenerator.Create()
             rng.GetBytes(bytes)
         End Using
-        Return Convert.ToHexString(bytes).ToLowerInvariant()
+        Return Net48Compat.ToHexString(bytes).ToLowerInvariant()
     End Function
 
 #End Region

@@ -270,7 +270,7 @@ Public Module WhatsAppPos
                 req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
                 ' Send blocks the thread. When the shared client's 45-second timeout runs out
                 ' it throws, and the Catch below turns that into the message.
-                Dim resp As HttpResponseMessage = httpCliente.Send(req)
+                Dim resp As HttpResponseMessage = Net48Compat.Send(httpCliente, req)
                 Dim cuerpo As String = resp.Content.ReadAsStringAsync().Result
                 If Not resp.IsSuccessStatusCode Then
                     mensaje = "Meta rechazo la consulta: " & DescribirError(cuerpo, resp.StatusCode)
@@ -830,7 +830,7 @@ Public Module WhatsAppPos
             Using req As New HttpRequestMessage(HttpMethod.Post, url)
                 req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
                 req.Content = New StringContent(cuerpo.ToJsonString(), Encoding.UTF8, "application/json")
-                Dim resp As HttpResponseMessage = httpCliente.Send(req)
+                Dim resp As HttpResponseMessage = Net48Compat.Send(httpCliente, req)
                 Dim texto As String = resp.Content.ReadAsStringAsync().Result
                 ' A non-2xx response becomes a failure with the readable error, and exceptions
                 ' become a failure with their message, so Postear never throws.
@@ -948,7 +948,7 @@ Public Module WhatsAppPos
                 Using req As New HttpRequestMessage(HttpMethod.Post, url)
                     req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
                     req.Content = multi
-                    Dim resp As HttpResponseMessage = httpCliente.Send(req)
+                    Dim resp As HttpResponseMessage = Net48Compat.Send(httpCliente, req)
                     Dim texto As String = resp.Content.ReadAsStringAsync().Result
                     ' Any failure, HTTP or exception, gives "" and a log entry instead of an
                     ' exception.
@@ -980,7 +980,7 @@ Public Module WhatsAppPos
             ' Primer paso: consultar la URL del archivo.
             Using req As New HttpRequestMessage(HttpMethod.Get, "https://graph.facebook.com/" & cfg.VersionApi & "/" & mediaId)
                 req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
-                Dim resp As HttpResponseMessage = httpCliente.Send(req)
+                Dim resp As HttpResponseMessage = Net48Compat.Send(httpCliente, req)
                 If Not resp.IsSuccessStatusCode Then Return Nothing
                 Dim json As JsonObject = TryCast(JsonNode.Parse(resp.Content.ReadAsStringAsync().Result), JsonObject)
                 urlDescarga = TextoJson(json, "url")
@@ -1003,7 +1003,7 @@ Public Module WhatsAppPos
                 ' The media URL returned by the first step is also requested with the bearer
                 ' token.
                 req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
-                Dim resp As HttpResponseMessage = httpCliente.Send(req)
+                Dim resp As HttpResponseMessage = Net48Compat.Send(httpCliente, req)
                 If Not resp.IsSuccessStatusCode Then Return Nothing
                 Return resp.Content.ReadAsByteArrayAsync().Result
             End Using

@@ -103,7 +103,7 @@ Public Module WhatsAppRelevoPos
         Try
             Using req As New HttpRequestMessage(HttpMethod.Get, Unir(cfg.Url, "/api/whatsapp/relevo/cola"))
                 req.Headers.Add("X-Buzon-Clave", cfg.Clave)
-                Using resp = Cliente.Send(req)
+                Using resp = Net48Compat.Send(Cliente, req)
                     ' Any non-success status returns 0 and acknowledges nothing. Only 401 is
                     ' logged at error level.
                     If Not resp.IsSuccessStatusCode Then
@@ -169,7 +169,7 @@ Public Module WhatsAppRelevoPos
                 req.Headers.Add("X-Buzon-Clave", cfg.Clave)
                 ' For ids 12 and 15 the body is {"ids":[12,15]}.
                 req.Content = New StringContent(body.ToJsonString(), Encoding.UTF8, "application/json")
-                Using resp = Cliente.Send(req)
+                Using resp = Net48Compat.Send(Cliente, req)
                     If Not resp.IsSuccessStatusCode Then
                         Log.Warning("WhatsApp: el relevo no acepto el acuse ({Codigo})", CInt(resp.StatusCode))
                     End If
