@@ -3455,7 +3455,7 @@ CREATE TABLE IF NOT EXISTS tes_cuentas_contables (
 id SERIAL PRIMARY KEY,
 acepta_movimientos BOOLEAN DEFAULT FALSE,
 activo BOOLEAN DEFAULT TRUE,
-codigo CITEXT,
+codigo TEXT,
 codigo_agrupador_sat TEXT,
 etiqueta TEXT,
 naturaleza TEXT,
@@ -4131,3 +4131,8 @@ CREATE UNIQUE INDEX IF NOT EXISTS ux_vid_estado_canales_1 ON vid_estado_canales 
 CREATE OR REPLACE FUNCTION sin_acentos(texto text) RETURNS text LANGUAGE sql STABLE AS $$ SELECT public.unaccent(texto) $$;
 CREATE OR REPLACE FUNCTION agr_kilos(peso numeric, unidad text) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT CASE WHEN upper(trim(COALESCE(unidad,''))) IN ('KILOS','KG') THEN round(peso, 2) ELSE round(peso * 0.45359237, 2) END $$;
 CREATE OR REPLACE FUNCTION agr_libras(peso numeric, unidad text) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT CASE WHEN upper(trim(COALESCE(unidad,''))) IN ('KILOS','KG') THEN round(peso / 0.45359237, 2) ELSE round(peso, 2) END $$;
+CREATE UNIQUE INDEX IF NOT EXISTS uq_documentos_intento ON ven_documentos (intento_id);
+CREATE UNIQUE INDEX IF NOT EXISTS uq_marbete_conteo_partida ON inv_marbetes_conteos (marbete_id, numero_conteo, partida);
+CREATE INDEX IF NOT EXISTS ix_documentos_aplicaciones_fecha ON cxp_documentos_aplicaciones (fecha);
+CREATE INDEX IF NOT EXISTS ix_caja_movimientos_fecha ON ven_caja_movimientos (fecha);
+CREATE INDEX IF NOT EXISTS fk_clientes_vendedor ON cat_clientes (vendedor_id);
