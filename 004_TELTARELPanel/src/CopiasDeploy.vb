@@ -1348,7 +1348,7 @@ Public NotInheritable Class CopiasDeploy
     ''' Nothing si no hay. Se busca en C:\Program Files\PostgreSQL\&lt;version&gt;\bin.
     ''' </summary>
     Public Shared Function HerramientaPg(exe As String) As String
-        Dim raiz As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "PostgreSQL")
+        Dim raiz As String = If(Net48Compat.IsWindows(), Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "PostgreSQL"), "/usr/lib/postgresql")
         If Not Directory.Exists(raiz) Then Return Nothing
         ' The value -1 lets any real version, even 0, win the first comparison.
         Dim mejor As String = Nothing, mejorVersion As Double = -1
@@ -1358,7 +1358,7 @@ Public NotInheritable Class CopiasDeploy
             ' or 9.6. Numeric comparison puts 16 above 9.6, where a text comparison would not.
             ' Folders without the executable in bin are skipped.
             If Double.TryParse(Path.GetFileName(dir), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, version) Then
-                Dim ejecutable As String = Path.Combine(dir, "bin", exe)
+                Dim ejecutable As String = Path.Combine(dir, "bin", If(Net48Compat.IsWindows(), exe, Path.GetFileNameWithoutExtension(exe)))
                 If File.Exists(ejecutable) AndAlso version > mejorVersion Then
                     mejor = ejecutable : mejorVersion = version
                 End If
