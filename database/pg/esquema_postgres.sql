@@ -2838,7 +2838,17 @@ tipo TEXT,
 usuario CITEXT
 );
 CREATE TABLE IF NOT EXISTS sis_config_respaldo (
-id SERIAL PRIMARY KEY
+id SERIAL PRIMARY KEY,
+respaldo_bases_extra TEXT,
+respaldo_local_carpeta TEXT,
+respaldo_local_conservar INTEGER DEFAULT 7,
+respaldo_nube_activo BOOLEAN,
+respaldo_nube_clave TEXT,
+respaldo_nube_estado_consultado TIMESTAMP,
+respaldo_nube_estado_mensaje TEXT,
+respaldo_nube_habilitado BOOLEAN DEFAULT FALSE,
+respaldo_nube_horarios TEXT,
+respaldo_nube_vence DATE
 );
 CREATE TABLE IF NOT EXISTS sis_config_video (
 id SERIAL PRIMARY KEY,
@@ -3074,6 +3084,20 @@ clave_sat TEXT,
 codigo TEXT,
 descripcion TEXT,
 factor_conversion NUMERIC(18,6) DEFAULT 0
+);
+CREATE TABLE IF NOT EXISTS sis_respaldo_bitacora (
+id SERIAL PRIMARY KEY,
+archivo TEXT,
+base_datos TEXT,
+bytes BIGINT DEFAULT 0,
+disparador TEXT DEFAULT 'HORARIO',
+equipo TEXT,
+fin TIMESTAMP,
+horario TEXT,
+inicio TIMESTAMP DEFAULT NOW(),
+mensaje TEXT,
+objeto TEXT,
+resultado TEXT DEFAULT 'ERROR'
 );
 CREATE TABLE IF NOT EXISTS sis_solicitudes_autorizacion (
 id SERIAL PRIMARY KEY,
