@@ -497,4 +497,164 @@ ORDER BY a.codigo LIMIT 10", cn)
         Return (r.Length = 12 OrElse r.Length = 13) AndAlso r.All(Function(c) Char.IsLetterOrDigit(c) OrElse c = "&"c)
     End Function
 
+    ''' <summary>Tipos de documento de venta con que se cobra el flete de un embarque: los que cargan a la
+    ''' cuenta del cliente y no piden documento de referencia. id lleva el codigo, que es lo que se manda al facturar.</summary>
+    Public Function ObtenerTiposDocumentoParaFlete() As DataTable
+        Dim dt As New DataTable
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using da As New NpgsqlDataAdapter("SELECT codigo::text AS id, codigo::text AS codigo, COALESCE(NULLIF(nombre,''), codigo::text) AS descripcion " &
+                "FROM ven_tipos_documento WHERE activo AND genero='VENTA' AND afecta_cxc_cxp AND NOT requiere_documento_referencia " &
+                "ORDER BY orden_proceso, codigo", cn)
+                da.Fill(dt)
+            End Using
+        End Using
+        Return dt
+    End Function
+
+    ''' <summary>Articulos de servicio activos (tipo SERVICIO) por codigo o descripcion.</summary>
+    Public Function ObtenerArticulosServicio(filtro As String) As DataTable
+        Dim dt As New DataTable
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using da As New NpgsqlDataAdapter("SELECT a.id, a.codigo, a.descripcion FROM cat_articulos a " &
+                "WHERE a.activo AND a.tipo_producto='SERVICIO' AND (@f = '' OR a.codigo ILIKE '%' || @f || '%' OR a.descripcion ILIKE '%' || @f || '%')" &
+                Sesion.FragmentoFiltroEmpresa("a.empresa_id") & " ORDER BY a.descripcion LIMIT 200", cn)
+                da.SelectCommand.Parameters.AddWithValue("@f", If(filtro, "").Trim())
+                da.Fill(dt)
+            End Using
+        End Using
+        Return dt
+    End Function
+
+    ''' <summary>
+    ''' Cobra el flete de un embarque: un documento de venta del tipo elegido al cliente, con un solo
+    ''' renglon del articulo de servicio por el importe; el embarque queda ligado a ese documento
+    ''' (documento_venta_id) y con su importe_flete. Un embarque cancelado o ya cobrado no se cobra.
+    ''' </summary>
+    Public Function FacturarFleteEmbarque(embarqueId As Integer, tipoDocumentoCodigo As String, clienteId As Integer,
+                                          articuloServicioId As Integer, importe As Decimal, observaciones As String,
+                                          usuarioId As Integer) As Long
+        If importe <= 0 Then Throw New InvalidOperationException("Captura el importe del flete.")
+        If String.IsNullOrWhiteSpace(tipoDocumentoCodigo) Then Throw New InvalidOperationException("Selecciona el tipo de documento.")
+        If clienteId <= 0 Then Throw New InvalidOperationException("Elige el cliente al que se le cobra el flete.")
+        Dim sucursalId As Integer, almacenId As Integer, monedaId As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("SELECT e.sucursal_id, e.estatus, e.documento_venta_id, " &
+                "(SELECT d.estatus FROM ven_documentos d WHERE d.id = e.documento_venta_id), " &
+                "(SELECT a.id FROM cat_almacenes a WHERE a.sucursal_id = e.sucursal_id AND a.activo ORDER BY a.id LIMIT 1) " &
+                "FROM log_embarques e WHERE e.id=@e", cn)
+                cmd.Parameters.AddWithValue("@e", embarqueId)
+                Using rd = cmd.ExecuteReader()
+                    If Not rd.Read() Then Throw New InvalidOperationException("El embarque " & embarqueId & " no existe.")
+                    If Convert.ToString(rd.GetValue(1)) = "CANCELADO" Then Throw New InvalidOperationException("El embarque esta cancelado.")
+                    If Not rd.IsDBNull(2) AndAlso Convert.ToString(rd.GetValue(3)) <> "CANCELADO" Then
+                        Throw New InvalidOperationException("Este embarque ya tiene el flete cobrado con el documento " & rd.GetValue(2).ToString() & ".")
+                    End If
+                    If rd.IsDBNull(4) Then Throw New InvalidOperationException("La sucursal del embarque no tiene almacen activo.")
+                    sucursalId = rd.GetInt32(0)
+                    almacenId = rd.GetInt32(4)
+                End Using
+            End Using
+            monedaId = CajaPos.ObtenerMonedaPredeterminadaId(cn, Nothing)
+        End Using
+        Dim linea As New LineaVentaDTO With {.ArticuloId = articuloServicioId, .AlmacenId = almacenId, .Cantidad = 1D,
+                                             .PrecioUnitario = importe, .PrecioOrigen = "FLETE"}
+        Dim obs = "Flete del embarque " & embarqueId & If(String.IsNullOrWhiteSpace(observaciones), "", ". " & observaciones.Trim())
+        Dim documentoId = DocumentosPos.RegistrarDocumentoVenta(tipoDocumentoCodigo.Trim(), sucursalId, almacenId, clienteId, usuarioId,
+                                                                Nothing, monedaId, New List(Of LineaVentaDTO) From {linea}, Nothing, obs)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("UPDATE log_embarques SET documento_venta_id=@d, importe_flete=@i WHERE id=@e", cn)
+                cmd.Parameters.AddWithValue("@d", documentoId)
+                cmd.Parameters.AddWithValue("@i", importe)
+                cmd.Parameters.AddWithValue("@e", embarqueId)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        RegistrarBitacora("FACTURAR_FLETE", "embarques", embarqueId, "Documento " & documentoId & ", importe " & importe.ToString("N2"))
+        Return documentoId
+    End Function
+
+    ''' <summary>
+    ''' Lo que pide la Carta Porte del embarque, concepto por concepto (Unidad, Operador, Ubicaciones,
+    ''' Mercancia) con estado OK, FALTA o NO APLICA y como se arregla. Con las mismas reglas que
+    ''' impiden registrar un embarque incompleto.
+    ''' </summary>
+    Public Function ObtenerEstadoCartaPorteEmbarque(embarqueId As Integer) As DataTable
+        Dim dt As New DataTable
+        dt.Columns.Add("concepto") : dt.Columns.Add("estado") : dt.Columns.Add("detalle")
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim vehiculoId As Integer, choferId As Integer
+            Using cmd As New NpgsqlCommand("SELECT COALESCE(vehiculo_id,0), COALESCE(chofer_id,0) FROM log_embarques WHERE id=@e", cn)
+                cmd.Parameters.AddWithValue("@e", embarqueId)
+                Using rd = cmd.ExecuteReader()
+                    If Not rd.Read() Then Throw New InvalidOperationException("El embarque " & embarqueId & " no existe.")
+                    vehiculoId = rd.GetInt32(0) : choferId = rd.GetInt32(1)
+                End Using
+            End Using
+            If vehiculoId = 0 OrElse Not VehiculoAplicaCartaPorte(cn, Nothing, vehiculoId) Then
+                dt.Rows.Add("Carta Porte", "NO APLICA", If(vehiculoId = 0, "El embarque va con un tercero.", "La unidad no ampara sus viajes con Carta Porte."))
+                Return dt
+            End If
+            Dim agregar = Sub(concepto As String, faltan As List(Of String), comoSeArregla As String)
+                              dt.Rows.Add(concepto, If(faltan.Count = 0, "OK", "FALTA"),
+                                          If(faltan.Count = 0, "", "Falta: " & String.Join(", ", faltan) & ". " & comoSeArregla))
+                          End Sub
+            agregar("Unidad", FaltantesCartaPorteVehiculo(cn, Nothing, vehiculoId), "Capturalo en Vehiculos.")
+            agregar("Operador", If(choferId = 0, New List(Of String) From {"el chofer"}, FaltantesCartaPorteChofer(cn, Nothing, choferId)), "Capturalo en Choferes.")
+            Dim ubic As New List(Of String)
+            Using cmd As New NpgsqlCommand("SELECT COUNT(*) FILTER (WHERE tipo_ubicacion='ORIGEN'), COUNT(*) FILTER (WHERE tipo_ubicacion<>'ORIGEN'), " &
+                "COALESCE(array_agg(COALESCE(rfc,'')) FILTER (WHERE TRIM(COALESCE(codigo_postal,''))=''), '{}'), COALESCE(array_agg(COALESCE(rfc,'')), '{}') " &
+                "FROM log_embarques_ubicaciones WHERE embarque_id=@e", cn)
+                cmd.Parameters.AddWithValue("@e", embarqueId)
+                Using rd = cmd.ExecuteReader()
+                    rd.Read()
+                    If rd.GetInt64(0) = 0 Then ubic.Add("al menos un Origen")
+                    If rd.GetInt64(1) = 0 Then ubic.Add("al menos un Destino")
+                    Dim sinCp = CType(rd.GetValue(2), String()).Length
+                    Dim sinRfc = CType(rd.GetValue(3), String()).Count(Function(r) Not RfcConFormaValida(r))
+                    If sinCp > 0 Then ubic.Add(sinCp & " sin codigo postal")
+                    If sinRfc > 0 Then ubic.Add(sinRfc & " sin RFC valido")
+                End Using
+            End Using
+            agregar("Ubicaciones", ubic, "Capturalas en el embarque.")
+            Dim merc As New List(Of String)
+            Using cmd As New NpgsqlCommand("SELECT DISTINCT a.codigo FROM log_embarques_documentos ed " &
+                "JOIN ven_documentos_detalle dd ON dd.documento_id = ed.documento_id JOIN cat_articulos a ON a.id = dd.articulo_id " &
+                "WHERE ed.embarque_id=@e AND NOT COALESCE(ed.es_flete,FALSE) AND (COALESCE(a.clave_prod_serv_sat,'')='' OR COALESCE(a.clave_unidad_sat,'')='' OR COALESCE(a.peso,0) <= 0) " &
+                "ORDER BY a.codigo LIMIT 10", cn)
+                cmd.Parameters.AddWithValue("@e", embarqueId)
+                Using rd = cmd.ExecuteReader()
+                    While rd.Read()
+                        merc.Add(rd.GetString(0))
+                    End While
+                End Using
+            End Using
+            agregar("Mercancia", If(merc.Count = 0, merc, New List(Of String) From {"clave SAT, unidad SAT o peso de " & String.Join(", ", merc)}), "Capturalo en Articulos.")
+        End Using
+        Return dt
+    End Function
+
+    ''' <summary>Documentos del embarque con su CFDI: estado, UUID, si ya tiene PDF y si la Carta Porte del embarque ya se timbro.</summary>
+    Public Function ObtenerDocumentosCartaPorte(embarqueId As Integer) As DataTable
+        Dim dt As New DataTable
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using da As New NpgsqlDataAdapter("SELECT d.id, " & FolioDocumento.FragmentoSql("d") & " AS folio, COALESCE(t.nombre, t.codigo::text) AS tipo, " &
+                "COALESCE(c.nombre,'') AS cliente, COALESCE(d.cfdi_estatus,'SIN TIMBRAR') AS cfdi_estatus, " &
+                "CASE WHEN EXISTS (SELECT 1 FROM log_cartas_porte cp WHERE cp.embarque_id=@e AND cp.estatus='TIMBRADA') THEN 'Timbrada' ELSE 'Pendiente' END AS carta_porte, " &
+                "CASE WHEN COALESCE(d.cfdi_pdf,'')<>'' THEN 'Si' ELSE 'No' END AS tiene_pdf, COALESCE(d.cfdi_uuid,'') AS cfdi_uuid " &
+                "FROM log_embarques_documentos ed JOIN ven_documentos d ON d.id = ed.documento_id " &
+                "JOIN ven_tipos_documento t ON t.id = d.tipo_documento_id LEFT JOIN cat_clientes c ON c.id = d.cliente_id " &
+                "WHERE ed.embarque_id=@e ORDER BY d.id", cn)
+                da.SelectCommand.Parameters.AddWithValue("@e", embarqueId)
+                da.Fill(dt)
+            End Using
+        End Using
+        Return dt
+    End Function
+
 End Module
