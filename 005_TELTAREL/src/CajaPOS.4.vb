@@ -4,13 +4,6 @@ Partial Public Module CajaPos
 
 #Region "Equipo amarrado al turno de caja"
 
-    ''' <summary>
-    ''' These must match cat_cajas.equipo_turno after Trim and ToUpperInvariant. A NULL value is
-    ''' read as 'LIBRE' in the SQL, so it must stay equal to EquipoTurnoLibre.
-    ''' </summary>
-    Public Const EquipoTurnoLibre As String = "LIBRE"
-    Public Const EquipoTurnoAutorizacion As String = "AUTORIZACION"
-    Public Const EquipoTurnoSoloEquipo As String = "SOLO_EQUIPO"
 
 #End Region
 

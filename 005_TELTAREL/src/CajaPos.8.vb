@@ -2,7 +2,6 @@ Imports Npgsql
 
 Partial Public Module CajaPos
 
-    Public Const OperacionCancelarMovimientoCaja As String = "CANCELACION_MOVIMIENTO_CAJA"
 
     ''' <summary>
     ''' Returns the id of the new reversing movement. The original row is kept and only marked

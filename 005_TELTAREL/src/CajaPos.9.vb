@@ -10,12 +10,6 @@ Partial Public Module CajaPos
 
     ' ==================== Catalogo de Cajas =====================
 
-    ''' <summary>
-    ''' Tipos de compra válidos para hospedar la columna cat_cajas.compra_tipo.
-    ''' Se valida contra la lista fija: cualquier otro valor cae a NULL y el
-    ''' backend toma CE0104 como default.
-    ''' </summary>
-    Public ReadOnly TiposCompraEnCaja As String()
 
     ''' <summary>
     ''' Crea o actualiza una caja. Valida que no se pueda desactivar una que

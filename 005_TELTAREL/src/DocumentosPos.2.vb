@@ -4,16 +4,6 @@ Imports TELTAREL.ImpuestosPos
 
 Partial Public Module DocumentosPos
 
-    ''' <summary>
-    ''' Net open balance: documents whose type has naturaleza 'CARGO' add their saldo, and every
-    ''' other naturaleza subtracts it. Only open documents of types that affect cxc/cxp count. With
-    ''' no matching rows COALESCE yields 0. Example: an open charge with saldo 500 and an open
-    ''' credit with saldo 200 give 300.
-    ''' </summary>
-    Private Const SqlSaldoClienteNeto As String =
-        "SELECT COALESCE(SUM(CASE WHEN t.naturaleza = 'CARGO' THEN d.saldo ELSE -d.saldo END), 0)" & vbCrLf &
-        "           FROM ven_documentos d INNER JOIN ven_tipos_documento t ON t.id = d.tipo_documento_id" & vbCrLf &
-        "          WHERE d.cliente_id=@c AND d.estatus='ABIERTO' AND t.afecta_cxc_cxp = true"
 
     ''' <summary>Carga documento + sus pagos para consulta/reimpresion/factura. Incluye CodigoSucursal, FolioTexto y Modificable.</summary>
     Public Function ObtenerDocumentoParaConsulta(documentoId As Long) As DocumentoConsultaDTO
