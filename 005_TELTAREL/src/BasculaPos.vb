@@ -79,7 +79,7 @@ Public Module BasculaPos
         Catch
         End Try
 
-        If Not OperatingSystem.IsWindows() Then
+        If Not Net48Compat.IsWindows() Then
             AgregarSiHay(lista, "/dev/serial/by-id", "*")
             AgregarSiHay(lista, "/dev", "ttyUSB*")
             AgregarSiHay(lista, "/dev", "ttyACM*")
@@ -144,7 +144,7 @@ Public Module BasculaPos
         Puerto = New SerialPort(puertoCom, baudRate, Parity.None, 8, StopBits.One)
         ' El DataReceived por interrupcion solo funciona bien en Windows. En 
         ' Linux usamos lectura directa (mas abajo) y el evento ni se enlaza.
-        If OperatingSystem.IsWindows() Then
+        If Net48Compat.IsWindows() Then
             AddHandler Puerto.DataReceived, AddressOf DatosRecibidos
         End If
         Puerto.Open()
@@ -166,7 +166,7 @@ Public Module BasculaPos
 
         If Puerto IsNot Nothing Then
             Try
-                If OperatingSystem.IsWindows() Then
+                If Net48Compat.IsWindows() Then
                     RemoveHandler Puerto.DataReceived, AddressOf DatosRecibidos
                 End If
                 If Puerto.IsOpen Then Puerto.Close()
@@ -225,7 +225,7 @@ Public Module BasculaPos
         ' en Linux se lee directamente del puerto serie.
 
         If Tcp IsNot Nothing Then Return LeerDirectoRed(timeoutMs)
-        If Not OperatingSystem.IsWindows() Then Return LeerDirecto(timeoutMs)
+        If Not Net48Compat.IsWindows() Then Return LeerDirecto(timeoutMs)
 
         ' El vaciado del buffer y el solicitar el peso. Si vaciaran 
         ' un buffer que Leer esta llenando en otro hilo, la lectura perderia bytes 

@@ -58,7 +58,7 @@ Public Module CacheImagenesServerPos
     Private Function CalcularHash(ByVal contenido As Byte()) As String
         Using algoritmo As MD5 = System.Security.Cryptography.MD5.Create()
             ' MD5 yields 16 bytes, which become 32 lowercase hex characters.
-            Return Convert.ToHexString(algoritmo.ComputeHash(contenido)).ToLowerInvariant()
+            Return Net48Compat.ToHexString(algoritmo.ComputeHash(contenido)).ToLowerInvariant()
         End Using
     End Function
 

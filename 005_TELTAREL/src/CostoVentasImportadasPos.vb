@@ -129,7 +129,7 @@ Public Module CostoVentasImportadasPos
 
                     ' Both audit inserts read the old values from the tmp_vi snapshot, so they are
                     ' unaffected by the UPDATE. A null unidad_id is recorded as the base unit.
-                    For Each sql In {
+                    For Each sql As String In {
                         "INSERT INTO inv_recalculos_costo_cambios (recalculo_id, articulo_id, tabla, fila_id, campo, antes, despues)
                          SELECT @r, art, 'ven_documentos_detalle', det, 'costo_unitario', costo, nuevo FROM tmp_vi WHERE " & CondicionCambia & " AND nuevo IS DISTINCT FROM costo",
                         "INSERT INTO inv_recalculos_costo_cambios (recalculo_id, articulo_id, tabla, fila_id, campo, antes, despues)

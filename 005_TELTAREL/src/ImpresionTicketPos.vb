@@ -523,7 +523,7 @@ Partial Public Module ImpresionTicketPos
     ''' del ticket. Sin <paramref name="cortar"/> o fuera de Windows (no hay winspool) no hace nada.
     ''' </summary>
     Private Sub EnviarCorteCrudo(nombreImpresora As String, cortar As Boolean)
-        If Not cortar OrElse Not OperatingSystem.IsWindows() Then Return
+        If Not cortar OrElse Not Net48Compat.IsWindows() Then Return
         Dim h As IntPtr = IntPtr.Zero
         If Not OpenPrinter(nombreImpresora, h, IntPtr.Zero) Then Return
         Dim datos As IntPtr = IntPtr.Zero
@@ -553,7 +553,7 @@ Partial Public Module ImpresionTicketPos
     ''' </summary>
     Private Function AltoMaximoDePagina(nombreImpresora As String) As Int32
         ' DeviceCapabilities exists only on Windows. Zero means no printer limit.
-        If Not OperatingSystem.IsWindows() Then Return 0
+        If Not Net48Compat.IsWindows() Then Return 0
 
         Try
             Dim tamaño As Int32 = DeviceCapabilities(nombreImpresora, Nothing, DC_MAXEXTENT,

@@ -29,7 +29,7 @@ Public Module ImpresionTicketRedPos
     Public Function EsDispositivoLocal(ByVal destino As String) As Boolean
         ' On Windows no destination counts as a device path, so only IP destinations are raw
         ' there.
-        If OperatingSystem.IsWindows() Then Return False
+        If Net48Compat.IsWindows() Then Return False
         Dim t As String = If(destino, "").Trim()
         Return t.StartsWith("/") AndAlso t.Length > 1
     End Function
@@ -307,7 +307,7 @@ Public Module ImpresionTicketRedPos
         Using ms As New MemoryStream(idats.ToArray())
             ' ZLibStream rather than DeflateStream, because IDAT data carries the 2-byte zlib
             ' header and the trailing checksum.
-            Using zl As New System.IO.Compression.ZLibStream(ms, System.IO.Compression.CompressionMode.Decompress)
+            Using zl = Net48Compat.ZLibStream(ms, System.IO.Compression.CompressionMode.Decompress)
                 Using salida As New MemoryStream()
                     zl.CopyTo(salida)
                     raw = salida.ToArray()

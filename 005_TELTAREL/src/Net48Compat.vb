@@ -180,4 +180,16 @@ Public NotInheritable Class Net48Compat
         llave.ImportEncryptedPkcs8PrivateKey(contrasena, datos, 0)
 #End If
     End Sub
+
+    ''' <summary>New ZLibStream(s, CompressionMode.Decompress): on net48 the 2-byte zlib header is skipped
+    ''' and the deflate data read with DeflateStream (the trailing checksum is not checked).</summary>
+    Public Shared Function ZLibStream(datos As Stream, modo As System.IO.Compression.CompressionMode) As Stream
+#If NETFRAMEWORK Then
+        If modo <> System.IO.Compression.CompressionMode.Decompress Then Throw New PlatformNotSupportedException("ZLibStream")
+        datos.ReadByte() : datos.ReadByte()
+        Return New System.IO.Compression.DeflateStream(datos, modo)
+#Else
+        Return New System.IO.Compression.ZLibStream(datos, modo)
+#End If
+    End Function
 End Class

@@ -126,10 +126,10 @@ Public Module PedidosBajoStockPos
             For Each ln As LineaBajoStockDTO In lineas
                 ' One query per line.
                 Dim info = ComprasPos.ObtenerInfoUnidadArticulo(cn, ln.ArticuloId)
-                ln.UnidadBaseId = info.BaseId
-                ln.UnidadBaseCodigo = info.BaseCodigo
-                ln.UnidadAltId = info.AltId
-                ln.UnidadAltCodigo = info.AltCodigo
+                ln.UnidadBaseId = info.UnidadBaseId
+                ln.UnidadBaseCodigo = info.UnidadBaseCodigo
+                ln.UnidadAltId = info.UnidadAltId
+                ln.UnidadAltCodigo = info.UnidadAltCodigo
                 ln.FactorConversion = info.Factor
             Next
         End Using

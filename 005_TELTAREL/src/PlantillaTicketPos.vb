@@ -87,7 +87,7 @@ Public Module PlantillaTicketPos
             txt &= "|" & fue & "|" & tam.ToString("0.#", System.Globalization.CultureInfo.InvariantCulture) & "|" & If(p.Cursiva, "1", "0")
         End If
         Using sha As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
-            Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(txt))).ToLowerInvariant()
+            Return Net48Compat.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(txt))).ToLowerInvariant()
         End Using
     End Function
 

@@ -310,7 +310,7 @@ VALUES (@p, COALESCE((SELECT MAX(renglon)+1 FROM ven_promociones_premio WHERE pr
                 ' Si la promocion ya existia, se rehace: el NxM que
                 ' reemplaza al anterior vuelve a tener EXACTAMENTE los dos
                 ' renglones correctos -y solo esos.
-                For Each sql In {"DELETE FROM ven_promociones_condicion WHERE promocion_id=@p",
+                For Each sql As String In {"DELETE FROM ven_promociones_condicion WHERE promocion_id=@p",
                                  "DELETE FROM ven_promociones_premio WHERE promocion_id=@p"}
                     Using cmd As New NpgsqlCommand(sql, cn)
                         ' The deletes and the two inserts share tx, so they commit together or

@@ -185,7 +185,7 @@ Public Module RecalculoCostoPos
 
     Friend Sub Totalizar(r As RecalculoCostoResultadoDTO)
         ' Excluded articles count only here, never in the sums.
-        r.ArticulosExcluidos = r.Articulos.Count(Function(x) x.Excluido)
+        r.ArticulosExcluidos = r.Articulos.Where(Function(x) x.Excluido).Count()
         Dim reales = r.Articulos.Where(Function(x) Not x.Excluido).ToList()
         r.ArticulosRecalculados = reales.Count
         r.MovimientosCambiados = reales.Sum(Function(x) x.MovimientosCambiados)

@@ -480,7 +480,7 @@ Public Module ReportesPos
             acumulador.Append(c.Nombre).Append(":"c).Append(c.Formato).Append(":"c).Append(c.Ancho).Append(":"c).Append(If(c.Visible, "1", "0")).Append(":"c).Append(If(c.Totalizar, "1", "0")).Append(";"c)
         Next
         Using sha As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
-            Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(acumulador.ToString)))
+            Return Net48Compat.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(acumulador.ToString)))
         End Using
     End Function
 

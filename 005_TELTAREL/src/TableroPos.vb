@@ -573,7 +573,7 @@ Public Class TableroPos
             Dim filtroSitio As String = ""
             origen = If(origen, "").Trim()
             If origen <> "" AndAlso Not origen.Equals("GENERAL", StringComparison.OrdinalIgnoreCase) Then
-                Dim f = codigos.Where(Function(p) p.Value.Equals(origen, StringComparison.OrdinalIgnoreCase)).Select(Function(p) p.Key).FirstOrDefault(-1)
+                Dim f = codigos.Where(Function(p) p.Value.Equals(origen, StringComparison.OrdinalIgnoreCase)).Select(Function(p) p.Key).DefaultIfEmpty(-1).First()
                 If f < 0 AndAlso origen.StartsWith("BLOQUE ") Then Integer.TryParse(origen.Substring(7), f)
                 If f < 0 Then Return lista
                 filtroSitio = " AND d.id >= " & (CLng(100000000) * f) & " AND d.id < " & (CLng(100000000) * (f + 1))
