@@ -21,8 +21,17 @@ Public Module RelojAgentePos
         Return System.IO.Path.Combine(AppContext.BaseDirectory, "RelojAgente", "TELTAREL.RelojAgente.exe")
     End Function
 
+    ''' <summary>mono en el PATH, o "" si no esta: fuera de Windows el ayudante corre con el.</summary>
+    Private Function RutaMono() As String
+        For Each dir In If(Environment.GetEnvironmentVariable("PATH"), "").Split(System.IO.Path.PathSeparator)
+            Dim ruta = System.IO.Path.Combine(dir, "mono")
+            If dir <> "" AndAlso File.Exists(ruta) Then Return ruta
+        Next
+        Return ""
+    End Function
+
     Public Function Estado() As EstadoAgenteRelojDTO
-        If Not Net48Compat.IsWindows() Then
+        If Not Net48Compat.IsWindows() AndAlso RutaMono() = "" Then
             Return New EstadoAgenteRelojDTO With {
                 .Disponible = False,
                 .Mensaje = "Este servidor no es Windows: el SDK de ZKTeco solo existe para Windows. Los relojes se leen por ADMS (el reloj empuja sus marcas al servidor)."}
@@ -52,7 +61,10 @@ Public Module RelojAgentePos
         ' including on the early returns inside the Try.
         _fila.Wait()
         Try
-            Using proc = Process.Start(New ProcessStartInfo(RutaAgente()) With {
+            ' Fuera de Windows el ayudante (.NET Framework) corre con mono.
+            Dim enWindows = Net48Compat.IsWindows()
+            Using proc = Process.Start(New ProcessStartInfo(If(enWindows, RutaAgente(), RutaMono()),
+                                                            If(enWindows, "", """" & RutaAgente() & """")) With {
                 .UseShellExecute = False,
                 .CreateNoWindow = True,
                 .RedirectStandardInput = True,
