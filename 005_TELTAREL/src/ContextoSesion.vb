@@ -60,4 +60,6 @@ Public Class ContextoSesion
     Public Property InstalacionEsquema As String = ""
     ''' <summary>Esquema de la BD de la empresa activa.</summary>
     Public Property EsquemaEmpresa As String = ""
+    ''' <summary>Nombre del puesto (cat_puestos) del usuario de la sesion.</summary>
+    Public Property Puesto As String = ""
 End Class

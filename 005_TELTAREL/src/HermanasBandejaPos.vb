@@ -907,7 +907,7 @@ Public Module HermanasBandejaPos
         ' No list means everything arrived as sent.
         If recibidos Is Nothing OrElse recibidos.Count = 0 Then Return False
         Dim conFaltante As Boolean = False
-        For Each recibido In recibidos
+        For Each recibido As RenglonRecibidoDTO In recibidos
             ' Indice is zero-based, and the message shows it one-based.
             If recibido.Indice < 0 OrElse recibido.Indice >= renglones.Count Then
                 Throw New InvalidOperationException("El renglon " & CStr(recibido.Indice + 1) & " no existe en esta compra.")

@@ -297,7 +297,7 @@ Public Module PuenteOperativoPos
             ' The old loans are cancelled after the insert so their reason can name the new loan
             ' id. Everything runs in the caller's transaction, so a failure here also undoes the
             ' new loan.
-            For Each pendiente In pendientes
+            For Each pendiente As (Id As Integer, Saldo As Decimal, SesionId As Long) In pendientes
                 CancelarSinDescuentos(cn, tx, pendiente.Id, "Juntado en el prestamo #" & r.ReferenciaId &
                     " (acumulado " & FormatoPos.MonedaConSigno(acumulado) & ")")
             Next

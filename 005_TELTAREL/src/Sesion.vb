@@ -186,6 +186,12 @@ Public Module Sesion
         End Set
     End Property
 
+    Public ReadOnly Property Puesto As String
+        Get
+            Return If(Actual.Puesto, "")
+        End Get
+    End Property
+
     Public Property EmpresaActivaId As Integer
         Get
             Return Actual.EmpresaActivaId
@@ -311,6 +317,10 @@ Public Module Sesion
                     usuarioPerfilId = Convert.ToInt32(dr(2))
                 End If
             End Using
+        End Using
+        Using cm As New NpgsqlCommand("SELECT COALESCE(p.nombre,'') FROM sis_usuarios u JOIN cat_puestos p ON p.id = u.puesto_id WHERE u.id=@id", conn)
+            cm.Parameters.AddWithValue("@id", ctx.UsuarioActualID)
+            ctx.Puesto = Convert.ToString(cm.ExecuteScalar())
         End Using
 
         ' Si el usuario tiene perfil, el perfil define menus y permisos de accion.
@@ -467,6 +477,11 @@ Public Module Sesion
             Return Actual.UsuarioActualID = 1
         End Get
     End Property
+
+    ''' <summary>Lista de permisos de la sesion: los formularios que puede abrir (no consulta la BD).</summary>
+    Public Function ObtenerPermisos() As String()
+        Return Permisos.Where(Function(p) p.Value).Select(Function(p) p.Key).ToArray()
+    End Function
 
     ' Los administradores tienen todos los permisos; los demas segun la tabla cargada
     Public Function TienePermiso(nombreFormulario As String) As Boolean

@@ -321,7 +321,7 @@ END $$;".Replace("@e", empresaCentral.ToString(System.Globalization.CultureInfo.
             ' configuracion por empresa.
             Dim aLimpiar As List(Of String) =
                 If(soloCatalogoProducto,
-                   LimpiarStubGeografia(eff, Nothing, Nothing).FindAll(
+                   TablasFundacion.ToList().FindAll(
                        Function(x)
                            Return Not TablasSemillaSistema.Contains(x) AndAlso
                                Not x.Equals("sis_empresa_configuracion", StringComparison.OrdinalIgnoreCase)
@@ -372,7 +372,7 @@ END $$;".Replace("@e", empresaCentral.ToString(System.Globalization.CultureInfo.
                     pendientes = trabada
                 Next
                 ' Con soloCatalogoProducto solo se aplican las tablas de fundacion.
-                For Each tab In paquete.Tablas
+                For Each tab As TablaSyncDTO In paquete.Tablas
                     ' With soloCatalogoProducto, tables outside TablasFundacion are skipped even
                     ' if the package carries them.
                     If soloCatalogoProducto AndAlso Not TablasFundacion.Contains(tab.Tabla) Then Continue For
@@ -473,6 +473,26 @@ END $$;".Replace("@e", empresaCentral.ToString(System.Globalization.CultureInfo.
 
     ''' <summary>Sucursales activas que todavia no tienen sitio. empresaId 0 las
     ''' junta de cualquier empresa.</summary>
+    ' Agrega a la lista las tablas del esquema que apuntan con llave foranea a alguna de ella, y
+    ' las que apuntan a esas, hasta que no haya mas: vaciar una tabla exige vaciar sus hijas.
+    Private Sub AmpliarHijasEn(cn As NpgsqlConnection, tablas As List(Of String))
+        Dim nuevas As Boolean = True
+        While nuevas
+            nuevas = False
+            Using cmd As New NpgsqlCommand("SELECT DISTINCT h.relname::text FROM pg_constraint c
+                 JOIN pg_class h ON h.oid = c.conrelid JOIN pg_class p ON p.oid = c.confrelid
+                 WHERE c.contype = 'f' AND h.relnamespace = current_schema()::regnamespace
+                   AND p.relname::text = ANY(@t) AND NOT (h.relname::text = ANY(@t))", cn)
+                cmd.Parameters.AddWithValue("@t", tablas.ToArray())
+                Using dr = cmd.ExecuteReader()
+                    While dr.Read()
+                        tablas.Add(dr.GetString(0)) : nuevas = True
+                    End While
+                End Using
+            End Using
+        End While
+    End Sub
+
     Public Function SucursalesLibres(empresaId As Integer) As List(Of OpcionIdentidadDTO)
         Dim lista As New List(Of OpcionIdentidadDTO)
         Using cn = Conexion.ObtenerConexion()

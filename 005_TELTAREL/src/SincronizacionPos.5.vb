@@ -245,7 +245,7 @@ Partial Public Module SincronizacionPos
             cn.Open()
             ' Techo por empresa: lo que llega a este sitio obedece solo a su empresa.
             Dim empresaTecho As Integer? = Nothing
-            Dim sitioLocal = SitioLocal(cn)
+            Dim sitioLocal As SitioSyncDTO = SincronizacionPos.SitioLocal(cn)
             If sitioLocal IsNot Nothing AndAlso sitioLocal.EmpresaId.HasValue AndAlso
                sitioLocal.EmpresaId.Value > 0 Then empresaTecho = sitioLocal.EmpresaId.Value
             ' La jerarquia solo se aplica al catalogo en un satelite activo con bloque asignado.

@@ -205,8 +205,9 @@ Partial Public Module SincronizacionPos
     Private Function QueFalta(ByVal pg As PostgresException,
                               ByVal paquete As PaqueteSyncDTO) As String
         If paquete Is Nothing OrElse String.IsNullOrEmpty(pg.ConstraintName) Then Return ""
+        ' The child table of the failing key is the one the server names in the error.
         Dim tablaSync = paquete.Tablas.FirstOrDefault(
-                Function(t) t.Llaves.Any(Function(l) l.FKName = pg.ConstraintName))
+                Function(t) String.Equals(t.Tabla, pg.TableName, StringComparison.OrdinalIgnoreCase))
         If tablaSync Is Nothing Then Return ""
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()

@@ -147,6 +147,11 @@ Partial Public Module SincronizacionPos
     Public Enum ModoAplicacion As Integer
         Hechos = 0
         Catalogo = 1
+        ' AplicarTabla names the facts mode Transaccion: rows keyed by uid.
+        Transaccion = Hechos
+        ' A pushed TRASPASO and any other push; both land by primary key.
+        Narrativas = 2
+        Espejo = 3
     End Enum
 
 End Module

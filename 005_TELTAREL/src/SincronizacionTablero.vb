@@ -135,10 +135,10 @@ ORDER BY b.id DESC LIMIT @l"
     End Function
 
     Private Sub Contar(t As TableroReplicaDTO)
-        t.EnLinea = t.Sitios.Count(Function(s) s.Estado = "EN LINEA")
-        t.Atrasados = t.Sitios.Count(Function(s) s.Estado = "ATRASADO")
-        t.SinContacto = t.Sitios.Count(Function(s) s.Estado = "SIN CONTACTO")
-        t.Inactivos = t.Sitios.Count(Function(s) s.Estado = "INACTIVO")
+        t.EnLinea = t.Sitios.Where(Function(s) s.Estado = "EN LINEA").Count()
+        t.Atrasados = t.Sitios.Where(Function(s) s.Estado = "ATRASADO").Count()
+        t.SinContacto = t.Sitios.Where(Function(s) s.Estado = "SIN CONTACTO").Count()
+        t.Inactivos = t.Sitios.Where(Function(s) s.Estado = "INACTIVO").Count()
     End Sub
 
     ''' <summary>

@@ -497,4 +497,18 @@ VALUES (@v, @d, 'Sistema', NOW(), true, NULL) ON CONFLICT DO NOTHING", cn)
         Catch
         End Try
     End Sub
+
+    ' Dentro de una transaccion el error sube, para que quien la abrio la deshaga entera.
+    Private Sub Ejecutar(cn As NpgsqlConnection, sql As String, trx As NpgsqlTransaction)
+        Using cmd As New NpgsqlCommand(sql, cn, trx)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Function Escalar(cn As NpgsqlConnection, sql As String, trx As NpgsqlTransaction) As Object
+        Using cmd As New NpgsqlCommand(sql, cn, trx)
+            Dim v = cmd.ExecuteScalar()
+            Return If(v Is DBNull.Value, Nothing, v)
+        End Using
+    End Function
 End Module

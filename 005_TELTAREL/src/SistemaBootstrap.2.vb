@@ -120,20 +120,10 @@ Partial Public Module SistemaBootstrap
             Paso("AsegurarFestivosDeLey", Sub() AsegurarFestivosDeLey(conServ))
 
             ' Multi-empresa / multi-sucursal, monedas y configuración del ticket.
-            Paso("AsegurarEstructuraMultiEmpresaMonedas", Sub()
-                                                              ' These calls run in order inside one step. If one
-                                                              ' throws, the rest of this lambda is skipped.
-                                                              AsegurarEsquemaModerno(conServ)
-                                                              AsegurarMigracionTiposCambio(conServ)
-                                                              AsegurarFuncionKardex(conServ)
-                                                              AsegurarColumnasRFCImpresion(conServ)
-                                                              AsegurarRespeInfonavitFonacot(conServ)
-                                                              AsegurarVocabularioAcentoPoderes(conServ)
-                                                              AsegurarRazonSocialGrupoOnrecs(conServ)
-                                                          End Sub)
+            Paso("AsegurarEstructuraMultiEmpresaMonedas", Sub() AsegurarEstructuraMultiEmpresaMonedas(conServ))
 
             ' Configuración de la empresa, usuarios y almacenes.
-            Paso("AsegurarEstructuraEmpresaConfiguracion", Sub() AsegurarConfiguracionSucursales(conServ))
+            Paso("AsegurarEstructuraEmpresaConfiguracion", Sub() AsegurarEstructuraEmpresaConfiguracion(conServ))
             Paso("AsegurarEstructuraUsuariosPerfil", Sub() AsegurarEstructuraUsuariosPerfil(conServ))
             Paso("AsegurarEstructuraUsuarioAlmacenes", Sub() AsegurarEstructuraUsuarioAlmacenes(conServ))
             Paso("AsignarAlmacenPredeterminado", Sub() AsignarAlmacenPredeterminado(conServ))
@@ -153,32 +143,24 @@ Partial Public Module SistemaBootstrap
             Paso("MigrarPreciosABase", Sub() MigrarPreciosABase(conServ))
 
             ' Columnas de compras sin impuestos.
-            Paso("AsegurarEstructuraComprasSinImpuestos", Sub() AsegurarColumnasComprasSinImpuestos(conServ))
+            Paso("AsegurarEstructuraComprasSinImpuestos", Sub() ComprasSinImpuestosPos.AsegurarEstructura(conServ))
 
             ' La relación artículo–proveedor de compra.
-            Paso("AsegurarEstructuraProveedoresDeArticulo", Sub() AsegurarTablaArticuloProveedores(conServ))
+            Paso("AsegurarEstructuraProveedoresDeArticulo", Sub() ProveedoresDeArticuloPos.AsegurarEstructura(conServ))
 
             ' Converge la estructura de las juntas de proveedor en todas las
             ' empresas.
-            Paso("AsegurarEstructuraJuntaProveedor", Sub() AsegurarEstructuraJuntaProveedor(conServ))
+            Paso("AsegurarEstructuraJuntaProveedor", Sub() JuntaProveedorPos.AsegurarEstructura(conServ))
 
             ' Empresa, cadena_sucursal, bóveda y cajas del punto de venta.
-            Paso("AsegurarCadenaSucursalAlmacenCaja", Sub()
-                                                          ' These calls run in order inside one step. An
-                                                          ' exception in one skips the calls after it.
-                                                          AsegurarTablaEmpresa(conServ)
-                                                          AsegurarCadenaSucursal(conServ)
-                                                          AsegurarColumnasBoveda(conServ)
-                                                          AsegurarCajasPos(conServ)
-                                                          SincronizarSucursalDesdeCentral(conServ)
-                                                      End Sub)
+            Paso("AsegurarCadenaSucursalAlmacenCaja", Sub() AsegurarCadenaSucursalAlmacenCaja(conServ))
 
             ' Registra la empresa de esta instalación.
             Paso("RegistrarEmpresaDeLaInstalacion", Sub() RegistrarEmpresaDeLaInstalacion(conServ))
 
             ' Deja cada secuencia de llaves internas por encima del máximo
             ' existente.
-            Paso("AsegurarIdentidades", Sub() AsegurarIdentidadesArranque(conServ))
+            Paso("AsegurarIdentidades", Sub() AsegurarIdentidades(conServ))
 
             ' El catálogo de permisos vive en el esquema global.
             Paso("MoverCatalogoDePermisosAGlobal", Sub() MoverCatalogoDePermisosAGlobal(conServ))
@@ -191,7 +173,7 @@ Partial Public Module SistemaBootstrap
 
             ' Sello de versión e historial de borrados de las tablas
             ' compartidas. Tras la auditoría.
-            Paso("AsegurarVersionadoSync", Sub() AsegurarVersionadoSync(conServ))
+            Paso("AsegurarVersionadoSync", Sub() SincronizacionVersiones.Asegurar(conServ))
 
             ' Convierte las contraseñas que aún se guardan sin sal.
             Paso("AsegurarPasswordsConSal", Sub() AsegurarPasswordsConSal(conServ))
@@ -208,14 +190,11 @@ Partial Public Module SistemaBootstrap
 
             ' Catálogo de tipos de producto.
             Paso("AsegurarCatalogoTiposProducto",
-                 Sub() AsegurarEstructuraIncrementalTELTAREL(conServ))
+                 Sub() AsegurarCatalogoTiposProducto(conServ))
 
             ' Impuestos según la familia del artículo (IVA e IEPS).
             Paso("AsegurarImpuestosPorFamilia",
-                 Sub()
-                     AsegurarEstructuraImpuestosPorFamilia(conServ)
-                     AsegurarEstructuraProcesosImpuestosFamilia(conServ)
-                 End Sub)
+                 Sub() AsegurarImpuestosPorFamilia(conServ))
 
             ' Bandera de artículos desactivados por impuestos.
             If Bitacora.ExisteTabla(conServ, Conexion.BaseDatos, "cat_articulos") AndAlso
@@ -298,7 +277,7 @@ Partial Public Module SistemaBootstrap
 
             ' Familias de gasto de cada empresa.
             Paso("AsegurarFamiliasGasto",
-                 Sub() AsegurarEstructuraFamiliasGasto(conServ))
+                 Sub() FamiliasGastoPos.Asegurar(conServ))
 
             ' These seeding routines receive no connection, unlike the structure steps around
             ' them.
@@ -310,13 +289,13 @@ Partial Public Module SistemaBootstrap
             Paso("AsegurarEstructuraWhatsApp", Sub() AsegurarEstructuraWhatsApp(conServ))
             Paso("SembrarPlantillasWhatsApp", AddressOf SembrarPlantillasWhatsApp)
             Paso("AsegurarEstructuraTelegram", Sub() AsegurarEstructuraTelegram(conServ))
-            Paso("AsegurarEstructuraCorreoSalida", Sub() AsegurarEstructuraCorreoSalida(conServ))
+            Paso("AsegurarEstructuraCorreoSalida", Sub() CorreoSalidaPos.AsegurarEstructura(conServ))
 
             ' Impresiones CFDI y reglas de retención.
             Paso("AsegurarEstructuraImpresionesCfdi",
-                 Sub() AsegurarEstructuraImpresionesCfdi(conServ))
+                 Sub() ImpresionesCfdiPos.AsegurarEstructura(conServ))
             Paso("AsegurarEstructuraReglasRetencion",
-                 Sub() AsegurarEstructuraReglasRetencion(conServ))
+                 Sub() RetencionesPos.AsegurarEstructura(conServ))
 
             ' Unidad SAT secundaria y catálogos SAT de carta porte. Se tolera
             ' el error.

@@ -48,7 +48,7 @@ Partial Public Module SistemaBootstrap
             If Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "sis_empresa_configuracion", "licencia_modulos") Then
                 Ejecutar(cn, "ALTER TABLE sis_empresa_configuracion ADD COLUMN licencia_modulos text NOT NULL DEFAULT ''")
             End If
-            For Each bandera In {"permite_movil", "permite_fiscal", "permite_rh", "permite_nomina_fiscal"}
+            For Each bandera As String In {"permite_movil", "permite_fiscal", "permite_rh", "permite_nomina_fiscal"}
                 If Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "sis_empresa_configuracion", bandera) Then
                     ' Column names are appended straight into the SQL and come only from the
                     ' literal array above.

@@ -63,7 +63,7 @@ SELECT " & usuarioId & ", f.id, true FROM sis_formularios f WHERE f.nombre_formu
             Tuple.Create("inventarios", "Encargado de inventarios", "INVENTARIOS")}
         ' NOT EXISTS makes each insert idempotent per username. Every password starts as the hash
         ' of its own username.
-        For Each usuario In usuarios
+        For Each usuario As Tuple(Of String, String, String) In usuarios
             Using cmd As New NpgsqlCommand("INSERT INTO sis_usuarios (nombre, usuario, password_hash, activo, sucursal_id, perfil_id, acceso_todas_sucursales)
 SELECT @n, @u, @p, true, @s, (SELECT id FROM sis_perfiles WHERE codigo=@perfil::citext LIMIT 1), false
 WHERE NOT EXISTS (SELECT 1 FROM sis_usuarios WHERE usuario=@u::citext)", cn)

@@ -129,9 +129,6 @@ Public Module UsuariosPos
     Public Function ValidarPermisoMisSucursales(usuarioId As Integer, permisoClave As String) As Boolean
         If usuarioId <= 0 OrElse String.IsNullOrWhiteSpace(permisoClave) Then Return False
 
-        ' El usuario efectivo se toma del perfil de la sesion.
-        Dim dtoPerfil = Sesion.ObtenerPerfil(usuarioId, permisoClave)
-
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
             Using cmd As New NpgsqlCommand(
@@ -170,7 +167,7 @@ Public Module UsuariosPos
                         WHERE id = @u AND activo = true AND superadmin = true
 
                         limit 1", cn)
-                cmd.Parameters.AddWithValue("@u", dtoPerfil.idUsuarioQueCapturaId)
+                cmd.Parameters.AddWithValue("@u", usuarioId)
                 cmd.Parameters.AddWithValue("@l", permisoClave)
                 Return cmd.ExecuteScalar() IsNot Nothing
             End Using
