@@ -23,9 +23,9 @@ Public Module RelojAgentePos
 
     ''' <summary>mono en el PATH, o "" si no esta: fuera de Windows el ayudante corre con el.</summary>
     Private Function RutaMono() As String
-        For Each dir In If(Environment.GetEnvironmentVariable("PATH"), "").Split(System.IO.Path.PathSeparator)
-            Dim ruta = System.IO.Path.Combine(dir, "mono")
-            If dir <> "" AndAlso File.Exists(ruta) Then Return ruta
+        For Each carpeta In If(Environment.GetEnvironmentVariable("PATH"), "").Split(System.IO.Path.PathSeparator)
+            Dim ruta = System.IO.Path.Combine(carpeta, "mono")
+            If carpeta <> "" AndAlso File.Exists(ruta) Then Return ruta
         Next
         Return ""
     End Function
