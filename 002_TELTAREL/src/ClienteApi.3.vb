@@ -801,4 +801,57 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Búsquedas y empresas hermanas"
+
+    ''' <summary>Busca proveedores. Devuelve DataTable compacto.</summary>
+    Public Function BuscarProveedores(filtro As String, Optional empresaId As Integer? = Nothing, Optional incluirInactivos As Boolean = False, Optional soloConSaldo As Boolean = False, Optional rol As String = Nothing) As DataTable
+        ' Booleans are interpolated with their .NET text ("True"/"False"). A Nothing filtro is
+        ' sent as empty, and a blank or whitespace-only rol is left out of the query.
+        Dim qs = $"?filtro={Uri.EscapeDataString(If(filtro, ""))}&incluirInactivos={incluirInactivos}&soloConSaldo={soloConSaldo}" &
+                 If(empresaId.HasValue, $"&empresaId={empresaId.Value}", "") &
+                 If(Not String.IsNullOrWhiteSpace(rol), $"&rol={Uri.EscapeDataString(rol)}", "")
+        Dim dto = ObtenerJson(Of DataTableJsonDTO)($"/api/busqueda/proveedores{qs}")
+        Return DataTableJson.DeJson(dto)
+    End Function
+
+    ''' <summary>Busca clientes. Devuelve DataTable con columnas para los buscadores.
+    ''' Por default esta extendida; si solo necesita datos mínimos usar extendida:=False.
+    ''' </summary>
+    Public Function BuscarClientes(filtro As String,
+            Optional empresaId As Integer? = Nothing, Optional incluirInactivos As Boolean = False,
+            Optional columna As String = Nothing,
+            Optional extendida As Boolean = True,
+            Optional limitarSucursalId As Integer? = Nothing,
+            Optional soloConSaldo As Boolean = False) As DataTable
+        ' columna is only checked for empty, so a whitespace-only value is still sent. empresaId
+        ' and limitarSucursalId are added only when they have a value.
+        Dim qs = $"?filtro={Uri.EscapeDataString(If(filtro, ""))}&incluirInactivos={incluirInactivos}&extendida={extendida}&soloConSaldo={soloConSaldo}" &
+                 If(empresaId.HasValue, $"&empresaId={empresaId.Value}", "") &
+                 If(Not String.IsNullOrEmpty(columna), $"&columna={Uri.EscapeDataString(columna)}", "") &
+                 If(limitarSucursalId.HasValue, $"&limitarSucursalId={limitarSucursalId.Value}", "")
+        Dim dto = ObtenerJson(Of DataTableJsonDTO)($"/api/busqueda/clientes{qs}")
+        Return DataTableJson.DeJson(dto)
+    End Function
+
+    ''' <summary>Obtiene las opciones de empresas hermanas.</summary>
+    Public Function ObtenerOpcionesHermanas() As List(Of EmpresasHermanasPos.OpcionHermanaDTO)
+        Return ObtenerJson(Of List(Of EmpresasHermanasPos.OpcionHermanaDTO))("/api/hermanas/opciones")
+    End Function
+
+    ''' <summary>Lee de qué empresa es hermana un proveedor/cliente antes ya declarado.</summary>
+    Public Function HermanaDe(tipo As String, id As Integer) As String
+        ' A null response or a null Valor both come back as "". tipo goes into the path unescaped.
+        Return If(ObtenerJson(Of StringResponseDTO)($"/api/{tipo}/{id}/hermana")?.Valor, "")
+    End Function
+
+    ''' <summary>Declara que un registro es el hermano de otro registro en otro esquema.</summary>
+    Public Function DeclararHermana(tipo As String, id As Integer, esquema As String) As String
+        ' A Nothing esquema is posted as "". Like HermanaDe, tipo is placed in the path without
+        ' escaping.
+        Dim body As New EmpresasHermanasPos.OpcionHermanaDTO With {.Esquema = If(esquema, "")}
+        Return PostearJson(Of EmpresasHermanasPos.OpcionHermanaDTO, ResultadoSimpleDTO)($"/api/{tipo}/{id}/hermana", body).Mensaje
+    End Function
+
+#End Region
+
 End Module

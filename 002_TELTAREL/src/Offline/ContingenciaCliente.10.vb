@@ -71,21 +71,6 @@ Namespace Offline
             End If
         End Sub
 
-        Public Shared Sub Preparar(cajaId As Integer)
-            Nota("preparar(" & CStr(cajaId) & ") abierto=" & CStr(OfflineStore.Abierto) & " activo=" & CStr(ModoOffline.Activo))
-            If OfflineStore.Abierto AndAlso cajaId > 0 AndAlso Not ModoOffline.Activo Then
-                ' A different register is always prepared. The same register is skipped until 5
-                ' minutes have passed since the last preparation.
-                If cajaId <> _cajaId OrElse Not ((Date.UtcNow - _ultimaPreparacion).TotalMinutes < 5) Then
-                    ' Only the caller that changes the flag from 0 to 1 starts a preparation;
-                    ' while it stays 1, further calls do nothing.
-                    If Threading.Interlocked.Exchange(_preparando, 1) <> 1 Then
-                        Task.Run(Sub() PrepararAhora(cajaId))
-                    End If
-                End If
-            End If
-        End Sub
-
         ' Lo que sucede con la contingencia se escribe en errores_offline.txt, junto al almacen local.
         Friend Shared Sub Nota(mensaje As String)
             Try

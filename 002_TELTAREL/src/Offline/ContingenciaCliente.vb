@@ -107,6 +107,21 @@ Namespace Offline
             End Try
         End Sub
 
+        Public Shared Sub Preparar(cajaId As Integer)
+            Nota("preparar(" & CStr(cajaId) & ") abierto=" & CStr(OfflineStore.Abierto) & " activo=" & CStr(ModoOffline.Activo))
+            If OfflineStore.Abierto AndAlso cajaId > 0 AndAlso Not ModoOffline.Activo Then
+                ' A different register is always prepared. The same register is skipped until 5
+                ' minutes have passed since the last preparation.
+                If cajaId <> _cajaId OrElse Not ((Date.UtcNow - _ultimaPreparacion).TotalMinutes < 5) Then
+                    ' Only the caller that changes the flag from 0 to 1 starts a preparation;
+                    ' while it stays 1, further calls do nothing.
+                    If Threading.Interlocked.Exchange(_preparando, 1) <> 1 Then
+                        Task.Run(Sub() PrepararAhora(cajaId))
+                    End If
+                End If
+            End If
+        End Sub
+
         Private Shared Sub CargarDeDisco()
             Dim paquete As String = OfflineStore.LeerValor("paquete")
             Dim llave As String = OfflineStore.LeerValor("llave")
