@@ -18,7 +18,7 @@ Public Module ServicioRp
     ' Nombre interno del servicio del servidor y como aparece en services.msc.
     Public Const NombreServicio As String = "TELTARELAgricolaServer"
     Public Const NombreVisible As String = "TELTAREL Agrícola Server"
-    Public Const CarpetaLogs As String = "C:\ProgramData\TELTAREL-Agricola\logs"
+    Public ReadOnly CarpetaLogs As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "TELTAREL-Agricola", "logs")
 
     ' Puerto HTTPS del movil en la LAN (fijo, es un contrato con los moviles).
     Public Const PuertoHttpsMovil As Integer = 5446
@@ -26,7 +26,7 @@ Public Module ServicioRp
     ' Donde se recuerda cual .exe fue el elegido en el navegador. Es un puntero
     ' minusculo dentro de ProgramData: vive fuera de cualquier carpeta de programa,
     ' asi que actualizar o borrar una copia del servidor no borra la eleccion.
-    Public Const RutaEleccionExe As String = "C:\ProgramData\TELTAREL-Agricola\ruta-servidor.txt"
+    Public ReadOnly RutaEleccionExe As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "TELTAREL-Agricola", "ruta-servidor.txt")
 
     ' ============================== ESTADO ==============================
 
