@@ -1,4 +1,4 @@
-Friend Class IniciarInventarioFisicoRequestDTO
+Public Class IniciarInventarioFisicoRequestDTO
     Public Property AlmacenId As Integer
     Public Property SucursalId As Integer
     Public Property UsuarioId As Integer
@@ -15,7 +15,7 @@ Friend Class IniciarInventarioFisicoRequestDTO
     Public Property BloqueaMovimientos As Boolean
 End Class
 
-Friend Class RegistrarConteoRequestDTO
+Public Class RegistrarConteoRequestDTO
     Public Property MarbeteId As Long
     ''' <summary>
     ''' Decimal keeps fractional counts exact, with no binary rounding.
@@ -33,11 +33,11 @@ Friend Class RegistrarConteoRequestDTO
     Public Property CapturadoEnPeso As Boolean
 End Class
 
-Friend Class EstatusConteoResponseDTO
+Public Class EstatusConteoResponseDTO
     Public Property Estatus As String
 End Class
 
-Friend Class ResolverMarbeteRequestDTO
+Public Class ResolverMarbeteRequestDTO
     Public Property MarbeteId As Long
     Public Property CantidadFinal As Decimal
     Public Property UsuarioId As Integer

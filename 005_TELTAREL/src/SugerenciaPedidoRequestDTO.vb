@@ -1,4 +1,4 @@
-Friend Class SugerenciaPedidoRequestDTO
+Public Class SugerenciaPedidoRequestDTO
     Public Property ProveedorId As Integer
     Public Property AlmacenId As Integer
     Public Property ArticulosExcluidos As List(Of Integer)

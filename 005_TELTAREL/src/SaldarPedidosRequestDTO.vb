@@ -1,4 +1,4 @@
-Friend Class SaldarPedidosRequestDTO
+Public Class SaldarPedidosRequestDTO
     ''' <summary>
     ''' A list of Long ids lets one request settle several orders at once.
     ''' </summary>

@@ -1,10 +1,10 @@
-Friend Class IniciarPreinventarioRequestDTO
+Public Class IniciarPreinventarioRequestDTO
     Public Property AlmacenId As Integer
     Public Property SucursalId As Integer
     Public Property Observaciones As String
 End Class
 
-Friend Class RenglonPreinventarioRequestDTO
+Public Class RenglonPreinventarioRequestDTO
     Public Property PreinventarioId As Long
     Public Property Codigo As String
     ''' <summary>
@@ -18,11 +18,11 @@ Friend Class RenglonPreinventarioRequestDTO
     Public Property ContadorId As Integer?
 End Class
 
-Friend Class IdRequestDTO
+Public Class IdRequestDTO
     Public Property Id As Long
 End Class
 
-Friend Class GuardarPresentacionRequestDTO
+Public Class GuardarPresentacionRequestDTO
     Public Property ArticuloId As Integer
     Public Property PresentacionCodigo As String
     ''' <summary>
@@ -31,20 +31,20 @@ Friend Class GuardarPresentacionRequestDTO
     Public Property Factor As Decimal?
 End Class
 
-Friend Class GenerarConteoDesdePreinventarioRequestDTO
+Public Class GenerarConteoDesdePreinventarioRequestDTO
     Public Property PreinventarioId As Long
     Public Property SoloDiferencias As Boolean
     Public Property Politica As String
     Public Property BloqueaMovimientos As Boolean
 End Class
 
-Friend Class ClasificarArticulosRequestDTO
+Public Class ClasificarArticulosRequestDTO
     Public Property ArticuloIds As List(Of Integer)
     Public Property Clasificacion As String
     Public Property UsuarioId As Integer
 End Class
 
-Friend Class CicloConteoRequestDTO
+Public Class CicloConteoRequestDTO
     Public Property Id As Integer
     Public Property AlmacenId As Integer
     Public Property LineaId As Integer?
@@ -57,24 +57,24 @@ Friend Class CicloConteoRequestDTO
     Public Property Activo As Boolean
 End Class
 
-Friend Class EjecutarCicloRequestDTO
+Public Class EjecutarCicloRequestDTO
     Public Property CicloId As Integer
     Public Property SucursalId As Integer
     Public Property UsuarioId As Integer
 End Class
 
-Friend Class AgregarMarbeteManualRequestDTO
+Public Class AgregarMarbeteManualRequestDTO
     Public Property InventarioFisicoId As Long
     Public Property ArticuloId As Integer
 End Class
 
-Friend Class CapturarMarbeteRequestDTO
+Public Class CapturarMarbeteRequestDTO
     Public Property MarbeteId As Long
     Public Property CantidadContada As Decimal
     Public Property UsuarioId As Integer
 End Class
 
-Friend Class CerrarInventarioFisicoRequestDTO
+Public Class CerrarInventarioFisicoRequestDTO
     Public Property InventarioFisicoId As Long
     Public Property UsuarioId As Integer
 End Class
@@ -83,6 +83,6 @@ End Class
 ''' Ids are Long, like the preinventory, physical inventory and count sheet ids in the requests
 ''' above.
 ''' </summary>
-Friend Class IdsResponseDTO
+Public Class IdsResponseDTO
     Public Property Ids As List(Of Long)
 End Class

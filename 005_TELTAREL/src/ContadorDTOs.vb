@@ -1,4 +1,4 @@
-Friend Class ContadorRequestDTO
+Public Class ContadorRequestDTO
     Public Property Id As Integer
     Public Property Codigo As String
     Public Property Nombre As String
@@ -17,11 +17,11 @@ Friend Class ContadorRequestDTO
     Public Property AlmacenIds As List(Of Integer)
 End Class
 
-Friend Class AltaContadorUsuarioRequestDTO
+Public Class AltaContadorUsuarioRequestDTO
     Public Property UsuarioId As Integer
 End Class
 
-Friend Class AltaAyudanteConteoRequestDTO
+Public Class AltaAyudanteConteoRequestDTO
     Public Property Nombre As String
     Public Property Usuario As String
     Public Property Password As String
@@ -31,6 +31,6 @@ Friend Class AltaAyudanteConteoRequestDTO
     Public Property VigenciaHasta As Date
     Public Property AlmacenIds As List(Of Integer)
 End Class
-Friend Class BajaAyudanteConteoRequestDTO
+Public Class BajaAyudanteConteoRequestDTO
     Public Property ContadorId As Integer
 End Class
