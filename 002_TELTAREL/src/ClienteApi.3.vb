@@ -258,7 +258,7 @@ Partial Public Module ClienteApi
         Dim cuerpoJson = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
         ' Espejo offline (mejor esfuerzo): lo que devolvio el servidor queda
         ' en el cache local, para sobrevivir a una caida del servidor.
-        TELTAREL.Offline.ContingenciaCliente.Espejar(ruta, cuerpoJson)
+        Espejar(ruta, cuerpoJson)
         ' An empty or whitespace body is treated like a 404. Deserialize would throw on it.
         If String.IsNullOrWhiteSpace(cuerpoJson) Then Return Nothing
         Return JsonSerializer.Deserialize(Of T)(cuerpoJson, _jsonOpciones)

@@ -8,7 +8,7 @@ Imports TELTAREL.Offline
 ''' El nucleo de ClienteApi: el servidor al que habla esta terminal, los dos HttpClient, el
 ''' login y las llamadas GET/POST con las cabeceras que lee el SesionMiddleware del servidor
 ''' (Authorization: Bearer, X-TELTAREL-Formulario, -Terminal, -Equipo, -Version, -Intento).
-''' Sin servidor, las respuestas las da la contingencia (Offline.ContingenciaCliente).
+''' Sin servidor, las respuestas las da la contingencia (ClienteApiContingencia.vb).
 ''' </summary>
 Partial Public Module ClienteApi
 
@@ -134,7 +134,7 @@ Partial Public Module ClienteApi
             Try
                 resp = _http.SendAsync(pet).GetAwaiter().GetResult()
             Catch ex As Exception When ServidorNoDisponibleException.Es(ex)
-                Throw New ServidorNoDisponibleException(ContingenciaCliente.NecesitaServidor())
+                Throw New ServidorNoDisponibleException(MensajeSinServidor())
             End Try
             Using resp
                 If resp.StatusCode = HttpStatusCode.Unauthorized Then Return Nothing
@@ -188,39 +188,56 @@ Partial Public Module ClienteApi
     ''' contesta, ServidorNoDisponibleException.
     ''' </summary>
     Private Function GetConMemoria(ruta As String, Optional cliente As HttpClient = Nothing) As HttpResponseMessage
-        If ModoOffline.Activo Then
-            Dim local = ContingenciaCliente.RespuestaLocal(ruta)
-            If local IsNot Nothing Then Return local
-        End If
+        Dim local As HttpResponseMessage = Nothing
+        Contingencia("GET", ruta, Nothing, Nothing, False, local)
+        If local IsNot Nothing Then Return local
         Dim pet As New HttpRequestMessage(HttpMethod.Get, Absoluta(ruta))
         PonerCabeceras(pet, Nothing, True)
         Try
             Return If(cliente, _http).SendAsync(pet).GetAwaiter().GetResult()
         Catch ex As Exception When ServidorNoDisponibleException.Es(ex)
-            ModoOffline.EntrarPorFalla()
-            Dim local = ContingenciaCliente.RespuestaLocal(ruta)
+            Contingencia("GET", ruta, Nothing, Nothing, True, local)
             If local IsNot Nothing Then Return local
-            Throw New ServidorNoDisponibleException(ContingenciaCliente.NecesitaServidor())
+            Throw New ServidorNoDisponibleException(MensajeSinServidor())
         End Try
     End Function
 
     Private Function PostConMemoria(ruta As String, json As String, cliente As HttpClient) As HttpResponseMessage
         Dim url = Absoluta(ruta)
         Dim intento = Guid.NewGuid().ToString()
-        If ModoOffline.Activo Then
-            Dim local = ContingenciaCliente.RespuestaPostLocal(url, json, intento)
-            If local IsNot Nothing Then Return local
-        End If
+        Dim local As HttpResponseMessage = Nothing
+        Contingencia("POST", url, json, intento, False, local)
+        If local IsNot Nothing Then Return local
         Dim pet As New HttpRequestMessage(HttpMethod.Post, url) With {.Content = New StringContent(json, Encoding.UTF8, "application/json")}
         PonerCabeceras(pet, intento, True)
         Try
             Return If(cliente, _http).SendAsync(pet).GetAwaiter().GetResult()
         Catch ex As Exception When ServidorNoDisponibleException.Es(ex)
-            ModoOffline.EntrarPorFalla()
-            Dim local = ContingenciaCliente.RespuestaPostLocal(url, json, intento)
+            Contingencia("POST", url, json, intento, True, local)
             If local IsNot Nothing Then Return local
-            Throw New ServidorNoDisponibleException(ContingenciaCliente.NecesitaServidor())
+            Throw New ServidorNoDisponibleException(MensajeSinServidor())
         End Try
+    End Function
+
+    ''' <summary>
+    ''' La contingencia de esta terminal (ClienteApiContingencia.vb): con el modo sin servidor
+    ''' prendido, o cuando la llamada no llego (fallo), deja en respuesta lo que contesta lo local.
+    ''' </summary>
+    Partial Private Sub Contingencia(metodo As String, rutaOUrl As String, json As String, intento As String, fallo As Boolean, ByRef respuesta As HttpResponseMessage)
+    End Sub
+
+    ''' <summary>Lo que contesto el servidor se guarda para la contingencia.</summary>
+    Partial Private Sub Espejar(ruta As String, json As String)
+    End Sub
+
+    ''' <summary>El aviso de que la operacion necesita el servidor.</summary>
+    Partial Private Sub AvisoSinServidor(ByRef mensaje As String)
+    End Sub
+
+    Private Function MensajeSinServidor() As String
+        Dim mensaje = "No hay conexion con el servidor. Espera un momento y vuelve a intentarlo."
+        AvisoSinServidor(mensaje)
+        Return mensaje
     End Function
 
     ''' <summary>El Mensaje del ErrorResponseDTO del servidor, o un texto con el codigo y la ruta.</summary>
@@ -256,7 +273,7 @@ Partial Public Module ClienteApi
         Using resp = GetConMemoria(ruta, cliente)
             AsegurarExito(resp)
             Dim json = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
-            ContingenciaCliente.Espejar(ruta, json)
+            Espejar(ruta, json)
             If String.IsNullOrWhiteSpace(json) Then Return Nothing
             Return JsonSerializer.Deserialize(Of T)(json, _jsonOpciones)
         End Using
