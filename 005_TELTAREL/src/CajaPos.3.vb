@@ -195,7 +195,7 @@ Partial Public Module CajaPos
         Dim cajas = ObtenerCajasSucursal(sucursalId)
         ' A branch without registers gets Nothing, meaning no register filter. Otherwise only
         ' registers with the flag qualify, and an empty set blocks every session.
-        Dim habilitadas = If(cajas.Count = 0, Nothing, cajas.Where(Function(c) c.CobranzaEfectivoCaja).Select(Function(c) c.Id).ToHashSet())
+        Dim habilitadas = If(cajas.Count = 0, Nothing, cajas.Where(Function(c) c.AceptaCobranzaCxC).Select(Function(c) c.Id).ToHashSet())
         Return SesionPropiaEn(sucursalId, usuarioId, habilitadas)
     End Function
 
@@ -219,18 +219,18 @@ Partial Public Module CajaPos
         Dim cajas = ObtenerCajasSucursal(sucursalId)
         ' Without registers configured the branch may collect, keeping its behavior without a
         ' register.
-        Return cajas.Count = 0 OrElse cajas.Any(Function(c) c.CobranzaEfectivoCaja)
+        Return cajas.Count = 0 OrElse cajas.Any(Function(c) c.AceptaCobranzaCxC)
     End Function
 
     Public Function SucursalPermitePagoProveedoresCaja(sucursalId As Integer) As Boolean
         ' Sin cajas configuradas: se mantiene el comportamiento sin caja.
         Dim cajas = ObtenerCajasSucursal(sucursalId)
-        Return cajas.Count = 0 OrElse cajas.Any(Function(c) c.PagoProveedoresEfectivoCaja)
+        Return cajas.Count = 0 OrElse cajas.Any(Function(c) c.AceptaPagoProveedores)
     End Function
 
     Public Function ObtenerSesionAbiertaParaPagoProveedores(sucursalId As Integer, usuarioId As Integer) As CajaSesionDTO
         Dim cajas = ObtenerCajasSucursal(sucursalId)
-        Dim habilitadas = If(cajas.Count = 0, Nothing, cajas.Where(Function(c) c.PagoProveedoresEfectivoCaja).Select(Function(c) c.Id).ToHashSet())
+        Dim habilitadas = If(cajas.Count = 0, Nothing, cajas.Where(Function(c) c.AceptaPagoProveedores).Select(Function(c) c.Id).ToHashSet())
         Return SesionPropiaEn(sucursalId, usuarioId, habilitadas)
     End Function
 
@@ -271,14 +271,14 @@ Partial Public Module CajaPos
     ' (o reabierta por mi). Filtra por las cajas con permiso de devolucion.
     Public Function ObtenerSesionAbiertaParaDevolucion(sucursalId As Integer, usuarioId As Integer) As CajaSesionDTO
         Dim cajas = ObtenerCajasSucursal(sucursalId)
-        Dim habilitadas = If(cajas.Count = 0, Nothing, cajas.Where(Function(c) c.DevolucionEfectivoCaja).Select(Function(c) c.Id).ToHashSet())
+        Dim habilitadas = If(cajas.Count = 0, Nothing, cajas.Where(Function(c) c.AceptaDevoluciones).Select(Function(c) c.Id).ToHashSet())
         Return SesionPropiaEn(sucursalId, usuarioId, habilitadas)
     End Function
 
     Public Function SucursalPermiteDevolucionCaja(sucursalId As Integer) As Boolean
         ' Sin cajas configuradas: se mantiene el comportamiento sin caja.
         Dim cajas = ObtenerCajasSucursal(sucursalId)
-        Return cajas.Count = 0 OrElse cajas.Any(Function(c) c.DevolucionEfectivoCaja)
+        Return cajas.Count = 0 OrElse cajas.Any(Function(c) c.AceptaDevoluciones)
     End Function
 
 End Module

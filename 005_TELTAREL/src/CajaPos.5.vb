@@ -272,10 +272,14 @@ Partial Public Module CajaPos
     ''' corte de caja, donde se calcula dentro de la transaccion del cierre para
     ''' guardar exactamente el esperado con que se calculo la diferencia.
     ''' </summary>
+    ''' <summary>El efectivo que debe haber en el cajon del turno @c (tras un SELECT): la misma
+    ''' cuenta para el corte y para el arqueo.</summary>
+    Friend Const SubqueryEfectivoCaja As String = " COALESCE(SUM(CASE WHEN naturaleza='INGRESO' THEN importe ELSE -importe END),0) FROM ven_caja_movimientos WHERE caja_sesion_id=@c"
+
     Friend Function CalcularEfectivoEsperadoConConexion(ByVal cn As NpgsqlConnection, ByVal tx As NpgsqlTransaction, ByVal cajaSesionId As Long) As Decimal
         ' Los retiros llevan naturaleza EGRESO y los depositos INGRESO: el
         ' efectivo se ajusta asi por los dos lados.
-        Using cmd As New NpgsqlCommand("SELECT COALESCE(SUM(CASE WHEN naturaleza='INGRESO' THEN importe ELSE -importe END),0) FROM ven_caja_movimientos WHERE caja_sesion_id=@c", cn)
+        Using cmd As New NpgsqlCommand("SELECT" & SubqueryEfectivoCaja, cn)
             cmd.Transaction = tx
             cmd.Parameters.AddWithValue("@c", cajaSesionId)
             Return Convert.ToDecimal(cmd.ExecuteScalar())

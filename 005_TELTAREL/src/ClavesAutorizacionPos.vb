@@ -36,9 +36,9 @@ Public Module ClavesAutorizacionPos
                                             "AND c.id = (SELECT MAX(c2.id) FROM sis_claves_autorizacion c2 WHERE c2.usuario_id = c.usuario_id)", cn)
                 Using dr = cmd.ExecuteReader()
                     While dr.Read()
-                        Dim sal As Byte() = RandomNumberGenerator.GetBytes(16)
+                        Dim sal As Byte() = Net48Compat.GetBytes(16)
                         Dim iter As Integer = 100000
-                        Dim hashForma As Byte() = Rfc2898DeriveBytes.Pbkdf2(Encoding.UTF8.GetBytes(dr.GetString(2).Trim()), sal, iter, HashAlgorithmName.SHA256, 32)
+                        Dim hashForma As Byte() = Net48Compat.Pbkdf2(Encoding.UTF8.GetBytes(dr.GetString(2).Trim()), sal, iter, HashAlgorithmName.SHA256, 32)
                         lista.Add(New SupervisorContingenciaDTO() With {.UsuarioId = dr.GetInt32(0), .Nombre = dr.GetString(1), .VenceEnSegundos = dr.GetInt32(3), .Verificador = iter.ToString() & ":" & Convert.ToBase64String(sal) & ":" & Convert.ToBase64String(hashForma)})
                     End While
                 End Using
@@ -48,7 +48,7 @@ Public Module ClavesAutorizacionPos
     End Function
 
     Public Function GenerarClave(usuarioId As Integer) As String
-        Dim nueva As String = RandomNumberGenerator.GetInt32(0, 10000).ToString("0000")
+        Dim nueva As String = Net48Compat.GetInt32(0, 10000).ToString("0000")
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
             Using cmd As New NpgsqlCommand("INSERT INTO sis_claves_autorizacion (usuario_id, clave) VALUES (@u,@c)", cn)

@@ -56,7 +56,7 @@ Public Module ContingenciaVentaPos
                             End Using
                         Next
                         If serie Is Nothing Then Throw New InvalidOperationException("No se pudo asignar una serie a esta terminal.")
-                        llave = RandomNumberGenerator.GetBytes(32)
+                        llave = Net48Compat.GetBytes(32)
                         Using cmd As New NpgsqlCommand("INSERT INTO ven_terminales_contingencia (terminal, caja_id, serie, llave) VALUES (@t,@c,@s,@l)", cn)
                             cmd.Transaction = tx : cmd.Parameters.AddWithValue("@t", terminal) : cmd.Parameters.AddWithValue("@c", cajaId) : cmd.Parameters.AddWithValue("@s", serie) : cmd.Parameters.AddWithValue("@l", llave) : cmd.ExecuteNonQuery()
                         End Using
@@ -104,7 +104,7 @@ Public Module ContingenciaVentaPos
         If cajaTerminal <> cajaId Then Throw New InvalidOperationException("La terminal firmo para otra caja distinta a la del turno.")
         Dim firmaCalculada = FirmarCanon(llave, c.Canon)
         Dim firmaRecibida = If(c.Firma, "").Trim().ToLowerInvariant()
-        If Not CryptographicOperations.FixedTimeEquals(Encoding.ASCII.GetBytes(firmaCalculada), Encoding.ASCII.GetBytes(firmaRecibida)) Then Throw New InvalidOperationException("La firma no corresponde al contenido.")
+        If Not Net48Compat.FixedTimeEquals(Encoding.ASCII.GetBytes(firmaCalculada), Encoding.ASCII.GetBytes(firmaRecibida)) Then Throw New InvalidOperationException("La firma no corresponde al contenido.")
         Dim partes = c.Canon.Split("|"c)
         ' El canon de una operacion de turno lleva nueve partes: version, intento,
         ' terminal, operacion, fecha, caja, usuario, turno e importe.
@@ -139,7 +139,7 @@ Public Module ContingenciaVentaPos
     End Function
 
     Public Function FirmarCanon(ByVal llave() As Byte, ByVal canon As String) As String
-        Return Convert.ToHexString(HMACSHA256.HashData(llave, Encoding.UTF8.GetBytes(canon))).ToLowerInvariant()
+        Return Net48Compat.ToHexString(Net48Compat.HMACSHA256HashData(llave, Encoding.UTF8.GetBytes(canon))).ToLowerInvariant()
     End Function
 
     Private Function Numero(ByVal texto As String) As Decimal
@@ -217,7 +217,7 @@ Public Module ContingenciaVentaPos
 
         Dim firmaCalculada = FirmarCanon(llave, c.Canon)
         Dim firmaRecibida = If(c.Firma, "").Trim().ToLowerInvariant()
-        If Not CryptographicOperations.FixedTimeEquals(Encoding.ASCII.GetBytes(firmaCalculada), Encoding.ASCII.GetBytes(firmaRecibida)) Then Throw New InvalidOperationException("La firma no corresponde al contenido.")
+        If Not Net48Compat.FixedTimeEquals(Encoding.ASCII.GetBytes(firmaCalculada), Encoding.ASCII.GetBytes(firmaRecibida)) Then Throw New InvalidOperationException("La firma no corresponde al contenido.")
 
         Dim partes = c.Canon.Split("|"c)
         ' El canon de la venta lleva diez partes: version, intento, terminal,
@@ -416,7 +416,7 @@ Public Module ContingenciaVentaPos
                 Dim faltantes = cola.Where(Function(c) Not loRecibido.Contains(c.Folio)).ToList
                 fila.EnCola = faltantes.Count
                 fila.ImporteEnCola = faltantes.Sum(Function(c) c.Total)
-                fila.Rechazadas = faltantes.Count(Function(c) c.Rechazada)
+                fila.Rechazadas = Enumerable.Count(faltantes, Function(c) c.Rechazada)
                 ' Los atendidos se cruzan por la serie actual.
                 Dim atendidos As New Dictionary(Of Long, FolioAtendidoDTO)
                 Using cmd As New NpgsqlCommand("SELECT a.folio, a.nota, COALESCE(u.nombre,''), a.fecha FROM ven_folios_contingencia_atendidos a LEFT JOIN sis_usuarios u ON u.id = a.usuario_id WHERE a.serie=@s ORDER BY a.folio", cn)

@@ -627,7 +627,7 @@ VALUES (@doc,@ren,@art,@cod,@desc,@alm,@uni,@factor,@cant,@precio,@preciolista,@
 
                         ' Efecto en bancos y terminales de los pagos.
                         BancosTerminalesPos.AplicarEfectoBanco(cn, tx, docId, sucursalId, cajaSesionId,
-                                                               tipoInfo.Nombre & " " & FolioDocumento.Formatear(series:=serie, folio:=folio), usuarioId, 1D, 0L, 0)
+                                                               tipoInfo.Nombre & " " & FolioDocumento.Formatear(serie:=serie, folio:=folio), usuarioId, 1D, 0L, 0)
 
                         ' Venta de contado sin sesion de caja: el efectivo va a tesoreria.
                         If esContado AndAlso Not cajaSesionId.HasValue Then

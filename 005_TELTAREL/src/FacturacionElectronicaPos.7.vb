@@ -206,7 +206,7 @@ VALUES (@f,@t,@d,@c,@n,@ds,@i1,@i2,@i3,@i4,@i5,@tl)", cn, tx)
 
                     Dim limite As Decimal = LimiteEfectivoFactura()
                     ' formas(0) always exists because ids is never empty at this point.
-                    Dim formas = ids.Select(Function(t) FormaPagoSatTicket(cn, tx, t)).Distinct().ToList()
+                    Dim formas = ids.Select(Function(t) FormaPagoSatDeTicket(cn, tx, t)).Distinct().ToList()
                     If formas.Count > 1 Then Throw New InvalidOperationException("Los tickets se pagaron con formas de pago distintas: cada forma sale en su propia factura.")
                     ' The cash limit applies only when the shared form is cash. Other forms have
                     ' no cap here.

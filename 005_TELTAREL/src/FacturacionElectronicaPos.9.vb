@@ -24,6 +24,17 @@ Partial Public Module FacturacionElectronicaPos
     '  nada: se borra el borrador y se libera su folio.
     '═══════════════════════════════════════════════════════════════
 
+    ''' <summary>Las columnas de la tabla que se copian tal cual, menos las nombradas, separadas
+    ''' por coma y entre comillas, en el orden de la tabla.</summary>
+    Private Function ColsTransfer(cn As NpgsqlConnection, tx As NpgsqlTransaction, tabla As String, ParamArray excluir() As String) As String
+        Using cmd As New NpgsqlCommand("SELECT string_agg(quote_ident(attname), ', ' ORDER BY attnum) FROM pg_attribute" &
+                " WHERE attrelid = to_regclass(@t) AND attnum > 0 AND NOT attisdropped AND NOT (attname = ANY(@x))", cn, tx)
+            cmd.Parameters.AddWithValue("@t", tabla)
+            cmd.Parameters.AddWithValue("@x", excluir)
+            Return Convert.ToString(cmd.ExecuteScalar())
+        End Using
+    End Function
+
     ''' <summary>
     ''' Clona un documento en borrador con folio nuevo, aplicando las
     ''' correcciones de partida/total/observaciones y, si se pidio,

@@ -196,7 +196,7 @@ Public Module FamiliasGastoPos
 "ALTER TABLE ven_caja_movimientos ADD COLUMN IF NOT EXISTS empleado_id int DEFAULT NULL",
 "ALTER TABLE cat_familias_gasto ADD COLUMN IF NOT EXISTS empleado_obligatorio boolean NOT NULL DEFAULT FALSE",
 "ALTER TABLE cat_conceptos_gasto ADD COLUMN IF NOT EXISTS sin_empleado boolean NOT NULL DEFAULT FALSE"}
-        For Each sql In sqls
+        For Each sql As String In sqls
             Using cmd As New NpgsqlCommand(sql, cn)
                 cmd.ExecuteNonQuery()
             End Using

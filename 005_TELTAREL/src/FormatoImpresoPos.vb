@@ -213,7 +213,7 @@ Public Module FormatoImpresoPos
         End Try
         Using sha As SHA256 = SHA256.Create()
             Dim bytes() As Byte = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(normal))
-            Return Convert.ToHexString(bytes).ToLowerInvariant()
+            Return Net48Compat.ToHexString(bytes).ToLowerInvariant()
         End Using
     End Function
 

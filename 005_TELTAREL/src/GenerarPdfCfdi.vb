@@ -65,7 +65,7 @@ Public Module GenerarPdfCfdi
         ' las hojas de continuación, lo dibuja en una línea discreta arriba del cuerpo.
         Public Sub NuevaHoja()
             Pagina = Pdf.AddPage()
-            Pagina.Size = PageSize.Letter
+            Pagina.Size = PdfSharp.PageSize.Letter
             ' The previous page's graphics are closed before the new page gets its own.
             Gfx?.Dispose()
             Gfx = XGraphics.FromPdfPage(Pagina)

@@ -1415,7 +1415,7 @@ Public Module GenerarPdfFormato
     Private Function Reducir(bytes As Byte(), maximo As Integer) As Byte()
         ' System.Drawing.Common works only on Windows in .NET 8, so other systems keep the
         ' original bytes.
-        If Not OperatingSystem.IsWindows() Then Return bytes
+        If Not Net48Compat.IsWindows() Then Return bytes
         Try
             Using ms As New MemoryStream(bytes), img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
                 ' Images already within the limit keep their original bytes and format.

@@ -482,7 +482,7 @@ Public Module GenerarTicketCfdi
             Using g As XGraphics = XGraphics.FromPdfPage(pag)
                 Pintar(g, datos.Item1, datos.Item2, dibujar:=True)
             End Using
-            Using ms As New IO.MemoryStream()
+            Using ms As New System.IO.MemoryStream()
                 ' False keeps the memory stream open, so ToArray can still read the saved bytes.
                 doc.Save(ms, False)
                 Return ms.ToArray()

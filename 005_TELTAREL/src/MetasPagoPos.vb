@@ -77,7 +77,7 @@ Public Module MetasPagoPos
     End Function
 
     Friend Function ParcialidadesDelDia(cn As NpgsqlConnection, tx As NpgsqlTransaction, fecha As Date,
-                                        sucursalId As Integer, recortar As Boolean) As List(Of (Meta As MetaPagoDTO, D As MetaParcialidadDTO))
+                                        sucursalId As Integer, recortar As Boolean) As List(Of (Meta As MetaPagoDTO, Parcial As MetaParcialidadDTO))
         Dim ids As New List(Of Integer)
         Using cmd As New NpgsqlCommand("SELECT DISTINCT p.id FROM fin_pagos_programados p JOIN fin_pagos_programados_parcialidades x ON x.programado_id = p.id
                                          WHERE p.activo AND p.origen=@o AND x.fecha=@f AND (@s = 0 OR p.sucursal_id=@s)" & If(recortar, FiltroSucursales("p.sucursal_id"), ""), cn, tx)

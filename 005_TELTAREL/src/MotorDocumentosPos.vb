@@ -717,7 +717,7 @@ SELECT en.esquema_destino, e.documento_destino_id
                 End While
             End Using
         End Using
-        For Each loc In locales
+        For Each loc As (esquema As String, id As Long) In locales
             ' The schema name is written into the SQL text because an identifier cannot be bound
             ' as a parameter. Names outside lowercase letters, digits and underscore, or longer
             ' than 63 characters, are skipped without any check.

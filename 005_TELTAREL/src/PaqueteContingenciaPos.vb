@@ -163,10 +163,10 @@ Public Module PaqueteContingenciaPos
         ' same content get the same Version. Generado is restored and Version is set afterward.
         Dim gen = pkg.Generado : pkg.Generado = DateTime.MinValue
         Dim json = Text.Json.JsonSerializer.Serialize(pkg)
-        Dim hash = System.Security.Cryptography.SHA256.HashData(Text.Encoding.UTF8.GetBytes(json))
+        Dim hash = Net48Compat.SHA256HashData(Text.Encoding.UTF8.GetBytes(json))
         ' Version is the first 16 hex characters, that is 8 of the 32 SHA-256 bytes, lowercased. A
         ' hash starting AB 12 CD gives "ab12cd...".
-        pkg.Version = Convert.ToHexString(hash).Substring(0, 16).ToLowerInvariant()
+        pkg.Version = Net48Compat.ToHexString(hash).Substring(0, 16).ToLowerInvariant()
         pkg.Generado = gen
         Return pkg
     End Function

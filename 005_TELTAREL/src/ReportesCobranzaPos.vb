@@ -8,15 +8,15 @@ Module ReportesCobranzaPos
     ''' this two-way rule, so a new family would need every one of them updated.
     ''' </summary>
     Private Function FiltroModulo(familia As FamiliaCobranza) As String
-        Return If(familia = FamiliaCobranza.Proveedores, "td.modulo_codigo='CXP'", "td.modulo_codigo='CXC'")
+        Return If(familia = FamiliaCobranza.Proveedor, "td.modulo_codigo='CXP'", "td.modulo_codigo='CXC'")
     End Function
 
     Private Function ColumnaEntidad(familia As FamiliaCobranza) As String
-        Return If(familia = FamiliaCobranza.Proveedores, "d.proveedor_id", "d.cliente_id")
+        Return If(familia = FamiliaCobranza.Proveedor, "d.proveedor_id", "d.cliente_id")
     End Function
 
     Private Function JoinEntidad(familia As FamiliaCobranza) As String
-        Return If(familia = FamiliaCobranza.Proveedores,
+        Return If(familia = FamiliaCobranza.Proveedor,
                   "LEFT JOIN cat_proveedores e ON e.id = d.proveedor_id",
                   "LEFT JOIN cat_clientes e ON e.id = d.cliente_id")
     End Function
@@ -26,11 +26,11 @@ Module ReportesCobranzaPos
     ''' ven_tipos_documento.
     ''' </summary>
     Private Function CodigoCobroPago(familia As FamiliaCobranza) As String
-        Return If(familia = FamiliaCobranza.Proveedores, "AS0101", "DE0101")
+        Return If(familia = FamiliaCobranza.Proveedor, "AS0101", "DE0101")
     End Function
 
     Private Function CodigoAnticipo(familia As FamiliaCobranza) As String
-        Return If(familia = FamiliaCobranza.Proveedores, "AS0102", "DE0102")
+        Return If(familia = FamiliaCobranza.Proveedor, "AS0102", "DE0102")
     End Function
 
     'Documentos de cobro/pago por entidad (cliente/proveedor), con cobrado y saldo actual.
@@ -38,7 +38,7 @@ Module ReportesCobranzaPos
         Dim col = ColumnaEntidad(familia)
         ' This is the bare column name for alias d2 in the saldo subquery, because col already
         ' carries the outer alias d.
-        Dim colSaldo = If(familia = FamiliaCobranza.Proveedores, "proveedor_id", "cliente_id")
+        Dim colSaldo = If(familia = FamiliaCobranza.Proveedor, "proveedor_id", "cliente_id")
         Dim dt As New DataTable
         Using cn = Conexion.ObtenerConexion()
             cn.Open()

@@ -115,7 +115,7 @@ WHERE s.estado='PENDIENTE' AND s.fecha_solicitud > NOW() - (INTERVAL '1 minute' 
         If Not PuedeResolver(usuarioResolvioId, cab.SucursalId, cab.NivelMinimo) Then
             Throw New InvalidOperationException("No tienes autorizacion para resolver esta solicitud.")
         End If
-        Dim clave As String = RandomNumberGenerator.GetInt32(0, 10000).ToString("0000")
+        Dim clave As String = Net48Compat.GetInt32(0, 10000).ToString("0000")
         Dim filas As Integer
         Using conn As NpgsqlConnection = Conexion.ObtenerConexion()
             conn.Open()

@@ -44,19 +44,19 @@ Public Class DetalleVentaCalculado
     Public Property DescuentoImporte As Decimal
     Public Property ImporteNeto As Decimal
     Public Property ImpuestoId As Integer?
-    Public Property ImpuestoTasa As Decimal
+    Public Property ImpuestoTasa As Decimal?
     Public Property ImpuestoImporte As Decimal
     Public Property Impuesto2Id As Integer?
-    Public Property Impuesto2Tasa As Decimal
+    Public Property Impuesto2Tasa As Decimal?
     Public Property Impuesto2Importe As Decimal
     Public Property Impuesto3Id As Integer?
-    Public Property Impuesto3Tasa As Decimal
+    Public Property Impuesto3Tasa As Decimal?
     Public Property Impuesto3Importe As Decimal
     Public Property Impuesto4Id As Integer?
-    Public Property Impuesto4Tasa As Decimal
+    Public Property Impuesto4Tasa As Decimal?
     Public Property Impuesto4Importe As Decimal
     Public Property Impuesto5Id As Integer?
-    Public Property Impuesto5Tasa As Decimal
+    Public Property Impuesto5Tasa As Decimal?
     Public Property Impuesto5Importe As Decimal
     Public Property Redondeo As Decimal
     Public Property TotalLinea As Decimal
