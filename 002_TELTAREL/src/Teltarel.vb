@@ -73,12 +73,6 @@ Friend Class LiquidarTicketPendienteRequestDTO
     Public Property UsuarioId As Integer
 End Class
 
-Friend Class CancelarCompraRequestDTO
-    Public Property DocumentoId As Long
-    Public Property UsuarioId As Integer
-    Public Property Motivo As String
-End Class
-
 Friend Class MensajeDTO
     Public Property Mensaje As String
 End Class
