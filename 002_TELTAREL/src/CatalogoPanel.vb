@@ -235,7 +235,7 @@ Public NotInheritable Class CatalogoPanel
     ''' </summary>
     Private Shared Sub SetPlaceholder(t As TextBox, texto As String)
         Try
-            t.PlaceholderText = texto
+            TextoGuia.Poner(t, texto)
         Catch
         End Try
     End Sub

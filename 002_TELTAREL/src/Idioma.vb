@@ -339,16 +339,16 @@ Public Module Idioma
             ' (texto de marca) de las busquedas TextBox. Su Text es dato
             ' del usuario y no se traduce.
             Dim tb As TextBox = TryCast(c, TextBox)
-            If tb IsNot Nothing AndAlso tb.PlaceholderText <> "" Then
+            If tb IsNot Nothing AndAlso TextoGuia.De(tb) <> "" Then
                 Dim r As Recuerdo = Nothing
                 If Not placeholders.TryGetValue(tb, r) Then
-                    r = New Recuerdo With {.Original = tb.PlaceholderText, .Mostrado = tb.PlaceholderText}
+                    r = New Recuerdo With {.Original = TextoGuia.De(tb), .Mostrado = TextoGuia.De(tb)}
                     placeholders.Add(tb, r)
-                ElseIf tb.PlaceholderText <> r.Mostrado Then
-                    r.Original = tb.PlaceholderText
+                ElseIf TextoGuia.De(tb) <> r.Mostrado Then
+                    r.Original = TextoGuia.De(tb)
                 End If
                 r.Mostrado = Traducir(r.Original)
-                If r.Mostrado <> tb.PlaceholderText Then tb.PlaceholderText = r.Mostrado
+                If r.Mostrado <> TextoGuia.De(tb) Then TextoGuia.Poner(tb, r.Mostrado)
             End If
             Return
         End If

@@ -1048,7 +1048,7 @@ Public Class JuntaProveedorForm
         cboTipo.SetBounds(36, 5, 190, 26)
         barra.Controls.Add(cboTipo)
         barra.Controls.Add(New Label() With {.Text = "Buscar", .Left = 240, .Top = 9, .Width = 48})
-        Dim txtTexto As New TextBox() With {.Text = docTexto, .PlaceholderText = "folio, concepto, nombre"}
+        Dim txtTexto As TextBox = TextoGuia.Con(New TextBox() With {.Text = docTexto}, "folio, concepto, nombre")
         txtTexto.SetBounds(290, 5, 360, 26)
         barra.Controls.Add(txtTexto)
         Dim btnVer As New Button() With {.Text = "Ver"}
@@ -1104,7 +1104,7 @@ Public Class JuntaProveedorForm
         pnl.Controls.Add(txtGNombre)
         pnl.Controls.Add(New Label() With {.Text = "Claves de proveedor (separadas por coma) · lupa o F9 para agregar de la lista",
                                            .Left = 330, .Top = 4, .Width = 520})
-        txtGProv = New TextBox() With {.PlaceholderText = "0000004,0000082"}
+        txtGProv = TextoGuia.Con(New TextBox(), "0000004,0000082")
         txtGProv.SetBounds(330, 24, 330, 26)
         pnl.Controls.Add(txtGProv)
         modBusquedaRapida.AgregarBotonBusquedaClave(Me, txtGProv, "Agregar proveedor de la lista (F9)",
@@ -1112,12 +1112,12 @@ Public Class JuntaProveedorForm
             Sub(clave, descripcion) AgregarClaveProveedor(clave), Nothing)
         pnl.Controls.Add(New Label() With {.Text = "Claves de cliente con que nos compra (opcional)",
                                            .Left = 0, .Top = 58, .Width = 320})
-        txtGCli = New TextBox() With {.PlaceholderText = "vacío = se deducen por RFC o nombre"}
+        txtGCli = TextoGuia.Con(New TextBox(), "vacío = se deducen por RFC o nombre")
         txtGCli.SetBounds(0, 78, 300, 26)
         pnl.Controls.Add(txtGCli)
         pnl.Controls.Add(New Label() With {.Text = "Sucursales por omisión (claves, opcional)",
                                            .Left = 330, .Top = 58, .Width = 330})
-        txtGSuc = New TextBox() With {.PlaceholderText = "vacío = todas"}
+        txtGSuc = TextoGuia.Con(New TextBox(), "vacío = todas")
         txtGSuc.SetBounds(330, 78, 330, 26)
         pnl.Controls.Add(txtGSuc)
         chkGDef = New CheckBox() With {.Text = "Abrir el análisis con este grupo", .AutoSize = True, .Left = 0, .Top = 120}
@@ -1479,8 +1479,7 @@ Public Class JuntaProveedorForm
         Inherits Form
         Implements IFormBusquedaClave
 
-        Private ReadOnly txtBuscar As New TextBox() With {.Dock = DockStyle.Top,
-                                                          .PlaceholderText = "nombre o clave"}
+        Private ReadOnly txtBuscar As TextBox = TextoGuia.Con(New TextBox() With {.Dock = DockStyle.Top}, "nombre o clave")
         Private ReadOnly grid As New DataGridView() With {.Dock = DockStyle.Fill, .ReadOnly = True,
                                                           .AllowUserToAddRows = False,
                                                           .AllowUserToDeleteRows = False,

@@ -50,7 +50,7 @@ Public Class SitiosSincronizacionForm
         Controls.Add(grpCentral)
 
         UiHelpers.AgregarCampo(grpCentral, "Direccion", 16, 34, txtUrl, 480, 24, 95)
-        txtUrl.PlaceholderText = "https://central.miempresa.example:5001"
+        TextoGuia.Poner(txtUrl, "https://central.miempresa.example:5001")
         UiHelpers.AgregarCampo(grpCentral, "Token", 16, 72, txtToken, 480, 24, 95)
         txtToken.UseSystemPasswordChar = True
 

@@ -50,7 +50,7 @@ Public Class SurtidoresForm
         Controls.Add(caja)
         UiHelpers.AgregarCampo(caja, "Nombre", 15, 28, txtNombre, 280, 24, 95, Nothing)
         UiHelpers.AgregarCampo(caja, "Clave", 15, 60, txtCodigo, 140, 24, 95, Nothing)
-        txtCodigo.PlaceholderText = "(la pone el sistema)"
+        TextoGuia.Poner(txtCodigo, "(la pone el sistema)")
         UiHelpers.AgregarCampo(caja, "Sucursal", 15, 92, cboSucursal, 280, 24, 95, Nothing)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
 
