@@ -147,7 +147,7 @@ Partial Public NotInheritable Class ContingenciaCliente
                 ' Verificador is expected as "iterations:salt:hash" with salt and hash in Base64.
                 ' Entries with any other shape are skipped. The PIN is derived with PBKDF2-SHA256
                 ' to 32 bytes and compared in fixed time.
-                If partes.Length = 3 AndAlso CryptographicOperations.FixedTimeEquals(Rfc2898DeriveBytes.Pbkdf2(pin,
+                If partes.Length = 3 AndAlso Net48Compat.FixedTimeEquals(Net48Compat.Pbkdf2(pin,
                         Convert.FromBase64String(partes(1)), Integer.Parse(partes(0), _inv), HashAlgorithmName.SHA256, 32),
                         Convert.FromBase64String(partes(2))) Then
                     ' The result carries the matching supervisor's id and name with an empty

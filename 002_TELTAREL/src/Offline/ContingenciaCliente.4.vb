@@ -32,8 +32,8 @@ Partial Public NotInheritable Class ContingenciaCliente
             Dim clave As String = String.Join(";", filas.Select(
                 Function(fr) Convert.ToString(fr(0)) & "=" & Convert.ToString(fr(1))))
             ' The first 16 hex characters keep 64 of the 256 hash bits.
-            Dim huella = Convert.ToHexString(
-                SHA256.HashData(Encoding.UTF8.GetBytes(clave))).Substring(0, 16)
+            Dim huella = Net48Compat.ToHexString(
+                Net48Compat.SHA256HashData(Encoding.UTF8.GetBytes(clave))).Substring(0, 16)
             ' The fingerprint covers only rejected rows and rows reviewed in the last three days.
             ' New pending rows alone never trigger an upload.
             If OfflineStore.LeerValor("diag:huella") = huella Then Return
@@ -245,11 +245,11 @@ Partial Public NotInheritable Class ContingenciaCliente
             ' exactly three parts are skipped.
             Dim partes = s.Item1.Verificador.Split(":"c)
             If partes.Length <> 3 Then Continue For
-            Dim candidata = Rfc2898DeriveBytes.Pbkdf2(bytesClave, Convert.FromBase64String(partes(1)),
+            Dim candidata = Net48Compat.Pbkdf2(bytesClave, Convert.FromBase64String(partes(1)),
                                                       Integer.Parse(partes(0), _inv), HashAlgorithmName.SHA256, 32)
             ' The comparison time does not depend on where the bytes first differ. The first
             ' matching supervisor wins.
-            If CryptographicOperations.FixedTimeEquals(candidata, Convert.FromBase64String(partes(2))) Then
+            If Net48Compat.FixedTimeEquals(candidata, Convert.FromBase64String(partes(2))) Then
                 Return New JsonObject From {
                     {"usuarioId", s.Item1.UsuarioId}, {"usuarioNombre", s.Item1.Nombre}, {"ficha", ""}}.ToJsonString
             End If

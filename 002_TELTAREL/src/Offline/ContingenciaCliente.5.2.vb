@@ -55,7 +55,7 @@ Namespace Offline
                         System.Convert.FromBase64String(partes(1)), Integer.Parse(partes(0), _inv))
                     ' The comparison takes the same time wherever the bytes differ. A wrong
                     ' password returns at once without trying the other schemas.
-                    If Not CryptographicOperations.FixedTimeEquals(calculado, esperado) Then
+                    If Not Net48Compat.FixedTimeEquals(calculado, esperado) Then
                         mensaje = "Usuario o contrasena incorrectos."
                         Return Nothing
                     End If

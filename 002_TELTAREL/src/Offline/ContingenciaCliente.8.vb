@@ -43,7 +43,7 @@ Partial Public NotInheritable Class ContingenciaCliente
                 ' Base64. A malformed value throws, is logged below, and the next company is
                 ' tried. The constant-time comparison keeps the check from returning earlier on a
                 ' mismatch in the first bytes.
-                If Not CryptographicOperations.FixedTimeEquals(Huella(password, Convert.FromBase64String(p(1)), Integer.Parse(p(0), _inv)), esperado) Then
+                If Not Net48Compat.FixedTimeEquals(Huella(password, Convert.FromBase64String(p(1)), Integer.Parse(p(0), _inv)), esperado) Then
                     mensaje = "Usuario o contrasena incorrectos."
                     Return Nothing
                 End If
