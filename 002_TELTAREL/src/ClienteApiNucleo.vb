@@ -284,6 +284,8 @@ Partial Public Module ClienteApi
         Dim json As String = If(cuerpo Is Nothing, "{}", JsonSerializer.Serialize(cuerpo, _jsonOpciones))
         Using resp = PostConMemoria(ruta, json, cliente)
             AsegurarExito(resp)
+            ' Lo guardado se confirma con el aviso flotante al terminar el gesto.
+            ConfirmacionGuardado.Anotar(ruta)
             Dim texto = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
             If String.IsNullOrWhiteSpace(texto) Then Return Nothing
             Return JsonSerializer.Deserialize(Of TResp)(texto, _jsonOpciones)

@@ -101,9 +101,11 @@ Public Module ConfirmacionGuardado
 
     Private Sub Instalar()
         If _instalado Then Exit Sub
-        _instalado = True : _hiloUi = GetCurrentThreadId()
+        _instalado = True
         AddHandler Application.Idle, AddressOf AlTerminarGesto
         Try
+            ' Without user32/kernel32 (Mono) this throws, and the Idle check alone remains.
+            _hiloUi = GetCurrentThreadId()
             ' The delegate is kept in a field so the garbage collector cannot reclaim it while the
             ' native hook still calls it.
             _procGancho = AddressOf ProcGancho
