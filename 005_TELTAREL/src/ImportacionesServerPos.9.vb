@@ -116,9 +116,9 @@ Partial Public Module ImportacionesServerPos
 
         ' ---- CxC / CxP: nivelar el saldo de cada documento con la foto -------
         For Each r In {
-            (rest:="CxC", tabla:="kdue", cargo:="D", abono:="A", maestra:="cat_clientes", idCol:="cliente_id",
+            (Cuenta:="CxC", tabla:="kdue", cargo:="D", abono:="A", maestra:="cat_clientes", idCol:="cliente_id",
              cargoDoc:="DE0501", abonoDoc:="DS0501", esCliente:=True),
-            (rest:="CxP", tabla:="kdxe", cargo:="A", abono:="D", maestra:="cat_proveedores", idCol:="proveedor_id",
+            (Cuenta:="CxP", tabla:="kdxe", cargo:="A", abono:="D", maestra:="cat_proveedores", idCol:="proveedor_id",
              cargoDoc:="AS0501", abonoDoc:="AE0501", esCliente:=False)}
             Dim foto As New Dictionary(Of String, Decimal)(StringComparer.OrdinalIgnoreCase)
             ' Snapshot balance per code: rows whose c3 is the charge letter add c11 and all other
@@ -209,12 +209,12 @@ Partial Public Module ImportacionesServerPos
                     tx.Rollback()
                     ' The message keeps the inventory text and any earlier ledger text, so it says
                     ' what was already posted.
-                    Return New ResultadoImportacionDTO With {.Exitoso = False, .Mensaje = sb.ToString() & " El ajuste de " & r.rest & " no se pudo asentar: " & ex.Message}
+                    Return New ResultadoImportacionDTO With {.Exitoso = False, .Mensaje = sb.ToString() & " El ajuste de " & r.Cuenta & " no se pudo asentar: " & ex.Message}
                 End Try
             End Using
             total += dirCargo + dirAbono
             Dim enFotoSinRP = foto.Where(Function(kv) Not nd.Contains(kv.Key)).ToList()
-            sb.Append(" " & r.rest & ": " & (dirCargo + dirAbono).ToString() & " saldo(s) llevados a la foto (" &
+            sb.Append(" " & r.Cuenta & ": " & (dirCargo + dirAbono).ToString() & " saldo(s) llevados a la foto (" &
                       dirCargo.ToString() & " ajuste(s) de cargo por " & impCargo.ToString("N2") & ", " &
                       dirAbono.ToString() & " de abono por " & impAbono.ToString("N2") & ")" &
                       If(deImporte.Count > 0, ": " & String.Join("; ", deImporte), "") & ".")

@@ -364,7 +364,7 @@ WHERE u.usuario IN ('almacen','inventarios','caja','cajatab','supervisor','geren
         Dim catalogos = New (tabla As String, script As String)() {
             ("cat_sat_clave_prod_serv", "import_sat_clave_prod_serv.sql"),
             ("cat_sat_clave_unidad", "import_sat_clave_unidad.sql")}
-        For Each catalogo In catalogos
+        For Each catalogo As (tabla As String, script As String) In catalogos
             Try
                 If Not Bitacora.ExisteTabla(cn, Conexion.BaseDatos, catalogo.tabla) Then Continue For
                 Using cmd As New NpgsqlCommand(
