@@ -9,6 +9,8 @@ Public Class AccesoRepositorioRequestDTO
     Public Property Autorizados As List(Of Integer)
     Public Property Lectores As List(Of Integer)
     Public Property UsuarioId As Integer
+    Public Property RecibeConValidacion As Boolean?
+    Public Property FaltanteRecepcionANomina As Boolean?
 End Class
 
 Public Class EntregarEfectivoRequestDTO

@@ -256,7 +256,7 @@ Public Module SincronizacionEndpoints
         'CONFIRMAR-PUSH: el sitio confirma los pushes que aplico y rechaza los que no
         'pudo aplicar.
         app.MapPost("/api/sync/confirmar-push",
-        Function(dto As ConfirmarPushRequestDTO, ctx As HttpContext) As IResult
+        Function(dto As ConfirmarPushDTO, ctx As HttpContext) As IResult
             Dim sitio As SitioSyncDTO = Nothing
             Dim denegado = Autenticar(New SobreSyncDTO With {.Codigo = dto.Codigo, .Token = dto.Token, .Version = VersionDelSitio(ctx)}, sitio)
             If denegado IsNot Nothing Then Return denegado
