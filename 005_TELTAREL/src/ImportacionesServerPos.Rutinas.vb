@@ -527,4 +527,154 @@ Partial Public Module ImportacionesServerPos
 
 #End Region
 
+#Region "Historia de inventario"
+
+    ' La cantidad de un renglon del kardex de Kepler en la unidad base del articulo (kdii c11 y su
+    ' factor c13), como la lee SembrarVentaParaReorden.
+    Private Const CantidadBaseKdij As String = "abs(CASE WHEN trim(COALESCE(j.c12, '')) IN ('', trim(i.c11)) THEN j.c11
+                                    WHEN i.c13 IS NULL OR i.c13 = 0 THEN j.c11
+                                    WHEN upper(trim(i.c11)) IN ('KG', 'PZA', 'PZ') THEN j.c11 * abs(i.c13)
+                                    ELSE j.c11 / abs(i.c13) END)"
+
+    ' Un paso de la historia: cuando ocurrio y que hace en TELTAREL.
+    Private Class PasoHistoria
+        Public Property Fecha As Date
+        Public Property Descripcion As String = ""
+        Public Property Aplicar As Action
+    End Class
+
+    ''' <summary>
+    ''' Las corridas de planta de Kepler (transaccion 90: N/A el producto que salio y N/D los insumos
+    ''' del mismo folio) como producciones del motor, con lo que Kepler consumio. Un folio con mas de un
+    ''' producto no se puede repartir y queda fuera (se cuenta).
+    ''' </summary>
+    Private Function CorridasDePlanta(cnPg As NpgsqlConnection, suc As String, desde As Date, hasta As Date, articulos As Dictionary(Of String, Integer),
+                                      sucursalId As Integer, almacenId As Integer, usuarioId As Integer, ByRef repartidas As Integer) As List(Of PasoHistoria)
+        Dim folios As New Dictionary(Of String, (Fecha As Date, Productos As List(Of (Art As String, Cant As Decimal)), Insumos As List(Of (Art As String, Cant As Decimal))))
+        Using cmd As New NpgsqlCommand("SELECT trim(j.c8::text), j.c10, trim(j.c5::text), trim(j.c3::text), " & CantidadBaseKdij & "
+              FROM k95.kdij j LEFT JOIN k95.kdii i ON i.c1 = j.c3
+             WHERE j.c1 = @suc AND j.c4 = 'N' AND j.c6 = '90' AND j.c10 >= @d AND j.c10 < @h AND j.c11 <> 0
+             ORDER BY j.c10", cnPg)
+            cmd.Parameters.AddWithValue("@suc", suc)
+            cmd.Parameters.AddWithValue("@d", desde)
+            cmd.Parameters.AddWithValue("@h", hasta)
+            cmd.CommandTimeout = 600
+            Using dr = cmd.ExecuteReader()
+                While dr.Read()
+                    Dim folio = dr.GetString(0)
+                    If Not folios.ContainsKey(folio) Then folios(folio) = (dr.GetDateTime(1), New List(Of (Art As String, Cant As Decimal)), New List(Of (Art As String, Cant As Decimal)))
+                    Dim renglon = (Art:=dr.GetString(3), Cant:=Convert.ToDecimal(dr.GetValue(4)))
+                    If dr.GetString(2) = "A" Then folios(folio).Productos.Add(renglon) Else folios(folio).Insumos.Add(renglon)
+                End While
+            End Using
+        End Using
+        Dim pasos As New List(Of PasoHistoria)
+        For Each kv In folios
+            Dim corrida = kv.Value
+            If corrida.Productos.Count <> 1 Then repartidas += 1 : Continue For
+            Dim folio = kv.Key
+            pasos.Add(New PasoHistoria With {.Fecha = corrida.Fecha, .Descripcion = "corrida " & folio, .Aplicar =
+                Sub()
+                    Dim producto = corrida.Productos(0)
+                    If Not articulos.ContainsKey(producto.Art) Then Throw New InvalidOperationException("el producto " & producto.Art & " no esta en TELTAREL")
+                    Dim consumos = corrida.Insumos.Where(Function(x) articulos.ContainsKey(x.Art)).
+                        Select(Function(x) New ConsumoProduccionDTO With {.InsumoArticuloId = articulos(x.Art), .Cantidad = x.Cant}).ToList()
+                    ProduccionPos.ProducirDirecto(articulos(producto.Art), producto.Cant, sucursalId, almacenId, almacenId, usuarioId, consumos,
+                                                  "Corrida de planta de Kepler, folio " & folio & " del " & corrida.Fecha.ToString("yyyy-MM-dd"))
+                End Sub})
+        Next
+        Return pasos
+    End Function
+
+    ' Lo comun de las dos rutinas: la sucursal de Kepler, el usuario y el almacen principal de la empresa.
+    Private Function PrepararHistoria(cnMy As NpgsqlConnection, empresaId As Integer, ByRef suc As String, ByRef usuarioId As Integer,
+                                      ByRef almacenId As Integer, ByRef sucursalId As Integer) As String
+        suc = ClaveKeplerEmpresa(cnMy, empresaId)
+        If suc = "" Then Return "La empresa no tiene sucursal de Kepler declarada en kep_equivalencias."
+        usuarioId = PrimerUsuarioActivo(cnMy)
+        If usuarioId = 0 Then Return "No hay usuarios activos."
+        If Not ResolverAlmacen(cnMy, suc & "-1", almacenId, sucursalId) Then Return "No hay almacen equivalente para la sucursal " & suc & "."
+        Return ""
+    End Function
+
+    ' Corre los pasos en orden cronologico (los del mismo momento, en el orden en que llegaron); uno
+    ' que falla no detiene a los demas.
+    Private Function CorrerHistoria(pasos As List(Of PasoHistoria), ByRef fallidos As Integer, ByRef primerError As String) As Integer
+        Dim hechos As Integer = 0
+        For Each p In pasos.OrderBy(Function(x) x.Fecha)
+            Try
+                p.Aplicar()
+                hechos += 1
+            Catch ex As Exception
+                fallidos += 1
+                If primerError = "" Then primerError = p.Descripcion & ": " & ex.Message
+            End Try
+        Next
+        Return hechos
+    End Function
+
+    Private Function MensajeHistoria(hechos As Integer, que As String, fallidos As Integer, primerError As String, repartidas As Integer) As ResultadoImportacionDTO
+        Dim mensaje = hechos & " " & que & " reconstruido(s) por el motor."
+        If repartidas > 0 Then mensaje &= " " & repartidas & " corrida(s) con mas de un producto quedan fuera."
+        If fallidos > 0 Then mensaje &= " " & fallidos & " fallaron; el primero: " & primerError
+        Return New ResultadoImportacionDTO With {.Exitoso = True, .Mensaje = mensaje, .FilasProcesadas = hechos}
+    End Function
+
+    Private Function ImportarOrdenesProduccion(cnPg As NpgsqlConnection, cnMy As NpgsqlConnection, empresaId As Integer, desde As Date?, hasta As Date?) As ResultadoImportacionDTO
+        Dim suc As String = "", usuarioId, almacenId, sucursalId As Integer
+        Dim falta = PrepararHistoria(cnMy, empresaId, suc, usuarioId, almacenId, sucursalId)
+        If falta <> "" Then Return New ResultadoImportacionDTO With {.Exitoso = False, .Mensaje = falta}
+        Dim repartidas As Integer = 0, fallidos As Integer = 0, primerError As String = ""
+        Dim pasos = CorridasDePlanta(cnPg, suc, If(desde, New Date(1900, 1, 1)), If(hasta, New Date(2999, 1, 1)), CatalogoArticulos(cnMy, empresaId),
+                                     sucursalId, almacenId, usuarioId, repartidas)
+        Return MensajeHistoria(CorrerHistoria(pasos, fallidos, primerError), "corrida(s) de planta", fallidos, primerError, repartidas)
+    End Function
+
+    ''' <summary>
+    ''' El kardex entero de Kepler de la sucursal (kdij), en orden cronologico y por el motor: cada
+    ''' documento de Kepler (genero, naturaleza, transaccion y folio) es un movimiento de inventario
+    ''' (A entra, D sale) en unidad base, y las corridas de planta son producciones. La existencia
+    ''' queda como la suma de la historia, por eso EXISTENCIAS no se importa antes.
+    ''' </summary>
+    Private Function ImportarHistoriaInventario(cnPg As NpgsqlConnection, cnMy As NpgsqlConnection, empresaId As Integer, desde As Date?, hasta As Date?) As ResultadoImportacionDTO
+        Dim suc As String = "", usuarioId, almacenId, sucursalId As Integer
+        Dim falta = PrepararHistoria(cnMy, empresaId, suc, usuarioId, almacenId, sucursalId)
+        If falta <> "" Then Return New ResultadoImportacionDTO With {.Exitoso = False, .Mensaje = falta}
+        Dim fDesde = If(desde, New Date(1900, 1, 1)), fHasta = If(hasta, New Date(2999, 1, 1))
+        Dim articulos = CatalogoArticulos(cnMy, empresaId)
+        Dim repartidas As Integer = 0, fallidos As Integer = 0, primerError As String = "", sinArticulo As Integer = 0
+        Dim pasos = CorridasDePlanta(cnPg, suc, fDesde, fHasta, articulos, sucursalId, almacenId, usuarioId, repartidas)
+        Dim documentos As New Dictionary(Of String, (Fecha As Date, Entra As Boolean, Lineas As List(Of LineaMovimientoInventarioDTO)))
+        Using cmd As New NpgsqlCommand("SELECT trim(j.c4::text) || '|' || trim(j.c5::text) || '|' || trim(j.c6::text) || '|' || trim(j.c8::text), j.c10, trim(j.c5::text), trim(j.c3::text), " & CantidadBaseKdij & "
+              FROM k95.kdij j LEFT JOIN k95.kdii i ON i.c1 = j.c3
+             WHERE j.c1 = @suc AND j.c10 >= @d AND j.c10 < @h AND j.c11 <> 0 AND NOT (j.c4 = 'N' AND j.c6 = '90')
+             ORDER BY j.c10", cnPg)
+            cmd.Parameters.AddWithValue("@suc", suc)
+            cmd.Parameters.AddWithValue("@d", fDesde)
+            cmd.Parameters.AddWithValue("@h", fHasta)
+            cmd.CommandTimeout = 600
+            Using dr = cmd.ExecuteReader()
+                While dr.Read()
+                    Dim articulo As Integer
+                    If Not articulos.TryGetValue(dr.GetString(3), articulo) Then sinArticulo += 1 : Continue While
+                    Dim clave = dr.GetString(0)
+                    If Not documentos.ContainsKey(clave) Then documentos(clave) = (dr.GetDateTime(1), dr.GetString(2) = "A", New List(Of LineaMovimientoInventarioDTO))
+                    documentos(clave).Lineas.Add(New LineaMovimientoInventarioDTO With {.ArticuloId = articulo, .Cantidad = Convert.ToDecimal(dr.GetValue(4)),
+                                                                                   .Descripcion = "Kepler " & clave})
+                End While
+            End Using
+        End Using
+        For Each kv In documentos
+            Dim clave = kv.Key, doc = kv.Value
+            pasos.Add(New PasoHistoria With {.Fecha = doc.Fecha, .Descripcion = "documento " & clave, .Aplicar =
+                Sub() InventarioPos.RegistrarMovimiento(If(doc.Entra, TiposDocumento.AjusteEntrada, TiposDocumento.AjusteSalida), sucursalId, almacenId, usuarioId,
+                                                        doc.Lineas, "Historia de Kepler " & clave & " del " & doc.Fecha.ToString("yyyy-MM-dd"), True)})
+        Next
+        Dim r = MensajeHistoria(CorrerHistoria(pasos, fallidos, primerError), "movimiento(s) y corrida(s)", fallidos, primerError, repartidas)
+        If sinArticulo > 0 Then r.Mensaje &= " " & sinArticulo & " renglon(es) de articulos que no estan en TELTAREL quedan fuera."
+        Return r
+    End Function
+
+#End Region
+
 End Module
