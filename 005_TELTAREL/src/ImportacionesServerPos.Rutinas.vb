@@ -603,7 +603,7 @@ Partial Public Module ImportacionesServerPos
         Dim hechos As Integer = 0
         For Each p In pasos.OrderBy(Function(x) x.Fecha)
             Try
-                p.Aplicar()
+                p.Aplicar.Invoke()
                 hechos += 1
             Catch ex As Exception
                 fallidos += 1
