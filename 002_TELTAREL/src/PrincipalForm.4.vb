@@ -381,9 +381,6 @@ Partial Public Class PrincipalForm
     Private Sub CapturarAccesoPlantillasTicketClick(sender As Object, e As EventArgs)
         AbrirPlantillasTicket()
     End Sub
-    Private Sub AbrirPlantillasTicket()
-        SesionUI.AbrirFormularioConPermiso("sisPlantillasTicket", New PlantillaTicketForm(), Me)
-    End Sub
     Private Sub CapturarAccesoDisenadorReportesClick(sender As Object, e As EventArgs)
         AbrirDisenadorReportes()
     End Sub
@@ -392,15 +389,8 @@ Partial Public Class PrincipalForm
     ''' otherwise the assignment throws ArgumentException. Show is modeless, so every click creates
     ''' another designer window inside the main frame.
     ''' </summary>
-    Private Sub AbrirDisenadorReportes()
-        Dim frm As New DisenadorReportesForm() With {.MdiParent = Me}
-        frm.Show()
-    End Sub
     Private Sub CapturarAccesoConsultaMovimientosCajaClick(sender As Object, e As EventArgs)
         AbrirConsultaMovimientosCaja()
-    End Sub
-    Private Sub AbrirConsultaMovimientosCaja()
-        SesionUI.AbrirFormularioConPermiso("posCajaMovimientosConsulta", New ConsultaMovimientosCajaForm(), Me)
     End Sub
     Private Sub CapturarAccesoListadoCortesCajaClick(sender As Object, e As EventArgs)
         AbrirListadoCortesCaja()
@@ -410,9 +400,6 @@ Partial Public Class PrincipalForm
     End Sub
     Private Sub CapturarAccesoTurnosAbiertosClick(sender As Object, e As EventArgs)
         AbrirTurnosAbiertos()
-    End Sub
-    Private Sub AbrirTurnosAbiertos()
-        SesionUI.AbrirFormularioConPermiso("posTurnosAbiertos", New TurnosAbiertosForm(), Me)
     End Sub
     Private Sub CapturarAccesoRevisionVentasContingenciaClick(sender As Object, e As EventArgs)
         AbrirRevisionVentasContingencia()
@@ -441,20 +428,11 @@ Partial Public Class PrincipalForm
     Private Sub CapturarAccesoArqueosConsultaClick(sender As Object, e As EventArgs)
         AbrirArqueosConsulta()
     End Sub
-    Private Sub AbrirArqueosConsulta()
-        SesionUI.AbrirFormularioConPermiso("posArqueosConsulta", New ArqueosConsultaForm(), Me)
-    End Sub
     Private Sub CapturarAccesoCajaGeneralClick(sender As Object, e As EventArgs)
         AbrirCajaGeneral()
     End Sub
-    Private Sub AbrirCajaGeneral()
-        SesionUI.AbrirFormularioConPermiso("posCajaGeneral", New CajaGeneralForm(), Me)
-    End Sub
     Private Sub CapturarAccesoVentaCancelarClick(sender As Object, e As EventArgs)
         AbrirVentaCancelacion()
-    End Sub
-    Private Sub AbrirVentaCancelacion()
-        SesionUI.AbrirFormularioConPermiso("posVentaCancelar", New VentaCancelacionForm(), Me)
     End Sub
     Private Sub CapturarAccesoControlDevolucionesVentaClick(sender As Object, e As EventArgs)
         AbrirControlDevolucionesVenta()

@@ -468,4 +468,7 @@ Partial Public Class PrincipalForm
     Private Sub MovimientosTesoreria(sender As Object, e As EventArgs)
         MovimientosTesoreria()
     End Sub
+    Private Sub MovimientosTesoreria()
+        SesionUI.AbrirFormularioConPermiso("tesMovimientos", New TesoreriaMovimientosForm(), Me)
+    End Sub
 End Class

@@ -30,7 +30,7 @@ Partial Public Class PrincipalForm
     End Sub
 
     ' CxC
-    Private Sub CobranzaToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub DepositosCobranzaToolStripMenuItem_Click(sender As Object, e As EventArgs)
         Cobranza()
     End Sub
 

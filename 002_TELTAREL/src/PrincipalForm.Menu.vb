@@ -9,9 +9,9 @@ Partial Public Class PrincipalForm
     ''' Una opcion del menu: el texto, la llave de permiso, lo que abre y el sufijo que la
     ''' distingue cuando varias opciones comparten permiso ("permiso#sufijo").
     ''' </summary>
-    Private Function Item(menu As ToolStripMenuItem, texto As String, permiso As String, accion As Action, sufijo As String) As ToolStripMenuItem
+    Private Function Item(menu As ToolStripMenuItem, texto As String, permiso As String, accion As EventHandler, sufijo As String) As ToolStripMenuItem
         Dim opcion As New ToolStripMenuItem(texto)
-        AddHandler opcion.Click, Sub() accion()
+        AddHandler opcion.Click, accion
         Dim permitido = Sesion.TienePermiso(permiso) AndAlso MenuCatalogo.PermisoLicenciado(permiso, sufijo)
         MenuCatalogo.Registrar(menu, texto, permiso, sufijo, If(permitido, opcion, Nothing))
         If permitido Then menu.DropDownItems.Add(opcion)
