@@ -79,8 +79,8 @@ Public Module InventarioFisicoPos
                     id = Convert.ToInt64(cmd.ExecuteScalar())
                 End Using
                 ' Un marbete por articulo activo que entra en el alcance, numerados desde 1 por familia y descripcion.
-                Using cmd As New NpgsqlCommand("INSERT INTO inv_inventarios_fisicos_marbetes (inventario_fisico_id, numero_marbete, articulo_id, existencia_teorica, estatus, ubicacion) " &
-                                               "SELECT @id, ROW_NUMBER() OVER (ORDER BY a.linea_id NULLS LAST, a.descripcion, a.id), a.id, COALESCE(x.existencia,0), 'PENDIENTE', '' " &
+                Using cmd As New NpgsqlCommand("INSERT INTO inv_inventarios_fisicos_marbetes (inventario_fisico_id, numero_marbete, articulo_id, existencia_teorica, estatus, ubicacion, cantidad_contada, cantidad_final) " &
+                                               "SELECT @id, ROW_NUMBER() OVER (ORDER BY a.linea_id NULLS LAST, a.descripcion, a.id), a.id, COALESCE(x.existencia,0), 'PENDIENTE', '', NULL, NULL " &
                                                "FROM cat_articulos a LEFT JOIN cat_existencias_articulo x ON x.articulo_id=a.id AND x.almacen_id=@a " &
                                                "WHERE a.activo" & If(filtros.Count = 0, "", " AND " & String.Join(" AND ", filtros)), cn, tx)
                     cmd.Parameters.AddWithValue("@id", id) : cmd.Parameters.AddWithValue("@a", almacenId)
@@ -107,9 +107,9 @@ Public Module InventarioFisicoPos
                     If ya IsNot Nothing Then Throw New InvalidOperationException("Ese articulo ya tiene el marbete " & Convert.ToString(ya) & ".")
                 End Using
                 Dim id As Long
-                Using cmd As New NpgsqlCommand("INSERT INTO inv_inventarios_fisicos_marbetes (inventario_fisico_id, numero_marbete, articulo_id, existencia_teorica, estatus, ubicacion) " &
+                Using cmd As New NpgsqlCommand("INSERT INTO inv_inventarios_fisicos_marbetes (inventario_fisico_id, numero_marbete, articulo_id, existencia_teorica, estatus, ubicacion, cantidad_contada, cantidad_final) " &
                                                "SELECT @i, (SELECT COALESCE(MAX(numero_marbete::int),0)+1 FROM inv_inventarios_fisicos_marbetes WHERE inventario_fisico_id=@i), a.id, " &
-                                               "COALESCE((SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=a.id AND almacen_id=@alm),0), 'PENDIENTE', '' " &
+                                               "COALESCE((SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=a.id AND almacen_id=@alm),0), 'PENDIENTE', '', NULL, NULL " &
                                                "FROM cat_articulos a WHERE a.id=@a RETURNING id", cn, tx)
                     cmd.Parameters.AddWithValue("@i", inventarioFisicoId) : cmd.Parameters.AddWithValue("@a", articuloId)
                     cmd.Parameters.AddWithValue("@alm", almacenId)

@@ -1183,8 +1183,12 @@ id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 codigo TEXT,
 es_temporal BOOLEAN DEFAULT FALSE,
+identificacion TEXT,
 nombre TEXT,
+observaciones TEXT,
+telefono TEXT,
 usuario_id INTEGER,
+vigencia_desde DATE,
 vigencia_hasta DATE
 );
 CREATE TABLE IF NOT EXISTS inv_existencia_auxiliar (
@@ -1204,12 +1208,17 @@ CREATE TABLE IF NOT EXISTS inv_inventarios_fisicos (
 id SERIAL PRIMARY KEY,
 almacen_id INTEGER,
 bloquea_movimientos BOOLEAN DEFAULT FALSE,
+conteos_requeridos INTEGER DEFAULT 2,
 estatus TEXT,
 fecha_cierre TIMESTAMP,
 fecha_inicio TIMESTAMP,
 filtro_descripcion TEXT,
+observaciones TEXT,
+politica TEXT,
 sucursal_id INTEGER,
-tipo TEXT
+tipo TEXT,
+usuario_cierre_id INTEGER,
+usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS inv_inventarios_fisicos_marbetes (
 id SERIAL PRIMARY KEY,
@@ -1218,20 +1227,25 @@ cantidad_contada NUMERIC(18,6) DEFAULT 0,
 cantidad_final NUMERIC(18,6) DEFAULT 0,
 estatus TEXT,
 existencia_teorica NUMERIC(18,6) DEFAULT 0,
+fecha_captura TIMESTAMP,
 inventario_fisico_id INTEGER,
 motivo_resolucion TEXT,
 numero_marbete TEXT,
-ubicacion TEXT
+ubicacion TEXT,
+usuario_captura_id INTEGER,
+usuario_resolucion_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS inv_marbetes_conteos (
 id SERIAL PRIMARY KEY,
 cantidad NUMERIC(18,6) DEFAULT 0,
+capturado_en_peso BOOLEAN DEFAULT FALSE,
 contador_id INTEGER,
 fecha TIMESTAMP,
 marbete_id INTEGER,
 numero_conteo INTEGER,
 observaciones TEXT,
 partida INTEGER DEFAULT 0,
+ubicacion TEXT,
 usuario_captura_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS inv_movimientos_inventario (
