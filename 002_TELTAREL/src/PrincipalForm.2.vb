@@ -118,17 +118,17 @@ Partial Public Class PrincipalForm
         Item(menuSistema, "Política de caja y nómina", "sisPoliticaCaja", Sub() AbrirPoliticaCaja(), "")
         ' Las herramientas de auditoría y bitácora se agrupan en su submenú.
         Dim menuAuditoria As New ToolStripMenuItem("Auditoría")
-        Item(menuAuditoria, "Bitácora general del sistema", "sisBitacoraGeneral", Sub() BitacoraGeneralUi.Abrir(), "")
-        Item(menuAuditoria, "Auditoría de catálogos (quién cambió qué)", "sisAuditoriaCatalogos", Sub() AuditoriaCatalogosConsultaUi.Abrir(), "")
+        Item(menuAuditoria, "Bitácora general del sistema", "sisBitacoraGeneral", Sub() AbrirBitacoraGeneral(), "")
+        Item(menuAuditoria, "Auditoría de catálogos (quién cambió qué)", "sisAuditoriaCatalogos", Sub() AbrirAuditoriaCatalogos(), "")
         ' sisModulos also gates "Módulos y licencias" and "Terminales y su versión" further down.
         ' Whatever permission governs one of these three governs all of them.
         Item(menuAuditoria, "Errores de las cajas (Error inesperado)", "sisModulos", Sub() ErroresUnificados(), "")
         Item(menuAuditoria, "Auditoría de artículos entre empresas hermanas", "invAuditoriaHermanas", Sub() AbrirAuditoriaArticulosHermanas(), "")
-        Item(menuAuditoria, "Auditoría de existencias", "invAuditoriaExistencias", Sub() AuditoriaExistenciasUi.Abrir(), "")
-        Item(menuAuditoria, "Auditoría del motor de dinero", "tesAuditoriaDinero", Sub() AuditoriaDineroUi.Abrir(), "")
+        Item(menuAuditoria, "Auditoría de existencias", "invAuditoriaExistencias", Sub() AbrirAuditoriaExistencias(), "")
+        Item(menuAuditoria, "Auditoría del motor de dinero", "tesAuditoriaDinero", Sub() AbrirAuditoriaDinero(), "")
         ' This item shares tesAuditoriaDinero with the item above and with the audit item at the
         ' end of Tesorería.
-        Item(menuAuditoria, "Auditoría de cartera (estado de cuenta contra documentos)", "tesAuditoriaDinero", Sub() AuditoriaCarteraUi.Abrir(), "")
+        Item(menuAuditoria, "Auditoría de cartera (estado de cuenta contra documentos)", "tesAuditoriaDinero", Sub() AbrirAuditoriaCartera(), "")
         Item(menuAuditoria, "Cancelaciones (por usuario, módulo y sucursal)", "posHistorialCancelaciones", Sub() AbrirHistorialCancelaciones(), "")
         Item(menuAuditoria, "Cancelaciones de CFDI (todos los tipos)", "fisConsultaCfdi", Sub() AbrirCancelacionCfdiRapido(), "")
         Item(menuAuditoria, "Procesos ejecutados (y quién los ejecutó)", "sisProcesosEjecutados", Sub() AbrirProcesosEjecutados(), "")
@@ -257,7 +257,7 @@ Partial Public Class PrincipalForm
         AgregarSubmenu(menuPuntoVenta, menuPventaCat)
 
         Dim menuPventaProc As New ToolStripMenuItem("Procesos")
-        Item(menuPventaProc, "Auditoría de existencias", "invAuditoriaExistencias", Sub() AuditoriaExistenciasUi.Abrir(), "")
+        Item(menuPventaProc, "Auditoría de existencias", "invAuditoriaExistencias", Sub() AbrirAuditoriaExistencias(), "")
         Item(menuPventaProc, "Actualizar impuestos según familia", "invProcImpuestosFamilia", Sub() AbrirActualizarImpuestosFamilia(), "")
         Item(menuPventaProc, "Generar nombres cortos", "invProcNombresCortos", Sub() AbrirGenerarNombresCortos(), "")
         Item(menuPventaProc, "Calcular puntos de reorden", "invProcPuntosReorden", Sub() MenuItemInventarioPuntosReorden_Click(Me, EventArgs.Empty), "")
@@ -396,7 +396,7 @@ Partial Public Class PrincipalForm
         Item(menuTesReportes, "Gastos (detalle)", "repGASTOSDETALLEOBSERVACIONES", Sub() RepGastos("DETALLEOBSERVACIONES"), "")
         AgregarSubmenu(menuTesoreria, menuTesReportes)
         Item(menuTesoreria, "Arqueo de caja general / bóveda / banco", "tesArqueo", Sub() ArqueoToolStripButton_Click(Me, EventArgs.Empty), "")
-        Item(menuTesoreria, "Auditoría del motor de dinero", "tesAuditoriaDinero", Sub() AuditoriaDineroUi.Abrir(), "")
+        Item(menuTesoreria, "Auditoría del motor de dinero", "tesAuditoriaDinero", Sub() AbrirAuditoriaDinero(), "")
 
         LimpiarSeparadoresSobrantes(menuTesoreria.DropDownItems)
 
@@ -571,7 +571,7 @@ Partial Public Class PrincipalForm
         Item(menuNomFiscal, "Catálogo fiscal de empleados", "nomFiscal", Sub() AbrirNominaFiscalEmpleados(), "empleados")
         Item(menuNomFiscal, "Captura de SBC", "nomFiscal", Sub() ConfigNomFiscalSbc(), "sbc")
         Item(menuNomFiscal, "Mapeo de conceptos SAT", "nomFiscal", Sub() AbrirNominaFiscalMapeo(), "mapeo")
-        Item(menuNomFiscal, "Timbrar prenómina", "nomFiscal", Sub() TimbradoNominaUi.Mostrar(), "timbrar")
+        Item(menuNomFiscal, "Timbrar prenómina", "nomFiscal", Sub() AbrirNominaFiscalTimbrar(), "timbrar")
         Item(menuNomFiscal, "Estado de CFDIs", "nomFiscal", Sub() ConfigNomFiscalEstado(), "estado")
         Item(menuNomFiscal, "Tablas fiscales (UMA, salario mínimo, subsidio)", "nomFiscal", Sub() AbrirNominaFiscalTablas(), "tablas")
         AgregarSubmenu(menuNomina, menuNomFiscal)
@@ -617,11 +617,11 @@ Partial Public Class PrincipalForm
         ' Reporte de asistencia solo de sucursales (por día).
         Item(menuChkRep, "Asistencia por sucursal", "nomReportes", Sub() AbrirReporteAsistenciaPorSucursal(), "dia")
         ' Matriz empleados × días.
-        Item(menuChkRep, "Checadas empleado-sucursal", "chkConsulta", Sub() Catalogos.PanelAdministrativo.AbrirConsultaChecadasPorEmpleado(), "empleado")
+        Item(menuChkRep, "Checadas empleado-sucursal", "chkConsulta", Sub() AbrirChecadasEmpleado(), "empleado")
         ' Checadas por checador: las checadas de cada reloj.
-        Item(menuChkRep, "Checadas por checador", "chkReportes", Sub() ReportesAsistencia.AbrirChecadasPorChecador(), "reloj")
+        Item(menuChkRep, "Checadas por checador", "chkReportes", Sub() AbrirReporteChecadasPorChecador(), "reloj")
         ' Aperturas por sucursal-día: cuándo abrió cada sucursal.
-        Item(menuChkRep, "Aperturas por sucursal", "chkConsulta", Sub() Catalogos.PanelAdministrativo.AbrirConsultaChecadasPorSucursal(), "aperturas")
+        Item(menuChkRep, "Aperturas por sucursal", "chkConsulta", Sub() AbrirAperturasDeSucursal(), "aperturas")
         ' These Checadores reports are gated by nomReportes, the Nómina report key, with the
         ' suffixes aper and porch.
         Item(menuChkRep, "Aperturas", "nomReportes", Sub() AbrirReporteAperturas(), "aper")
@@ -685,7 +685,7 @@ Partial Public Class PrincipalForm
         ' el normal por almacén y el multisucursal.
         Dim menuTraspasos As New ToolStripMenuItem("Traspasos")
         ' La mercancía en tránsito va primero en el submenú.
-        Item(menuTraspasos, "Mercancía en tránsito", "traTransito", Sub() TransitosUi.AbrirPantalla(), "")
+        Item(menuTraspasos, "Mercancía en tránsito", "traTransito", Sub() AbrirTransitoTraspasos(), "")
         Separador(menuTraspasos)
         ' El normal por almacén agrupa sus pasos en un submenú, igual que los
         ' demás (Punto de Venta, Compras, etc.).
@@ -697,7 +697,7 @@ Partial Public Class PrincipalForm
         Separador(menuTraEa)
         ' The consulta reuses the Solicitud module with True as the second argument. The
         ' multisucursal consulta below takes the same form.
-        Item(menuTraEa, "Consulta de traspasos", "traEaConsulta", Sub() TraspasosAlmacenUi.AbrirPantalla(ModuloTraspaso.Solicitud, True), "")
+        Item(menuTraEa, "Consulta de traspasos", "traEaConsulta", Sub() AbrirConsultaTraspasosEa(), "")
         LimpiarSeparadoresSobrantes(menuTraEa.DropDownItems)
         AgregarSubmenu(menuTraspasos, menuTraEa)
         ' El traspaso multisucursal también va agrupado en su submenú.
