@@ -150,7 +150,7 @@ Public Module ChecadoresPos
                                 "LEFT JOIN nom_empleados e ON e.id = er.empleado_id " &
                                 "WHERE r.id = @r AND NOT EXISTS (SELECT 1 FROM chk_checadas c WHERE c.reloj_id = @r " &
                                 "AND c.numero_checada::text = @n::text AND c.fecha_hora = @f) " &
-                                "LIMIT 1 RETURNING (SELECT TRIM(COALESCE(x.nombre,'') || ' ' || COALESCE(x.apellido,'')) FROM nom_empleados x WHERE x.id = empleado_id)", cn, tx)
+                                "LIMIT 1 RETURNING (SELECT TRIM(COALESCE(x.nombre,'') || ' ' || COALESCE(x.apellido,'')) FROM nom_empleados x WHERE x.id = chk_checadas.empleado_id)", cn, tx)
                                 cmd.Parameters.AddWithValue("@r", grupo.Key)
                                 cmd.Parameters.AddWithValue("@n", numero)
                                 cmd.Parameters.AddWithValue("@f", l.FechaHora)
