@@ -79,6 +79,7 @@ namespace TELTAREL
         #endregion
     }
 
+#if !SERVIDOR_VB // StringResponseDTO stands in the VB server
     /// <summary>
     /// Respuesta con un único valor de texto.
     /// </summary>
@@ -96,4 +97,5 @@ namespace TELTAREL
 
         #endregion
     }
+#endif
 }

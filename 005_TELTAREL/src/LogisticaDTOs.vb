@@ -1,4 +1,4 @@
-Friend Class PedidoRefaccionesRequestDTO
+Public Class PedidoRefaccionesRequestDTO
     Property SucursalId As Integer
     Property AlmacenRefaccionesId As Integer
     Property ProveedorId As Integer
@@ -14,7 +14,7 @@ Friend Class PedidoRefaccionesRequestDTO
     Property OrdenTallerId As Integer?
 End Class
 
-Friend Class RegistrarEmbarqueRequestDTO
+Public Class RegistrarEmbarqueRequestDTO
     Property SucursalId As Integer
     Property VehiculoId As Integer
     Property ChoferId As Integer
@@ -39,7 +39,7 @@ Friend Class RegistrarEmbarqueRequestDTO
     Property Gastos As List(Of LogisticaPos.GastoEmbarqueDTO)
 End Class
 
-Friend Class GastoEmbarqueRequestDTO
+Public Class GastoEmbarqueRequestDTO
     Property EmbarqueId As Integer
     Property Concepto As String
     Property ProveedorId As Integer?
@@ -48,13 +48,13 @@ Friend Class GastoEmbarqueRequestDTO
     Property UsuarioId As Integer
 End Class
 
-Friend Class CancelarGastoEmbarqueRequestDTO
+Public Class CancelarGastoEmbarqueRequestDTO
     Property GastoId As Integer
     Property UsuarioId As Integer
     Property Motivo As String
 End Class
 
-Friend Class FacturarFleteRequestDTO
+Public Class FacturarFleteRequestDTO
     Property EmbarqueId As Integer
     Property TipoDocumentoCodigo As String
     Property ClienteId As Integer
@@ -64,20 +64,20 @@ Friend Class FacturarFleteRequestDTO
     Property UsuarioId As Integer
 End Class
 
-Friend Class EmbarqueDocumentoRequestDTO
+Public Class EmbarqueDocumentoRequestDTO
     Property EmbarqueId As Integer
     Property DocumentoId As Long
     Property UsuarioId As Integer
 End Class
 
-Friend Class ActualizarEstatusEmbarqueRequestDTO
+Public Class ActualizarEstatusEmbarqueRequestDTO
     Property EmbarqueId As Integer
     Property NuevoEstatus As String
     Property UsuarioId As Integer
     Property Motivo As String
 End Class
 
-Friend Class GuardarChoferRequestDTO
+Public Class GuardarChoferRequestDTO
     Property Id As Integer
     Property Codigo As String
     Property Nombre As String
@@ -92,7 +92,7 @@ Friend Class GuardarChoferRequestDTO
     Property TipoFiguraClave As String
 End Class
 
-Friend Class GuardarVehiculoRequestDTO
+Public Class GuardarVehiculoRequestDTO
     Property Id As Integer
     Property Placa As String
     Property NumeroEconomico As String
@@ -117,11 +117,15 @@ Friend Class GuardarVehiculoRequestDTO
     Property PermisoSctNumero As String
     Property PesoBrutoVehicular As Decimal
     Property AplicaCartaPorte As Boolean
+    Property NumeroSerie As String
+    Property Uso As String
+    Property Propietario As String
+    Property SinPlaca As Boolean
 End Class
 
 ''' <summary>
 ''' Wraps a single string value in an object.
 ''' </summary>
-Friend Class StringResponseDTO
+Public Class StringResponseDTO
     Property Valor As String
 End Class
