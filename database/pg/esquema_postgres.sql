@@ -996,9 +996,18 @@ usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS cxc_movimientos (
 id SERIAL PRIMARY KEY,
+abono NUMERIC(18,6) DEFAULT 0,
+cargo NUMERIC(18,6) DEFAULT 0,
 cliente_id INTEGER,
+concepto TEXT,
+documento_folio TEXT,
+documento_id INTEGER,
 fecha TIMESTAMP,
-saldo NUMERIC(18,6) DEFAULT 0
+saldo NUMERIC(18,6) DEFAULT 0,
+sucursal_id INTEGER,
+tipo_codigo TEXT,
+tipo_nombre TEXT,
+usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS cxp_documentos_aplicaciones (
 id SERIAL PRIMARY KEY,
@@ -1025,9 +1034,18 @@ usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS cxp_movimientos (
 id SERIAL PRIMARY KEY,
+abono NUMERIC(18,6) DEFAULT 0,
+cargo NUMERIC(18,6) DEFAULT 0,
+concepto TEXT,
+documento_folio TEXT,
+documento_id INTEGER,
 fecha TIMESTAMP,
 proveedor_id INTEGER,
-saldo NUMERIC(18,6) DEFAULT 0
+saldo NUMERIC(18,6) DEFAULT 0,
+sucursal_id INTEGER,
+tipo_codigo TEXT,
+tipo_nombre TEXT,
+usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS fin_pagos_programados_documentos (
 id SERIAL PRIMARY KEY,
@@ -3803,7 +3821,7 @@ enlace_origen_esquema TEXT,
 enlace_origen_folio TEXT,
 envia_domicilio boolean DEFAULT false,
 estatus TEXT,
-fecha TIMESTAMP,
+fecha TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 fecha_envio DATE,
 fecha_vencimiento DATE,
 flete_importe NUMERIC(18,6) DEFAULT 0,
