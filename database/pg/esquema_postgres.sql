@@ -930,20 +930,24 @@ sucursal_id INTEGER,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS chk_checadas (
-id SERIAL PRIMARY KEY,
+id BIGSERIAL PRIMARY KEY,
 empleado_id INTEGER,
 es_excepcion BOOLEAN DEFAULT FALSE,
 fecha_descarga TIMESTAMP,
 fecha_hora TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
-numero_checada TEXT,
+motivo TEXT,
+numero_checada INTEGER,
 origen_registro TEXT,
 reloj_id INTEGER,
 sucursal_reloj_id INTEGER,
-tipo_marca NUMERIC(18,6) DEFAULT 0
+tipo_marca INTEGER DEFAULT 0,
+usuario TEXT,
+verify_mode INTEGER DEFAULT 0,
+work_code INTEGER DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS chk_checadas_adms (
 id SERIAL PRIMARY KEY,
-fecha_hora TIME,
+fecha_hora TIMESTAMP,
 pin TEXT,
 recibido_at TIMESTAMP,
 sn CITEXT,
@@ -958,7 +962,7 @@ activo BOOLEAN DEFAULT TRUE,
 empleado_id INTEGER,
 existe_en_varios_checadores TEXT,
 nombre TEXT,
-numero_checada TEXT,
+numero_checada INTEGER,
 reloj_origen_id INTEGER,
 sucursal_id INTEGER
 );
@@ -972,12 +976,32 @@ CREATE TABLE IF NOT EXISTS chk_relojes (
 id SERIAL PRIMARY KEY,
 activo BOOLEAN DEFAULT TRUE,
 ip TEXT,
+machine_number INTEGER DEFAULT 1,
 nombre TEXT,
 puerto INTEGER DEFAULT 0,
 serial TEXT,
 sucursal_id INTEGER,
-ultima_descarga TIMESTAMP
+tipo_checador TEXT DEFAULT 'RED',
+ultima_descarga TIMESTAMP,
+usa_adms BOOLEAN DEFAULT FALSE
 );
+CREATE TABLE IF NOT EXISTS chk_descargas_bitacora (
+id SERIAL PRIMARY KEY,
+fecha TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+fecha_fin TIMESTAMP,
+fecha_inicio TIMESTAMP,
+mensaje TEXT,
+registros_leidos INTEGER DEFAULT 0,
+registros_nuevos INTEGER DEFAULT 0,
+reloj_id INTEGER,
+resultado TEXT,
+usuario TEXT
+);
+CREATE TABLE IF NOT EXISTS chk_tipos_empleado (
+id SERIAL PRIMARY KEY,
+nombre TEXT
+);
+INSERT INTO chk_tipos_empleado (id, nombre) VALUES (1, 'No checa'), (2, 'Checa en reloj') ON CONFLICT (id) DO NOTHING;
 CREATE TABLE IF NOT EXISTS conf_instalacion (
 id SERIAL PRIMARY KEY,
 sucursal_id INTEGER
