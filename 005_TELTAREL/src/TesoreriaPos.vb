@@ -123,10 +123,19 @@ Public Module TesoreriaPos
             " (SELECT id FROM tes_repositorios_financieros WHERE sucursal_id=@s AND tipo='CAJA_EFECTIVO_SUCURSAL' AND activo = true ORDER BY id LIMIT 1))", "@s", sucursalId))
     End Function
 
-    Public Function ObtenerCajaGeneral(sucursalId As Integer) As Integer?
+    ''' <summary>La caja general de la sucursal con su saldo, o el motivo de que no la haya.</summary>
+    Public Function ObtenerCajaGeneral(sucursalId As Integer) As CajaGeneralDTO
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
-            Return CajaGeneral(cn, Nothing, sucursalId)
+            Dim id = CajaGeneral(cn, Nothing, sucursalId)
+            If Not id.HasValue Then Return New CajaGeneralDTO With {.Mensaje = "La sucursal no tiene caja general (repositorio CAJA_EFECTIVO_SUCURSAL activo)."}
+            Using cmd As New NpgsqlCommand("SELECT COALESCE(nombre,''), COALESCE(saldo_actual,0) FROM tes_repositorios_financieros WHERE id=@r", cn)
+                cmd.Parameters.AddWithValue("@r", id.Value)
+                Using dr = cmd.ExecuteReader()
+                    dr.Read()
+                    Return New CajaGeneralDTO With {.Encontrada = True, .RepositorioId = id.Value, .Nombre = dr.GetString(0), .Saldo = dr.GetDecimal(1)}
+                End Using
+            End Using
         End Using
     End Function
 
@@ -508,6 +517,377 @@ Public Module TesoreriaPos
             End Using
         End Using
         Return String.Join(Environment.NewLine, l)
+    End Function
+
+    ' ---------------------------------------------------------------- libros y catalogo
+
+    Private Function Tabla(sql As String, ParamArray pares() As Object) As DataTable
+        Dim dt As New DataTable()
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using da As New NpgsqlDataAdapter(sql, cn)
+                For i = 0 To pares.Length - 1 Step 2
+                    da.SelectCommand.Parameters.AddWithValue(CStr(pares(i)), If(pares(i + 1), DBNull.Value))
+                Next
+                da.Fill(dt)
+            End Using
+        End Using
+        Return dt
+    End Function
+
+    Private Const SqlMovimientos As String =
+        "SELECT m.id, m.fecha, m.tipo_movimiento, m.naturaleza, m.importe, COALESCE(m.concepto,'') concepto, COALESCE(m.conciliado,false) conciliado," &
+        " COALESCE(c.nombre,'') repositorio_contraparte, COALESCE(u.nombre::text,'') usuario, COALESCE(cj.codigo::text,'') caja, m.documento_id" &
+        " FROM tes_movimientos_tesoreria m LEFT JOIN tes_repositorios_financieros c ON c.id = m.repositorio_contraparte_id" &
+        " LEFT JOIN sis_usuarios u ON u.id = m.usuario_id LEFT JOIN ven_caja_sesiones s ON s.id = m.caja_sesion_id LEFT JOIN cat_cajas cj ON cj.id = s.caja_id" &
+        " WHERE m.repositorio_id=@r AND m.fecha >= @de AND m.fecha < @a"
+
+    ''' <summary>Los movimientos de un repositorio en el periodo (hasta inclusive).</summary>
+    Public Function ObtenerEstadoCuenta(repositorioId As Integer, desde As Date, hasta As Date) As DataTable
+        Return Tabla(SqlMovimientos & " ORDER BY m.fecha, m.id", "@r", repositorioId, "@de", desde.Date, "@a", hasta.Date.AddDays(1))
+    End Function
+
+    ''' <summary>El libro del repositorio: un renglon SALDO_ANTERIOR con el saldo al empezar el
+    ''' periodo, sus movimientos y en cada uno el saldo que va quedando.</summary>
+    Public Function ObtenerLibroRepositorio(repositorioId As Integer, desde As Date, hasta As Date) As DataTable
+        Dim dt = ObtenerEstadoCuenta(repositorioId, desde, hasta)
+        Dim anterior As Decimal
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim v = Escalar(cn, Nothing, "SELECT COALESCE(SUM(CASE WHEN naturaleza='INGRESO' THEN importe ELSE -importe END),0) FROM tes_movimientos_tesoreria WHERE repositorio_id=@r AND fecha < @de",
+                            "@r", repositorioId, "@de", desde.Date)
+            anterior = If(v Is Nothing, 0D, Convert.ToDecimal(v))
+        End Using
+        dt.Columns.Add("saldo", GetType(Decimal))
+        Dim saldo = anterior
+        For Each r As DataRow In dt.Rows
+            saldo += If(Convert.ToString(r("naturaleza")) = "INGRESO", 1D, -1D) * Convert.ToDecimal(r("importe"))
+            r("saldo") = saldo
+        Next
+        Dim ini = dt.NewRow()
+        ini("fecha") = desde.Date : ini("tipo_movimiento") = "SALDO_ANTERIOR" : ini("naturaleza") = ""
+        ini("importe") = anterior : ini("concepto") = "Saldo al " & desde.ToString("dd/MM/yyyy") : ini("conciliado") = False
+        ini("repositorio_contraparte") = "" : ini("usuario") = "" : ini("caja") = "" : ini("saldo") = anterior
+        dt.Rows.InsertAt(ini, 0)
+        Return dt
+    End Function
+
+    ''' <summary>Marca un movimiento como conciliado contra el extracto del banco.</summary>
+    Public Sub ConciliarMovimiento(movimientoId As Long)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("UPDATE tes_movimientos_tesoreria SET conciliado=true, fecha_conciliacion=NOW() WHERE id=@id AND NOT COALESCE(conciliado,false)", cn)
+                cmd.Parameters.AddWithValue("@id", movimientoId)
+                If cmd.ExecuteNonQuery() = 0 Then Throw New InvalidOperationException("El movimiento no existe o ya estaba conciliado.")
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>Cancela un movimiento manual (deposito, retiro o traspaso sin documento): lo
+    ''' revierte con la naturaleza contraria, una sola vez.</summary>
+    Public Function CancelarMovimientoManual(movimientoId As Long, usuarioId As Integer, motivo As String, Optional ficha As String = Nothing) As String
+        If String.IsNullOrWhiteSpace(motivo) Then Throw New InvalidOperationException("Escribe el motivo de la cancelacion.")
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using tx = cn.BeginTransaction()
+                Try
+                    Dim repo As Integer, tipo As String, nat As String, importe As Decimal, contraparte As Integer?, documento As Long?, nombre As String
+                    Using cmd As New NpgsqlCommand("SELECT m.repositorio_id, m.tipo_movimiento, m.naturaleza, m.importe, m.repositorio_contraparte_id, m.documento_id, COALESCE(r.nombre,'')" &
+                            " FROM tes_movimientos_tesoreria m JOIN tes_repositorios_financieros r ON r.id = m.repositorio_id WHERE m.id=@id FOR UPDATE OF m", cn, tx)
+                        cmd.Parameters.AddWithValue("@id", movimientoId)
+                        Using dr = cmd.ExecuteReader()
+                            If Not dr.Read() Then Throw New InvalidOperationException("Movimiento no encontrado.")
+                            repo = dr.GetInt32(0) : tipo = dr.GetString(1) : nat = dr.GetString(2) : importe = dr.GetDecimal(3)
+                            contraparte = If(dr.IsDBNull(4), CType(Nothing, Integer?), dr.GetInt32(4))
+                            documento = If(dr.IsDBNull(5), CType(Nothing, Long?), dr.GetInt64(5))
+                            nombre = dr.GetString(6)
+                        End Using
+                    End Using
+                    If tipo <> "DEPOSITO" AndAlso tipo <> "RETIRO" AndAlso tipo <> "TRASPASO" Then Throw New InvalidOperationException("Solo se cancelan aqui depositos, retiros y traspasos manuales; el resto se cancela desde su documento.")
+                    If tipo = "TRASPASO" AndAlso documento.HasValue Then Throw New InvalidOperationException("Ese traspaso esta ligado a un documento: cancelalo desde el documento.")
+                    If Convert.ToBoolean(Escalar(cn, tx, "SELECT EXISTS (SELECT 1 FROM tes_movimientos_tesoreria WHERE concepto LIKE @c)", "@c", "Cancelacion del movimiento #" & movimientoId & ":%")) Then
+                        Throw New InvalidOperationException("Ese movimiento ya se cancelo.")
+                    End If
+                    If Not Sesion.EsAdministradorPerfil Then FichasAutorizacionPos.ConsumirOFallar(cn, tx, ficha, usuarioId, "CANCELACION_MOVIMIENTO_TESORERIA", "tes_movimientos_tesoreria", movimientoId.ToString())
+                    Dim texto = "Cancelacion del movimiento #" & movimientoId & ": " & motivo.Trim()
+                    Dim inverso = If(nat = "INGRESO", "EGRESO", "INGRESO")
+                    Mover(cn, tx, repo, "REVERSO_" & tipo, inverso, importe, documento, texto, usuarioId, Nothing, contraparte)
+                    Dim mensaje = If(inverso = "INGRESO", "Regresaron ", "Salieron ") & FormatoPos.Moneda(importe) & If(inverso = "INGRESO", " a ", " de ") & nombre & "."
+                    If tipo = "TRASPASO" AndAlso contraparte.HasValue Then
+                        ' La otra mitad del traspaso: la entrada del destino (o su envio en transito).
+                        Dim entradaDestino = Escalar(cn, tx, "SELECT id FROM tes_movimientos_tesoreria WHERE repositorio_id=@d AND tipo_movimiento='TRASPASO' AND naturaleza='INGRESO' AND repositorio_contraparte_id=@o AND importe=@i AND id > @id ORDER BY id LIMIT 1",
+                                                 "@d", contraparte.Value, "@o", repo, "@i", importe, "@id", movimientoId)
+                        If entradaDestino IsNot Nothing Then
+                            Mover(cn, tx, contraparte.Value, "REVERSO_TRASPASO", "EGRESO", importe, documento, texto, usuarioId, Nothing, repo)
+                        Else
+                            Using cmd As New NpgsqlCommand("UPDATE tes_envios_dinero SET estado='ANULADO', motivo=@m, recibido_por=@u, recibido_en=CURRENT_TIMESTAMP WHERE id=(SELECT id FROM tes_envios_dinero WHERE tipo_movimiento='TRASPASO' AND origen_repositorio_id=@o AND destino_repositorio_id=@d AND importe=@i AND estado='EN_TRANSITO' ORDER BY id LIMIT 1)", cn, tx)
+                                cmd.Parameters.AddWithValue("@m", Left(texto, 300)) : cmd.Parameters.AddWithValue("@u", usuarioId)
+                                cmd.Parameters.AddWithValue("@o", repo) : cmd.Parameters.AddWithValue("@d", contraparte.Value) : cmd.Parameters.AddWithValue("@i", importe)
+                                cmd.ExecuteNonQuery()
+                            End Using
+                        End If
+                    End If
+                    tx.Commit()
+                    Bitacora.RegistrarBitacora("CANCELACION_MOVIMIENTO_TESORERIA", "tes_movimientos_tesoreria", movimientoId, texto)
+                    Return mensaje
+                Catch
+                    tx.Rollback() : Throw
+                End Try
+            End Using
+        End Using
+    End Function
+
+    Public Function ObtenerRepositoriosCatalogo() As DataTable
+        Return Tabla("SELECT r.id, r.empresa_id, r.sucursal_id, COALESCE(s.nombre,'') sucursal, r.tipo, r.codigo, r.nombre, r.cuenta_contable_id, r.moneda_id," &
+                     " r.responsable_usuario_id, COALESCE(u.nombre::text,'') responsable, r.saldo_actual, r.activo, r.entrega_a_repositorio_id, COALESCE(e.nombre,'') entrega_a," &
+                     " r.entrega_a_proveedor_id, COALESCE(p.nombre,'') entrega_a_proveedor, r.solo_responsable_saca, r.recibe_con_validacion, r.faltante_recepcion_a_nomina" &
+                     " FROM tes_repositorios_financieros r LEFT JOIN sis_sucursales s ON s.id = r.sucursal_id LEFT JOIN sis_usuarios u ON u.id = r.responsable_usuario_id" &
+                     " LEFT JOIN tes_repositorios_financieros e ON e.id = r.entrega_a_repositorio_id LEFT JOIN cat_proveedores p ON p.id = r.entrega_a_proveedor_id" &
+                     " WHERE 1=1" & Sesion.FragmentoFiltroEmpresa("r.empresa_id", False) & " ORDER BY r.tipo, r.nombre")
+    End Function
+
+    ''' <summary>Datos del repositorio y su acceso: autorizados y lectores como listas de ids.</summary>
+    Public Function ObtenerRepositorioDetalle(id As Integer) As DataTable
+        Return Tabla("SELECT r.*, COALESCE(u.nombre::text,'') responsable," &
+                     " COALESCE((SELECT string_agg(a.usuario_id::text, ',' ORDER BY a.usuario_id) FROM tes_repositorio_autorizados a WHERE a.repositorio_id = r.id),'') autorizados," &
+                     " COALESCE((SELECT string_agg(l.usuario_id::text, ',' ORDER BY l.usuario_id) FROM tes_repositorio_lectores l WHERE l.repositorio_id = r.id),'') lectores" &
+                     " FROM tes_repositorios_financieros r LEFT JOIN sis_usuarios u ON u.id = r.responsable_usuario_id WHERE r.id=@id", "@id", id)
+    End Function
+
+    ''' <summary>Da de alta (id 0) o edita un repositorio. Un repositorio no entrega a si mismo
+    ''' ni a la vez a otro repositorio y a un acreedor.</summary>
+    Public Function GuardarRepositorio(id As Integer, empresaId As Integer, sucursalId As Integer?, tipo As String, codigo As String, nombre As String,
+            cuentaContableId As Integer?, monedaId As Integer, responsableUsuarioId As Integer?, activo As Boolean,
+            entregaARepositorioId As Integer?, entregaAProveedorId As Integer?, soloResponsableSaca As Boolean?) As Integer
+        If String.IsNullOrWhiteSpace(nombre) Then Throw New ArgumentException("Escribe el nombre del repositorio.")
+        If id > 0 AndAlso entregaARepositorioId.GetValueOrDefault() = id Then Throw New InvalidOperationException("Un repositorio no puede entregarse a si mismo.")
+        If entregaARepositorioId.HasValue AndAlso entregaAProveedorId.HasValue Then Throw New InvalidOperationException("Entrega a otro repositorio o a un acreedor, no a los dos.")
+        Dim sql = If(id > 0,
+            "UPDATE tes_repositorios_financieros SET empresa_id=@e, sucursal_id=@s, tipo=@t, codigo=@c, nombre=@n, cuenta_contable_id=@cc, moneda_id=@m, responsable_usuario_id=@ru, activo=@a," &
+            " entrega_a_repositorio_id=@er, entrega_a_proveedor_id=@ep, solo_responsable_saca=COALESCE(@sr, solo_responsable_saca) WHERE id=@id RETURNING id",
+            "INSERT INTO tes_repositorios_financieros (empresa_id, sucursal_id, tipo, codigo, nombre, cuenta_contable_id, moneda_id, responsable_usuario_id, activo, entrega_a_repositorio_id, entrega_a_proveedor_id, solo_responsable_saca, saldo_actual)" &
+            " VALUES (@e, @s, @t, @c, @n, @cc, @m, @ru, @a, @er, @ep, COALESCE(@sr, false), 0) RETURNING id")
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                cmd.Parameters.AddWithValue("@id", id)
+                cmd.Parameters.AddWithValue("@e", empresaId)
+                cmd.Parameters.Add(New NpgsqlParameter("@s", NpgsqlDbType.Integer) With {.Value = If(sucursalId.HasValue, CObj(sucursalId.Value), DBNull.Value)})
+                cmd.Parameters.AddWithValue("@t", If(tipo, "EFECTIVO").Trim().ToUpperInvariant())
+                cmd.Parameters.AddWithValue("@c", If(codigo, "").Trim())
+                cmd.Parameters.AddWithValue("@n", nombre.Trim())
+                cmd.Parameters.Add(New NpgsqlParameter("@cc", NpgsqlDbType.Integer) With {.Value = If(cuentaContableId.HasValue, CObj(cuentaContableId.Value), DBNull.Value)})
+                cmd.Parameters.AddWithValue("@m", monedaId)
+                cmd.Parameters.Add(New NpgsqlParameter("@ru", NpgsqlDbType.Integer) With {.Value = If(responsableUsuarioId.HasValue, CObj(responsableUsuarioId.Value), DBNull.Value)})
+                cmd.Parameters.AddWithValue("@a", activo)
+                cmd.Parameters.Add(New NpgsqlParameter("@er", NpgsqlDbType.Integer) With {.Value = If(entregaARepositorioId.HasValue, CObj(entregaARepositorioId.Value), DBNull.Value)})
+                cmd.Parameters.Add(New NpgsqlParameter("@ep", NpgsqlDbType.Integer) With {.Value = If(entregaAProveedorId.HasValue, CObj(entregaAProveedorId.Value), DBNull.Value)})
+                cmd.Parameters.Add(New NpgsqlParameter("@sr", NpgsqlDbType.Boolean) With {.Value = If(soloResponsableSaca.HasValue, CObj(soloResponsableSaca.Value), DBNull.Value)})
+                Dim v = cmd.ExecuteScalar()
+                If v Is Nothing Then Throw New InvalidOperationException("Repositorio financiero no encontrado (id " & id & ").")
+                Return Convert.ToInt32(v)
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>Responsable, si solo el saca, autorizados, lectores y como recibe.</summary>
+    Public Sub GuardarAccesoRepositorio(id As Integer, responsableUsuarioId As Integer?, soloResponsableSaca As Boolean?, usuarioId As Integer,
+            autorizados As List(Of Integer), lectores As List(Of Integer), recibeConValidacion As Boolean?, faltanteRecepcionANomina As Boolean?)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using tx = cn.BeginTransaction()
+                Try
+                    Using cmd As New NpgsqlCommand("UPDATE tes_repositorios_financieros SET responsable_usuario_id=@ru, solo_responsable_saca=COALESCE(@sr, solo_responsable_saca)," &
+                            " recibe_con_validacion=COALESCE(@rv, recibe_con_validacion), faltante_recepcion_a_nomina=COALESCE(@fn, faltante_recepcion_a_nomina) WHERE id=@id", cn, tx)
+                        cmd.Parameters.AddWithValue("@id", id)
+                        cmd.Parameters.Add(New NpgsqlParameter("@ru", NpgsqlDbType.Integer) With {.Value = If(responsableUsuarioId.HasValue, CObj(responsableUsuarioId.Value), DBNull.Value)})
+                        cmd.Parameters.Add(New NpgsqlParameter("@sr", NpgsqlDbType.Boolean) With {.Value = If(soloResponsableSaca.HasValue, CObj(soloResponsableSaca.Value), DBNull.Value)})
+                        cmd.Parameters.Add(New NpgsqlParameter("@rv", NpgsqlDbType.Boolean) With {.Value = If(recibeConValidacion.HasValue, CObj(recibeConValidacion.Value), DBNull.Value)})
+                        cmd.Parameters.Add(New NpgsqlParameter("@fn", NpgsqlDbType.Boolean) With {.Value = If(faltanteRecepcionANomina.HasValue, CObj(faltanteRecepcionANomina.Value), DBNull.Value)})
+                        If cmd.ExecuteNonQuery() = 0 Then Throw New InvalidOperationException("Repositorio financiero no encontrado (id " & id & ").")
+                    End Using
+                    For Each par In {("tes_repositorio_autorizados", autorizados), ("tes_repositorio_lectores", lectores)}
+                        If par.Item2 Is Nothing Then Continue For
+                        Using cmd As New NpgsqlCommand("DELETE FROM " & par.Item1 & " WHERE repositorio_id=@id", cn, tx)
+                            cmd.Parameters.AddWithValue("@id", id) : cmd.ExecuteNonQuery()
+                        End Using
+                        Using cmd As New NpgsqlCommand("INSERT INTO " & par.Item1 & " (repositorio_id, usuario_id) SELECT @id, unnest(@u) ON CONFLICT DO NOTHING", cn, tx)
+                            cmd.Parameters.AddWithValue("@id", id) : cmd.Parameters.AddWithValue("@u", par.Item2.Distinct().ToArray()) : cmd.ExecuteNonQuery()
+                        End Using
+                    Next
+                    tx.Commit()
+                Catch
+                    tx.Rollback() : Throw
+                End Try
+            End Using
+        End Using
+        Bitacora.RegistrarBitacora("ACCESO_REPOSITORIO", "tes_repositorios_financieros", id, "Acceso del repositorio cambiado por el usuario " & usuarioId)
+    End Sub
+
+    ''' <summary>El acreedor al que entrega el repositorio (0 lo quita).</summary>
+    Public Sub GuardarAcreedorRepositorio(id As Integer, proveedorId As Integer)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("UPDATE tes_repositorios_financieros SET entrega_a_proveedor_id=@p, entrega_a_repositorio_id=CASE WHEN @p IS NULL THEN entrega_a_repositorio_id END WHERE id=@id", cn)
+                cmd.Parameters.AddWithValue("@id", id)
+                cmd.Parameters.Add(New NpgsqlParameter("@p", NpgsqlDbType.Integer) With {.Value = If(proveedorId > 0, CObj(proveedorId), DBNull.Value)})
+                If cmd.ExecuteNonQuery() = 0 Then Throw New InvalidOperationException("Repositorio financiero no encontrado (id " & id & ").")
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>Los repositorios de efectivo a los que el turno puede mandar un retiro, con el del corte marcado.</summary>
+    Public Function RepositoriosEfectivoDeSesion(sesionId As Long) As List(Of RepositorioEfectivoDTO)
+        Dim lista As New List(Of RepositorioEfectivoDTO)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim suc = EnteroONada(Escalar(cn, Nothing, "SELECT sucursal_id FROM ven_caja_sesiones WHERE id=@s", "@s", sesionId))
+            If Not suc.HasValue Then Return lista
+            Dim delCorte = RepositorioDestinoDeLaCaja(cn, Nothing, suc.Value, sesionId)
+            Using cmd As New NpgsqlCommand("SELECT r.id, COALESCE(r.codigo,''), COALESCE(r.nombre,''), r.tipo, COALESCE(u.nombre::text,''), COALESCE(p.nombre,'')" &
+                    " FROM tes_repositorios_financieros r LEFT JOIN sis_usuarios u ON u.id = r.responsable_usuario_id LEFT JOIN cat_proveedores p ON p.id = r.entrega_a_proveedor_id" &
+                    " WHERE r.activo = true AND r.tipo IN " & TiposEfectivo & " AND (r.sucursal_id=@s OR r.sucursal_id IS NULL) ORDER BY r.tipo, r.nombre", cn)
+                cmd.Parameters.AddWithValue("@s", suc.Value)
+                Using dr = cmd.ExecuteReader()
+                    While dr.Read()
+                        lista.Add(New RepositorioEfectivoDTO With {.Id = dr.GetInt32(0), .Codigo = dr.GetString(1), .Nombre = dr.GetString(2), .Tipo = dr.GetString(3),
+                                  .Responsable = dr.GetString(4), .Acreedor = dr.GetString(5), .EsDestinoDelCorte = delCorte.HasValue AndAlso delCorte.Value = dr.GetInt32(0)})
+                    End While
+                End Using
+            End Using
+        End Using
+        Return lista
+    End Function
+
+    ' ---------------------------------------------------------------- ruta del dinero
+
+    Private Function FiltroSucursal(columna As String, sucursalId As Integer?) As String
+        Return If(sucursalId.GetValueOrDefault() > 0, " AND (" & columna & "=@s OR " & columna & " IS NULL)", "")
+    End Function
+
+    ''' <summary>Los escalones de la ruta: cada repositorio, a quien entrega y, si es acreedor,
+    ''' lo que se le debe y lo que tiene a favor.</summary>
+    Public Function ObtenerRutaDelDinero(sucursalId As Integer?) As DataTable
+        Return Tabla("SELECT r.id, COALESCE(r.codigo,'') codigo, r.nombre, r.tipo, r.responsable_usuario_id, COALESCE(u.nombre::text,'') responsable, r.saldo_actual," &
+                     " r.entrega_a_repositorio_id, COALESCE(d.tipo,'') destino_tipo, r.entrega_a_proveedor_id, COALESCE(p.nombre,'') entrega_a_proveedor," &
+                     " COALESCE((SELECT SUM(x.saldo) FROM ven_documentos x JOIN ven_tipos_documento t ON t.id = x.tipo_documento_id WHERE x.proveedor_id = r.entrega_a_proveedor_id AND x.estatus='ABIERTO' AND t.modulo_codigo='CXP' AND t.naturaleza='CARGO'),0) acreedor_deuda," &
+                     " COALESCE((SELECT SUM(x.saldo) FROM ven_documentos x JOIN ven_tipos_documento t ON t.id = x.tipo_documento_id WHERE x.proveedor_id = r.entrega_a_proveedor_id AND x.estatus='ABIERTO' AND t.modulo_codigo='CXP' AND t.naturaleza<>'CARGO'),0) acreedor_a_favor," &
+                     " (SELECT COUNT(*) FROM cat_cajas c WHERE c.activo = true AND (c.entrega_a_repositorio_id = r.id OR (c.entrega_a_repositorio_id IS NULL AND r.tipo = 'CAJA_EFECTIVO_SUCURSAL' AND c.sucursal_id = r.sucursal_id))) cajas_que_entregan," &
+                     " CASE WHEN r.tipo <> 'BANCO' AND r.entrega_a_repositorio_id IS NULL AND r.entrega_a_proveedor_id IS NULL THEN 'No entrega a nadie' ELSE '' END problema" &
+                     " FROM tes_repositorios_financieros r LEFT JOIN sis_usuarios u ON u.id = r.responsable_usuario_id LEFT JOIN tes_repositorios_financieros d ON d.id = r.entrega_a_repositorio_id" &
+                     " LEFT JOIN cat_proveedores p ON p.id = r.entrega_a_proveedor_id WHERE r.activo = true" & FiltroSucursal("r.sucursal_id", sucursalId) & " ORDER BY r.tipo, r.nombre",
+                     "@s", sucursalId.GetValueOrDefault())
+    End Function
+
+    ''' <summary>Las cajas: a donde entregan, su turno abierto, lo vendido y el efectivo en el cajon.</summary>
+    Public Function ObtenerRutaCajas(sucursalId As Integer?) As DataTable
+        Return Tabla("SELECT c.id, c.codigo::text codigo, COALESCE(c.descripcion,'') descripcion, COALESCE(c.entrega_a_repositorio_id, s.repositorio_caja_id) destino_id," &
+                     " t.id sesion_id, COALESCE(u.nombre::text,'') cajero," &
+                     " COALESCE((SELECT SUM(CASE WHEN m.naturaleza='INGRESO' THEN m.importe ELSE -m.importe END) FROM ven_caja_movimientos m WHERE m.caja_sesion_id = t.id),0) efectivo," &
+                     " COALESCE((SELECT SUM(d.total) FROM ven_documentos d JOIN ven_tipos_documento td ON td.id = d.tipo_documento_id WHERE d.caja_sesion_id = t.id AND td.genero='VENTA' AND d.estatus <> 'CANCELADO'),0) vendido" &
+                     " FROM cat_cajas c JOIN sis_sucursales s ON s.id = c.sucursal_id" &
+                     " LEFT JOIN LATERAL (SELECT x.id, x.usuario_apertura_id FROM ven_caja_sesiones x WHERE x.caja_id = c.id AND x.fecha_cierre IS NULL ORDER BY x.id DESC LIMIT 1) t ON true" &
+                     " LEFT JOIN sis_usuarios u ON u.id = t.usuario_apertura_id WHERE c.activo = true" &
+                     If(sucursalId.GetValueOrDefault() > 0, " AND c.sucursal_id=@s", "") & " ORDER BY c.codigo", "@s", sucursalId.GetValueOrDefault())
+    End Function
+
+    ''' <summary>Los movimientos del turno abierto de la caja.</summary>
+    Public Function ObtenerRutaCajaMovimientos(cajaId As Integer) As DataTable
+        Return Tabla("SELECT m.id, m.fecha, m.tipo_movimiento, m.naturaleza, m.importe, COALESCE(m.concepto,'') concepto, COALESCE(u.nombre::text,'') usuario" &
+                     " FROM ven_caja_movimientos m LEFT JOIN sis_usuarios u ON u.id = m.usuario_id" &
+                     " WHERE m.caja_sesion_id = (SELECT id FROM ven_caja_sesiones WHERE caja_id=@c AND fecha_cierre IS NULL ORDER BY id DESC LIMIT 1) ORDER BY m.id", "@c", cajaId)
+    End Function
+
+    ''' <summary>Las terminales bancarias: de que caja cobran, con que forma y a que banco depositan.</summary>
+    Public Function ObtenerRutaTerminales(sucursalId As Integer?) As DataTable
+        Return Tabla("SELECT t.id, t.caja_id, t.repositorio_id, COALESCE(fp.nombre,'tarjeta') forma, COALESCE(r.nombre,'') repositorio" &
+                     " FROM cat_terminales_bancarias t JOIN cat_cajas c ON c.id = t.caja_id JOIN tes_repositorios_financieros r ON r.id = t.repositorio_id" &
+                     " LEFT JOIN cat_formas_pago fp ON fp.id = t.forma_pago_id WHERE t.activo = true" &
+                     If(sucursalId.GetValueOrDefault() > 0, " AND c.sucursal_id=@s", "") & " ORDER BY t.repositorio_id, t.caja_id", "@s", sucursalId.GetValueOrDefault())
+    End Function
+
+    ''' <summary>Los usuarios de la sucursal: que escalon tienen a su cargo, en que cajas cobran y a
+    ''' donde entra su efectivo cuando no tienen turno.</summary>
+    Public Function ObtenerRutaUsuarios(sucursalId As Integer) As DataTable
+        Dim dt = Tabla("SELECT u.id, u.nombre::text nombre, COALESCE(p.nombre,'') perfil," &
+                       " COALESCE((SELECT string_agg(DISTINCT c.codigo::text, ', ') FROM ven_caja_sesiones x JOIN cat_cajas c ON c.id = x.caja_id WHERE x.usuario_apertura_id = u.id AND (@s = 0 OR x.sucursal_id=@s)),'') cajas_usadas," &
+                       " COALESCE((SELECT string_agg(r.nombre, ', ') FROM tes_repositorios_financieros r WHERE r.responsable_usuario_id = u.id AND r.activo),'') a_cargo" &
+                       " FROM sis_usuarios u LEFT JOIN sis_perfiles p ON p.id = u.perfil_id WHERE u.activo = true" &
+                       " AND (@s = 0 OR EXISTS (SELECT 1 FROM sis_usuario_sucursales us WHERE us.usuario_id = u.id AND us.sucursal_id=@s)) ORDER BY u.nombre", "@s", sucursalId)
+        For Each c In {"mueve", "destino", "destino_tipo", "problema"}
+            dt.Columns.Add(c, GetType(String))
+        Next
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            For Each r As DataRow In dt.Rows
+                Dim u = Convert.ToInt32(r("id"))
+                Dim suyo = RepositorioACargoDe(cn, Nothing, sucursalId, u)
+                Dim destino = If(suyo > 0, suyo, CajaGeneral(cn, Nothing, sucursalId).GetValueOrDefault())
+                r("mueve") = If(Convert.ToString(r("cajas_usadas")) <> "", "caja", "") & If(Convert.ToString(r("a_cargo")) <> "", If(Convert.ToString(r("cajas_usadas")) <> "", " y ", "") & "efectivo", "")
+                r("destino") = If(destino > 0, Convert.ToString(Escalar(cn, Nothing, "SELECT nombre FROM tes_repositorios_financieros WHERE id=@r", "@r", destino)), "")
+                r("destino_tipo") = If(suyo > 0, "SU REPOSITORIO", If(destino > 0, "CAJA GENERAL", "NINGUNO"))
+                r("problema") = If(destino > 0, "", "Sin repositorio ni caja general: su efectivo sin turno no tiene a donde entrar")
+            Next
+        End Using
+        Return dt
+    End Function
+
+    ' ---------------------------------------------------------------- recuperaciones
+
+    ''' <summary>Los turnos cerrados cuyo efectivo contado no llego a tesoreria (ni va en camino).
+    ''' Con <paramref name="aplicar"/> se liquidan ahora, al repositorio destino de su caja.</summary>
+    Public Function RecuperarCortesSinLiquidar(usuarioId As Integer, aplicar As Boolean) As List(Of String)
+        Return Recuperar(usuarioId, aplicar,
+            "SELECT s.id, s.sucursal_id, COALESCE(s.efectivo_contado,0), 'Turno #' || s.id FROM ven_caja_sesiones s" &
+            " WHERE s.fecha_cierre IS NOT NULL AND COALESCE(s.efectivo_contado,0) > 0" &
+            " AND NOT EXISTS (SELECT 1 FROM tes_movimientos_tesoreria t WHERE t.caja_sesion_id = s.id AND t.tipo_movimiento='LIQUIDACION_CAJA')" &
+            " AND NOT EXISTS (SELECT 1 FROM tes_envios_dinero e WHERE e.caja_sesion_id = s.id AND e.tipo_movimiento='LIQUIDACION_CAJA' AND e.estado <> 'ANULADO') ORDER BY s.id",
+            Function(cn, tx, sesion, suc, importe) RegistrarLiquidacionCaja(cn, tx, suc, sesion, importe, usuarioId, Nothing).HasValue)
+    End Function
+
+    ''' <summary>Los retiros de caja vigentes sin movimiento ni envio en tesoreria. Con
+    ''' <paramref name="aplicar"/> su efectivo se lleva ahora al repositorio destino de su caja.</summary>
+    Public Function RecuperarRetirosSinDestino(usuarioId As Integer, aplicar As Boolean) As List(Of String)
+        Return Recuperar(usuarioId, aplicar,
+            "SELECT m.id, s.sucursal_id, m.importe, 'Retiro #' || m.id || ' del turno #' || s.id, s.id FROM ven_caja_movimientos m JOIN ven_caja_sesiones s ON s.id = m.caja_sesion_id" &
+            " WHERE m.tipo_movimiento='RETIRO' AND m.naturaleza='EGRESO' AND COALESCE(m.estatus,'VIGENTE') <> 'CANCELADO' AND m.movimiento_cancelado_id IS NULL AND m.concepto_gasto_id IS NULL" &
+            " AND NOT EXISTS (SELECT 1 FROM tes_movimientos_tesoreria t WHERE t.caja_sesion_id = s.id AND (t.concepto LIKE 'Retiro de caja #' || m.id || ':%' OR t.concepto LIKE 'Retiro del fondo #' || m.id || ':%'))" &
+            " AND NOT EXISTS (SELECT 1 FROM tes_envios_dinero e WHERE e.caja_movimiento_id = m.id) ORDER BY m.id",
+            Nothing)
+    End Function
+
+    Private Function Recuperar(usuarioId As Integer, aplicar As Boolean, sql As String,
+            liquidar As Func(Of NpgsqlConnection, NpgsqlTransaction, Long, Integer, Decimal, Boolean)) As List(Of String)
+        Dim salida As New List(Of String)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using tx = cn.BeginTransaction()
+                Try
+                    Dim pendientes As New List(Of (Id As Long, Suc As Integer, Importe As Decimal, Texto As String, Sesion As Long))
+                    Using cmd As New NpgsqlCommand(sql, cn, tx)
+                        Using dr = cmd.ExecuteReader()
+                            While dr.Read()
+                                pendientes.Add((dr.GetInt64(0), dr.GetInt32(1), dr.GetDecimal(2), dr.GetString(3), If(dr.FieldCount > 4, dr.GetInt64(4), dr.GetInt64(0))))
+                            End While
+                        End Using
+                    End Using
+                    For Each p In pendientes
+                        If Not aplicar Then salida.Add(p.Texto & ": " & FormatoPos.Moneda(p.Importe)) : Continue For
+                        Dim hecho As Boolean
+                        If liquidar IsNot Nothing Then
+                            hecho = liquidar(cn, tx, p.Sesion, p.Suc, p.Importe)
+                        Else
+                            hecho = RegistrarRetiroDeCaja(cn, tx, p.Suc, p.Sesion, p.Id, "EGRESO", p.Importe, usuarioId, "recuperado sin destino", Nothing, 0, Nothing).HasValue
+                        End If
+                        salida.Add(p.Texto & ": " & FormatoPos.Moneda(p.Importe) & If(hecho, " recuperado.", " sin repositorio destino: no se movio."))
+                    Next
+                    tx.Commit()
+                Catch
+                    tx.Rollback() : Throw
+                End Try
+            End Using
+        End Using
+        Return salida
     End Function
 
 End Module
