@@ -526,6 +526,7 @@ namespace TELTAREL
 		}
 	}
 	
+#if !SERVIDOR_VB // EvaluarPreciosRequestDTO stands in 005 (SitioDistribuidoDTO.vb)
 	/// <summary>
 	/// Renglones starts as an empty list, so a body without it deserializes to zero rows instead of
 	/// null. An explicit null in the JSON still overwrites it.
@@ -552,6 +553,7 @@ namespace TELTAREL
 			}
 		}
 	}
+#endif
 	
 	/// <summary>
 	/// Asks for a new key for one user id.
