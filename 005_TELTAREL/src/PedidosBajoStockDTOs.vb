@@ -2,9 +2,7 @@
 Public Class LineaBajoStockDTO
     Inherits LineaAnalisisPedidoDTO
     Public Property ProveedorId As Integer
-    Public Property DiasSinExistencia As Integer?
     Public Property EsCritico As Boolean
-    Public Property Observacion As String = ""
     Public Property Opciones As New List(Of OpcionProveedorBajoStockDTO)
 End Class
 
