@@ -524,6 +524,12 @@ namespace TELTAREL
 				this._PosOcultarSinExistencia = value;
 			}
 		}
+		public bool? BloquearVentaBajoCosto { get; set; }
+		public bool? RedondearTotal { get; set; }
+		public decimal? RedondeoPaso { get; set; }
+		public bool? FaltantePermitidoActivo { get; set; }
+		public decimal? FaltantePermitido { get; set; }
+		public int? ValeDevolucionDias { get; set; }
 	}
 	
 #if !SERVIDOR_VB // EvaluarPreciosRequestDTO stands in 005 (SitioDistribuidoDTO.vb)
