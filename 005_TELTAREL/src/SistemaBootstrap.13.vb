@@ -306,10 +306,10 @@ SELECT tc.constraint_name
         If Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "inv_marbetes_conteos") Then
             ' El conteo se identifica por marbete_id, numero_conteo y partida.
             If Not ExisteIndice(cn, Conexion.BaseDatos, "inv_marbetes_conteos", "uq_marbete_conteo_partida") Then
-                Ejecutar(cn, "ALTER TABLE inv_marbetes_conteos ADD UNIQUE KEY uq_marbete_conteo_partida (marbete_id, numero_conteo, partida)")
+                Ejecutar(cn, "CREATE UNIQUE INDEX IF NOT EXISTS uq_marbete_conteo_partida ON inv_marbetes_conteos (marbete_id, numero_conteo, partida)")
             End If
             If ExisteIndice(cn, Conexion.BaseDatos, "inv_marbetes_conteos", "uq_marbete_conteo") Then
-                Ejecutar(cn, "ALTER TABLE inv_marbetes_conteos DROP INDEX uq_marbete_conteo")
+                Ejecutar(cn, "ALTER TABLE inv_marbetes_conteos DROP CONSTRAINT IF EXISTS uq_marbete_conteo; DROP INDEX IF EXISTS uq_marbete_conteo")
             End If
         End If
         ' Runs after the unique key on marbete_id, numero_conteo, partida, which ON CONFLICT DO

@@ -313,7 +313,7 @@ UPDATE ven_documentos_folios f
             ' Existing rows get '' so they pass NOT NULL; the series migration later fills any
             ' serie left empty.
             Ejecutar(cn, "ALTER TABLE ven_documentos ADD COLUMN serie VARCHAR(20) NOT NULL DEFAULT ''")
-            Ejecutar(cn, "ALTER TABLE ven_documentos DROP INDEX uq_documentos_folio, ADD UNIQUE KEY uq_documentos_folio (sucursal_id, tipo_documento_id, serie, folio)")
+            Ejecutar(cn, "ALTER TABLE ven_documentos DROP CONSTRAINT IF EXISTS uq_documentos_folio; DROP INDEX IF EXISTS uq_documentos_folio; CREATE UNIQUE INDEX uq_documentos_folio ON ven_documentos (sucursal_id, tipo_documento_id, serie, folio)")
         End If
     End Sub
 

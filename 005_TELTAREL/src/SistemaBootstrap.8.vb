@@ -208,11 +208,11 @@ Partial Public Module SistemaBootstrap
                 If ExisteIndice(cn, Conexion.BaseDatos, tabla, idxViejo) Then
                     ' The old global unique is dropped so the same codigo can exist in several
                     ' companies. Both index steps are checked first, so a rerun changes nothing.
-                    Ejecutar(cn, "ALTER TABLE " & tabla & " DROP INDEX " & idxViejo)
+                    Ejecutar(cn, "ALTER TABLE " & tabla & " DROP CONSTRAINT IF EXISTS " & idxViejo & "; DROP INDEX IF EXISTS " & idxViejo)
                 End If
                 Dim idxNuevo = "uq_" & Mid(tabla, 5) & "_empresa_codigo"
                 If Not ExisteIndice(cn, Conexion.BaseDatos, tabla, idxNuevo) Then
-                    Ejecutar(cn, "ALTER TABLE " & tabla & " ADD UNIQUE KEY " & idxNuevo & " (empresa_id, codigo)")
+                    Ejecutar(cn, "CREATE UNIQUE INDEX IF NOT EXISTS " & idxNuevo & " ON " & tabla & " (empresa_id, codigo)")
                 End If
             End If
         Next
@@ -244,10 +244,10 @@ Partial Public Module SistemaBootstrap
     ' indice viejo nace desde la creacion inicial pero hoy debe ser compuesto.
     Private Sub MigrarIndiceUnicoEmpresa(cn As NpgsqlConnection, tabla As String, indiceViejo As String, indiceNuevo As String, columnaUnica As String)
         If ExisteIndice(cn, Conexion.BaseDatos, tabla, indiceViejo) Then
-            Ejecutar(cn, "ALTER TABLE " & tabla & " DROP INDEX " & indiceViejo)
+            Ejecutar(cn, "ALTER TABLE " & tabla & " DROP CONSTRAINT IF EXISTS " & indiceViejo & "; DROP INDEX IF EXISTS " & indiceViejo)
         End If
         If Not ExisteIndice(cn, Conexion.BaseDatos, tabla, indiceNuevo) Then
-            Ejecutar(cn, "ALTER TABLE " & tabla & " ADD UNIQUE KEY " & indiceNuevo & " (empresa_id, " & columnaUnica & ")")
+            Ejecutar(cn, "CREATE UNIQUE INDEX IF NOT EXISTS " & indiceNuevo & " ON " & tabla & " (empresa_id, " & columnaUnica & ")")
         End If
     End Sub
 

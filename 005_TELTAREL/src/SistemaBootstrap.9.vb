@@ -383,7 +383,7 @@ Partial Public Module SistemaBootstrap
 
         ' === Indice unico por intento_id en ven_documentos
         If Not ExisteIndice(cn, Conexion.BaseDatos, "ven_documentos", "uq_documentos_intento") Then
-            Ejecutar(cn, "ALTER TABLE ven_documentos ADD UNIQUE KEY uq_documentos_intento (intento_id)")
+            Ejecutar(cn, "CREATE UNIQUE INDEX IF NOT EXISTS uq_documentos_intento ON ven_documentos (intento_id)")
         End If
 
         ' === Cajas POS / reglas de autorizacion ===
@@ -451,7 +451,7 @@ Partial Public Module SistemaBootstrap
         '     sucursal y el mapeo usuario->caja ya no lo controla la caja, asi
         '     que la columna usuario_id (con su FK y su UNIQUE) sale del catalogo.
         If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_cajas", "usuario_id") Then
-            Ejecutar(cn, "ALTER TABLE cat_cajas DROP FOREIGN KEY fk_cajas_usuario, DROP INDEX uq_cajas_usuario, DROP COLUMN usuario_id")
+            Ejecutar(cn, "ALTER TABLE cat_cajas DROP CONSTRAINT IF EXISTS fk_cajas_usuario, DROP CONSTRAINT IF EXISTS uq_cajas_usuario, DROP COLUMN usuario_id")
         End If
     End Sub
 
