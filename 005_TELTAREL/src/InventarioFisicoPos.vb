@@ -230,11 +230,14 @@ Public Module InventarioFisicoPos
 
     ' ===================== Consultas de marbetes =====================
 
+    ' qr lleva el numero del marbete: lo que la captura de conteos lee para buscarlo.
     Private Const SqlMarbete As String =
-        "SELECT m.id, m.inventario_fisico_id, m.numero_marbete::int numero_marbete, m.articulo_id, a.codigo::text codigo, a.descripcion::text descripcion, " &
-        "COALESCE(u.codigo,'') unidad, COALESCE(m.ubicacion,'') ubicacion, m.estatus, " &
-        "(SELECT COUNT(DISTINCT c.numero_conteo) FROM inv_marbetes_conteos c WHERE c.marbete_id=m.id) conteos " &
-        "FROM inv_inventarios_fisicos_marbetes m INNER JOIN cat_articulos a ON a.id=m.articulo_id " &
+        "SELECT m.id, m.inventario_fisico_id inventario_id, m.numero_marbete::int numero_marbete, m.articulo_id, a.codigo::text codigo, a.descripcion::text descripcion, " &
+        "COALESCE(u.codigo::text,'') unidad, COALESCE(m.ubicacion,'') ubicacion, COALESCE(al.nombre,'') almacen, m.numero_marbete::text qr, m.estatus, " &
+        "(SELECT COUNT(DISTINCT c.numero_conteo) FROM inv_marbetes_conteos c WHERE c.marbete_id=m.id) conteos_hechos, COALESCE(f.conteos_requeridos,2) conteos_requeridos, " &
+        "COALESCE((SELECT string_agg(DISTINCT c.ubicacion, ', ') FROM inv_marbetes_conteos c WHERE c.marbete_id=m.id AND COALESCE(c.ubicacion,'')<>''),'') ubicaciones_previas " &
+        "FROM inv_inventarios_fisicos_marbetes m INNER JOIN inv_inventarios_fisicos f ON f.id=m.inventario_fisico_id " &
+        "INNER JOIN cat_articulos a ON a.id=m.articulo_id LEFT JOIN cat_almacenes al ON al.id=f.almacen_id " &
         "LEFT JOIN cat_unidades_medida u ON u.id=a.unidad_base_id "
 
     ''' <summary>Los datos del marbete para contarlo a ciegas (sin la existencia teorica).</summary>
@@ -286,7 +289,7 @@ Public Module InventarioFisicoPos
     End Function
 
     Public Function ObtenerConteosMarbete(marbeteId As Long) As DataTable
-        Return Tabla("SELECT c.id, c.numero_conteo, c.partida, c.cantidad, COALESCE(ct.nombre, us.nombre, '') contador, c.fecha, COALESCE(c.ubicacion,'') ubicacion, " &
+        Return Tabla("SELECT c.id, c.numero_conteo, c.partida, COALESCE(c.ubicacion,'') ubicacion, c.cantidad, COALESCE(ct.nombre,'') contador, COALESCE(us.nombre,'') capturo, c.fecha, " &
                      "COALESCE(c.observaciones,'') observaciones, COALESCE(c.capturado_en_peso,false) capturado_en_peso FROM inv_marbetes_conteos c " &
                      "LEFT JOIN inv_contadores ct ON ct.id=c.contador_id LEFT JOIN sis_usuarios us ON us.id=c.usuario_captura_id WHERE c.marbete_id=@m ORDER BY c.numero_conteo, c.partida",
                      Sub(c) c.Parameters.AddWithValue("@m", marbeteId))
@@ -565,11 +568,15 @@ Public Module InventarioFisicoPos
             cn.Open()
             AsegurarCiclos(cn)
         End Using
-        Return Tabla("SELECT c.id, c.almacen_id, al.nombre almacen, c.linea_id, COALESCE(l.descripcion,'') familia, COALESCE(c.clasificacion,'') clasificacion, " &
-                     "c.frecuencia_meses, c.dia_del_mes, c.activo, c.ultima_ejecucion, c.ultimo_inventario_id, " &
-                     "(COALESCE(date_trunc('month', c.ultima_ejecucion) + make_interval(months => c.frecuencia_meses), date_trunc('month', CURRENT_DATE)) + make_interval(days => c.dia_del_mes - 1))::date proxima " &
+        ' Toca cuando nunca se ha contado o ya llego su fecha: el dia del mes que sigue a la
+        ' frecuencia desde el mes del ultimo conteo.
+        Return Tabla("SELECT x.*, CASE WHEN x.ultima_fecha IS NULL OR x.proxima <= CURRENT_DATE THEN 'SI' ELSE 'NO' END toca FROM (" &
+                     "SELECT c.id, c.almacen_id, al.nombre almacen, c.linea_id, COALESCE(l.descripcion,'') familia, COALESCE(c.clasificacion,'') clasificacion, " &
+                     "c.frecuencia_meses, c.dia_del_mes, c.activo, c.ultima_ejecucion::date ultima_fecha, " &
+                     "CASE WHEN c.ultima_ejecucion IS NULL THEN '' ELSE (CURRENT_DATE - c.ultima_ejecucion::date) || ' dia(s)' END desde_el_ultimo, c.ultimo_inventario_id, " &
+                     "(date_trunc('month', c.ultima_ejecucion) + make_interval(months => c.frecuencia_meses, days => c.dia_del_mes - 1))::date proxima " &
                      "FROM inv_ciclos_conteo c INNER JOIN cat_almacenes al ON al.id=c.almacen_id LEFT JOIN cat_lineas_articulo l ON l.id=c.linea_id " &
-                     "WHERE (@a::int IS NULL OR c.almacen_id=@a) ORDER BY al.nombre, c.id",
+                     "WHERE (@a::int IS NULL OR c.almacen_id=@a)) x ORDER BY x.almacen, x.id",
                      Sub(c) c.Parameters.Add("@a", NpgsqlTypes.NpgsqlDbType.Integer).Value = Nulo(almacenId))
     End Function
 
