@@ -5,11 +5,6 @@ Class RegistrarVentaResponseDTO
     Public Property DocumentoId As Long
 End Class
 
-Class ErrorResponseDTO
-    Public Property Mensaje As String
-    Public Property Codigo As String
-End Class
-
 ''' <summary>
 ''' The caller's original failure is kept as InnerException.
 ''' </summary>

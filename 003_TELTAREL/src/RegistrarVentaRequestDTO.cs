@@ -46,8 +46,10 @@ public class RegistrarVentaResponseDTO
     public long DocumentoId { get; set; }
 }
 
+#if !SERVIDOR_VB // ErrorResponseDTO stands in 005 (ErrorResponseDTO.vb)
 public class ErrorResponseDTO
 {
     public string Mensaje { get; set; }
     public string Codigo { get; set; }
 }
+#endif
