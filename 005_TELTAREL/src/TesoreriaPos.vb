@@ -809,7 +809,7 @@ Public Module TesoreriaPos
     ''' <summary>Los usuarios de la sucursal: que escalon tienen a su cargo, en que cajas cobran y a
     ''' donde entra su efectivo cuando no tienen turno.</summary>
     Public Function ObtenerRutaUsuarios(sucursalId As Integer) As DataTable
-        Dim dt = Tabla("SELECT u.id, u.nombre::text nombre, COALESCE(p.nombre,'') perfil," &
+        Dim dt = Tabla("SELECT u.id, u.nombre::text nombre, COALESCE(p.descripcion, p.codigo::text, '') perfil," &
                        " COALESCE((SELECT string_agg(DISTINCT c.codigo::text, ', ') FROM ven_caja_sesiones x JOIN cat_cajas c ON c.id = x.caja_id WHERE x.usuario_apertura_id = u.id AND (@s = 0 OR x.sucursal_id=@s)),'') cajas_usadas," &
                        " COALESCE((SELECT string_agg(r.nombre, ', ') FROM tes_repositorios_financieros r WHERE r.responsable_usuario_id = u.id AND r.activo),'') a_cargo" &
                        " FROM sis_usuarios u LEFT JOIN sis_perfiles p ON p.id = u.perfil_id WHERE u.activo = true" &
