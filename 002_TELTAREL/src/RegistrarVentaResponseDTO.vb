@@ -1,11 +1,4 @@
 ''' <summary>
-''' Holds only DocumentoId, which stays 0 when deserialized from a reply that lacks it.
-''' </summary>
-Class RegistrarVentaResponseDTO
-    Public Property DocumentoId As Long
-End Class
-
-''' <summary>
 ''' The caller's original failure is kept as InnerException.
 ''' </summary>
 Public Class VentaResultadoDesconocidoException

@@ -66,13 +66,6 @@ Friend Class CancelarVentaRequestDTO
     Public Property CajaSesionId As Long?
 End Class
 
-Friend Class LiquidarTicketPendienteRequestDTO
-    Public Property DocumentoId As Long
-    Public Property CajaSesionId As Long
-    Public Property Pagos As List(Of PagoDTO)
-    Public Property UsuarioId As Integer
-End Class
-
 Friend Class MensajeDTO
     Public Property Mensaje As String
 End Class

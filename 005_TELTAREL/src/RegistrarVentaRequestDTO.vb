@@ -1,9 +1,9 @@
 ''' <summary>
-''' Friend by default, so only this assembly can use it. Nullable properties can stay Nothing, which
+''' Nullable properties can stay Nothing, which
 ''' is a different value from 0 or False. Non-nullable ones such as SucursalId always carry a value,
 ''' 0 if never set.
 ''' </summary>
-Class RegistrarVentaRequestDTO
+Public Class RegistrarVentaRequestDTO
     Public Property SurtidorId As Integer?
     Public Property FichaBajoCosto As String
     Public Property Apartar As Boolean?
@@ -37,4 +37,8 @@ Class RegistrarVentaRequestDTO
     Public Property NotaTicket As String
     Public Property FichaCredito As String
     Public Property CreditoAutorizoId As Integer?
+    Public Property Contingencia As ContingenciaVentaDTO
+    Public Property SinAfectarRepositorios As Boolean
+    Public Property ModificarDocumentoId As Long?
+    Public Property CorrigeDocumentoId As Long?
 End Class
