@@ -82,7 +82,7 @@ Public Module InventarioFisicoPos
                 Using cmd As New NpgsqlCommand("INSERT INTO inv_inventarios_fisicos_marbetes (inventario_fisico_id, numero_marbete, articulo_id, existencia_teorica, estatus, ubicacion, cantidad_contada, cantidad_final) " &
                                                "SELECT @id, ROW_NUMBER() OVER (ORDER BY a.linea_id NULLS LAST, a.descripcion, a.id), a.id, COALESCE(x.existencia,0), 'PENDIENTE', '', NULL, NULL " &
                                                "FROM cat_articulos a LEFT JOIN cat_existencias_articulo x ON x.articulo_id=a.id AND x.almacen_id=@a " &
-                                               "WHERE a.activo" & If(filtros.Count = 0, "", " AND " & String.Join(" AND ", filtros)), cn, tx)
+                                               "WHERE a.activo" & Sesion.FragmentoFiltroEmpresa("a.empresa_id") & If(filtros.Count = 0, "", " AND " & String.Join(" AND ", filtros)), cn, tx)
                     cmd.Parameters.AddWithValue("@id", id) : cmd.Parameters.AddWithValue("@a", almacenId)
                     cmd.Parameters.AddWithValue("@lineas", If(lineaIds, New List(Of Integer)).ToArray())
                     cmd.Parameters.AddWithValue("@clas", If(clasificaciones, New List(Of String)).ToArray())
@@ -325,11 +325,11 @@ Public Module InventarioFisicoPos
         "FROM inv_inventarios_fisicos f INNER JOIN cat_almacenes al ON al.id=f.almacen_id LEFT JOIN sis_sucursales s ON s.id=f.sucursal_id "
 
     Public Function ObtenerInventariosAbiertos() As DataTable
-        Return Tabla(SqlInventarios & "WHERE f.estatus='ABIERTO' ORDER BY f.fecha_inicio DESC")
+        Return Tabla(SqlInventarios & "WHERE f.estatus='ABIERTO'" & Sesion.FragmentoFiltroEmpresa("s.empresa_id", True) & " ORDER BY f.fecha_inicio DESC")
     End Function
 
     Public Function ObtenerInventariosFisicos(almacenId As Integer?) As DataTable
-        Return Tabla(SqlInventarios & "WHERE (@a::int IS NULL OR f.almacen_id=@a) ORDER BY f.fecha_inicio DESC",
+        Return Tabla(SqlInventarios & "WHERE (@a::int IS NULL OR f.almacen_id=@a)" & Sesion.FragmentoFiltroEmpresa("s.empresa_id", True) & " ORDER BY f.fecha_inicio DESC",
                      Sub(c) c.Parameters.Add("@a", NpgsqlTypes.NpgsqlDbType.Integer).Value = Nulo(almacenId))
     End Function
 
