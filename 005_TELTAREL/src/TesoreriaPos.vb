@@ -189,7 +189,8 @@ Public Module TesoreriaPos
 
     ''' <summary>El efectivo de un repositorio que solo saca su responsable lo mueve el responsable,
     ''' un autorizado o quien tiene el permiso de repositorios ajenos.</summary>
-    Friend Sub ExigirDuenoDelEfectivo(cn As NpgsqlConnection, tx As NpgsqlTransaction, repositorioId As Integer, usuarioId As Integer)
+    Friend Sub ExigirDuenoDelEfectivo(cn As NpgsqlConnection, tx As NpgsqlTransaction, repositorioId As Integer, usuarioId As Integer,
+            Optional ficha As String = Nothing)
         Using cmd As New NpgsqlCommand(
             "SELECT nombre, (solo_responsable_saca AND (responsable_usuario_id IS NOT NULL OR EXISTS (SELECT 1 FROM tes_repositorio_autorizados a WHERE a.repositorio_id = r.id))" &
             "   AND responsable_usuario_id IS DISTINCT FROM @u AND NOT EXISTS (SELECT 1 FROM tes_repositorio_autorizados a WHERE a.repositorio_id = r.id AND a.usuario_id = @u))" &
@@ -203,7 +204,9 @@ Public Module TesoreriaPos
                 ajeno = Not dr.IsDBNull(1) AndAlso dr.GetBoolean(1)
             End Using
             If ajeno AndAlso Not Sesion.UsuarioTienePermiso(cn, usuarioId, "tesRepositoriosAjenos") Then
-                Throw New InvalidOperationException("El efectivo de '" & nombre & "' solo lo saca su responsable o un autorizado.")
+                ' Con la ficha de un supervisor lo saca otro; sin ella, no.
+                If String.IsNullOrWhiteSpace(ficha) Then Throw New InvalidOperationException("El efectivo de '" & nombre & "' solo lo saca su responsable o un autorizado.")
+                FichasAutorizacionPos.ConsumirOFallar(cn, tx, ficha, usuarioId, "EFECTIVO_AJENO", "tes_repositorios_financieros", repositorioId.ToString())
             End If
         End Using
     End Sub
@@ -344,7 +347,7 @@ Public Module TesoreriaPos
             cn.Open()
             Using tx = cn.BeginTransaction()
                 Try
-                    If tipo = "RETIRO" Then ExigirDuenoDelEfectivo(cn, tx, repositorioId, usuarioId)
+                    If tipo = "RETIRO" Then ExigirDuenoDelEfectivo(cn, tx, repositorioId, usuarioId, ficha)
                     Dim id = Mover(cn, tx, repositorioId, tipo, If(tipo = "DEPOSITO", "INGRESO", "EGRESO"), importe, Nothing, concepto, usuarioId)
                     tx.Commit()
                     Return id
@@ -363,7 +366,7 @@ Public Module TesoreriaPos
             cn.Open()
             Using tx = cn.BeginTransaction()
                 Try
-                    ExigirDuenoDelEfectivo(cn, tx, origenId, usuarioId)
+                    ExigirDuenoDelEfectivo(cn, tx, origenId, usuarioId, ficha)
                     Dim id = Mover(cn, tx, origenId, "TRASPASO", "EGRESO", importe, documentoReferenciaId, concepto, usuarioId, Nothing, destinoId)
                     LlevarA(cn, tx, "TRASPASO", destinoId, origenId, importe, documentoReferenciaId, concepto, usuarioId, Nothing, Nothing)
                     tx.Commit()
@@ -394,7 +397,7 @@ Public Module TesoreriaPos
                             nombre = dr.GetString(3)
                         End Using
                     End Using
-                    ExigirDuenoDelEfectivo(cn, tx, repositorioId, usuarioId)
+                    ExigirDuenoDelEfectivo(cn, tx, repositorioId, usuarioId, ficha)
                     Dim texto = If(String.IsNullOrWhiteSpace(concepto), "Entrega de " & nombre, concepto)
                     Dim id As Long
                     If siguiente.HasValue Then
