@@ -33,4 +33,24 @@ Partial Public Module ClienteApi
         PostearJson(Of Object, Object)("/api/respaldo-nube/aviso-diario/visto", Nothing)
     End Sub
 
+    Public Function ObtenerSolicitudLicencia() As SolicitudLicenciaDTO
+        Return ObtenerJson(Of SolicitudLicenciaDTO)("/api/sistema/licencia/solicitud")
+    End Function
+
+    ''' <summary>Importa el contenido de un archivo .lic; el resultado dice que se encendio.</summary>
+    Public Function ImportarLicencia(contenido As String) As ImportacionLicenciaDTO
+        Return PostearJson(Of ImportarLicenciaRequestDTO, ImportacionLicenciaDTO)("/api/sistema/licencia/importar",
+            New ImportarLicenciaRequestDTO With {.Contenido = If(contenido, "")})
+    End Function
+
+    Public Function CambiarInterruptorPaquete(codigo As String, encendido As Boolean) As ResultadoSimpleDTO
+        Return PostearJson(Of InterruptorModuloRequestDTO, ResultadoSimpleDTO)("/api/sistema/paquetes/interruptor",
+            New InterruptorModuloRequestDTO With {.Codigo = codigo, .Encendido = encendido})
+    End Function
+
+    Public Function CambiarInterruptorModulo(codigo As String, encendido As Boolean) As ResultadoSimpleDTO
+        Return PostearJson(Of InterruptorModuloRequestDTO, ResultadoSimpleDTO)("/api/sistema/modulos/interruptor",
+            New InterruptorModuloRequestDTO With {.Codigo = codigo, .Encendido = encendido})
+    End Function
+
 End Module
