@@ -1,4 +1,3 @@
-Namespace TELTAREL
 ''' <summary>
 ''' Solicitud de alta/edicion de un componente de un kit (ficha de articulo).
 ''' </summary>
@@ -11,4 +10,3 @@ Public Class GuardarComponenteKitRequestDTO
     Public Property Componente As ComponenteKitInfo
 
 End Class
-End Namespace
