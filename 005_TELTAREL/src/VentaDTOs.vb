@@ -66,7 +66,7 @@ End Class
 Public Class DatosAltaCarritoDTO
     Public Property CantidadBaseAAgregar As Decimal
     Public Property CantidadBaseYaEnCarrito As Decimal
-    Public Property Disponible As Decimal
+    Public Property Disponible As Decimal?
     Public Property CantidadSugerida As Decimal
     Public Property Impedimento As String = ""
 End Class
