@@ -30,8 +30,6 @@ Public NotInheritable Class LlavePanel
     ''' <summary>El agente (servicio) crea la llave si no existe y le restringe
     ''' el acceso. Corre como SYSTEM: tiene permiso para reparar el ACL.</summary>
     Public Shared Sub Asegurar()
-        ' The ACL calls are Windows-only, so elsewhere no key is loaded.
-        If Not Net48Compat.IsWindows() Then Return
         Try
             Directory.CreateDirectory(Path.GetDirectoryName(Archivo))
             If Not File.Exists(Archivo) Then
@@ -40,15 +38,23 @@ Public NotInheritable Class LlavePanel
                 File.WriteAllText(Archivo, Convert.ToBase64String(Net48Compat.GetBytes(32)))
             End If
 
-            Dim seguridad As New FileSecurity()
-            ' Drops inherited entries so only SYSTEM and Administrators keep access. It is
-            ' reapplied on every call.
-            seguridad.SetAccessRuleProtection(True, False)
-            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing),
-                                                             FileSystemRights.FullControl, AccessControlType.Allow))
-            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing),
-                                                             FileSystemRights.FullControl, AccessControlType.Allow))
-            Call New FileInfo(Archivo).SetAccessControl(seguridad)
+            ' The ACL calls are Windows-only; elsewhere the key file is readable and writable by its
+            ' owner alone (0600).
+            If Net48Compat.IsWindows() Then
+                Dim seguridad As New FileSecurity()
+                ' Drops inherited entries so only SYSTEM and Administrators keep access. It is
+                ' reapplied on every call.
+                seguridad.SetAccessRuleProtection(True, False)
+                seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing),
+                                                                 FileSystemRights.FullControl, AccessControlType.Allow))
+                seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing),
+                                                                 FileSystemRights.FullControl, AccessControlType.Allow))
+                Call New FileInfo(Archivo).SetAccessControl(seguridad)
+#If Not NETFRAMEWORK Then
+            Else
+                File.SetUnixFileMode(Archivo, UnixFileMode.UserRead Or UnixFileMode.UserWrite)
+#End If
+            End If
 
             ' Read back from disk so the key in memory matches what Leer returns to the
             ' application.
