@@ -3531,6 +3531,13 @@ repositorio_id INTEGER,
 tipo_grupo TEXT,
 usuario_id INTEGER
 );
+CREATE TABLE IF NOT EXISTS tes_credenciales_terminal (
+id SERIAL PRIMARY KEY,
+activo BOOLEAN DEFAULT FALSE,
+proveedor TEXT,
+token TEXT,
+webhook_url TEXT
+);
 CREATE TABLE IF NOT EXISTS tes_cuentas_contables (
 id SERIAL PRIMARY KEY,
 acepta_movimientos BOOLEAN DEFAULT FALSE,
@@ -3813,7 +3820,20 @@ tipo TEXT
 );
 CREATE TABLE IF NOT EXISTS ven_cobros_terminal (
 id SERIAL PRIMARY KEY,
-autorizacion TEXT
+actualizado_en TIMESTAMP,
+autorizacion TEXT,
+caja_sesion_id BIGINT,
+documento_id BIGINT,
+estado TEXT DEFAULT 'PENDIENTE',
+fecha TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
+importe NUMERIC(18,2) DEFAULT 0,
+mensaje TEXT,
+propina NUMERIC(18,2) DEFAULT 0,
+proveedor TEXT,
+referencia TEXT,
+solicitud_id TEXT,
+terminal_id INTEGER,
+usuario_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS ven_documentos (
 id SERIAL PRIMARY KEY,
