@@ -53,4 +53,12 @@ Partial Public Module ClienteApi
         Return ObtenerJson(Of RepositorioPropioDTO)("/api/tesoreria/mi-repositorio")
     End Function
 
+    ''' <summary>
+    ''' Espera (hasta 25 segundos en el servidor) a que llegue mercancia de una empresa hermana
+    ''' despues de la generacion dada; devuelve la generacion nueva y lo que esta por recibirse.
+    ''' </summary>
+    Public Function EsperarMercanciaHermana(generacion As Long) As HermanasBandejaPos.EsperaPorRecibirDTO
+        Return ObtenerJson(Of HermanasBandejaPos.EsperaPorRecibirDTO)($"/api/hermanas/por-recibir/esperar?gen={generacion}")
+    End Function
+
 End Module
