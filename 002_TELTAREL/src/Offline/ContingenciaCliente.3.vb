@@ -299,8 +299,8 @@ Partial Public NotInheritable Class ContingenciaCliente
                     If r.Item1 >= 200 AndAlso r.Item1 < 300 Then
                         OfflineStore.Transaccion(
                             Sub(cx)
-                                OfflineStore.Ejecutar(cx, "UPDATE cola SET estado='ENTREGADA' WHERE seq=@s",
-                                                  ("@s", seq))
+                                OfflineStore.Ejecutar(cx, "UPDATE cola SET estado='ENTREGADA', resultado=@r WHERE seq=@s",
+                                                  ("@s", seq), ("@r", r.Item2))
                             End Sub)
                         ' Only opening responses are stored through GuardarMapa.
                         If tipo = "ABRIR" Then GuardarMapa(seq, r.Item2)
