@@ -5,7 +5,6 @@ Imports System.Text
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
 
-Namespace TELTAREL
     ''' <summary>
     ''' Cliente para que el Panel use el servidor para lo pesado (traer datos, importar archivos):
     ''' el trabajo se ejecuta en el servidor y viaja solo lo necesario.
@@ -175,4 +174,3 @@ Namespace TELTAREL
         ''' </summary>
         Public Property FilasOrigen As Integer?
     End Class
-End Namespace
