@@ -292,6 +292,26 @@ Partial Public Module ClienteApi
         End Using
     End Function
 
+    ''' <summary>
+    ''' GET de un archivo (PDF, imagen): sus bytes. Un rechazo sale con el mensaje del servidor o,
+    ''' si no trae uno, con el que se da.
+    ''' </summary>
+    Private Function ObtenerPdf(ruta As String, mensajeSiFalla As String) As Byte()
+        Using resp = GetConMemoria(ruta)
+            If resp.StatusCode = HttpStatusCode.Unauthorized AndAlso _token <> "" Then Throw New SesionExpiradaException()
+            If Not resp.IsSuccessStatusCode Then
+                Dim cuerpo = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+                Dim msg As String = Nothing
+                Try
+                    If cuerpo.TrimStart().StartsWith("{") Then msg = JsonSerializer.Deserialize(Of ErrorResponseDTO)(cuerpo, _jsonOpciones)?.Mensaje
+                Catch
+                End Try
+                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(msg), mensajeSiFalla, msg))
+            End If
+            Return resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
+        End Using
+    End Function
+
     Public Function ApiGet(Of T)(ruta As String) As T
         Return ObtenerJson(Of T)(ruta)
     End Function
