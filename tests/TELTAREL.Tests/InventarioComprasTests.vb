@@ -1,0 +1,137 @@
+Imports System.IO
+Imports System.Runtime.CompilerServices
+Imports Npgsql
+Imports Xunit
+Imports TELTAREL
+
+''' <summary>Tests that set Conexion share the collection BaseDeDatos, so they never run side by side.</summary>
+<Collection("BaseDeDatos")>
+Public Class InventarioComprasTests
+
+    <Fact>
+    Public Sub ConteoFisico_EstatusDelMarbeteSegunSusConteos()
+        Dim e = Function(t As Decimal(), teorica As Decimal, req As Integer, pol As String) InventarioFisicoPos.EstatusTrasConteos(t, teorica, req, pol)
+        Const C = InventarioFisicoPos.PoliticaConteosCoinciden, D = InventarioFisicoPos.PoliticaSoloDiferencias
+        Assert.Equal("PENDIENTE", e({}, 10D, 2, C))
+        ' Two counts required: one is not enough, even when it matches the books.
+        Assert.Equal("CONTADO", e({10D}, 10D, 2, C))
+        Assert.Equal("RECONCILIADO", e({8D, 8D}, 10D, 2, C))
+        Assert.Equal("DISCREPANCIA", e({8D, 9D}, 10D, 2, C))
+        ' A third count that repeats the second settles the discrepancy.
+        Assert.Equal("RECONCILIADO", e({8D, 9D, 9D}, 10D, 2, C))
+        ' Only differences are recounted: a first count equal to the books is final.
+        Assert.Equal("RECONCILIADO", e({10D}, 10D, 2, D))
+        Assert.Equal("CONTADO", e({7D}, 10D, 2, D))
+        Assert.Equal("RECONCILIADO", e({7D}, 10D, 1, C))
+    End Sub
+
+    <Fact>
+    Public Sub DevolucionCompra_ImporteProporcionalALoDevuelto()
+        Assert.Equal(290D, DevolucionesComprasPos.ImporteDevuelto(1160D, 8D, 2D))
+        Assert.Equal(33.3333D, DevolucionesComprasPos.ImporteDevuelto(100D, 3D, 1D))
+        Assert.Equal(0D, DevolucionesComprasPos.ImporteDevuelto(100D, 0D, 1D))
+    End Sub
+
+    ''' <summary>
+    ''' A TOTAL count on the shipped schema: 10 on the books, counted 8 twice, closes with one
+    ''' stock-out of 2 and leaves 8 in the warehouse; an unsettled tag blocks the close.
+    ''' Runs when TELTAREL_TEST_PG points at a PostgreSQL server.
+    ''' </summary>
+    <Fact>
+    Public Sub InventarioFisico_CerrarAjustaLaExistenciaALoContado()
+        If Not Base.Preparar() Then Return
+        Dim almacenId = CInt(Base.Escalar("INSERT INTO cat_almacenes (nombre, activo, sucursal_id) VALUES ('Bodega', true, 1) RETURNING id"))
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, empresa_id) VALUES ('A1', 'Tornillo', true, 5, 1) RETURNING id"))
+        Dim otro = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, empresa_id) VALUES ('A2', 'Tuerca', true, 1, 1) RETURNING id"))
+        Base.Escalar("INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia, apartado) VALUES (" & art & "," & almacenId & ",10,0), (" & otro & "," & almacenId & ",3,0)")
+
+        Dim inv = InventarioFisicoPos.IniciarInventarioFisico(almacenId, 1, 1, "prueba", "TOTAL", 2, Nothing, Nothing, InventarioFisicoPos.PoliticaConteosCoinciden, Nothing, True)
+        Dim m1 = InventarioFisicoPos.ObtenerMarbetePorCodigo(inv, "A1").Rows(0)
+        Dim m2 = InventarioFisicoPos.ObtenerMarbetePorCodigo(inv, "A2").Rows(0)
+        Assert.Equal("CONTADO", InventarioFisicoPos.RegistrarConteo(CLng(m1("id")), 8D, 1, Nothing, "", "", False, False))
+        Assert.Equal("RECONCILIADO", InventarioFisicoPos.RegistrarConteo(CLng(m1("id")), 8D, 1, Nothing, "", "", False, False))
+        InventarioFisicoPos.RegistrarConteo(CLng(m2("id")), 3D, 1, Nothing, "", "", False, False)
+        Assert.Throws(Of InvalidOperationException)(Function() InventarioFisicoPos.CerrarInventarioFisico(inv, 1))
+
+        InventarioFisicoPos.RegistrarConteo(CLng(m2("id")), 3D, 1, Nothing, "", "", False, False)
+        Dim movimientos = InventarioFisicoPos.CerrarInventarioFisico(inv, 1)
+        Assert.Single(movimientos)
+        Assert.Equal(8D, Convert.ToDecimal(Base.Escalar("SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=" & art & " AND almacen_id=" & almacenId)))
+        Assert.Equal(3D, Convert.ToDecimal(Base.Escalar("SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=" & otro & " AND almacen_id=" & almacenId)))
+    End Sub
+
+    ''' <summary>
+    ''' A purchase of 8 pieces for 1160 on credit: returning 2 takes them out of stock and 290 off
+    ''' what is owed; returning more than is left is refused; cancelling the return puts both back.
+    ''' </summary>
+    <Fact>
+    Public Sub DevolucionCompra_SacaDelAlmacenYAbonaAlSaldo()
+        If Not Base.Preparar() Then Return
+        ' The two types as the bootstrap seeds them from TiposDocumento.Catalogo.
+        Base.Escalar("INSERT INTO ven_tipos_documento (codigo, nombre, genero, naturaleza, afecta_inventario, afecta_caja, afecta_contabilidad, afecta_cxc_cxp, afecta_apartados, requiere_documento_referencia, requiere_autorizacion, activo, proceso_negocio, orden_proceso, modulo_codigo) VALUES " &
+                     "('CE0104', 'Compra directa', 'COMPRA', 'CARGO', true, false, false, true, false, false, false, true, 'COMPRA_CICLO', 4, 'CXP'), " &
+                     "('CS0201', 'Devolucion de compra', 'DEVOLUCION', 'ABONO', true, false, false, true, false, true, false, true, 'DEVOLUCION_COMPRA', 1, 'CXP')")
+        Dim emp = CInt(Base.Escalar("INSERT INTO tes_empresas (nombre, codigo) VALUES ('Empresa', 'E') RETURNING id"))
+        Dim suc = CInt(Base.Escalar("INSERT INTO sis_sucursales (nombre, codigo, empresa_id) VALUES ('Centro', 'C', " & emp & ") RETURNING id"))
+        Dim alm = CInt(Base.Escalar("INSERT INTO cat_almacenes (nombre, activo, sucursal_id) VALUES ('Bodega', true, " & suc & ") RETURNING id"))
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio) VALUES ('T1', 'Tornillo', true, 125) RETURNING id"))
+        Dim prov = CInt(Base.Escalar("INSERT INTO cat_proveedores (nombre) VALUES ('Proveedor') RETURNING id"))
+        Base.Escalar("INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia, apartado) VALUES (" & art & "," & alm & ",8,0)")
+        Dim compra = CLng(Base.Escalar("INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, almacen_id, folio, serie, proveedor_id, usuario_id, moneda_id, total, saldo, estatus) " &
+                                       "SELECT id, " & suc & ", " & alm & ", 1, '', " & prov & ", 1, 1, 1160, 1160, 'ABIERTO' FROM ven_tipos_documento WHERE codigo='CE0104' RETURNING id"))
+        Dim renglon = CLng(Base.Escalar("INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, almacen_id, cantidad, cantidad_devuelta, precio_unitario, costo_unitario, impuesto_importe, importe_neto, total_linea) " &
+                                        "VALUES (" & compra & ", 1, " & art & ", 'T1', 'Tornillo', " & alm & ", 8, 0, 125, 125, 160, 1000, 1160) RETURNING id"))
+        Dim existencia = Function() Convert.ToDecimal(Base.Escalar("SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=" & art))
+        Dim saldo = Function() Convert.ToDecimal(Base.Escalar("SELECT saldo FROM ven_documentos WHERE id=" & compra))
+
+        Dim r = DevolucionesComprasPos.RegistrarDevolucionCompra(compra, New List(Of LineaDevolucionCompraDTO) From {New LineaDevolucionCompraDTO With {.DetalleId = renglon, .Cantidad = 2D}}, 1, "Llego golpeado")
+        Assert.Equal(290D, r.TotalDevuelto)
+        Assert.Equal(290D, r.MontoAplicadoASaldo)
+        Assert.Equal(6D, existencia())
+        Assert.Equal(870D, saldo())
+        Assert.Throws(Of InvalidOperationException)(Function() DevolucionesComprasPos.RegistrarDevolucionCompra(compra, New List(Of LineaDevolucionCompraDTO) From {New LineaDevolucionCompraDTO With {.DetalleId = renglon, .Cantidad = 7D}}, 1, "Otra"))
+
+        DevolucionesComprasPos.CancelarDevolucionCompra(r.DocumentoDevolucionId, 1, "Error de captura")
+        Assert.Equal(8D, existencia())
+        Assert.Equal(1160D, saldo())
+        Assert.Equal(0D, Convert.ToDecimal(Base.Escalar("SELECT cantidad_devuelta FROM ven_documentos_detalle WHERE id=" & renglon)))
+    End Sub
+
+    ''' <summary>A database of its own, built from database/pg/esquema_postgres.sql.</summary>
+    Private NotInheritable Class Base
+        Private Shared _cadena As String
+
+        Public Shared Function Preparar(<CallerFilePath> Optional fuente As String = "", <CallerMemberName> Optional prueba As String = "") As Boolean
+            Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
+            If String.IsNullOrWhiteSpace(pg) Then Return False
+            Dim b As New NpgsqlConnectionStringBuilder(pg)
+            ' One database per test: a new name is a new data source, whose type cache knows citext.
+            Dim nombre = "teltarel_test_" & prueba.ToLowerInvariant()
+            Using cn As New NpgsqlConnection(pg)
+                cn.Open()
+                Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & nombre & " WITH (FORCE); CREATE DATABASE " & nombre, cn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+            b.Database = nombre
+            _cadena = b.ConnectionString
+            Dim esquema = Path.Combine(Path.GetDirectoryName(fuente), "..", "..", "database", "pg", "esquema_postgres.sql")
+            Escalar("CREATE EXTENSION IF NOT EXISTS citext SCHEMA public; CREATE EXTENSION IF NOT EXISTS unaccent SCHEMA public; CREATE EXTENSION IF NOT EXISTS pg_trgm SCHEMA public")
+            Escalar(File.ReadAllText(esquema))
+            Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
+            Conexion.Password = b.Password : Conexion.BaseDatos = nombre
+            Conexion.ConfigurarComoServidor()
+            Return True
+        End Function
+
+        Public Shared Function Escalar(sql As String) As Object
+            Using cn As New NpgsqlConnection(_cadena)
+                cn.Open()
+                Using cmd As New NpgsqlCommand(sql, cn)
+                    Return cmd.ExecuteScalar()
+                End Using
+            End Using
+        End Function
+    End Class
+
+End Class
