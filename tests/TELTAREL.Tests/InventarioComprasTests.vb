@@ -67,12 +67,7 @@ Public Class InventarioComprasTests
     <Fact>
     Public Sub DevolucionCompra_SacaDelAlmacenYAbonaAlSaldo()
         If Not Base.Preparar() Then Return
-        ' The two types as the bootstrap seeds them from TiposDocumento.Catalogo.
-        Base.Escalar("INSERT INTO ven_tipos_documento (codigo, nombre, genero, naturaleza, afecta_inventario, afecta_caja, afecta_contabilidad, afecta_cxc_cxp, afecta_apartados, requiere_documento_referencia, requiere_autorizacion, activo, proceso_negocio, orden_proceso, modulo_codigo) VALUES " &
-                     "('CE0104', 'Compra directa', 'COMPRA', 'CARGO', true, false, false, true, false, false, false, true, 'COMPRA_CICLO', 4, 'CXP'), " &
-                     "('CS0201', 'Devolucion de compra', 'DEVOLUCION', 'ABONO', true, false, false, true, false, true, false, true, 'DEVOLUCION_COMPRA', 1, 'CXP')")
-        Dim emp = CInt(Base.Escalar("INSERT INTO tes_empresas (nombre, codigo) VALUES ('Empresa', 'E') RETURNING id"))
-        Dim suc = CInt(Base.Escalar("INSERT INTO sis_sucursales (nombre, codigo, empresa_id) VALUES ('Centro', 'C', " & emp & ") RETURNING id"))
+        Dim suc = Base.Sucursal()
         Dim alm = CInt(Base.Escalar("INSERT INTO cat_almacenes (nombre, activo, sucursal_id) VALUES ('Bodega', true, " & suc & ") RETURNING id"))
         Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio) VALUES ('T1', 'Tornillo', true, 125) RETURNING id"))
         Dim prov = CInt(Base.Escalar("INSERT INTO cat_proveedores (nombre) VALUES ('Proveedor') RETURNING id"))
@@ -95,6 +90,59 @@ Public Class InventarioComprasTests
         Assert.Equal(8D, existencia())
         Assert.Equal(1160D, saldo())
         Assert.Equal(0D, Convert.ToDecimal(Base.Escalar("SELECT cantidad_devuelta FROM ven_documentos_detalle WHERE id=" & renglon)))
+    End Sub
+
+    <Fact>
+    Public Sub PreciosPorRango_TramosContiguosYUltimoAbierto()
+        Dim r = PreciosPos.PrepararLineasRango(New List(Of LineaPrecioRangoInfo) From {
+            New LineaPrecioRangoInfo With {.ListaPrecioId = 2, .LimiteInferior = 10D, .LimiteSuperior = 0D, .Precio = 90D},
+            New LineaPrecioRangoInfo With {.ListaPrecioId = 2, .LimiteInferior = 1D, .LimiteSuperior = 0D, .Precio = 100D},
+            New LineaPrecioRangoInfo With {.ListaPrecioId = 3, .LimiteInferior = 1D, .LimiteSuperior = 5D, .Precio = 0D}})
+        ' The list with every price at zero is dropped; each tier ends a cent before the next.
+        Assert.Equal(2, r.Count)
+        Assert.Equal(9.99D, r.Single(Function(l) l.LimiteInferior = 1D).LimiteSuperior)
+        Assert.Equal(999999.999D, r.Single(Function(l) l.LimiteInferior = 10D).LimiteSuperior)
+    End Sub
+
+    ''' <summary>
+    ''' The branch's own price wins over the general list price; another branch gets the general
+    ''' one; an article with no price cannot be sold.
+    ''' </summary>
+    <Fact>
+    Public Sub Precio_LaSucursalAntesQueLaListaGeneral()
+        If Not Base.Preparar() Then Return
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, empresa_id) VALUES ('P1', 'Pinza', true, 50, 1) RETURNING id"))
+        Dim sinPrecio = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, empresa_id) VALUES ('P2', 'Lima', true, 5, 1) RETURNING id"))
+        Base.Escalar("INSERT INTO cat_articulo_precios (articulo_id, lista_precio_id, precio, activo) VALUES (" & art & ", 1, 100, true)")
+        Base.Escalar("INSERT INTO cat_articulo_precios_sucursal (articulo_id, sucursal_id, lista_precio_id, precio, activo) VALUES (" & art & ", 7, 1, 90, true)")
+        Assert.Equal(90D, PreciosPos.ObtenerPrecio(art, 7, 1, 1D))
+        Assert.Equal(100D, PreciosPos.ObtenerPrecio(art, 8, 1, 1D))
+        Assert.Throws(Of InvalidOperationException)(Function() PreciosPos.ObtenerPrecio(sinPrecio, 7, 1, 1D))
+    End Sub
+
+    ''' <summary>
+    ''' A credit purchase of 10 boxes of 12 at 100 each plus 60 of freight: the stock grows by 120
+    ''' pieces at (1000 + 60) / 120 each, the average cost blends with the 12 already there at 5, and
+    ''' the supplier is owed 1060.
+    ''' </summary>
+    <Fact>
+    Public Sub Compra_CostoDeEntradaConFleteYCostoPromedio()
+        If Not Base.Preparar() Then Return
+        Dim suc = Base.Sucursal()
+        Dim alm = CInt(Base.Escalar("INSERT INTO cat_almacenes (nombre, activo, sucursal_id) VALUES ('Bodega', true, " & suc & ") RETURNING id"))
+        Dim caja = CInt(Base.Escalar("INSERT INTO cat_unidades_medida (codigo, descripcion) VALUES ('CJ', 'Caja') RETURNING id"))
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, empresa_id, unidad_alterna_id, factor_conversion) VALUES ('C1', 'Clavo', true, 5, 1, " & caja & ", 12) RETURNING id"))
+        Dim prov = CInt(Base.Escalar("INSERT INTO cat_proveedores (nombre, limite_credito) VALUES ('Proveedor', 5000) RETURNING id"))
+        Base.Escalar("INSERT INTO sis_monedas (codigo, nombre, tipo_cambio, es_base) VALUES ('MXN', 'Peso', 1, true)")
+        Base.Escalar("INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia, apartado) VALUES (" & art & "," & alm & ",12,0)")
+
+        Dim compra = ComprasPos.RegistrarCompra("CE0104", prov, suc, alm, 1, Nothing,
+            New List(Of LineaCompraDTO) From {New LineaCompraDTO With {.ArticuloId = art, .Cantidad = 10D, .CostoUnitario = 100D, .UnidadId = caja}},
+            "prueba", fleteImporte:=60D)
+        Assert.Equal(132D, Convert.ToDecimal(Base.Escalar("SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=" & art)))
+        Assert.Equal(Math.Round(1060D / 120D, 4), Convert.ToDecimal(Base.Escalar("SELECT costo_unitario FROM inv_movimientos_inventario WHERE documento_id=" & compra)))
+        Assert.Equal(Math.Round((12D * 5D + 120D * Math.Round(1060D / 120D, 4)) / 132D, 4), Math.Round(Convert.ToDecimal(Base.Escalar("SELECT costo_promedio FROM cat_articulos WHERE id=" & art)), 4))
+        Assert.Equal(1060D, Convert.ToDecimal(Base.Escalar("SELECT saldo FROM ven_documentos WHERE id=" & compra)))
     End Sub
 
     ''' <summary>A database of its own, built from database/pg/esquema_postgres.sql.</summary>
@@ -122,6 +170,16 @@ Public Class InventarioComprasTests
             Conexion.Password = b.Password : Conexion.BaseDatos = nombre
             Conexion.ConfigurarComoServidor()
             Return True
+        End Function
+
+        ''' <summary>A branch with its company, and the purchase document types as the bootstrap seeds
+        ''' them from TiposDocumento.Catalogo.</summary>
+        Public Shared Function Sucursal() As Integer
+            Escalar("INSERT INTO ven_tipos_documento (codigo, nombre, genero, naturaleza, afecta_inventario, afecta_caja, afecta_contabilidad, afecta_cxc_cxp, afecta_apartados, requiere_documento_referencia, requiere_autorizacion, activo, proceso_negocio, orden_proceso, modulo_codigo) VALUES " &
+                    "('CE0104', 'Compra directa', 'COMPRA', 'CARGO', true, false, false, true, false, false, false, true, 'COMPRA_CICLO', 4, 'CXP'), " &
+                    "('CS0201', 'Devolucion de compra', 'DEVOLUCION', 'ABONO', true, false, false, true, false, true, false, true, 'DEVOLUCION_COMPRA', 1, 'CXP')")
+            Dim emp = CInt(Escalar("INSERT INTO tes_empresas (nombre, codigo) VALUES ('Empresa', 'E') RETURNING id"))
+            Return CInt(Escalar("INSERT INTO sis_sucursales (nombre, codigo, empresa_id) VALUES ('Centro', 'C', " & emp & ") RETURNING id"))
         End Function
 
         Public Shared Function Escalar(sql As String) As Object
