@@ -400,7 +400,7 @@ Partial Public Module SistemaBootstrap
 
     Private Sub AsegurarEstructuraVendedores(cn As NpgsqlConnection)
         If Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "cat_clientes") AndAlso Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "cat_vendedores") Then
-            If Not ExisteIndice(cn, Conexion.BaseDatos, "cat_clientes", "fk_clientes_vendedor") Then
+            If Not Escalar(cn, "SELECT EXISTS (SELECT 1 FROM pg_constraint WHERE conname = 'fk_clientes_vendedor' AND conrelid = 'cat_clientes'::regclass)") Then
                 ' Deleting a vendedor sets vendedor_id to null on that vendedor's clients instead
                 ' of blocking the delete. Adding the constraint validates existing rows, so every
                 ' non-null vendedor_id must already match a vendedor.
