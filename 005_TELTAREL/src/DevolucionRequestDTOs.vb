@@ -1,4 +1,4 @@
-Friend Class RegistrarDevolucionRequestDTO
+Public Class RegistrarDevolucionRequestDTO
     Public Property DocumentoOriginalId As Long
     Public Property Lineas As List(Of LineaDevolucionDTO)
     Public Property UsuarioId As Integer
@@ -10,7 +10,7 @@ Friend Class RegistrarDevolucionRequestDTO
     Public Property Forma As String
 End Class
 
-Friend Class RegistrarDevolucionCompraRequestDTO
+Public Class RegistrarDevolucionCompraRequestDTO
     Public Property DocumentoOriginalId As Long
     Public Property Lineas As List(Of LineaDevolucionCompraDTO)
     Public Property UsuarioId As Integer
