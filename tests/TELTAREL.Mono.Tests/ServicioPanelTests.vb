@@ -29,5 +29,7 @@ Public Class ServicioPanelTests
         Assert.Equal(ServiceProcess.ServiceControllerStatus.Stopped, ServicioRp.Estado())
         ServicioRp.Desinstalar()
         Assert.False(ServicioRp.Existe())
+        Directory.Delete(carpeta, True)
+        File.Delete(servidor)
     End Sub
 End Class
