@@ -9,7 +9,12 @@ Imports TELTAREL
 ' Payroll, HR and clocks: the rules the prenomina, the vacations by law and the clock reading rest on.
 ' The database tests need TELTAREL_TEST_PG (PostgreSQL).
 Public Class NominaRhTests
-    Private Const Base As String = "teltarel_test_nomina"
+    Implements IClassFixture(Of BaseNominaPrueba)
+    Private ReadOnly Base As String
+
+    Public Sub New(b As BaseNominaPrueba)
+        Base = b.Nombre
+    End Sub
 
     <Fact>
     Public Sub Periodos_SonContiguosYRespetanElInicioDeSemana()
@@ -46,6 +51,29 @@ Public Class NominaRhTests
         ' A worked holiday is paid double.
         Assert.Equal(3000D, DiasFestivosPos.PagoFestivoTrabajado(500D, 3, True))
         Assert.Equal(0D, DiasFestivosPos.PagoFestivoTrabajado(500D, 3, False))
+    End Sub
+
+    <Fact>
+    Public Sub Prenomina_SueldoPorDiasYDescuentoPorFaltas()
+        Usar()
+        Dim periodo = CInt(Lista("INSERT INTO nom_periodos (descripcion, dias) VALUES ('Semanal', 7) RETURNING id")(0))
+        Lista("INSERT INTO sis_sucursales (id, nombre) VALUES (7, 'Norte') ON CONFLICT DO NOTHING RETURNING id")
+        ' Paid by the day, not on the clock: Monday to Saturday of a week that rests on Sunday.
+        Dim diario = Empleado("Eva", "Sol", "201", #2024-01-01#, 7)
+        Lista($"UPDATE nom_empleados SET sueldo=300, tipo_pago='DIARIO', periodo_id={periodo}, checa=FALSE, dia_descanso=0 WHERE id={diario} RETURNING id")
+        ' Weekly pay on the clock: punches on four of the six working days leave two absences.
+        Dim semanal = Empleado("Raul", "Mar", "202", #2024-01-01#, 7)
+        Lista($"UPDATE nom_empleados SET sueldo=2100, tipo_pago='SEMANAL', periodo_id={periodo}, checa=TRUE, tipo_empleado_checada_id=2, dia_descanso=0 WHERE id={semanal} RETURNING id")
+        For Each d In {3, 4, 5, 6}
+            Lista($"INSERT INTO chk_checadas (empleado_id, fecha_hora, origen_registro, sucursal_reloj_id) VALUES ({semanal}, '2024-06-0{d} 07:25', 'MANUAL', 7) RETURNING id")
+        Next
+        Dim calc = NominaPrenominaPos.Calcular(periodo, 7, #2024-06-03#, #2024-06-09#)
+        Assert.True(String.IsNullOrEmpty(calc.Bloqueo), calc.Bloqueo)
+        Dim eva = calc.Empleados.Single(Function(x) x.EmpleadoId = diario)
+        Assert.Equal((6, 1800D), (eva.DiasTrabajados, eva.SueldoBase))
+        ' 2100 / 6 = 350 a day: two absences, plus one more day for attending under 75% (4 of 6).
+        Dim raul = calc.Empleados.Single(Function(x) x.EmpleadoId = semanal)
+        Assert.Equal((4, 2, 1050D, 1050D), (raul.DiasTrabajados, raul.Faltas, raul.DescuentoFaltas, raul.Neto))
     End Sub
 
     <Fact>
@@ -89,43 +117,20 @@ Public Class NominaRhTests
         Assert.Equal("0", String.Join(",", Lista("SELECT COUNT(*) FROM chk_checadas WHERE empleado_id=" & emp)))
     End Sub
 
-    Private Shared ReadOnly Preparado As Boolean = Preparar()
-
-    Private Shared Function Preparar() As Boolean
-        Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
-        Using cn As New NpgsqlConnection(pg.ConnectionString)
-            cn.Open()
-            Using cm As New NpgsqlCommand($"DROP DATABASE IF EXISTS {Base} WITH (FORCE); CREATE DATABASE {Base}", cn) : cm.ExecuteNonQuery() : End Using
-        End Using
-        Dim d = IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(Fuente()), "..", ".."))
-        pg.Database = Base
-        Using cn As New NpgsqlConnection(pg.ConnectionString)
-            cn.Open()
-            Using cm As New NpgsqlCommand("CREATE EXTENSION citext; CREATE EXTENSION unaccent; CREATE EXTENSION pg_trgm; CREATE SCHEMA emp01; CREATE SCHEMA global; " &
-                                          "SET search_path=emp01,global,public; " & IO.File.ReadAllText(IO.Path.Combine(d, "database", "pg", "esquema_postgres.sql")), cn)
-                cm.ExecuteNonQuery()
-            End Using
-        End Using
-        Return True
-    End Function
-
-    Private Shared Function Fuente(<Runtime.CompilerServices.CallerFilePath> Optional archivo As String = "") As String
-        Return archivo
-    End Function
-
     ' Points the library at the test database, as the server configures it, with an administrator session.
-    Private Shared Sub Usar()
-        Assert.True(Preparado)
+    Private Sub Usar()
         Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
         Conexion.ConfigurarComoServidor()
+        ' The saved connection file is read once per process; read it first so these values stay.
+        Conexion.CargarConfiguracionConexion()
         Conexion.Server = pg.Host : Conexion.Puerto = CStr(pg.Port) : Conexion.Usuario = pg.Username
         Conexion.Password = pg.Password : Conexion.BaseDatos = Base : Conexion.EsquemaEmpresa = "emp01"
         Sesion.EsAdministradorPerfil = True
     End Sub
 
-    Private Shared Function Empleado(nombre As String, apellido As String, numero As String, ingreso As Date) As Integer
+    Private Shared Function Empleado(nombre As String, apellido As String, numero As String, ingreso As Date, Optional sucursal As Integer = 1) As Integer
         Return CInt(Lista($"INSERT INTO nom_empleados (nombre, apellido, numero_empleado, activo, fecha_ingreso, sucursal_id) " &
-                          $"VALUES ('{nombre}', '{apellido}', '{numero}', TRUE, '{ingreso:yyyy-MM-dd}', 1) RETURNING id")(0))
+                          $"VALUES ('{nombre}', '{apellido}', '{numero}', TRUE, '{ingreso:yyyy-MM-dd}', {sucursal}) RETURNING id")(0))
     End Function
 
     Private Shared Function Lista(sql As String) As List(Of String)
@@ -139,5 +144,36 @@ Public Class NominaRhTests
             End Using
         End Using
         Return l
+    End Function
+End Class
+
+' A database of this test run alone, built from the shipped schema and dropped at the end.
+Public Class BaseNominaPrueba
+    Implements IDisposable
+    Public ReadOnly Nombre As String = "teltarel_test_nomina_" & Environment.ProcessId
+
+    Public Sub New()
+        Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
+        Ejecutar(pg.ConnectionString, $"DROP DATABASE IF EXISTS {Nombre} WITH (FORCE); CREATE DATABASE {Nombre}")
+        Dim d = IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(Fuente()), "..", ".."))
+        pg.Database = Nombre
+        Ejecutar(pg.ConnectionString, "CREATE EXTENSION citext; CREATE EXTENSION unaccent; CREATE EXTENSION pg_trgm; CREATE SCHEMA emp01; CREATE SCHEMA global; " &
+                                      "SET search_path=emp01,global,public; " & IO.File.ReadAllText(IO.Path.Combine(d, "database", "pg", "esquema_postgres.sql")))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        NpgsqlConnection.ClearAllPools()
+        Ejecutar(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"), $"DROP DATABASE IF EXISTS {Nombre} WITH (FORCE)")
+    End Sub
+
+    Private Shared Sub Ejecutar(cadena As String, sql As String)
+        Using cn As New NpgsqlConnection(cadena)
+            cn.Open()
+            Using cm As New NpgsqlCommand(sql, cn) : cm.ExecuteNonQuery() : End Using
+        End Using
+    End Sub
+
+    Private Shared Function Fuente(<Runtime.CompilerServices.CallerFilePath> Optional archivo As String = "") As String
+        Return archivo
     End Function
 End Class
