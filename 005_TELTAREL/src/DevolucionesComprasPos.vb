@@ -34,14 +34,13 @@ Public Module DevolucionesComprasPos
         "d.sucursal_id, COALESCE(s.nombre,'') sucursal, td.codigo tipo " &
         "FROM ven_documentos d INNER JOIN ven_tipos_documento td ON td.id=d.tipo_documento_id " &
         "LEFT JOIN cat_proveedores p ON p.id=d.proveedor_id LEFT JOIN sis_sucursales s ON s.id=d.sucursal_id " &
-        "WHERE d.proveedor_id IS NOT NULL AND d.total > 0 AND td.codigo = ANY(@tipos) "
+        "WHERE d.proveedor_id IS NOT NULL AND d.total > 0 AND td.genero = 'COMPRA' AND td.afecta_inventario "
 
-    ''' <summary>Compras (entradas de compra) con ese folio.</summary>
+    ''' <summary>Compras que metieron mercancia (orden de entrada, compra directa) con ese folio.</summary>
     Public Function ObtenerComprasPorFolio(folio As Long) As DataTable
         Return Tabla(SqlCompras & "AND d.folio=@f ORDER BY d.fecha DESC",
                      Sub(c)
                          c.Parameters.AddWithValue("@f", folio)
-                         c.Parameters.AddWithValue("@tipos", TiposCompra)
                      End Sub)
     End Function
 
@@ -52,16 +51,8 @@ Public Module DevolucionesComprasPos
                          c.Parameters.AddWithValue("@d", desde.Date)
                          c.Parameters.AddWithValue("@h", hasta.Date.AddDays(1))
                          c.Parameters.Add("@s", NpgsqlTypes.NpgsqlDbType.Integer).Value = If(sucursalId.HasValue, CType(sucursalId.Value, Object), DBNull.Value)
-                         c.Parameters.AddWithValue("@tipos", TiposCompra)
                      End Sub)
     End Function
-
-    ''' <summary>Los tipos de compra que meten mercancia (los de la caja y el de CxP).</summary>
-    Private ReadOnly Property TiposCompra As String()
-        Get
-            Return CajaPos.TiposCompraEnCaja
-        End Get
-    End Property
 
     Private Function Tabla(sql As String, parametros As Action(Of NpgsqlCommand)) As DataTable
         Dim dt As New DataTable()
