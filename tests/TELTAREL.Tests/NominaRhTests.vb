@@ -117,6 +117,29 @@ Public Class NominaRhTests
         Assert.Equal("0", String.Join(",", Lista("SELECT COUNT(*) FROM chk_checadas WHERE empleado_id=" & emp)))
     End Sub
 
+    <Fact>
+    Public Sub Embarque_ConCartaPorteExigeUnidadOperadorYUbicacionesCompletas()
+        Usar()
+        Dim veh = CInt(Lista("INSERT INTO log_vehiculos (placa, aplica_carta_porte, activo, sucursal_id) VALUES ('ABC123', TRUE, TRUE, 1) RETURNING id")(0))
+        Dim cho = CInt(Lista("INSERT INTO log_choferes (codigo, nombre, activo) VALUES ('CH1', 'Pedro', TRUE) RETURNING id")(0))
+        Dim docs As New List(Of Long) From {900001}
+        ' A unit that travels under Carta Porte cannot leave with its data, its driver or its places incomplete.
+        Dim ex = Assert.Throws(Of InvalidOperationException)(Function() LogisticaPos.RegistrarEmbarque(1, veh, cho, #2024-06-03#, docs, "", 1))
+        Assert.Contains("Vehiculo: configuracion vehicular", ex.Message)
+        Assert.Contains("Operador: RFC valido", ex.Message)
+        Assert.Contains("Ubicaciones: falta al menos un Origen", ex.Message)
+        Lista($"UPDATE log_vehiculos SET config_vehicular_clave='C2', permiso_sct_tipo='TPAF01', permiso_sct_numero='123', aseguradora='X', numero_poliza='P1', anio=2020, peso_bruto_vehicular=3.5 WHERE id={veh} RETURNING id")
+        Lista($"UPDATE log_choferes SET rfc='PEPJ800101AB1', licencia_numero='L1', tipo_figura_clave='01' WHERE id={cho} RETURNING id")
+        Dim ubic As New List(Of LogisticaPos.UbicacionEmbarqueDTO) From {
+            New LogisticaPos.UbicacionEmbarqueDTO With {.TipoUbicacion = "ORIGEN", .Rfc = "AAA010101AAA", .CodigoPostal = "64000"},
+            New LogisticaPos.UbicacionEmbarqueDTO With {.TipoUbicacion = "DESTINO", .Orden = 1, .Rfc = "BBB010101BBB", .CodigoPostal = "66000"}}
+        Dim emb = LogisticaPos.RegistrarEmbarque(1, veh, cho, #2024-06-03#, docs, "", 1, ubic)
+        ' The Carta Porte tab then shows every concept ready.
+        Dim estado = LogisticaPos.ObtenerEstadoCartaPorteEmbarque(emb)
+        Assert.Equal("Unidad,Operador,Ubicaciones,Mercancia", String.Join(",", estado.Rows.Cast(Of Data.DataRow)().Select(Function(r) r("concepto"))))
+        Assert.All(estado.Rows.Cast(Of Data.DataRow)(), Sub(r) Assert.Equal("OK", r("estado").ToString()))
+    End Sub
+
     ' Points the library at the test database, as the server configures it, with an administrator session.
     Private Sub Usar()
         Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
