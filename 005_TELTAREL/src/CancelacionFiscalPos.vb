@@ -849,7 +849,7 @@ SELECT 'CARTA_PORTE', cp.id, 'Carta porte', COALESCE(cp.serie,'') || COALESCE(cp
 
         Dim estatusFacturama As String
         Using cliente As New HttpClient()
-            cliente.BaseAddress = New Uri(If(sandbox, "https://apisandbox.facturama.mx", "https://api.facturama.mx"))
+            cliente.BaseAddress = New Uri(FacturacionElectronicaPos.ObtenerBaseUrl(If(sandbox, "SANDBOX", "PRODUCCION")))
             cliente.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(usuario & ":" & contrasena)))
             ' The Facturama id is escaped, while the motive is one of the four validated codes.
             ' uuidReplacement is added only for motive 01.

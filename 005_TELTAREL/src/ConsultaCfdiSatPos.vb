@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Xml
 
 Public Module ConsultaCfdiSatPos
-    Private Const Url   As String = "https://consultaqr.facturaelectronica.sat.gob.mx/ConsultaCFDIService.svc"
+    Private ReadOnly Url As String = If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "https://consultaqr.facturaelectronica.sat.gob.mx") & "/ConsultaCFDIService.svc"
     Private Const Accion As String = "http://tempuri.org/IConsultaCFDIService/Consulta"
     ''' <summary>
     ''' One client serves every query; its 20-second limit ends a stalled call with an exception,

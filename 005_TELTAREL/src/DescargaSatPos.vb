@@ -69,17 +69,17 @@ Public Module DescargaSatPos
     End Class
 
     '==== Constantes ===================================================
-    Public Const UrlAutenticacion As String =
-        "https://cfdidescargamasivasolicitud.clouda.sat.gob.mx/Autenticacion/Autenticacion.svc"
-    Public Const UrlSolicitud As String =
-        "https://cfdidescargamasivasolicitud.clouda.sat.gob.mx/SolicitaDescargaService.svc"
-    Public Const UrlVerificacion As String =
-        "https://cfdidescargamasivasolicitud.clouda.sat.gob.mx/VerificaSolicitudDescargaService.svc"
+    Public ReadOnly UrlAutenticacion As String =
+        If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "https://cfdidescargamasivasolicitud.clouda.sat.gob.mx") & "/Autenticacion/Autenticacion.svc"
+    Public ReadOnly UrlSolicitud As String =
+        If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "https://cfdidescargamasivasolicitud.clouda.sat.gob.mx") & "/SolicitaDescargaService.svc"
+    Public ReadOnly UrlVerificacion As String =
+        If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "https://cfdidescargamasivasolicitud.clouda.sat.gob.mx") & "/VerificaSolicitudDescargaService.svc"
     ''' <summary>
     ''' Download uses a different host from the other three endpoints.
     ''' </summary>
-    Public Const UrlDescarga As String =
-        "https://cfdidescargamasiva.clouda.sat.gob.mx/DescargaMasivaService.svc"
+    Public ReadOnly UrlDescarga As String =
+        If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "https://cfdidescargamasiva.clouda.sat.gob.mx") & "/DescargaMasivaService.svc"
     Public Const NsDescarga As String = "http://DescargaMasivaTerceros.sat.gob.mx"
 
 

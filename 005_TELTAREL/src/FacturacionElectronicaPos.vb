@@ -25,7 +25,9 @@ Partial Public Module FacturacionElectronicaPos
 
     Friend Function ObtenerBaseUrl(modo As String) As String
         ' Any mode other than PRODUCCION, in any letter case, uses the sandbox, and so do empty
-        ' and null.
+        ' and null. TELTAREL_PAC_URL points both at another PAC host (a stand-in on this machine).
+        Dim pac = Environment.GetEnvironmentVariable("TELTAREL_PAC_URL")
+        If Not String.IsNullOrWhiteSpace(pac) Then Return pac
         Return If(String.Equals(modo, "PRODUCCION", StringComparison.OrdinalIgnoreCase),
                   "https://api.facturama.mx",
                   "https://apisandbox.facturama.mx")

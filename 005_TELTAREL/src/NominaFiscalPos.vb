@@ -1006,8 +1006,8 @@ Public Module NominaFiscalPos
         Dim intentado As Boolean = False
         Try
             Using http As New HttpClient()
-                http.BaseAddress = New Uri(If(emisor.FacturamaSandbox,
-                    "https://apisandbox.facturama.mx", "https://api.facturama.mx"))
+                http.BaseAddress = New Uri(FacturacionElectronicaPos.ObtenerBaseUrl(If(emisor.FacturamaSandbox,
+                    "SANDBOX", "PRODUCCION")))
                 Dim credencial As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(
                     emisor.FacturamaUsuario & ":" & emisor.FacturamaPassword))
                 http.DefaultRequestHeaders.Authorization =
@@ -1080,8 +1080,8 @@ Public Module NominaFiscalPos
     Private Function DescargarXml(emisor As EmisorNominaDTO, facturamaId As String) As String
         Try
             Using http As New HttpClient()
-                http.BaseAddress = New Uri(If(emisor.FacturamaSandbox,
-                    "https://apisandbox.facturama.mx", "https://api.facturama.mx"))
+                http.BaseAddress = New Uri(FacturacionElectronicaPos.ObtenerBaseUrl(If(emisor.FacturamaSandbox,
+                    "SANDBOX", "PRODUCCION")))
                 Dim credencial As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(
                     emisor.FacturamaUsuario & ":" & emisor.FacturamaPassword))
                 http.DefaultRequestHeaders.Authorization =

@@ -5,7 +5,7 @@ Imports System.Text.Json
 Imports Npgsql
 
 Public Module TablasFiscalesPos
-    Private Const UrlPaquete As String = "https://portal.example/api/tablas-fiscales"
+    Private ReadOnly UrlPaquete As String = If(Environment.GetEnvironmentVariable("TELTAREL_PORTAL"), "https://portal.example") & "/api/tablas-fiscales"
 
     ''' <summary>Resumen de una vigencia cargada: tabla, fecha desde la que rige y un valor representativo.</summary>
     Public Class VigenciaFiscalDTO

@@ -6,7 +6,7 @@ Imports Npgsql
 
 Public Module ValidacionSatCaptchaPos
 
-    Private Const Sitio As String = "https://agsc.siat.sat.gob.mx"
+    Private ReadOnly Sitio As String = If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "https://agsc.siat.sat.gob.mx")
     Private Const Ruta As String = "/PTSC/ValidaRFC/"
     Private ReadOnly Vigencia As TimeSpan = TimeSpan.FromMinutes(10)
 
