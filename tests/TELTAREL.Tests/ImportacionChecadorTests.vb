@@ -29,9 +29,7 @@ Public Class ImportacionChecadorTests
                       "; INSERT INTO sis_empresa_configuracion (id, nombre) VALUES (1, 'Vacia')"
             Using cm As New NpgsqlCommand(sql, cn) : cm.ExecuteNonQuery() : End Using
         End Using
-        Conexion.ConfigurarComoServidor()
-        Conexion.Server = pg.Host : Conexion.Puerto = CStr(pg.Port) : Conexion.Usuario = pg.Username
-        Conexion.Password = pg.Password : Conexion.BaseDatos = BasePg : Conexion.EsquemaEmpresa = "emp01"
+        Usar()
 
         Dim my As New MySqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_MYSQL"))
         Using cn As New MySqlConnection(my.ConnectionString)
@@ -46,6 +44,19 @@ Public Class ImportacionChecadorTests
         Return True
     End Function
 
+    ' Other test classes point Conexion elsewhere: each test points it back at this base.
+    Public Sub New()
+        Assert.True(Preparado)
+        Usar()
+    End Sub
+
+    Private Shared Sub Usar()
+        Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
+        Conexion.ConfigurarComoServidor()
+        Conexion.Server = pg.Host : Conexion.Puerto = CStr(pg.Port) : Conexion.Usuario = pg.Username
+        Conexion.Password = pg.Password : Conexion.BaseDatos = BasePg : Conexion.EsquemaEmpresa = "emp01"
+    End Sub
+
     Private Shared Function Contar(sql As String) As Long
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
@@ -57,7 +68,6 @@ Public Class ImportacionChecadorTests
 
     <Fact>
     Public Sub ProbarConexion_ReconoceElChecadorYDaElErrorDeClaveMala()
-        Assert.True(Preparado)
         Dim buena = ImportacionChecadorPos.ObtenerConexionChecador()
         Dim r = ImportacionChecadorPos.ProbarConexion(buena)
         Assert.True(r.Exitoso, r.Mensaje)
@@ -70,7 +80,6 @@ Public Class ImportacionChecadorTests
 
     <Fact>
     Public Sub Analizar_MapeaCadaTablaContraElEsquemaDeLaEmpresa()
-        Assert.True(Preparado)
         Dim a = ImportacionChecadorPos.Analizar()
         Assert.True(a.Exitoso, a.Mensaje)
         Assert.True(a.PuedeImportar)
@@ -81,7 +90,6 @@ Public Class ImportacionChecadorTests
 
     <Fact>
     Public Sub Importar_SimulaSinEscribirYLuegoCopiaUnaSolaVez()
-        Assert.True(Preparado)
         Dim s = CopiaChecadorPos.Importar(New OpcionesImportacionChecadorDTO())
         Assert.True(s.Exitoso AndAlso s.Simulado, s.Mensaje)
         Assert.Equal(0, Contar("SELECT count(*) FROM nom_empleados"))
