@@ -1,4 +1,4 @@
-Imports System.Net
+﻿Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports System.Text.Json
@@ -298,18 +298,37 @@ Partial Public Module ClienteApi
     ''' </summary>
     Private Function ObtenerPdf(ruta As String, mensajeSiFalla As String) As Byte()
         Using resp = GetConMemoria(ruta)
-            If resp.StatusCode = HttpStatusCode.Unauthorized AndAlso _token <> "" Then Throw New SesionExpiradaException()
-            If Not resp.IsSuccessStatusCode Then
-                Dim cuerpo = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
-                Dim msg As String = Nothing
-                Try
-                    If cuerpo.TrimStart().StartsWith("{") Then msg = JsonSerializer.Deserialize(Of ErrorResponseDTO)(cuerpo, _jsonOpciones)?.Mensaje
-                Catch
-                End Try
-                Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(msg), mensajeSiFalla, msg))
-            End If
-            Return resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
+            Return BytesDe(resp, mensajeSiFalla)
         End Using
+    End Function
+
+    ''' <summary>
+    ''' POST de un cuerpo JSON que contesta un archivo (Excel, PDF): sus bytes. No es un guardado,
+    ''' asi que no se anota en ConfirmacionGuardado.
+    ''' </summary>
+    Public Function PostearArchivo(ruta As String, cuerpo As Object, mensajeSiFalla As String) As Byte()
+        Dim json As String = If(cuerpo Is Nothing, "{}", JsonSerializer.Serialize(cuerpo, cuerpo.GetType(), _jsonOpciones))
+        Using resp = PostConMemoria(ruta, json, Nothing)
+            Return BytesDe(resp, mensajeSiFalla)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Los bytes de una respuesta de archivo. Un rechazo sale con el mensaje del servidor o, si no
+    ''' trae uno, con el que se da; un 401 con sesion es SesionExpiradaException.
+    ''' </summary>
+    Private Function BytesDe(resp As HttpResponseMessage, mensajeSiFalla As String) As Byte()
+        If resp.StatusCode = HttpStatusCode.Unauthorized AndAlso _token <> "" Then Throw New SesionExpiradaException()
+        If Not resp.IsSuccessStatusCode Then
+            Dim cuerpo = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+            Dim msg As String = Nothing
+            Try
+                If cuerpo.TrimStart().StartsWith("{") Then msg = JsonSerializer.Deserialize(Of ErrorResponseDTO)(cuerpo, _jsonOpciones)?.Mensaje
+            Catch
+            End Try
+            Throw New InvalidOperationException(If(String.IsNullOrWhiteSpace(msg), mensajeSiFalla, msg))
+        End If
+        Return resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
     End Function
 
     Public Function ApiGet(Of T)(ruta As String) As T
@@ -334,6 +353,20 @@ Partial Public Module ClienteApi
             PostearJson(Of ErrorClienteDTO, Object)("/api/sistema/error-cliente", New ErrorClienteDTO With {
                 .Version = VersionPos.VersionApp, .Equipo = Environment.MachineName,
                 .Pantalla = If(pantalla, ""), .Detalle = If(detalle, "")})
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Anota en la bitacora del servidor una accion hecha desde el cliente (alta, cambio, baja...).
+    ''' Se llama despues de guardar: si la anotacion falla, lo guardado ya quedo y no se molesta al usuario.
+    ''' </summary>
+    Public Sub RegistrarBitacora(accion As String, entidad As String, entidadId As String, detalle As String)
+        Try
+            PostearJson(Of RegistrarBitacoraRequestDTO, Object)("/api/bitacora/registrar", New RegistrarBitacoraRequestDTO With {
+                .Accion = accion, .Entidad = If(entidad, ""), .EntidadId = If(entidadId, ""), .Detalle = If(detalle, "")})
+        Catch ex As SesionExpiradaException
+            Throw
         Catch
         End Try
     End Sub

@@ -1,4 +1,3 @@
-Namespace TELTAREL
 ''' <summary>
 ''' Cuerpo del POST para exportar a Excel o PDF: titulo, subtitulo y tabla.
 ''' Tipos mapea, por columna, cada valor a numero, fecha o texto.
@@ -13,4 +12,3 @@ Public Class ExportarExcelRequestDTO
     ''' </summary>
     Public Property Filas As List(Of List(Of System.Text.Json.JsonElement))
 End Class
-End Namespace
