@@ -148,8 +148,8 @@ Public Module HermanasEndpoints
             Try
                 ' This sits inside the Try, so anything ClaseDe throws for an unknown id comes
                 ' back as a 400 with its message.
-                Dim denegadoResolver = DenegadoResolver(HermanasBandejaPos.ClaseDe(id))
-                If denegadoResolver IsNot Nothing Then Return denegadoResolver
+                Dim denegoDoc = DenegadoResolver(HermanasBandejaPos.ClaseDe(id))
+                If denegoDoc IsNot Nothing Then Return denegoDoc
                 Dim docId = HermanasBandejaPos.Confirmar(id, Sesion.UsuarioActualID, req)
                 Return Microsoft.AspNetCore.Http.Results.Ok(
                     New DocumentoIdResponseDTO With {.DocumentoId = docId})
@@ -328,8 +328,8 @@ Public Module HermanasEndpoints
                 Dim denegado = PermisosApi.Denegado(PermisosParaResolverAlguna)
                 If denegado IsNot Nothing Then Return denegado
                 Try
-                    Dim denegadoResolver = DenegadoResolver(HermanasBandejaPos.ClaseDe(id))
-                    If denegadoResolver IsNot Nothing Then Return denegadoResolver
+                    Dim denegoDoc = DenegadoResolver(HermanasBandejaPos.ClaseDe(id))
+                    If denegoDoc IsNot Nothing Then Return denegoDoc
                     ' The reason is optional. A missing body passes Nothing as the reason instead
                     ' of failing.
                     HermanasBandejaPos.Rechazar(id, Sesion.UsuarioActualID, req?.Motivo)

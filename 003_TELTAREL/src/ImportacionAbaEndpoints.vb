@@ -604,7 +604,7 @@ Public Module ImportacionAbaEndpoints
             If analisis.PideFusion Then
                 Escribir(t, "Decision: listas huerfanas " & String.Join(", ", analisis.ListasHuerfanas.Select(Function(h) h.Codigo)) &
                          If(dec.Fusiones.Count = 0, " -- no se fusiona ninguna.",
-                            " -- se fusionan: " & String.Join(", ", dec.Fusiones.Select(Function(f) $"{analisis.ListasHuerfanas.First(Function(h) h.Id = f.Item1).Codigo}->{analisis.ListasVacias.FirstOrDefault(Function(v) v.Id = f.Item2)?.Codigo}")))
+                            " -- se fusionan: " & String.Join(", ", dec.Fusiones.Select(Function(f) $"{analisis.ListasHuerfanas.First(Function(h) h.Id = f.Item1).Codigo}->{analisis.ListasVacias.FirstOrDefault(Function(v) v.Id = f.Item2)?.Codigo}"))))
             End If
 
             ' Analysis only. The SQL folder it generated is deleted, and a failure to delete it is

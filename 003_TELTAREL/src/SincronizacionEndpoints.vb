@@ -48,7 +48,7 @@ Public Module SincronizacionEndpoints
             If sobre.Paquete Is Nothing Then Return Results.Ok(New ResultadoSyncDTO())
 
             Try
-                Dim res = SincronizacionPos.AplicarPaquete(sobre.Paquete, SincronizacionPos.ModoAplicacion.SoloInsertar)
+                Dim res = SincronizacionPos.AplicarPaquete(sobre.Paquete, SincronizacionPos.ModoAplicacion.Hechos)
                 'Se guardan las marcas de lo que el sitio ya subio, para no pedirlo de nuevo.
                 Using conn = Conexion.ObtenerConexion()
                     conn.Open()
