@@ -1,0 +1,87 @@
+Imports Npgsql
+Imports Xunit
+Imports TELTAREL
+
+Public Class SesionLicenciaTests
+
+    ' Una base nueva propia de estas pruebas, en el PostgreSQL que da TELTAREL_TEST_PG.
+    Private Shared Sub ApuntarABaseNueva()
+        Dim cadena = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
+        If String.IsNullOrWhiteSpace(cadena) Then cadena = "Host=127.0.0.1;Port=5432;Username=postgres;Password=postgres"
+        Dim b As New NpgsqlConnectionStringBuilder(cadena) With {.Database = "postgres"}
+        Using cn As New NpgsqlConnection(b.ConnectionString)
+            cn.Open()
+            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS teltarel_test_h005a WITH (FORCE)", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        ' Pooled connections of the dropped database are dead.
+        NpgsqlConnection.ClearAllPools()
+        Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
+        Conexion.Password = b.Password : Conexion.BaseDatos = "teltarel_test_h005a" : Conexion.EsquemaEmpresa = ""
+        Conexion.ConfigurarComoServidor()
+    End Sub
+
+    <Fact>
+    Public Sub InstalacionNueva_QuedaSinLicenciaEnCadaArranque_YNingunaLlaveSeFabrica()
+        ApuntarABaseNueva()
+        SistemaBootstrap.AsegurarBase()
+        Assert.Equal("SIN_LICENCIA", LicenciaActivacionPos.Estado().Estado)
+        LicenciaEstadoPos.OlvidarEstado()
+        Dim estado = LicenciaEstadoPos.EstadoDelSistema()
+        Assert.Equal(LicenciaEstadoPos.SinLicencia, estado.Estado)
+        Assert.False(estado.Opera)
+        Assert.False(LicenciaPos.ObtenerTecho().Abierto)
+
+        ' Another start and the re-adoption of the machine's licences neither lift it nor make a key.
+        SistemaBootstrap.AsegurarBase()
+        LicenciaPos.ReadoptarLicenciasDelEquipo()
+        LicenciaEstadoPos.OlvidarEstado()
+        Assert.Equal(LicenciaEstadoPos.SinLicencia, LicenciaEstadoPos.EstadoDelSistema().Estado)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("SELECT (SELECT COUNT(*) FROM sis_licencias) + (SELECT COUNT(*) FROM sis_empresa_configuracion WHERE COALESCE(licencia_firma,'') <> '')", cn)
+                Assert.Equal(0L, Convert.ToInt64(cmd.ExecuteScalar()))
+            End Using
+            ' A session on it gets only the modules the system always has, none that is bought.
+            Sesion.CargarPermisos(cn)
+            Dim deVenta As New List(Of String)
+            Using cmd As New NpgsqlCommand("SELECT codigo::text FROM sis_modulos WHERE activo AND COALESCE(contratacion,'') <> 'INTERNO'", cn)
+                Using dr = cmd.ExecuteReader()
+                    While dr.Read() : deVenta.Add(dr.GetString(0)) : End While
+                End Using
+            End Using
+            Assert.NotEmpty(deVenta)
+            Assert.All(deVenta, Sub(m) Assert.False(Sesion.ModuloLicenciado(m), m))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Async Function Sesion_CadaFlujoTieneSuContexto_YLosPermisosNoCargadosSeNiegan() As Task
+        Sesion.UnaSesionPorProceso = False
+        Sesion.Actual = New ContextoSesion With {.UsuarioActualID = 7, .EmpresaActivaId = 1}
+        Dim enOtroFlujo = Await Task.Run(Function()
+                                             Sesion.Actual = New ContextoSesion With {.UsuarioActualID = 9}
+                                             Return Sesion.UsuarioActualID
+                                         End Function)
+        Assert.Equal(9, enOtroFlujo)
+        Assert.Equal(7, Sesion.UsuarioActualID)
+
+        Using Sesion.ComoOtraEmpresa("emp02", 2, 0)
+            Assert.Equal(2, Sesion.EmpresaActivaId)
+            Assert.Equal("emp02", Sesion.EsquemaDeLaSesion)
+            Assert.Equal(7, Sesion.UsuarioActualID)
+        End Using
+        Assert.Equal(1, Sesion.EmpresaActivaId)
+        Assert.Equal("", Sesion.EsquemaDeLaSesion)
+
+        Sesion.Permisos("frmVentas") = True
+        Sesion.Permisos("frmCaja") = False
+        Assert.True(Sesion.TienePermiso("frmVentas"))
+        Assert.False(Sesion.TienePermiso("frmCaja"))
+        Assert.False(Sesion.TienePermiso("frmOtro"))
+        Sesion.EsAdministradorPerfil = True
+        Assert.True(Sesion.TienePermiso("frmOtro"))
+    End Function
+
+End Class
