@@ -140,6 +140,21 @@ Public Class NominaRhTests
         Assert.All(estado.Rows.Cast(Of Data.DataRow)(), Sub(r) Assert.Equal("OK", r("estado").ToString()))
     End Sub
 
+    <Fact>
+    Public Sub Adms_MarcasEmpujadasEntranUnaVezAlIntegrarlas()
+        Usar()
+        ' The clock pushes its punches (the same one twice); only one is kept.
+        Assert.Equal(1, AdmsReceptorPos.RecibirAsistencia("ADMS77", "127.0.0.1", "31" & vbTab & "2024-06-04 08:02:00" & vbTab & "0" & vbTab & "1" & vbLf &
+                                                                              "31" & vbTab & "2024-06-04 08:02:00" & vbTab & "0" & vbTab & "1" & vbLf))
+        ' Linked to a clock of the catalogue, its punches reach chk_checadas once.
+        Dim reloj = ChecadoresPos.GuardarReloj(New RelojDTO With {.Nombre = "Puerta ADMS", .UsaAdms = True})
+        Dim dispositivo = CInt(Lista("SELECT id FROM chk_adms_dispositivos WHERE sn='ADMS77'")(0))
+        ChecadoresPos.VincularDispositivoAdms(dispositivo, reloj)
+        Assert.Equal(1, ChecadoresPos.IntegrarChecadasAdms(#2024-06-04#, #2024-06-04#))
+        Assert.Equal(0, ChecadoresPos.IntegrarChecadasAdms(#2024-06-04#, #2024-06-04#))
+        Assert.Equal("31 ADMS", String.Join(",", Lista($"SELECT numero_checada || ' ' || origen_registro FROM chk_checadas WHERE reloj_id={reloj}")))
+    End Sub
+
     ' Points the library at the test database, as the server configures it, with an administrator session.
     Private Sub Usar()
         Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
