@@ -3,7 +3,7 @@ Imports Npgsql
 
 Partial Public Module VersionPos
 
-    Public ReadOnly Historial() As String
+    Public ReadOnly Historial() As String = {"3.760 (2026-12-08)"}
 
     Public ReadOnly Property VersionMostrada As String
         Get
