@@ -155,6 +155,27 @@ Public Class NominaRhTests
         Assert.Equal("31 ADMS", String.Join(",", Lista($"SELECT numero_checada || ' ' || origen_registro FROM chk_checadas WHERE reloj_id={reloj}")))
     End Sub
 
+    <Fact>
+    Public Sub Flete_SeCobraUnaVezConUnDocumentoDeVentaLigadoAlEmbarque()
+        Usar()
+        Lista("INSERT INTO tes_empresas (id, codigo, nombre) VALUES (9,'E9','Fletes') RETURNING id")
+        Lista("INSERT INTO sis_sucursales (id, nombre, codigo, empresa_id) VALUES (9,'Patio','S9',9) RETURNING id")
+        Lista("INSERT INTO sis_monedas (codigo, nombre, tipo_cambio, activo, es_base) VALUES ('MXN','Peso',1,TRUE,TRUE) RETURNING id")
+        Lista("INSERT INTO cat_almacenes (sucursal_id, codigo, nombre, activo) VALUES (9,'A9','Patio',TRUE) RETURNING id")
+        Lista("INSERT INTO ven_tipos_documento (codigo, nombre, genero, naturaleza, afecta_cxc_cxp, activo) VALUES ('VS0101','Remision a credito','VENTA','CARGO',TRUE,TRUE) RETURNING id")
+        Dim cliente = CInt(Lista("INSERT INTO cat_clientes (codigo, nombre, empresa_id, activo) VALUES ('C9','Cliente del flete',9,TRUE) RETURNING id")(0))
+        Dim servicio = CInt(Lista("INSERT INTO cat_articulos (codigo, descripcion, tipo_producto, activo, empresa_id) VALUES ('FLETE9','Servicio de flete','SERVICIO',TRUE,9) RETURNING id")(0))
+        Dim emb = CInt(Lista("INSERT INTO log_embarques (sucursal_id, estatus, fecha) VALUES (9,'PENDIENTE',now()) RETURNING id")(0))
+        ' The freight is charged to the customer's account with one line of the service item.
+        Assert.Equal("VS0101", LogisticaPos.ObtenerTiposDocumentoParaFlete().Rows(0)("id").ToString())
+        Dim doc = LogisticaPos.FacturarFleteEmbarque(emb, "VS0101", cliente, servicio, 1500D, "", 1)
+        Assert.Equal($"{doc} 1500", String.Join(",", Lista($"SELECT documento_venta_id || ' ' || importe_flete::int FROM log_embarques WHERE id={emb}")))
+        Assert.Equal($"{cliente} 1500 1", String.Join(",", Lista($"SELECT cliente_id || ' ' || total::int || ' ' || (SELECT COUNT(*) FROM ven_documentos_detalle WHERE documento_id=d.id) FROM ven_documentos d WHERE id={doc}")))
+        ' A shipment already charged is not charged again.
+        Dim ex = Assert.Throws(Of InvalidOperationException)(Function() LogisticaPos.FacturarFleteEmbarque(emb, "VS0101", cliente, servicio, 1500D, "", 1))
+        Assert.Contains("ya tiene el flete cobrado", ex.Message)
+    End Sub
+
     ' Points the library at the test database, as the server configures it, with an administrator session.
     Private Sub Usar()
         Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
