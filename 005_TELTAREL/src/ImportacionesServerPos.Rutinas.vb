@@ -512,6 +512,12 @@ Partial Public Module ImportacionesServerPos
                 End Using
                 n += 1
             Next
+            ' With nothing in Kepler the staging table, if it exists, is emptied too.
+            If n = 0 Then
+                Using cmd As New NpgsqlCommand("DO $$ BEGIN IF to_regclass('" & destino & "') IS NOT NULL THEN EXECUTE 'DELETE FROM " & destino & "'; END IF; END $$", cnMy, tx)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End If
             tx.Commit()
         End Using
         Return Resultado(n, destino)

@@ -4,27 +4,32 @@ Imports TELTAREL
 
 Public Class SesionLicenciaTests
 
-    ' Una base nueva propia de estas pruebas, en el PostgreSQL que da TELTAREL_TEST_PG.
-    Private Shared Sub ApuntarABaseNueva()
+    ' Una base nueva propia de estas pruebas, en el PostgreSQL que da TELTAREL_TEST_PG; con
+    ' apuntar, Conexion la usa.
+    Private Shared Function BaseNueva(nombre As String, Optional apuntar As Boolean = True) As NpgsqlConnectionStringBuilder
         Dim cadena = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
         If String.IsNullOrWhiteSpace(cadena) Then cadena = "Host=127.0.0.1;Port=5432;Username=postgres;Password=postgres"
         Dim b As New NpgsqlConnectionStringBuilder(cadena) With {.Database = "postgres"}
         Using cn As New NpgsqlConnection(b.ConnectionString)
             cn.Open()
-            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS teltarel_test_h005a WITH (FORCE)", cn)
+            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & nombre & " WITH (FORCE)", cn)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
         ' Pooled connections of the dropped database are dead.
         NpgsqlConnection.ClearAllPools()
-        Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
-        Conexion.Password = b.Password : Conexion.BaseDatos = "teltarel_test_h005a" : Conexion.EsquemaEmpresa = ""
-        Conexion.ConfigurarComoServidor()
-    End Sub
+        b.Database = nombre
+        If apuntar Then
+            Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
+            Conexion.Password = b.Password : Conexion.BaseDatos = nombre : Conexion.EsquemaEmpresa = ""
+            Conexion.ConfigurarComoServidor()
+        End If
+        Return b
+    End Function
 
     <Fact>
     Public Sub InstalacionNueva_QuedaSinLicenciaEnCadaArranque_YNingunaLlaveSeFabrica()
-        ApuntarABaseNueva()
+        BaseNueva("teltarel_test_h005a")
         SistemaBootstrap.AsegurarBase()
         Assert.Equal("SIN_LICENCIA", LicenciaActivacionPos.Estado().Estado)
         LicenciaEstadoPos.OlvidarEstado()
@@ -83,5 +88,46 @@ Public Class SesionLicenciaTests
         Sesion.EsAdministradorPerfil = True
         Assert.True(Sesion.TienePermiso("frmOtro"))
     End Function
+
+    <Fact>
+    Public Sub RutinaKepler_CopiaSuCatalogoYAlRepetirseNoDuplica()
+        Dim b = BaseNueva("teltarel_test_h005a_imp")
+        SistemaBootstrap.AsegurarBase()
+        AdminSistemaPos.AplicarModulosLicenciados()
+        ' Kepler's database: the SAT countries and two customers of its k95 schema.
+        Dim kepler = BaseNueva("teltarel_test_h005a_k95", False)
+        Using cn As New NpgsqlConnection(kepler.ConnectionString.Replace("Database=teltarel_test_h005a_k95", "Database=postgres"))
+            cn.Open()
+            Using cmd As New NpgsqlCommand("CREATE DATABASE teltarel_test_h005a_k95", cn) : cmd.ExecuteNonQuery() : End Using
+        End Using
+        Using cn As New NpgsqlConnection(kepler.ConnectionString)
+            cn.Open()
+            Using cmd As New NpgsqlCommand("CREATE SCHEMA k95;
+                CREATE TABLE k95.kdfe33satpais (c1 text, c2 text, c6 text); INSERT INTO k95.kdfe33satpais VALUES ('ZZX', 'Pais de prueba ', 'X');
+                CREATE TABLE k95.kdud (c2 text, c3 text, c4 text, c5 text, c6 text, c7 text, c12 text);
+                INSERT INTO k95.kdud VALUES ('C1 ', 'Ana', 'Calle 1', 'Centro', 'Culiacan', '555', NULL), ('C2', '', NULL, NULL, NULL, NULL, NULL)", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Dim conf = ImportacionesServerPos.ObtenerConexionImportacion("RP_PGADMIN")
+        conf.Server = kepler.Host : conf.Puerto = kepler.Port : conf.Usuario = kepler.Username
+        conf.Password = kepler.Password : conf.BaseDatos = "teltarel_test_h005a_k95"
+        ImportacionesServerPos.GuardarConexion(conf)
+
+        For vez = 1 To 2
+            For Each rutina In {"SAT_PAIS", "CLIENTES"}
+                Dim r = ImportacionesServerPos.EjecutarRutina(rutina, 1)
+                Assert.True(r.Exitoso, rutina & ": " & r.Mensaje)
+            Next
+        Next
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("SELECT string_agg(x, '|' ORDER BY x) FROM (
+                SELECT clave || '=' || nombre x FROM cat_sat_pais WHERE clave = 'ZZX'
+                UNION ALL SELECT codigo || '=' || nombre FROM cat_clientes WHERE empresa_id = 1 AND codigo IN ('C1', 'C2')) t", cn)
+                Assert.Equal("C1=Ana|C2=Cliente C2|ZZX=Pais de prueba", Convert.ToString(cmd.ExecuteScalar()))
+            End Using
+        End Using
+    End Sub
 
 End Class
