@@ -6,11 +6,7 @@ Partial Public Module FacturacionElectronicaPos
 
     Partial Private Class RenglonCfdiDTO
         Public Property BaseIva As Decimal
-        ''' <summary>
-        ''' There is no initializer, so this list stays Nothing until assigned; check for Nothing
-        ''' before reading or adding.
-        ''' </summary>
-        Public Property Retenciones As List(Of (Tipo As String, Base As Decimal, Porcentaje As Decimal, Importe As Decimal, Clave As String))
+        Public Property Retenciones As New List(Of (Tipo As String, Base As Decimal, Porcentaje As Decimal, Importe As Decimal, Clave As String))
         Public Property DetalleId As Long
         Public Property PesoUnitarioKg As Decimal
         Public Property MaterialPeligroso As Boolean

@@ -1,0 +1,120 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Npgsql
+Imports Xunit
+Imports TELTAREL
+
+''' <summary>CFDI jobs through 005's code against the PAC and SAT stand-ins (stubs/pac, stubs/sat),
+''' hosted here on free loopback ports, on a database that the server's own bootstrap makes.</summary>
+<Collection("BaseDeDatos")>
+Public Class FacturacionTests
+
+    <Fact>
+    Public Sub Ticket_SeFacturaYTimbraYDaSuPdfYXml()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim ticket = EntornoCfdi.Ticket(EntornoCfdi.ClienteId, 100D)
+        Dim r = FacturacionElectronicaPos.FacturarTicketsJuntos(New List(Of Long) From {ticket}, EntornoCfdi.UsuarioId)
+        Assert.True(r.Exitoso, r.MensajeError)
+        Dim xml = FacturacionElectronicaPos.ObtenerCfdiXml(r.DocumentoId)
+        Assert.Equal(r.Uuid, xml.Uuid)
+        Assert.Contains("Total=""116.00""", xml.Xml)
+        Dim pdf = FacturacionElectronicaPos.ObtenerCfdiPdf(r.DocumentoId)
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(pdf, 0, 4))
+    End Sub
+
+End Class
+
+Friend Module EntornoCfdi
+    Friend Const Rfc As String = "EKU9003173C9"
+    Friend Const Contrasena As String = "12345678a"
+    Friend UsuarioId, ClienteId, SucursalId, ArticuloId As Integer
+    Friend Cer, Key As Byte()
+    Private listo As Boolean
+    Private ReadOnly nombre As String = "teltarel_cfdi_test"
+
+    Private Function Servidor() As String
+        Return Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
+    End Function
+
+    Friend Function PuertoLibre() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>False without TELTAREL_TEST_PG. Points Conexion at this database on every call.</summary>
+    Friend Function Preparar() As Boolean
+        If String.IsNullOrWhiteSpace(Servidor()) Then Return False
+        Dim b As New NpgsqlConnectionStringBuilder(Servidor()) With {.Database = nombre}
+        Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
+        Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
+        Conexion.ConfigurarComoServidor()
+        If listo Then Return True
+        Using cn As New NpgsqlConnection(Servidor())
+            cn.Open()
+            Ejecutar(cn, "DROP DATABASE IF EXISTS " & nombre & " WITH (FORCE)")
+        End Using
+        ' As the server starts: the base, then each module's structures and seeds.
+        SistemaBootstrap.AsegurarBase()
+        AdminSistemaPos.AplicarModulosLicenciados()
+        Dim datos = Path.Combine(Path.GetTempPath(), "teltarel-cfdi-" & Guid.NewGuid().ToString("N"))
+        Dim pac = TELTAREL.Stubs.Pac.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
+        pac.StartAsync().GetAwaiter().GetResult()
+        Environment.SetEnvironmentVariable("TELTAREL_PAC_URL", pac.Urls.First())
+        CrearCsd(datos)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Ejecutar(cn, "UPDATE sis_empresa_configuracion SET facturama_usuario='prueba', facturama_api_key='clave', facturama_modo='SANDBOX' WHERE id=1")
+            Ejecutar(cn, "UPDATE tes_empresas SET nombre_fiscal='ESCUELA KEMPER URGATE', rfc='" & Rfc & "', regimen_fiscal='601', codigo_postal='42501' WHERE id=1")
+            UsuarioId = CInt(Escalar(cn, "INSERT INTO sis_usuarios (nombre, usuario, activo) VALUES ('Cajero', 'cajero', true) RETURNING id"))
+            ClienteId = CInt(Escalar(cn, "INSERT INTO cat_clientes (nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo) VALUES ('UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true) RETURNING id"))
+            ArticuloId = CInt(Escalar(cn, "INSERT INTO cat_articulos (empresa_id, codigo, descripcion, clave_prod_serv_sat, clave_unidad_sat, objeto_impuesto, activo) VALUES (1, 'A1', 'Cuaderno', '14111500', 'H87', '02', true) RETURNING id"))
+        End Using
+        Dim csd = FacturacionElectronicaPos.CargarCsdFacturama(1, Convert.ToBase64String(Cer), Convert.ToBase64String(Key), Contrasena)
+        Assert.True(csd.Exitoso, csd.MensajeError)
+        listo = True
+        Return True
+    End Function
+
+    ''' <summary>A CSD like the SAT's: RFC in the subject (2.5.4.45), DER .cer, encrypted PKCS#8 DER .key.</summary>
+    Private Sub CrearCsd(carpeta As String)
+        Dim correr = Sub(args As String)
+                         Dim p = Process.Start(New ProcessStartInfo("openssl", args) With {.WorkingDirectory = carpeta, .RedirectStandardError = True})
+                         p.WaitForExit()
+                         Assert.True(p.ExitCode = 0, p.StandardError.ReadToEnd())
+                     End Sub
+        correr("req -x509 -newkey rsa:2048 -nodes -set_serial 0x3330303031303030303030353030303033343136 -keyout k.pem -out c.pem -days 365 -subj ""/CN=ESCUELA KEMPER URGATE/x500UniqueIdentifier=" & Rfc & """")
+        correr("x509 -in c.pem -outform DER -out c.cer")
+        correr("pkcs8 -topk8 -in k.pem -outform DER -v2 aes-256-cbc -passout pass:" & Contrasena & " -out c.key")
+        Cer = File.ReadAllBytes(Path.Combine(carpeta, "c.cer")) : Key = File.ReadAllBytes(Path.Combine(carpeta, "c.key"))
+    End Sub
+
+''' <summary>A paid point-of-sale ticket (VS0201) of one article with 16% VAT.</summary>
+    Friend Function Ticket(clienteId As Integer?, subtotal As Decimal) As Long
+        Dim iva = Math.Round(subtotal * 0.16D, 2)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim id = CLng(Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, cliente_id, usuario_id, moneda_id, tipo_cambio, fecha, subtotal, descuento_total, impuesto_total, total, saldo, estatus, cfdi_metodo_pago, cfdi_forma_pago) " &
+                "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), " & If(clienteId.HasValue, clienteId.Value.ToString(), "NULL") & ", " & UsuarioId & ", 1, 1, now(), " & subtotal & ", 0, " & iva & ", " & (subtotal + iva) & ", 0, 'LIQUIDADO', 'PUE', '01' FROM ven_tipos_documento WHERE codigo='VS0201' RETURNING id"))
+            Ejecutar(cn, "INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, cantidad, precio_unitario, importe_neto, descuento_importe, impuesto_id, impuesto_importe, impuesto_tasa, total_linea) VALUES (" &
+                id & ", 1, " & ArticuloId & ", 'A1', 'Cuaderno', 1, " & subtotal & ", " & subtotal & ", 0, 1, " & iva & ", 0.16, " & (subtotal + iva) & ")")
+            Return id
+        End Using
+    End Function
+
+    Friend Sub Ejecutar(cn As NpgsqlConnection, sql As String)
+        Using cmd As New NpgsqlCommand(sql, cn)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Friend Function Escalar(cn As NpgsqlConnection, sql As String) As Object
+        Using cmd As New NpgsqlCommand(sql, cn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+End Module
