@@ -7,7 +7,6 @@ Public Class BuscarProveedorForm
     Private ReadOnly rol As String
     Private ReadOnly txtFiltro As New TextBox
     Private ReadOnly grid As New DataGridView
-    Private ReadOnly lblSinRol As New Label With {.Visible = False, .ForeColor = Color.Firebrick}
     Private ReadOnly chkSoloConSaldo As New CheckBox With {.Text = "Solo con saldo"}
     Public Property SelectedProveedorId As Integer
     Public Property SelectedCodigo As String

@@ -8,7 +8,6 @@ Partial Class ChoferesForm
     Private ReadOnly txtNombre As New TextBox
     Private ReadOnly txtTelefono As New TextBox
     Private ReadOnly txtLicenciaNumero As New TextBox
-    Private ReadOnly dtpLicenciaVigencia As New DateTimePicker With {.Format = DateTimePickerFormat.[Short]}
     Private ReadOnly chkActivo As New CheckBox With {.Text = "Activo"}
     Private ReadOnly txtRfc As New TextBox
     Private ReadOnly cboTipoFigura As New ComboBox

@@ -14,7 +14,6 @@ Public Class CronogramaForm
     Private ReadOnly dtpHasta As New DateTimePicker() With {.Format = DateTimePickerFormat.Custom, .CustomFormat = FormatoPos.FormatoFecha}
     Private ReadOnly chkAtrasados As New CheckBox() With {.Text = "Incluir atrasados", .Checked = True, .AutoSize = True}
     'Zona de mover: el renglon elegido y la fecha a la que se pasa.
-    Private ReadOnly dtpNueva As New DateTimePicker() With {.Format = DateTimePickerFormat.Custom, .CustomFormat = FormatoPos.FormatoFecha}
     Private ReadOnly btnMover As New Button() With {.Width = 190, .Height = 34}
     Private ReadOnly btnOriginal As New Button() With {.Width = 190, .Height = 34}
     Private ReadOnly btnHistorial As New Button() With {.Text = "Historial de fechas", .Width = 150, .Height = 34}

@@ -3,8 +3,6 @@ Public Class DepositosPorRecibirForm
 
     Private ReadOnly lista As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoScroll = True,
         .FlowDirection = FlowDirection.TopDown, .WrapContents = False, .Padding = New Padding(12)}
-    Private ReadOnly lblResumen As New Label With {.Dock = DockStyle.Top, .Height = 48,
-        .Font = New Font("Segoe UI Semibold", 13.0!), .Padding = New Padding(14, 12, 0, 0)}
     Private ReadOnly tip As New ToolTip
 
     Public Sub New()

@@ -1,4 +1,4 @@
-Imports System.Text.Json
+﻿Imports System.Text.Json
 Imports TELTAREL.Offline
 
 ''' <summary>
@@ -129,7 +129,8 @@ Public Class LoginForm
         End If
         If ctx Is Nothing Then
             Dim mensaje As String = Nothing
-            Dim contexto = ContingenciaCliente.LoginLocal(ClienteApi.UrlBase, esquema, usuario, clave, mensaje)
+            Dim contexto As String = Nothing
+            EntrarSinServidor(esquema, usuario, clave, contexto, mensaje)
             If contexto Is Nothing Then Return If(mensaje, "No se puede entrar sin servidor.")
             ctx = JsonSerializer.Deserialize(Of ContextoSesion)(contexto, New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True})
         End If
@@ -172,32 +173,37 @@ Public Class LoginForm
         End Try
         ' Con servidor, la contingencia de esta terminal arranca (espejo, latido y entrega de lo
         ' pendiente); sin servidor ya la arranco LoginLocal.
-        If Not _servidorNoRespondio Then ContingenciaCliente.Iniciar(ClienteApi.UrlBase, _esquemaAutenticado, ConfigCliente.TerminalId())
+        If Not _servidorNoRespondio Then IniciarContingencia()
 
-        Dim inicio = PantallaDeInicio(rdoCaja.Checked)
+        Dim inicio As Form = Nothing
+        AbrirPantallaDeInicio(rdoCaja.Checked, inicio)
         txtClave.Clear()
+        If inicio Is Nothing Then
+            lblMensaje.ForeColor = Color.DarkGreen
+            lblMensaje.Text = "Sesion iniciada como " & usuario & "."
+            Return
+        End If
         Hide()
         ' Al cerrar la pantalla principal termina la aplicacion.
         AddHandler inicio.FormClosed, Sub() Close()
         inicio.Show()
     End Sub
 
-    ''' <summary>
-    ''' La caja abre el shell del cajero; un usuario, la pantalla de inicio de su perfil
-    ''' (PUNTO_VENTA, ALMACEN, SUPERVISOR_TOUCH) o el menu principal.
-    ''' </summary>
-    Private Shared Function PantallaDeInicio(comoCaja As Boolean) As Form
-        If comoCaja Then Return New CajeroShellForm()
-        Select Case If(Sesion.PantallaInicio, "").ToUpperInvariant()
-            Case "PUNTO_VENTA"
-                Return New CajeroShellForm()
-            Case "ALMACEN"
-                Return New AlmacenShellForm()
-            Case "SUPERVISOR_TOUCH"
-                Return New SupervisorShellForm()
-            Case Else
-                Return New PrincipalForm()
-        End Select
-    End Function
+    ' LoginForm.Inicio.vb: lo que sigue a la autenticacion y depende de las pantallas y de la
+    ' contingencia (Offline/). Sin esa pieza en el build, la sesion queda iniciada y la forma
+    ' de entrada lo dice.
+
+    ''' <summary>Sin servidor: la entrada con lo que esta terminal recuerda (contexto en JSON).</summary>
+    Partial Private Sub EntrarSinServidor(esquema As String, usuario As String, clave As String,
+                                          ByRef contexto As String, ByRef mensaje As String)
+    End Sub
+
+    ''' <summary>Con servidor: arranca la contingencia de esta terminal.</summary>
+    Partial Private Sub IniciarContingencia()
+    End Sub
+
+    ''' <summary>La pantalla que sigue a la entrada: el shell de caja o la del perfil.</summary>
+    Partial Private Sub AbrirPantallaDeInicio(comoCaja As Boolean, ByRef inicio As Form)
+    End Sub
 
 End Class

@@ -1,0 +1,38 @@
+Imports TELTAREL.Offline
+
+' Lo que sigue a la autenticacion: la contingencia de esta terminal (Offline/) y la pantalla de
+' inicio (los shells y el menu principal). Completa los ganchos declarados en LoginForm.vb.
+Partial Public Class LoginForm
+
+    Private Sub EntrarSinServidor(esquema As String, usuario As String, clave As String,
+                                  ByRef contexto As String, ByRef mensaje As String)
+        contexto = ContingenciaCliente.LoginLocal(ClienteApi.UrlBase, esquema, usuario, clave, mensaje)
+    End Sub
+
+    Private Sub IniciarContingencia()
+        ContingenciaCliente.Iniciar(ClienteApi.UrlBase, _esquemaAutenticado, ConfigCliente.TerminalId())
+    End Sub
+
+    Private Sub AbrirPantallaDeInicio(comoCaja As Boolean, ByRef inicio As Form)
+        inicio = PantallaDeInicio(comoCaja)
+    End Sub
+
+    ''' <summary>
+    ''' La caja abre el shell del cajero; un usuario, la pantalla de inicio de su perfil
+    ''' (PUNTO_VENTA, ALMACEN, SUPERVISOR_TOUCH) o el menu principal.
+    ''' </summary>
+    Private Shared Function PantallaDeInicio(comoCaja As Boolean) As Form
+        If comoCaja Then Return New CajeroShellForm()
+        Select Case If(Sesion.PantallaInicio, "").ToUpperInvariant()
+            Case "PUNTO_VENTA"
+                Return New CajeroShellForm()
+            Case "ALMACEN"
+                Return New AlmacenShellForm()
+            Case "SUPERVISOR_TOUCH"
+                Return New SupervisorShellForm()
+            Case Else
+                Return New PrincipalForm()
+        End Select
+    End Function
+
+End Class
