@@ -14,14 +14,83 @@ Public Class FacturacionTests
     <Fact>
     Public Sub Ticket_SeFacturaYTimbraYDaSuPdfYXml()
         If Not EntornoCfdi.Preparar() Then Return
-        Dim ticket = EntornoCfdi.Ticket(EntornoCfdi.ClienteId, 100D)
-        Dim r = FacturacionElectronicaPos.FacturarTicketsJuntos(New List(Of Long) From {ticket}, EntornoCfdi.UsuarioId)
-        Assert.True(r.Exitoso, r.MensajeError)
+        Dim r = EntornoCfdi.Facturada(100D)
         Dim xml = FacturacionElectronicaPos.ObtenerCfdiXml(r.DocumentoId)
         Assert.Equal(r.Uuid, xml.Uuid)
         Assert.Contains("Total=""116.00""", xml.Xml)
         Dim pdf = FacturacionElectronicaPos.ObtenerCfdiPdf(r.DocumentoId)
         Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(pdf, 0, 4))
+    End Sub
+
+    <Fact>
+    Public Sub Factura_SeCancelaAnteElPac()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim r = EntornoCfdi.Facturada(100D)
+        Dim c = FacturacionElectronicaPos.CancelarCfdi(r.DocumentoId, "02", EntornoCfdi.UsuarioId)
+        Assert.True(c.Exitoso, c.MensajeError)
+        Assert.Equal("CANCELADO", EntornoCfdi.Valor("SELECT cfdi_estatus FROM ven_documentos WHERE id=" & r.DocumentoId))
+    End Sub
+
+    <Fact>
+    Public Sub FacturaGlobal_DeTicketsDePublicoEnGeneralSeTimbra()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim globalId = FacturacionElectronicaPos.GenerarFacturaGlobal(New List(Of Long) From {EntornoCfdi.Ticket(Nothing, 50D), EntornoCfdi.Ticket(Nothing, 30D)}, EntornoCfdi.UsuarioId)
+        Dim r = FacturacionElectronicaPos.TimbrarDocumento(globalId, EntornoCfdi.UsuarioId)
+        Assert.True(r.Exitoso, r.MensajeError)
+        Assert.Contains("InformacionGlobal", r.Xml)
+        Assert.Contains("Rfc=""XAXX010101000""", r.Xml)
+        Assert.Contains("Total=""92.80""", r.Xml)
+    End Sub
+
+    <Fact>
+    Public Sub ComplementoDePago_DeUnaFacturaTimbradaSeTimbra()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim factura = EntornoCfdi.Facturada(200D)
+        Dim cobro As Long
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            cobro = CLng(EntornoCfdi.Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, cliente_id, usuario_id, moneda_id, fecha, total, estatus) SELECT id, 1, 1, " & EntornoCfdi.ClienteId & ", " & EntornoCfdi.UsuarioId & ", 1, now(), 232, 'APLICADO' FROM ven_tipos_documento WHERE codigo='DE0101' RETURNING id"))
+            EntornoCfdi.Ejecutar(cn, "INSERT INTO ven_documentos_pagos (documento_id, forma_pago_id, importe, recibido) SELECT " & cobro & ", id, 232, 232 FROM cat_formas_pago WHERE clave_sat='03'")
+            EntornoCfdi.Ejecutar(cn, "INSERT INTO cxc_documentos_aplicaciones (documento_pago_id, documento_cargo_id, importe_aplicado, fecha, usuario_id) VALUES (" & cobro & ", " & factura.DocumentoId & ", 232, now(), " & EntornoCfdi.UsuarioId & ")")
+        End Using
+        Dim r = FacturacionElectronicaPos.TimbrarComplementoPago(cobro, EntornoCfdi.UsuarioId)
+        Assert.True(r.Exitoso, r.MensajeError)
+        Assert.Contains("TipoDeComprobante=""P""", r.Xml)
+        Assert.Contains(factura.Uuid, r.Xml)
+    End Sub
+
+    <Fact>
+    Public Sub Csd_ConContrasenaEquivocadaDaElErrorDelCodigo()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim r = FacturacionElectronicaPos.CargarCsdFacturama(1, Convert.ToBase64String(EntornoCfdi.Cer), Convert.ToBase64String(EntornoCfdi.Key), "otra")
+        Assert.False(r.Exitoso)
+        Assert.StartsWith("Facturama rechazo el CSD (400): ", r.MensajeError)
+    End Sub
+
+    <Fact>
+    Public Sub EstatusSat_DeUnUuidTimbradoEsVigente()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim r = EntornoCfdi.Facturada(120D)
+        Dim e = ConsultaCfdiSatPos.ConsultarXml(r.Xml)
+        Assert.Equal("", e.Fallo)
+        Assert.Equal("Vigente", e.Estado)
+        Assert.StartsWith("S - ", e.CodigoEstatus)
+    End Sub
+
+    <Fact>
+    Public Sub DescargaMasiva_SeSolicitaYSuPaqueteTraeLosCfdiEmitidos()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim r = EntornoCfdi.Facturada(80D)
+        Dim firma As New DescargaSatPos.FirmaDTO With {.Cer = EntornoCfdi.Cer, .Key = EntornoCfdi.Key, .Contrasena = EntornoCfdi.Contrasena}
+        Dim s = DescargaSatPos.SolicitarDescarga(firma, Date.Today.AddDays(-1), Date.Today.AddDays(1))
+        Assert.True(s.Aceptada, s.Mensaje)
+        Dim v = DescargaSatPos.VerificarSolicitud(firma, s.IdSolicitud)
+        Assert.True(v.Terminada, v.Mensaje)
+        Dim p = DescargaSatPos.DescargarPaquete(firma, v.Paquetes.Single())
+        Assert.Equal("5000", p.CodEstatus)
+        Using zip As New IO.Compression.ZipArchive(New MemoryStream(p.Contenido))
+            Assert.Contains(zip.Entries, Function(x) x.Name = r.Uuid & ".xml")
+        End Using
     End Sub
 
 End Class
@@ -65,6 +134,9 @@ Friend Module EntornoCfdi
         Dim pac = TELTAREL.Stubs.Pac.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
         pac.StartAsync().GetAwaiter().GetResult()
         Environment.SetEnvironmentVariable("TELTAREL_PAC_URL", pac.Urls.First())
+        Dim sat = TELTAREL.Stubs.Sat.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
+        sat.StartAsync().GetAwaiter().GetResult()
+        Environment.SetEnvironmentVariable("TELTAREL_SAT_URL", sat.Urls.First())
         CrearCsd(datos)
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
@@ -103,6 +175,19 @@ Friend Module EntornoCfdi
             Ejecutar(cn, "INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, cantidad, precio_unitario, importe_neto, descuento_importe, impuesto_id, impuesto_importe, impuesto_tasa, total_linea) VALUES (" &
                 id & ", 1, " & ArticuloId & ", 'A1', 'Cuaderno', 1, " & subtotal & ", " & subtotal & ", 0, 1, " & iva & ", 0.16, " & (subtotal + iva) & ")")
             Return id
+        End Using
+    End Function
+
+    Friend Function Facturada(subtotal As Decimal) As ResultadoTimbradoDTO
+        Dim r = FacturacionElectronicaPos.FacturarTicketsJuntos(New List(Of Long) From {Ticket(ClienteId, subtotal)}, UsuarioId)
+        Assert.True(r.Exitoso, r.MensajeError)
+        Return r
+    End Function
+
+    Friend Function Valor(sql As String) As String
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Return Convert.ToString(Escalar(cn, sql))
         End Using
     End Function
 
