@@ -15,7 +15,10 @@ Imports Serilog
 ''' </summary>
 Public Module TelegramPos
 
-    Private Const RaizApi As String = "https://api.telegram.org/bot"
+    ' TELTAREL_TELEGRAM_URL points the bot at another host (a stand-in on this machine).
+    Private Function RaizApi() As String
+        Return If(Environment.GetEnvironmentVariable("TELTAREL_TELEGRAM_URL"), "https://api.telegram.org") & "/bot"
+    End Function
 
     ''' <summary>
     ''' Shared by every call and kept for the life of the module. Its 30-second timeout also caps

@@ -17,6 +17,11 @@ Public Module WhatsAppPos
     ''' <summary>Tope de intentos por mensaje antes de marcarlo fallido.</summary>
     Private Const MaxIntentos As Integer = 5
 
+    ''' <summary>Host de la Graph API; TELTAREL_GRAPH_URL lo apunta a otro (un stand-in en esta maquina).</summary>
+    Private Function RaizGraph() As String
+        Return If(Environment.GetEnvironmentVariable("TELTAREL_GRAPH_URL"), "https://graph.facebook.com") & "/"
+    End Function
+
     ''' <summary>Cliente HTTP compartido para hablar con la Graph API.</summary>
     Private ReadOnly httpCliente As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(45)}
 
@@ -265,7 +270,7 @@ Public Module WhatsAppPos
                 mensaje = "Falta el token de acceso permanente."
                 Return False
             End If
-            Dim url As String = "https://graph.facebook.com/" & cfg.VersionApi & "/" & cfg.PhoneNumberId & "?fields=display_phone_number,verified_name,quality_rating"
+            Dim url As String = RaizGraph() & cfg.VersionApi & "/" & cfg.PhoneNumberId & "?fields=display_phone_number,verified_name,quality_rating"
             Using req As New HttpRequestMessage(HttpMethod.Get, url)
                 req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
                 ' Send blocks the thread. When the shared client's 45-second timeout runs out
@@ -826,7 +831,7 @@ Public Module WhatsAppPos
     ''' <summary>Hace el POST de un mensaje a la Graph API de Meta.</summary>
     Private Function Postear(cfg As ConfigInterna, cuerpo As JsonObject) As WhatsAppResultadoDTO
         Try
-            Dim url As String = "https://graph.facebook.com/" & cfg.VersionApi & "/" & cfg.PhoneNumberId & "/messages"
+            Dim url As String = RaizGraph() & cfg.VersionApi & "/" & cfg.PhoneNumberId & "/messages"
             Using req As New HttpRequestMessage(HttpMethod.Post, url)
                 req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
                 req.Content = New StringContent(cuerpo.ToJsonString(), Encoding.UTF8, "application/json")
@@ -939,7 +944,7 @@ Public Module WhatsAppPos
     ''' <summary>Sube un archivo a la Graph API y devuelve su id para usarlo al enviar.</summary>
     Private Function SubirMedia(cfg As ConfigInterna, contenido As Byte(), nombreArchivo As String, tipoMime As String) As String
         Try
-            Dim url As String = "https://graph.facebook.com/" & cfg.VersionApi & "/" & cfg.PhoneNumberId & "/media"
+            Dim url As String = RaizGraph() & cfg.VersionApi & "/" & cfg.PhoneNumberId & "/media"
             Using multi As New MultipartFormDataContent()
                 multi.Add(New StringContent("whatsapp"), "messaging_product")
                 Dim cont As New ByteArrayContent(contenido)
@@ -978,7 +983,7 @@ Public Module WhatsAppPos
             If cfg.Token = "" OrElse String.IsNullOrWhiteSpace(mediaId) Then Return Nothing
             Dim urlDescarga As String = ""
             ' Primer paso: consultar la URL del archivo.
-            Using req As New HttpRequestMessage(HttpMethod.Get, "https://graph.facebook.com/" & cfg.VersionApi & "/" & mediaId)
+            Using req As New HttpRequestMessage(HttpMethod.Get, RaizGraph() & cfg.VersionApi & "/" & mediaId)
                 req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", cfg.Token)
                 Dim resp As HttpResponseMessage = Net48Compat.Send(httpCliente, req)
                 If Not resp.IsSuccessStatusCode Then Return Nothing
