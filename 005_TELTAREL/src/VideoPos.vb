@@ -1332,11 +1332,12 @@ Public Module VideoPos
     Public Function RutaFfmpeg() As String
         ' The FFmpeg next to the executable wins over any found in PATH; unreadable PATH
         ' entries are skipped.
-        Dim aLadito As String = IO.Path.Combine(AppContext.BaseDirectory, "ffmpeg", "ffmpeg.exe")
+        Dim nombre As String = If(Net48Compat.IsWindows(), "ffmpeg.exe", "ffmpeg")
+        Dim aLadito As String = IO.Path.Combine(AppContext.BaseDirectory, "ffmpeg", nombre)
         If IO.File.Exists(aLadito) Then Return aLadito
         For Each carpeta In If(Environment.GetEnvironmentVariable("PATH"), "").Split(IO.Path.PathSeparator)
             Try
-                Dim ruta As String = IO.Path.Combine(carpeta.Trim(), "ffmpeg.exe")
+                Dim ruta As String = IO.Path.Combine(carpeta.Trim(), nombre)
                 If IO.File.Exists(ruta) Then Return ruta
             Catch
             End Try
