@@ -28,7 +28,13 @@ Public Class ReordenAutoBackgroundService
         Dim lista As New List(Of String)
         Using con = Conexion.ObtenerConexion()
             con.Open()
-            Using cmd As New Npgsql.NpgsqlCommand("SELECT CASE WHEN to_regclass('global.sis_instalacion_empresas') IS NULL THEN '' ELSE (SELECT string_agg(esquema, ',') FROM global.sis_instalacion_empresas WHERE activo) END", con)
+            ' PostgreSQL resolves every table of a statement before running it, so the list is read only
+            ' once to_regclass has found the table.
+            Dim hayTabla As Boolean
+            Using cmdT As New Npgsql.NpgsqlCommand("SELECT to_regclass('global.sis_instalacion_empresas') IS NOT NULL", con)
+                hayTabla = CBool(cmdT.ExecuteScalar())
+            End Using
+            Using cmd As New Npgsql.NpgsqlCommand(If(hayTabla, "SELECT string_agg(esquema, ',') FROM global.sis_instalacion_empresas WHERE activo", "SELECT ''"), con)
                 For Each parte In If(Convert.ToString(cmd.ExecuteScalar()), "").Split(","c)
                     ' Trimmed names that fail the pattern are dropped, including the single empty
                     ' part produced when the table is missing or has no active rows.
