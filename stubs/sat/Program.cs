@@ -4,8 +4,11 @@
 //   POST /SolicitaDescargaService.svc         bulk download request, signed with the e.firma
 //   POST /VerificaSolicitudDescargaService.svc  request status and its packages
 //   POST /DescargaMasivaService.svc           a package: zip of the CFDI XMLs
+//   GET/POST /PTSC/ValidaRFC/...              the RFC validator page (ValidacionSatCaptchaPos):
+//        captcha image, then RFC + name + postal code checked against padron.txt (RFC|NAME|CP lines)
 // It answers from the CFDIs in the folder the run gives it (the PAC stand-in's folder: <Id>.xml
-// plus <Id>.estado with active / pending / canceled).
+// plus <Id>.estado with active / pending / canceled), and from padron.txt and captcha.txt there
+// (the code its captcha image shows; random digits without it).
 // Start: dotnet run --project stubs/sat -- <port> <folder>; set TELTAREL_SAT_URL=http://127.0.0.1:<port>
 using System.Globalization;
 using System.IO.Compression;
@@ -144,7 +147,85 @@ public static class Sat
             return Soap($"<RespuestaDescargaMasivaTercerosSalida xmlns=\"{NsDes}\"><Paquete>{Convert.ToBase64String(ms.ToArray())}</Paquete></RespuestaDescargaMasivaTercerosSalida>",
                 $"<h:respuesta xmlns:h=\"{NsDes}\" CodEstatus=\"5000\" Mensaje=\"Solicitud Aceptada\"/>");
         });
+        // RFC validator: one session per cookie, each with its captcha code and view state.
+        var sesiones = new Dictionary<string, (string Codigo, string Estado)>();
+        const string Ruta = "/PTSC/ValidaRFC/";
+        string Codigo() => File.Exists(Path.Combine(carpeta, "captcha.txt")) ? File.ReadAllText(Path.Combine(carpeta, "captcha.txt")).Trim() : Random.Shared.Next(10000, 99999).ToString();
+        app.MapGet(Ruta + "index.jsf", (HttpContext c) =>
+        {
+            var id = Guid.NewGuid().ToString("N"); var estado = Guid.NewGuid().ToString("N");
+            lock (sesiones) sesiones[id] = (Codigo(), estado);
+            c.Response.Cookies.Append("JSESSIONID", id);
+            return Results.Content($"<html><body><form id=\"formMain\" name=\"formMain\" method=\"post\" action=\"{Ruta}index.jsf\"><input id=\"formMain:captchaInput\" name=\"formMain:captchaInput\"/>" +
+                $"<button id=\"formMain:j_idt14\" name=\"formMain:j_idt14\">Continuar</button><input type=\"hidden\" name=\"javax.faces.ViewState\" value=\"{estado}\"/></form></body></html>", "text/html");
+        });
+        app.MapPost(Ruta + "captchaReload", (HttpContext c) =>
+        {
+            lock (sesiones) return sesiones.TryGetValue(c.Request.Cookies["JSESSIONID"] ?? "", out var s) ? Results.Text(Convert.ToBase64String(Png(s.Codigo))) : Results.StatusCode(403);
+        });
+        app.MapPost(Ruta + "index.jsf", async (HttpContext c) =>
+        {
+            var f = await c.Request.ReadFormAsync(); var id = c.Request.Cookies["JSESSIONID"] ?? "";
+            (string Codigo, string Estado) s;
+            lock (sesiones) if (!sesiones.TryGetValue(id, out s) || f["javax.faces.ViewState"] != s.Estado) return Results.StatusCode(403);
+            s.Estado = Guid.NewGuid().ToString("N");
+            lock (sesiones) sesiones[id] = s;
+            string Parcial(string html) => $"<?xml version='1.0' encoding='UTF-8'?><partial-response><changes><update id=\"formMain\"><![CDATA[{html}]]></update>" +
+                $"<update id=\"j_id1:javax.faces.ViewState:0\"><![CDATA[{s.Estado}]]></update></changes></partial-response>";
+            string Mensaje(string tipo, string m) => $"<span class=\"ui-messages-{tipo}-summary\">{m}</span>";
+            var fuente = f["javax.faces.source"].ToString();
+            if (fuente == "formMain:j_idt14")
+            {
+                if (f["formMain:captchaInput"] != s.Codigo) { lock (sesiones) sesiones[id] = (Codigo(), s.Estado); return Results.Text(Parcial(Mensaje("error", "Captcha incorrecto")), "text/xml"); }
+                return Results.Text(Parcial("<input id=\"formMain:valRFC\"/><input id=\"formMain:j_idt20_input\" name=\"formMain:j_idt20_input\" type=\"checkbox\"/>"), "text/xml");
+            }
+            if (fuente == "formMain:j_idt20")
+                return Results.Text(Parcial("<input id=\"formMain:valRFC1\"/><input id=\"formMain:nombreContr\"/><input id=\"formMain:codigoContri\"/><button id=\"formMain:consultamasciva\"/>"), "text/xml");
+            if (fuente != "formMain:consultamasciva") return Results.StatusCode(400);
+            var rfc = f["formMain:valRFC1"].ToString().ToUpperInvariant();
+            var padron = File.Exists(Path.Combine(carpeta, "padron.txt")) ? File.ReadAllLines(Path.Combine(carpeta, "padron.txt")).Select(l => l.Split('|')).Where(p => p.Length == 3).ToList() : new List<string[]>();
+            var p = padron.FirstOrDefault(x => x[0].Trim().ToUpperInvariant() == rfc);
+            var msg = p == null ? "RFC no registrado en el padrón de contribuyentes."
+                : !p[1].Trim().Equals(f["formMain:nombreContr"].ToString().Trim(), StringComparison.OrdinalIgnoreCase) || p[2].Trim() != f["formMain:codigoContri"].ToString().Trim()
+                    ? "El nombre, denominación o razón social o el código postal no coinciden con el RFC."
+                    : "RFC válido, y susceptible de recibir facturas";
+            return Results.Text(Parcial($"<div id=\"formMain:messageConsultaRFCExito\">{Mensaje("info", msg)}</div>"), "text/xml");
+        });
         return app;
+    }
+
+    // The captcha image: the code's digits, drawn with a 3x5 font scaled by 4, as a grey PNG.
+    static byte[] Png(string codigo)
+    {
+        string[] fuente = { "111101101101111", "010110010010111", "111001111100111", "111001111001111", "101101111001001", "111100111001111", "111100111101111", "111001001001001", "111101111101111", "111101111001111" };
+        int ancho = codigo.Length * 16 + 8, alto = 28;
+        var crudo = new byte[alto * (ancho + 1)];
+        for (int y = 0; y < alto; y++)
+        {
+            crudo[y * (ancho + 1)] = 0;
+            for (int x = 0; x < ancho; x++)
+            {
+                int i = (x - 4) / 16, cx = ((x - 4) % 16) / 4, cy = (y - 4) / 4;
+                bool tinta = x >= 4 && i < codigo.Length && cx < 3 && y >= 4 && cy < 5 && char.IsDigit(codigo[i]) && fuente[codigo[i] - '0'][cy * 3 + cx] == '1';
+                crudo[y * (ancho + 1) + 1 + x] = tinta ? (byte)0 : (byte)255;
+            }
+        }
+        using var ms = new MemoryStream();
+        ms.Write(new byte[] { 0x89, 0x50, 0x4E, 0x47, 0x0D, 0x0A, 0x1A, 0x0A });
+        void Trozo(string tipo, byte[] datos)
+        {
+            var t = Encoding.ASCII.GetBytes(tipo);
+            ms.Write(BitConverter.GetBytes(System.Buffers.Binary.BinaryPrimitives.ReverseEndianness(datos.Length)));
+            ms.Write(t); ms.Write(datos);
+            ms.Write(BitConverter.GetBytes(System.Buffers.Binary.BinaryPrimitives.ReverseEndianness(System.IO.Hashing.Crc32.HashToUInt32(t.Concat(datos).ToArray()))));
+        }
+        var ihdr = new byte[13];
+        System.Buffers.Binary.BinaryPrimitives.WriteInt32BigEndian(ihdr, ancho); System.Buffers.Binary.BinaryPrimitives.WriteInt32BigEndian(ihdr.AsSpan(4), alto);
+        ihdr[8] = 8; ihdr[9] = 0;
+        Trozo("IHDR", ihdr);
+        using (var z = new MemoryStream()) { using (var zs = new ZLibStream(z, CompressionLevel.Optimal)) zs.Write(crudo); Trozo("IDAT", z.ToArray()); }
+        Trozo("IEND", Array.Empty<byte>());
+        return ms.ToArray();
     }
 
     // The WS-Security timestamp is referenced by its wsu:Id.

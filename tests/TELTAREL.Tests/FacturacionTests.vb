@@ -93,11 +93,23 @@ Public Class FacturacionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Rfc_SeValidaEnElSatConElCodigoDeLaImagen()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim c = ValidacionSatCaptchaPos.Iniciar(EntornoCfdi.ClienteId)
+        Assert.Equal(&H50, Convert.FromBase64String(c.ImagenBase64)(1))
+        Assert.True(ValidacionSatCaptchaPos.Responder(c.Token, "11111").CaptchaIncorrecto)
+        Dim r = ValidacionSatCaptchaPos.Responder(c.Token, EntornoCfdi.Captcha)
+        Assert.True(r.Validado, r.Mensaje)
+        Assert.NotEqual("", EntornoCfdi.Valor("SELECT sat_validado_en FROM cat_clientes WHERE id=" & EntornoCfdi.ClienteId))
+    End Sub
+
 End Class
 
 Friend Module EntornoCfdi
     Friend Const Rfc As String = "EKU9003173C9"
     Friend Const Contrasena As String = "12345678a"
+    Friend Const Captcha As String = "48213"
     Friend UsuarioId, ClienteId, SucursalId, ArticuloId As Integer
     Friend Cer, Key As Byte()
     Private listo As Boolean
@@ -134,6 +146,9 @@ Friend Module EntornoCfdi
         Dim pac = TELTAREL.Stubs.Pac.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
         pac.StartAsync().GetAwaiter().GetResult()
         Environment.SetEnvironmentVariable("TELTAREL_PAC_URL", pac.Urls.First())
+        ' What the SAT stand-in knows: the taxpayer register and the code its captcha image shows.
+        File.WriteAllLines(Path.Combine(datos, "pac", "padron.txt"), {"URE180429TM6|UNIVERSIDAD ROBOTICA ESPANOLA|65000"})
+        File.WriteAllText(Path.Combine(datos, "pac", "captcha.txt"), Captcha)
         Dim sat = TELTAREL.Stubs.Sat.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
         sat.StartAsync().GetAwaiter().GetResult()
         Environment.SetEnvironmentVariable("TELTAREL_SAT_URL", sat.Urls.First())
@@ -143,7 +158,7 @@ Friend Module EntornoCfdi
             Ejecutar(cn, "UPDATE sis_empresa_configuracion SET facturama_usuario='prueba', facturama_api_key='clave', facturama_modo='SANDBOX' WHERE id=1")
             Ejecutar(cn, "UPDATE tes_empresas SET nombre_fiscal='ESCUELA KEMPER URGATE', rfc='" & Rfc & "', regimen_fiscal='601', codigo_postal='42501' WHERE id=1")
             UsuarioId = CInt(Escalar(cn, "INSERT INTO sis_usuarios (nombre, usuario, activo) VALUES ('Cajero', 'cajero', true) RETURNING id"))
-            ClienteId = CInt(Escalar(cn, "INSERT INTO cat_clientes (nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo) VALUES ('UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true) RETURNING id"))
+            ClienteId = CInt(Escalar(cn, "INSERT INTO cat_clientes (empresa_id, nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo) VALUES (1, 'UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true) RETURNING id"))
             ArticuloId = CInt(Escalar(cn, "INSERT INTO cat_articulos (empresa_id, codigo, descripcion, clave_prod_serv_sat, clave_unidad_sat, objeto_impuesto, activo) VALUES (1, 'A1', 'Cuaderno', '14111500', 'H87', '02', true) RETURNING id"))
         End Using
         Dim csd = FacturacionElectronicaPos.CargarCsdFacturama(1, Convert.ToBase64String(Cer), Convert.ToBase64String(Key), Contrasena)
