@@ -120,8 +120,8 @@ Public Module BasculaPos
             Dim tarea = cliente.ConnectAsync(hostTcp, puertoTcp)
 
             ' ConnectAsync has no timeout of its own, so the wait bounds the attempt at 3
-            ' seconds.
-            If Not tarea.Wait(3000) Then
+            ' seconds; it does not throw, so a refused connection reaches IsFaulted below.
+            If Not CType(tarea, IAsyncResult).AsyncWaitHandle.WaitOne(3000) Then
                 Try
                     cliente.Dispose()
                 Catch : End Try

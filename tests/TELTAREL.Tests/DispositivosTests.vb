@@ -1,52 +1,46 @@
 Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
+Imports System.Net.Http
 Imports System.Net.Sockets
+Imports System.Text.Json
 Imports Npgsql
 Imports Xunit
 Imports TELTAREL
 
-''' <summary>The devices through 005's code against their stand-ins in stubs/ (python3; the recorder
-''' needs ffmpeg, remote support Xvfb and x11vnc), on a database the server's bootstrap makes.</summary>
+''' <summary>The devices against their stand-ins in stubs/ (python3; the recorder needs ffmpeg, remote
+''' support Xvfb and x11vnc): the scale, card terminal and remote support through the server's API
+''' (the build copies the server beside the tests, in Servidor/); the printer and the recorder through
+''' 005's code, as the server's printing goes by CUPS and its cameras wait for a licensed module.</summary>
 <Collection("BaseDeDatos")>
 Public Class DispositivosTests
+    Implements IClassFixture(Of ServidorDePrueba)
+    Private ReadOnly api As ServidorDePrueba
+
+    Public Sub New(servidor As ServidorDePrueba)
+        api = servidor
+    End Sub
 
     <Fact>
     Public Sub Bascula_SeLeeElPesoDelPuente()
+        If Not api.Listo Then Return
         Dim plato = Path.GetTempFileName()
         File.WriteAllText(plato, "2.345")
-        Using b As New Aparato("bascula/bascula.py", plato)
-            Try
-                BasculaPos.Conectar("127.0.0.1:" & b.Puerto, 9600, BasculaPos.ProtocoloBascula.Torrey)
-                Dim l = BasculaPos.LeerPesoSincrono(2000)
-                Assert.Equal(2.345D, l.Peso)
-                Assert.True(l.Estable)
-            Finally
-                BasculaPos.Desconectar()
-            End Try
+        Using b As New Aparato("bascula/bascula.py", Dispositivos.PuertoLibre(), plato)
+            api.Pedir("POST", "/api/bascula/configurar", "{""Puerto"":""127.0.0.1:" & b.Puerto & """,""CajaId"":7}")
+            Dim peso = api.Pedir("GET", "/api/bascula/peso?cajaId=7")
+            Assert.Equal(2.345D, peso.GetProperty("peso").GetDecimal())
+            Assert.True(peso.GetProperty("estable").GetBoolean())
         End Using
     End Sub
 
     <Fact>
-    Public Sub Bascula_PuenteQueNoContestaDaElMensajeDelCodigo()
-        ' A bridge whose queue is full never completes the connection, as one without power.
-        Dim lleno As New TcpListener(IPAddress.Loopback, 0)
-        lleno.Start(0)
-        Dim puerto = CType(lleno.LocalEndpoint, IPEndPoint).Port
-        Dim colgados As New List(Of TcpClient)
-        Try
-            For i = 1 To 3
-                Dim c As New TcpClient()
-                c.ConnectAsync("127.0.0.1", puerto).Wait(300)
-                colgados.Add(c)
-            Next
-            Dim ex = Assert.Throws(Of TimeoutException)(Sub() BasculaPos.Conectar("127.0.0.1:" & puerto, 9600, BasculaPos.ProtocoloBascula.Torrey))
-            Assert.Equal("El puente de la bascula en 127.0.0.1:" & puerto & " no contesto en 3 segundos.", ex.Message)
-            Assert.False(BasculaPos.Conectado)
-        Finally
-            colgados.ForEach(Sub(c) c.Dispose())
-            lleno.Stop()
-        End Try
+    Public Sub Bascula_InalcanzableDaElMensajeDelCodigo()
+        If Not api.Listo Then Return
+        Dim puerto = Dispositivos.PuertoLibre()
+        api.Pedir("POST", "/api/bascula/configurar", "{""Puerto"":""127.0.0.1:" & puerto & """,""CajaId"":7}")
+        Dim r = api.Pedir("GET", "/api/bascula/peso?cajaId=7", esperado:=HttpStatusCode.Conflict)
+        Assert.Equal("No se pudo hablar con el puente de la bascula en 127.0.0.1:" & puerto & ": Connection refused", r.GetProperty("mensaje").GetString())
     End Sub
 
     <Fact>
@@ -54,7 +48,7 @@ Public Class DispositivosTests
         If Not Dispositivos.Preparar() Then Return
         Dim venta = Dispositivos.Venta()
         Dim carpeta = Dispositivos.CarpetaNueva()
-        Using imp As New Aparato("impresora-red/impresora.py", carpeta)
+        Using imp As New Aparato("impresora-red/impresora.py", Dispositivos.PuertoLibre(), carpeta)
             For Each t In TicketServerPos.ConstruirTicketsDeVenta(venta)
                 ImpresionTicketRedPos.Imprimir(t, "127.0.0.1:" & imp.Puerto)
             Next
@@ -68,7 +62,7 @@ Public Class DispositivosTests
     <Fact>
     Public Sub Impresora_ElPulsoDelCajonLlegaALaImpresora()
         Dim carpeta = Dispositivos.CarpetaNueva()
-        Using imp As New Aparato("impresora-red/impresora.py", carpeta)
+        Using imp As New Aparato("impresora-red/impresora.py", Dispositivos.PuertoLibre(), carpeta)
             ImpresionTicketRedPos.AbrirCajon("127.0.0.1:" & imp.Puerto)
             Assert.Equal(New Byte() {27, 112, 0, 25, 250}, Dispositivos.Trabajos(carpeta, 1)(0))
         End Using
@@ -77,7 +71,7 @@ Public Class DispositivosTests
     <Fact>
     Public Sub Video_SeDaDeAltaUnGrabadorYSeTomaLaFotoDeUnDocumento()
         If Not Dispositivos.Preparar() Then Return
-        Using g As New Aparato("grabador/grabador.py", "admin", "clave12", "2")
+        Using g As New Aparato("grabador/grabador.py", Dispositivos.PuertoLibre(), "admin", "clave12", "2")
             Dim id = VideoPos.GuardarGrabador(New VideoPos.GrabadorDTO With {.Nombre = "Mostrador", .Host = "127.0.0.1", .PuertoHttp = g.Puerto, .Usuario = "admin", .Clave = "clave12"}, Dispositivos.UsuarioId)
             Assert.StartsWith("Conectado: DS-7608NI-Q2", VideoPos.ProbarGrabador(id))
             Assert.Equal({1, 2}, VideoPos.CanalesDeGrabador(id).Select(Function(c) c.Canal).ToArray())
@@ -93,49 +87,56 @@ Public Class DispositivosTests
 
     <Fact>
     Public Sub Terminal_UnCobroSeApruebaYOtroSinFondosSeRechaza()
-        If Not Dispositivos.Preparar() Then Return
-        Using t As New Aparato("terminal-clip/terminal.py", "500")
-            Environment.SetEnvironmentVariable("TELTAREL_CLIP_HOST", "http://127.0.0.1:" & t.Puerto)
-            Dim terminal As Integer
-            Using cn = Conexion.ObtenerConexion()
-                cn.Open()
-                Dim repo = Dispositivos.Escalar(cn, "INSERT INTO tes_repositorios_financieros (nombre, tipo, activo) VALUES ('Banco terminal', 'BANCO', true) RETURNING id")
-                terminal = CInt(Dispositivos.Escalar(cn, "INSERT INTO cat_terminales_bancarias (caja_id, repositorio_id, proveedor, serial_pos, activo) VALUES (" & Dispositivos.CajaId & ", " & repo & ", 'CLIP', 'P8-0001', true) RETURNING id"))
-            End Using
-            CobroTerminalPos.GuardarCredenciales("CLIP", "dXN1YXJpbzpjbGF2ZQ==", "", True)
-            Dim cobrar = Function(importe As Decimal) CobroTerminalPos.Consultar(CobroTerminalPos.Cobrar(New CobroTerminalSolicitudDTO With {.TerminalId = terminal, .Importe = importe, .Referencia = "Venta", .UsuarioId = Dispositivos.UsuarioId}).Id)
-            Dim aprobado = cobrar(300D)
-            Assert.Equal("COMPLETADO", aprobado.Estado)
-            Assert.Matches("^\d{6}$", aprobado.Autorizacion)
-            Dim rechazado = cobrar(300D)
-            Assert.Equal("CANCELADO", rechazado.Estado)
-            Assert.Equal("Fondos insuficientes", rechazado.Mensaje)
+        If Not api.Listo Then Return
+        Using t As New Aparato("terminal-clip/terminal.py", api.PuertoClip, "500")
+            Dim terminal = api.Escalar("WITH c AS (INSERT INTO cat_cajas (sucursal_id) VALUES (1) RETURNING id), r AS (INSERT INTO tes_repositorios_financieros (nombre, tipo, activo) VALUES ('Banco', 'BANCO', true) RETURNING id)" &
+                " INSERT INTO cat_terminales_bancarias (caja_id, repositorio_id, activo) SELECT c.id, r.id, true FROM c, r RETURNING id")
+            api.Pedir("POST", "/api/terminal/configurar", "{""TerminalId"":" & terminal & ",""Proveedor"":""CLIP"",""SerialPos"":""P8-0001""}")
+            api.Pedir("POST", "/api/terminal/credenciales", "{""Proveedor"":""CLIP"",""Token"":""dXN1YXJpbzpjbGF2ZQ=="",""Activo"":true}")
+            Dim cobrar = Function(importe As Integer)
+                             Dim id = api.Pedir("POST", "/api/terminal/cobrar", "{""TerminalId"":" & terminal & ",""Importe"":" & importe & ",""Referencia"":""Venta""}").GetProperty("id").GetInt64()
+                             Return api.Pedir("GET", "/api/terminal/cobro/" & id)
+                         End Function
+            Dim aprobado = cobrar(300)
+            Assert.Equal("COMPLETADO", aprobado.GetProperty("estado").GetString())
+            Assert.Matches("^\d{6}$", aprobado.GetProperty("autorizacion").GetString())
+            Dim rechazado = cobrar(300)
+            Assert.Equal("CANCELADO", rechazado.GetProperty("estado").GetString())
+            Assert.Equal("Fondos insuficientes", rechazado.GetProperty("mensaje").GetString())
         End Using
     End Sub
 
     <Fact>
-    Public Sub Soporte_LaPantallaDelEquipoConectaConElBoleto()
-        If Not Dispositivos.Preparar() Then Return
-        Using x As New Aparato("Xvfb", "-displayfd", "1", "-screen", "0", "640x480x24")
+    Public Sub Soporte_LaPantallaDelEquipoConectaPorElPuente()
+        If Not api.Listo Then Return
+        Using x As New Aparato("Xvfb", 0, "-displayfd", "1", "-screen", "0", "640x480x24")
             Dim puerto = Dispositivos.PuertoLibre()
-            Using vnc As New Aparato("x11vnc", "-display", ":" & x.Pantalla, "-rfbport", CStr(puerto), "-passwd", "soporte1", "-localhost", "-forever", "-quiet")
-                SoporteRemotoPos.GuardarConfig(New GuardarSoporteConfigDTO With {.Activo = True, .ModoInicial = "VER"})
-                Dim equipo = SoporteRemotoPos.GuardarEquipo(New GuardarSoporteEquipoDTO With {.Nombre = "Caja 1", .Host = "127.0.0.1", .Puerto = puerto, .Clave = "soporte1"})
-                Dim bo = SoporteRemotoPos.CanjearBoleto(SoporteRemotoPos.EmitirBoleto(New PedirBoletoSoporteDTO With {.EquipoId = equipo}).Boleto)
-                ' RFB 3.8 with VNC authentication, as the bridge opens the screen.
-                Using c As New TcpClient(bo.Host, bo.Puerto), s = c.GetStream()
+            Using vnc As New Aparato("x11vnc", puerto, "-display", ":" & x.Pantalla, "-rfbport", CStr(puerto), "-passwd", "soporte1", "-localhost", "-forever", "-quiet")
+                api.Pedir("POST", "/api/soporte/config", "{""Activo"":true,""ModoInicial"":""VER""}")
+                Dim equipo = api.Pedir("POST", "/api/soporte/equipos/guardar", "{""Nombre"":""Caja 1"",""Host"":""127.0.0.1"",""Puerto"":" & puerto & ",""Clave"":""soporte1""}").GetProperty("id").GetInt32()
+                Dim boleto = api.Pedir("POST", "/api/soporte/boleto", "{""EquipoId"":" & equipo & "}").GetProperty("boleto").GetString()
+                ' The viewer's side of RFB 3.8 through the WebSocket; the bridge answers the VNC's key itself.
+                Using ws As New WebSockets.ClientWebSocket()
+                    ws.ConnectAsync(New Uri(api.Url.Replace("http", "ws") & "/api/soporte/pantalla?boleto=" & boleto), Nothing).Wait()
+                    Dim recibido As New List(Of Byte)
                     Dim leer = Function(n As Integer)
-                                   Dim b(n - 1) As Byte
-                                   s.ReadExactly(b, 0, n)
-                                   Return b
+                                   While recibido.Count < n
+                                       Dim b(65535) As Byte
+                                       Dim r = ws.ReceiveAsync(New ArraySegment(Of Byte)(b), Nothing).Result
+                                       Assert.True(r.MessageType <> WebSockets.WebSocketMessageType.Close, ws.CloseStatusDescription)
+                                       recibido.AddRange(b.Take(r.Count))
+                                   End While
+                                   Dim res = recibido.Take(n).ToArray()
+                                   recibido.RemoveRange(0, n)
+                                   Return res
                                End Function
-                    Assert.StartsWith("RFB 003.", Text.Encoding.ASCII.GetString(leer(12)))
-                    s.Write(Text.Encoding.ASCII.GetBytes("RFB 003.008" & vbLf))
-                    Assert.Contains(CByte(2), leer(leer(1)(0)))
-                    s.WriteByte(2)
-                    s.Write(SoporteRemotoPos.RespuestaRetoVnc(bo.Clave, leer(16)))
+                    Dim enviar = Sub(b As Byte()) ws.SendAsync(New ArraySegment(Of Byte)(b), WebSockets.WebSocketMessageType.Binary, True, Nothing).Wait()
+                    Assert.Equal("RFB 003.008" & vbLf, Text.Encoding.ASCII.GetString(leer(12)))
+                    enviar(Text.Encoding.ASCII.GetBytes("RFB 003.008" & vbLf))
+                    Assert.Equal(New Byte() {1, 1}, leer(2))
+                    enviar({1})
                     Assert.Equal(New Byte() {0, 0, 0, 0}, leer(4))
-                    s.WriteByte(1)
+                    enviar({1}) ' ClientInit: the desktop's size comes back
                     Dim init = leer(4)
                     Assert.Equal(640, init(0) * 256 + init(1))
                     Assert.Equal(480, init(2) * 256 + init(3))
@@ -146,51 +147,110 @@ Public Class DispositivosTests
 
 End Class
 
-''' <summary>A stand-in from stubs/ (or a program) on a free loopback port, stopped on Dispose.</summary>
+''' <summary>A stand-in from stubs/ (or a program) listening on <paramref name="puerto"/>, stopped on Dispose.</summary>
 Friend Class Aparato
     Implements IDisposable
     Public ReadOnly Puerto As Integer
     Public ReadOnly Pantalla As String
     Private ReadOnly proceso As Process
 
-    Public Sub New(programa As String, ParamArray args As String())
-        Dim psi As ProcessStartInfo
+    Public Sub New(programa As String, puerto As Integer, ParamArray args As String())
+        Me.Puerto = puerto
+        Dim psi = New ProcessStartInfo(If(programa.EndsWith(".py"), "python3", programa)) With {.RedirectStandardOutput = True, .RedirectStandardError = True}
         If programa.EndsWith(".py") Then
-            Puerto = Dispositivos.PuertoLibre()
-            psi = New ProcessStartInfo("python3") With {.RedirectStandardOutput = True}
             psi.ArgumentList.Add(Path.Combine(Dispositivos.Raiz(), "stubs", programa))
-            psi.ArgumentList.Add(CStr(Puerto))
-        Else
-            psi = New ProcessStartInfo(programa) With {.RedirectStandardOutput = True}
+            psi.ArgumentList.Add(CStr(puerto))
         End If
         For Each a In args
             psi.ArgumentList.Add(a)
         Next
-        psi.RedirectStandardError = True
         proceso = Process.Start(psi)
         proceso.BeginErrorReadLine()
-        If programa = "Xvfb" Then
-            Pantalla = proceso.StandardOutput.ReadLine()
+        If puerto = 0 Then
+            Pantalla = proceso.StandardOutput.ReadLine() ' Xvfb -displayfd 1
             Return
         End If
         proceso.BeginOutputReadLine()
-        Dim escucha = If(Puerto > 0, Puerto, CInt(args(Array.IndexOf(args, "-rfbport") + 1)))
-        Dim limite = Date.Now.AddSeconds(15)
-        Do
-            Try
-                Using c As New TcpClient("127.0.0.1", escucha)
-                    Return
-                End Using
-            Catch ex As SocketException When Date.Now < limite AndAlso Not proceso.HasExited
-                Threading.Thread.Sleep(100)
-            End Try
-        Loop
+        Dispositivos.Esperar(puerto, proceso)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             proceso.Kill()
             proceso.WaitForExit(5000)
+        Catch
+        End Try
+    End Sub
+End Class
+
+''' <summary>The server (Servidor/ beside the tests) on its own database and a free port, logged in as
+''' admin; TELTAREL_CLIP_HOST points it at the card terminal stand-in's port.</summary>
+Public Class ServidorDePrueba
+    Implements IDisposable
+    Public ReadOnly Listo As Boolean
+    Public ReadOnly Url As String
+    Public ReadOnly PuertoClip As Integer = Dispositivos.PuertoLibre()
+    Private ReadOnly proceso As Process
+    Private ReadOnly cadena As String
+    Private ReadOnly http As New HttpClient()
+
+    Public Sub New()
+        Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
+        If String.IsNullOrWhiteSpace(pg) Then Return
+        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = "teltarel_servidor_dispositivos"}
+        cadena = b.ConnectionString
+        Using cn As New NpgsqlConnection(pg)
+            cn.Open()
+            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & b.Database & " WITH (FORCE)", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Dim carpeta = Path.Combine(AppContext.BaseDirectory, "Servidor")
+        Dim puerto = Dispositivos.PuertoLibre()
+        Url = "http://127.0.0.1:" & puerto
+        Dim config = Nodes.JsonNode.Parse(File.ReadAllText(Path.Combine(carpeta, "appsettings.Production.json")))
+        config("Conexion") = New Nodes.JsonObject From {{"Host", b.Host}, {"Puerto", CStr(b.Port)}, {"Usuario", b.Username}, {"Password", b.Password}, {"BaseDatos", b.Database}}
+        config("Kestrel")("Endpoints")("Http")("Url") = Url
+        config.AsObject().Remove("Bascula")
+        File.WriteAllText(Path.Combine(carpeta, "appsettings.Production.json"), config.ToJsonString())
+        Dim psi As New ProcessStartInfo("dotnet", "TELTAREL.Server.dll") With {.WorkingDirectory = carpeta, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        psi.Environment("TELTAREL_CLIP_HOST") = "http://127.0.0.1:" & PuertoClip
+        psi.Environment("TELTAREL_PUERTO_HTTPS") = CStr(Dispositivos.PuertoLibre())
+        proceso = Process.Start(psi)
+        proceso.BeginOutputReadLine()
+        proceso.BeginErrorReadLine()
+        Dispositivos.Esperar(puerto, proceso, 180)
+        Escalar("UPDATE sis_usuarios SET password_hash='" & PasswordPos.Hashear("prueba123") & "' WHERE usuario='admin' RETURNING id")
+        Dim token = Pedir("POST", "/api/sesion/login", "{""Usuario"":""admin"",""Password"":""prueba123""}").GetProperty("token").GetString()
+        http.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
+        Listo = True
+    End Sub
+
+    ''' <summary>Calls the API and returns the JSON answer, which must come with <paramref name="esperado"/>.</summary>
+    Public Function Pedir(metodo As String, ruta As String, Optional cuerpo As String = Nothing, Optional esperado As HttpStatusCode = HttpStatusCode.OK) As Text.Json.JsonElement
+        Using req As New HttpRequestMessage(New HttpMethod(metodo), Url & ruta)
+            If cuerpo IsNot Nothing Then req.Content = New StringContent(cuerpo, Text.Encoding.UTF8, "application/json")
+            Using r = http.Send(req)
+                Dim texto = r.Content.ReadAsStringAsync().Result
+                Assert.True(r.StatusCode = esperado, metodo & " " & ruta & ": " & CInt(r.StatusCode) & " " & texto)
+                Return Text.Json.JsonDocument.Parse(If(texto = "", "{}", texto)).RootElement.Clone()
+            End Using
+        End Using
+    End Function
+
+    Public Function Escalar(sql As String) As Long
+        Using cn As New NpgsqlConnection(cadena)
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                Return Convert.ToInt64(cmd.ExecuteScalar())
+            End Using
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            proceso?.Kill()
+            proceso?.WaitForExit(10000)
         Catch
         End Try
     End Sub
@@ -212,6 +272,20 @@ Friend Module Dispositivos
         l.Stop()
         Return p
     End Function
+
+    ''' <summary>Waits until something listens on the port (while the process lives).</summary>
+    Friend Sub Esperar(puerto As Integer, proceso As Process, Optional segundos As Integer = 15)
+        Dim limite = Date.Now.AddSeconds(segundos)
+        Do
+            Try
+                Using c As New TcpClient("127.0.0.1", puerto)
+                    Return
+                End Using
+            Catch ex As SocketException When Date.Now < limite AndAlso Not proceso.HasExited
+                Threading.Thread.Sleep(200)
+            End Try
+        Loop
+    End Sub
 
     Friend Function CarpetaNueva() As String
         Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "teltarel-impresora-" & Guid.NewGuid().ToString("N"))).FullName
