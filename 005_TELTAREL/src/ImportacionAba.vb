@@ -312,7 +312,7 @@ Public Class ImportacionAba
     ''' <summary>Escribe en orden; cada paso que falla queda en la lista que se devuelve y los demas siguen.</summary>
     Public Function Aplicar(analisis As Analisis, decisiones As Decisiones) As List(Of String)
         Dim errores As New List(Of String)
-        Dim sello = Date.Now.ToString("yyyyMMdd-HHmmss")
+        Dim sello = Corrida()
         If analisis.AlmacenExistente IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(decisiones.AlmacenPrincipal) Then
             Paso("02 Almacenes", errores, Function() Veredicto(_api.Postear(Of ImportacionesServerPos.ResultadoImportacionDTO)("/api/importaciones/almacenes/merge", New With {
                 .AlmacenExistenteId = analisis.AlmacenExistente.Id, .SucursalId = analisis.AlmacenExistente.SucursalId,
@@ -325,7 +325,7 @@ Public Class ImportacionAba
         Next
         Paso("04 Articulos", errores, Function() AltaArticulos(analisis))
         Paso("05 Existencias", errores, Function() CuadrarExistencias(True, True, sello))
-        Paso("06 Cartera", errores, Function() CuadrarSaldos(True, sello))
+        If analisis.Totales("clientes_con_saldo") + analisis.Totales("proveedores_con_saldo") > 0 Then Paso("06 Cartera", errores, Function() CuadrarSaldos(True, sello))
         If CarpetaFotos <> "" Then Paso("21 Fotos", errores, AddressOf CargarSoloFotos)
         Try
             Directory.Delete(analisis.CarpetaSql, recursive:=True)
@@ -492,7 +492,12 @@ Public Class ImportacionAba
 
     ''' <summary>--existencias-aba ARCHIVO.mdb [--aplicar] [--puerto N] [--esquema E] [--empresa ID]; sin --aplicar es vista previa.</summary>
     Public Shared Function LineaExistencias(args As String()) As Integer
-        Return Correr(args, Function(imp, aplicar) imp.CuadrarExistencias(aplicar, True, Date.Now.ToString("yyyyMMdd-HHmmss")))
+        Return Correr(args, Function(imp, aplicar) imp.CuadrarExistencias(aplicar, True, Corrida()))
+    End Function
+
+    ''' <summary>Id de una corrida: su hora y un sufijo, para que dos corridas del mismo segundo no se tomen por la misma.</summary>
+    Private Shared Function Corrida() As String
+        Return Date.Now.ToString("yyyyMMdd-HHmmss") & "-" & Guid.NewGuid().ToString("N").Substring(0, 6)
     End Function
 
     Private Shared Function Correr(args As String(), trabajo As Func(Of ImportacionAba, Boolean, String)) As Integer
