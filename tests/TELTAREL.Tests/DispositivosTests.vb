@@ -184,13 +184,13 @@ Friend Class Aparato
 End Class
 
 ''' <summary>The server (Servidor/ beside the tests) on its own database and a free port, logged in as
-''' admin; TELTAREL_CLIP_HOST points it at the card terminal stand-in's port.</summary>
+''' the factory admin; TELTAREL_CLIP_HOST points it at the card terminal stand-in's port.</summary>
 Public Class ServidorDePrueba
     Implements IDisposable
     Public ReadOnly Listo As Boolean
     Public ReadOnly Url As String
     Public ReadOnly PuertoClip As Integer = Dispositivos.PuertoLibre()
-    Private ReadOnly proceso As Process
+    Private proceso As Process
     Private ReadOnly cadena As String
     Private ReadOnly http As New HttpClient()
 
@@ -216,12 +216,18 @@ Public Class ServidorDePrueba
         Dim psi As New ProcessStartInfo("dotnet", "TELTAREL.Server.dll") With {.WorkingDirectory = carpeta, .RedirectStandardOutput = True, .RedirectStandardError = True}
         psi.Environment("TELTAREL_CLIP_HOST") = "http://127.0.0.1:" & PuertoClip
         psi.Environment("TELTAREL_PUERTO_HTTPS") = CStr(Dispositivos.PuertoLibre())
-        proceso = Process.Start(psi)
-        proceso.BeginOutputReadLine()
-        proceso.BeginErrorReadLine()
-        Dispositivos.Esperar(puerto, proceso, 180)
-        Escalar("UPDATE sis_usuarios SET password_hash='" & PasswordPos.Hashear("prueba123") & "' WHERE usuario='admin' RETURNING id")
-        Dim token = Pedir("POST", "/api/sesion/login", "{""Usuario"":""admin"",""Password"":""prueba123""}").GetProperty("token").GetString()
+        ' A second try when another server took port 80 (which it also opens when free) first.
+        For intento = 1 To 2
+            proceso = Process.Start(psi)
+            proceso.BeginOutputReadLine()
+            proceso.BeginErrorReadLine()
+            Try
+                Dispositivos.Esperar(puerto, proceso, 180)
+                Exit For
+            Catch ex As SocketException When intento = 1 AndAlso proceso.HasExited
+            End Try
+        Next
+        Dim token = Pedir("POST", "/api/sesion/login", "{""Usuario"":""admin"",""Password"":""TeltaRel2026""}").GetProperty("token").GetString()
         http.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
         Listo = True
     End Sub
