@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+﻿Imports System.Data.OleDb
 Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers
@@ -505,9 +505,9 @@ Partial Public Module ClienteApi
 #Region "CARTA PORTE"
 
     Public Function CartaPorteDesdeEmbarque(embarqueId As Integer, tramoId As Integer) As CartaPorteDTO
-        ' embarqueId travels in the Id field of the tramo request, next to tramoId.
-        Return PostearJson(Of CartaPorteTramoRequestDTO, CartaPorteDTO)(
-            "/api/logistica/carta-porte/desde-embarque-teltarel", New CartaPorteTramoRequestDTO With {.Id = embarqueId, .TramoId = tramoId})
+        ' embarqueId travels in the Id field of the request, next to tramoId.
+        Return PostearJson(Of CartaPorteIdRequestDTO, CartaPorteDTO)(
+            "/api/logistica/carta-porte/desde-embarque-teltarel", New CartaPorteIdRequestDTO With {.Id = embarqueId, .TramoId = tramoId})
     End Function
 
     Public Function CartaPorteListado(desde As Date, hasta As Date, texto As String, origen As String) As DataTable
@@ -546,25 +546,25 @@ Partial Public Module ClienteApi
     End Function
 
     Public Function CartaPorteDesdeRemisiones(remisiones As List(Of String), vehiculoId As Integer, choferId As Integer) As CartaPorteDTO
-        Return PostearJson(Of CartaPorteRemisionesReqDTO, CartaPorteDTO)(
-            "/api/logistica/carta-porte/desde-remisiones", New CartaPorteRemisionesReqDTO With {.Remisiones = remisiones, .VehiculoId = vehiculoId, .ChoferId = choferId})
+        Return PostearJson(Of CartaPorteDesdeRemisionesRequestDTO, CartaPorteDTO)(
+            "/api/logistica/carta-porte/desde-remisiones", New CartaPorteDesdeRemisionesRequestDTO With {.Remisiones = remisiones, .VehiculoId = vehiculoId, .ChoferId = choferId})
     End Function
 
     Public Function CartaPorteDesdeEmbarqueKepler(folio As String) As CartaPorteDTO
         ' The folio is sent as the Embarque field of the request.
-        Return PostearJson(Of CartaPorteEmbarqueKeplerReqDTO, CartaPorteDTO)(
-            "/api/logistica/carta-porte/desde-embarque", New CartaPorteEmbarqueKeplerReqDTO With {.Embarque = folio})
+        Return PostearJson(Of CartaPorteEmbarqueRequestDTO, CartaPorteDTO)(
+            "/api/logistica/carta-porte/desde-embarque", New CartaPorteEmbarqueRequestDTO With {.Embarque = folio})
     End Function
 
     Public Function CartaPorteLigarRemisiones(id As Long, remisiones As List(Of String)) As CartaPorteDTO
-        Return PostearJson(Of CartaPorteLigarReqDTO, CartaPorteDTO)(
-            "/api/logistica/carta-porte/ligar-remisiones", New CartaPorteLigarReqDTO With {.Id = id, .Remisiones = remisiones})
+        Return PostearJson(Of CartaPorteLigarRemisionesRequestDTO, CartaPorteDTO)(
+            "/api/logistica/carta-porte/ligar-remisiones", New CartaPorteLigarRemisionesRequestDTO With {.Id = id, .Remisiones = remisiones})
     End Function
 
     Public Function CartaPorteGenerarEmbarque(id As Long) As Integer
-        ' This reuses the tramo request with only Id set, so TramoId keeps its default value.
-        Return PostearJson(Of CartaPorteTramoRequestDTO, IdResponseDTO)(
-            "/api/logistica/carta-porte/generar-embarque", New CartaPorteTramoRequestDTO With {.Id = id}).Id
+        ' Only Id is set: SucursalId 0 makes the server use the session's main branch.
+        Return PostearJson(Of CartaPorteGenerarEmbarqueRequestDTO, IdResponseDTO)(
+            "/api/logistica/carta-porte/generar-embarque", New CartaPorteGenerarEmbarqueRequestDTO With {.Id = id}).Id
     End Function
 
     Public Function CartaPorteGuardar(cp As CartaPorteDTO) As CartaPorteDTO
@@ -574,3 +574,10 @@ Partial Public Module ClienteApi
 #End Region
 
 End Module
+
+''' <summary>Lo que contesta GET /api/logistica/carta-porte/origen: de donde salen las cartas porte.</summary>
+Friend Class CartaPorteOrigenDTO
+    Public Property Nombre As String
+    ''' <summary>Las remisiones vienen de un sistema externo (no de TELTAREL).</summary>
+    Public Property Externo As Boolean
+End Class

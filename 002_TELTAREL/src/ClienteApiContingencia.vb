@@ -21,7 +21,7 @@ Partial Public Module ClienteApi
         ContingenciaCliente.Espejar(ruta, json)
     End Sub
 
-    Private Sub AvisoSinServidor(ByRef mensaje As String)
+    Private Sub MensajeSinServidorLocal(ByRef mensaje As String)
         mensaje = ContingenciaCliente.NecesitaServidor()
     End Sub
 

@@ -231,12 +231,12 @@ Partial Public Module ClienteApi
     End Sub
 
     ''' <summary>El aviso de que la operacion necesita el servidor.</summary>
-    Partial Private Sub AvisoSinServidor(ByRef mensaje As String)
+    Partial Private Sub MensajeSinServidorLocal(ByRef mensaje As String)
     End Sub
 
     Private Function MensajeSinServidor() As String
         Dim mensaje = "No hay conexion con el servidor. Espera un momento y vuelve a intentarlo."
-        AvisoSinServidor(mensaje)
+        MensajeSinServidorLocal(mensaje)
         Return mensaje
     End Function
 

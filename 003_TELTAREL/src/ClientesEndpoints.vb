@@ -40,10 +40,6 @@ Public Class ValidarSatClienteRequestDTO
     Public Property ClienteId As Integer
 End Class
 
-Public Class ListaPrecioClienteRequestDTO
-    Public Property ListaPrecioId As Integer
-End Class
-
 Public Class RespuestaSatRequestDTO
     Public Property Contenido As String
 End Class

@@ -1,4 +1,3 @@
-Namespace TELTAREL
 Public Class VigenciaManualDTO
     ''' <summary>
     ''' Starts as "", so Tabla and ContenidoJson are not Nothing unless assigned.
@@ -7,4 +6,3 @@ Public Class VigenciaManualDTO
     Public Property VigenteDesde As Date
     Public Property ContenidoJson As String = ""
 End Class
-End Namespace

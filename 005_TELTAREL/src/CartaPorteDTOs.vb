@@ -1,4 +1,3 @@
-Namespace TELTAREL
 ''' <summary>
 ''' String properties start as "", so a field left out of the request body binds as empty text.
 ''' </summary>
@@ -73,4 +72,3 @@ Public Class CartaPorteRemolqueRequestDTO
     Public Property Placa As String = ""
     Public Property Subtipo As String = ""
 End Class
-End Namespace

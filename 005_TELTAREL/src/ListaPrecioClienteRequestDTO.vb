@@ -1,0 +1,3 @@
+Public Class ListaPrecioClienteRequestDTO
+    Public Property ListaPrecioId As Integer
+End Class
