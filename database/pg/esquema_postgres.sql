@@ -2097,7 +2097,7 @@ regime_type TEXT,
 regimen_fiscal_receptor TEXT,
 riesgo_puesto TEXT,
 tipo_jornada TEXT,
-unionizado TEXT,
+unionizado BOOLEAN DEFAULT FALSE,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP
 );
 CREATE TABLE IF NOT EXISTS nom_fiscal_exencion_consumo (
@@ -2179,7 +2179,7 @@ fecha_timbrado TIMESTAMP,
 folio TEXT,
 pdf TEXT,
 prenomina_id INTEGER,
-request_json JSONB,
+request_json TEXT,
 serie TEXT,
 total_deducciones NUMERIC(18,6) DEFAULT 0,
 total_percepciones NUMERIC(18,6) DEFAULT 0,

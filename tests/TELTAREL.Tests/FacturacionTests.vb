@@ -104,6 +104,25 @@ Public Class FacturacionTests
         Assert.NotEqual("", EntornoCfdi.Valor("SELECT sat_validado_en FROM cat_clientes WHERE id=" & EntornoCfdi.ClienteId))
     End Sub
 
+    <Fact>
+    Public Sub ReciboDeNomina_DeUnaPrenominaCerradaSeTimbra()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim prenomina, empleado As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            EntornoCfdi.Ejecutar(cn, "INSERT INTO nom_fiscal_config (activo, es_default, rfc_emisor, nombre_emisor, regimen_fiscal_emisor, codigo_postal_expedicion, registro_patronal, serie, forma_pago, facturama_usuario, facturama_password, facturama_sandbox) " &
+                "VALUES (true, true, '" & EntornoCfdi.Rfc & "', 'ESCUELA KEMPER URGATE', '601', '42501', 'B5510768108', 'N', '99', 'prueba', 'clave', true)")
+            empleado = CInt(EntornoCfdi.Escalar(cn, "INSERT INTO nom_empleados (empresa_id, sucursal_id, nombre, apellido, rfc, curp, nss, fecha_ingreso, sueldo, tipo_pago, activo) VALUES (1, 1, 'XOCHILT', 'CASAS CHAVEZ', 'CACX7605101P8', 'CACX760510MGTSHC04', '10087654321', '2020-01-06', 350, 'SEMANAL', true) RETURNING id"))
+            EntornoCfdi.Ejecutar(cn, "INSERT INTO nom_fiscal_empleados (empleado_id, activo, cfdi_use, codigo_postal, contrato_tipo_sat, regime_type, regimen_fiscal_receptor, riesgo_puesto, tipo_jornada, unionizado, entidad_federativa) VALUES (" & empleado & ", true, 'CN01', '36257', '01', '02', '605', '1', '01', false, 'GUA')")
+            prenomina = CInt(EntornoCfdi.Escalar(cn, "INSERT INTO nom_prenominas (sucursal_id, fecha_inicio, fecha_fin, estado) VALUES (1, current_date - 6, current_date, 'CERRADA') RETURNING id"))
+            EntornoCfdi.Ejecutar(cn, "INSERT INTO nom_prenomina_detalle (prenomina_id, empleado_id, sucursal_id, sueldo_base, tipo_pago, dias_trabajados, neto) VALUES (" & prenomina & ", " & empleado & ", 1, 2450, 'SEMANAL', 7, 2450)")
+        End Using
+        NominaFiscalPos.GuardarSbc(empleado, 366.5D, New Date(2020, 1, 6))
+        Dim r = NominaFiscalPos.TimbrarEmpleado(prenomina, empleado)
+        Assert.True(r.Exitoso, r.MensajeError)
+        Assert.Contains("TipoDeComprobante=""N""", NominaFiscalPos.ObtenerXmlTimbre(r.TimbreId))
+    End Sub
+
 End Class
 
 Friend Module EntornoCfdi
