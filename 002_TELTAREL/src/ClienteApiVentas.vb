@@ -123,4 +123,207 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Apertura y cierre de caja"
+
+    ''' <summary>Las cajas de punto de venta de la sucursal; grupos ("" = todos) separados por coma.</summary>
+    Public Function ObtenerCajasParaPuntoVenta(sucursalId As Integer, grupos As String) As List(Of CajaPuntoVentaDTO)
+        Return If(ObtenerJson(Of List(Of CajaPuntoVentaDTO))($"/api/caja/cajas-para-punto-venta?sucursalId={sucursalId}&grupos={Uri.EscapeDataString(If(grupos, ""))}"), New List(Of CajaPuntoVentaDTO))
+    End Function
+
+    ''' <summary>Por que la sucursal no tiene cajas que abrir ("" si no hay explicacion).</summary>
+    Public Function ExplicarSinCajas(sucursalId As Integer, grupos As String) As String
+        Return If(ObtenerJson(Of StringResponseDTO)($"/api/caja/por-que-sin-cajas?sucursalId={sucursalId}&grupos={Uri.EscapeDataString(If(grupos, ""))}")?.Valor, "")
+    End Function
+
+    Public Function EsSupervisorCaja(usuarioId As Integer, sucursalId As Integer) As Boolean
+        Dim r = ObtenerJson(Of ValorRespuestaDTO(Of Boolean))($"/api/caja/es-supervisor?usuarioId={usuarioId}&sucursalId={sucursalId}")
+        Return r IsNot Nothing AndAlso r.Valor
+    End Function
+
+    ''' <summary>Quien opera en un kiosco no autoriza: lo que pide se da por autorizado.</summary>
+    Public Function UsuarioOperaEnKiosco(usuarioId As Integer, Optional operacion As String = Nothing) As Boolean
+        Dim r = ObtenerJson(Of ValorRespuestaDTO(Of Boolean))($"/api/caja/opera-en-kiosco?usuarioId={usuarioId}&operacion={Uri.EscapeDataString(If(operacion, ""))}")
+        Return r IsNot Nothing AndAlso r.Valor
+    End Function
+
+    ''' <summary>La caja esta en modo kiosco (segun las cajas de punto de venta de su sucursal).</summary>
+    Public Function CajaEsModoKiosco(sucursalId As Integer, cajaId As Integer?) As Boolean
+        If Not cajaId.HasValue Then Return False
+        Dim caja = ObtenerCajasParaPuntoVenta(sucursalId, "").FirstOrDefault(Function(c) c.Id = cajaId.Value)
+        Return caja IsNot Nothing AndAlso caja.ModoKiosco
+    End Function
+
+    ''' <summary>El turno abierto del usuario en cualquier sucursal y equipo, o Nothing.</summary>
+    Public Function ObtenerSesionAbiertaDeUsuarioEnCualquierLado(usuarioId As Integer) As CajaSesionDTO
+        Return ObtenerJson(Of CajaSesionDTO)($"/api/caja/sesion-abierta-cualquier-lado?usuarioId={usuarioId}")
+    End Function
+
+    Public Function ObtenerAlmacenDeCaja(cajaId As Integer) As Integer?
+        Return ObtenerJson(Of ValorRespuestaDTO(Of Integer?))($"/api/caja/{cajaId}/almacen")?.Valor
+    End Function
+
+    Public Function UsuarioTieneAccesoAlmacen(usuarioId As Integer, almacenId As Integer) As Boolean
+        Dim r = ObtenerJson(Of ValorRespuestaDTO(Of Boolean))($"/api/sesion/usuario-tiene-acceso-almacen?usuarioId={usuarioId}&almacenId={almacenId}")
+        Return r IsNot Nothing AndAlso r.Valor
+    End Function
+
+    ''' <summary>Abre el turno de caja y devuelve el id de la sesion.</summary>
+    Public Function AbrirCaja(sucursalId As Integer, usuarioId As Integer, fondo As Decimal, observaciones As String, cajaId As Integer?, ficha As String) As Long
+        Dim req As New AbrirCajaRequestDTO With {.SucursalId = sucursalId, .UsuarioId = usuarioId, .FondoInicial = fondo, .Observaciones = observaciones, .CajaId = cajaId, .Ficha = ficha}
+        Return If(PostearJson(Of AbrirCajaRequestDTO, DocumentoIdResponseDTO)("/api/caja/abrir", req)?.DocumentoId, 0L)
+    End Function
+
+    Public Function ObtenerAvisoFondo(cajaSesionId As Long) As AvisoFondoDTO
+        Return ObtenerJson(Of AvisoFondoDTO)($"/api/caja/sesion/{cajaSesionId}/aviso-fondo")
+    End Function
+
+    Public Function ObtenerMonedaCodigoDeCaja(cajaId As Integer?) As String
+        Dim ruta = "/api/caja/moneda-codigo" & If(cajaId.HasValue, $"?cajaId={cajaId.Value}", "")
+        Return If(ObtenerJson(Of ValorRespuestaDTO(Of String))(ruta)?.Valor, "")
+    End Function
+
+    ''' <summary>El efectivo que debe haber en el cajon; Nothing si el usuario no puede verlo.</summary>
+    Public Function CalcularEfectivoEsperado(cajaSesionId As Long) As Decimal?
+        Return ObtenerJson(Of ValorRespuestaDTO(Of Decimal?))($"/api/caja/sesion/{cajaSesionId}/efectivo-esperado")?.Valor
+    End Function
+
+    Public Function ObtenerVentasPorFormaPago(cajaSesionId As Long) As List(Of VentaFormaPagoDTO)
+        Return If(ObtenerJson(Of List(Of VentaFormaPagoDTO))($"/api/caja/sesion/{cajaSesionId}/formas-pago"), New List(Of VentaFormaPagoDTO))
+    End Function
+
+    Public Sub CerrarCaja(cajaSesionId As Long, usuarioId As Integer, efectivoContado As Decimal, observaciones As String,
+                          denominaciones As List(Of DenominacionConteoDTO), fichaCajaAjena As String, fichaDiferencia As String,
+                          desdeSupervision As Boolean, fichaCierre As String)
+        PostearJson(Of CerrarCajaRequestDTO, Object)("/api/caja/cerrar", New CerrarCajaRequestDTO With {
+            .CajaSesionId = cajaSesionId, .UsuarioId = usuarioId, .EfectivoContado = efectivoContado, .Observaciones = observaciones,
+            .Denominaciones = denominaciones, .FichaCajaAjena = fichaCajaAjena, .FichaDiferencia = fichaDiferencia,
+            .DesdeSupervision = desdeSupervision, .FichaCierre = fichaCierre})
+    End Sub
+
+    Public Function ObtenerCopiasTicket(cajaId As Integer) As List(Of CopiaTicketDTO)
+        Return If(ObtenerJson(Of List(Of CopiaTicketDTO))($"/api/caja/{cajaId}/copias-ticket"), New List(Of CopiaTicketDTO))
+    End Function
+
+    Public Function ObtenerTicketsPorDefecto(cajaId As Integer) As Integer
+        Return If(ObtenerJson(Of ValorRespuestaDTO(Of Integer))($"/api/caja/{cajaId}/tickets-por-default")?.Valor, 1)
+    End Function
+
+    ''' <summary>Imprime un ticket en la impresora del servidor (la de la caja del turno).</summary>
+    Public Sub ImprimirTextoEnServidor(texto As String, codigoBarras As String, qr As String)
+        PostearJson(Of Object, Object)("/api/tickets/imprimir-texto", New With {.Texto = texto, .CodigoBarras = codigoBarras, .Qr = qr})
+    End Sub
+
+    ''' <summary>Imprime las paginas (PNG) de un reporte en la impresora de hojas del servidor.</summary>
+    Public Sub ImprimirHojasEnServidor(titulo As String, paginas As List(Of Byte()))
+        PostearJson(Of Object, Object)("/api/tickets/imprimir-hojas", New With {.Titulo = If(titulo, ""), .Paginas = paginas.Select(Function(b) Convert.ToBase64String(b)).ToList()})
+    End Sub
+
+#End Region
+
+#Region "Autorizaciones de supervisor"
+
+    Public Sub RegistrarAutorizacion(tipoDocumentoId As Integer?, tipoDocumentoCodigo As String, motivo As String, usuarioSolicitoId As Integer,
+                                     usuarioAutorizoId As Integer, usuarioAutorizoNombre As String, entidad As String, entidadId As String,
+                                     valorOriginal As String, valorNuevo As String, detalle As String, documentoId As Long?, cajaId As Integer?, ficha As String)
+        PostearJson(Of Object, Object)("/api/auditoria/registrar-autorizacion", New With {
+            .TipoDocumentoId = tipoDocumentoId, .TipoDocumentoCodigo = tipoDocumentoCodigo, .Motivo = motivo, .UsuarioSolicitoId = usuarioSolicitoId,
+            .UsuarioAutorizoId = usuarioAutorizoId, .UsuarioAutorizoNombre = usuarioAutorizoNombre, .Entidad = entidad, .EntidadId = entidadId,
+            .ValorOriginal = valorOriginal, .ValorNuevo = valorNuevo, .Detalle = detalle, .DocumentoId = documentoId, .CajaId = cajaId, .Ficha = ficha})
+    End Sub
+
+    ''' <summary>Pide la autorizacion a distancia; devuelve el id de la solicitud.</summary>
+    Public Function CrearSolicitudAutorizacion(sucursalId As Integer, tipoOperacionCodigo As String, motivo As String, entidad As String, entidadId As String,
+                                               valorOriginal As String, valorNuevo As String, detalle As String) As Integer
+        Dim req As New CrearSolicitudRequestDTO With {.SucursalId = sucursalId, .TipoOperacionCodigo = tipoOperacionCodigo, .Motivo = motivo, .Entidad = entidad,
+            .EntidadId = entidadId, .ValorOriginal = valorOriginal, .ValorNuevo = valorNuevo, .Detalle = detalle}
+        Return If(PostearJson(Of CrearSolicitudRequestDTO, IdGuardadoDTO)("/api/solicitudes-autorizacion/crear", req)?.Id, 0)
+    End Function
+
+    Public Function ObtenerEstadoSolicitudAutorizacion(solicitudId As Long) As SolicitudEstadoDTO
+        Return ObtenerJson(Of SolicitudEstadoDTO)($"/api/solicitudes-autorizacion/{solicitudId}/estado")
+    End Function
+
+    Public Function ConsumirSolicitudAutorizacion(solicitudId As Long) As ConsumoSolicitudDTO
+        Return PostearJson(Of Object, ConsumoSolicitudDTO)($"/api/solicitudes-autorizacion/{solicitudId}/consumir", Nothing)
+    End Function
+
+    ''' <summary>Usuario y contrasena del supervisor; un rechazo sale como excepcion con el mensaje del servidor.</summary>
+    Public Function AutorizarSupervisor(usuario As String, password As String, operacion As String, entidad As String, entidadId As String) As SupervisorAutorizadoDTO
+        Return PostearJson(Of AutorizarSupervisorRequestDTO, SupervisorAutorizadoDTO)("/api/sesion/autorizar-supervisor",
+            New AutorizarSupervisorRequestDTO With {.Usuario = usuario, .Password = password, .Operacion = operacion, .Entidad = entidad, .EntidadId = entidadId})
+    End Function
+
+    ''' <summary>La clave de 4 digitos del supervisor, o Nothing si no vale (el servidor contesta 404).</summary>
+    Public Function ValidarClaveAutorizacion(clave As String, operacion As String, entidad As String, entidadId As String) As SupervisorAutorizadoDTO
+        Dim ruta = $"/api/claves-autorizacion/validar/{Uri.EscapeDataString(If(clave, ""))}?operacion={Uri.EscapeDataString(If(operacion, ""))}&entidad={Uri.EscapeDataString(If(entidad, ""))}&entidadId={Uri.EscapeDataString(If(entidadId, ""))}"
+        Using resp = GetConMemoria(ruta)
+            If resp.StatusCode = System.Net.HttpStatusCode.NotFound Then Return Nothing
+            AsegurarExito(resp)
+            Return System.Text.Json.JsonSerializer.Deserialize(Of SupervisorAutorizadoDTO)(resp.Content.ReadAsStringAsync().GetAwaiter().GetResult(), _jsonOpciones)
+        End Using
+    End Function
+
+#End Region
+
+#Region "Turnos de atencion (fila de clientes)"
+
+    Public Function TurnosEstadoSucursal(sucursalId As Integer) As TurnosPantallaDTO
+        Return ObtenerJson(Of TurnosPantallaDTO)($"/api/turnos/pantalla?sucursalId={sucursalId}")
+    End Function
+
+    Public Function TurnosServicios(sucursalId As Integer) As List(Of TurnoServicioDTO)
+        Return If(ObtenerJson(Of List(Of TurnoServicioDTO))($"/api/turnos/servicios?sucursalId={sucursalId}"), New List(Of TurnoServicioDTO))
+    End Function
+
+    Public Function TurnosPuestos(sucursalId As Integer) As List(Of TurnoPuestoDTO)
+        Return If(ObtenerJson(Of List(Of TurnoPuestoDTO))($"/api/turnos/puestos?sucursalId={sucursalId}"), New List(Of TurnoPuestoDTO))
+    End Function
+
+    Public Function TurnosBotones(sucursalId As Integer) As List(Of TurnoBotonDTO)
+        Return If(ObtenerJson(Of List(Of TurnoBotonDTO))($"/api/turnos/botones?sucursalId={sucursalId}"), New List(Of TurnoBotonDTO))
+    End Function
+
+    Public Function TurnosPublicidad(sucursalId As Integer) As List(Of TurnoPublicidadDTO)
+        Return If(ObtenerJson(Of List(Of TurnoPublicidadDTO))($"/api/turnos/publicidad?sucursalId={sucursalId}"), New List(Of TurnoPublicidadDTO))
+    End Function
+
+    Public Function TurnosConfigurar(sucursalId As Integer, activo As Boolean, imprimeTicket As Boolean) As TurnosPantallaDTO
+        Return PostearJson(Of Object, TurnosPantallaDTO)("/api/turnos/configurar", New With {.SucursalId = sucursalId, .Activo = activo, .ImprimeTicket = imprimeTicket})
+    End Function
+
+    Public Function TurnosGuardarServicio(servicio As TurnoServicioDTO) As Integer
+        Return If(PostearJson(Of TurnoServicioDTO, IdGuardadoDTO)("/api/turnos/servicios", servicio)?.Id, 0)
+    End Function
+
+    Public Function TurnosGuardarPuesto(puesto As TurnoPuestoDTO) As Integer
+        Return If(PostearJson(Of TurnoPuestoDTO, IdGuardadoDTO)("/api/turnos/puestos", puesto)?.Id, 0)
+    End Function
+
+    Public Function TurnosGuardarBoton(boton As TurnoBotonDTO) As Integer
+        Return If(PostearJson(Of TurnoBotonDTO, IdGuardadoDTO)("/api/turnos/botones", boton)?.Id, 0)
+    End Function
+
+    Public Sub TurnosGuardarPublicidad(anuncio As TurnoPublicidadDTO)
+        PostearJson(Of TurnoPublicidadDTO, IdGuardadoDTO)("/api/turnos/publicidad/guardar", anuncio)
+    End Sub
+
+    Public Sub TurnosQuitarPublicidad(id As Integer)
+        PostearJson(Of Object, IdGuardadoDTO)($"/api/turnos/publicidad/{id}/eliminar", Nothing)
+    End Sub
+
+    ''' <summary>Sube el archivo (imagen o video) tal cual en el cuerpo; devuelve su id.</summary>
+    Public Function TurnosSubirPublicidad(sucursalId As Integer, rutaArchivo As String, titulo As String, segundos As Integer) As Integer
+        Dim ruta = $"/api/turnos/publicidad/subir?sucursalId={sucursalId}&nombre={Uri.EscapeDataString(IO.Path.GetFileName(rutaArchivo))}&titulo={Uri.EscapeDataString(If(titulo, ""))}&segundos={segundos}"
+        Using pet As New System.Net.Http.HttpRequestMessage(System.Net.Http.HttpMethod.Post, Absoluta(ruta))
+            PonerCabeceras(pet, Guid.NewGuid().ToString("N"), True)
+            pet.Content = New System.Net.Http.ByteArrayContent(IO.File.ReadAllBytes(rutaArchivo))
+            Using resp = _http.SendAsync(pet).GetAwaiter().GetResult()
+                AsegurarExito(resp)
+                Return If(System.Text.Json.JsonSerializer.Deserialize(Of IdGuardadoDTO)(resp.Content.ReadAsStringAsync().GetAwaiter().GetResult(), _jsonOpciones)?.Id, 0)
+            End Using
+        End Using
+    End Function
+
+#End Region
+
 End Module
