@@ -114,7 +114,7 @@ Public Class InicioTurnoCajaForm
         End If
 
         Dim puerto As String = "", velocidad As Integer = 9600
-        Dim protocolo As BasculaPos.ProtocoloBascula = BasculaPos.ProtocoloBascula.Continuo
+        Dim protocolo As BasculaPos.ProtocoloBascula = Nothing
         BasculaCliente.CargarConfiguracion(puerto, velocidad, protocolo)
         ' A blank port means this machine has no scale set up; the shift may still start.
         If String.IsNullOrWhiteSpace(puerto) Then
