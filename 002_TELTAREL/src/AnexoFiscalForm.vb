@@ -132,7 +132,7 @@ Public Class AnexoFiscalForm
             For Each col In s.Columnas
                 dt.Columns.Add(col)
             Next
-            For Each fila In s.Filas
+            For Each fila As String() In s.Filas
                 ' Values fill the columns by position. A row with more cells than the section has
                 ' columns makes Rows.Add throw, and a shorter row leaves its last cells empty. The
                 ' cast makes the string array go in as the list of cell values, one per column.

@@ -242,7 +242,7 @@ Public Class ReporteCobranzaForm
 
         Dim detalle As DataTable
         Try
-            detalle = ClienteApi.ObtenerDetalleAplicacionAnticipo(idMovimiento)
+            detalle = ClienteApi.ObtenerDetalleAplicacionAnticipo(idMovimiento, familia)
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return

@@ -1,0 +1,96 @@
+''' <summary>Las llamadas de las pantallas de facturacion, compras y CxC/CxP que no tenia ninguna pieza de ClienteApi.</summary>
+Partial Public Module ClienteApi
+
+#Region "Timbres y cancelaciones"
+
+    Public Function ObtenerTimbresResumen() As DataTable
+        Return ApiTabla("/api/timbres/resumen")
+    End Function
+
+    Public Function ObtenerTimbresLotes() As DataTable
+        Return ApiTabla("/api/timbres/lotes")
+    End Function
+
+    ''' <summary>Consumo de timbres del periodo; empresaId 0 y los textos vacios no filtran.</summary>
+    Public Function ObtenerTimbresConsumo(desde As Date, hasta As Date, empresaId As Integer, operacion As String, resultado As String) As DataTable
+        Dim ruta = $"/api/timbres/consumo?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If empresaId > 0 Then ruta &= $"&empresaId={empresaId}"
+        If Not String.IsNullOrEmpty(operacion) Then ruta &= "&operacion=" & Uri.EscapeDataString(operacion)
+        If Not String.IsNullOrEmpty(resultado) Then ruta &= "&resultado=" & Uri.EscapeDataString(resultado)
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerCancelacionesCfdi(desde As Date, hasta As Date, filtro As String, sucursalId As Integer?) As DataTable
+        Dim ruta = $"/api/auditoria/cancelaciones-cfdi?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&filtro={Uri.EscapeDataString(If(filtro, ""))}"
+        If sucursalId.HasValue Then ruta &= $"&sucursalId={sucursalId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+#End Region
+
+#Region "Reglas de retencion"
+
+    Public Function ObtenerReglasRetencion() As DataTable
+        Return ApiTabla("/api/fiscal/retenciones")
+    End Function
+
+    ''' <summary>Guarda la regla y devuelve su id.</summary>
+    Public Function GuardarReglaRetencion(regla As RetencionesPos.ReglaRetencionDTO) As Integer
+        Return If(PostearJson(Of RetencionesPos.ReglaRetencionDTO, IdResponseDTO)("/api/fiscal/retenciones/guardar", regla)?.Id, 0)
+    End Function
+
+    Public Function EvaluarRetencion(consulta As RetencionesPos.ConsultaRetencionDTO) As RetencionesPos.ResultadoRetencionDTO
+        Return PostearJson(Of RetencionesPos.ConsultaRetencionDTO, RetencionesPos.ResultadoRetencionDTO)("/api/fiscal/retenciones/evaluar", consulta)
+    End Function
+
+#End Region
+
+#Region "Reportes de compras y cobranza"
+
+    Public Function ObtenerProveedoresParaCombo() As DataTable
+        Return ApiTabla("/api/cxp/proveedores-para-combo")
+    End Function
+
+    ''' <summary>Antiguedad de saldos a proveedor al corte; sin proveedor, de todos.</summary>
+    Public Function ObtenerReporteAntiguedadSaldosProveedor(corte As Date, proveedorId As Integer?) As DataTable
+        Dim ruta = $"/api/compras/reportes/antiguedad-saldos?corte={corte:yyyy-MM-dd}"
+        If proveedorId.HasValue Then ruta &= $"&proveedorId={proveedorId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    ''' <summary>reporte es por-entidad, consecutivo, movimientos o anticipos, como las rutas del servidor.</summary>
+    Public Function ObtenerReporteCobranza(reporte As String, familia As FamiliaCobranza, desde As Date, hasta As Date, entidadId As Integer?) As DataTable
+        Dim ruta = $"/api/cobranza/reporte/{reporte}?familia={NombreFamilia(familia)}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If entidadId.HasValue Then ruta &= $"&entidadId={entidadId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    ''' <summary>A que documentos se aplico el anticipo.</summary>
+    Public Function ObtenerDetalleAplicacionAnticipo(anticipoId As Long, familia As FamiliaCobranza) As DataTable
+        Return ApiTabla($"/api/cobranza/anticipo/{anticipoId}/aplicaciones?familia={NombreFamilia(familia)}")
+    End Function
+
+    Private Function NombreFamilia(familia As FamiliaCobranza) As String
+        Return If(familia = FamiliaCobranza.Proveedor, "PROVEEDOR", "CLIENTE")
+    End Function
+
+#End Region
+
+#Region "Casillas iniciales"
+
+    ''' <summary>Lo decidido para cada casilla ("Formulario.campo" a marcada o no).</summary>
+    Public Function ObtenerValoresCasillasIniciales() As Dictionary(Of String, Boolean)
+        Return ObtenerJson(Of Dictionary(Of String, Boolean))("/api/sistema/casillas-iniciales/valores")
+    End Function
+
+    Public Function ObtenerCasillasIniciales() As List(Of CasillaInicialDTO)
+        Return If(ObtenerJson(Of List(Of CasillaInicialDTO))("/api/sistema/casillas-iniciales"), New List(Of CasillaInicialDTO))
+    End Function
+
+    Public Sub GuardarCasillaInicial(clave As String, valor As Boolean?)
+        PostearJson(Of GuardarCasillaInicialDTO, Object)("/api/sistema/casillas-iniciales", New GuardarCasillaInicialDTO With {.Clave = clave, .Valor = valor})
+    End Sub
+
+#End Region
+
+End Module
