@@ -217,14 +217,23 @@ Public Class ServidorDePrueba
         psi.Environment("TELTAREL_CLIP_HOST") = "http://127.0.0.1:" & PuertoClip
         psi.Environment("TELTAREL_PUERTO_HTTPS") = CStr(Dispositivos.PuertoLibre())
         ' A second try when another server took port 80 (which it also opens when free) first.
-        For intento = 1 To 2
+        Dim salida As New Text.StringBuilder()
+        For intento = 1 To 3
             proceso = Process.Start(psi)
+            Dim anotar As DataReceivedEventHandler = Sub(o, e)
+                                                         SyncLock salida
+                                                             salida.AppendLine(e.Data)
+                                                         End SyncLock
+                                                     End Sub
+            AddHandler proceso.OutputDataReceived, anotar
+            AddHandler proceso.ErrorDataReceived, anotar
             proceso.BeginOutputReadLine()
             proceso.BeginErrorReadLine()
             Try
                 Dispositivos.Esperar(puerto, proceso, 180)
                 Exit For
-            Catch ex As SocketException When intento = 1 AndAlso proceso.HasExited
+            Catch ex As SocketException When proceso.HasExited
+                If intento = 3 Then Throw New InvalidOperationException("El servidor termino al arrancar:" & vbLf & Right(salida.ToString(), 4000))
             End Try
         Next
         Dim token = Pedir("POST", "/api/sesion/login", "{""Usuario"":""admin"",""Password"":""TeltaRel2026""}").GetProperty("token").GetString()
