@@ -25,9 +25,13 @@ Public Class EsquemaTests
         Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
         Conexion.ConfigurarComoServidor()
 
-        SistemaBootstrap.AsegurarBase()
-        ' Throws when a step that is not tolerated recorded an error.
-        SistemaBootstrap.ReportarErroresArranque()
+        ' The server's start, as Program runs it: a fresh install, then a restart on it.
+        For arranque = 1 To 2
+            SistemaBootstrap.AsegurarBase()
+            AdminSistemaPos.AplicarModulosLicenciados()
+            ' Throws when a step that is not tolerated recorded an error.
+            SistemaBootstrap.ReportarErroresArranque()
+        Next
 
         Dim hoy = Date.Today
         Dim areas As New Dictionary(Of String, Action) From {
