@@ -275,9 +275,9 @@ Public Class CandadosForm
         Dim n = (If(datos.BloquearVentaBajoCosto, 1, 0)) +
                 (If(datos.MorosoAutomatico, 1, 0)) +
                 (If(datos.EfectivoSoloConRepositorio, 1, 0)) +
-                datos.Cajas.Count(Function(c) c.ExigeAutorizacionCambioPrecio) +
-                datos.Cajas.Count(Function(c) c.ExigeAutorizacionCancelarMovimiento) +
-                datos.Cajas.Count(Function(c) c.EquipoTurno <> "LIBRE")
+                Enumerable.Count(datos.Cajas, Function(c) c.ExigeAutorizacionCambioPrecio) +
+                Enumerable.Count(datos.Cajas, Function(c) c.ExigeAutorizacionCancelarMovimiento) +
+                Enumerable.Count(datos.Cajas, Function(c) c.EquipoTurno <> "LIBRE")
         lblEstado.Text = If(n = 0, "No hay ningun candado prendido en esta sucursal: nada va a pedir clave.",
             "Candados prendidos en esta sucursal: " & n & ".")
     End Sub

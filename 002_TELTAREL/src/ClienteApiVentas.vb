@@ -326,4 +326,69 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Cancelaciones, devoluciones, cortes y candados"
+
+    Public Function ObtenerSesionAbierta(sucursalId As Integer, cajaId As Integer?) As CajaSesionDTO
+        Return ObtenerJson(Of CajaSesionDTO)($"/api/caja/sesion-abierta?sucursalId={sucursalId}" & If(cajaId.HasValue, $"&cajaId={cajaId.Value}", ""))
+    End Function
+
+    Public Function BuscarDocumentosPorFolio(folio As Long) As DataTable
+        Return ApiTabla($"/api/documentos/buscar-por-folio/{folio}")
+    End Function
+
+    ''' <summary>
+    ''' Cancela la venta. Si el servidor pide ajustar el corte (mensaje con [AJUSTAR_CORTE]) la
+    ''' pantalla pregunta y repite con ajustarCorte.
+    ''' </summary>
+    Public Function CancelarVenta(documentoId As Long, usuarioId As Integer, motivo As String, cajaSesionId As Long?, ajustarCorte As Boolean) As Long
+        Return If(PostearJson(Of Object, RegistrarVentaResponseDTO)("/api/documentos/cancelar-venta", New With {
+            .DocumentoId = documentoId, .UsuarioId = usuarioId, .Motivo = motivo, .CajaSesionId = cajaSesionId, .AjustarCorte = ajustarCorte})?.DocumentoId, 0L)
+    End Function
+
+    ''' <summary>Cancela una devolucion de venta; devuelve el id de la cancelacion.</summary>
+    Public Function CancelarDevolucionVenta(documentoId As Long, motivo As String, cajaSesionId As Long?) As Long
+        Return If(PostearJson(Of CancelarConMotivoRequestDTO, DocumentoIdResponseDTO)("/api/devoluciones/cancelar", New CancelarConMotivoRequestDTO With {
+            .DocumentoId = documentoId, .UsuarioId = Sesion.UsuarioActualID, .Motivo = motivo, .CajaSesionId = cajaSesionId})?.DocumentoId, 0L)
+    End Function
+
+    Public Function ObtenerReporteVentasPorCliente(desde As Date, hasta As Date, clienteId As Integer?) As DataTable
+        Return ApiTabla($"/api/ventas/reportes/por-cliente?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" & If(clienteId.HasValue, $"&clienteId={clienteId.Value}", ""))
+    End Function
+
+    Public Function ObtenerCajasCatalogo() As DataTable
+        Return ApiTabla("/api/caja/catalogo")
+    End Function
+
+    Public Function ObtenerMovimientosCaja(sucursalId As Integer?, tipo As String, naturaleza As String, desde As Date, hasta As Date, cajaId As Integer?) As DataTable
+        Dim ruta = $"/api/caja/movimientos?tipo={Uri.EscapeDataString(If(tipo, ""))}&naturaleza={Uri.EscapeDataString(If(naturaleza, ""))}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If sucursalId.HasValue Then ruta &= $"&sucursalId={sucursalId.Value}"
+        If cajaId.HasValue Then ruta &= $"&cajaId={cajaId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerCandados(sucursalId As Integer) As CandadosSucursalDTO
+        Return ObtenerJson(Of CandadosSucursalDTO)($"/api/candados/sucursal/{sucursalId}")
+    End Function
+
+    ''' <summary>Guarda los candados de la sucursal que no vengan en Nothing; devuelve como quedaron.</summary>
+    Public Function GuardarCandadoSucursal(sucursalId As Integer, bloquearVentaBajoCosto As Boolean?, morosoAutomatico As Boolean?, morosoGraciaDias As Integer?,
+                                           efectivoSoloConRepositorio As Boolean?, crucePideAutorizacion As Boolean?, saldoNegativoPermitido As Boolean?,
+                                           facturarSoloClienteValidadoSat As Boolean?, consultasTodasLasCajas As Boolean?, creditoSiemprePideClave As Boolean?,
+                                           creditoSinAutoautorizar As Boolean?, devolucionDeCajaVenta As Boolean?, kioscoPidePrecioCosto As Boolean?) As CandadosSucursalDTO
+        Return PostearJson(Of Object, CandadosSucursalDTO)("/api/candados/sucursal", New With {
+            .SucursalId = sucursalId, .BloquearVentaBajoCosto = bloquearVentaBajoCosto, .MorosoAutomatico = morosoAutomatico, .MorosoGraciaDias = morosoGraciaDias,
+            .EfectivoSoloConRepositorio = efectivoSoloConRepositorio, .CrucePideAutorizacion = crucePideAutorizacion, .SaldoNegativoPermitido = saldoNegativoPermitido,
+            .FacturarSoloClienteValidadoSat = facturarSoloClienteValidadoSat, .ConsultasTodasLasCajas = consultasTodasLasCajas, .CreditoSiemprePideClave = creditoSiemprePideClave,
+            .CreditoSinAutoautorizar = creditoSinAutoautorizar, .DevolucionDeCajaVenta = devolucionDeCajaVenta, .KioscoPidePrecioCosto = kioscoPidePrecioCosto,
+            .UsuarioId = Sesion.UsuarioActualID})
+    End Function
+
+    Public Sub GuardarCandadoCaja(cajaId As Integer, exigeAutorizacionCambioPrecio As Boolean?, exigeAutorizacionCancelarMovimiento As Boolean?, equipoTurno As String, arqueoOtroEquipo As Boolean?)
+        PostearJson(Of Object, Object)("/api/candados/caja", New With {
+            .CajaId = cajaId, .ExigeAutorizacionCambioPrecio = exigeAutorizacionCambioPrecio, .ExigeAutorizacionCancelarMovimiento = exigeAutorizacionCancelarMovimiento,
+            .EquipoTurno = equipoTurno, .ArqueoOtroEquipo = arqueoOtroEquipo, .UsuarioId = Sesion.UsuarioActualID})
+    End Sub
+
+#End Region
+
 End Module
