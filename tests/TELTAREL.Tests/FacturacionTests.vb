@@ -14,11 +14,13 @@ Public Class FacturacionTests
     <Fact>
     Public Sub Ticket_SeFacturaYTimbraYDaSuPdfYXml()
         If Not EntornoCfdi.Preparar() Then Return
-        Dim r = EntornoCfdi.Facturada(100D)
-        Dim xml = FacturacionElectronicaPos.ObtenerCfdiXml(r.DocumentoId)
-        Assert.Equal(r.Uuid, xml.Uuid)
-        Assert.Contains("Total=""116.00""", xml.Xml)
-        Dim pdf = FacturacionElectronicaPos.ObtenerCfdiPdf(r.DocumentoId)
+        Dim r = EntornoCfdi.Api("POST", "/api/facturacion/factura-tickets", New With {.TicketIds = {EntornoCfdi.Ticket(EntornoCfdi.ClienteId, 100D)}, .UsuarioId = EntornoCfdi.AdminId})
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
+        Dim id = r.GetProperty("documentoId").GetInt64()
+        Dim xml = Text.Encoding.UTF8.GetString(EntornoCfdi.Bytes("GET", "/api/facturacion/" & id & "/cfdi-xml"))
+        Assert.Contains("UUID=""" & r.GetProperty("uuid").GetString() & """", xml)
+        Assert.Contains("Total=""116.00""", xml)
+        Dim pdf = EntornoCfdi.Bytes("GET", "/api/facturacion/" & id & "/cfdi-pdf")
         Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(pdf, 0, 4))
     End Sub
 
@@ -62,9 +64,9 @@ Public Class FacturacionTests
     <Fact>
     Public Sub Csd_ConContrasenaEquivocadaDaElErrorDelCodigo()
         If Not EntornoCfdi.Preparar() Then Return
-        Dim r = FacturacionElectronicaPos.CargarCsdFacturama(1, Convert.ToBase64String(EntornoCfdi.Cer), Convert.ToBase64String(EntornoCfdi.Key), "otra")
-        Assert.False(r.Exitoso)
-        Assert.StartsWith("Facturama rechazo el CSD (400): ", r.MensajeError)
+        Dim r = EntornoCfdi.CargarCsd("otra")
+        Assert.False(r.GetProperty("exitoso").GetBoolean())
+        Assert.StartsWith("Facturama rechazo el CSD (400): ", r.GetProperty("mensajeError").GetString())
     End Sub
 
     <Fact>
@@ -158,9 +160,6 @@ Friend Module EntornoCfdi
             cn.Open()
             Ejecutar(cn, "DROP DATABASE IF EXISTS " & nombre & " WITH (FORCE)")
         End Using
-        ' As the server starts: the base, then each module's structures and seeds.
-        SistemaBootstrap.AsegurarBase()
-        AdminSistemaPos.AplicarModulosLicenciados()
         Dim datos = Path.Combine(Path.GetTempPath(), "teltarel-cfdi-" & Guid.NewGuid().ToString("N"))
         Dim pac = TELTAREL.Stubs.Pac.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
         pac.StartAsync().GetAwaiter().GetResult()
@@ -172,6 +171,8 @@ Friend Module EntornoCfdi
         sat.StartAsync().GetAwaiter().GetResult()
         Environment.SetEnvironmentVariable("TELTAREL_SAT_URL", sat.Urls.First())
         CrearCsd(datos)
+        ' The server makes the database as it starts (base, then each module's structures and seeds).
+        ArrancarServidor()
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
             Ejecutar(cn, "UPDATE sis_empresa_configuracion SET facturama_usuario='prueba', facturama_api_key='clave', facturama_modo='SANDBOX' WHERE id=1")
@@ -180,8 +181,8 @@ Friend Module EntornoCfdi
             ClienteId = CInt(Escalar(cn, "INSERT INTO cat_clientes (empresa_id, nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo) VALUES (1, 'UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true) RETURNING id"))
             ArticuloId = CInt(Escalar(cn, "INSERT INTO cat_articulos (empresa_id, codigo, descripcion, clave_prod_serv_sat, clave_unidad_sat, objeto_impuesto, activo) VALUES (1, 'A1', 'Cuaderno', '14111500', 'H87', '02', true) RETURNING id"))
         End Using
-        Dim csd = FacturacionElectronicaPos.CargarCsdFacturama(1, Convert.ToBase64String(Cer), Convert.ToBase64String(Key), Contrasena)
-        Assert.True(csd.Exitoso, csd.MensajeError)
+        Dim csd = CargarCsd(Contrasena)
+        Assert.True(csd.GetProperty("exitoso").GetBoolean(), csd.GetProperty("mensajeError").GetString())
         listo = True
         Return True
     End Function
@@ -210,6 +211,71 @@ Friend Module EntornoCfdi
                 id & ", 1, " & ArticuloId & ", 'A1', 'Cuaderno', 1, " & subtotal & ", " & subtotal & ", 0, 1, " & iva & ", 0.16, " & (subtotal + iva) & ")")
             Return id
         End Using
+    End Function
+
+    Private proceso As Process
+    Private ReadOnly http As New Net.Http.HttpClient()
+    Friend Url As String
+    Friend AdminId As Integer
+
+    ''' <summary>The server (a copy of Servidor/ beside the tests) on this database and a free port,
+    ''' pointed at the stand-ins, logged in as the factory admin.</summary>
+    Private Sub ArrancarServidor()
+        Dim origen = Path.Combine(AppContext.BaseDirectory, "Servidor")
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "teltarel-cfdi-servidor-" & Guid.NewGuid().ToString("N"))
+        For Each f In Directory.GetFiles(origen, "*", SearchOption.AllDirectories)
+            Dim destino = Path.Combine(carpeta, Path.GetRelativePath(origen, f))
+            Directory.CreateDirectory(Path.GetDirectoryName(destino))
+            File.Copy(f, destino)
+        Next
+        Dim puerto = PuertoLibre()
+        Url = "http://127.0.0.1:" & puerto
+        Dim b As New NpgsqlConnectionStringBuilder(Servidor()) With {.Database = nombre}
+        Dim config = Text.Json.Nodes.JsonNode.Parse(File.ReadAllText(Path.Combine(carpeta, "appsettings.Production.json")))
+        config("Conexion") = New Text.Json.Nodes.JsonObject From {{"Host", b.Host}, {"Puerto", CStr(b.Port)}, {"Usuario", b.Username}, {"Password", b.Password}, {"BaseDatos", b.Database}}
+        config("Kestrel")("Endpoints")("Http")("Url") = Url
+        File.WriteAllText(Path.Combine(carpeta, "appsettings.Production.json"), config.ToJsonString())
+        Dim psi As New ProcessStartInfo("dotnet", "TELTAREL.Server.dll") With {.WorkingDirectory = carpeta, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        For Each v In {"TELTAREL_PAC_URL", "TELTAREL_SAT_URL"}
+            psi.Environment(v) = Environment.GetEnvironmentVariable(v)
+        Next
+        psi.Environment("TELTAREL_PUERTO_HTTPS") = CStr(PuertoLibre())
+        proceso = Process.Start(psi)
+        proceso.BeginOutputReadLine() : proceso.BeginErrorReadLine()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() proceso.Kill(True)
+        Dim limite = Date.Now.AddSeconds(180)
+        Do
+            Try
+                Using c As New TcpClient("127.0.0.1", puerto)
+                End Using
+                Exit Do
+            Catch ex As SocketException When Date.Now < limite AndAlso Not proceso.HasExited
+                Threading.Thread.Sleep(200)
+            End Try
+        Loop
+        Dim sesion = Api("POST", "/api/sesion/login", New With {.Usuario = "admin", .Password = "TeltaRel2026"})
+        http.DefaultRequestHeaders.Authorization = New Net.Http.Headers.AuthenticationHeaderValue("Bearer", sesion.GetProperty("token").GetString())
+        AdminId = sesion.GetProperty("contexto").GetProperty("usuarioActualID").GetInt32()
+    End Sub
+
+    ''' <summary>Calls the server; the answer must be 200, and JSON here.</summary>
+    Friend Function Api(metodo As String, ruta As String, Optional cuerpo As Object = Nothing) As Text.Json.JsonElement
+        Return Text.Json.JsonDocument.Parse(Text.Encoding.UTF8.GetString(Bytes(metodo, ruta, cuerpo))).RootElement.Clone()
+    End Function
+
+    Friend Function Bytes(metodo As String, ruta As String, Optional cuerpo As Object = Nothing) As Byte()
+        Using req As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod(metodo), Url & ruta)
+            If cuerpo IsNot Nothing Then req.Content = Net.Http.Json.JsonContent.Create(cuerpo)
+            Using r = http.Send(req)
+                Dim datos = r.Content.ReadAsByteArrayAsync().Result
+                Assert.True(r.IsSuccessStatusCode, metodo & " " & ruta & ": " & CInt(r.StatusCode) & " " & Text.Encoding.UTF8.GetString(datos))
+                Return datos
+            End Using
+        End Using
+    End Function
+
+    Friend Function CargarCsd(contrasenaLlave As String) As Text.Json.JsonElement
+        Return Api("POST", "/api/facturacion/cargar-csd", New With {.EmpresaId = 1, .CertificadoBase64 = Convert.ToBase64String(Cer), .LlaveBase64 = Convert.ToBase64String(Key), .ContrasenaLlave = contrasenaLlave})
     End Function
 
     Friend Function Facturada(subtotal As Decimal) As ResultadoTimbradoDTO
