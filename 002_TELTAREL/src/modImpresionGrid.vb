@@ -120,11 +120,22 @@ Public Module modImpresionGrid
                             firmas As IEnumerable(Of String), totales As List(Of Dictionary(Of String, Object)))
         If grid Is Nothing Then Return
         Dim t = Armar(grid, titulo, subtitulo, firmas, totales)
+        ' Horizontal cuando las columnas pasan del ancho de una carta vertical (7.5 pulgadas).
+        Dim horizontal = t.Anchos.Sum() > 750
+        If Not String.IsNullOrWhiteSpace(QaPapelCarpeta) Then
+            ' Las hojas como imagenes no necesitan impresora instalada.
+            GuardarHojas(horizontal, t)
+            Return
+        End If
         Using doc As New PrintDocument()
             doc.DocumentName = If(String.IsNullOrWhiteSpace(t.Titulo), "TELTAREL", t.Titulo)
-            ' Horizontal cuando las columnas pasan del ancho de una carta vertical (7.5 pulgadas).
-            doc.DefaultPageSettings.Landscape = t.Anchos.Sum() > 750
-            doc.DefaultPageSettings.Margins = New Margins(40, 40, 40, 40)
+            Try
+                doc.DefaultPageSettings.Landscape = horizontal
+                doc.DefaultPageSettings.Margins = New Margins(40, 40, 40, 40)
+            Catch ex As InvalidPrinterException
+                MessageBox.Show("No hay impresora instalada en este equipo.", doc.DocumentName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return
+            End Try
             Dim siguiente = 0
             Dim pagina = 0
             ' La vista previa dibuja todo y, al mandar a la impresora, vuelve a empezar.
@@ -137,13 +148,13 @@ Public Module modImpresionGrid
                                           siguiente = DibujarHoja(e.Graphics, e.MarginBounds, t, siguiente, pagina)
                                           e.HasMorePages = HaySiguiente(t, siguiente)
                                       End Sub
-            If Not String.IsNullOrWhiteSpace(QaPapelCarpeta) Then
-                GuardarHojas(doc, t)
-                Return
-            End If
-            Using vista As New PrintPreviewDialog() With {.Document = doc, .Width = 1000, .Height = 750, .Text = doc.DocumentName}
-                vista.ShowDialog(Form.ActiveForm)
-            End Using
+            Try
+                Using vista As New PrintPreviewDialog() With {.Document = doc, .Width = 1000, .Height = 750, .Text = doc.DocumentName}
+                    vista.ShowDialog(Form.ActiveForm)
+                End Using
+            Catch ex As InvalidPrinterException
+                MessageBox.Show("No hay impresora instalada en este equipo.", doc.DocumentName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
         End Using
     End Sub
 
@@ -156,10 +167,10 @@ Public Module modImpresionGrid
     End Function
 
     ''' <summary>QA: cada hoja como imagen papel-N.png en QaPapelCarpeta (100 puntos por pulgada).</summary>
-    Private Sub GuardarHojas(doc As PrintDocument, t As Tabla)
+    Private Sub GuardarHojas(horizontal As Boolean, t As Tabla)
         Directory.CreateDirectory(QaPapelCarpeta)
-        Dim ancho = If(doc.DefaultPageSettings.Landscape, 1100, 850)
-        Dim alto = If(doc.DefaultPageSettings.Landscape, 850, 1100)
+        Dim ancho = If(horizontal, 1100, 850)
+        Dim alto = If(horizontal, 850, 1100)
         Dim area As New Rectangle(40, 40, ancho - 80, alto - 80)
         Dim siguiente = 0
         Dim pagina = 0
