@@ -1,15 +1,11 @@
-Imports System.Net.Http
-Imports System.Net.Http.Json
-Imports System.Text.Json.Nodes
-Imports Microsoft.AspNetCore.Builder
-Imports Microsoft.AspNetCore.Hosting
 Imports Npgsql
 Imports Xunit
 Imports TELTAREL
 Imports TELTAREL.Stubs
 
-''' <summary>WhatsApp, Telegram and outgoing mail through 005's code (and the server's webhook)
-''' against the stand-ins in stubs/mensajeria, on a database that the server's bootstrap makes.</summary>
+''' <summary>What the server's WhatsApp background service and its CFDI mailing run in 005, against
+''' the stand-ins in stubs/mensajeria, on a database that the server's bootstrap makes. The routes
+''' themselves: TELTAREL.Server.Tests' MensajeriaServidorTests.</summary>
 <Collection("BaseDeDatos")>
 Public Class MensajeriaTests
 
@@ -47,52 +43,11 @@ Public Class MensajeriaTests
     End Sub
 
     <Fact>
-    Public Sub WhatsApp_ElWebhookDejaElMensajeEnSuConversacionYSeLeContesta()
+    Public Sub Correo_UnCfdiLlegaAlServidorSmtpConSuZipYSuPdf()
         If Not EntornoMensajeria.Preparar() Then Return
-        Dim servidor = WebApplication.CreateSlimBuilder(New WebApplicationOptions With {.EnvironmentName = "Development"})
-        servidor.WebHost.UseUrls("http://127.0.0.1:" & EntornoMensajeria.PuertoLibre())
-        Using app = servidor.Build()
-            WhatsAppWebhookEndpoints.Mapear(app)
-            app.StartAsync().GetAwaiter().GetResult()
-            Dim r = EntornoMensajeria.Http.PostAsJsonAsync(EntornoMensajeria.UrlStub & "/stub/whatsapp/webhook", New With {
-                .url = app.Urls.First() & "/api/whatsapp/webhook", .secreto = EntornoMensajeria.AppSecret, .de = Telefono, .texto = "quiero hablar con alguien"}).Result
-            Assert.True(r.IsSuccessStatusCode)
-            app.StopAsync().GetAwaiter().GetResult()
-        End Using
-
-        Dim conversacion = WhatsAppPanelPos.Detalle(1, Telefono)
-        Assert.Contains(conversacion.Mensajes, Function(m) m.Direccion = "ENTRADA" AndAlso m.Texto = "quiero hablar con alguien")
-        Assert.True(WhatsAppPanelPos.Responder(1, Telefono, "Con gusto le atendemos").Exito)
-        Assert.Contains(Mensajeria.WhatsAppEnviados, Function(m) m("to").ToString() = Telefono AndAlso m("text")?("body")?.ToString() = "Con gusto le atendemos")
-    End Sub
-
-    <Fact>
-    Public Sub Telegram_ElEnlaceDeEngancheSeLeeDeGetUpdatesYSeContestaPorSendMessage()
-        If Not EntornoMensajeria.Preparar() Then Return
-        Dim codigo As String
-        Using cn = Conexion.ObtenerConexion()
-            cn.Open()
-            TelegramPos.GuardarConfig(cn, 1, True, "4242:CLAVE", "")
-            Dim destino = TelegramPos.CrearDestino(cn, 1, "Gerencia")
-            codigo = CStr(EntornoMensajeria.Escalar("SELECT codigo_enganche FROM tel_destinos WHERE id=" & destino))
-            EntornoMensajeria.Http.PostAsJsonAsync(EntornoMensajeria.UrlStub & "/stub/telegram/update", New With {.chat_id = 9911, .texto = "/start " & codigo.ToLowerInvariant()}).Result.EnsureSuccessStatusCode()
-
-            Assert.Equal(1, TelegramPos.ProcesarNovedades(cn, 1, 0))
-        End Using
-        Assert.Equal("9911", CStr(EntornoMensajeria.Escalar("SELECT chat_id FROM tel_destinos WHERE nombre='Gerencia'")))
-        Dim respuesta = Mensajeria.TelegramEnviados.Last()
-        Assert.Equal("9911", respuesta("chat_id").ToString())
-        Assert.Contains("Gerencia", respuesta("text").ToString())
-    End Sub
-
-    <Fact>
-    Public Sub Correo_LaPruebaYUnCfdiLleganAlServidorSmtpConSusAdjuntos()
-        If Not EntornoMensajeria.Preparar() Then Return
-        EntornoMensajeria.ConfigurarCorreo(EntornoMensajeria.ContrasenaSmtp)
-        Dim prueba = CorreoSalidaPos.EnviarPrueba(1, "dueno@ejemplo.mx")
-        Assert.True(prueba.Exito, prueba.Mensaje)
-        Assert.Contains(Smtp.Recibidos, Function(m) m.Contains("dueno@ejemplo.mx") AndAlso m.Contains("Subject: =?utf-8?"))
-
+        CorreoSalidaPos.GuardarConfig(1, New CorreoSalidaPos.CorreoSalidaConfigDTO With {
+            .Servidor = "127.0.0.1", .Puerto = EntornoMensajeria.PuertoSmtp, .Seguridad = "NINGUNA", .Usuario = "ventas@ejemplo.mx",
+            .NuevaContrasena = EntornoMensajeria.ContrasenaSmtp, .Activo = True, .Adjuntos = "ZIP_PDF"}, 0)
         Dim documento = EntornoMensajeria.CfdiTimbrado()
         Dim r = CorreoSalidaPos.EnviarCfdi(documento, New CorreoSalidaPos.EnviarCfdiCorreoRequestDTO With {.Para = "cliente@ejemplo.mx"}, 0, "prueba", False)
         Assert.True(r.Exito, r.Mensaje)
@@ -102,25 +57,12 @@ Public Class MensajeriaTests
         Assert.Contains("application/pdf", correo)
     End Sub
 
-    <Fact>
-    Public Sub Correo_UnaContrasenaEquivocadaDaElAvisoDelPrograma()
-        If Not EntornoMensajeria.Preparar() Then Return
-        EntornoMensajeria.ConfigurarCorreo("otra")
-        Dim r = CorreoSalidaPos.EnviarPrueba(1, "dueno@ejemplo.mx")
-        Assert.False(r.Exito)
-        ' SmtpClient goes on without login once the password is refused, and the server then asks for it.
-        Assert.StartsWith("El servidor 127.0.0.1:" & EntornoMensajeria.PuertoSmtp & " pide usuario y contraseña y no se los dio (o no los aceptó).", r.Mensaje)
-    End Sub
-
 End Class
 
 ''' <summary>One database made by the server's bootstrap, the stand-ins on free loopback ports and
-''' the settings that point 005 at them; WhatsApp configured for company 1.</summary>
+''' the setting that points 005 at the Graph one; WhatsApp configured for company 1.</summary>
 Friend Module EntornoMensajeria
-    Friend Const AppSecret As String = "secreto-de-la-app"
     Friend Const ContrasenaSmtp As String = "clave-smtp"
-    Friend ReadOnly Http As New HttpClient()
-    Friend UrlStub As String
     Friend PuertoSmtp As Integer
     Private listo As Boolean
     Private Const Nombre As String = "teltarel_mensajeria_test"
@@ -153,23 +95,14 @@ Friend Module EntornoMensajeria
 
         Dim stub = Mensajeria.Crear(PuertoLibre())
         stub.StartAsync().GetAwaiter().GetResult()
-        UrlStub = stub.Urls.First()
+        Environment.SetEnvironmentVariable("TELTAREL_GRAPH_URL", stub.Urls.First())
         PuertoSmtp = PuertoLibre()
         Smtp.Iniciar(PuertoSmtp, "ventas@ejemplo.mx", ContrasenaSmtp, IO.Path.Combine(IO.Path.GetTempPath(), "teltarel-correo-" & Guid.NewGuid().ToString("N")))
-        Environment.SetEnvironmentVariable("TELTAREL_GRAPH_URL", UrlStub)
-        Environment.SetEnvironmentVariable("TELTAREL_TELEGRAM_URL", UrlStub)
-
         WhatsAppPos.GuardarConfig(New WhatsAppPos.WhatsAppConfigDTO With {
-            .EmpresaId = 1, .Habilitado = True, .PhoneNumberId = "1055", .NuevoToken = "token-de-meta", .HoraInicio = 0, .HoraFin = 0, .EnviarDomingos = True}, AppSecret)
+            .EmpresaId = 1, .Habilitado = True, .PhoneNumberId = "1055", .NuevoToken = "token-de-meta", .HoraInicio = 0, .HoraFin = 0, .EnviarDomingos = True})
         listo = True
         Return True
     End Function
-
-    Friend Sub ConfigurarCorreo(contrasena As String)
-        CorreoSalidaPos.GuardarConfig(1, New CorreoSalidaPos.CorreoSalidaConfigDTO With {
-            .Servidor = "127.0.0.1", .Puerto = PuertoSmtp, .Seguridad = "NINGUNA", .Usuario = "ventas@ejemplo.mx",
-            .NuevaContrasena = contrasena, .Activo = True, .Adjuntos = "ZIP_PDF"}, 0)
-    End Sub
 
     ''' <summary>An invoice as stamping leaves it: its stamped XML on the document.</summary>
     Friend Function CfdiTimbrado() As Long
