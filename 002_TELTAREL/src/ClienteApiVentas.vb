@@ -366,6 +366,10 @@ Partial Public Module ClienteApi
         Return ApiTabla(ruta)
     End Function
 
+    Public Function ObtenerCortesCaja(sucursalId As Integer, desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/caja/cortes?sucursalId={sucursalId}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
+    End Function
+
     Public Function ObtenerCandados(sucursalId As Integer) As CandadosSucursalDTO
         Return ObtenerJson(Of CandadosSucursalDTO)($"/api/candados/sucursal/{sucursalId}")
     End Function
