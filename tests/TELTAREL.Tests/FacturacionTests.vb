@@ -6,16 +6,16 @@ Imports Npgsql
 Imports Xunit
 Imports TELTAREL
 
-''' <summary>CFDI jobs through 005's code against the PAC and SAT stand-ins (stubs/pac, stubs/sat),
-''' hosted here on free loopback ports, on a database that the server's own bootstrap makes.</summary>
+''' <summary>The CFDI jobs through the server's API from the admin's session, against the PAC and
+''' SAT stand-ins (stubs/pac, stubs/sat) hosted here on free loopback ports; the server makes its
+''' database as it starts.</summary>
 <Collection("BaseDeDatos")>
 Public Class FacturacionTests
 
     <Fact>
     Public Sub Ticket_SeFacturaYTimbraYDaSuPdfYXml()
         If Not EntornoCfdi.Preparar() Then Return
-        Dim r = EntornoCfdi.Api("POST", "/api/facturacion/factura-tickets", New With {.TicketIds = {EntornoCfdi.Ticket(EntornoCfdi.ClienteId, 100D)}, .UsuarioId = EntornoCfdi.AdminId})
-        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
+        Dim r = EntornoCfdi.Facturada(100D)
         Dim id = r.GetProperty("documentoId").GetInt64()
         Dim xml = Text.Encoding.UTF8.GetString(EntornoCfdi.Bytes("GET", "/api/facturacion/" & id & "/cfdi-xml"))
         Assert.Contains("UUID=""" & r.GetProperty("uuid").GetString() & """", xml)
@@ -25,23 +25,25 @@ Public Class FacturacionTests
     End Sub
 
     <Fact>
-    Public Sub Factura_SeCancelaAnteElPac()
+    Public Sub Factura_SeCancelaAnteElPacConLaFichaDelSupervisor()
         If Not EntornoCfdi.Preparar() Then Return
-        Dim r = EntornoCfdi.Facturada(100D)
-        Dim c = FacturacionElectronicaPos.CancelarCfdi(r.DocumentoId, "02", EntornoCfdi.UsuarioId)
-        Assert.True(c.Exitoso, c.MensajeError)
-        Assert.Equal("CANCELADO", EntornoCfdi.Valor("SELECT cfdi_estatus FROM ven_documentos WHERE id=" & r.DocumentoId))
+        Dim id = EntornoCfdi.Facturada(100D).GetProperty("documentoId").GetInt64()
+        Dim ficha = EntornoCfdi.Api("POST", "/api/sesion/autorizar-supervisor", New With {.Usuario = "admin", .Password = "TeltaRel2026", .Operacion = "CANCELAR_CFDI", .Entidad = "ven_documentos", .EntidadId = id.ToString()}).GetProperty("ficha").GetString()
+        Dim c = EntornoCfdi.Api("POST", "/api/facturacion/cancelar", New With {.DocumentoId = id, .Motivo = "02", .UsuarioId = EntornoCfdi.AdminId, .Ficha = ficha})
+        Assert.True(c.GetProperty("exitoso").GetBoolean(), c.GetProperty("mensajeError").GetString())
+        Assert.Equal("CANCELADO", EntornoCfdi.Valor("SELECT cfdi_estatus FROM ven_documentos WHERE id=" & id))
     End Sub
 
     <Fact>
     Public Sub FacturaGlobal_DeTicketsDePublicoEnGeneralSeTimbra()
         If Not EntornoCfdi.Preparar() Then Return
-        Dim globalId = FacturacionElectronicaPos.GenerarFacturaGlobal(New List(Of Long) From {EntornoCfdi.Ticket(Nothing, 50D), EntornoCfdi.Ticket(Nothing, 30D)}, EntornoCfdi.UsuarioId)
-        Dim r = FacturacionElectronicaPos.TimbrarDocumento(globalId, EntornoCfdi.UsuarioId)
-        Assert.True(r.Exitoso, r.MensajeError)
-        Assert.Contains("InformacionGlobal", r.Xml)
-        Assert.Contains("Rfc=""XAXX010101000""", r.Xml)
-        Assert.Contains("Total=""92.80""", r.Xml)
+        Dim globalId = EntornoCfdi.Api("POST", "/api/facturacion/factura-global", New With {.TicketIds = {EntornoCfdi.Ticket(Nothing, 50D), EntornoCfdi.Ticket(Nothing, 30D)}, .UsuarioId = EntornoCfdi.AdminId}).GetProperty("documentoId").GetInt64()
+        Dim r = EntornoCfdi.Api("POST", "/api/facturacion/timbrar", New With {.DocumentoId = globalId, .UsuarioId = EntornoCfdi.AdminId})
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
+        Dim xml = r.GetProperty("xml").GetString()
+        Assert.Contains("InformacionGlobal", xml)
+        Assert.Contains("Rfc=""XAXX010101000""", xml)
+        Assert.Contains("Total=""92.80""", xml)
     End Sub
 
     <Fact>
@@ -53,57 +55,12 @@ Public Class FacturacionTests
             cn.Open()
             cobro = CLng(EntornoCfdi.Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, cliente_id, usuario_id, moneda_id, fecha, total, estatus) SELECT id, 1, 1, " & EntornoCfdi.ClienteId & ", " & EntornoCfdi.UsuarioId & ", 1, now(), 232, 'APLICADO' FROM ven_tipos_documento WHERE codigo='DE0101' RETURNING id"))
             EntornoCfdi.Ejecutar(cn, "INSERT INTO ven_documentos_pagos (documento_id, forma_pago_id, importe, recibido) SELECT " & cobro & ", id, 232, 232 FROM cat_formas_pago WHERE clave_sat='03'")
-            EntornoCfdi.Ejecutar(cn, "INSERT INTO cxc_documentos_aplicaciones (documento_pago_id, documento_cargo_id, importe_aplicado, fecha, usuario_id) VALUES (" & cobro & ", " & factura.DocumentoId & ", 232, now(), " & EntornoCfdi.UsuarioId & ")")
+            EntornoCfdi.Ejecutar(cn, "INSERT INTO cxc_documentos_aplicaciones (documento_pago_id, documento_cargo_id, importe_aplicado, fecha, usuario_id) VALUES (" & cobro & ", " & factura.GetProperty("documentoId").GetInt64() & ", 232, now(), " & EntornoCfdi.UsuarioId & ")")
         End Using
-        Dim r = FacturacionElectronicaPos.TimbrarComplementoPago(cobro, EntornoCfdi.UsuarioId)
-        Assert.True(r.Exitoso, r.MensajeError)
-        Assert.Contains("TipoDeComprobante=""P""", r.Xml)
-        Assert.Contains(factura.Uuid, r.Xml)
-    End Sub
-
-    <Fact>
-    Public Sub Csd_ConContrasenaEquivocadaDaElErrorDelCodigo()
-        If Not EntornoCfdi.Preparar() Then Return
-        Dim r = EntornoCfdi.CargarCsd("otra")
-        Assert.False(r.GetProperty("exitoso").GetBoolean())
-        Assert.StartsWith("Facturama rechazo el CSD (400): ", r.GetProperty("mensajeError").GetString())
-    End Sub
-
-    <Fact>
-    Public Sub EstatusSat_DeUnUuidTimbradoEsVigente()
-        If Not EntornoCfdi.Preparar() Then Return
-        Dim r = EntornoCfdi.Facturada(120D)
-        Dim e = ConsultaCfdiSatPos.ConsultarXml(r.Xml)
-        Assert.Equal("", e.Fallo)
-        Assert.Equal("Vigente", e.Estado)
-        Assert.StartsWith("S - ", e.CodigoEstatus)
-    End Sub
-
-    <Fact>
-    Public Sub DescargaMasiva_SeSolicitaYSuPaqueteTraeLosCfdiEmitidos()
-        If Not EntornoCfdi.Preparar() Then Return
-        Dim r = EntornoCfdi.Facturada(80D)
-        Dim firma As New DescargaSatPos.FirmaDTO With {.Cer = EntornoCfdi.Cer, .Key = EntornoCfdi.Key, .Contrasena = EntornoCfdi.Contrasena}
-        Dim s = DescargaSatPos.SolicitarDescarga(firma, Date.Today.AddDays(-1), Date.Today.AddDays(1))
-        Assert.True(s.Aceptada, s.Mensaje)
-        Dim v = DescargaSatPos.VerificarSolicitud(firma, s.IdSolicitud)
-        Assert.True(v.Terminada, v.Mensaje)
-        Dim p = DescargaSatPos.DescargarPaquete(firma, v.Paquetes.Single())
-        Assert.Equal("5000", p.CodEstatus)
-        Using zip As New IO.Compression.ZipArchive(New MemoryStream(p.Contenido))
-            Assert.Contains(zip.Entries, Function(x) x.Name = r.Uuid & ".xml")
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Rfc_SeValidaEnElSatConElCodigoDeLaImagen()
-        If Not EntornoCfdi.Preparar() Then Return
-        Dim c = ValidacionSatCaptchaPos.Iniciar(EntornoCfdi.ClienteId)
-        Assert.Equal(&H50, Convert.FromBase64String(c.ImagenBase64)(1))
-        Assert.True(ValidacionSatCaptchaPos.Responder(c.Token, "11111").CaptchaIncorrecto)
-        Dim r = ValidacionSatCaptchaPos.Responder(c.Token, EntornoCfdi.Captcha)
-        Assert.True(r.Validado, r.Mensaje)
-        Assert.NotEqual("", EntornoCfdi.Valor("SELECT sat_validado_en FROM cat_clientes WHERE id=" & EntornoCfdi.ClienteId))
+        Dim r = EntornoCfdi.Api("POST", "/api/facturacion/timbrar-complemento-pago", New With {.DocumentoCobroId = cobro, .UsuarioId = EntornoCfdi.AdminId})
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
+        Assert.Contains("TipoDeComprobante=""P""", r.GetProperty("xml").GetString())
+        Assert.Contains(factura.GetProperty("uuid").GetString(), r.GetProperty("xml").GetString())
     End Sub
 
     <Fact>
@@ -120,9 +77,51 @@ Public Class FacturacionTests
             EntornoCfdi.Ejecutar(cn, "INSERT INTO nom_prenomina_detalle (prenomina_id, empleado_id, sucursal_id, sueldo_base, tipo_pago, dias_trabajados, neto) VALUES (" & prenomina & ", " & empleado & ", 1, 2450, 'SEMANAL', 7, 2450)")
         End Using
         NominaFiscalPos.GuardarSbc(empleado, 366.5D, New Date(2020, 1, 6))
-        Dim r = NominaFiscalPos.TimbrarEmpleado(prenomina, empleado)
-        Assert.True(r.Exitoso, r.MensajeError)
-        Assert.Contains("TipoDeComprobante=""N""", NominaFiscalPos.ObtenerXmlTimbre(r.TimbreId))
+        Dim r = EntornoCfdi.Api("POST", "/api/nomina/fiscal/timbrar?prenominaId=" & prenomina & "&empleadoId=" & empleado)
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
+        Dim xml = EntornoCfdi.Api("GET", "/api/nomina/fiscal/timbres/" & r.GetProperty("timbreId").GetInt64() & "/xml").GetProperty("valor").GetString()
+        Assert.Contains("TipoDeComprobante=""N""", xml)
+        Assert.Contains("Total=""2450.00""", xml)
+    End Sub
+
+    <Fact>
+    Public Sub EstatusSat_DeUnUuidTimbradoYGuardadoEsVigente()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim uuid = EntornoCfdi.Facturada(120D).GetProperty("uuid").GetString()
+        ' The stamped CFDI reaches the company's archive through the bulk download, as in the program.
+        EntornoCfdi.Api("POST", "/api/sat/archivo/guardar", New With {.PaquetesBase64 = {Convert.ToBase64String(EntornoCfdi.Descargar())}, .RfcPropio = EntornoCfdi.Rfc})
+        Dim e = EntornoCfdi.Api("POST", "/api/sat/archivo/estatus", New With {.Uuids = {uuid}})
+        Assert.Equal(1, e.GetProperty("vigentes").GetInt32())
+        Assert.Equal("Vigente", EntornoCfdi.Valor("SELECT estatus FROM fis_cfdi_descargados WHERE uuid='" & uuid & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub DescargaMasiva_SeSolicitaYSuPaqueteTraeLosCfdiEmitidos()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim uuid = EntornoCfdi.Facturada(80D).GetProperty("uuid").GetString()
+        Using zip As New IO.Compression.ZipArchive(New MemoryStream(EntornoCfdi.Descargar()))
+            Assert.Contains(zip.Entries, Function(x) x.Name = uuid & ".xml")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Rfc_SeValidaEnElSatConElCodigoDeLaImagen()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim c = EntornoCfdi.Api("POST", "/api/clientes/validacion-sat/captcha", New With {.ClienteId = EntornoCfdi.ClienteId})
+        Dim token = c.GetProperty("token").GetString()
+        Assert.Equal(&H50, Convert.FromBase64String(c.GetProperty("imagenBase64").GetString())(1))
+        Assert.True(EntornoCfdi.Api("POST", "/api/clientes/validacion-sat/captcha/responder", New With {.Token = token, .Captcha = "11111"}).GetProperty("captchaIncorrecto").GetBoolean())
+        Dim r = EntornoCfdi.Api("POST", "/api/clientes/validacion-sat/captcha/responder", New With {.Token = token, .Captcha = EntornoCfdi.Captcha})
+        Assert.True(r.GetProperty("validado").GetBoolean(), r.GetProperty("mensaje").GetString())
+        Assert.NotEqual("", EntornoCfdi.Valor("SELECT sat_validado_en FROM cat_clientes WHERE id=" & EntornoCfdi.ClienteId))
+    End Sub
+
+    <Fact>
+    Public Sub Csd_ConContrasenaEquivocadaDaElErrorDelCodigo()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim r = EntornoCfdi.CargarCsd("otra")
+        Assert.False(r.GetProperty("exitoso").GetBoolean())
+        Assert.StartsWith("Facturama rechazo el CSD (400): ", r.GetProperty("mensajeError").GetString())
     End Sub
 
 End Class
@@ -278,10 +277,22 @@ Friend Module EntornoCfdi
         Return Api("POST", "/api/facturacion/cargar-csd", New With {.EmpresaId = 1, .CertificadoBase64 = Convert.ToBase64String(Cer), .LlaveBase64 = Convert.ToBase64String(Key), .ContrasenaLlave = contrasenaLlave})
     End Function
 
-    Friend Function Facturada(subtotal As Decimal) As ResultadoTimbradoDTO
-        Dim r = FacturacionElectronicaPos.FacturarTicketsJuntos(New List(Of Long) From {Ticket(ClienteId, subtotal)}, UsuarioId)
-        Assert.True(r.Exitoso, r.MensajeError)
+    Friend Function Facturada(subtotal As Decimal) As Text.Json.JsonElement
+        Dim r = Api("POST", "/api/facturacion/factura-tickets", New With {.TicketIds = {Ticket(ClienteId, subtotal)}, .UsuarioId = AdminId})
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
         Return r
+    End Function
+
+    ''' <summary>Bulk download of today's issued CFDIs with the e.firma (the test CSD): request,
+    ''' verify, and the one package's zip.</summary>
+    Friend Function Descargar() As Byte()
+        Dim firma = New With {.CerBase64 = Convert.ToBase64String(Cer), .KeyBase64 = Convert.ToBase64String(Key), .Contrasena = Contrasena}
+        Dim s = Api("POST", "/api/sat/descarga/solicitar", New With {firma.CerBase64, firma.KeyBase64, firma.Contrasena, .Desde = Date.Today.AddDays(-1), .Hasta = Date.Today.AddDays(1), .Emitidos = True})
+        Dim v = Api("POST", "/api/sat/descarga/verificar", New With {firma.CerBase64, firma.KeyBase64, firma.Contrasena, .IdSolicitud = s.GetProperty("idSolicitud").GetString()})
+        Assert.Equal("3", v.GetProperty("estadoSolicitud").GetString())
+        Dim p = Api("POST", "/api/sat/descarga/paquete", New With {firma.CerBase64, firma.KeyBase64, firma.Contrasena, .IdPaquete = v.GetProperty("paquetes")(0).GetString()})
+        Assert.Equal("5000", p.GetProperty("codEstatus").GetString())
+        Return Convert.FromBase64String(p.GetProperty("contenidoBase64").GetString())
     End Function
 
     Friend Function Valor(sql As String) As String
