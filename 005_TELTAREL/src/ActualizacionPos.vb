@@ -9,7 +9,8 @@ Imports System.Text.Json
 ''' </summary>
 Public Module ActualizacionPos
 
-    Public Const UrlPortal As String = "https://portal.example"
+    ' TELTAREL_PORTAL points it at another host (a stand-in on this machine).
+    Public ReadOnly UrlPortal As String = If(Environment.GetEnvironmentVariable("TELTAREL_PORTAL"), "https://portal.example")
     Public Const ProductoCliente As String = "TELTAREL"
     Public Const ArgumentosInstalador As String = "/SILENT /NORESTART /RELANZAR=si"
 

@@ -36,6 +36,8 @@ Public Module LicenciaActivacionPos
     ''' validar).
     ''' </summary>
     Private ReadOnly httpCliente As New HttpClient With {.Timeout = TimeSpan.FromSeconds(20)}
+    ''' <summary>Host del portal de licencias; TELTAREL_PORTAL_LICENCIAS lo apunta a otro (un stand-in en esta maquina).</summary>
+    Private ReadOnly PortalLicencias As String = If(Environment.GetEnvironmentVariable("TELTAREL_PORTAL_LICENCIAS"), "https://portal-licencias.example")
 
     ''' <summary>
     ''' Safe to run on every call: it creates the table, guarantees the row with id=1, and adds
@@ -205,7 +207,7 @@ Public Module LicenciaActivacionPos
                     {"Empresa", NombreEmpresa(cn)}
                 }
                 Dim contenido As New StringContent(JsonSerializer.Serialize(datos), Text.Encoding.UTF8, "application/json")
-                Dim resp As HttpResponseMessage = httpCliente.PostAsync("https://portal-licencias.example/api/licencia/validar", contenido).GetAwaiter().GetResult()
+                Dim resp As HttpResponseMessage = httpCliente.PostAsync(PortalLicencias & "/api/licencia/validar", contenido).GetAwaiter().GetResult()
                 ' The body is read before the status check. A failure while reading it goes to the
                 ' catch and is recorded as no connection.
                 Dim json As String = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
@@ -339,7 +341,7 @@ Public Module LicenciaActivacionPos
         ' El portal responde 404 si no hay contrato con esa serie; si no, un JSON con
         ' "ok", "codigo", "mensaje", "licencia" (el texto firmado) y, opcionalmente,
         ' "diasGracia".
-        Dim resp = httpCliente.PostAsync("https://portal-licencias.example/api/licencia/teltarel/emitir", New StringContent(JsonSerializer.Serialize(datos), Text.Encoding.UTF8, "application/json")).GetAwaiter().GetResult()
+        Dim resp = httpCliente.PostAsync(PortalLicencias & "/api/licencia/teltarel/emitir", New StringContent(JsonSerializer.Serialize(datos), Text.Encoding.UTF8, "application/json")).GetAwaiter().GetResult()
         ' A 404 returns without recording an attempt, so the previous message and rejected flag
         ' stay as they were.
         If resp.StatusCode = System.Net.HttpStatusCode.NotFound Then

@@ -195,9 +195,16 @@ Public Class ServidorDePrueba
     Private ReadOnly http As New HttpClient()
 
     Public Sub New()
+        Me.New("teltarel_servidor_dispositivos", New Dictionary(Of String, String))
+    End Sub
+
+    ''' <summary>A server of its own on database <paramref name="base"/>, with <paramref name="entorno"/> added to its
+    ''' environment and <paramref name="ajustes"/> applied to its settings; <paramref name="copia"/> runs it from a copy
+    ''' of Servidor/, for a second server at the same time (Kestrel follows its settings file when it changes).</summary>
+    Friend Sub New(base As String, entorno As Dictionary(Of String, String), Optional ajustes As Action(Of Nodes.JsonNode) = Nothing, Optional copia As Boolean = False)
         Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
         If String.IsNullOrWhiteSpace(pg) Then Return
-        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = "teltarel_servidor_dispositivos"}
+        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = base}
         cadena = b.ConnectionString
         Using cn As New NpgsqlConnection(pg)
             cn.Open()
@@ -206,16 +213,28 @@ Public Class ServidorDePrueba
             End Using
         End Using
         Dim carpeta = Path.Combine(AppContext.BaseDirectory, "Servidor")
+        If copia Then
+            Dim origen = carpeta
+            carpeta = Dispositivos.CarpetaNueva()
+            For Each f In Directory.GetFiles(origen, "*", SearchOption.AllDirectories)
+                Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(carpeta, Path.GetRelativePath(origen, f))))
+                File.Copy(f, Path.Combine(carpeta, Path.GetRelativePath(origen, f)))
+            Next
+        End If
         Dim puerto = Dispositivos.PuertoLibre()
         Url = "http://127.0.0.1:" & puerto
         Dim config = Nodes.JsonNode.Parse(File.ReadAllText(Path.Combine(carpeta, "appsettings.Production.json")))
         config("Conexion") = New Nodes.JsonObject From {{"Host", b.Host}, {"Puerto", CStr(b.Port)}, {"Usuario", b.Username}, {"Password", b.Password}, {"BaseDatos", b.Database}}
         config("Kestrel")("Endpoints")("Http")("Url") = Url
         config.AsObject().Remove("Bascula")
+        ajustes?.Invoke(config)
         File.WriteAllText(Path.Combine(carpeta, "appsettings.Production.json"), config.ToJsonString())
         Dim psi As New ProcessStartInfo("dotnet", "TELTAREL.Server.dll") With {.WorkingDirectory = carpeta, .RedirectStandardOutput = True, .RedirectStandardError = True}
         psi.Environment("TELTAREL_CLIP_HOST") = "http://127.0.0.1:" & PuertoClip
         psi.Environment("TELTAREL_PUERTO_HTTPS") = CStr(Dispositivos.PuertoLibre())
+        For Each v In entorno
+            psi.Environment(v.Key) = v.Value
+        Next
         ' A second try when another server took port 80 (which it also opens when free) first.
         Dim salida As New Text.StringBuilder()
         For intento = 1 To 3
