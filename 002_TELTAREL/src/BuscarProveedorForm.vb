@@ -61,7 +61,7 @@ Public Class BuscarProveedorForm
                                       End Sub
 
         ' Busqueda dinamica: lo que escribe la persona va actualizando el resultado sin tener que pulsar Buscar.
-        Vincular(txtFiltro, grid, AddressOf Buscar)
+        modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         chkSoloConSaldo.SetBounds(552, 44, 130, 22)
         ' The preference is applied before the CheckedChanged handler is attached, so this line

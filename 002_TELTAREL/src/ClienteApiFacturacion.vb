@@ -93,4 +93,31 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Proveedores"
+
+    Public Function ObtenerProveedorDetalle(proveedorId As Integer) As DataTable
+        Return ApiTabla($"/api/proveedores/{proveedorId}/detalle")
+    End Function
+
+    ''' <summary>Otro proveedor de la empresa o un cliente con el mismo RFC.</summary>
+    Public Function ValidarRfcDuplicadoProveedor(rfc As String, idExcluir As Integer, empresaId As Integer) As ProveedorRfcDuplicadoDTO
+        Return PostearJson(Of ValidarRfcProveedorRequestDTO, ProveedorRfcDuplicadoDTO)("/api/proveedores/validar-rfc-duplicado",
+            New ValidarRfcProveedorRequestDTO With {.Rfc = rfc, .IdExcluir = idExcluir, .EmpresaId = empresaId})
+    End Function
+
+    Public Function GuardarProveedor(dto As ProveedorGuardarDTO) As GuardarProveedorResponseDTO
+        Return PostearJson(Of ProveedorGuardarDTO, GuardarProveedorResponseDTO)("/api/proveedores/guardar", dto)
+    End Function
+
+    Private Class CodigoSugeridoDTO
+        Public Property Codigo As String
+    End Class
+
+    ''' <summary>El siguiente codigo libre del catalogo (clientes, proveedores, articulos...) en la empresa de la sesion.</summary>
+    Public Function ObtenerCodigoSugerido(catalogo As String) As String
+        Return ObtenerJson(Of CodigoSugeridoDTO)("/api/codigos/siguiente?catalogo=" & Uri.EscapeDataString(catalogo))?.Codigo
+    End Function
+
+#End Region
+
 End Module

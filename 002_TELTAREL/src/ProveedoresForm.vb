@@ -270,7 +270,7 @@ Partial Public Class ProveedoresForm
             dto.LimiteCredito = 0
             dto.Activo = True
             Dim res = ClienteApi.GuardarProveedor(dto)
-            If res.CodigoDuplicado Then
+            If res.Duplicado Then
                 MessageBox.Show(If(res.Mensaje, "Ya existe un proveedor con el codigo '" & dlg.CodigoNuevo & "' en esa empresa. Elige otro codigo."),
                                 Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
@@ -290,7 +290,7 @@ Partial Public Class ProveedoresForm
         ' Captured before saving, because txtId is overwritten with the returned id right after.
         Dim esNuevo = String.IsNullOrWhiteSpace(txtId.Text)
         Dim res = ClienteApi.GuardarProveedor(ConstruirDto())
-        If res.CodigoDuplicado Then
+        If res.Duplicado Then
             MessageBox.Show(If(res.Mensaje, "Ya existe un proveedor con el codigo '" & txtCodigo.Text.Trim() & "' en esta empresa. Elige otro codigo."),
                             Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
@@ -301,7 +301,7 @@ Partial Public Class ProveedoresForm
         txtId.Text = res.Id.ToString()
         ' The server may return a different final code. The log below uses it because it runs
         ' afterwards.
-        If Not String.IsNullOrEmpty(res.CodigoFinal) Then txtCodigo.Text = res.CodigoFinal
+        If Not String.IsNullOrEmpty(res.Codigo) Then txtCodigo.Text = res.Codigo
         ClienteApi.RegistrarBitacora(If(esNuevo, "CREAR", "ACTUALIZAR"), "proveedores", txtId.Text, txtCodigo.Text & " - " & txtNombre.Text)
         CargarProveedor(res.Id)
     End Sub

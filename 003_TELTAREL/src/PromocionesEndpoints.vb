@@ -143,17 +143,4 @@ Namespace TELTAREL
 
     End Module
 
-    Public Class GuardarProveedorResponseDTO
-        Public Property Id As Integer
-        Public Property Duplicado As Boolean
-        Public Property Codigo As String
-        Public Property Mensaje As String
-    End Class
-
-    Public Class ValidarRfcProveedorRequestDTO
-        Public Property Rfc As String
-        Public Property IdExcluir As Integer
-        Public Property EmpresaId As Integer
-    End Class
-
 End Namespace
