@@ -133,4 +133,24 @@ Public Class ClienteFiscalTests
             Assert.DoesNotContain("RET-FLETE-PF", prueba.Text)
         End Using
     End Sub
+
+    ' Purchases: a supplier typed on the catalogue screen is saved with the suggested code and
+    ' becomes one of the suppliers the purchase and payables screens offer.
+    <Fact>
+    Public Sub Proveedores_ElProveedorCapturadoQuedaGuardadoConSuCodigo()
+        Using forma As New TELTAREL.ProveedoresForm()
+            forma.Show()
+            Application.DoEvents()
+            Boton(forma, "Nuevo").PerformClick()
+            Dim codigo = Campo(Of TextBox)(forma, "txtCodigo")
+            Assert.False(String.IsNullOrWhiteSpace(codigo.Text))
+            Campo(Of TextBox)(forma, "txtNombre").Text = "FLETES DEL NORTE"
+            Campo(Of TextBox)(forma, "txtRfc").Text = "FNO010101AB1"
+            Boton(forma, "Guardar").PerformClick()
+            Dim id = CInt(Campo(Of TextBox)(forma, "txtId").Text)
+            Assert.True(id > 0)
+            Dim combo = TELTAREL.ClienteApi.ObtenerProveedoresParaCombo()
+            Assert.Contains(combo.Rows.Cast(Of System.Data.DataRow)(), Function(f As System.Data.DataRow) CInt(f("id")) = id AndAlso f("nombre").ToString().Contains("FLETES DEL NORTE"))
+        End Using
+    End Sub
 End Class
