@@ -120,4 +120,39 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "CFDI: correo e impresion"
+
+    Public Function ObtenerDatosCorreoCfdi(documentoId As Long) As CorreoSalidaPos.DatosCorreoCfdiDTO
+        Return ObtenerJson(Of CorreoSalidaPos.DatosCorreoCfdiDTO)($"/api/facturacion/{documentoId}/correo")
+    End Function
+
+    Public Function EnviarCfdiPorCorreo(documentoId As Long, req As CorreoSalidaPos.EnviarCfdiCorreoRequestDTO) As CorreoSalidaPos.ResultadoCorreoDTO
+        Return PostearJson(Of CorreoSalidaPos.EnviarCfdiCorreoRequestDTO, CorreoSalidaPos.ResultadoCorreoDTO)($"/api/facturacion/{documentoId}/enviar-correo", req)
+    End Function
+
+    Public Function ObtenerCfdiPdf(documentoId As Long) As Byte()
+        Return ObtenerPdf($"/api/facturacion/{documentoId}/cfdi-pdf", "Este CFDI no tiene PDF.")
+    End Function
+
+    Public Function ObtenerFormatoImpresionCfdi(documentoId As Long, cajaId As Integer?) As FormatoImpresionDTO
+        Return ObtenerJson(Of FormatoImpresionDTO)($"/api/facturacion/{documentoId}/formato-impresion" & If(cajaId.HasValue, $"?cajaId={cajaId.Value}", ""))
+    End Function
+
+    ''' <summary>Manda la factura en carta a la impresora de hojas del servidor; devuelve su aviso.</summary>
+    Public Function ImprimirFacturaCartaEnServidor(documentoId As Long) As String
+        Return PostearJson(Of Object, ResultadoSimpleDTO)($"/api/facturacion/{documentoId}/imprimir-carta", Nothing)?.Mensaje
+    End Function
+
+    Public Function ObtenerTicketCfdi(documentoId As Long) As TicketCfdiDTO
+        Return ObtenerJson(Of TicketCfdiDTO)($"/api/facturacion/{documentoId}/cfdi-ticket")
+    End Function
+
+    ''' <summary>Anota que esta terminal imprimio la factura en el formato dado.</summary>
+    Public Sub RegistrarImpresionCfdi(documentoId As Long, formato As String)
+        PostearJson(Of ImpresionesCfdiPos.RegistrarImpresionRequestDTO, Object)($"/api/facturacion/{documentoId}/impreso",
+            New ImpresionesCfdiPos.RegistrarImpresionRequestDTO With {.Formato = formato, .Equipo = Environment.MachineName})
+    End Sub
+
+#End Region
+
 End Module
