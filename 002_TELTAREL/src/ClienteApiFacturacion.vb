@@ -155,4 +155,25 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Fotos de la camara del ticket"
+
+    Public Function ObtenerFotosDocumento(documentoId As Long) As List(Of VideoPos.FotoDocumentoDTO)
+        Return If(ObtenerJson(Of List(Of VideoPos.FotoDocumentoDTO))($"/api/video/documentos/{documentoId}/fotos"), New List(Of VideoPos.FotoDocumentoDTO))
+    End Function
+
+    Public Function JpgFotoDocumento(fotoId As Long) As Byte()
+        Return ObtenerPdf($"/api/video/fotos/{fotoId}", "No se pudo traer la foto.")
+    End Function
+
+    Public Function ObtenerConfigVideo() As VideoPos.ConfigVideoDTO
+        Return ObtenerJson(Of VideoPos.ConfigVideoDTO)("/api/video/config")
+    End Function
+
+    ''' <summary>El clip del grabador alrededor de la foto (MP4).</summary>
+    Public Function VideoDeFotoTicket(fotoId As Long) As Byte()
+        Return ObtenerPdf($"/api/video/fotos/{fotoId}/video", "No se pudo traer el video.")
+    End Function
+
+#End Region
+
 End Module
