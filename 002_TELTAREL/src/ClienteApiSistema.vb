@@ -53,4 +53,26 @@ Partial Public Module ClienteApi
             New InterruptorModuloRequestDTO With {.Codigo = codigo, .Encendido = encendido})
     End Function
 
+    ''' <summary>Los envios de dinero que esperan a que el usuario de la sesion los reciba.</summary>
+    Public Function ObtenerEnviosPorRecibir() As List(Of EnvioDineroDTO)
+        Return If(ObtenerJson(Of List(Of EnvioDineroDTO))("/api/tesoreria/por-recibir"), New List(Of EnvioDineroDTO)())
+    End Function
+
+    ''' <summary>
+    ''' Espera (hasta 25 s en el servidor) a que cambien las solicitudes de autorizacion despues de
+    ''' la generacion dada; devuelve la generacion nueva y las pendientes que el usuario ve.
+    ''' </summary>
+    Public Function EsperarSolicitudesAutorizacion(generacion As Long) As EsperaSolicitudesDTO
+        Return ObtenerJson(Of EsperaSolicitudesDTO)($"/api/solicitudes-autorizacion/esperar?gen={generacion}")
+    End Function
+
+    ''' <summary>Este equipo se reporta al monitor de soporte remoto con su nombre; un fallo se calla.</summary>
+    Public Sub ReportarSoporteRemoto()
+        Try
+            PostearJson(Of ReportarSoporteEquipoDTO, Object)("/api/soporte/equipo/reportar",
+                New ReportarSoporteEquipoDTO With {.Nombre = Environment.MachineName})
+        Catch
+        End Try
+    End Sub
+
 End Module

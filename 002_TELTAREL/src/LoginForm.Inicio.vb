@@ -1,17 +1,8 @@
 Imports TELTAREL.Offline
 
-' Lo que sigue a la autenticacion: la contingencia de esta terminal (Offline/) y la pantalla de
-' inicio (los shells y el menu principal). Completa los ganchos declarados en LoginForm.vb.
+' Lo que sigue a la autenticacion: la pantalla de inicio (los shells y el menu principal).
+' Completa el gancho AbrirPantallaDeInicio de LoginForm.vb; la contingencia esta en LoginForm.Contingencia.vb.
 Partial Public Class LoginForm
-
-    Private Sub EntrarSinServidor(esquema As String, usuario As String, clave As String,
-                                  ByRef contexto As String, ByRef mensaje As String)
-        contexto = ContingenciaCliente.LoginLocal(ClienteApi.UrlBase, esquema, usuario, clave, mensaje)
-    End Sub
-
-    Private Sub IniciarContingencia()
-        ContingenciaCliente.Iniciar(ClienteApi.UrlBase, _esquemaAutenticado, ConfigCliente.TerminalId())
-    End Sub
 
     Private Sub AbrirPantallaDeInicio(comoCaja As Boolean, ByRef inicio As Form)
         inicio = PantallaDeInicio(comoCaja)

@@ -65,6 +65,19 @@ Public NotInheritable Class ModoOffline
         End Get
     End Property
 
+    ''' <summary>Apagada: sin contingencia; SinConexion: lista para trabajar sin servidor; EnContingencia: trabajando sin el.</summary>
+    Public Enum Estado
+        Apagada
+        SinConexion
+        EnContingencia
+    End Enum
+
+    Public Shared ReadOnly Property EstadoActual As Estado
+        Get
+            Return If(Activo, Estado.EnContingencia, If(Habilitada, Estado.SinConexion, Estado.Apagada))
+        End Get
+    End Property
+
     Public Shared Sub Iniciar(Optional cadaMs As Integer = 5000)
         ' A second call is ignored, and the first period stays.
         If _reloj IsNot Nothing Then Return
