@@ -3,9 +3,10 @@ Imports Xunit
 Imports TELTAREL
 Imports TELTAREL.Stubs
 
-''' <summary>What the server's WhatsApp background service and its CFDI mailing run in 005, against
-''' the stand-ins in stubs/mensajeria, on a database that the server's bootstrap makes. The routes
-''' themselves: TELTAREL.Server.Tests' MensajeriaServidorTests.</summary>
+''' <summary>The queue that the server's WhatsApp background service drains, through 005 on a database
+''' that the server's bootstrap makes, and a stamped CFDI mailed through the server (EntornoCfdi's),
+''' against the stand-ins in stubs/mensajeria. The other routes: TELTAREL.Server.Tests'
+''' MensajeriaServidorTests.</summary>
 <Collection("BaseDeDatos")>
 Public Class MensajeriaTests
 
@@ -42,28 +43,29 @@ Public Class MensajeriaTests
         Assert.Equal("Hola Ana", texto("text")("body").ToString())
     End Sub
 
+
     <Fact>
-    Public Sub Correo_UnCfdiLlegaAlServidorSmtpConSuZipYSuPdf()
-        If Not EntornoMensajeria.Preparar() Then Return
-        CorreoSalidaPos.GuardarConfig(1, New CorreoSalidaPos.CorreoSalidaConfigDTO With {
-            .Servidor = "127.0.0.1", .Puerto = EntornoMensajeria.PuertoSmtp, .Seguridad = "NINGUNA", .Usuario = "ventas@ejemplo.mx",
-            .NuevaContrasena = EntornoMensajeria.ContrasenaSmtp, .Activo = True, .Adjuntos = "ZIP_PDF"}, 0)
-        Dim documento = EntornoMensajeria.CfdiTimbrado()
-        Dim r = CorreoSalidaPos.EnviarCfdi(documento, New CorreoSalidaPos.EnviarCfdiCorreoRequestDTO With {.Para = "cliente@ejemplo.mx"}, 0, "prueba", False)
-        Assert.True(r.Exito, r.Mensaje)
+    Public Sub Correo_UnCfdiTimbradoSeMandaPorElServidorYLlegaAlSmtpConSuZipYSuPdf()
+        If Not EntornoCfdi.Preparar() Then Return
+        EntornoCfdi.Api("POST", "/api/correo-salida", New With {.Servidor = "127.0.0.1", .Puerto = EntornoMensajeria.ServidorSmtp(), .Seguridad = "NINGUNA",
+            .Usuario = "ventas@ejemplo.mx", .NuevaContrasena = EntornoMensajeria.ContrasenaSmtp, .Activo = True, .Adjuntos = "ZIP_PDF"})
+        Dim factura = EntornoCfdi.Facturada(100D)
+        Dim id = factura.GetProperty("documentoId").GetInt64()
+        Dim r = EntornoCfdi.Api("POST", "/api/facturacion/" & id & "/enviar-correo", New With {.Para = "cliente@ejemplo.mx"})
+        Assert.True(r.GetProperty("exito").GetBoolean(), r.GetProperty("mensaje").GetString())
         Dim correo = Smtp.Recibidos.Last()
         Assert.Contains("cliente@ejemplo.mx", correo)
-        Assert.Contains("7_" & CStr(EntornoMensajeria.Escalar("SELECT cfdi_uuid FROM ven_documentos WHERE id=" & documento)) & ".zip", correo)
+        Assert.Contains(factura.GetProperty("uuid").GetString() & ".zip", correo)
         Assert.Contains("application/pdf", correo)
     End Sub
 
 End Class
 
-''' <summary>One database made by the server's bootstrap, the stand-ins on free loopback ports and
-''' the setting that points 005 at the Graph one; WhatsApp configured for company 1.</summary>
+''' <summary>One database made by the server's bootstrap, with WhatsApp configured for company 1 and
+''' 005 pointed at the Graph stand-in; the SMTP stand-in on demand. Free loopback ports.</summary>
 Friend Module EntornoMensajeria
     Friend Const ContrasenaSmtp As String = "clave-smtp"
-    Friend PuertoSmtp As Integer
+    Private puertoSmtp As Integer
     Private listo As Boolean
     Private Const Nombre As String = "teltarel_mensajeria_test"
 
@@ -96,31 +98,19 @@ Friend Module EntornoMensajeria
         Dim stub = Mensajeria.Crear(PuertoLibre())
         stub.StartAsync().GetAwaiter().GetResult()
         Environment.SetEnvironmentVariable("TELTAREL_GRAPH_URL", stub.Urls.First())
-        PuertoSmtp = PuertoLibre()
-        Smtp.Iniciar(PuertoSmtp, "ventas@ejemplo.mx", ContrasenaSmtp, IO.Path.Combine(IO.Path.GetTempPath(), "teltarel-correo-" & Guid.NewGuid().ToString("N")))
         WhatsAppPos.GuardarConfig(New WhatsAppPos.WhatsAppConfigDTO With {
             .EmpresaId = 1, .Habilitado = True, .PhoneNumberId = "1055", .NuevoToken = "token-de-meta", .HoraInicio = 0, .HoraFin = 0, .EnviarDomingos = True})
         listo = True
         Return True
     End Function
 
-    ''' <summary>An invoice as stamping leaves it: its stamped XML on the document.</summary>
-    Friend Function CfdiTimbrado() As Long
-        Dim uuid = Guid.NewGuid().ToString().ToUpperInvariant()
-        Dim xml = "<?xml version=""1.0"" encoding=""UTF-8""?><cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" xmlns:tfd=""http://www.sat.gob.mx/TimbreFiscalDigital"" " &
-            "Version=""4.0"" Serie=""A"" Folio=""7"" Fecha=""2026-12-14T10:00:00"" SubTotal=""100.00"" Moneda=""MXN"" Total=""116.00"" TipoDeComprobante=""I"" Exportacion=""01"" MetodoPago=""PUE"" FormaPago=""01"" LugarExpedicion=""06000"" NoCertificado=""30001000000500003416"" Sello=""x"" Certificado=""x"">" &
-            "<cfdi:Emisor Rfc=""EKU9003173C9"" Nombre=""ESCUELA KEMPER URGATE"" RegimenFiscal=""601""/><cfdi:Receptor Rfc=""XAXX010101000"" Nombre=""PUBLICO EN GENERAL"" DomicilioFiscalReceptor=""06000"" RegimenFiscalReceptor=""616"" UsoCFDI=""S01""/>" &
-            "<cfdi:Conceptos><cfdi:Concepto ClaveProdServ=""01010101"" Cantidad=""1"" ClaveUnidad=""H87"" Descripcion=""Articulo"" ValorUnitario=""100.00"" Importe=""100.00"" ObjetoImp=""02""><cfdi:Impuestos><cfdi:Traslados><cfdi:Traslado Base=""100.00"" Impuesto=""002"" TipoFactor=""Tasa"" TasaOCuota=""0.160000"" Importe=""16.00""/></cfdi:Traslados></cfdi:Impuestos></cfdi:Concepto></cfdi:Conceptos>" &
-            "<cfdi:Impuestos TotalImpuestosTrasladados=""16.00""><cfdi:Traslados><cfdi:Traslado Base=""100.00"" Impuesto=""002"" TipoFactor=""Tasa"" TasaOCuota=""0.160000"" Importe=""16.00""/></cfdi:Traslados></cfdi:Impuestos>" &
-            "<cfdi:Complemento><tfd:TimbreFiscalDigital Version=""1.1"" UUID=""" & uuid & """ FechaTimbrado=""2026-12-14T10:01:00"" RfcProvCertif=""SPR190613I52"" SelloCFD=""x"" NoCertificadoSAT=""30001000000500003456"" SelloSAT=""x""/></cfdi:Complemento></cfdi:Comprobante>"
-        Using cn = Conexion.ObtenerConexion()
-            cn.Open()
-            Using cmd As New NpgsqlCommand("INSERT INTO ven_documentos (serie, folio, total, cfdi_uuid, cfdi_xml, cfdi_estatus) VALUES ('A', 7, 116, @u, @x, 'VIGENTE') RETURNING id", cn)
-                cmd.Parameters.AddWithValue("@u", uuid)
-                cmd.Parameters.AddWithValue("@x", xml)
-                Return Convert.ToInt64(cmd.ExecuteScalar())
-            End Using
-        End Using
+    ''' <summary>The SMTP stand-in, started on the first call; its port.</summary>
+    Friend Function ServidorSmtp() As Integer
+        If puertoSmtp = 0 Then
+            puertoSmtp = PuertoLibre()
+            Smtp.Iniciar(puertoSmtp, "ventas@ejemplo.mx", ContrasenaSmtp, IO.Path.Combine(IO.Path.GetTempPath(), "teltarel-correo-" & Guid.NewGuid().ToString("N")))
+        End If
+        Return puertoSmtp
     End Function
 
     Friend Function Escalar(sql As String) As Object
