@@ -176,4 +176,26 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Reportes de compras"
+
+    Public Function ObtenerReporteComprasPorProveedor(desde As Date, hasta As Date, proveedorId As Integer?) As DataTable
+        Dim ruta = $"/api/compras/reportes/por-proveedor?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If proveedorId.HasValue Then ruta &= $"&proveedorId={proveedorId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    ''' <summary>filtro busca en el codigo o la descripcion del articulo; vacio, todos.</summary>
+    Public Function ObtenerReporteComprasPorArticulo(desde As Date, hasta As Date, filtro As String) As DataTable
+        Return ApiTabla($"/api/compras/reportes/por-articulo?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&filtro={Uri.EscapeDataString(If(filtro, ""))}")
+    End Function
+
+    ''' <summary>modo es SURTIR o FACTURAR.</summary>
+    Public Function ObtenerReportePendientesCompra(modo As String, proveedorId As Integer?) As DataTable
+        Dim ruta = "/api/compras/reportes/pendientes?modo=" & Uri.EscapeDataString(modo)
+        If proveedorId.HasValue Then ruta &= $"&proveedorId={proveedorId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+#End Region
+
 End Module
