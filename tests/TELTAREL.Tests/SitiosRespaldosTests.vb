@@ -161,8 +161,10 @@ Public Class SitiosRespaldosTests
         ' The fixture's server is the central; a second server of this program is the branch.
         s.Pedir("POST", "/api/sync/activar-local", "{""Codigo"":""MATRIZ"",""Nombre"":""Matriz"",""EsCentral"":true,""EmpresaId"":1,""Sucursales"":[1]}")
         Dim sucursal = s.Escalar("INSERT INTO sis_sucursales (empresa_id, nombre, activo) VALUES (1, 'Sucursal Norte', TRUE) RETURNING id")
-        Dim token = s.Pedir("POST", "/api/sync/sitios/registrar", "{""Sitio"":{""Codigo"":""NORTE"",""Nombre"":""Sucursal Norte"",""BloqueId"":1,""EmpresaId"":1},""Sucursales"":[" & sucursal & "]}").GetProperty("token").GetString()
-        Dim inicio = s.Pedir("GET", "/api/sync/inicializacion/NORTE?url=" & Uri.EscapeDataString(s.Url)).GetRawText()
+        s.Pedir("POST", "/api/sync/sitios/registrar", "{""Sitio"":{""Codigo"":""NORTE"",""Nombre"":""Sucursal Norte"",""BloqueId"":1,""EmpresaId"":1},""Sucursales"":[" & sucursal & "]}")
+        ' The branch's file; it carries the site's current token (issuing the file registers the site again).
+        Dim archivo = s.Pedir("GET", "/api/sync/inicializacion/NORTE?url=" & Uri.EscapeDataString(s.Url))
+        Dim inicio = archivo.GetRawText(), token = archivo.GetProperty("Token").GetString()
         Using b As New ServidorDePrueba("teltarel_sitios_sucursal", New Dictionary(Of String, String) From {{"TELTAREL_DATOS", Dispositivos.CarpetaNueva()}}, copia:=True)
             b.Pedir("POST", "/api/sync/inicializacion/aplicar", JsonSerializer.Serialize(New With {.Contenido = inicio, .Reemplazar = True}))
             Assert.Equal(1, b.Escalar("SELECT COUNT(*) FROM sync_sitios WHERE es_local AND codigo='NORTE' AND url_central='" & s.Url & "'"))
@@ -173,7 +175,7 @@ Public Class SitiosRespaldosTests
             Dim ciclo = b.Pedir("POST", "/api/sync/ciclo")
             Assert.False(ciclo.GetProperty("ok").GetBoolean())
             If demo.GetProperty("exito").GetBoolean() Then
-                ' The branch reached the central with its token; the central has no MULTISITIO.
+                ' The branch's cycle reaches the central, which has no MULTISITIO and accepts no sites.
                 Assert.Contains("Este TELTAREL no tiene el modulo MULTISITIO en su licencia, asi que no acepta sitios.", ciclo.GetProperty("mensaje").GetString())
             Else
                 Assert.Contains("Ya se probaron", demo.GetProperty("mensaje").GetString())
