@@ -198,4 +198,40 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Complementos de pago y cancelacion fiscal"
+
+    Public Function ObtenerCobrosPorComplementarPago(sucursalId As Integer?, desde As Date, hasta As Date) As DataTable
+        Dim ruta = $"/api/facturacion/cobros-por-complementar-pago?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If sucursalId.HasValue Then ruta &= $"&sucursalId={sucursalId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function TimbrarComplementoPago(documentoCobroId As Long, usuarioId As Integer) As FacturacionElectronicaPos.ResultadoTimbradoDTO
+        Return PostearJson(Of TimbrarComplementoPagoRequestDTO, FacturacionElectronicaPos.ResultadoTimbradoDTO)("/api/facturacion/timbrar-complemento-pago",
+            New TimbrarComplementoPagoRequestDTO With {.DocumentoCobroId = documentoCobroId, .UsuarioId = usuarioId})
+    End Function
+
+    ''' <summary>tipo es VENTA, CARTA_PORTE o NOMINA; id el del documento, la carta porte o el recibo.</summary>
+    Public Function CancelacionFiscalFicha(tipo As String, id As Long) As FichaCancelacionDTO
+        Return ObtenerJson(Of FichaCancelacionDTO)($"/api/fiscal/cancelacion/ficha?tipo={Uri.EscapeDataString(tipo)}&id={id}")
+    End Function
+
+    Public Function CancelacionFiscalSustitutos(tipo As String, id As Long) As List(Of CandidatoSustitutoDTO)
+        Return If(ObtenerJson(Of List(Of CandidatoSustitutoDTO))($"/api/fiscal/cancelacion/sustitutos?tipo={Uri.EscapeDataString(tipo)}&id={id}"), New List(Of CandidatoSustitutoDTO))
+    End Function
+
+    Public Function CancelacionFiscalVerificarSustituto(tipo As String, id As Long, uuid As String) As SustitutoCancelacionDTO
+        Return PostearJson(Of VerificarSustitutoRequestDTO, SustitutoCancelacionDTO)("/api/fiscal/cancelacion/verificar-sustituto",
+            New VerificarSustitutoRequestDTO With {.Tipo = tipo, .Id = id, .Uuid = uuid})
+    End Function
+
+    ''' <summary>ficha: la autorizacion del supervisor que pide cancelar una venta (Nothing en los demas).</summary>
+    Public Function CancelacionFiscalCancelar(tipo As String, id As Long, motivo As String, uuidSustitucion As String, ficha As String) As ResultadoCancelacionFiscalDTO
+        Return PostearJson(Of CancelarFiscalRequestDTO, ResultadoCancelacionFiscalDTO)("/api/fiscal/cancelacion/cancelar",
+            New CancelarFiscalRequestDTO With {.Tipo = tipo, .Id = id, .Motivo = motivo, .UuidSustitucion = uuidSustitucion,
+                                               .UsuarioId = Sesion.UsuarioActualID, .Ficha = ficha})
+    End Function
+
+#End Region
+
 End Module

@@ -48,8 +48,3 @@ Friend Class CargarCsdRequestDTO
     Public Property LlaveBase64 As String
     Public Property ContrasenaLlave As String
 End Class
-
-Friend Class TimbrarComplementoPagoRequestDTO
-    Public Property DocumentoCobroId As Long
-    Public Property UsuarioId As Integer
-End Class

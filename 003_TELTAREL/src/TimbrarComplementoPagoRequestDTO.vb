@@ -1,9 +1,0 @@
-Namespace TELTAREL
-    ''' <summary>
-    ''' Keyed by DocumentoCobroId, not the DocumentoId used in TimbrarDocumentoRequestDTO.
-    ''' </summary>
-    Public Class TimbrarComplementoPagoRequestDTO
-        Public Property DocumentoCobroId As Long
-        Public Property UsuarioId As Integer
-    End Class
-End Namespace
