@@ -11,6 +11,7 @@ Imports TELTAREL
 ''' database as it starts.</summary>
 <Collection("BaseDeDatos")>
 Public Class FacturacionTests
+    Implements IClassFixture(Of FinCfdi)
 
     <Fact>
     Public Sub Ticket_SeFacturaYTimbraYDaSuPdfYXml()
@@ -53,9 +54,9 @@ Public Class FacturacionTests
         Dim cobro As Long
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
-            cobro = CLng(EntornoCfdi.Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, cliente_id, usuario_id, moneda_id, fecha, total, estatus) SELECT id, 1, 1, " & EntornoCfdi.ClienteId & ", " & EntornoCfdi.UsuarioId & ", 1, now(), 232, 'APLICADO' FROM ven_tipos_documento WHERE codigo='DE0101' RETURNING id"))
+            cobro = CLng(EntornoCfdi.Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, cliente_id, usuario_id, moneda_id, fecha, total, estatus) SELECT id, 1, 1, " & EntornoCfdi.ClienteId & ", " & EntornoCfdi.AdminId & ", 1, now(), 232, 'APLICADO' FROM ven_tipos_documento WHERE codigo='DE0101' RETURNING id"))
             EntornoCfdi.Ejecutar(cn, "INSERT INTO ven_documentos_pagos (documento_id, forma_pago_id, importe, recibido) SELECT " & cobro & ", id, 232, 232 FROM cat_formas_pago WHERE clave_sat='03'")
-            EntornoCfdi.Ejecutar(cn, "INSERT INTO cxc_documentos_aplicaciones (documento_pago_id, documento_cargo_id, importe_aplicado, fecha, usuario_id) VALUES (" & cobro & ", " & factura.GetProperty("documentoId").GetInt64() & ", 232, now(), " & EntornoCfdi.UsuarioId & ")")
+            EntornoCfdi.Ejecutar(cn, "INSERT INTO cxc_documentos_aplicaciones (documento_pago_id, documento_cargo_id, importe_aplicado, fecha, usuario_id) VALUES (" & cobro & ", " & factura.GetProperty("documentoId").GetInt64() & ", 232, now(), " & EntornoCfdi.AdminId & ")")
         End Using
         Dim r = EntornoCfdi.Api("POST", "/api/facturacion/timbrar-complemento-pago", New With {.DocumentoCobroId = cobro, .UsuarioId = EntornoCfdi.AdminId})
         Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
@@ -126,14 +127,22 @@ Public Class FacturacionTests
 
 End Class
 
+Public Class FinCfdi
+    Implements IDisposable
+    Public Sub Dispose() Implements IDisposable.Dispose
+        EntornoCfdi.Terminar()
+    End Sub
+End Class
+
 Friend Module EntornoCfdi
     Friend Const Rfc As String = "EKU9003173C9"
     Friend Const Contrasena As String = "12345678a"
     Friend Const Captcha As String = "48213"
-    Friend UsuarioId, ClienteId, SucursalId, ArticuloId As Integer
+    Friend ClienteId, ArticuloId As Integer
     Friend Cer, Key As Byte()
     Private listo As Boolean
-    Private ReadOnly nombre As String = "teltarel_cfdi_test"
+    ' A database of this run's own: runs side by side don't drop each other's.
+    Private ReadOnly nombre As String = "teltarel_cfdi_" & Environment.ProcessId
 
     Private Function Servidor() As String
         Return Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
@@ -151,6 +160,8 @@ Friend Module EntornoCfdi
     Friend Function Preparar() As Boolean
         If String.IsNullOrWhiteSpace(Servidor()) Then Return False
         Dim b As New NpgsqlConnectionStringBuilder(Servidor()) With {.Database = nombre}
+        ' Loaded first, so a configuration file beside the tests can't take its place later.
+        Conexion.CargarConfiguracionConexion()
         Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
         Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
         Conexion.ConfigurarComoServidor()
@@ -159,7 +170,7 @@ Friend Module EntornoCfdi
             cn.Open()
             Ejecutar(cn, "DROP DATABASE IF EXISTS " & nombre & " WITH (FORCE)")
         End Using
-        Dim datos = Path.Combine(Path.GetTempPath(), "teltarel-cfdi-" & Guid.NewGuid().ToString("N"))
+        datos = Path.Combine(Path.GetTempPath(), "teltarel-cfdi-" & Guid.NewGuid().ToString("N"))
         Dim pac = TELTAREL.Stubs.Pac.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
         pac.StartAsync().GetAwaiter().GetResult()
         Environment.SetEnvironmentVariable("TELTAREL_PAC_URL", pac.Urls.First())
@@ -171,12 +182,11 @@ Friend Module EntornoCfdi
         Environment.SetEnvironmentVariable("TELTAREL_SAT_URL", sat.Urls.First())
         CrearCsd(datos)
         ' The server makes the database as it starts (base, then each module's structures and seeds).
-        ArrancarServidor()
+        ArrancarServidor(datos)
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
             Ejecutar(cn, "UPDATE sis_empresa_configuracion SET facturama_usuario='prueba', facturama_api_key='clave', facturama_modo='SANDBOX' WHERE id=1")
             Ejecutar(cn, "UPDATE tes_empresas SET nombre_fiscal='ESCUELA KEMPER URGATE', rfc='" & Rfc & "', regimen_fiscal='601', codigo_postal='42501' WHERE id=1")
-            UsuarioId = CInt(Escalar(cn, "INSERT INTO sis_usuarios (nombre, usuario, activo) VALUES ('Cajero', 'cajero', true) RETURNING id"))
             ClienteId = CInt(Escalar(cn, "INSERT INTO cat_clientes (empresa_id, nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo) VALUES (1, 'UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true) RETURNING id"))
             ArticuloId = CInt(Escalar(cn, "INSERT INTO cat_articulos (empresa_id, codigo, descripcion, clave_prod_serv_sat, clave_unidad_sat, objeto_impuesto, activo) VALUES (1, 'A1', 'Cuaderno', '14111500', 'H87', '02', true) RETURNING id"))
         End Using
@@ -205,7 +215,7 @@ Friend Module EntornoCfdi
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
             Dim id = CLng(Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, cliente_id, usuario_id, moneda_id, tipo_cambio, fecha, subtotal, descuento_total, impuesto_total, total, saldo, estatus, cfdi_metodo_pago, cfdi_forma_pago) " &
-                "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), " & If(clienteId.HasValue, clienteId.Value.ToString(), "NULL") & ", " & UsuarioId & ", 1, 1, now(), " & subtotal & ", 0, " & iva & ", " & (subtotal + iva) & ", 0, 'LIQUIDADO', 'PUE', '01' FROM ven_tipos_documento WHERE codigo='VS0201' RETURNING id"))
+                "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), " & If(clienteId.HasValue, clienteId.Value.ToString(), "NULL") & ", " & AdminId & ", 1, 1, now(), " & subtotal & ", 0, " & iva & ", " & (subtotal + iva) & ", 0, 'LIQUIDADO', 'PUE', '01' FROM ven_tipos_documento WHERE codigo='VS0201' RETURNING id"))
             Ejecutar(cn, "INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, cantidad, precio_unitario, importe_neto, descuento_importe, impuesto_id, impuesto_importe, impuesto_tasa, total_linea) VALUES (" &
                 id & ", 1, " & ArticuloId & ", 'A1', 'Cuaderno', 1, " & subtotal & ", " & subtotal & ", 0, 1, " & iva & ", 0.16, " & (subtotal + iva) & ")")
             Return id
@@ -213,15 +223,28 @@ Friend Module EntornoCfdi
     End Function
 
     Private proceso As Process
+    Private datos As String
+
+    ''' <summary>Stops the server and drops this run's database and folder.</summary>
+    Friend Sub Terminar()
+        If proceso Is Nothing Then Return
+        proceso.Kill(True)
+        proceso.WaitForExit(10000)
+        Directory.Delete(datos, True)
+        Using cn As New NpgsqlConnection(Servidor())
+            cn.Open()
+            Ejecutar(cn, "DROP DATABASE IF EXISTS " & nombre & " WITH (FORCE)")
+        End Using
+    End Sub
     Private ReadOnly http As New Net.Http.HttpClient()
     Friend Url As String
     Friend AdminId As Integer
 
     ''' <summary>The server (a copy of Servidor/ beside the tests) on this database and a free port,
     ''' pointed at the stand-ins, logged in as the factory admin.</summary>
-    Private Sub ArrancarServidor()
+    Private Sub ArrancarServidor(datos As String)
         Dim origen = Path.Combine(AppContext.BaseDirectory, "Servidor")
-        Dim carpeta = Path.Combine(Path.GetTempPath(), "teltarel-cfdi-servidor-" & Guid.NewGuid().ToString("N"))
+        Dim carpeta = Path.Combine(datos, "servidor")
         For Each f In Directory.GetFiles(origen, "*", SearchOption.AllDirectories)
             Dim destino = Path.Combine(carpeta, Path.GetRelativePath(origen, f))
             Directory.CreateDirectory(Path.GetDirectoryName(destino))
@@ -241,7 +264,6 @@ Friend Module EntornoCfdi
         psi.Environment("TELTAREL_PUERTO_HTTPS") = CStr(PuertoLibre())
         proceso = Process.Start(psi)
         proceso.BeginOutputReadLine() : proceso.BeginErrorReadLine()
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() proceso.Kill(True)
         Dim limite = Date.Now.AddSeconds(180)
         Do
             Try
