@@ -156,18 +156,20 @@ Public Class SitiosRespaldosTests
     End Sub
 
     <Fact>
-    Public Sub Sitios_LaSucursalSeRegistraConElCentralYElTechoDeLicenciaSigue()
+    Public Sub Sitios_LaSucursalSeRegistraNaceConElCatalogoDelCentralYElTechoDeLicenciaSigue()
         If s Is Nothing Then Return
         ' The fixture's server is the central; a second server of this program is the branch.
         s.Pedir("POST", "/api/sync/activar-local", "{""Codigo"":""MATRIZ"",""Nombre"":""Matriz"",""EsCentral"":true,""EmpresaId"":1,""Sucursales"":[1]}")
         Dim sucursal = s.Escalar("INSERT INTO sis_sucursales (empresa_id, nombre, activo) VALUES (1, 'Sucursal Norte', TRUE) RETURNING id")
         s.Pedir("POST", "/api/sync/sitios/registrar", "{""Sitio"":{""Codigo"":""NORTE"",""Nombre"":""Sucursal Norte"",""BloqueId"":1,""EmpresaId"":1},""Sucursales"":[" & sucursal & "]}")
+        s.Pedir("POST", "/api/articulos/guardar", "{""id"":0,""empresaId"":1,""codigo"":""SYNC1"",""descripcion"":""Pala de la matriz"",""precio1"":20,""activo"":true}")
         ' The branch's file; it carries the site's current token (issuing the file registers the site again).
         Dim archivo = s.Pedir("GET", "/api/sync/inicializacion/NORTE?url=" & Uri.EscapeDataString(s.Url))
         Dim inicio = archivo.GetRawText(), token = archivo.GetProperty("Token").GetString()
         Using b As New ServidorDePrueba("teltarel_sitios_sucursal", New Dictionary(Of String, String) From {{"TELTAREL_DATOS", Dispositivos.CarpetaNueva()}}, copia:=True)
             b.Pedir("POST", "/api/sync/inicializacion/aplicar", JsonSerializer.Serialize(New With {.Contenido = inicio, .Reemplazar = True}))
             Assert.Equal(1, b.Escalar("SELECT COUNT(*) FROM sync_sitios WHERE es_local AND codigo='NORTE' AND url_central='" & s.Url & "'"))
+            Assert.Equal(1, b.Escalar("SELECT COUNT(*) FROM cat_articulos WHERE codigo='SYNC1'"))
             b.Pedir("POST", "/api/sync/configurar-central", JsonSerializer.Serialize(New With {.Codigo = "MATRIZ", .Nombre = "Matriz", .Url = s.Url, .Token = token}))
             ' MULTISITIO goes past the ceiling only through the module's one-time trial, and that is
             ' once per machine: both servers here share it, so one side always stays behind it.
