@@ -77,7 +77,7 @@ Public Class FacturacionTests
             prenomina = CInt(EntornoCfdi.Escalar(cn, "INSERT INTO nom_prenominas (sucursal_id, fecha_inicio, fecha_fin, estado) VALUES (1, current_date - 6, current_date, 'CERRADA') RETURNING id"))
             EntornoCfdi.Ejecutar(cn, "INSERT INTO nom_prenomina_detalle (prenomina_id, empleado_id, sucursal_id, sueldo_base, tipo_pago, dias_trabajados, neto) VALUES (" & prenomina & ", " & empleado & ", 1, 2450, 'SEMANAL', 7, 2450)")
         End Using
-        NominaFiscalPos.GuardarSbc(empleado, 366.5D, New Date(2020, 1, 6))
+        EntornoCfdi.Api("POST", "/api/nomina/fiscal/sbc", New With {.EmpleadoId = empleado, .Sbc = 366.5D, .VigenteDesde = New Date(2020, 1, 6)})
         Dim r = EntornoCfdi.Api("POST", "/api/nomina/fiscal/timbrar?prenominaId=" & prenomina & "&empleadoId=" & empleado)
         Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensajeError").GetString())
         Dim xml = EntornoCfdi.Api("GET", "/api/nomina/fiscal/timbres/" & r.GetProperty("timbreId").GetInt64() & "/xml").GetProperty("valor").GetString()
