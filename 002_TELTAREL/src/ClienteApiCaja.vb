@@ -61,4 +61,21 @@ Partial Public Module ClienteApi
         Return ObtenerJson(Of HermanasBandejaPos.EsperaPorRecibirDTO)($"/api/hermanas/por-recibir/esperar?gen={generacion}")
     End Function
 
+    ''' <summary>
+    ''' Espera (hasta 25 s en el servidor) a que cambien los avisos de traspaso de la caja despues
+    ''' de la generacion dada: pedidos por surtir y envios por recibir.
+    ''' </summary>
+    Public Function EsperarAvisosTraspasoCaja(generacion As Long) As EsperaTraspasosDTO
+        Return ObtenerJson(Of EsperaTraspasosDTO)($"/api/traspasos/avisos-caja/esperar?gen={generacion}")
+    End Function
+
+    ''' <summary>El corte reabierto que le quedo al usuario de la sesion; Nothing si no tiene (204).</summary>
+    Public Function ObtenerMiCorteReabierto() As CorteReabiertoDTO
+        Return ObtenerJson(Of CorteReabiertoDTO)("/api/caja/cortes/reabierto-mio")
+    End Function
+
+    Public Function ObtenerCorteReabierto(cajaSesionId As Long) As CorteReabiertoDTO
+        Return ObtenerJson(Of CorteReabiertoDTO)($"/api/caja/cortes/{cajaSesionId}/reabierto")
+    End Function
+
 End Module

@@ -62,7 +62,7 @@ Partial Public Class PrincipalForm
         End If
     End Sub
 
-    ''' <summary>El acomodo de la barra; al cerrar se releen las preferencias y se rehace.</summary>
+    ''' <summary>El acomodo de la barra; al cerrarse pide RefrescarBarraAccesos.</summary>
     Private Sub ElegirAccesosBarra()
         AbrirAcomodoBarra()
     End Sub
@@ -71,6 +71,10 @@ Partial Public Class PrincipalForm
         Using f As New AccesosBarraForm()
             f.ShowDialog(Me)
         End Using
+    End Sub
+
+    ''' <summary>Al cerrarse el acomodo (AccesosBarraForm) se releen las preferencias y se rehace la barra.</summary>
+    Friend Sub RefrescarBarraAccesos()
         Try
             accesosUsuario = ClienteApi.ObtenerAccesosUsuario()
         Catch
