@@ -158,8 +158,8 @@ Public NotInheritable Class CatalogoPanel
         If btnNuevoOriginal IsNot Nothing Then
             Dim btnNuevo = New Button() With {.Text = "Nuevo", .Width = 100, .Height = 28, .Margin = New Padding(12, 2, 4, 0)}
             AddHandler btnNuevo.Click, Sub()
-                                           btnNuevoOriginal.PerformClick()
                                            MostrarFicha()
+                                           btnNuevoOriginal.PerformClick()
                                        End Sub
             rowBuscar.Controls.Add(btnNuevo)
         End If
@@ -394,8 +394,8 @@ Public NotInheritable Class CatalogoPanel
         ' id = 0 opens a blank record through the original Nuevo button when one exists. Without
         ' it, only the ficha is shown.
         If id = 0 Then
-            If btnNuevoOriginal IsNot Nothing Then btnNuevoOriginal.PerformClick()
             MostrarFicha()
+            If btnNuevoOriginal IsNot Nothing Then btnNuevoOriginal.PerformClick()
             Exit Sub
         End If
         ' Garantizá que el registro sea visible en el grid (limpia el buscador y el filtro Activo).

@@ -90,20 +90,22 @@ Public Class ClienteFiscalTests
 
     Private Shared Function Boton(padre As Control, texto As String) As Button
         For Each c As Control In padre.Controls
-            If TypeOf c Is Button AndAlso c.Text = texto Then Return DirectCast(c, Button)
+            If TypeOf c Is Button AndAlso c.Text = texto AndAlso c.Visible Then Return DirectCast(c, Button)
             Dim dentro = Boton(c, texto)
             If dentro IsNot Nothing Then Return dentro
         Next
         Return Nothing
     End Function
 
-    ' A withholding rule saved on the screen lands in its grid and the screen's test box applies it;
+    ' A new withholding rule (the list's Nuevo) saved on the screen lands in its grid and the screen's test box applies it;
     ' a Persona moral counterpart (12-character RFC) falls outside a rule for Personas fisicas.
     <Fact>
     Public Sub ReglasRetencion_LaReglaGuardadaSeAplicaEnLaPrueba()
         Using forma As New TELTAREL.ReglasRetencionForm()
             forma.Show()
             Application.DoEvents()
+            Dim grid = Campo(Of DataGridView)(forma, "grid")
+            Dim reglas = grid.Rows.Count
             Boton(forma, "Nuevo").PerformClick()
             Campo(Of TextBox)(forma, "txtCodigo").Text = "RET-FLETE-PF"
             Campo(Of TextBox)(forma, "txtNombre").Text = "IVA retenido a fleteros personas fisicas"
@@ -115,7 +117,7 @@ Public Class ClienteFiscalTests
             Campo(Of ComboBox)(forma, "cboBase").SelectedValue = "IMPORTE"
             Campo(Of CheckBox)(forma, "chkActivo").Checked = True
             Boton(forma, "Guardar").PerformClick()
-            Dim grid = Campo(Of DataGridView)(forma, "grid")
+            Assert.Equal(reglas + 1, grid.Rows.Count)
             Assert.Contains(grid.Rows.Cast(Of DataGridViewRow)(), Function(f) "RET-FLETE-PF".Equals(f.Cells("codigo").Value))
 
             Campo(Of ComboBox)(forma, "cboOperacion").SelectedValue = "COMPRA"
@@ -141,6 +143,7 @@ Public Class ClienteFiscalTests
         Using forma As New TELTAREL.ProveedoresForm()
             forma.Show()
             Application.DoEvents()
+            Dim antes = TELTAREL.ClienteApi.ObtenerProveedoresParaCombo().Rows.Count
             Boton(forma, "Nuevo").PerformClick()
             Dim codigo = Campo(Of TextBox)(forma, "txtCodigo")
             Assert.False(String.IsNullOrWhiteSpace(codigo.Text))
@@ -150,6 +153,7 @@ Public Class ClienteFiscalTests
             Dim id = CInt(Campo(Of TextBox)(forma, "txtId").Text)
             Assert.True(id > 0)
             Dim combo = TELTAREL.ClienteApi.ObtenerProveedoresParaCombo()
+            Assert.Equal(antes + 1, combo.Rows.Count)
             Assert.Contains(combo.Rows.Cast(Of System.Data.DataRow)(), Function(f As System.Data.DataRow) CInt(f("id")) = id AndAlso f("nombre").ToString().Contains("FLETES DEL NORTE"))
         End Using
     End Sub
