@@ -74,7 +74,7 @@ Public Class BuscarDocumentoForm
                                           End If
                                       End Sub
 
-        Vincular(txtFiltro, grid, AddressOf Buscar)
+        modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         lblAyuda.SetBounds(16, 62, grpFiltro.Width - 200, 20)
         lblAyuda.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right

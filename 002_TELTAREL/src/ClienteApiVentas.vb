@@ -355,6 +355,26 @@ Partial Public Module ClienteApi
         Return ApiTabla($"/api/ventas/reportes/por-cliente?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" & If(clienteId.HasValue, $"&clienteId={clienteId.Value}", ""))
     End Function
 
+    ''' <summary>Ventas para consultar; cada filtro en Nothing no filtra.</summary>
+    Public Function ObtenerVentasParaConsulta(clienteId As Integer?, estatus As String, desde As Date, hasta As Date, folio As Long?, tipoCodigo As String, filtro As String,
+                                              procesoNegocio As String, cajaId As Integer?, formaPago As String, surtidorId As Integer?) As DataTable
+        Dim ruta = $"/api/ventas/consulta?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&estatus={Uri.EscapeDataString(If(estatus, ""))}&tipoCodigo={Uri.EscapeDataString(If(tipoCodigo, ""))}" &
+                   $"&filtro={Uri.EscapeDataString(If(filtro, ""))}&procesoNegocio={Uri.EscapeDataString(If(procesoNegocio, ""))}&formaPago={Uri.EscapeDataString(If(formaPago, ""))}"
+        If clienteId.HasValue Then ruta &= $"&clienteId={clienteId.Value}"
+        If folio.HasValue Then ruta &= $"&folio={folio.Value}"
+        If cajaId.HasValue Then ruta &= $"&cajaId={cajaId.Value}"
+        If surtidorId.HasValue Then ruta &= $"&surtidorId={surtidorId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    ''' <summary>Compras para consultar; cada filtro en Nothing no filtra.</summary>
+    Public Function ObtenerComprasParaConsulta(proveedorId As Integer?, estatus As String, desde As Date, hasta As Date, folio As Long?, tipoCodigo As String, filtro As String) As DataTable
+        Dim ruta = $"/api/compras/consulta?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&estatus={Uri.EscapeDataString(If(estatus, ""))}&tipoCodigo={Uri.EscapeDataString(If(tipoCodigo, ""))}&filtro={Uri.EscapeDataString(If(filtro, ""))}"
+        If proveedorId.HasValue Then ruta &= $"&proveedorId={proveedorId.Value}"
+        If folio.HasValue Then ruta &= $"&folio={folio.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
     Public Function ObtenerCajasCatalogo() As DataTable
         Return ApiTabla("/api/caja/catalogo")
     End Function
