@@ -25,8 +25,8 @@ Namespace TELTAREL
 
         ' La página de Anexo 20 publica el archivo con una versión cambiante en el nombre
         ' (catCFDI_V_4_ddmmyyyy.xls), por lo que lo buscamos dinámicamente.
-        Private ReadOnly PaginaAnexo20 As String = "http://omawww.sat.gob.mx/tramitesyservicios/Paginas/anexo_20.htm"
-        Private ReadOnly BaseDocumentos As String = "http://omawww.sat.gob.mx/tramitesyservicios/Paginas/documentos/"
+        Private ReadOnly PaginaAnexo20 As String = If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "http://omawww.sat.gob.mx") & "/tramitesyservicios/Paginas/anexo_20.htm"
+        Private ReadOnly BaseDocumentos As String = If(Environment.GetEnvironmentVariable("TELTAREL_SAT_URL"), "http://omawww.sat.gob.mx") & "/tramitesyservicios/Paginas/documentos/"
 
         Public Sub Mapear(app As Microsoft.AspNetCore.Builder.WebApplication)
             ' En el servidor vive el catálogo SAT único: la actualización directa

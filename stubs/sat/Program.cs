@@ -4,6 +4,8 @@
 //   POST /SolicitaDescargaService.svc         bulk download request, signed with the e.firma
 //   POST /VerificaSolicitudDescargaService.svc  request status and its packages
 //   POST /DescargaMasivaService.svc           a package: zip of the CFDI XMLs
+//   GET /tramitesyservicios/Paginas/anexo_20.htm and .../documentos/{file}: the Annex 20 page and
+//        the catalogue files in documentos/ of the folder (CatalogosSatEndpoints)
 //   GET/POST /PTSC/ValidaRFC/...              the RFC validator page (ValidacionSatCaptchaPos):
 //        captcha image, then RFC + name + postal code checked against padron.txt (RFC|NAME|CP lines)
 // It answers from the CFDIs in the folder the run gives it (the PAC stand-in's folder: <Id>.xml
@@ -147,6 +149,13 @@ public static class Sat
             return Soap($"<RespuestaDescargaMasivaTercerosSalida xmlns=\"{NsDes}\"><Paquete>{Convert.ToBase64String(ms.ToArray())}</Paquete></RespuestaDescargaMasivaTercerosSalida>",
                 $"<h:respuesta xmlns:h=\"{NsDes}\" CodEstatus=\"5000\" Mensaje=\"Solicitud Aceptada\"/>");
         });
+        // Annex 20: a page that links each catalogue file the run put in documentos/, and the files.
+        var documentos = Path.Combine(carpeta, "documentos");
+        app.MapGet("/tramitesyservicios/Paginas/anexo_20.htm", () => Results.Content("<html><body>" + string.Concat((Directory.Exists(documentos) ? Directory.GetFiles(documentos) : [])
+            .Select(f => $"<a href=\"documentos/{Path.GetFileName(f)}\">{Path.GetFileName(f)}</a>")) + "</body></html>", "text/html"));
+        app.MapGet("/tramitesyservicios/Paginas/documentos/{archivo}", (string archivo) =>
+            File.Exists(Path.Combine(documentos, Path.GetFileName(archivo))) ? Results.File(Path.Combine(documentos, Path.GetFileName(archivo)), "application/vnd.ms-excel") : Results.NotFound());
+
         // RFC validator: one session per cookie, each with its captcha code and view state.
         var sesiones = new Dictionary<string, (string Codigo, string Estado)>();
         const string Ruta = "/PTSC/ValidaRFC/";

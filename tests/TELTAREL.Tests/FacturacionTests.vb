@@ -118,6 +118,31 @@ Public Class FacturacionTests
     End Sub
 
     <Fact>
+    Public Sub CatalogoSat_DeProductosYServiciosSeCargaDelAnexo20()
+        If Not EntornoCfdi.Preparar() Then Return
+        ' The catalogue file the SAT publishes, as the run gives it to the stand-in (xlsx content).
+        Dim celdas = Function(v As String()) String.Concat(v.Select(Function(x) "<c t=""inlineStr""><is><t>" & x & "</t></is></c>"))
+        Dim partes As New Dictionary(Of String, String) From {
+            {"[Content_Types].xml", "<Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/xl/workbook.xml"" ContentType=""application/vnd.openxmlformats-officedocument.spreadsheetml.sheet.main+xml""/><Override PartName=""/xl/worksheets/sheet1.xml"" ContentType=""application/vnd.openxmlformats-officedocument.spreadsheetml.worksheet+xml""/></Types>"},
+            {"_rels/.rels", "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""xl/workbook.xml""/></Relationships>"},
+            {"xl/workbook.xml", "<workbook xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main"" xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships""><sheets><sheet name=""c_ClaveProdServ"" sheetId=""1"" r:id=""rId1""/></sheets></workbook>"},
+            {"xl/_rels/workbook.xml.rels", "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/worksheet"" Target=""worksheets/sheet1.xml""/></Relationships>"},
+            {"xl/worksheets/sheet1.xml", "<worksheet xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main""><sheetData><row>" & celdas({"c_ClaveProdServ", "Descripción", "Incluir IVA trasladado"}) &
+                "</row><row>" & celdas({"14111500", "Papel de imprenta y papel de escribir", "Sí"}) & "</row><row>" & celdas({"01010101", "No existe en el catálogo", "Opcional"}) & "</row></sheetData></worksheet>"}}
+        Directory.CreateDirectory(Path.Combine(EntornoCfdi.CarpetaSat, "documentos"))
+        Using zip = IO.Compression.ZipFile.Open(Path.Combine(EntornoCfdi.CarpetaSat, "documentos", "catCFDI_V_4_20260101.xls"), IO.Compression.ZipArchiveMode.Create)
+            For Each p In partes
+                Using w As New StreamWriter(zip.CreateEntry(p.Key).Open())
+                    w.Write(p.Value)
+                End Using
+            Next
+        End Using
+        Dim r = EntornoCfdi.Api("POST", "/api/catalogos-sat/actualizar-prod-serv", New With {.UrlDirecta = CStr(Nothing)})
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensaje").GetString())
+        Assert.Equal(2, r.GetProperty("clavesCargadas").GetInt32())
+    End Sub
+
+    <Fact>
     Public Sub Csd_ConContrasenaEquivocadaDaElErrorDelCodigo()
         If Not EntornoCfdi.Preparar() Then Return
         Dim r = EntornoCfdi.CargarCsd("otra")
@@ -224,6 +249,12 @@ Friend Module EntornoCfdi
 
     Private proceso As Process
     Private datos As String
+
+    Friend ReadOnly Property CarpetaSat As String
+        Get
+            Return Path.Combine(datos, "pac")
+        End Get
+    End Property
 
     ''' <summary>Stops the server and drops this run's database and folder.</summary>
     Friend Sub Terminar()
