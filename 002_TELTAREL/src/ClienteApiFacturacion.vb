@@ -234,4 +234,23 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Cronograma de cobros y pagos"
+
+    ''' <summary>modulo es cxc (cobros) o cxp (pagos).</summary>
+    Public Function ObtenerCronograma(modulo As String, desde As Date, hasta As Date, incluirAtrasados As Boolean) As CronogramaDTO
+        Return ObtenerJson(Of CronogramaDTO)($"/api/cronograma/{Uri.EscapeDataString(modulo)}?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&atrasados={incluirAtrasados.ToString().ToLowerInvariant()}")
+    End Function
+
+    ''' <summary>Mueve la fecha prometida del documento; fecha Nothing la regresa a su vencimiento.</summary>
+    Public Function ReprogramarCobroPago(modulo As String, documentoId As Long, fecha As Date?, nota As String) As CronogramaItemDTO
+        Return PostearJson(Of ReprogramarRequestDTO, CronogramaItemDTO)($"/api/cronograma/{Uri.EscapeDataString(modulo)}/reprogramar",
+            New ReprogramarRequestDTO With {.DocumentoId = documentoId, .Fecha = fecha, .Nota = If(nota, "")})
+    End Function
+
+    Public Function ObtenerHistorialCronograma(modulo As String, documentoId As Long) As List(Of CronogramaMovimientoDTO)
+        Return If(ObtenerJson(Of List(Of CronogramaMovimientoDTO))($"/api/cronograma/{Uri.EscapeDataString(modulo)}/{documentoId}/historial"), New List(Of CronogramaMovimientoDTO))
+    End Function
+
+#End Region
+
 End Module
