@@ -745,7 +745,7 @@ Partial Public Class PrincipalForm
         Dim itemActualizar As New ToolStripMenuItem("Buscar actualizaciones...")
         ' The help entries are wired with AddHandler instead of Item, so they have no permission
         ' key. Only Acerca de goes through Item.
-        AddHandler itemActualizar.Click, Sub() BuscarActualizaciones()
+        AddHandler itemActualizar.Click, Sub() RevisarActualizacion()
         menuAyuda.DropDownItems.Add(itemActualizar)
         ' Demostraciones en video de los módulos.
         Dim itemVideos As New ToolStripMenuItem("Videos tutoriales...")
