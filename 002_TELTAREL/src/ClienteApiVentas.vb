@@ -375,6 +375,19 @@ Partial Public Module ClienteApi
         Return ApiTabla(ruta)
     End Function
 
+    Public Function ObtenerTiposVentaParaCombo() As DataTable
+        Return ApiTabla("/api/ventas/tipos-para-combo")
+    End Function
+
+    Public Function ObtenerTiposCompraParaCombo() As DataTable
+        Return ApiTabla("/api/compras/tipos-para-combo")
+    End Function
+
+    ''' <summary>La cadena de documentos (pedido, compra, venta...) de la que forma parte el documento.</summary>
+    Public Function ObtenerSeguimientoCadenaCompra(documentoId As Long) As SeguimientoCompraDTO
+        Return ObtenerJson(Of SeguimientoCompraDTO)($"/api/compras/seguimiento/{documentoId}")
+    End Function
+
     Public Function ObtenerCajasCatalogo() As DataTable
         Return ApiTabla("/api/caja/catalogo")
     End Function
