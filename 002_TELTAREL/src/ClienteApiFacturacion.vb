@@ -253,4 +253,23 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Devoluciones a proveedor"
+
+    Public Function ObtenerDevolucionesDeCompra(compraId As Long) As DataTable
+        Return ApiTabla($"/api/devoluciones-compras/compra/{compraId}/devoluciones")
+    End Function
+
+    ''' <summary>Cancela una devolucion a proveedor; devuelve el id de la cancelacion.</summary>
+    Public Function CancelarDevolucionCompra(devolucionId As Long, motivo As String) As Long
+        Return If(PostearJson(Of CancelarConMotivoRequestDTO, DocumentoIdResponseDTO)("/api/devoluciones-compras/cancelar", New CancelarConMotivoRequestDTO With {
+            .DocumentoId = devolucionId, .UsuarioId = Sesion.UsuarioActualID, .Motivo = motivo})?.DocumentoId, 0L)
+    End Function
+
+    ''' <summary>El tipo de documento por su codigo (CS0201, VS0101...).</summary>
+    Public Function ObtenerTipoDocumento(codigo As String) As TipoDocumentoInfo
+        Return ObtenerJson(Of TipoDocumentoInfo)("/api/documentos/tipo-documento/" & Uri.EscapeDataString(codigo))
+    End Function
+
+#End Region
+
 End Module
