@@ -272,4 +272,22 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Resumen antes de timbrar y catalogos del SAT"
+
+    ''' <summary>Las filas (clave, descripcion) de un catalogo del SAT (cat_sat_forma_pago, cat_sat_regimen_fiscal...).</summary>
+    Public Function ObtenerCatalogoSatCombo(tabla As String) As DataTable
+        Return ApiTabla("/api/catalogos/sat-combo/" & Uri.EscapeDataString(tabla))
+    End Function
+
+    Public Function ObtenerResumenTimbrado(documentoId As Long) As FacturacionElectronicaPos.ResumenTimbradoDTO
+        Return ObtenerJson(Of FacturacionElectronicaPos.ResumenTimbradoDTO)($"/api/facturacion/{documentoId}/resumen-timbrado")
+    End Function
+
+    ''' <summary>Las ultimas compras de un articulo, hasta tope renglones.</summary>
+    Public Function ObtenerUltimasComprasArticulo(articuloId As Integer, tope As Integer) As DataTable
+        Return ApiTabla($"/api/compras/articulo/{articuloId}/ultimas?tope={tope}")
+    End Function
+
+#End Region
+
 End Module
