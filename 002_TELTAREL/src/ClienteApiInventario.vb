@@ -1,0 +1,101 @@
+''' <summary>Las llamadas de las pantallas de tesoreria, inventarios, traspasos, produccion y maquila que no tenia ninguna pieza de ClienteApi.</summary>
+Partial Public Module ClienteApi
+
+#Region "Tesoreria"
+
+    ''' <summary>Catalogo de bancos; con soloActivos quedan fuera los inactivos.</summary>
+    Public Function ObtenerBancos(soloActivos As Boolean) As DataTable
+        Return ApiTabla($"/api/bancos?soloActivos={soloActivos.ToString().ToLowerInvariant()}")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de un banco; devuelve su id.</summary>
+    Public Function GuardarBanco(id As Integer, claveSat As String, nombre As String, razonSocial As String, activo As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/bancos", New With {.Id = id, .ClaveSat = claveSat, .Nombre = nombre, .RazonSocial = razonSocial, .Activo = activo})?.Id, 0)
+    End Function
+
+    Public Function ObtenerBancosParaSucursal() As DataTable
+        Return ApiTabla("/api/sucursales/bancos-para-combo")
+    End Function
+
+    ''' <summary>Movimientos con tarjeta del periodo; modo es el indice de BancosTerminalesPos.ModoMovimientosTarjeta y un filtro en Nothing no filtra.</summary>
+    Public Function ObtenerMovimientosTarjeta(desde As Date, hasta As Date, modo As Integer, sucursalId As Integer?, cajaId As Integer?,
+                                              formaPagoId As Integer?, repositorioId As Integer?) As DataTable
+        Dim ruta = $"/api/terminales/movimientos-tarjeta?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&modo={modo}"
+        If sucursalId.HasValue Then ruta &= $"&sucursalId={sucursalId.Value}"
+        If cajaId.HasValue Then ruta &= $"&cajaId={cajaId.Value}"
+        If formaPagoId.HasValue Then ruta &= $"&formaPagoId={formaPagoId.Value}"
+        If repositorioId.HasValue Then ruta &= $"&repositorioId={repositorioId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    ''' <summary>Pagos con tarjeta del periodo que se pueden mover de cuenta; sucursal o caja 0 no filtran.</summary>
+    Public Function ListarPagosParaReasignar(desde As Date, hasta As Date, sucursalId As Integer, cajaId As Integer) As DataTable
+        Return ApiTabla($"/api/pagos/reasignar?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&sucursalId={sucursalId}&cajaId={cajaId}")
+    End Function
+
+    Public Function ObtenerDestinosDePago(pagoId As Long) As List(Of DestinoPagoDTO)
+        Return ApiGet(Of List(Of DestinoPagoDTO))($"/api/pagos/{pagoId}/destinos")
+    End Function
+
+    Public Sub ReasignarCuentaDePago(pagoId As Long, terminalId As Integer?, repositorioId As Integer, motivo As String)
+        ApiPost(Of BooleanResponseDTO)("/api/pagos/reasignar", New With {.PagoId = pagoId, .TerminalId = terminalId, .RepositorioId = repositorioId,
+                                                                         .Motivo = motivo, .UsuarioId = Sesion.UsuarioActualID})
+    End Sub
+
+    Public Function ObtenerPolizas(desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/contabilidad/polizas?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
+    End Function
+
+    Public Function ObtenerDetallePoliza(polizaId As Long) As DataTable
+        Return ApiTabla($"/api/contabilidad/poliza/{polizaId}/detalle")
+    End Function
+
+    ''' <summary>Proyectos; con soloAbiertos, los que aun aceptan gastos.</summary>
+    Public Function ObtenerProyectos(soloAbiertos As Boolean) As List(Of ProyectoDTO)
+        Return ApiGet(Of List(Of ProyectoDTO))($"/api/proyectos?abiertos={soloAbiertos.ToString().ToLowerInvariant()}")
+    End Function
+
+    Public Function ObtenerGastosProyecto(proyectoId As Integer) As List(Of GastoProyectoDTO)
+        Return ApiGet(Of List(Of GastoProyectoDTO))($"/api/proyectos/{proyectoId}/gastos")
+    End Function
+
+    ''' <summary>Guarda el proyecto a nombre del usuario de la sesion y devuelve su id.</summary>
+    Public Function GuardarProyecto(proyecto As ProyectoDTO) As Integer
+        proyecto.UsuarioId = Sesion.UsuarioActualID
+        Return If(PostearJson(Of ProyectoDTO, IdResponseDTO)("/api/proyectos/guardar", proyecto)?.Id, 0)
+    End Function
+
+#End Region
+
+#Region "Inventarios y traspasos"
+
+    Public Function ObtenerArticulosMultiUnidad() As DataTable
+        Return ApiTabla("/api/reportes-inventario/articulos-multi-unidad")
+    End Function
+
+    Public Function ObtenerMercanciaEnTransito() As DataTable
+        Return ApiTabla("/api/traspasos/en-transito")
+    End Function
+
+#End Region
+
+#Region "Produccion y maquila"
+
+    Public Function ObtenerCentrosTrabajo() As DataTable
+        Return ApiTabla("/api/produccion/centros-trabajo")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de un centro de trabajo; devuelve su id.</summary>
+    Public Function GuardarCentroTrabajo(id As Integer, codigo As String, nombre As String, tipo As String, costoHora As Decimal,
+                                         descripcion As String, activo As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/produccion/centro-trabajo/guardar", New With {.Id = id, .Codigo = codigo, .Nombre = nombre, .Tipo = tipo,
+                                                                                                   .CostoHora = costoHora, .Descripcion = descripcion, .Activo = activo})?.Id, 0)
+    End Function
+
+    Public Function ObtenerMaquiladoresParaCombo() As DataTable
+        Return ApiTabla("/api/maquila/maquiladores/para-combo")
+    End Function
+
+#End Region
+
+End Module
