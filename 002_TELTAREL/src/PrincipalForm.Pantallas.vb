@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Opciones del menu principal cuyas pantallas no tenian quien las abriera: las de Replica (con
 ''' ReplicaUI.Abrir: el permiso de ver el estado o, si no lo tiene, el de los sitios) y el
-''' analisis de proveedor, los reportes por codigo; el aviso del dinero por recibir.
+''' analisis de proveedor, los reportes por codigo, las paginas del servidor; el aviso del dinero por
+''' recibir.
 ''' </summary>
 Partial Public Class PrincipalForm
 
@@ -58,6 +59,15 @@ Partial Public Class PrincipalForm
             Return
         End If
         SesionUI.AbrirFormularioConPermiso(reporte.Permiso, New VisorReporteForm(reporte), Me)
+    End Sub
+
+    ''' <summary>Una pagina que sirve el servidor (la ruta dada), en el navegador del equipo.</summary>
+    Private Sub AbrirPaginaDelServidor(ruta As String)
+        Try
+            Process.Start(New ProcessStartInfo(ClienteApi.UrlBase.TrimEnd("/"c) & ruta) With {.UseShellExecute = True})
+        Catch ex As Exception
+            MessageBox.Show(Me, "No se pudo abrir el navegador: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
     End Sub
 
     Private avisoDinero As NotifyIcon
