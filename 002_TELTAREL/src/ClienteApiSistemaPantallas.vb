@@ -1,0 +1,135 @@
+''' <summary>
+''' Lo que piden las pantallas del menu Sistema y Replica: autorizaciones y claves del supervisor,
+''' bitacoras, folios, sucursales, bascula del servidor y enlaces pendientes entre empresas.
+''' </summary>
+Partial Public Module ClienteApi
+
+    ''' <summary>Las autorizaciones registradas entre dos fechas; el filtro busca en su texto.</summary>
+    Public Function ObtenerAutorizaciones(desde As Date, hasta As Date, filtro As String) As DataTable
+        Return ApiTabla($"/api/auditoria/autorizaciones?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&filtro={Uri.EscapeDataString(If(filtro, ""))}")
+    End Function
+
+    ''' <summary>La clave del supervisor que sigue vigente (texto y hora en que se genero); Nothing si no hay.</summary>
+    Public Function ObtenerClaveVigente(usuarioId As Integer) As (String, DateTime)?
+        Dim r = ObtenerJsonOPcional(Of ClaveVigenteDTO)($"/api/claves-autorizacion/vigente/{usuarioId}")
+        If r Is Nothing OrElse String.IsNullOrEmpty(r.Clave) Then Return Nothing
+        Return (r.Clave, r.FechaGeneracion)
+    End Function
+
+    ''' <summary>Genera la clave de autorizacion del usuario; la anterior deja de valer.</summary>
+    Public Function GenerarClaveAutorizacion(usuarioId As Integer) As String
+        Dim r = PostearJson(Of GenerarClaveRequestDTO, ClaveGeneradaDTO)("/api/claves-autorizacion/generar",
+            New GenerarClaveRequestDTO With {.UsuarioId = usuarioId})
+        Return If(r?.Clave, "")
+    End Function
+
+    ''' <summary>Los valores distintos de la bitacora en el periodo, un renglon por valor con su tipo (usuario, accion, modulo, formulario).</summary>
+    Public Function ObtenerValoresFiltroBitacora(desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/auditoria/bitacora-valores-filtro?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
+    End Function
+
+    ''' <summary>La bitacora general; un filtro Nothing no filtra.</summary>
+    Public Function ObtenerBitacora(desde As Date, hasta As Date, filtro As String, usuario As String, accion As String,
+                                    modulo As String, formulario As String) As DataTable
+        Return ApiTabla($"/api/auditoria/bitacora?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" &
+                        $"&filtro={Uri.EscapeDataString(If(filtro, ""))}" & ParametroOpcional("usuario", usuario) &
+                        ParametroOpcional("accion", accion) & ParametroOpcional("modulo", modulo) & ParametroOpcional("formulario", formulario))
+    End Function
+
+    Public Function ObtenerProcesosEjecutados(desde As Date, hasta As Date, usuario As String) As DataTable
+        Return ApiTabla($"/api/auditoria/procesos-ejecutados?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" & ParametroOpcional("usuario", usuario))
+    End Function
+
+    ''' <summary>La bitacora del canal de replica de un sitio ("" = todos), hasta el limite de renglones.</summary>
+    Public Function ObtenerBitacoraReplica(sitio As String, limite As Integer) As List(Of BitacoraSyncDTO)
+        Return If(ObtenerJson(Of List(Of BitacoraSyncDTO))($"/api/sync/bitacora?sitio={Uri.EscapeDataString(If(sitio, ""))}&limite={limite}"),
+                  New List(Of BitacoraSyncDTO)())
+    End Function
+
+    ''' <summary>Los modulos que tienen tipos de documento (para filtrar los folios).</summary>
+    Public Function ObtenerModulosDistintosTiposDocumento() As List(Of String)
+        Dim r = ObtenerJson(Of ModulosResponseDTO)("/api/tipos-documento-admin/modulos")
+        Return If(r?.Modulos, New List(Of String)())
+    End Function
+
+    Public Function ObtenerReporteFolios(empresaId As Integer?, sucursalId As Integer?, moduloCodigo As String,
+                                         tipoDocumentoId As Integer?, soloActivas As Boolean) As DataTable
+        Return ApiTabla("/api/folios/reporte?soloActivas=" & soloActivas.ToString().ToLowerInvariant() &
+                        If(empresaId.HasValue, $"&empresaId={empresaId.Value}", "") &
+                        If(sucursalId.HasValue, $"&sucursalId={sucursalId.Value}", "") &
+                        ParametroOpcional("moduloCodigo", moduloCodigo) &
+                        If(tipoDocumentoId.HasValue, $"&tipoDocumentoId={tipoDocumentoId.Value}", ""))
+    End Function
+
+    ''' <summary>Las sucursales con todos sus datos (activas e inactivas).</summary>
+    Public Function ObtenerSucursalesCatalogo() As DataTable
+        Return ApiTabla("/api/sucursales/catalogo")
+    End Function
+
+    ''' <summary>Las cuentas de banco que una sucursal puede tener por default.</summary>
+    Public Function ObtenerBancosParaSucursal() As DataTable
+        Return ApiTabla("/api/sucursales/bancos-para-combo")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de una sucursal; devuelve su id.</summary>
+    Public Function GuardarSucursal(id As Integer, nombre As String, domicilio As String, telefono As String, activo As Boolean,
+                                    codigoPostal As String, posOcultarSinExistencia As Boolean?, bloquearVentaBajoCosto As Boolean?,
+                                    redondearTotal As Boolean?, redondeoPaso As Decimal?, faltantePermitido As Decimal?,
+                                    faltantePermitidoActivo As Boolean?, valeDevolucionDias As Integer?) As Integer
+        Dim r = PostearJson(Of GuardarSucursalRequestDTO, IdResponseDTO)("/api/sucursales/guardar", New GuardarSucursalRequestDTO With {
+            .Id = id, .Nombre = nombre, .Domicilio = domicilio, .Telefono = telefono, .Activo = activo, .CodigoPostal = codigoPostal,
+            .PosOcultarSinExistencia = posOcultarSinExistencia, .BloquearVentaBajoCosto = bloquearVentaBajoCosto,
+            .RedondearTotal = redondearTotal, .RedondeoPaso = redondeoPaso, .FaltantePermitido = faltantePermitido,
+            .FaltantePermitidoActivo = faltantePermitidoActivo, .ValeDevolucionDias = valeDevolucionDias})
+        Return If(r Is Nothing, 0, CInt(r.Id))
+    End Function
+
+    ''' <summary>La cuenta de banco por default de la sucursal; Nothing la quita.</summary>
+    Public Sub AsignarBancoDeSucursal(sucursalId As Integer, repositorioBancoId As Integer?)
+        PostearJson(Of Object, Object)($"/api/sucursales/{sucursalId}/banco" &
+            If(repositorioBancoId.HasValue, $"?repositorioBancoId={repositorioBancoId.Value}", ""), Nothing)
+    End Sub
+
+    Public Function ObtenerEmpresasParaGrid() As DataTable
+        Return ApiTabla("/api/empresas/grid")
+    End Function
+
+    ''' <summary>La bascula conectada al servidor: su configuracion y los puertos que el servidor ve.</summary>
+    Public Function ObtenerBasculaServidor() As BasculaServidorEstadoDTO
+        Return ObtenerJson(Of BasculaServidorEstadoDTO)("/api/bascula/estado")
+    End Function
+
+    Public Function GuardarBasculaServidor(config As BasculaServidorConfigDTO) As BasculaServidorEstadoDTO
+        Return PostearJson(Of BasculaServidorConfigDTO, BasculaServidorEstadoDTO)("/api/bascula/configurar", config)
+    End Function
+
+    ''' <summary>Una lectura de la bascula del servidor para la caja que la tiene asignada.</summary>
+    Public Function LeerPesoDelServidor(cajaId As Integer) As PesoBasculaDTO
+        Return ObtenerJson(Of PesoBasculaDTO)($"/api/bascula/peso?cajaId={cajaId}")
+    End Function
+
+    ''' <summary>Los documentos que esperan generarse en otra empresa del grupo; estado "" = todos, empresa 0 = todas.</summary>
+    Public Function ObtenerEnlacesPendientes(estado As String, empresaDestinoId As Integer) As List(Of EnlacePendienteDTO)
+        Return If(ObtenerJson(Of List(Of EnlacePendienteDTO))(
+            $"/api/enlaces-empresa/pendientes?estado={Uri.EscapeDataString(If(estado, ""))}&empresaDestinoId={empresaDestinoId}"),
+            New List(Of EnlacePendienteDTO)())
+    End Function
+
+    ''' <summary>Genera en la empresa destino el documento del pendiente, a nombre del usuario de la sesion.</summary>
+    Public Function GenerarEnlacePendiente(pendienteId As Long) As GenerarEnlaceResultadoDTO
+        Return PostearJson(Of GenerarEnlaceRequestDTO, GenerarEnlaceResultadoDTO)("/api/enlaces-empresa/generar",
+            New GenerarEnlaceRequestDTO With {.PendienteId = pendienteId, .UsuarioId = Sesion.UsuarioActualID})
+    End Function
+
+    Public Sub DescartarEnlacePendiente(pendienteId As Long)
+        PostearJson(Of GenerarEnlaceRequestDTO, Object)("/api/enlaces-empresa/descartar",
+            New GenerarEnlaceRequestDTO With {.PendienteId = pendienteId, .UsuarioId = Sesion.UsuarioActualID})
+    End Sub
+
+    ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
+    Private Function ParametroOpcional(nombre As String, valor As String) As String
+        If String.IsNullOrEmpty(valor) Then Return ""
+        Return $"&{nombre}={Uri.EscapeDataString(valor)}"
+    End Function
+
+End Module
