@@ -46,4 +46,15 @@ Public Class ClienteCajaTests
         Assert.NotNull(TELTAREL.ClienteApi.ObtenerMovimientosCaja(sucursalId, "", "", Date.Today.AddDays(-7), Date.Today, Nothing))
         Assert.NotEmpty(TELTAREL.ClienteApi.ObtenerSucursalesConAcceso().Rows)
     End Sub
+
+    ' Sales queries: the report and consultation screens load their tables without a message.
+    <Fact>
+    Public Sub ConsultasDeVentas_AbrenConSusTablas()
+        For Each f As Form In {New TELTAREL.ConsultaVentasForm("VS0103"), New TELTAREL.ReportePendientesVentaForm("FACTURAR"), New TELTAREL.HistorialCancelacionesForm()}
+            Using f
+                Dim grid = f.Controls.OfType(Of DataGridView)().Single()
+                Assert.IsType(Of DataTable)(grid.DataSource)
+            End Using
+        Next
+    End Sub
 End Class
