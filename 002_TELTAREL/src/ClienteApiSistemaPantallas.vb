@@ -66,11 +66,6 @@ Partial Public Module ClienteApi
         Return ApiTabla("/api/sucursales/catalogo")
     End Function
 
-    ''' <summary>Las cuentas de banco que una sucursal puede tener por default.</summary>
-    Public Function ObtenerBancosParaSucursal() As DataTable
-        Return ApiTabla("/api/sucursales/bancos-para-combo")
-    End Function
-
     ''' <summary>Alta (id 0) o cambio de una sucursal; devuelve su id.</summary>
     Public Function GuardarSucursal(id As Integer, nombre As String, domicilio As String, telefono As String, activo As Boolean,
                                     codigoPostal As String, posOcultarSinExistencia As Boolean?, bloquearVentaBajoCosto As Boolean?,
