@@ -43,7 +43,7 @@ Public Class BuscarRefaccionForm
                                           If e.KeyCode = Keys.Enter Then e.SuppressKeyPress = True : Buscar()
                                       End Sub
         ' Busqueda dinamica: lo que escribe la persona va actualizando el resultado sin tener que pulsar Buscar.
-        Vincular(txtFiltro, grid, AddressOf Buscar)
+        modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         Dim btnSeleccionar As New Button With {.Text = "Seleccionar", .Left = 660, .Top = 41, .Width = 110, .Height = 28, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
         Me.Controls.Add(btnSeleccionar)

@@ -1,0 +1,200 @@
+''' <summary>
+''' Las llamadas de las pantallas de logistica, nomina, recursos humanos y checadores que no tenia
+''' ninguna pieza de ClienteApi. El usuario que pasan las pantallas lo pone el servidor con la sesion.
+''' </summary>
+Partial Public Module ClienteApi
+
+#Region "Logistica: vehiculos y choferes"
+
+    Public Function ObtenerVehiculos() As DataTable
+        Return ApiTabla("/api/logistica/vehiculos")
+    End Function
+
+    Public Function ObtenerVehiculoDetalle(id As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/vehiculo/{id}")
+    End Function
+
+    Public Function ObtenerPolizasVehiculo(id As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/vehiculo/{id}/polizas")
+    End Function
+
+    ''' <summary>Guarda la unidad (id 0 = nueva) y devuelve su id.</summary>
+    Public Function GuardarVehiculo(id As Integer, placa As String, numeroEconomico As String, marca As String, modelo As String,
+                                    anio As Integer?, sucursalId As Integer?, aseguradora As String, numeroPoliza As String,
+                                    polizaDesde As Date, polizaHasta As Date, verificacionHasta As Date, kilometraje As Decimal,
+                                    activo As Boolean, configVehicularClave As String, permisoSctTipo As String,
+                                    permisoSctNumero As String, pesoBrutoVehicular As Decimal, aplicaCartaPorte As Boolean,
+                                    numeroSerie As String, uso As String, propietario As String, sinPlaca As Boolean) As Integer
+        Dim req As New GuardarVehiculoRequestDTO With {.Id = id, .Placa = placa, .NumeroEconomico = numeroEconomico,
+            .Marca = marca, .Modelo = modelo, .Anio = anio, .SucursalId = sucursalId, .Aseguradora = aseguradora,
+            .NumeroPoliza = numeroPoliza, .PolizaDesde = polizaDesde, .PolizaHasta = polizaHasta,
+            .VerificacionHasta = verificacionHasta, .Kilometraje = kilometraje, .Activo = activo,
+            .ConfigVehicularClave = configVehicularClave, .PermisoSctTipo = permisoSctTipo,
+            .PermisoSctNumero = permisoSctNumero, .PesoBrutoVehicular = pesoBrutoVehicular,
+            .AplicaCartaPorte = aplicaCartaPorte, .NumeroSerie = numeroSerie, .Uso = uso,
+            .Propietario = propietario, .SinPlaca = sinPlaca}
+        Return If(PostearJson(Of GuardarVehiculoRequestDTO, IdResponseDTO)("/api/logistica/vehiculo/guardar", req)?.Id, 0)
+    End Function
+
+    Public Function ObtenerChoferesCatalogo() As DataTable
+        Return ApiTabla("/api/logistica/choferes")
+    End Function
+
+    Public Function ObtenerTiposFiguraTransporte() As DataTable
+        Return ApiTabla("/api/logistica/tipos-figura-transporte")
+    End Function
+
+    Public Function ObtenerChoferDetalle(id As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/chofer/{id}")
+    End Function
+
+    ''' <summary>Guarda el chofer (id 0 = nuevo) y devuelve su id.</summary>
+    Public Function GuardarChofer(id As Integer, codigo As String, nombre As String, telefono As String, licenciaNumero As String,
+                                  licenciaVigencia As Date, activo As Boolean, rfc As String, tipoFiguraClave As String) As Integer
+        Dim req As New GuardarChoferRequestDTO With {.Id = id, .Codigo = codigo, .Nombre = nombre, .Telefono = telefono,
+            .LicenciaNumero = licenciaNumero, .LicenciaVigencia = licenciaVigencia, .Activo = activo, .Rfc = rfc,
+            .TipoFiguraClave = tipoFiguraClave}
+        Return If(PostearJson(Of GuardarChoferRequestDTO, IdResponseDTO)("/api/logistica/chofer/guardar", req)?.Id, 0)
+    End Function
+
+#End Region
+
+#Region "Logistica: check-in y taller"
+
+    ''' <summary>Abre el check-in de la unidad; el servidor arma las lineas del checklist. Devuelve su id.</summary>
+    Public Function IniciarCheckin(vehiculoId As Integer, choferId As Integer, sucursalId As Integer, kilometraje As Decimal,
+                                   observaciones As String, usuarioId As Integer) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/logistica/checkin", New IniciarCheckinRequestDTO With {
+            .VehiculoId = vehiculoId, .ChoferId = choferId, .SucursalId = sucursalId, .Kilometraje = kilometraje,
+            .Observaciones = observaciones, .UsuarioId = usuarioId})?.Id, 0)
+    End Function
+
+    Public Sub CapturarPuntoCheckin(detalleId As Integer, resultado As String, observaciones As String, usuarioId As Integer)
+        ApiPost(Of Object)("/api/logistica/checkin/punto", New CapturarPuntoCheckinRequestDTO With {
+            .DetalleId = detalleId, .Resultado = resultado, .Observaciones = observaciones, .UsuarioId = usuarioId})
+    End Sub
+
+    Public Sub CerrarCheckin(checkinId As Integer, usuarioId As Integer)
+        ApiPost(Of Object)("/api/logistica/checkin/cerrar", New CerrarCheckinRequestDTO With {.CheckinId = checkinId, .UsuarioId = usuarioId})
+    End Sub
+
+    Public Function ObtenerCheckins(vehiculoId As Integer?, desde As Date, hasta As Date) As DataTable
+        Dim ruta = $"/api/logistica/checkins?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If vehiculoId.HasValue Then ruta &= $"&vehiculoId={vehiculoId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerDetalleCheckin(checkinId As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/checkin/{checkinId}/detalle")
+    End Function
+
+    Public Function ObtenerOrdenesTaller(vehiculoId As Integer?, estatus As String, desde As Date, hasta As Date) As DataTable
+        Dim ruta = $"/api/logistica/ordenes-taller?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If vehiculoId.HasValue Then ruta &= $"&vehiculoId={vehiculoId.Value}"
+        If Not String.IsNullOrEmpty(estatus) Then ruta &= "&estatus=" & Uri.EscapeDataString(estatus)
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerDetalleOrdenTaller(ordenId As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/orden-taller/{ordenId}/detalle")
+    End Function
+
+    Public Sub CambiarEstatusOrdenTaller(ordenId As Integer, nuevoEstatus As String, usuarioId As Integer, motivo As String)
+        ApiPost(Of Object)("/api/logistica/orden-taller/estatus",
+                           New With {.OrdenId = ordenId, .NuevoEstatus = nuevoEstatus, .UsuarioId = usuarioId, .Motivo = motivo})
+    End Sub
+
+    ''' <summary>Aplica al kardex una orden guardada sin aplicar; devuelve el asiento.</summary>
+    Public Function AplicarOrdenTaller(ordenId As Integer, usuarioId As Integer) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/logistica/orden-taller/aplicar", New With {.OrdenId = ordenId, .UsuarioId = usuarioId})?.Id, 0)
+    End Function
+
+    ''' <summary>Cancela la orden (si ya estaba aplicada, el servidor devuelve las piezas); devuelve el asiento de reversa.</summary>
+    Public Function CancelarOrdenTaller(ordenId As Integer, usuarioId As Integer, motivo As String) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/logistica/orden-taller/cancelar",
+                                            New With {.OrdenId = ordenId, .UsuarioId = usuarioId, .Motivo = motivo})?.Id, 0)
+    End Function
+
+    Public Function ObtenerEstatusOrdenTaller(soloActivos As Boolean) As DataTable
+        Return ApiTabla("/api/logistica/estatus-orden-taller?soloActivos=" & If(soloActivos, "true", "false"))
+    End Function
+
+    Public Function GuardarEstatusOrdenTaller(id As Integer, codigo As String, nombre As String, orden As Integer,
+                                              estatusPrecedenteId As Integer?, activo As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/logistica/estatus-orden-taller/guardar", New With {.Id = id, .Codigo = codigo,
+            .Nombre = nombre, .Orden = orden, .EstatusPrecedenteId = estatusPrecedenteId, .Activo = activo})?.Id, 0)
+    End Function
+
+    Public Sub EliminarEstatusOrdenTaller(id As Integer)
+        ApiPost(Of Object)($"/api/logistica/estatus-orden-taller/eliminar/{id}", Nothing)
+    End Sub
+
+    Public Function ObtenerTalleresExternos(filtro As String, soloActivos As Boolean, soloCarretera As Boolean) As DataTable
+        Return ApiTabla("/api/logistica/talleres-externos?filtro=" & Uri.EscapeDataString(If(filtro, "")) &
+                        "&soloActivos=" & If(soloActivos, "true", "false") & "&soloCarretera=" & If(soloCarretera, "true", "false"))
+    End Function
+
+    Public Function GuardarTallerExterno(id As Integer, codigo As String, nombre As String, proveedorId As Integer?, telefono As String,
+                                         contacto As String, direccion As String, ciudad As String, estado As String, carreteraKm As String,
+                                         especialidad As String, atiendeEnCarretera As Boolean, horario As String, observaciones As String,
+                                         activo As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/logistica/taller-externo/guardar", New With {.Id = id, .Codigo = codigo,
+            .Nombre = nombre, .ProveedorId = proveedorId, .Telefono = telefono, .Contacto = contacto, .Direccion = direccion,
+            .Ciudad = ciudad, .Estado = estado, .CarreteraKm = carreteraKm, .Especialidad = especialidad,
+            .AtiendeEnCarretera = atiendeEnCarretera, .Horario = horario, .Observaciones = observaciones, .Activo = activo})?.Id, 0)
+    End Function
+
+    Public Function ObtenerArticulosRefaccion(filtro As String, almacenId As Integer) As DataTable
+        Return ApiTabla("/api/logistica/articulos-refaccion?filtro=" & Uri.EscapeDataString(If(filtro, "")) & $"&almacenId={almacenId}")
+    End Function
+
+    Public Function ObtenerAlmacenesRefacciones(sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/almacenes-refacciones/{sucursalId}")
+    End Function
+
+    Public Function ObtenerAlmacenRefaccionesPorDefecto(sucursalId As Integer) As Integer
+        Return If(ApiGet(Of IdResponseDTO)($"/api/logistica/almacen-refacciones-default/{sucursalId}")?.Id, 0)
+    End Function
+
+    Public Function ObtenerRefaccionesParaPedido(almacenId As Integer, soloBajoMinimo As Boolean) As DataTable
+        Return ApiTabla($"/api/logistica/refacciones-para-pedido?almacenId={almacenId}&soloBajoMinimo=" & If(soloBajoMinimo, "true", "false"))
+    End Function
+
+    ''' <summary>Genera la orden de compra de refacciones al proveedor; devuelve su id.</summary>
+    Public Function GenerarPedidoRefacciones(sucursalId As Integer, almacenRefaccionesId As Integer, proveedorId As Integer,
+                                             lineas As List(Of LineaCompraDTO), observaciones As String, usuarioId As Integer,
+                                             ordenTallerId As Integer?) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/logistica/pedido-refacciones", New PedidoRefaccionesRequestDTO With {
+            .SucursalId = sucursalId, .AlmacenRefaccionesId = almacenRefaccionesId, .ProveedorId = proveedorId,
+            .Lineas = lineas, .Observaciones = observaciones, .OrdenTallerId = ordenTallerId})?.Id, 0)
+    End Function
+
+#End Region
+
+#Region "Checadores: importacion de la base del checador"
+
+    Public Function ObtenerConexionChecador() As ConexionChecadorDTO
+        Return ApiGet(Of ConexionChecadorDTO)("/api/importaciones/checador/conexion")
+    End Function
+
+    Public Sub GuardarConexionChecador(conexion As ConexionChecadorDTO)
+        PostearJson(Of ConexionChecadorDTO, Object)("/api/importaciones/checador/conexion/guardar", conexion)
+    End Sub
+
+    ''' <summary>Prueba la conexion capturada, aunque no este guardada.</summary>
+    Public Function ProbarConexionChecador(conexion As ConexionChecadorDTO) As ResultadoConexionChecadorDTO
+        Return PostearJson(Of ConexionChecadorDTO, ResultadoConexionChecadorDTO)("/api/importaciones/checador/probar-conexion", conexion)
+    End Function
+
+    Public Function AnalizarChecador() As AnalisisChecadorDTO
+        Return ApiGet(Of AnalisisChecadorDTO)("/api/importaciones/checador/analizar")
+    End Function
+
+    ''' <summary>Importa (o con Simular, solo cuenta) las tablas del checador.</summary>
+    Public Function ImportarChecador(opciones As OpcionesImportacionChecadorDTO) As ResultadoImportacionChecadorDTO
+        Return PostearJson(Of OpcionesImportacionChecadorDTO, ResultadoImportacionChecadorDTO)("/api/importaciones/checador/importar", opciones)
+    End Function
+
+#End Region
+
+End Module
