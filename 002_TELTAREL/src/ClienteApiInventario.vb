@@ -1,3 +1,5 @@
+Imports System.Text.Json
+
 ''' <summary>Las llamadas de las pantallas de tesoreria, inventarios, traspasos, produccion y maquila que no tenia ninguna pieza de ClienteApi.</summary>
 Partial Public Module ClienteApi
 
@@ -63,6 +65,82 @@ Partial Public Module ClienteApi
     Public Function GuardarProyecto(proyecto As ProyectoDTO) As Integer
         proyecto.UsuarioId = Sesion.UsuarioActualID
         Return If(PostearJson(Of ProyectoDTO, IdResponseDTO)("/api/proyectos/guardar", proyecto)?.Id, 0)
+    End Function
+
+    ''' <summary>Cobros de terminal sin documento de los ultimos dias.</summary>
+    Public Function ObtenerCobrosTerminalHuerfanos(dias As Integer) As List(Of CobroTerminalDTO)
+        Return ApiGet(Of List(Of CobroTerminalDTO))($"/api/terminal/huerfanos?dias={dias}")
+    End Function
+
+    Public Sub AmarrarCobroTerminal(cobroId As Long, documentoId As Long)
+        ApiPost(Of CobroTerminalDTO)("/api/terminal/cobro/amarrar", New With {.CobroId = cobroId, .DocumentoId = documentoId})
+    End Sub
+
+    ''' <summary>Recibe el deposito de una empresa hermana; devuelve el id del documento que lo asienta.</summary>
+    Public Function ConfirmarBandejaHermana(id As Long, req As ResolverBandejaRequestDTO) As Long
+        Return If(PostearJson(Of ResolverBandejaRequestDTO, DocumentoIdResponseDTO)($"/api/hermanas/bandeja/{id}/confirmar", req)?.DocumentoId, 0L)
+    End Function
+
+    Public Sub RechazarBandejaHermana(id As Long, motivo As String)
+        PostearJson(Of ResolverBandejaRequestDTO, ResultadoSimpleDTO)($"/api/hermanas/bandeja/{id}/rechazar", New ResolverBandejaRequestDTO With {.Motivo = motivo})
+    End Sub
+
+    ''' <summary>Recibe un envio de dinero con lo contado, a nombre del usuario de la sesion.</summary>
+    Public Function RecibirEnvioDinero(envioId As Long, contado As Decimal, motivo As String) As RecepcionDineroResultadoDTO
+        Return ApiPost(Of RecepcionDineroResultadoDTO)($"/api/tesoreria/envios/{envioId}/recibir", New With {.Contado = contado, .Motivo = motivo, .UsuarioId = Sesion.UsuarioActualID})
+    End Function
+
+    Public Function ObtenerCuentasContablesParaCombo() As DataTable
+        Return ApiTabla("/api/contabilidad/cuentas-para-combo")
+    End Function
+
+    Public Function ObtenerCuentasContables() As DataTable
+        Return ApiTabla("/api/contabilidad/cuentas")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de una cuenta contable; devuelve su id.</summary>
+    Public Function GuardarCuentaContable(id As Integer, codigo As String, nombre As String, naturaleza As String, tipoCuenta As String,
+                                          aceptaMovimientos As Boolean, codigoAgrupadorSat As String, parentId As Integer?, activo As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/contabilidad/cuenta/guardar", New With {.Id = id, .Codigo = codigo, .Nombre = nombre, .Naturaleza = naturaleza,
+            .TipoCuenta = tipoCuenta, .AceptaMovimientos = aceptaMovimientos, .CodigoAgrupadorSat = codigoAgrupadorSat, .ParentId = parentId, .Activo = activo})?.Id, 0)
+    End Function
+
+    Public Sub EliminarCuentaContable(id As Integer)
+        ApiPost(Of Object)("/api/contabilidad/cuenta/eliminar", New With {.Id = id})
+    End Sub
+
+    ''' <summary>Familias de gasto; con todas, tambien las inactivas.</summary>
+    Public Function ObtenerFamiliasGasto(todas As Boolean) As DataTable
+        Return ApiTabla($"/api/gastos/familias?todas={todas.ToString().ToLowerInvariant()}")
+    End Function
+
+    Public Function ObtenerConceptosGasto() As DataTable
+        Return ApiTabla("/api/gastos/conceptos")
+    End Function
+
+    Public Function ObtenerFamiliaGastoDetalle(id As Integer) As DataTable
+        Return ApiTabla($"/api/gastos/familia/{id}")
+    End Function
+
+    ''' <summary>El codigo que el servidor propone para el siguiente registro del catalogo (familias-gasto, conceptos-gasto).</summary>
+    Public Function SiguienteCodigoGasto(catalogo As String) As String
+        Dim r = ApiGet(Of JsonElement)("/api/gastos/siguiente-codigo?catalogo=" & Uri.EscapeDataString(catalogo))
+        Dim valor As JsonElement
+        Return If(r.ValueKind = JsonValueKind.Object AndAlso r.TryGetProperty("valor", valor), valor.ToString(), "")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de una familia de gasto; devuelve su id.</summary>
+    Public Function GuardarFamiliaGasto(id As Integer, codigo As String, nombre As String, cuentaEnUtilidad As Boolean, requiereEmpleado As Boolean,
+                                        activo As Boolean, empleadoObligatorio As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/gastos/familia/guardar", New With {.Id = id, .Codigo = codigo, .Nombre = nombre, .CuentaEnUtilidad = cuentaEnUtilidad,
+            .RequiereEmpleado = requiereEmpleado, .Activo = activo, .EmpleadoObligatorio = empleadoObligatorio})?.Id, 0)
+    End Function
+
+    ''' <summary>Pone familia a los conceptos que no tienen; devuelve el resumen del servidor.</summary>
+    Public Function ClasificarConceptosSinFamilia() As String
+        Dim r = ApiPost(Of JsonElement)("/api/gastos/familias/clasificar", Nothing)
+        Dim resumen As JsonElement
+        Return If(r.ValueKind = JsonValueKind.Object AndAlso r.TryGetProperty("resumen", resumen), resumen.ToString(), "")
     End Function
 
 #End Region
