@@ -403,6 +403,28 @@ Partial Public Module ClienteApi
         Return ApiTabla($"/api/caja/cortes?sucursalId={sucursalId}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
     End Function
 
+    Public Function ObtenerMovimientosSesionCaja(cajaSesionId As Long) As DataTable
+        Return ApiTabla($"/api/caja/sesion/{cajaSesionId}/movimientos")
+    End Function
+
+    Public Function ObtenerResumenMovimientosSesionCaja(cajaSesionId As Long) As DataTable
+        Return ApiTabla($"/api/caja/sesion/{cajaSesionId}/resumen-movimientos")
+    End Function
+
+    Public Function ReabrirCorte(cajaSesionId As Long, motivo As String) As CorteReabiertoDTO
+        Return PostearJson(Of ReabrirCorteRequestDTO, CorteReabiertoDTO)($"/api/caja/cortes/{cajaSesionId}/reabrir", New ReabrirCorteRequestDTO With {.Motivo = motivo})
+    End Function
+
+    Public Function CorregirCorte(cajaSesionId As Long, efectivoContado As Decimal, motivo As String) As CorregirCorteResultadoDTO
+        Return PostearJson(Of CorregirCorteRequestDTO, CorregirCorteResultadoDTO)($"/api/caja/cortes/{cajaSesionId}/corregir",
+            New CorregirCorteRequestDTO With {.EfectivoContado = efectivoContado, .Motivo = motivo})
+    End Function
+
+    Public Function CerrarDeNuevoCorte(cajaSesionId As Long, efectivoContado As Decimal, motivo As String) As CerrarDeNuevoCorteResultadoDTO
+        Return PostearJson(Of CerrarDeNuevoCorteRequestDTO, CerrarDeNuevoCorteResultadoDTO)($"/api/caja/cortes/{cajaSesionId}/cerrar-de-nuevo",
+            New CerrarDeNuevoCorteRequestDTO With {.EfectivoContado = efectivoContado, .Motivo = motivo})
+    End Function
+
     Public Function ObtenerCandados(sucursalId As Integer) As CandadosSucursalDTO
         Return ObtenerJson(Of CandadosSucursalDTO)($"/api/candados/sucursal/{sucursalId}")
     End Function
