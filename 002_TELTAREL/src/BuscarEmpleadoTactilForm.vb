@@ -44,7 +44,7 @@ Public Class BuscarEmpleadoTactilForm
         ' edge is 740, so the width is the larger of 740 and teclado.Right, plus 20.
         ClientSize = New Size(Math.Max(lstEmpleados.Right, teclado.Right) + 20, teclado.Bottom + 20)
 
-        AddHandler txtBusqueda.TextChanged, AddressOf Filtrar
+        AddHandler txtBusqueda.TextChanged, Sub(s, e) Filtrar()
         AddHandler txtBusqueda.KeyDown, Sub(s, e)
                                             If e.KeyCode = Keys.Enter Then
                                                 e.SuppressKeyPress = True

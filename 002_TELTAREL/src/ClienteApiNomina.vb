@@ -197,4 +197,50 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Nomina: faltantes de caja"
+
+    ''' <summary>Los faltantes de los cortes del periodo, con su estado de descuento.</summary>
+    Public Function ObtenerFaltantesCaja(desde As Date, hasta As Date, soloSinAsignar As Boolean) As List(Of FaltanteCajaDTO)
+        Return ApiGet(Of List(Of FaltanteCajaDTO))($"/api/nomina/faltantes-caja?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&soloSinAsignar=" &
+                                                   If(soloSinAsignar, "true", "false"))
+    End Function
+
+    Public Function ObtenerEmpleadosFaltantes(filtro As String) As List(Of EmpleadoCajaDTO)
+        Return ApiGet(Of List(Of EmpleadoCajaDTO))("/api/nomina/faltantes-caja/empleados?filtro=" & Uri.EscapeDataString(If(filtro, "")))
+    End Function
+
+    ''' <summary>Los empleados activos que la caja puede elegir (vacia mientras nomina no este enlazada).</summary>
+    Public Function ObtenerEmpleadosParaCaja(filtro As String) As List(Of EmpleadoCajaDTO)
+        Return ApiGet(Of List(Of EmpleadoCajaDTO))("/api/caja/empleados?filtro=" & Uri.EscapeDataString(If(filtro, "")))
+    End Function
+
+    Public Function ObtenerConceptosDescuento() As List(Of ConceptoDescuentoDTO)
+        Return ApiGet(Of List(Of ConceptoDescuentoDTO))("/api/nomina/conceptos-descuento")
+    End Function
+
+    Public Function ObtenerPoliticaCaja() As PoliticaCajaDTO
+        Return ApiGet(Of PoliticaCajaDTO)("/api/caja/politica")
+    End Function
+
+    ''' <summary>Lo que falta para enlazar caja con nomina; vacio si ya estan enlazadas.</summary>
+    Public Function FaltaParaEnlazarModulos() As String
+        Dim r = ApiGet(Of Dictionary(Of String, String))("/api/caja/enlace-falta")
+        Dim valor As String = Nothing
+        If r IsNot Nothing Then r.TryGetValue("valor", valor)
+        Return If(valor, "")
+    End Function
+
+    ''' <summary>Descuenta el faltante al empleado (prestamo por periodos); devuelve el id del prestamo.</summary>
+    Public Function AsignarFaltanteCaja(req As AsignarFaltanteRequestDTO) As Integer
+        Return If(PostearJson(Of AsignarFaltanteRequestDTO, IdResponseDTO)("/api/nomina/faltantes-caja/asignar", req)?.Id, 0)
+    End Function
+
+    ''' <summary>Deja el faltante sin descuento, con su motivo.</summary>
+    Public Sub QuitarFaltanteCaja(cajaSesionId As Long, motivo As String)
+        PostearJson(Of AsignarFaltanteRequestDTO, ResultadoSimpleDTO)("/api/nomina/faltantes-caja/quitar",
+                                                                       New AsignarFaltanteRequestDTO With {.CajaSesionId = cajaSesionId, .Motivo = motivo})
+    End Sub
+
+#End Region
+
 End Module

@@ -27,7 +27,7 @@ Partial Public Class FaltantesCajaForm
         dtpHasta.Value = Date.Today
         UiHelpers.AgregarCampo(panel, "Desde", 12, 26, dtpDesde, 120, 24, 70, Nothing)
         UiHelpers.AgregarCampo(panel, "Hasta", 250, 26, dtpHasta, 120, 24, 70, Nothing)
-        For Each estado In Estados
+        For Each estado As (Clave As String, Texto As String) In Estados
             cboEstado.Items.Add(estado.Texto)
         Next
         cboEstado.SelectedIndex = 1 ' sin asignar primero: es lo que pide una decision
@@ -100,7 +100,7 @@ Partial Public Class FaltantesCajaForm
     ''' Keys not in the table are shown as they arrive.
     ''' </summary>
     Private Shared Function TextoEstado(clave As String) As String
-        For Each estado In Estados
+        For Each estado As (Clave As String, Texto As String) In Estados
             If estado.Clave = clave Then Return estado.Texto
         Next
         Return clave
