@@ -68,18 +68,22 @@ public static class Sat
         app.MapPost("/ConsultaCFDIService.svc", async (HttpRequest r) =>
         {
             var d = await Leer(r);
-            var q = System.Web.HttpUtility.ParseQueryString(d.GetElementsByTagName("expresionImpresa", "http://tempuri.org/")[0].InnerText.Trim().TrimStart('?').Replace("&amp;", "%26"));
-            var c = Cfdis().FirstOrDefault(x => A(x.Xml, "TimbreFiscalDigital", "UUID").Equals(q["id"] ?? "", StringComparison.OrdinalIgnoreCase));
+            // The expression goes as printed: ?re=..&rr=..&tt=..&id=..&fe=.. with "&amp;" inside RFCs and
+            // the seal's last characters (which may hold '+' or '/') as they are.
+            var q = d.GetElementsByTagName("expresionImpresa", "http://tempuri.org/")[0].InnerText.Trim().TrimStart('?').Replace("&amp;", "\u0001").Split('&')
+                .Select(p => p.Split('=', 2)).Where(p => p.Length == 2).ToDictionary(p => p[0], p => p[1].Replace("\u0001", "&"));
+            string V(string k) => q.TryGetValue(k, out var v) ? v : null;
+            var c = Cfdis().FirstOrDefault(x => A(x.Xml, "TimbreFiscalDigital", "UUID").Equals(V("id") ?? "", StringComparison.OrdinalIgnoreCase));
             string codigo = "S - Comprobante obtenido satisfactoriamente.", estado, cancelable = "", estatusCancelacion = "";
-            if (c.Xml == null || A(c.Xml, "Emisor", "Rfc") != q["re"] || A(c.Xml, "Receptor", "Rfc") != q["rr"]
-                || !decimal.TryParse(q["tt"], NumberStyles.Float, CultureInfo.InvariantCulture, out var tt) || tt != decimal.Parse(c.Xml.Attribute("Total").Value, CultureInfo.InvariantCulture)
-                || !c.Xml.Attribute("Sello").Value.EndsWith(q["fe"] ?? "-"))
+            if (c.Xml == null || A(c.Xml, "Emisor", "Rfc") != V("re") || A(c.Xml, "Receptor", "Rfc") != V("rr")
+                || !decimal.TryParse(V("tt"), NumberStyles.Float, CultureInfo.InvariantCulture, out var tt) || tt != decimal.Parse(c.Xml.Attribute("Total").Value, CultureInfo.InvariantCulture)
+                || !c.Xml.Attribute("Sello").Value.EndsWith(V("fe") ?? "-"))
             { codigo = "N - 602: Comprobante no encontrado."; estado = "No Encontrado"; }
             else
             {
                 estado = c.Estado == "canceled" ? "Cancelado" : "Vigente";
                 estatusCancelacion = c.Estado switch { "canceled" => "Cancelado sin aceptacion", "pending" => "En proceso", _ => "" };
-                cancelable = c.Estado == "canceled" ? "No cancelable" : tt <= 1000m || q["rr"] == "XAXX010101000" ? "Cancelable sin aceptacion" : "Cancelable con aceptacion";
+                cancelable = c.Estado == "canceled" ? "No cancelable" : tt <= 1000m || V("rr") == "XAXX010101000" ? "Cancelable sin aceptacion" : "Cancelable con aceptacion";
             }
             return Soap($"<ConsultaResponse xmlns=\"http://tempuri.org/\"><ConsultaResult xmlns:a=\"http://schemas.datacontract.org/2004/07/Sat.Cfdi.Negocio.ConsultaCfdi.Servicio\">" +
                 $"<a:CodigoEstatus>{codigo}</a:CodigoEstatus><a:EsCancelable>{cancelable}</a:EsCancelable><a:Estado>{estado}</a:Estado><a:EstatusCancelacion>{estatusCancelacion}</a:EstatusCancelacion></ConsultaResult></ConsultaResponse>");

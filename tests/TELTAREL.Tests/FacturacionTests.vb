@@ -6,8 +6,8 @@ Imports Npgsql
 Imports Xunit
 Imports TELTAREL
 
-''' <summary>The CFDI jobs through the server's API from the admin's session, against the PAC and
-''' SAT stand-ins (stubs/pac, stubs/sat) hosted here on free loopback ports; the server makes its
+''' <summary>The CFDI jobs through the server's API from the admin's session, against the PAC, SAT and
+''' portal stand-ins (stubs/pac, stubs/sat, stubs/portal) hosted here on free loopback ports; the server makes its
 ''' database as it starts.</summary>
 <Collection("BaseDeDatos")>
 Public Class FacturacionTests
@@ -92,7 +92,7 @@ Public Class FacturacionTests
         ' The stamped CFDI reaches the company's archive through the bulk download, as in the program.
         EntornoCfdi.Api("POST", "/api/sat/archivo/guardar", New With {.PaquetesBase64 = {Convert.ToBase64String(EntornoCfdi.Descargar())}, .RfcPropio = EntornoCfdi.Rfc})
         Dim e = EntornoCfdi.Api("POST", "/api/sat/archivo/estatus", New With {.Uuids = {uuid}})
-        Assert.Equal(1, e.GetProperty("vigentes").GetInt32())
+        Assert.True(e.GetProperty("vigentes").GetInt32() = 1, e.ToString())
         Assert.Equal("Vigente", EntornoCfdi.Valor("SELECT estatus FROM fis_cfdi_descargados WHERE uuid='" & uuid & "'"))
     End Sub
 
@@ -140,6 +140,16 @@ Public Class FacturacionTests
         Dim r = EntornoCfdi.Api("POST", "/api/catalogos-sat/actualizar-prod-serv", New With {.UrlDirecta = CStr(Nothing)})
         Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensaje").GetString())
         Assert.Equal(2, r.GetProperty("clavesCargadas").GetInt32())
+    End Sub
+
+    <Fact>
+    Public Sub TablasFiscales_SeAgreganLasDelPortalUnaVez()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim r = EntornoCfdi.Api("POST", "/api/nomina/fiscal/tablas/actualizar")
+        Assert.Equal("nueva", r.GetProperty("estado").GetString())
+        Assert.Equal(1, r.GetProperty("agregadas").GetInt32())
+        Assert.Equal("1", EntornoCfdi.Valor("SELECT count(*) FROM nom_fiscal_uma_valores WHERE vigente_desde='2031-02-01' AND valor_diario=117.31"))
+        Assert.Equal("al_dia", EntornoCfdi.Api("POST", "/api/nomina/fiscal/tablas/actualizar").GetProperty("estado").GetString())
     End Sub
 
     <Fact>
@@ -205,6 +215,13 @@ Friend Module EntornoCfdi
         Dim sat = TELTAREL.Stubs.Sat.Crear(PuertoLibre(), Path.Combine(datos, "pac"))
         sat.StartAsync().GetAwaiter().GetResult()
         Environment.SetEnvironmentVariable("TELTAREL_SAT_URL", sat.Urls.First())
+        ' The maker's portal: stamp balance (starts with none) and the tax-table package the run gives.
+        Directory.CreateDirectory(Path.Combine(datos, "portal"))
+        File.WriteAllText(Path.Combine(datos, "portal", "tablas-fiscales.json"), "{""version"":""2031.1"",""items"":[{""tabla"":""uma"",""vigente_desde"":""2031-02-01"",""contenido"":{""valor_diario"":117.31,""valor_mensual"":3566.22,""valor_anual"":42794.64}}]}")
+        Dim portal = TELTAREL.Stubs.Portal.Crear(PuertoLibre(), Path.Combine(datos, "portal"))
+        portal.StartAsync().GetAwaiter().GetResult()
+        Environment.SetEnvironmentVariable("TELTAREL_PORTAL", portal.Urls.First())
+        Environment.SetEnvironmentVariable("TELTAREL_PORTAL_TIMBRES", portal.Urls.First())
         CrearCsd(datos)
         ' The server makes the database as it starts (base, then each module's structures and seeds).
         ArrancarServidor(datos)
@@ -289,7 +306,7 @@ Friend Module EntornoCfdi
         config("Kestrel")("Endpoints")("Http")("Url") = Url
         File.WriteAllText(Path.Combine(carpeta, "appsettings.Production.json"), config.ToJsonString())
         Dim psi As New ProcessStartInfo("dotnet", "TELTAREL.Server.dll") With {.WorkingDirectory = carpeta, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        For Each v In {"TELTAREL_PAC_URL", "TELTAREL_SAT_URL"}
+        For Each v In {"TELTAREL_PAC_URL", "TELTAREL_SAT_URL", "TELTAREL_PORTAL", "TELTAREL_PORTAL_TIMBRES"}
             psi.Environment(v) = Environment.GetEnvironmentVariable(v)
         Next
         psi.Environment("TELTAREL_PUERTO_HTTPS") = CStr(PuertoLibre())
