@@ -173,7 +173,7 @@ Partial Public Class ProveedoresPorCompraForm
         tP.Columns.Add("Proveedor", GetType(String))
         tP.Columns.Add("Pares nuevos", GetType(Integer))
         tP.Columns.Add("Ya asignados", GetType(Integer))
-        For Each pv In r.PorProveedor
+        For Each pv As ProveedorRegeneracionDTO In r.PorProveedor
             tP.Rows.Add((pv.Codigo & " " & pv.Nombre).Trim(), pv.ParesNuevos, pv.ParesYaAsignados)
         Next
         gridProv.DataSource = tP
