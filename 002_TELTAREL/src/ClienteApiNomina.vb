@@ -243,4 +243,116 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Logistica: embarques y fletes"
+
+    Public Function ObtenerVehiculosConDisponibilidad(soloDisponibles As Boolean, sucursalId As Integer?) As DataTable
+        Dim ruta = "/api/logistica/vehiculos-disponibilidad?soloDisponibles=" & If(soloDisponibles, "true", "false")
+        If sucursalId.HasValue Then ruta &= $"&sucursalId={sucursalId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerChoferesConDisponibilidad(soloDisponibles As Boolean) As DataTable
+        Return ApiTabla("/api/logistica/choferes-disponibilidad?soloDisponibles=" & If(soloDisponibles, "true", "false"))
+    End Function
+
+    Public Function ObtenerDocumentosDisponiblesParaEmbarque(filtro As String, soloEnvioDomicilio As Boolean) As DataTable
+        Return ApiTabla("/api/logistica/documentos-disponibles-embarque?filtro=" & Uri.EscapeDataString(If(filtro, "")) &
+                        "&soloEnvioDomicilio=" & If(soloEnvioDomicilio, "true", "false"))
+    End Function
+
+    Public Function ObtenerSucursalesParaEmbarque() As DataTable
+        Return ApiTabla("/api/logistica/sucursales-para-embarque")
+    End Function
+
+    Public Function ObtenerClientesParaEmbarque() As DataTable
+        Return ApiTabla("/api/logistica/clientes-para-embarque")
+    End Function
+
+    Public Function ObtenerRfcEmpresaActiva() As String
+        Return ApiGet(Of StringResponseDTO)("/api/logistica/rfc-empresa-activa")?.Valor
+    End Function
+
+    ''' <summary>Registra el embarque con sus documentos, ubicaciones y gastos; devuelve su folio.</summary>
+    Public Function RegistrarEmbarque(sucursalId As Integer, vehiculoId As Integer, choferId As Integer, fecha As Date,
+                                      documentoIds As List(Of Long), observaciones As String, usuarioId As Integer,
+                                      ubicaciones As List(Of UbicacionEmbarqueDTO), tipoViaje As String, transportistaTipo As String,
+                                      proveedorId As Integer?, costoFleteTercero As Decimal, gastos As List(Of GastoEmbarqueDTO)) As Integer
+        Dim req As New RegistrarEmbarqueRequestDTO With {.SucursalId = sucursalId, .VehiculoId = vehiculoId, .ChoferId = choferId,
+            .Fecha = fecha, .DocumentoIds = documentoIds, .Observaciones = observaciones, .UsuarioId = usuarioId,
+            .Ubicaciones = ubicaciones, .TipoViaje = tipoViaje, .TransportistaTipo = transportistaTipo, .ProveedorId = proveedorId,
+            .CostoFleteTercero = costoFleteTercero, .Gastos = gastos}
+        Return If(PostearJson(Of RegistrarEmbarqueRequestDTO, IdResponseDTO)("/api/logistica/embarque", req)?.Id, 0)
+    End Function
+
+    Public Function ObtenerEmbarques(estatus As String, desde As Date, hasta As Date) As DataTable
+        Dim ruta = $"/api/logistica/embarques?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If Not String.IsNullOrEmpty(estatus) Then ruta &= "&estatus=" & Uri.EscapeDataString(estatus)
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerDocumentosEmbarque(embarqueId As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/embarque/{embarqueId}/documentos")
+    End Function
+
+    Public Function ObtenerGastosEmbarque(embarqueId As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/embarque/{embarqueId}/gastos")
+    End Function
+
+    Public Function ObtenerEstadoCartaPorteEmbarque(embarqueId As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/embarque/{embarqueId}/carta-porte/estado")
+    End Function
+
+    Public Function ObtenerDocumentosCartaPorte(embarqueId As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/embarque/{embarqueId}/carta-porte/documentos")
+    End Function
+
+    Public Sub ActualizarEstatusEmbarque(embarqueId As Integer, nuevoEstatus As String, usuarioId As Integer, motivo As String)
+        PostearJson(Of ActualizarEstatusEmbarqueRequestDTO, Object)("/api/logistica/embarque/estatus", New ActualizarEstatusEmbarqueRequestDTO With {
+            .EmbarqueId = embarqueId, .NuevoEstatus = nuevoEstatus, .UsuarioId = usuarioId, .Motivo = motivo})
+    End Sub
+
+    Public Sub AgregarDocumentoEmbarque(embarqueId As Integer, documentoId As Long, usuarioId As Integer)
+        PostearJson(Of EmbarqueDocumentoRequestDTO, Object)("/api/logistica/embarque/documento/agregar", New EmbarqueDocumentoRequestDTO With {
+            .EmbarqueId = embarqueId, .DocumentoId = documentoId, .UsuarioId = usuarioId})
+    End Sub
+
+    Public Sub QuitarDocumentoEmbarque(embarqueId As Integer, documentoId As Long, usuarioId As Integer)
+        PostearJson(Of EmbarqueDocumentoRequestDTO, Object)("/api/logistica/embarque/documento/quitar", New EmbarqueDocumentoRequestDTO With {
+            .EmbarqueId = embarqueId, .DocumentoId = documentoId, .UsuarioId = usuarioId})
+    End Sub
+
+    Public Function AgregarGastoEmbarque(embarqueId As Integer, concepto As String, proveedorId As Integer?, importe As Decimal,
+                                         observaciones As String, usuarioId As Integer) As Integer
+        Return If(PostearJson(Of GastoEmbarqueRequestDTO, IdResponseDTO)("/api/logistica/embarque/gasto", New GastoEmbarqueRequestDTO With {
+            .EmbarqueId = embarqueId, .Concepto = concepto, .ProveedorId = proveedorId, .Importe = importe,
+            .Observaciones = observaciones, .UsuarioId = usuarioId})?.Id, 0)
+    End Function
+
+    Public Sub CancelarGastoEmbarque(gastoId As Integer, usuarioId As Integer, motivo As String)
+        PostearJson(Of CancelarGastoEmbarqueRequestDTO, Object)("/api/logistica/embarque/gasto/cancelar", New CancelarGastoEmbarqueRequestDTO With {
+            .GastoId = gastoId, .UsuarioId = usuarioId, .Motivo = motivo})
+    End Sub
+
+    Public Function ObtenerTiposDocumentoParaFlete() As DataTable
+        Return ApiTabla("/api/logistica/tipos-documento-flete")
+    End Function
+
+    Public Function ObtenerArticulosServicio(filtro As String) As DataTable
+        Return ApiTabla("/api/logistica/articulos-servicio?filtro=" & Uri.EscapeDataString(If(filtro, "")))
+    End Function
+
+    ''' <summary>Genera el documento de venta del flete del embarque; devuelve su id.</summary>
+    Public Function FacturarFleteEmbarque(embarqueId As Integer, tipoDocumentoCodigo As String, clienteId As Integer, articuloServicioId As Integer,
+                                          importe As Decimal, observaciones As String, usuarioId As Integer) As Long
+        Return If(PostearJson(Of FacturarFleteRequestDTO, IdResponseDTO)("/api/logistica/embarque/facturar-flete", New FacturarFleteRequestDTO With {
+            .EmbarqueId = embarqueId, .TipoDocumentoCodigo = tipoDocumentoCodigo, .ClienteId = clienteId,
+            .ArticuloServicioId = articuloServicioId, .Importe = importe, .Observaciones = observaciones, .UsuarioId = usuarioId})?.Id, 0)
+    End Function
+
+    Public Function ObtenerClienteDetalle(clienteId As Integer) As DataTable
+        Return ApiTabla($"/api/clientes/{clienteId}/detalle")
+    End Function
+
+#End Region
+
 End Module
