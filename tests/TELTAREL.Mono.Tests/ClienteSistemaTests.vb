@@ -1,0 +1,62 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: the System menu's screens against the built server, logged in as the factory admin.
+Public Class ClienteSistemaTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        Assert.NotNull(TELTAREL.Sesion.Actual)
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Sub Llamar(f As Form, metodo As String, ParamArray args As Object())
+        f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
+    End Sub
+
+    ' Supervisor key: opening the screen generates one, opening it again shows the same key in force.
+    <Fact>
+    Public Sub ClaveSupervisor_SeGeneraYSigueVigente()
+        Dim primera, segunda As String
+        Using f As New TELTAREL.GenerarClaveAutorizacionForm()
+            primera = Campo(Of Label)(f, "lblClave").Text
+        End Using
+        Using f As New TELTAREL.GenerarClaveAutorizacionForm()
+            segunda = Campo(Of Label)(f, "lblClave").Text
+        End Using
+        Assert.False(String.IsNullOrWhiteSpace(primera))
+        Assert.Equal(primera, segunda)
+    End Sub
+
+    ' Branches: a new branch typed in the screen is saved on the server with its id.
+    <Fact>
+    Public Sub Sucursales_NuevaSeGuardaEnElServidor()
+        Dim nombre = "Sucursal de prueba " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Using f As New TELTAREL.SucursalesForm()
+            Llamar(f, "Limpiar")
+            Campo(Of TextBox)(f, "txtNombre").Text = nombre
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar("SELECT COUNT(*) FROM sis_sucursales WHERE nombre = '" & nombre & "'")))
+    End Sub
+
+    ' Logs and reports: the screens load their tables from the server on opening.
+    <Fact>
+    Public Sub BitacorasYFolios_AbrenConSusTablas()
+        TELTAREL.ClienteApi.RegistrarBitacora("PRUEBA", "sistema", "1", "bitacora de prueba")
+        For Each f As Form In {New TELTAREL.BitacoraGeneralForm(), New TELTAREL.ProcesosEjecutadosForm(),
+                               New TELTAREL.AutorizacionesForm(), New TELTAREL.ReporteFoliosForm()}
+            Using f
+                Assert.IsType(Of System.Data.DataTable)(Campo(Of DataGridView)(f, "grid").DataSource)
+            End Using
+        Next
+    End Sub
+End Class
