@@ -57,6 +57,14 @@ Partial Public Module ClienteApi
         Return If(PostearJson(Of GuardarChoferRequestDTO, IdResponseDTO)("/api/logistica/chofer/guardar", req)?.Id, 0)
     End Function
 
+    Public Function ObtenerVehiculosConVencimientosProximos(diasUmbral As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/vehiculos-vencimientos-proximos?diasUmbral={diasUmbral}")
+    End Function
+
+    Public Function ObtenerChoferesConLicenciaProxima(diasUmbral As Integer) As DataTable
+        Return ApiTabla($"/api/logistica/choferes-licencia-proxima?diasUmbral={diasUmbral}")
+    End Function
+
 #End Region
 
 #Region "Logistica: check-in y taller"
