@@ -450,4 +450,26 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Promociones y lo que concede el turno"
+
+    Public Function ObtenerPromociones(empresaId As Integer, soloActivas As Boolean) As DataTable
+        Return ApiTabla($"/api/promociones?empresaId={empresaId}&soloActivas={soloActivas.ToString().ToLowerInvariant()}")
+    End Function
+
+    ''' <summary>Las promociones que vencen en los proximos dias.</summary>
+    Public Function ObtenerAvisosVigenciaPromociones(empresaId As Integer, dias As Integer) As DataTable
+        Return ApiTabla($"/api/promociones/avisos-vigencia?empresaId={empresaId}&dias={dias}")
+    End Function
+
+    Public Function ObtenerCondicionesPromocion(promocionId As Integer) As DataTable
+        Return ApiTabla($"/api/promociones/{promocionId}/condiciones")
+    End Function
+
+    ''' <summary>Lo que el turno de caja abierto deja hacer sin permiso propio (COBRANZA, CREDITO_CLIENTES...).</summary>
+    Public Function ObtenerLoQueConcedeElTurno() As Dictionary(Of String, Boolean)
+        Return ObtenerJson(Of Dictionary(Of String, Boolean))("/api/caja/turno/concede")
+    End Function
+
+#End Region
+
 End Module
