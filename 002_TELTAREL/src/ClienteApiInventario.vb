@@ -155,6 +155,12 @@ Partial Public Module ClienteApi
         Return ApiTabla("/api/traspasos/en-transito")
     End Function
 
+    ''' <summary>Traspasa la cantidad de un articulo de un almacen a otro a nombre del usuario de la sesion; devuelve el id del documento.</summary>
+    Public Function RegistrarTraspasoAlmacen(articuloId As Integer, almacenOrigenId As Integer, almacenDestinoId As Integer, cantidad As Decimal, concepto As String) As Long
+        Return If(ApiPost(Of DocumentoIdResponseDTO)("/api/inventario/traspaso-almacen", New With {.ArticuloId = articuloId, .AlmacenOrigenId = almacenOrigenId,
+            .AlmacenDestinoId = almacenDestinoId, .Cantidad = cantidad, .UsuarioId = Sesion.UsuarioActualID, .Concepto = concepto})?.DocumentoId, 0L)
+    End Function
+
 #End Region
 
 #Region "Produccion y maquila"
