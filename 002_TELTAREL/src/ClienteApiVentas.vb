@@ -472,4 +472,48 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Movimientos de caja"
+
+    ''' <summary>Respuesta {"proveedorId", "nombre"} del acreedor del turno.</summary>
+    Public Class AcreedorDeSesionDTO
+        Public Property ProveedorId As Integer
+        Public Property Nombre As String
+    End Class
+
+    Public Function ObtenerCajaAceptaGastos(cajaId As Integer) As Boolean
+        Dim r = ObtenerJson(Of ValorRespuestaDTO(Of Boolean))($"/api/caja/{cajaId}/acepta-gastos")
+        Return r IsNot Nothing AndAlso r.Valor
+    End Function
+
+    Public Function ObtenerRepositoriosEfectivoDeSesion(cajaSesionId As Long) As List(Of RepositorioEfectivoDTO)
+        Return If(ObtenerJson(Of List(Of RepositorioEfectivoDTO))($"/api/caja/sesion/{cajaSesionId}/repositorios-efectivo"), New List(Of RepositorioEfectivoDTO))
+    End Function
+
+    Public Function ObtenerNominasPorPagarDeSesion(cajaSesionId As Long) As List(Of NominaPorPagarDTO)
+        Return If(ObtenerJson(Of List(Of NominaPorPagarDTO))($"/api/caja/sesion/{cajaSesionId}/nominas-por-pagar"), New List(Of NominaPorPagarDTO))
+    End Function
+
+    ''' <summary>El acreedor (proveedor) al que el turno entrega efectivo; Nombre "" si no tiene.</summary>
+    Public Function ObtenerAcreedorDeSesion(cajaSesionId As Long) As AcreedorDeSesionDTO
+        Return ObtenerJson(Of AcreedorDeSesionDTO)($"/api/caja/sesion/{cajaSesionId}/acreedor")
+    End Function
+
+    ''' <summary>Entrega de efectivo al acreedor del turno; devuelve el id del recibo.</summary>
+    Public Function RegistrarRetiroAlAcreedor(cajaSesionId As Long, importe As Decimal, usuarioId As Integer, ficha As String) As Long
+        Return If(PostearJson(Of Object, DocumentoIdResponseDTO)("/api/caja/retiro-acreedor", New With {
+            .CajaSesionId = cajaSesionId, .Importe = importe, .UsuarioId = usuarioId, .Ficha = ficha})?.DocumentoId, 0L)
+    End Function
+
+    Public Function ObtenerConceptosGastoActivosParaCombo(paraCaja As Boolean) As DataTable
+        Return ApiTabla($"/api/gastos/conceptos-activos-para-combo?paraCaja={paraCaja.ToString().ToLowerInvariant()}")
+    End Function
+
+    ''' <summary>Si el concepto de gasto siempre pide autorizacion, y el monto maximo sin ella.</summary>
+    Public Function ObtenerReglasAutorizacionConcepto(conceptoId As Integer) As (Boolean, Decimal?)
+        Dim r = ObtenerJson(Of ReglasAutorizacionConceptoDTO)($"/api/gastos/concepto/{conceptoId}/reglas-autorizacion")
+        Return (r IsNot Nothing AndAlso r.RequiereSiempre, r?.MontoMaximo)
+    End Function
+
+#End Region
+
 End Module
