@@ -59,4 +59,23 @@ Public Class ClienteSistemaTests
             End Using
         Next
     End Sub
+
+    ' This machine's printers: a saved ticket printer that is no longer installed stays chosen, the
+    ' test print says to choose an installed one, and saving keeps both choices in the local settings.
+    <Fact>
+    Public Sub Impresoras_LaGuardadaSeConservaYLaPruebaPideUnaInstalada()
+        Dim antes = TELTAREL.ImpresoraPos.CargarImpresoraGuardada()
+        Try
+            TELTAREL.ImpresoraPos.GuardarImpresora("Impresora que ya no esta")
+            Using f As New TELTAREL.ImpresoraConfigForm()
+                Assert.Equal("Impresora que ya no esta", Campo(Of ComboBox)(f, "cboTickets").SelectedItem)
+                Llamar(f, "Probar", Nothing, EventArgs.Empty)
+                Assert.StartsWith("Elige una impresora de tickets instalada", Campo(Of Label)(f, "lblEstado").Text)
+                Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            End Using
+            Assert.Equal("Impresora que ya no esta", TELTAREL.ImpresoraPos.CargarImpresoraGuardada())
+        Finally
+            TELTAREL.ImpresoraPos.GuardarImpresora(antes)
+        End Try
+    End Sub
 End Class
