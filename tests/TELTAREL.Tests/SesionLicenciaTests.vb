@@ -51,7 +51,7 @@ Public Class SesionLicenciaTests
             ' A session on it gets only the modules the system always has, none that is bought.
             Sesion.CargarPermisos(cn)
             Dim deVenta As New List(Of String)
-            Using cmd As New NpgsqlCommand("SELECT codigo::text FROM sis_modulos WHERE activo AND COALESCE(contratacion,'') <> 'INTERNO'", cn)
+            Using cmd As New NpgsqlCommand("SELECT codigo::text FROM sis_modulos WHERE COALESCE(contratacion,'') <> 'INTERNO'", cn)
                 Using dr = cmd.ExecuteReader()
                     While dr.Read() : deVenta.Add(dr.GetString(0)) : End While
                 End Using
