@@ -121,6 +121,11 @@ Partial Public Module ClienteApi
             New GenerarEnlaceRequestDTO With {.PendienteId = pendienteId, .UsuarioId = Sesion.UsuarioActualID})
     End Sub
 
+    ''' <summary>Guarda la politica de las cajas (faltantes, prestamo y bono).</summary>
+    Public Function GuardarPoliticaCaja(politica As PoliticaCajaDTO) As ResultadoSimpleDTO
+        Return PostearJson(Of PoliticaCajaDTO, ResultadoSimpleDTO)("/api/caja/politica", politica)
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""

@@ -78,4 +78,16 @@ Public Class ClienteSistemaTests
             TELTAREL.ImpresoraPos.GuardarImpresora(antes)
         End Try
     End Sub
+
+    ' Cash policy: the bonus tickets changed in the screen are saved on the server.
+    <Fact>
+    Public Sub PoliticaCaja_ElBonoCambiadoSeGuarda()
+        Dim antes = TELTAREL.ClienteApi.ObtenerPoliticaCaja().BonoTicketsDia
+        Using f As New TELTAREL.PoliticaCajaForm()
+            Campo(Of NumericUpDown)(f, "nudBonoTickets").Value = antes + 1
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Assert.Equal("Politica guardada.", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal(antes + 1, TELTAREL.ClienteApi.ObtenerPoliticaCaja().BonoTicketsDia)
+    End Sub
 End Class
