@@ -5,7 +5,8 @@ Imports System.Text.Json.Nodes
 Namespace TELTAREL
 ''' <summary>
 ''' La impresora de tickets del servidor (y su cajon). El ticket sale en ESC/POS crudo por el
-''' sistema de impresion del equipo (CUPS: lp, lpstat, cancel). La impresora es la de la caja
+''' sistema de impresion del equipo (CUPS: lp, lpstat, cancel), o directo a la impresora de red (ip:9100) o al
+''' dispositivo (/dev/usb/lp0) por ImpresionTicketRedPos. La impresora es la de la caja
 ''' (cat_cajas.impresora_tickets) o, si la caja no tiene, la que se guardo para el servidor en la
 ''' seccion "ImpresoraServidor" del archivo de configuracion propia.
 ''' </summary>
@@ -149,7 +150,9 @@ Public Module ImpresionTicketServerPos
     ''' <summary>Imprime un ticket en la impresora de la caja (o del servidor).</summary>
     Public Sub Imprimir(texto As String, cajaId As Integer?, codigoBarras As String, qr As String, abrirCajon As Boolean, qrFiscal As Boolean)
         If String.IsNullOrWhiteSpace(texto) Then Throw New InvalidOperationException("El ticket no tiene contenido que imprimir.")
-        MandarCrudo(ImpresoraDe(cajaId), "Ticket TELTAREL", EscPos(texto, codigoBarras, qr, abrirCajon, qrFiscal))
+        Dim imp = ImpresoraDe(cajaId)
+        If ImpresionTicketRedPos.EsDestinoCrudo(imp) Then ImpresionTicketRedPos.Imprimir(texto, imp, codigoBarras, abrirCajon, qr) : Return
+        MandarCrudo(imp, "Ticket TELTAREL", EscPos(texto, codigoBarras, qr, abrirCajon, qrFiscal))
     End Sub
 
     ''' <summary>Hay cajon si la caja tiene a que impresora mandar el pulso.</summary>
@@ -162,7 +165,9 @@ Public Module ImpresionTicketServerPos
     End Function
 
     Public Sub AbrirCajon(cajaId As Integer)
-        MandarCrudo(ImpresoraDe(cajaId), "Cajon TELTAREL", {&H1B, &H40, &H1B, &H70, 0, 25, 250})
+        Dim imp = ImpresoraDe(cajaId)
+        If ImpresionTicketRedPos.EsDestinoCrudo(imp) Then ImpresionTicketRedPos.AbrirCajon(imp) : Return
+        MandarCrudo(imp, "Cajon TELTAREL", {&H1B, &H40, &H1B, &H70, 0, 25, 250})
     End Sub
 
     ''' <summary>Los trabajos que siguen en la cola (lpstat -o): "impresora-id usuario bytes fecha".</summary>

@@ -44,14 +44,13 @@ Public Class DispositivosTests
     End Sub
 
     <Fact>
-    Public Sub Impresora_ElTicketDeUnaVentaLlegaALaImpresoraDeRed()
-        If Not Dispositivos.Preparar() Then Return
-        Dim venta = Dispositivos.Venta()
+    Public Sub Impresora_ElTicketDeUnaVentaSaleEnLaImpresoraDeRedDeLaCaja()
+        If Not api.Listo Then Return
         Dim carpeta = Dispositivos.CarpetaNueva()
         Using imp As New Aparato("impresora-red/impresora.py", Dispositivos.PuertoLibre(), carpeta)
-            For Each t In TicketServerPos.ConstruirTicketsDeVenta(venta)
-                ImpresionTicketRedPos.Imprimir(t, "127.0.0.1:" & imp.Puerto)
-            Next
+            Dim caja = api.Escalar("INSERT INTO cat_cajas (sucursal_id, impresora_tickets) VALUES (1, '127.0.0.1:" & imp.Puerto & "') RETURNING id")
+            Dim venta = api.Con(Function(cn) Dispositivos.Venta(cn))
+            api.Pedir("POST", "/api/tickets/venta/" & venta & "/imprimir?cajaId=" & caja)
             Dim trabajo = Text.Encoding.ASCII.GetString(Dispositivos.Trabajos(carpeta, 1)(0))
             Assert.Contains("Cuaderno", trabajo)
             Assert.Contains("116.00", trabajo)
@@ -60,10 +59,12 @@ Public Class DispositivosTests
     End Sub
 
     <Fact>
-    Public Sub Impresora_ElPulsoDelCajonLlegaALaImpresora()
+    Public Sub Impresora_ElCajonDeLaCajaAbre()
+        If Not api.Listo Then Return
         Dim carpeta = Dispositivos.CarpetaNueva()
         Using imp As New Aparato("impresora-red/impresora.py", Dispositivos.PuertoLibre(), carpeta)
-            ImpresionTicketRedPos.AbrirCajon("127.0.0.1:" & imp.Puerto)
+            Dim caja = api.Escalar("INSERT INTO cat_cajas (sucursal_id, impresora_tickets) VALUES (1, '127.0.0.1:" & imp.Puerto & "') RETURNING id")
+            api.Pedir("POST", "/api/caja/" & caja & "/abrir-cajon")
             Assert.Equal(New Byte() {27, 112, 0, 25, 250}, Dispositivos.Trabajos(carpeta, 1)(0))
         End Using
     End Sub
@@ -76,7 +77,11 @@ Public Class DispositivosTests
             Assert.StartsWith("Conectado: DS-7608NI-Q2", VideoPos.ProbarGrabador(id))
             Assert.Equal({1, 2}, VideoPos.CanalesDeGrabador(id).Select(Function(c) c.Canal).ToArray())
             Assert.True(VideoPos.AlternarCamara(Dispositivos.CajaId, id, 2, "Cajon"))
-            Dim venta = Dispositivos.Venta()
+            Dim venta As Long
+            Using cn = Conexion.ObtenerConexion()
+                cn.Open()
+                venta = Dispositivos.Venta(cn)
+            End Using
             Assert.Equal(1, VideoPos.TomarFotosDelTicket(venta, Dispositivos.CajaId))
             Dim foto = VideoPos.FotosDeDocumento(venta).Single()
             Assert.Equal("OK", foto.Estado)
@@ -272,13 +277,15 @@ Public Class ServidorDePrueba
         End Using
     End Function
 
-    Public Function Escalar(sql As String) As Long
+    Public Function Con(Of T)(hacer As Func(Of NpgsqlConnection, T)) As T
         Using cn As New NpgsqlConnection(cadena)
             cn.Open()
-            Using cmd As New NpgsqlCommand(sql, cn)
-                Return Convert.ToInt64(cmd.ExecuteScalar())
-            End Using
+            Return hacer(cn)
         End Using
+    End Function
+
+    Public Function Escalar(sql As String) As Long
+        Return Con(Function(cn) Convert.ToInt64(Dispositivos.Escalar(cn, sql)))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -361,16 +368,13 @@ Friend Module Dispositivos
     End Function
 
     ''' <summary>A paid sale (VS0201) of one notebook, 100 plus 16% VAT.</summary>
-    Friend Function Venta() As Long
-        Using cn = Conexion.ObtenerConexion()
-            cn.Open()
-            Dim articulo = Escalar(cn, "INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'C" & Guid.NewGuid().ToString("N").Substring(0, 8) & "', 'Cuaderno', true) RETURNING id")
-            Dim id = CLng(Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, usuario_id, moneda_id, tipo_cambio, fecha, subtotal, descuento_total, impuesto_total, total, saldo, estatus) " &
-                "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), " & UsuarioId & ", 1, 1, now(), 100, 0, 16, 116, 0, 'LIQUIDADO' FROM ven_tipos_documento WHERE codigo='VS0201' RETURNING id"))
-            Escalar(cn, "INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, cantidad, precio_unitario, importe_neto, descuento_importe, impuesto_id, impuesto_importe, impuesto_tasa, total_linea) VALUES (" &
-                id & ", 1, " & articulo & ", 'C1', 'Cuaderno', 1, 100, 100, 0, 1, 16, 0.16, 116) RETURNING id")
-            Return id
-        End Using
+    Friend Function Venta(cn As NpgsqlConnection) As Long
+        Dim articulo = Escalar(cn, "INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'C" & Guid.NewGuid().ToString("N").Substring(0, 8) & "', 'Cuaderno', true) RETURNING id")
+        Dim id = CLng(Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, usuario_id, moneda_id, tipo_cambio, fecha, subtotal, descuento_total, impuesto_total, total, saldo, estatus) " &
+            "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), 1, 1, 1, now(), 100, 0, 16, 116, 0, 'LIQUIDADO' FROM ven_tipos_documento WHERE codigo='VS0201' RETURNING id"))
+        Escalar(cn, "INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, cantidad, precio_unitario, importe_neto, descuento_importe, impuesto_id, impuesto_importe, impuesto_tasa, total_linea) VALUES (" &
+            id & ", 1, " & articulo & ", 'C1', 'Cuaderno', 1, 100, 100, 0, 1, 16, 0.16, 116) RETURNING id")
+        Return id
     End Function
 
     Friend Function Escalar(cn As NpgsqlConnection, sql As String) As Object
