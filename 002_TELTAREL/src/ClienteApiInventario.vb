@@ -176,6 +176,26 @@ Partial Public Module ClienteApi
                                                                                                    .CostoHora = costoHora, .Descripcion = descripcion, .Activo = activo})?.Id, 0)
     End Function
 
+    ''' <summary>Ordenes de produccion entre fechas; sucursal Nothing y estatus Nothing no filtran.</summary>
+    Public Function ObtenerOrdenesProduccion(sucursalId As Integer?, estatus As String, desde As Date, hasta As Date) As DataTable
+        Dim ruta = $"/api/produccion/ordenes?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If sucursalId.HasValue Then ruta &= $"&sucursalId={sucursalId.Value}"
+        If Not String.IsNullOrEmpty(estatus) Then ruta &= "&estatus=" & Uri.EscapeDataString(estatus)
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerDetalleOrdenProduccion(ordenId As Integer) As DataTable
+        Return ApiTabla($"/api/produccion/orden/{ordenId}/detalle")
+    End Function
+
+    Public Sub TerminarOrden(ordenId As Integer, usuarioId As Integer)
+        ApiPost(Of Object)("/api/produccion/orden/terminar", New With {.OrdenId = ordenId, .UsuarioId = usuarioId})
+    End Sub
+
+    Public Sub CancelarOrden(ordenId As Integer, usuarioId As Integer, motivo As String)
+        ApiPost(Of Object)("/api/produccion/orden/cancelar", New With {.OrdenId = ordenId, .UsuarioId = usuarioId, .Motivo = motivo})
+    End Sub
+
     Public Function ObtenerMaquiladoresParaCombo() As DataTable
         Return ApiTabla("/api/maquila/maquiladores/para-combo")
     End Function
