@@ -353,7 +353,7 @@ ORDER BY (q.motivo_no_disponible <> ''), q.nombre"
         Dim dt As New DataTable
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
-            Using da As New NpgsqlDataAdapter(New NpgsqlCommand("SELECT placa, numero_economico, marca, modelo, anio, sucursal_id, aseguradora, numero_poliza, poliza_vigencia_desde, poliza_vigencia_hasta, verificacion_vigencia_hasta, kilometraje_actual, activo, config_vehicular_clave, permiso_sct_tipo, permiso_sct_numero, peso_bruto_vehicular, numero_serie, uso, propietario, sin_placa, descripcion FROM log_vehiculos WHERE id=@id", cn))
+            Using da As New NpgsqlDataAdapter(New NpgsqlCommand("SELECT placa, numero_economico, marca, modelo, anio, sucursal_id, aseguradora, numero_poliza, poliza_vigencia_desde, poliza_vigencia_hasta, verificacion_vigencia_hasta, kilometraje_actual, activo, config_vehicular_clave, permiso_sct_tipo, permiso_sct_numero, peso_bruto_vehicular, aplica_carta_porte, numero_serie, uso, propietario, sin_placa, descripcion FROM log_vehiculos WHERE id=@id", cn))
                 da.SelectCommand.Parameters.AddWithValue("@id", id)
                 da.Fill(dt)
             End Using
