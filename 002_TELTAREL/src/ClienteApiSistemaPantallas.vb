@@ -126,6 +126,21 @@ Partial Public Module ClienteApi
         Return PostearJson(Of PoliticaCajaDTO, ResultadoSimpleDTO)("/api/caja/politica", politica)
     End Function
 
+    ''' <summary>Los almacenes (sucursal 0 = todas; el nombre filtra por contenido).</summary>
+    Public Function ObtenerAlmacenesCatalogo(filtroSucursalId As Integer, filtroNombre As String) As DataTable
+        Return ApiTabla($"/api/almacenes/catalogo?filtroSucursalId={filtroSucursalId}&filtroNombre={Uri.EscapeDataString(If(filtroNombre, ""))}")
+    End Function
+
+    Public Function ObtenerAlmacenDetalle(id As Integer) As DataTable
+        Return ApiTabla($"/api/almacenes/{id}/detalle")
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de un almacen; devuelve su id.</summary>
+    Friend Function GuardarAlmacen(req As GuardarAlmacenRequestDTO) As Integer
+        Dim r = PostearJson(Of GuardarAlmacenRequestDTO, IdResponseDTO)("/api/almacenes/guardar", req)
+        Return If(r Is Nothing, 0, r.Id)
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""

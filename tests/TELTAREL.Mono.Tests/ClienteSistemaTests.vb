@@ -9,10 +9,18 @@ Public Class ClienteSistemaTests
 
     Public Sub New(s As ServidorDelPanel)
         servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        ' One login for the class: the server refuses a burst of logins in a row (a new URL drops the token).
+        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+            puertoSesion = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = sesion
         Assert.NotNull(TELTAREL.Sesion.Actual)
     End Sub
+
+    Private Shared sesion As TELTAREL.ContextoSesion
+    Private Shared puertoSesion As Integer
 
     Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
         Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
@@ -89,5 +97,21 @@ Public Class ClienteSistemaTests
             Assert.Equal("Politica guardada.", Campo(Of Label)(f, "lblEstado").Text)
         End Using
         Assert.Equal(antes + 1, TELTAREL.ClienteApi.ObtenerPoliticaCaja().BonoTicketsDia)
+    End Sub
+
+    ' Warehouses: one without a code is refused by the screen's message; with its code it is saved
+    ' in the first branch.
+    <Fact>
+    Public Sub Almacenes_NuevoSinCodigoSeRechazaYConCodigoSeGuarda()
+        Dim codigo = "P" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Using f As New TELTAREL.AlmacenesForm()
+            Campo(Of TextBox)(f, "txtNombre").Text = "Almacen " & codigo
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Assert.Equal("El almacen necesita sucursal, codigo y nombre.", Campo(Of Label)(f, "lblEstado").Text)
+            Campo(Of TextBox)(f, "txtCodigo").Text = codigo
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Assert.Equal("Almacen guardado.", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal("Almacen " & codigo, CStr(servidor.Consultar("SELECT nombre FROM cat_almacenes WHERE codigo = '" & codigo & "'")))
     End Sub
 End Class
