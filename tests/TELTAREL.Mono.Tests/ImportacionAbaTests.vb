@@ -10,7 +10,7 @@ Imports TELTAREL.Panel
 Public Class ServidorDelPanel
     Implements IDisposable
 
-    Public Const Base As String = "teltarel_pruebas_panel"
+    Public Shared ReadOnly Base As String = "teltarel_pruebas_panel_" & Process.GetCurrentProcess().Id
     Public ReadOnly Puerto As Integer
     Private ReadOnly carpeta As String, cadena As String
     Private ReadOnly proceso As Process
