@@ -1,79 +1,18 @@
-Imports System.Net
 Imports System.Reflection
-Imports System.Text.Json.Nodes
 Imports System.Windows.Forms
-Imports Npgsql
 
-''' <summary>El servidor construido (003) en una copia de su carpeta, con su propia base y un puerto libre de 127.0.0.1.</summary>
+''' <summary>El servidor del panel, con la terminal apuntada a el, su propia carpeta de datos y el admin de fabrica dentro.</summary>
 Public Class ServidorDelCliente
-    Implements IDisposable
+    Inherits ServidorDelPanel
 
-    Private Const Base As String = "teltarel_pruebas_cliente_fiscal"
     Public ReadOnly Url As String
-    Private ReadOnly carpeta As String, cadena As String
-    Private ReadOnly proceso As Process
 
     Public Sub New()
-        Dim origen = Path.GetDirectoryName(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "servidor.txt")).Trim())
-        carpeta = Path.Combine(Path.GetTempPath(), "teltarel-cliente-" & Guid.NewGuid().ToString("N"))
-        For Each f In Directory.GetFiles(origen, "*", SearchOption.AllDirectories)
-            Dim destino = Path.Combine(carpeta, f.Substring(origen.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(destino))
-            File.Copy(f, destino)
-        Next
-        Url = "http://127.0.0.1:" & PuertoLibre()
-        Dim ruta = Path.Combine(carpeta, "appsettings.Production.json")
-        Dim cfg = JsonNode.Parse(File.ReadAllText(ruta))
-        cfg("Conexion")("BaseDatos") = Base
-        cfg("Kestrel")("Endpoints")("Http")("Url") = Url
-        File.WriteAllText(ruta, cfg.ToJsonString())
-        Dim c = cfg("Conexion")
-        cadena = $"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Database=postgres"
-        BorrarBase()
-        Dim psi As New ProcessStartInfo("sh", "-c ""exec dotnet TELTAREL.Server.dll > servidor.log 2>&1""") With {.WorkingDirectory = carpeta, .UseShellExecute = False}
-        psi.EnvironmentVariables("TELTAREL_DATOS") = Path.Combine(carpeta, "datos-servidor")
-        psi.EnvironmentVariables("TELTAREL_PUERTO_HTTPS") = PuertoLibre().ToString()
-        proceso = Process.Start(psi)
-        Dim limite = Date.Now.AddMinutes(3)
-        Using cliente As New WebClient()
-            Do
-                Threading.Thread.Sleep(1000)
-                If proceso.HasExited Then Throw New InvalidOperationException("El servidor termino al arrancar: " & File.ReadAllText(Path.Combine(carpeta, "servidor.log")))
-                Try
-                    cliente.DownloadString(Url & "/api/sistema/salud")
-                    Exit Do
-                Catch
-                End Try
-            Loop While Date.Now < limite
-        End Using
+        Url = "http://127.0.0.1:" & Puerto
         ' La terminal guarda su servidor en su propia carpeta de datos.
-        Environment.SetEnvironmentVariable("TELTAREL_DATOS", Path.Combine(carpeta, "datos-cliente"))
+        Environment.SetEnvironmentVariable("TELTAREL_DATOS", Path.Combine(Carpeta, "datos-cliente"))
         TELTAREL.ClienteApi.AplicarUrlServidor(Url)
         Assert.NotNull(TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", ""))
-    End Sub
-
-    Private Shared Function PuertoLibre() As Integer
-        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
-    Private Sub BorrarBase()
-        Using cn As New NpgsqlConnection(cadena)
-            cn.Open()
-            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & Base & " WITH (FORCE)", cn)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not proceso.HasExited Then proceso.Kill()
-        proceso.WaitForExit()
-        BorrarBase()
-        Directory.Delete(carpeta, True)
     End Sub
 End Class
 

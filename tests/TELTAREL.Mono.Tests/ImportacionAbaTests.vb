@@ -10,9 +10,10 @@ Imports TELTAREL.Panel
 Public Class ServidorDelPanel
     Implements IDisposable
 
-    Public Shared ReadOnly Base As String = "teltarel_pruebas_panel_" & Process.GetCurrentProcess().Id
+    Public ReadOnly Base As String = "teltarel_pruebas_panel_" & Guid.NewGuid().ToString("N").Substring(0, 12)
     Public ReadOnly Puerto As Integer
-    Private ReadOnly carpeta As String, cadena As String
+    Protected ReadOnly Carpeta As String
+    Private ReadOnly cadena As String
     Private ReadOnly proceso As Process
 
     Public Sub New()
