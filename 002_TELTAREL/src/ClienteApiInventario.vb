@@ -161,6 +161,13 @@ Partial Public Module ClienteApi
             .AlmacenDestinoId = almacenDestinoId, .Cantidad = cantidad, .UsuarioId = Sesion.UsuarioActualID, .Concepto = concepto})?.DocumentoId, 0L)
     End Function
 
+    ''' <summary>Entrada o salida de inventario del tipo de documento dado, a nombre del usuario de la sesion; devuelve el id del documento.</summary>
+    Public Function RegistrarMovimientoInventario(tipoDocumentoCodigo As String, sucursalId As Integer, almacenId As Integer,
+                                                  lineas As List(Of LineaMovimientoInventarioDTO), observaciones As String) As Long
+        Return If(ApiPost(Of DocumentoIdResponseDTO)("/api/inventario/movimiento", New With {.TipoDocumentoCodigo = tipoDocumentoCodigo, .SucursalId = sucursalId,
+            .AlmacenId = almacenId, .UsuarioId = Sesion.UsuarioActualID, .Lineas = lineas, .Observaciones = observaciones, .IntentoId = Guid.NewGuid().ToString()})?.DocumentoId, 0L)
+    End Function
+
 #End Region
 
 #Region "Produccion y maquila"
