@@ -13,4 +13,22 @@ Partial Public Module ClienteApi
             .ArticuloId = articuloId, .SucursalId = sucursalId, .CajaSesionId = cajaSesionId, .Lineas = lineas})
     End Function
 
+    ''' <summary>Registra el arqueo (conteo a ciegas) de un turno abierto: el servidor calcula lo esperado y la diferencia.</summary>
+    Public Function RegistrarArqueoCaja(cajaSesionId As Long, efectivoContado As Decimal, observaciones As String,
+                                        denominaciones As List(Of DenominacionConteoDTO), ficha As String) As ArqueoCajaResultadoDTO
+        Return PostearJson(Of Object, ArqueoCajaResultadoDTO)("/api/arqueos/caja", New With {
+            .CajaSesionId = cajaSesionId, .UsuarioId = Sesion.UsuarioActualID, .EfectivoContado = efectivoContado,
+            .Observaciones = observaciones, .Denominaciones = denominaciones, .Ficha = ficha})
+    End Function
+
+    ''' <summary>Los almacenes activos de la sucursal (id, nombre) para la caja.</summary>
+    Public Function ObtenerAlmacenesPorSucursal(sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/caja/almacenes-por-sucursal?sucursalId={sucursalId}")
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de una caja; devuelve su id.</summary>
+    Friend Function GuardarCaja(req As GuardarCajaRequestDTO) As Integer
+        Return PostearJson(Of GuardarCajaRequestDTO, IdResponseDTO)("/api/caja/guardar", req).Id
+    End Function
+
 End Module
