@@ -290,4 +290,86 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Cobranza y pagos a proveedor"
+
+    Public Function ObtenerDocumentosAbiertosCliente(clienteId As Integer) As List(Of DocumentoAbiertoDTO)
+        Return ObtenerJson(Of List(Of DocumentoAbiertoDTO))($"/api/cxc/documentos-abiertos/{clienteId}")
+    End Function
+
+    Public Function ObtenerDocumentosAbiertosProveedor(proveedorId As Integer) As List(Of DocumentoAbiertoDTO)
+        Return ObtenerJson(Of List(Of DocumentoAbiertoDTO))($"/api/cxp/documentos-abiertos/{proveedorId}")
+    End Function
+
+    Public Function ObtenerFormasPagoContadoParaCombo() As DataTable
+        Return ApiTabla("/api/cxc/formas-pago-contado-para-combo")
+    End Function
+
+    Public Function ObtenerRepositoriosParaCombo() As DataTable
+        Return ApiTabla("/api/cxc/repositorios-para-combo")
+    End Function
+
+    ''' <summary>Registra el cobro y devuelve el id del documento (recibo).</summary>
+    Friend Function RegistrarCobro(clienteId As Integer, sucursalId As Integer, usuarioId As Integer, pagos As List(Of PagoDTO),
+                                   aplicaciones As List(Of AplicacionDTO), cajaSesionId As Long?, repositorioId As Integer?,
+                                   cuentaContableId As Integer?, fueraDelSistema As Boolean) As Long
+        Return ApiPost(Of DocumentoIdResponseDTO)("/api/cxc/cobro", New With {
+            .ClienteId = clienteId, .SucursalId = sucursalId, .UsuarioId = usuarioId, .Pagos = pagos, .Aplicaciones = aplicaciones,
+            .CajaSesionId = cajaSesionId, .RepositorioFinancieroId = repositorioId, .CuentaContableCxCId = cuentaContableId,
+            .FueraDelSistema = fueraDelSistema}).DocumentoId
+    End Function
+
+    ''' <summary>Registra el pago al proveedor y devuelve el id del documento.</summary>
+    Friend Function RegistrarPagoProveedor(proveedorId As Integer, sucursalId As Integer, repositorioId As Integer?, usuarioId As Integer,
+                                           aplicaciones As List(Of AplicacionDTO), concepto As String, cuentaContableId As Integer?,
+                                           cajaSesionId As Long?, fueraDelSistema As Boolean) As Long
+        Return ApiPost(Of DocumentoIdResponseDTO)("/api/cxp/pago", New With {
+            .ProveedorId = proveedorId, .SucursalId = sucursalId, .RepositorioFinancieroId = repositorioId, .UsuarioId = usuarioId,
+            .Aplicaciones = aplicaciones, .Concepto = concepto, .CuentaContableCxPId = cuentaContableId, .CajaSesionId = cajaSesionId,
+            .FueraDelSistema = fueraDelSistema}).DocumentoId
+    End Function
+
+    ''' <summary>Cierra sin dinero lo aplicado a cada documento; devuelve los documentos de ajuste.</summary>
+    Friend Function RegistrarAjusteSaldoLote(esProveedor As Boolean, entidadId As Integer, sucursalId As Integer, usuarioId As Integer,
+                                             aplicaciones As List(Of AplicacionDTO), concepto As String) As List(Of Long)
+        Dim r = ApiPost(Of System.Text.Json.JsonElement)("/api/cobranza/ajuste-saldo/lote", New With {
+            .Familia = If(esProveedor, "PROVEEDOR", "CLIENTE"), .EntidadId = entidadId, .SucursalId = sucursalId,
+            .UsuarioId = usuarioId, .Aplicaciones = aplicaciones, .Concepto = concepto})
+        Return r.GetProperty("documentoIds").EnumerateArray().Select(Function(x) x.GetInt64()).ToList()
+    End Function
+
+    ''' <summary>Cargo manual a un cliente o a un proveedor; devuelve el id del documento.</summary>
+    Public Function RegistrarCargo(familia As FamiliaCobranza, entidadId As Integer, sucursalId As Integer, usuarioId As Integer,
+                                   importe As Decimal, concepto As String, fecha As Date?, vence As Date?) As Long
+        Return ApiPost(Of DocumentoIdResponseDTO)(If(familia = FamiliaCobranza.Proveedor, "/api/cxp/cargo", "/api/cxc/cargo"),
+            New RegistrarCargoRequestDTO With {.EntidadId = entidadId, .SucursalId = sucursalId, .UsuarioId = usuarioId,
+                .Importe = importe, .Concepto = concepto, .Fecha = fecha, .FechaVencimiento = vence}).DocumentoId
+    End Function
+
+    ''' <summary>El estado de cuenta en arbol (una fila por documento y sus movimientos).</summary>
+    Public Function ObtenerEstadoCuentaTercero(familia As FamiliaCobranza, entidadId As Integer, soloConSaldo As Boolean,
+                                               desde As Date?, hasta As Date?, texto As String) As DataTable
+        Dim ruta = $"/api/cobranza/estado-cuenta?familia={NombreFamilia(familia)}&entidadId={entidadId}&soloConSaldo={soloConSaldo.ToString().ToLowerInvariant()}"
+        If desde.HasValue Then ruta &= $"&desde={desde.Value:yyyy-MM-dd}"
+        If hasta.HasValue Then ruta &= $"&hasta={hasta.Value:yyyy-MM-dd}"
+        If Not String.IsNullOrEmpty(texto) Then ruta &= "&texto=" & Uri.EscapeDataString(texto)
+        Return ApiTabla(ruta)
+    End Function
+
+    ''' <summary>Devuelve un cheque de un cobro o pago: cancela su aplicacion y carga la comision.</summary>
+    Public Function RegistrarChequeDevuelto(familia As FamiliaCobranza, documentoDineroId As Long, usuarioId As Integer, motivo As String,
+                                            comision As Decimal, cajaSesionId As Long?, repositorioComisionId As Integer?) As Long
+        Return ApiPost(Of DocumentoIdResponseDTO)("/api/cobranza/cheque-devuelto", New With {
+            .Familia = NombreFamilia(familia), .DocumentoDineroId = documentoDineroId, .UsuarioId = usuarioId, .Motivo = motivo,
+            .Comision = comision, .CajaSesionId = cajaSesionId, .RepositorioComisionId = repositorioComisionId}).DocumentoId
+    End Function
+
+    ''' <summary>Los abonos (cobros o pagos) de la familia, para elegir el del cheque devuelto.</summary>
+    Public Function ObtenerAbonos(familia As FamiliaCobranza, entidadId As Integer?, desde As Date, hasta As Date) As DataTable
+        Dim ruta = $"/api/cobranza/abonos?familia={NombreFamilia(familia)}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If entidadId.HasValue Then ruta &= $"&entidadId={entidadId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+#End Region
+
 End Module

@@ -5,4 +5,12 @@ Public Enum FamiliaCobranza
     ''' </summary>
     Cliente = 0
     Proveedor = 1
+    ' Other names the screens use for the same two families.
+    CuentasPorCobrar = 0
+    CXC = 0
+    ClienteCobro = 0
+    Normal = 0
+    CuentasPorPagar = 1
+    Cuentaporpagar = 1
+    ProveedorPago = 1
 End Enum
