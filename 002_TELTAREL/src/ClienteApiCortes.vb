@@ -31,4 +31,17 @@ Partial Public Module ClienteApi
         Return PostearJson(Of GuardarCajaRequestDTO, IdResponseDTO)("/api/caja/guardar", req).Id
     End Function
 
+    ''' <summary>Los documentos del rango para el gestor (sucursal y tipo opcionales, filtro por folio, cliente o usuario).</summary>
+    Public Function ObtenerDocumentosGestor(sucursalId As Integer?, tipoId As Integer?, desde As Date, hasta As Date, filtro As String) As DataTable
+        Dim q = $"/api/documentos?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&filtro={Uri.EscapeDataString(If(filtro, ""))}"
+        If sucursalId.HasValue Then q &= "&sucursalId=" & sucursalId.Value
+        If tipoId.HasValue Then q &= "&tipoId=" & tipoId.Value
+        Return ApiTabla(q)
+    End Function
+
+    ''' <summary>Confirma (autoriza) un documento cuyo tipo lo pide para poder referenciarlo.</summary>
+    Public Sub ConfirmarDocumento(documentoId As Long)
+        PostearJson(Of Object, Object)($"/api/documentos/{documentoId}/confirmar?usuarioId={Sesion.UsuarioActualID}", Nothing)
+    End Sub
+
 End Module
