@@ -141,6 +141,53 @@ Partial Public Module ClienteApi
         Return If(r Is Nothing, 0, r.Id)
     End Function
 
+    ''' <summary>Los usuarios del sistema (sin los de prueba ni los que la licencia oculta).</summary>
+    Public Function ObtenerUsuariosGrid() As DataTable
+        Return ApiTabla("/api/usuarios-admin/grid")
+    End Function
+
+    Public Function ObtenerEmpleadosLigables() As List(Of EmpleadoLigableDTO)
+        Return If(ObtenerJson(Of List(Of EmpleadoLigableDTO))("/api/usuarios-admin/empleados-ligables"), New List(Of EmpleadoLigableDTO)())
+    End Function
+
+    ''' <summary>Las sucursales activas con el rol que el usuario tiene en cada una (0 = usuario nuevo).</summary>
+    Public Function ObtenerSucursalesRolesUsuario(usuarioId As Integer) As List(Of SucursalRolDTO)
+        Return If(ObtenerJson(Of List(Of SucursalRolDTO))($"/api/usuarios-admin/{usuarioId}/sucursales-roles"), New List(Of SucursalRolDTO)())
+    End Function
+
+    Public Function ObtenerAlmacenesAccesoUsuario(usuarioId As Integer) As List(Of AlmacenAccesoDTO)
+        Return If(ObtenerJson(Of List(Of AlmacenAccesoDTO))($"/api/usuarios-admin/{usuarioId}/almacenes-acceso"), New List(Of AlmacenAccesoDTO)())
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de un usuario con sus sucursales y almacenes; devuelve su id.</summary>
+    Public Function GuardarUsuario(dto As UsuarioGuardarDTO) As Integer
+        Dim r = PostearJson(Of UsuarioGuardarDTO, GuardarCatalogoSimpleResponseDTO)("/api/usuarios-admin/guardar", dto)
+        Return If(r Is Nothing, 0, r.Id)
+    End Function
+
+    Public Function ObtenerPerfiles() As DataTable
+        Return ApiTabla("/api/perfiles")
+    End Function
+
+    ''' <summary>Cada pantalla del sistema con lo que el perfil permite (0 = perfil nuevo).</summary>
+    Public Function ObtenerFormulariosDePerfil(perfilId As Integer) As DataTable
+        Return ApiTabla($"/api/perfiles/{perfilId}/formularios")
+    End Function
+
+    Friend Function GuardarPerfil(req As GuardarPerfilRequestDTO) As GuardarPerfilResponseDTO
+        Return PostearJson(Of GuardarPerfilRequestDTO, GuardarPerfilResponseDTO)("/api/perfiles/guardar", req)
+    End Function
+
+    ''' <summary>Los permisos efectivos de una cuenta: los suyos propios y, si no tiene, los de su perfil.</summary>
+    Public Function ObtenerPermisosDeUsuario(usuarioId As Integer) As DataTable
+        Return ApiTabla($"/api/permisos/usuario/{usuarioId}")
+    End Function
+
+    Public Sub GuardarPermisosUsuario(usuarioId As Integer, permisos As List(Of PermisoFormularioInfo))
+        PostearJson(Of GuardarPermisosUsuarioRequestDTO, Object)("/api/permisos/usuario/guardar",
+            New GuardarPermisosUsuarioRequestDTO With {.UsuarioId = usuarioId, .Permisos = permisos})
+    End Sub
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
