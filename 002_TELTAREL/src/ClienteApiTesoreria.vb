@@ -99,11 +99,6 @@ Partial Public Module ClienteApi
         Return If(ApiPost(Of IdResponseDTO)("/api/metas-pago/guardar", req)?.Id, 0)
     End Function
 
-    ''' <summary>Facturas abiertas de un proveedor (DataTable del servidor).</summary>
-    Public Function ObtenerDocumentosAbiertosProveedor(proveedorId As Integer) As JsonElement
-        Return ApiGet(Of JsonElement)($"/api/cxp/documentos-abiertos/{proveedorId}")
-    End Function
-
 #End Region
 
 #Region "Conciliacion, arqueo y auditoria"
