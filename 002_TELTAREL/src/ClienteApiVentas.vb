@@ -516,4 +516,49 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Tickets pendientes de pago"
+
+    ''' <summary>El ticket pendiente de pago de un documento (404: no tiene).</summary>
+    Public Function ObtenerTicketPendiente(documentoId As Long) As TicketPendienteDTO
+        Return ObtenerJson(Of TicketPendienteDTO)($"/api/documentos/{documentoId}/ticket-pendiente")
+    End Function
+
+    Public Function ObtenerDetalleTicket(documentoId As Long) As DataTable
+        Return ApiTabla($"/api/documentos/{documentoId}/detalle-ticket")
+    End Function
+
+    Public Sub LiquidarTicketPendiente(documentoId As Long, cajaSesionId As Long, pagos As List(Of PagoDTO), usuarioId As Integer)
+        PostearJson(Of LiquidarTicketPendienteRequestDTO, Object)("/api/documentos/liquidar-ticket-pendiente", New LiquidarTicketPendienteRequestDTO With {
+            .DocumentoId = documentoId, .CajaSesionId = cajaSesionId, .Pagos = pagos, .UsuarioId = usuarioId})
+    End Sub
+
+    ''' <summary>Pedidos de mostrador y ordenes de la hermana por surtir desde un almacen.</summary>
+    Public Function ObtenerPedidosPorSurtir(almacenId As Integer) As List(Of PedidoCajaDTO)
+        Return ObtenerJson(Of List(Of PedidoCajaDTO))($"/api/pos/pedidos-por-surtir?almacenId={almacenId}")
+    End Function
+
+#End Region
+
+#Region "Clientes"
+
+    ''' <summary>Respuesta de POST /api/clientes/guardar.</summary>
+    Public Class ClienteGuardadoDTO
+        Public Property Id As Integer
+        Public Property Duplicado As Boolean
+        Public Property Codigo As String
+        Public Property Mensaje As String
+    End Class
+
+    ''' <summary>Alta (Id 0) o cambio de un cliente.</summary>
+    Public Function GuardarCliente(cliente As ClienteGuardarDTO) As ClienteGuardadoDTO
+        Return PostearJson(Of ClienteGuardarDTO, ClienteGuardadoDTO)("/api/clientes/guardar", cliente)
+    End Function
+
+    ''' <summary>Las listas de precios activas (id, codigo, nombre, es_default, orden).</summary>
+    Public Function ObtenerListasPrecio() As DataTable
+        Return ObtenerCatalogoGenerico("cat_listas_precios", True)
+    End Function
+
+#End Region
+
 End Module
