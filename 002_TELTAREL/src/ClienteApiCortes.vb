@@ -44,4 +44,9 @@ Partial Public Module ClienteApi
         PostearJson(Of Object, Object)($"/api/documentos/{documentoId}/confirmar?usuarioId={Sesion.UsuarioActualID}", Nothing)
     End Sub
 
+    ''' <summary>Las formas de pago de contado que acepta la caja (solo efectivo si la caja es de solo efectivo).</summary>
+    Public Function ObtenerFormasPagoCobroCaja(cajaId As Integer?) As DataTable
+        Return ApiTabla("/api/cxc/formas-pago-contado-para-combo" & If(cajaId.HasValue, "?cajaId=" & cajaId.Value, ""))
+    End Function
+
 End Module
