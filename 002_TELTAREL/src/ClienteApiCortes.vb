@@ -49,4 +49,19 @@ Partial Public Module ClienteApi
         Return ApiTabla("/api/cxc/formas-pago-contado-para-combo" & If(cajaId.HasValue, "?cajaId=" & cajaId.Value, ""))
     End Function
 
+    ''' <summary>El turno con el que el usuario devuelve en la sucursal, o Nothing.</summary>
+    Public Function ObtenerSesionAbiertaParaDevolucion(sucursalId As Integer, usuarioId As Integer) As CajaSesionDTO
+        Return ObtenerJson(Of CajaSesionDTO)($"/api/caja/sesion-abierta-devolucion?sucursalId={sucursalId}&usuarioId={usuarioId}")
+    End Function
+
+    ''' <summary>Las devoluciones (no canceladas y canceladas) hechas sobre un ticket.</summary>
+    Public Function ObtenerDevolucionesDelTicket(documentoId As Long) As DataTable
+        Return ApiTabla($"/api/devoluciones/ticket/{documentoId}/devoluciones")
+    End Function
+
+    ''' <summary>Manda a la impresora de la caja el ticket de la devolucion.</summary>
+    Public Sub ImprimirTicketDevolucion(documentoId As Long, cajaSesionId As Long?)
+        PostearJson(Of Object, Object)($"/api/tickets/devolucion/{documentoId}/imprimir" & If(cajaSesionId.HasValue, "?cajaSesionId=" & cajaSesionId.Value, ""), Nothing)
+    End Sub
+
 End Module
