@@ -168,6 +168,56 @@ Partial Public Module ClienteApi
             .AlmacenId = almacenId, .UsuarioId = Sesion.UsuarioActualID, .Lineas = lineas, .Observaciones = observaciones, .IntentoId = Guid.NewGuid().ToString()})?.DocumentoId, 0L)
     End Function
 
+    ''' <summary>Articulos activos del almacen para el ajuste de existencia, con su existencia del sistema.</summary>
+    Public Function BuscarArticulosParaAjuste(almacenId As Integer, filtro As String) As List(Of AjusteRenglonDTO)
+        Return If(ApiGet(Of List(Of AjusteRenglonDTO))($"/api/inventario/ajuste-existencia/articulos?almacenId={almacenId}&filtro={Uri.EscapeDataString(If(filtro, ""))}"), New List(Of AjusteRenglonDTO)())
+    End Function
+
+    Public Function ObtenerUnidadesParaAjuste(articuloId As Integer) As List(Of AjusteRenglonDTO)
+        Return If(ApiGet(Of List(Of AjusteRenglonDTO))($"/api/inventario/ajuste-existencia/unidades/{articuloId}"), New List(Of AjusteRenglonDTO)())
+    End Function
+
+    ''' <summary>Aplica lo contado: solo la diferencia contra el sistema genera entrada o salida.</summary>
+    Public Function AplicarAjusteExistencia(almacenId As Integer, renglones As List(Of AjusteRenglonDTO), concepto As String) As List(Of AjusteResultadoDTO)
+        Return If(ApiPost(Of List(Of AjusteResultadoDTO))("/api/inventario/ajuste-existencia", New With {.AlmacenId = almacenId, .Renglones = renglones,
+            .Concepto = concepto, .UsuarioId = Sesion.UsuarioActualID}), New List(Of AjusteResultadoDTO)())
+    End Function
+
+    Public Function ObtenerKardex(articuloId As Integer, almacenId As Integer?, desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/inventario/kardex?articuloId={articuloId}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" & If(almacenId.HasValue, $"&almacenId={almacenId.Value}", ""))
+    End Function
+
+    ''' <summary>Documentos de inventario entre fechas; almacen Nothing y estatus vacio no filtran.</summary>
+    Public Function ObtenerDocumentosInventario(almacenId As Integer?, desde As Date, hasta As Date, Optional estatus As String = Nothing) As DataTable
+        Dim ruta = $"/api/inventario/documentos?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If almacenId.HasValue Then ruta &= $"&almacenId={almacenId.Value}"
+        If Not String.IsNullOrEmpty(estatus) Then ruta &= "&estatus=" & Uri.EscapeDataString(estatus)
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerDetalleDocumentoInventario(documentoId As Long) As DataTable
+        Return ApiTabla($"/api/inventario/documentos/{documentoId}/detalle")
+    End Function
+
+    ''' <summary>Cancela un movimiento aplicado con su contraparte; devuelve el id del documento de cancelacion.</summary>
+    Public Function CancelarMovimiento(documentoId As Long, usuarioId As Integer, motivo As String) As Long
+        Return If(ApiPost(Of DocumentoIdResponseDTO)("/api/inventario/movimiento/cancelar", New With {.DocumentoId = documentoId, .UsuarioId = usuarioId, .Motivo = motivo})?.DocumentoId, 0L)
+    End Function
+
+    ''' <summary>Lo que registro el usuario de la sesion (inventario, compras, produccion) entre fechas.</summary>
+    Public Function ObtenerMisMovimientos(desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/inventario/mis-movimientos?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
+    End Function
+
+    Public Function ObtenerDetalleMiMovimiento(documentoId As Long) As DataTable
+        Return ApiTabla($"/api/inventario/mis-movimientos/{documentoId}/detalle")
+    End Function
+
+    Public Function CancelarMiMovimiento(documentoId As Long, motivo As String) As Long
+        Return If(ApiPost(Of DocumentoIdResponseDTO)("/api/inventario/mis-movimientos/cancelar", New With {.DocumentoId = documentoId,
+            .UsuarioId = Sesion.UsuarioActualID, .Motivo = motivo})?.DocumentoId, 0L)
+    End Function
+
 #End Region
 
 #Region "Produccion y maquila"

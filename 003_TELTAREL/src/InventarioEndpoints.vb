@@ -44,7 +44,104 @@ Public Module InventarioEndpoints
                     Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                 End Try
             End Function)
+
+        ' Ajuste de existencia (levantamiento simple): lo contado contra el sistema; solo la diferencia mueve.
+        app.MapGet("/api/inventario/ajuste-existencia/articulos",
+            Function(almacenId As Integer, filtro As String) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invAjusteExistencia", "posVenta")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(AjusteExistenciaPos.BuscarArticulos(almacenId, filtro))
+            End Function)
+
+        app.MapGet("/api/inventario/ajuste-existencia/unidades/{articuloId}",
+            Function(articuloId As Integer) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invAjusteExistencia", "posVenta")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(AjusteExistenciaPos.UnidadesDeArticulo(articuloId))
+            End Function)
+
+        app.MapPost("/api/inventario/ajuste-existencia",
+            Function(req As AplicarAjusteExistenciaRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invAjusteExistencia", "posVenta")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Dim bloqueoUsuario As IResult = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+                If bloqueoUsuario IsNot Nothing Then Return bloqueoUsuario
+                Try
+                    Return Results.Ok(AjusteExistenciaPos.Aplicar(req.AlmacenId, req.Renglones, req.Concepto, req.UsuarioId))
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
+
+        app.MapGet("/api/inventario/kardex",
+            Function(articuloId As Integer, almacenId As Integer?, desde As Date, hasta As Date) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invKardex")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerKardex(articuloId, almacenId, desde, hasta)))
+            End Function)
+
+        app.MapGet("/api/inventario/documentos",
+            Function(almacenId As Integer?, desde As Date, hasta As Date, estatus As String) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invConsultaMovimientos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerDocumentosInventario(almacenId, desde, hasta, estatus)))
+            End Function)
+
+        app.MapGet("/api/inventario/documentos/{documentoId}/detalle",
+            Function(documentoId As Long) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invConsultaMovimientos", "cxpConsultaCompras", "traMsConsulta", "traEaConsulta")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerDetalleDocumentoInventario(documentoId)))
+            End Function)
+
+        app.MapPost("/api/inventario/movimiento/cancelar",
+            Function(req As CancelarMovimientoRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invConsultaMovimientos", "traMsConsulta", "traEaConsulta")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Dim bloqueoUsuario As IResult = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+                If bloqueoUsuario IsNot Nothing Then Return bloqueoUsuario
+                Try
+                    Return Results.Ok(New DocumentoIdResponseDTO With {.DocumentoId = InventarioPos.CancelarMovimiento(req.DocumentoId, req.UsuarioId, req.Motivo)})
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
+
+        ' Mis movimientos: solo lo que registro el usuario de la sesion.
+        app.MapGet("/api/inventario/mis-movimientos",
+            Function(desde As Date, hasta As Date) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invMisMovimientos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerMisMovimientos(Sesion.UsuarioActualID, desde, hasta)))
+            End Function)
+
+        app.MapGet("/api/inventario/mis-movimientos/{documentoId}/detalle",
+            Function(documentoId As Long) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invMisMovimientos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerDetalleMiMovimiento(Sesion.UsuarioActualID, documentoId)))
+            End Function)
+
+        app.MapPost("/api/inventario/mis-movimientos/cancelar",
+            Function(req As CancelarMovimientoRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invMisMovimientos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Dim bloqueoUsuario As IResult = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+                If bloqueoUsuario IsNot Nothing Then Return bloqueoUsuario
+                Try
+                    Return Results.Ok(New DocumentoIdResponseDTO With {.DocumentoId = InventarioPos.CancelarMiMovimiento(req.UsuarioId, req.DocumentoId, req.Motivo)})
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
     End Sub
 
 End Module
+
+Public Class AplicarAjusteExistenciaRequestDTO
+    Public Property AlmacenId As Integer
+    Public Property Renglones As List(Of AjusteRenglonDTO)
+    Public Property Concepto As String
+    Public Property UsuarioId As Integer
+End Class
 End Namespace
