@@ -559,6 +559,16 @@ Partial Public Module ClienteApi
         Return ObtenerCatalogoGenerico("cat_listas_precios", True)
     End Function
 
+    ''' <summary>Los archivos rfc|nombre|cp para el validador masivo del SAT.</summary>
+    Public Function GenerarArchivosValidacionSat(soloPendientes As Boolean) As PaqueteValidacionSatDTO
+        Return ObtenerJson(Of PaqueteValidacionSatDTO)($"/api/clientes/validacion-sat/archivos?soloPendientes={soloPendientes}")
+    End Function
+
+    ''' <summary>Aplica a los clientes el archivo de respuesta del validador masivo del SAT.</summary>
+    Public Function AplicarRespuestaValidacionSat(contenido As String) As ResultadoRespuestaSatDTO
+        Return ApiPost(Of ResultadoRespuestaSatDTO)("/api/clientes/validacion-sat/respuesta", New With {.Contenido = contenido})
+    End Function
+
 #End Region
 
 End Module
