@@ -188,6 +188,47 @@ Partial Public Module ClienteApi
             New GuardarPermisosUsuarioRequestDTO With {.UsuarioId = usuarioId, .Permisos = permisos})
     End Sub
 
+    Public Function ObtenerEmpresaDetalle(empresaId As Integer) As DataTable
+        Return ApiTabla($"/api/empresas/{empresaId}/detalle")
+    End Function
+
+    ''' <summary>Las listas de precio de la empresa (codigo y nombre).</summary>
+    Public Function ObtenerListasPrecioEmpresa(empresaId As Integer) As DataTable
+        Return ApiTabla($"/api/empresas/{empresaId}/listas-precio")
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de una empresa con sus impuestos y listas; devuelve su id.</summary>
+    Public Function GuardarEmpresa(dto As EmpresaGuardarDTO) As Integer
+        Dim r = PostearJson(Of EmpresaGuardarDTO, GuardarCatalogoSimpleResponseDTO)("/api/empresas/guardar", dto)
+        Return If(r Is Nothing, 0, r.Id)
+    End Function
+
+    Public Sub DesactivarEmpresa(empresaId As Integer)
+        PostearJson(Of Object, Object)($"/api/empresas/{empresaId}/desactivar", Nothing)
+    End Sub
+
+    ''' <summary>Lo que se mandaron y recibieron las empresas hermanas; direccion ENVIADO/RECIBIDO y estado "" = todos.</summary>
+    Public Function ObtenerMovimientosHermanas(direccion As String, estado As String) As List(Of MovimientoHermanaDTO)
+        Return If(ObtenerJson(Of List(Of MovimientoHermanaDTO))(
+            $"/api/hermanas/movimientos?direccion={Uri.EscapeDataString(If(direccion, ""))}&estado={Uri.EscapeDataString(If(estado, ""))}"),
+            New List(Of MovimientoHermanaDTO)())
+    End Function
+
+    Public Function ObtenerRenglonesBandejaHermana(id As Long) As List(Of BandejaRenglonDTO)
+        Return If(ObtenerJson(Of List(Of BandejaRenglonDTO))($"/api/hermanas/bandeja/{id}/renglones"), New List(Of BandejaRenglonDTO)())
+    End Function
+
+    ''' <summary>Las reglas de una hermana (por su cuenta de cliente); lo que va en Nothing no se cambia.</summary>
+    Public Function GuardarConfigHermana(clienteId As Integer, vendeAlCosto As Boolean?, costoBase As String, surtidoParcial As Boolean?,
+                                         pagosDesde As Date?, pagosAutomatico As Boolean?) As ResultadoSimpleDTO
+        Dim ruta = $"/api/hermanas/{clienteId}/config?costoBase={Uri.EscapeDataString(If(costoBase, ""))}"
+        If vendeAlCosto.HasValue Then ruta &= "&vendeAlCosto=" & vendeAlCosto.Value.ToString().ToLowerInvariant()
+        If surtidoParcial.HasValue Then ruta &= "&surtidoParcial=" & surtidoParcial.Value.ToString().ToLowerInvariant()
+        If pagosDesde.HasValue Then ruta &= $"&pagosDesde={pagosDesde.Value:yyyy-MM-dd}"
+        If pagosAutomatico.HasValue Then ruta &= "&pagosAutomatico=" & pagosAutomatico.Value.ToString().ToLowerInvariant()
+        Return PostearJson(Of Object, ResultadoSimpleDTO)(ruta, Nothing)
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
