@@ -96,6 +96,11 @@ Partial Public Module ClienteApi
         Return ApiTabla($"/api/logistica/checkin/{checkinId}/detalle")
     End Function
 
+    ''' <summary>Registra la orden de taller (refacciones del almacen y/o servicio externo) y devuelve su id.</summary>
+    Friend Function RegistrarOrdenTaller(req As RegistrarOrdenTallerRequestDTO) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/logistica/orden-taller", req)?.Id, 0)
+    End Function
+
     Public Function ObtenerOrdenesTaller(vehiculoId As Integer?, estatus As String, desde As Date, hasta As Date) As DataTable
         Dim ruta = $"/api/logistica/ordenes-taller?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
         If vehiculoId.HasValue Then ruta &= $"&vehiculoId={vehiculoId.Value}"
