@@ -229,6 +229,28 @@ Partial Public Module ClienteApi
         Return PostearJson(Of Object, ResultadoSimpleDTO)(ruta, Nothing)
     End Function
 
+    ''' <summary>Los cambios a los catalogos vigilados en el periodo; un filtro Nothing o vacio no filtra.</summary>
+    Public Function ObtenerAuditoriaCatalogos(desde As Date, hasta As Date, tabla As String, usuario As String, campo As String,
+                                              filtro As String, soloFueraDeLaApp As Boolean) As DataTable
+        Return ApiTabla($"/api/auditoria/catalogos?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" & ParametroOpcional("tabla", tabla) &
+                        ParametroOpcional("usuario", usuario) & ParametroOpcional("campo", campo) & ParametroOpcional("filtro", filtro) &
+                        "&soloFueraDeLaApp=" & soloFueraDeLaApp.ToString().ToLowerInvariant())
+    End Function
+
+    ''' <summary>Todos los cambios de un registro de una tabla, del mas nuevo al mas viejo.</summary>
+    Public Function ObtenerHistorialCatalogo(tabla As String, registroId As String) As DataTable
+        Return ApiTabla($"/api/auditoria/catalogos/historial?tabla={Uri.EscapeDataString(If(tabla, ""))}&registroId={Uri.EscapeDataString(If(registroId, ""))}")
+    End Function
+
+    ''' <summary>Las tablas, usuarios y campos con cambios en el periodo (columnas tipo, valor, etiqueta).</summary>
+    Public Function ObtenerValoresFiltroAuditoriaCatalogos(desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/auditoria/catalogos/valores-filtro?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
+    End Function
+
+    Public Function ObtenerEstadoAuditoriaCatalogos() As AuditoriaCatalogosEstadoDTO
+        Return ObtenerJson(Of AuditoriaCatalogosEstadoDTO)("/api/auditoria/catalogos/estado")
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
