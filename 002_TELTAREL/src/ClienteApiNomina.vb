@@ -368,4 +368,13 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Inventario: faltantes por punto de reorden"
+
+    ''' <summary>Articulos en o bajo su punto de reorden (o minimo/maximo) por almacen; sin sucursal, todas.</summary>
+    Public Function ObtenerFaltantesPorSucursal(sucursalId As Integer?) As DataTable
+        Return ApiTabla("/api/reportes-inventario/faltantes-sucursal" & If(sucursalId.HasValue, $"?sucursalId={sucursalId.Value}", ""))
+    End Function
+
+#End Region
+
 End Module
