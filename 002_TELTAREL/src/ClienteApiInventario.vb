@@ -218,6 +218,60 @@ Partial Public Module ClienteApi
             .UsuarioId = Sesion.UsuarioActualID, .Motivo = motivo})?.DocumentoId, 0L)
     End Function
 
+    ''' <summary>Almacenes activos de una sucursal (id, etiqueta "nombre (codigo)").</summary>
+    Public Function ObtenerAlmacenesDeSucursalParaCombo(sucursalId As Integer) As DataTable
+        Dim dt As New DataTable()
+        dt.Columns.Add("id", GetType(Integer))
+        dt.Columns.Add("etiqueta", GetType(String))
+        For Each f As DataRow In ObtenerCatalogoGenerico("cat_almacenes", True).Rows
+            If Not IsDBNull(f("sucursal_id")) AndAlso Convert.ToInt32(f("sucursal_id")) = sucursalId Then
+                dt.Rows.Add(Convert.ToInt32(f("id")), f("nombre").ToString() & " (" & f("codigo").ToString() & ")")
+            End If
+        Next
+        Return dt
+    End Function
+
+    ''' <summary>Pide mercancia para el almacen solicitante; rama EA (entre almacenes) o MS (multisucursal). Devuelve el id de la solicitud.</summary>
+    Public Function CrearSolicitudTraspaso(almacenSolicitanteId As Integer, sucursalId As Integer, lineas As List(Of LineaSolicitudTraspasoDTO),
+                                           observaciones As String, rama As String) As Long
+        Return If(PostearJson(Of CrearSolicitudTraspasoRequestDTO, DocumentoIdResponseDTO)("/api/traspasos/solicitud", New CrearSolicitudTraspasoRequestDTO With {
+            .AlmacenSolicitanteId = almacenSolicitanteId, .SucursalId = sucursalId, .UsuarioId = Sesion.UsuarioActualID, .Lineas = lineas,
+            .Observaciones = observaciones, .Rama = rama})?.DocumentoId, 0L)
+    End Function
+
+    Public Function RegistrarSurtidoTraspaso(almacenSurtidorId As Integer, sucursalId As Integer, usuarioId As Integer, solicitudId As Long,
+                                             lineas As List(Of LineaSurtidoTraspasoDTO), observaciones As String, rama As String) As Long
+        Return If(PostearJson(Of RegistrarSurtidoRequestDTO, DocumentoIdResponseDTO)("/api/traspasos/surtido", New RegistrarSurtidoRequestDTO With {
+            .AlmacenSurtidorId = almacenSurtidorId, .SucursalId = sucursalId, .UsuarioId = usuarioId, .SolicitudId = solicitudId, .Lineas = lineas,
+            .Observaciones = observaciones, .Rama = rama})?.DocumentoId, 0L)
+    End Function
+
+    ''' <summary>Recibe en el almacen receptor lo enviado en un surtido; devuelve el id de la recepcion.</summary>
+    Public Function RegistrarRecepcionTraspaso(almacenReceptorId As Integer, sucursalId As Integer, surtidoId As Long,
+                                               lineas As List(Of LineaRecepcionTraspasoDTO), observaciones As String, rama As String) As Long
+        Return If(PostearJson(Of RegistrarRecepcionRequestDTO, DocumentoIdResponseDTO)("/api/traspasos/recepcion", New RegistrarRecepcionRequestDTO With {
+            .AlmacenReceptorId = almacenReceptorId, .SucursalId = sucursalId, .UsuarioId = Sesion.UsuarioActualID, .SurtidoId = surtidoId, .Lineas = lineas,
+            .Observaciones = observaciones, .Rama = rama})?.DocumentoId, 0L)
+    End Function
+
+    ''' <summary>Devuelve lo recibido en una recepcion; sale del almacen que devuelve. Devuelve el id de la devolucion.</summary>
+    Public Function RegistrarDevolucionTraspaso(almacenDevuelveId As Integer, sucursalId As Integer, recepcionId As Long,
+                                                lineas As List(Of LineaDevolucionTraspasoDTO), observaciones As String, rama As String) As Long
+        Return If(PostearJson(Of RegistrarDevolucionTraspasoRequestDTO, DocumentoIdResponseDTO)("/api/traspasos/devolucion", New RegistrarDevolucionTraspasoRequestDTO With {
+            .AlmacenDevuelveId = almacenDevuelveId, .SucursalId = sucursalId, .UsuarioId = Sesion.UsuarioActualID, .RecepcionId = recepcionId, .Lineas = lineas,
+            .Observaciones = observaciones, .Rama = rama})?.DocumentoId, 0L)
+    End Function
+
+    ''' <summary>Renglones de un documento del ciclo de traspaso con lo que aun les queda pendiente (y la existencia del almacen, si se da).</summary>
+    Public Function ObtenerLineasPendientesSurtido(documentoId As Long, Optional almacenId As Integer? = Nothing) As DataTable
+        Return ApiTabla($"/api/traspasos/{documentoId}/lineas-pendientes-surtido" & If(almacenId.HasValue, $"?almacenId={almacenId.Value}", ""))
+    End Function
+
+    Public Sub CerrarSolicitudTraspaso(solicitudId As Long, usuarioId As Integer, motivo As String)
+        PostearJson(Of CerrarSolicitudRequestDTO, Object)("/api/traspasos/solicitud/cerrar", New CerrarSolicitudRequestDTO With {
+            .SolicitudId = solicitudId, .UsuarioId = usuarioId, .Motivo = motivo})
+    End Sub
+
 #End Region
 
 #Region "Produccion y maquila"
