@@ -64,4 +64,52 @@ Partial Public Module ClienteApi
         PostearJson(Of Object, Object)($"/api/tickets/devolucion/{documentoId}/imprimir" & If(cajaSesionId.HasValue, "?cajaSesionId=" & cajaSesionId.Value, ""), Nothing)
     End Sub
 
+    ''' <summary>Los turnos abiertos de todas las cajas, con su usuario, equipo y efectivo.</summary>
+    Public Function ObtenerTurnosAbiertos() As List(Of TurnoAbiertoDTO)
+        Return If(ObtenerJson(Of List(Of TurnoAbiertoDTO))("/api/caja/turnos-abiertos"), New List(Of TurnoAbiertoDTO))
+    End Function
+
+    ''' <summary>Deposito, retiro, gasto, prestamo o pago de nomina con efectivo del turno; devuelve el id del movimiento.</summary>
+    Public Function RegistrarMovimientoManual(cajaSesionId As Long, tipo As String, naturaleza As String, importe As Decimal, concepto As String,
+                                              usuarioId As Integer, conceptoGastoId As Integer?, ficha As String, empleadoId As Integer?,
+                                              descuentos As Integer?, valePrestamoId As Integer?, recibeNombre As String,
+                                              repositorioDestinoId As Integer?, fichaCruce As String, proyectoId As Integer?,
+                                              fichaProyecto As String, ampliacion As Boolean, prenominaId As Integer?) As Long
+        Return PostearJson(Of Object, DocumentoIdResponseDTO)("/api/caja/movimiento-manual", New With {
+            .CajaSesionId = cajaSesionId, .TipoMovimiento = tipo, .Naturaleza = naturaleza, .Importe = importe, .Concepto = concepto,
+            .UsuarioId = usuarioId, .ConceptoGastoId = conceptoGastoId, .Ficha = ficha, .EmpleadoId = empleadoId, .Descuentos = descuentos,
+            .ValePrestamoId = valePrestamoId, .RecibeNombre = recibeNombre, .RepositorioDestinoId = repositorioDestinoId,
+            .FichaCruce = fichaCruce, .ProyectoId = proyectoId, .FichaProyecto = fichaProyecto, .Ampliacion = ampliacion,
+            .PrenominaId = prenominaId}).DocumentoId
+    End Function
+
+    ''' <summary>Los movimientos manuales del turno (para cancelar uno).</summary>
+    Public Function ObtenerMovimientosManualesTurno(cajaSesionId As Long) As DataTable
+        Return ApiTabla($"/api/caja/sesion/{cajaSesionId}/movimientos-manuales")
+    End Function
+
+    Public Class ResultadoCancelacion
+        ''' <summary>El Id del documento que se canceló.</summary>
+        Public Property DocumentoId As Long
+        ''' <summary>Texto de cómo se movió el dinero.</summary>
+        Public Property Dinero As String
+
+        ''' <summary>El texto listo para mostrar: qué pasó con el dinero. Si el documento no
+        ''' movió dinero, lo indica en vez de dejar el texto vacío.</summary>
+        Public ReadOnly Property TextoDinero As String
+            Get
+                Return "A dónde quedó el dinero:" &
+                       Environment.NewLine &
+                       If(String.IsNullOrWhiteSpace(Dinero), "  (no movió dinero)", Dinero)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Cancela un movimiento manual del turno; el servidor dice donde quedo el dinero.</summary>
+    Public Function CancelarMovimientoCaja(movimientoId As Long, cajaSesionId As Long, usuarioId As Integer, motivo As String, ficha As String) As ResultadoCancelacion
+        Dim r = PostearJson(Of CancelarMovimientoCajaRequestDTO, DocumentoIdResponseDTO)("/api/caja/movimiento-manual/cancelar", New CancelarMovimientoCajaRequestDTO With {
+            .MovimientoId = movimientoId, .CajaSesionId = cajaSesionId, .UsuarioId = usuarioId, .Motivo = motivo, .Ficha = ficha})
+        Return New ResultadoCancelacion With {.DocumentoId = r.DocumentoId, .Dinero = r.Mensaje}
+    End Function
+
 End Module
