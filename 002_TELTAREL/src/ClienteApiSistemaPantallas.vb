@@ -251,6 +251,35 @@ Partial Public Module ClienteApi
         Return ObtenerJson(Of AuditoriaCatalogosEstadoDTO)("/api/auditoria/catalogos/estado")
     End Function
 
+    ''' <summary>Los tipos de documento; un filtro vacio no filtra.</summary>
+    Public Function ObtenerTiposDocumentoGrid(genero As String, modulo As String, texto As String) As DataTable
+        Return ApiTabla("/api/tipos-documento-admin/grid?" & ParametroOpcional("filtroGenero", genero) &
+                        ParametroOpcional("filtroModulo", modulo) & ParametroOpcional("filtroTexto", texto))
+    End Function
+
+    Public Function ObtenerGenerosTiposDocumento() As List(Of String)
+        Return If(ObtenerJson(Of GenerosResponseDTO)("/api/tipos-documento-admin/generos")?.Generos, New List(Of String)())
+    End Function
+
+    Public Function ObtenerProcesosTiposDocumento() As List(Of String)
+        Return If(ObtenerJson(Of ProcesosResponseDTO)("/api/tipos-documento-admin/procesos")?.Procesos, New List(Of String)())
+    End Function
+
+    ''' <summary>Las series de folios del tipo de documento.</summary>
+    Public Function ObtenerFoliosTipoDocumento(tipoDocumentoId As Integer) As DataTable
+        Return ApiTabla($"/api/tipos-documento-admin/{tipoDocumentoId}/folios")
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de un tipo de documento; devuelve su id.</summary>
+    Public Function GuardarTipoDocumento(dto As TipoDocumentoGuardarDTO) As Integer
+        Dim r = PostearJson(Of TipoDocumentoGuardarDTO, GuardarCatalogoSimpleResponseDTO)("/api/tipos-documento-admin/guardar", dto)
+        Return If(r Is Nothing, 0, r.Id)
+    End Function
+
+    Public Sub DesactivarTipoDocumento(id As Integer)
+        PostearJson(Of Object, Object)($"/api/tipos-documento-admin/{id}/desactivar", Nothing)
+    End Sub
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
