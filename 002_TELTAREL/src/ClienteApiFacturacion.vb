@@ -372,4 +372,18 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Captura de compras"
+
+    ''' <summary>Registra (o, con ModificarDocumentoId, cambia) un documento de compra; devuelve su id.</summary>
+    Public Function RegistrarCompra(req As RegistrarCompraRequestDTO) As Long
+        Return ApiPost(Of DocumentoIdResponseDTO)("/api/documentos/compra", req).DocumentoId
+    End Function
+
+    ''' <summary>Los renglones de un documento que aun no se jalan a otro (pedido, orden de entrada).</summary>
+    Public Function ObtenerLineasDisponiblesParaJalar(documentoId As Long) As List(Of LineaDocumentoDisponibleDTO)
+        Return ObtenerJson(Of List(Of LineaDocumentoDisponibleDTO))($"/api/compras/lineas-disponibles/{documentoId}")
+    End Function
+
+#End Region
+
 End Module
