@@ -272,6 +272,21 @@ Partial Public Module ClienteApi
             .SolicitudId = solicitudId, .UsuarioId = usuarioId, .Motivo = motivo})
     End Sub
 
+    ''' <summary>Componentes de un paquete, activos e inactivos.</summary>
+    Public Function ObtenerComponentesKit(kitArticuloId As Integer) As DataTable
+        Return ApiTabla($"/api/kits/{kitArticuloId}/componentes")
+    End Function
+
+    ''' <summary>Alta, cambio o reactivacion de un componente del paquete.</summary>
+    Public Sub GuardarComponenteKit(kitArticuloId As Integer, componente As ComponenteKitInfo)
+        PostearJson(Of GuardarComponenteKitRequestDTO, Object)("/api/kits/componentes/guardar",
+            New GuardarComponenteKitRequestDTO With {.KitArticuloId = kitArticuloId, .Componente = componente})
+    End Sub
+
+    Public Sub EliminarComponenteKit(id As Long)
+        ApiPost(Of Object)($"/api/kits/componentes/{id}/eliminar", Nothing)
+    End Sub
+
 #End Region
 
 #Region "Produccion y maquila"
