@@ -280,6 +280,21 @@ Partial Public Module ClienteApi
         PostearJson(Of Object, Object)($"/api/tipos-documento-admin/{id}/desactivar", Nothing)
     End Sub
 
+    ''' <summary>Las solicitudes de autorizacion que el usuario de la sesion puede resolver.</summary>
+    Public Function ObtenerSolicitudesPendientes() As List(Of SolicitudPendienteDTO)
+        Return If(ObtenerJson(Of List(Of SolicitudPendienteDTO))("/api/solicitudes-autorizacion/pendientes"), New List(Of SolicitudPendienteDTO)())
+    End Function
+
+    ''' <summary>Aprueba la solicitud; devuelve la clave con que la caja sigue.</summary>
+    Public Function AprobarSolicitud(id As Long) As String
+        Return If(PostearJson(Of Object, ClaveGeneradaDTO)($"/api/solicitudes-autorizacion/{id}/aprobar", Nothing)?.Clave, "")
+    End Function
+
+    Public Sub RechazarSolicitud(id As Long, motivo As String)
+        PostearJson(Of RechazarSolicitudRequestDTO, Object)($"/api/solicitudes-autorizacion/{id}/rechazar",
+            New RechazarSolicitudRequestDTO With {.MotivoRechazo = motivo})
+    End Sub
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
