@@ -571,4 +571,241 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Documentos de venta"
+
+    ''' <summary>Respuesta {"valor": x} de las banderas de caja y configuracion.</summary>
+    Private Class ValorVentaDTO(Of T)
+        Public Property Valor As T
+    End Class
+
+    Private Function ValorBooleano(ruta As String) As Boolean
+        Dim r = ObtenerJson(Of ValorVentaDTO(Of Boolean))(ruta)
+        Return r IsNot Nothing AndAlso r.Valor
+    End Function
+
+    ''' <summary>Registra un documento de venta (cotizacion, pedido, remision, ticket, factura) y devuelve su id.
+    ''' Cada llamada lleva un IntentoId nuevo: la contingencia lo usa para no duplicar la venta.</summary>
+    Public Function RegistrarDocumentoVenta(tipoDocumentoCodigo As String, sucursalId As Integer, almacenId As Integer, clienteId As Integer?,
+                                            usuarioId As Integer, cajaSesionId As Long?, monedaId As Integer, lineas As List(Of LineaVentaDTO),
+                                            pagos As List(Of PagoDTO), observaciones As String, dejarPendientePago As Boolean,
+                                            documentoReferenciaId As Long?, fechaVencimiento As Date?, enviaDomicilio As Boolean,
+                                            direccionEntrega As String, fechaEnvio As Date?, pesoTotal As Decimal, cobrarDeContado As Boolean?,
+                                            fichaBajoCosto As String, ticketAbiertoId As Long?, fichaCambioPrecio As String, genPrecios As Long?,
+                                            ordenHermanaId As Long?, apartar As Boolean?, surtidorId As Integer?, usoCfdi As String,
+                                            fichaCredito As String, Optional sinAfectarRepositorios As Boolean = False,
+                                            Optional modificarDocumentoId As Long? = Nothing, Optional corrigeDocumentoId As Long? = Nothing) As Long
+        Dim req As New RegistrarVentaRequestDTO With {
+            .TipoDocumentoCodigo = tipoDocumentoCodigo, .SucursalId = sucursalId, .AlmacenId = almacenId, .ClienteId = clienteId,
+            .UsuarioId = usuarioId, .CajaSesionId = cajaSesionId, .MonedaId = monedaId, .Lineas = lineas,
+            .Pagos = If(pagos, New List(Of PagoDTO)()), .Observaciones = observaciones, .DejarPendientePago = dejarPendientePago,
+            .DocumentoReferenciaId = documentoReferenciaId, .FechaVencimiento = fechaVencimiento, .EnviaDomicilio = enviaDomicilio,
+            .DireccionEntrega = direccionEntrega, .FechaEnvio = fechaEnvio, .PesoTotal = pesoTotal, .CobrarDeContado = cobrarDeContado,
+            .FichaBajoCosto = fichaBajoCosto, .TicketAbiertoId = ticketAbiertoId, .FichaCambioPrecio = fichaCambioPrecio,
+            .GenPrecios = genPrecios, .OrdenHermanaId = ordenHermanaId, .Apartar = apartar, .SurtidorId = surtidorId,
+            .UsoCfdi = usoCfdi, .FichaCredito = fichaCredito, .SinAfectarRepositorios = sinAfectarRepositorios,
+            .ModificarDocumentoId = modificarDocumentoId, .CorrigeDocumentoId = corrigeDocumentoId,
+            .IntentoId = Guid.NewGuid().ToString("N")}
+        Return PostearJson(Of RegistrarVentaRequestDTO, RegistrarVentaResponseDTO)("/api/documentos/venta", req).DocumentoId
+    End Function
+
+    ''' <summary>Importes, descuentos e impuestos de los renglones, calculados por el servidor.</summary>
+    Public Function CalcularDetalleVentaLote(lineas As List(Of LineaVentaDTO), sucursalId As Integer, tipoDocumentoCodigo As String, clienteId As Integer?) As List(Of DetalleVentaCalculado)
+        Return PostearJson(Of List(Of LineaVentaDTO), List(Of DetalleVentaCalculado))(
+            $"/api/documentos/calcular-detalle-venta-lote?sucursalId={sucursalId}&tipo={Uri.EscapeDataString(If(tipoDocumentoCodigo, ""))}" &
+            If(clienteId.HasValue, "&clienteId=" & clienteId.Value, ""), lineas)
+    End Function
+
+    Public Function EvaluarBajoCosto(sucursalId As Integer, renglones As List(Of RenglonBajoCostoDTO), clienteId As Integer?) As EvaluacionBajoCostoDTO
+        Return PostearJson(Of EvaluarBajoCostoRequestDTO, EvaluacionBajoCostoDTO)("/api/ventas/bajo-costo/evaluar",
+            New EvaluarBajoCostoRequestDTO With {.SucursalId = sucursalId, .Renglones = renglones, .ClienteId = clienteId})
+    End Function
+
+    ''' <summary>Por renglon, si su precio pide autorizacion de CAMBIO_PRECIO.</summary>
+    Public Function EvaluarCambiosPrecio(renglones As List(Of RenglonPrecioDTO)) As List(Of Boolean)
+        Return PostearJson(Of EvaluarPreciosRequestDTO, EvaluacionPreciosDTO)("/api/autorizacion-cambio-precio/evaluar",
+            New EvaluarPreciosRequestDTO With {.Renglones = renglones}).Requiere
+    End Function
+
+    Public Function ObtenerPrecioVenta(articuloId As Integer, sucursalId As Integer, listaPrecioId As Integer, cantidad As Decimal) As Decimal
+        Return ObtenerJson(Of DecimalResponseDTO)($"/api/documentos/precio-venta?articuloId={articuloId}&sucursalId={sucursalId}&listaPrecioId={listaPrecioId}&cantidad={cantidad.ToString(CultureInfo.InvariantCulture)}").Valor
+    End Function
+
+    ''' <summary>Modo del margen de la empresa: VENTA (sobre venta) o COSTO.</summary>
+    Public Function ObtenerModoMargen() As String
+        Dim r = ObtenerJson(Of MargenModoDTO)("/api/sistema/margen-modo")
+        Return If(String.IsNullOrWhiteSpace(r?.Modo), "VENTA", r.Modo)
+    End Function
+
+    Public Function ObtenerFaltantesFiscales(clienteId As Integer, articulosIds As List(Of Integer)) As FacturacionElectronicaPos.FaltantesFiscalesDTO
+        Return ObtenerJson(Of FacturacionElectronicaPos.FaltantesFiscalesDTO)($"/api/facturacion/faltantes-fiscales?clienteId={clienteId}&articulos={String.Join(",", articulosIds)}")
+    End Function
+
+    Public Function ObtenerTiposPorProcesoNegocio(procesoNegocio As String) As DataTable
+        Return ApiTabla($"/api/tipos-documento-admin/por-proceso/{Uri.EscapeDataString(procesoNegocio)}")
+    End Function
+
+    ''' <summary>Tipos de documento con que vende el punto de venta (solo el ticket de mostrador si la caja no cobra).</summary>
+    Public Function ObtenerTiposParaVenta(soloTicketMostrador As Boolean) As DataTable
+        Return ApiTabla($"/api/tipos-documento-admin/para-venta?soloTicketMostrador={soloTicketMostrador}")
+    End Function
+
+    Public Function ObtenerUsosCfdi(clienteId As Integer?) As DataTable
+        Return ApiTabla("/api/facturacion/usos-cfdi" & If(clienteId.HasValue, "?clienteId=" & clienteId.Value, ""))
+    End Function
+
+    ''' <summary>Lista de precios, credito, saldo y datos del cliente para el documento (Nothing si no existe).</summary>
+    Public Function ObtenerClienteInfoParaDocumento(clienteId As Integer, sucursalId As Integer) As ClienteInfoDocumentoDTO
+        Return ObtenerJson(Of ClienteInfoDocumentoDTO)($"/api/documentos/cliente-info/{clienteId}?sucursalId={sucursalId}")
+    End Function
+
+    Public Function PermiteVenderSinExistencia(empresaId As Integer) As Boolean
+        Return ValorBooleano($"/api/sistema/permite-vender-sin-existencia?empresaId={empresaId}")
+    End Function
+
+    Public Function CalcularDescuentoCascadaCliente(clienteId As Integer) As Decimal
+        Return ObtenerJson(Of DecimalResponseDTO)($"/api/documentos/descuento-cascada-cliente/{clienteId}").Valor
+    End Function
+
+    ''' <summary>Los componentes de un paquete con su precio repartido para la cantidad de paquetes.</summary>
+    Public Function ExplotarKit(kitArticuloId As Integer, sucursalId As Integer, listaPrecioId As Integer, cantidadKits As Decimal) As ExplosionKitDTO
+        Return ObtenerJson(Of ExplosionKitDTO)($"/api/kits/{kitArticuloId}/explotar?sucursalId={sucursalId}&listaPrecioId={listaPrecioId}&cantidad={cantidadKits.ToString(CultureInfo.InvariantCulture)}")
+    End Function
+
+    Public Function ObtenerDocumentoParaConsulta(documentoId As Long) As DocumentoConsultaDTO
+        Return ObtenerJson(Of DocumentoConsultaDTO)($"/api/documentos/{documentoId}/consulta")
+    End Function
+
+    ''' <summary>Folio con serie del documento, como lo ve el usuario.</summary>
+    Public Function FolioVisibleDeDocumento(documentoId As Long) As String
+        Try
+            Dim d = ObtenerDocumentoParaConsulta(documentoId)
+            If d IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(d.FolioTexto) Then Return d.FolioTexto
+        Catch
+        End Try
+        Return documentoId.ToString()
+    End Function
+
+    ''' <summary>Renglones del documento anterior que aun se pueden jalar (pendientes), a precio de la lista dada.</summary>
+    Public Function ObtenerLineasDisponiblesParaJalarVenta(documentoId As Long, sucursalId As Integer, listaPrecioId As Integer, corrigeDocumentoId As Long) As List(Of LineaVentaDisponibleDTO)
+        Return ObtenerJson(Of List(Of LineaVentaDisponibleDTO))($"/api/documentos/lineas-disponibles-venta/{documentoId}?sucursalId={sucursalId}&listaPrecioId={listaPrecioId}" &
+                                                              If(corrigeDocumentoId > 0, "&corrige=" & corrigeDocumentoId, ""))
+    End Function
+
+    Public Function ObtenerPesosUnitarios(articuloIds As List(Of Integer)) As List(Of PesoArticuloDTO)
+        Return PostearJson(Of List(Of Integer), List(Of PesoArticuloDTO))("/api/documentos/pesos-unitarios", articuloIds)
+    End Function
+
+    ''' <summary>Partidas del documento cuyo precio de lista cambio desde que se emitio.</summary>
+    Public Function ObtenerCambiosDesdeDocumento(documentoId As Long) As List(Of PartidaPrecioCambiadoDTO)
+        Return ObtenerJson(Of List(Of PartidaPrecioCambiadoDTO))($"/api/precios/cambios-desde-documento/{documentoId}")
+    End Function
+
+    Public Function ExigeAutorizacionCambioPrecio(cajaId As Integer?) As Boolean
+        Return ValorBooleano("/api/caja/exige-autorizacion-cambio-precio" & If(cajaId.HasValue, "?cajaId=" & cajaId.Value, ""))
+    End Function
+
+    Public Function ObtenerMonedaPredeterminadaId() As Integer
+        Return ObtenerJson(Of IdResponseDTO)("/api/caja/moneda-predeterminada-id").Id
+    End Function
+
+    ''' <summary>Forma y metodo de pago SAT de la factura; devuelve su resumen antes de timbrar.</summary>
+    Public Function CambiarFormaPagoCfdi(documentoId As Long, formaPago As String, metodoPago As String) As FacturacionElectronicaPos.ResumenTimbradoDTO
+        Return ApiPost(Of FacturacionElectronicaPos.ResumenTimbradoDTO)($"/api/facturacion/{documentoId}/forma-pago",
+            New With {.FormaPago = formaPago, .MetodoPago = metodoPago, .UsuarioId = Sesion.UsuarioActualID})
+    End Function
+
+    ''' <summary>Timbra el documento; con uso, forma o metodo los cambia antes. El receptor no viaja: es el cliente del documento.</summary>
+    Public Function TimbrarDocumento(documentoId As Long, usuarioId As Integer, formaPago As String, Optional receptorId As Integer? = Nothing,
+                                     Optional usoCfdi As String = Nothing, Optional metodoPago As String = Nothing) As FacturacionElectronicaPos.ResultadoTimbradoDTO
+        Return ApiPost(Of FacturacionElectronicaPos.ResultadoTimbradoDTO)("/api/facturacion/timbrar",
+            New With {.DocumentoId = documentoId, .UsuarioId = usuarioId, .UsoCfdi = usoCfdi, .FormaPago = formaPago, .MetodoPago = metodoPago})
+    End Function
+
+    Public Function RetencionCaptura(req As FacturacionElectronicaPos.RetencionCapturaRequestDTO) As FacturacionElectronicaPos.RetencionCapturaDTO
+        Return PostearJson(Of FacturacionElectronicaPos.RetencionCapturaRequestDTO, FacturacionElectronicaPos.RetencionCapturaDTO)("/api/facturacion/retencion-captura", req)
+    End Function
+
+    ''' <summary>Imprime el ticket de la venta en la impresora de la caja (el servidor lo arma y lo manda).</summary>
+    Public Sub ImprimirTicket(documentoId As Long, Optional cajaId As Integer? = Nothing)
+        PostearJson(Of Object, Object)($"/api/tickets/venta/{documentoId}/imprimir" & If(cajaId.HasValue, "?cajaId=" & cajaId.Value, ""), Nothing)
+    End Sub
+
+    ''' <summary>Texto del ticket de una factura (con su QR) para imprimirlo en esta maquina.</summary>
+    Public Function ImprimirTicketFactura(documentoId As Long) As String
+        Return ObtenerJson(Of GenerarTicketCfdi.TicketCfdiDTO)($"/api/facturacion/{documentoId}/cfdi-ticket").Texto
+    End Function
+
+    Public Function BuscarDocumentoCadena(procesoNegocio As String, ordenProcesoMaximo As Integer, columnaTercero As String, terceroId As Integer?,
+                                          ordenProcesoExacto As Boolean, filtrarAlmacenPropio As Boolean, filtrarAlmacenViaReferencia As Boolean,
+                                          restringirSucursalId As Integer?, filtro As String) As DataTable
+        Return ApiTabla($"/api/documentos/buscar-cadena?procesoNegocio={Uri.EscapeDataString(If(procesoNegocio, ""))}&ordenProcesoMaximo={ordenProcesoMaximo}" &
+                        $"&columnaTercero={Uri.EscapeDataString(If(columnaTercero, ""))}" & If(terceroId.HasValue, "&terceroId=" & terceroId.Value, "") &
+                        $"&ordenProcesoExacto={ordenProcesoExacto}&filtrarAlmacenPropio={filtrarAlmacenPropio}&filtrarAlmacenViaReferencia={filtrarAlmacenViaReferencia}" &
+                        If(restringirSucursalId.HasValue, "&restringirSucursalId=" & restringirSucursalId.Value, "") & "&filtro=" & Uri.EscapeDataString(If(filtro, "")))
+    End Function
+
+    ''' <summary>PDF carta del documento en su formato impreso.</summary>
+    Public Function PdfCartaDocumento(documentoId As Long) As Byte()
+        Return ObtenerPdf($"/api/documentos/{documentoId}/pdf", "No se pudo generar el PDF del documento.")
+    End Function
+
+    Public Function PdfCartaReciboCobranza(documentoId As Long) As Byte()
+        Return ObtenerPdf($"/api/tickets/recibo-cobranza/{documentoId}/pdf", "No se pudo generar el PDF del recibo.")
+    End Function
+
+#End Region
+
+#Region "Caja del punto de venta"
+
+    Public Function ObtenerCajaCobra(cajaId As Integer) As Boolean
+        Return ValorBooleano($"/api/caja/{cajaId}/cobra")
+    End Function
+
+    Public Function ObtenerCajaVendeACredito(cajaId As Integer) As Boolean
+        Return ValorBooleano($"/api/caja/{cajaId}/vende-a-credito")
+    End Function
+
+    Public Function ObtenerCajaModoRapido(cajaId As Integer) As Boolean
+        Return ValorBooleano($"/api/caja/{cajaId}/modo-rapido")
+    End Function
+
+    Public Function ObtenerCajaMuestraReorden(cajaId As Integer) As Boolean
+        Return ValorBooleano($"/api/caja/{cajaId}/muestra-reorden")
+    End Function
+
+    Public Sub GuardarCajaModoRapido(cajaId As Integer, rapido As Boolean)
+        PostearJson(Of Object, Object)($"/api/caja/{cajaId}/modo-rapido?rapido={rapido}", Nothing)
+    End Sub
+
+    Public Sub GuardarCajaModoDetalle(cajaId As Integer, detalle As Boolean)
+        PostearJson(Of Object, Object)($"/api/caja/{cajaId}/modo-detalle?detalle={detalle}", Nothing)
+    End Sub
+
+    Public Function SucursalPermiteCobranzaCaja(sucursalId As Integer) As Boolean
+        Return ValorBooleano($"/api/caja/sucursal-permite-cobranza-caja?sucursalId={sucursalId}")
+    End Function
+
+    Public Function SucursalPermitePagoProveedoresCaja(sucursalId As Integer) As Boolean
+        Return ValorBooleano($"/api/caja/sucursal-permite-pago-proveedores-caja?sucursalId={sucursalId}")
+    End Function
+
+    ''' <summary>Surtidores activos de la sucursal.</summary>
+    Public Function ObtenerSurtidores(sucursalId As Integer) As List(Of SurtidorDTO)
+        Return ObtenerJson(Of List(Of SurtidorDTO))($"/api/surtidores/para-sucursal/{sucursalId}")
+    End Function
+
+    ''' <summary>Almacen de la sucursal cuando la caja no tiene uno: el primero activo de la sucursal.</summary>
+    Public Function ObtenerAlmacenPredeterminadoDeSucursal(sucursalId As Integer) As Integer?
+        Dim ids = ObtenerAlmacenesPorSucursal(sucursalId).Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToInt32(r("id"))).ToList()
+        If ids.Count = 0 Then Return Nothing
+        Return ids.Min()
+    End Function
+
+    ''' <summary>Terminales (cuentas) de la caja para cobrar con la forma de pago tarjeta dada.</summary>
+    Public Function ObtenerOpcionesTerminalCobro(cajaId As Integer, formaPagoId As Integer) As List(Of TerminalOpcionCobroDTO)
+        Return ObtenerJson(Of List(Of TerminalOpcionCobroDTO))($"/api/cajas/{cajaId}/terminales-cobro?formaPagoId={formaPagoId}")
+    End Function
+
+#End Region
+
 End Module
