@@ -377,4 +377,67 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Logistica: carta porte (ficha, catalogos y configuracion)"
+
+    Public Function CartaPorteConfiguracion() As ConfiguracionCartaPorteDTO
+        Return ObtenerJson(Of ConfiguracionCartaPorteDTO)("/api/logistica/carta-porte/configuracion")
+    End Function
+
+    Public Sub CartaPorteGuardarConfiguracion(dto As ConfiguracionCartaPorteDTO)
+        PostearJson(Of ConfiguracionCartaPorteDTO, Object)("/api/logistica/carta-porte/configuracion", dto)
+    End Sub
+
+    Public Function CartaPorteTimbrar(id As Long) As CartaPorteDTO
+        Return PostearJson(Of CartaPorteIdRequestDTO, CartaPorteDTO)("/api/logistica/carta-porte/timbrar", New CartaPorteIdRequestDTO With {.Id = id})
+    End Function
+
+    Public Function CartaPorteSustituir(id As Long) As CartaPorteDTO
+        Return PostearJson(Of CartaPorteIdRequestDTO, CartaPorteDTO)("/api/logistica/carta-porte/sustituir", New CartaPorteIdRequestDTO With {.Id = id})
+    End Function
+
+    ''' <summary>Manda la carta porte timbrada por correo; devuelve el aviso del servidor.</summary>
+    Public Function CartaPorteEnviarCorreo(id As Long, para As String) As String
+        Return PostearJson(Of CartaPorteCorreoRequestDTO, CorreoSalidaPos.ResultadoCorreoDTO)("/api/logistica/carta-porte/enviar-correo",
+            New CartaPorteCorreoRequestDTO With {.Id = id, .Para = If(para, "")})?.Mensaje
+    End Function
+
+    ''' <summary>El XML o el PDF timbrado ("xml" | "pdf"); Nothing si la carta no esta timbrada.
+    ''' Con imprimir, el servidor cuenta la impresion.</summary>
+    Public Function CartaPorteArchivo(id As Long, tipo As String, imprimir As Boolean) As Byte()
+        Dim ruta = $"/api/logistica/carta-porte/{id}/{If(tipo, "").ToLowerInvariant()}" & If(imprimir, "?accion=imprimir", "")
+        Using resp = GetConMemoria(ruta)
+            If resp.StatusCode = System.Net.HttpStatusCode.NotFound Then Return Nothing
+            Return BytesDe(resp, "No se pudo bajar el " & tipo & " de la carta porte.")
+        End Using
+    End Function
+
+    ''' <summary>Una ubicacion del catalogo lista para la carta, con la llegada propuesta desde el origen.</summary>
+    Public Function CartaPorteUbicacionDe(id As Integer, origenId As Integer, salida As Date?) As UbicacionCartaPorteDTO
+        Return ObtenerJson(Of UbicacionCartaPorteDTO)($"/api/logistica/carta-porte/ubicacion-de/{id}?origenId={origenId}" &
+                                                      If(salida.HasValue, $"&salida={salida.Value:yyyy-MM-ddTHH:mm:ss}", ""))
+    End Function
+
+    Public Function CartaPorteRemisionesDisponibles(filtro As String, dias As Integer, soloPorEnviar As Boolean) As DataTable
+        Return ApiTabla($"/api/logistica/carta-porte/remisiones-disponibles?filtro={Uri.EscapeDataString(If(filtro, ""))}&dias={dias}&soloPorEnviar={soloPorEnviar.ToString().ToLowerInvariant()}")
+    End Function
+
+    Public Function CartaPorteGuardarUbicacion(u As UbicacionCartaPorteDTO) As Integer
+        Return If(PostearJson(Of UbicacionCartaPorteDTO, IdResponseDTO)("/api/logistica/carta-porte/ubicacion", u)?.Id, 0)
+    End Function
+
+    Public Function CartaPorteGuardarMercancia(m As MercanciaCatalogoCartaPorteDTO) As Integer
+        Return If(PostearJson(Of MercanciaCatalogoCartaPorteDTO, IdResponseDTO)("/api/logistica/carta-porte/mercancia", m)?.Id, 0)
+    End Function
+
+    Public Sub CartaPorteGuardarReceptor(r As ReceptorCartaPorteDTO)
+        PostearJson(Of ReceptorCartaPorteDTO, Object)("/api/logistica/carta-porte/receptor", r)
+    End Sub
+
+    Public Sub CartaPorteGuardarRemolque(placa As String, subtipo As String, id As Integer)
+        PostearJson(Of CartaPorteRemolqueRequestDTO, Object)("/api/logistica/carta-porte/remolque",
+            New CartaPorteRemolqueRequestDTO With {.Id = id, .Placa = If(placa, ""), .Subtipo = If(subtipo, "")})
+    End Sub
+
+#End Region
+
 End Module
