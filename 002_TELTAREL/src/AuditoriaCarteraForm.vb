@@ -49,7 +49,7 @@ Public Class AuditoriaCarteraForm
     Private Sub Buscar()
         If dtpDesde.Value.Date > dtpHasta.Value.Date Then Avisar("La fecha inicial es posterior a la final.", False) : Return
         Try
-            Dim dt = ClienteApi.ObtenerSospechosasDinero(dtpDesde.Value.Date, dtpHasta.Value.Date, Tablas(cboCartera.SelectedIndex))
+            Dim dt = ClienteApi.ObtenerEscriturasSospechosasDinero(dtpDesde.Value.Date, dtpHasta.Value.Date, Tablas(cboCartera.SelectedIndex))
             RemoveHandler gridSospechosas.SelectionChanged, AddressOf MostrarEvidencia
             gridSospechosas.DataSource = dt
             gridSospechosas.ClearSelection()
@@ -64,7 +64,7 @@ Public Class AuditoriaCarteraForm
     Private Sub MostrarEvidencia(sender As Object, e As EventArgs)
         If gridSospechosas.CurrentRow Is Nothing OrElse gridSospechosas.SelectedRows.Count = 0 Then Return
         Try
-            gridEvidencia.DataSource = ClienteApi.ObtenerEvidenciaAuditoria(Convert.ToString(gridSospechosas.CurrentRow.Cells("tabla").Value),
+            gridEvidencia.DataSource = ClienteApi.ObtenerEvidenciaDinero(Convert.ToString(gridSospechosas.CurrentRow.Cells("tabla").Value),
                                                                             Convert.ToString(gridSospechosas.CurrentRow.Cells("registro_id").Value))
         Catch ex As Exception
             Avisar(ex.Message, False)

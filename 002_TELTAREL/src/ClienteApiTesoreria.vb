@@ -128,13 +128,129 @@ Partial Public Module ClienteApi
             .RepositorioId = repositorioId, .UsuarioId = Sesion.UsuarioActualID, .SaldoContado = saldoContado, .Observaciones = observaciones})
     End Function
 
-    Public Function ObtenerSospechosasDinero(desde As Date, hasta As Date, tabla As String) As DataTable
+    Public Function ObtenerEscriturasSospechosasDinero(desde As Date, hasta As Date, tabla As String) As DataTable
         Return ApiTabla($"/api/tesoreria/auditoria/sospechosas?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&tabla={Uri.EscapeDataString(tabla)}")
     End Function
 
-    Public Function ObtenerEvidenciaAuditoria(tabla As String, registroId As String) As DataTable
+    Public Function ObtenerEvidenciaDinero(tabla As String, registroId As String) As DataTable
         Return ApiTabla($"/api/tesoreria/auditoria/evidencia?tabla={Uri.EscapeDataString(tabla)}&registroId={Uri.EscapeDataString(registroId)}")
     End Function
+
+    Public Function ObtenerInicioAuditoriaDinero() As Date?
+        Return ApiGet(Of FechaOpcionalResponseDTO)("/api/tesoreria/auditoria/inicio")?.Fecha
+    End Function
+
+    ''' <summary>Repositorios cuyo saldo no cuadra con sus movimientos o que tienen escrituras manuales.</summary>
+    Public Function ObtenerDescuadresTesoreria() As DataTable
+        Return ApiTabla("/api/tesoreria/auditoria/saldos")
+    End Function
+
+    Public Function IgualarSaldoTesoreria(repositorioId As Integer, req As AuditoriaDineroPos.IgualarSaldoRequestDTO) As AuditoriaDineroPos.IgualarSaldoResultadoDTO
+        Return ApiPost(Of AuditoriaDineroPos.IgualarSaldoResultadoDTO)($"/api/tesoreria/auditoria/saldos/{repositorioId}/igualar", req)
+    End Function
+
+#End Region
+
+#Region "Gastos, repositorios y ruta del dinero"
+
+    ''' <summary>Registra un gasto que sale de un repositorio; devuelve el id del documento.</summary>
+    Public Function RegistrarGasto(conceptoId As Integer, repositorioId As Integer, sucursalId As Integer, usuarioId As Integer, importe As Decimal,
+                                   beneficiario As String, concepto As String, proyectoId As Integer?, fichaProyecto As String, ampliacion As Boolean) As Long
+        Return If(ApiPost(Of DocumentoIdResponseDTO)("/api/gastos", New RegistrarGastoRequestDTO With {
+            .ConceptoGastoId = conceptoId, .RepositorioFinancieroId = repositorioId, .SucursalId = sucursalId, .UsuarioId = usuarioId,
+            .Importe = importe, .Beneficiario = beneficiario, .Concepto = concepto, .ProyectoId = proyectoId,
+            .FichaProyecto = fichaProyecto, .Ampliacion = ampliacion})?.DocumentoId, 0L)
+    End Function
+
+    ''' <summary>Cancela un gasto: el dinero regresa a su repositorio; devuelve a donde quedo.</summary>
+    Public Function CancelarGasto(documentoId As Long, usuarioId As Integer, motivo As String) As ResultadoCancelacion
+        Dim r = ApiPost(Of DocumentoIdResponseDTO)("/api/gastos/cancelar", New CancelarGastoRequestDTO With {
+            .DocumentoId = documentoId, .UsuarioId = usuarioId, .Motivo = motivo})
+        Return New ResultadoCancelacion With {.DocumentoId = If(r?.DocumentoId, documentoId), .Dinero = r?.Mensaje}
+    End Function
+
+    Public Function ObtenerHistorialGastos(conceptoId As Integer?, estatus As String, desde As Date, hasta As Date, proyectoId As Integer?,
+                                           cajaId As Integer?, sucursalId As Integer?) As DataTable
+        Dim ruta = $"/api/gastos/historial?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}"
+        If conceptoId.HasValue Then ruta &= $"&conceptoId={conceptoId.Value}"
+        If Not String.IsNullOrEmpty(estatus) Then ruta &= "&estatus=" & Uri.EscapeDataString(estatus)
+        If proyectoId.HasValue Then ruta &= $"&proyectoId={proyectoId.Value}"
+        If cajaId.HasValue Then ruta &= $"&cajaId={cajaId.Value}"
+        If sucursalId.HasValue Then ruta &= $"&sucursalId={sucursalId.Value}"
+        Return ApiTabla(ruta)
+    End Function
+
+    Public Function ObtenerProyectosParaFiltro() As DataTable
+        Return ApiTabla("/api/proyectos/para-filtro")
+    End Function
+
+    ''' <summary>Usuarios activos: id y nombre.</summary>
+    Public Function ObtenerUsuariosActivos() As DataTable
+        Return ApiTabla("/api/catalogos/usuarios-activos")
+    End Function
+
+    Public Function ObtenerRepositoriosCatalogo() As DataTable
+        Return ApiTabla("/api/tesoreria/repositorios/catalogo")
+    End Function
+
+    Public Function ObtenerRepositorioDetalle(id As Integer) As DataTable
+        Return ApiTabla($"/api/tesoreria/repositorios/{id}/detalle")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de un repositorio de dinero; devuelve su id.</summary>
+    Public Function GuardarRepositorio(id As Integer, empresaId As Integer, sucursalId As Integer?, tipo As String, codigo As String, nombre As String,
+                                       cuentaContableId As Integer?, monedaId As Integer, responsableUsuarioId As Integer?, activo As Boolean,
+                                       entregaARepositorioId As Integer?, entregaAProveedorId As Integer?, soloResponsableSaca As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/tesoreria/repositorios/guardar", New With {
+            .Id = id, .EmpresaId = empresaId, .SucursalId = sucursalId, .Tipo = tipo, .Codigo = codigo, .Nombre = nombre,
+            .CuentaContableId = cuentaContableId, .MonedaId = monedaId, .ResponsableUsuarioId = responsableUsuarioId, .Activo = activo,
+            .EntregaARepositorioId = entregaARepositorioId, .EntregaAProveedorId = entregaAProveedorId, .SoloResponsableSaca = soloResponsableSaca})?.Id, 0)
+    End Function
+
+    ''' <summary>Cambia el acceso de un repositorio; lo que va en Nothing no se toca.</summary>
+    Public Sub GuardarAccesoRepositorio(repositorioId As Integer, responsableUsuarioId As Integer?, soloResponsableSaca As Boolean?,
+                                        autorizados As List(Of Integer), lectores As List(Of Integer), recibeConValidacion As Boolean?,
+                                        faltanteRecepcionANomina As Boolean?)
+        ApiPost(Of JsonElement)($"/api/tesoreria/repositorios/{repositorioId}/acceso", New With {
+            .ResponsableUsuarioId = responsableUsuarioId, .SoloResponsableSaca = soloResponsableSaca, .Autorizados = autorizados,
+            .Lectores = lectores, .UsuarioId = Sesion.UsuarioActualID, .RecibeConValidacion = recibeConValidacion,
+            .FaltanteRecepcionANomina = faltanteRecepcionANomina})
+    End Sub
+
+    Public Function ObtenerRutaDelDinero(sucursalId As Integer?) As DataTable
+        Return ApiTabla("/api/tesoreria/ruta-dinero" & If(sucursalId.HasValue, "?sucursalId=" & sucursalId.Value, ""))
+    End Function
+
+    Public Function ObtenerRutaCajas(sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/tesoreria/ruta-dinero/cajas?sucursalId={sucursalId}")
+    End Function
+
+    Public Function ObtenerRutaTerminales(sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/tesoreria/ruta-dinero/terminales?sucursalId={sucursalId}")
+    End Function
+
+    Public Function ObtenerRutaUsuarios(sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/tesoreria/ruta-dinero/usuarios?sucursalId={sucursalId}")
+    End Function
+
+    Public Function ObtenerRutaCajaMovimientos(cajaId As Integer) As DataTable
+        Return ApiTabla($"/api/tesoreria/ruta-dinero/cajas/{cajaId}/movimientos")
+    End Function
+
+    ''' <summary>Si el usuario de la sesion puede cambiar las comisiones de las terminales y cuentas.</summary>
+    Public Function PuedeEditarComisionesTerminal() As Boolean
+        Return If(ApiGet(Of BooleanResponseDTO)($"/api/terminales/puede-editar-comisiones?usuarioId={Sesion.UsuarioActualID}")?.Valor, False)
+    End Function
+
+    ''' <summary>La comision de la cuenta por cada forma de pago.</summary>
+    Public Function ObtenerComisionesDeCuenta(repositorioId As Integer) As DataTable
+        Return ApiTabla($"/api/tesoreria/repositorios/{repositorioId}/comisiones")
+    End Function
+
+    Public Sub GuardarComisionDeCuenta(repositorioId As Integer, formaPagoId As Integer, porcentaje As Decimal, fija As Decimal, ivaTasa As Decimal)
+        ApiPost(Of BooleanResponseDTO)("/api/tesoreria/repositorios/comisiones", New With {.RepositorioId = repositorioId, .FormaPagoId = formaPagoId,
+            .ComisionPorcentaje = porcentaje, .ComisionFija = fija, .ComisionIvaTasa = ivaTasa, .UsuarioId = Sesion.UsuarioActualID})
+    End Sub
 
 #End Region
 

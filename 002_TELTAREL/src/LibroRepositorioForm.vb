@@ -226,7 +226,7 @@ Public Class LibroRepositorioForm
     Public Shared Function ElegirAutorizados(duenio As IWin32Window, nombreRepositorio As String, elegidos As List(Of Integer),
                                              usuarios As DataTable, titulo As String) As List(Of Integer)
         Try
-            If usuarios Is Nothing Then usuarios = ClienteApi.ApiTabla("/api/usuarios-admin/grid")
+            If usuarios Is Nothing Then usuarios = ClienteApi.ObtenerUsuariosActivos()
         Catch ex As Exception
             MessageBox.Show("No se pudo leer la lista de usuarios: " & ex.Message, "Autorizados", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return Nothing
