@@ -295,6 +295,43 @@ Partial Public Module ClienteApi
             New RechazarSolicitudRequestDTO With {.MotivoRechazo = motivo})
     End Sub
 
+    ''' <summary>El soporte remoto: si esta encendido, el modo con que se entra y los equipos que se pueden ver.</summary>
+    Public Function ObtenerSoporteConfig() As SoporteConfigDTO
+        Return ObtenerJson(Of SoporteConfigDTO)("/api/soporte/config")
+    End Function
+
+    Public Function GuardarSoporteConfig(activo As Boolean, modoInicial As String) As SoporteConfigDTO
+        Return PostearJson(Of GuardarSoporteConfigDTO, SoporteConfigDTO)("/api/soporte/config",
+            New GuardarSoporteConfigDTO With {.Activo = activo, .ModoInicial = modoInicial})
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de un equipo; una clave Nothing conserva la que tiene.</summary>
+    Public Function GuardarSoporteEquipo(dto As GuardarSoporteEquipoDTO) As Integer
+        Dim r = PostearJson(Of GuardarSoporteEquipoDTO, IdResponseDTO)("/api/soporte/equipos/guardar", dto)
+        Return If(r Is Nothing, 0, CInt(r.Id))
+    End Function
+
+    Public Sub EliminarSoporteEquipo(id As Integer)
+        PostearJson(Of Object, Object)($"/api/soporte/equipos/{id}/eliminar", Nothing)
+    End Sub
+
+    Public Function ObtenerClaveSoporte(id As Integer) As ClaveSoporteDTO
+        Return ObtenerJson(Of ClaveSoporteDTO)($"/api/soporte/equipos/{id}/clave")
+    End Function
+
+    ''' <summary>El boleto de una sola vez con que el visor abre la pantalla del equipo.</summary>
+    Public Function PedirBoletoSoporte(equipoId As Integer, control As Boolean) As BoletoSoporteDTO
+        Return PostearJson(Of PedirBoletoSoporteDTO, BoletoSoporteDTO)("/api/soporte/boleto",
+            New PedirBoletoSoporteDTO With {.EquipoId = equipoId, .Control = control})
+    End Function
+
+    ''' <summary>La direccion websocket del puente de pantalla para un boleto.</summary>
+    Public Function UrlPantallaSoporte(boleto As String) As String
+        Dim baseWs = If(_urlServidor, "").TrimEnd("/"c)
+        baseWs = If(baseWs.StartsWith("https:", StringComparison.OrdinalIgnoreCase), "wss:" & baseWs.Substring(6), "ws:" & baseWs.Substring(baseWs.IndexOf(":"c) + 1))
+        Return baseWs & "/api/soporte/pantalla?boleto=" & Uri.EscapeDataString(boleto)
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
