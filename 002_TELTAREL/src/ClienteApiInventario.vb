@@ -287,6 +287,21 @@ Partial Public Module ClienteApi
         ApiPost(Of Object)($"/api/kits/componentes/{id}/eliminar", Nothing)
     End Sub
 
+    ''' <summary>Familias (lineas) de articulo con su IVA, IEPS, imagen, orden y ambitos.</summary>
+    Public Function ObtenerLineasArticuloCatalogo() As DataTable
+        Return ApiTabla("/api/lineas-articulo/catalogo")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de una familia; devuelve su id.</summary>
+    Friend Function GuardarLineaArticulo(req As GuardarLineaArticuloRequestDTO) As Integer
+        Return If(PostearJson(Of GuardarLineaArticuloRequestDTO, IdResponseDTO)("/api/lineas-articulo/guardar", req)?.Id, 0)
+    End Function
+
+    ''' <summary>Sube o baja la familia un lugar en el orden del punto de venta.</summary>
+    Public Sub MoverLineaArticulo(id As Integer, arriba As Boolean)
+        ApiPost(Of BooleanResponseDTO)($"/api/lineas-articulo/{id}/mover?arriba={arriba.ToString().ToLowerInvariant()}", Nothing)
+    End Sub
+
 #End Region
 
 #Region "Produccion y maquila"
