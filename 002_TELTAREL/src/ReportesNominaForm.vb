@@ -1294,9 +1294,9 @@ Public Class ReportesNominaForm
             xBoton += vista.Item3 + 8
         Next
         xBoton += 16
-        For Each accion In {("Imprimir", Action(Sub() ImprimirPrestamosDetallado())),
-                            ("Excel", Action(Sub() ExcelPrestamosDetallado())),
-                            ("PDF", Action(Sub() PdfPrestamosDetallado()))}
+        For Each accion In {("Imprimir", New Action(Sub() ImprimirPrestamosDetallado())),
+                            ("Excel", New Action(Sub() ExcelPrestamosDetallado())),
+                            ("PDF", New Action(Sub() PdfPrestamosDetallado()))}
             Dim boton As New Button With {.Text = accion.Item1, .Left = xBoton, .Top = 64,
                                           .Width = 90, .Height = 30}
             filtro.Controls.Add(boton)
