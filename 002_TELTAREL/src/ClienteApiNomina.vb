@@ -440,4 +440,13 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "RH: minutas"
+
+    ''' <summary>El papel para firma de una minuta tal como esta capturada (guardada o no).</summary>
+    Public Function PdfMinuta(minuta As RhMinutaDTO) As Byte()
+        Return PostearArchivo("/api/rh/minutas/pdf", minuta, "No se pudo armar la minuta.")
+    End Function
+
+#End Region
+
 End Module
