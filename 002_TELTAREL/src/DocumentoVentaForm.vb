@@ -123,7 +123,6 @@ Partial Public Class DocumentoVentaForm
     Private ReadOnly precioAntesDeHermana As New Dictionary(Of DataRow, Decimal)()
     Private actualizandoFechaCredito As Boolean = False
     Private corrigeDocumentoId As Long?
-    Private pendienteAutorizacionPrecio As (Renglon As Integer, Ficha As String, Cambio As List(Of DataRow))?
     Private fichaCambioPrecio As String = Nothing
     Private partidasCambiadas As New Dictionary(Of Integer, PartidaPrecioCambiadoDTO)()
 
@@ -263,10 +262,9 @@ Partial Public Class DocumentoVentaForm
         ' La lista despliega mas ancha que el combo para que se vean los textos largos.
         cboFormaSat.DropDownWidth = 300
         ' SelectionChangeCommitted fires only when the user picks an item, not when code sets the
-        ' selection, so filling or setting these combos never runs MetodoSatElegido or
-        ' FormaSatElegida.
-        AddHandler cboMetodoSat.SelectionChangeCommitted, Sub() MetodoSatElegido()
-        AddHandler cboFormaSat.SelectionChangeCommitted, Sub() FormaSatElegida()
+        ' selection, so filling or setting these combos never runs SatElegidoAMano.
+        AddHandler cboMetodoSat.SelectionChangeCommitted, Sub() SatElegidoAMano()
+        AddHandler cboFormaSat.SelectionChangeCommitted, Sub() SatElegidoAMano()
 
         chkEnviaDomicilio.SetBounds(20, 235, 320, 24)
         AddHandler chkEnviaDomicilio.CheckedChanged, AddressOf EnviaDomicilioCambio

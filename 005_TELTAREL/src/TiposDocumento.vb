@@ -19,7 +19,7 @@ Option Strict On
 ''' Every member is shared. Catalogo is filled once, when the module's fields are initialized. Every
 ''' code in Requeridos has a row in Catalogo with Activo True.
 ''' </summary>
-Module TiposDocumento
+Public Module TiposDocumento
 
     ' Constantes tipadas para uso en el codigo (evita errores de tipeo).
     Public Const Cotizacion As String = "VN0101"
