@@ -332,6 +332,48 @@ Partial Public Module ClienteApi
         Return baseWs & "/api/soporte/pantalla?boleto=" & Uri.EscapeDataString(boleto)
     End Function
 
+    Public Function ObtenerGrabadoresVideo() As List(Of VideoPos.GrabadorDTO)
+        Return If(ObtenerJson(Of List(Of VideoPos.GrabadorDTO))("/api/video/grabadores"), New List(Of VideoPos.GrabadorDTO)())
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de un grabador; una clave vacia conserva la guardada. Devuelve su id.</summary>
+    Public Function GuardarGrabadorVideo(g As VideoPos.GrabadorDTO) As Integer
+        Dim r = PostearJson(Of VideoPos.GrabadorDTO, ResultadoSimpleDTO)("/api/video/grabadores", g)
+        Dim id As Integer
+        Integer.TryParse(r?.Mensaje, id)
+        Return id
+    End Function
+
+    Public Sub EliminarGrabadorVideo(id As Integer)
+        PostearJson(Of Object, ResultadoSimpleDTO)($"/api/video/grabadores/{id}/eliminar", Nothing)
+    End Sub
+
+    ''' <summary>Se conecta al grabador y devuelve lo que contesto (modelo, serie, canales).</summary>
+    Public Function ProbarGrabadorVideo(id As Integer) As String
+        Return PostearJson(Of Object, ResultadoSimpleDTO)($"/api/video/grabadores/{id}/probar", Nothing)?.Mensaje
+    End Function
+
+    Public Function ObtenerCanalesGrabador(id As Integer) As List(Of VideoPos.CanalDTO)
+        Return If(ObtenerJson(Of List(Of VideoPos.CanalDTO))($"/api/video/grabadores/{id}/canales"), New List(Of VideoPos.CanalDTO)())
+    End Function
+
+    ''' <summary>La foto en vivo (JPG) de un canal del grabador.</summary>
+    Public Function FotoCanalGrabador(id As Integer, canal As Integer) As Byte()
+        Return ObtenerPdf($"/api/video/grabadores/{id}/canales/{canal}/foto", "El grabador no dio la foto del canal.")
+    End Function
+
+    Public Function ObtenerRelojGrabador(id As Integer) As VideoPos.RelojGrabadorDTO
+        Return ObtenerJson(Of VideoPos.RelojGrabadorDTO)($"/api/video/grabadores/{id}/reloj")
+    End Function
+
+    Public Function SincronizarRelojGrabador(id As Integer) As VideoPos.RelojGrabadorDTO
+        Return PostearJson(Of Object, VideoPos.RelojGrabadorDTO)($"/api/video/grabadores/{id}/sincronizar-reloj", Nothing)
+    End Function
+
+    Public Sub GuardarConfigVideo(c As VideoPos.ConfigVideoDTO)
+        PostearJson(Of VideoPos.ConfigVideoDTO, ResultadoSimpleDTO)("/api/video/config", c)
+    End Sub
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
