@@ -302,6 +302,11 @@ Partial Public Module ClienteApi
         ApiPost(Of BooleanResponseDTO)($"/api/lineas-articulo/{id}/mover?arriba={arriba.ToString().ToLowerInvariant()}", Nothing)
     End Sub
 
+    ''' <summary>Existencias del articulo en los almacenes del grupo: empresa, sucursal, almacen, existencia, apartado, disponible, nota y propia.</summary>
+    Public Function ObtenerExistenciasGrupo(articuloId As Integer) As DataTable
+        Return ApiTabla($"/api/inventario/existencias-grupo/{articuloId}")
+    End Function
+
 #End Region
 
 #Region "Produccion y maquila"

@@ -134,6 +134,17 @@ Public Module InventarioEndpoints
                     Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                 End Try
             End Function)
+        ' Existencias de un articulo en los almacenes del grupo (propios, empresas hermanas y, en un sitio, la matriz).
+        app.MapGet("/api/inventario/existencias-grupo/{articuloId}",
+            Function(articuloId As Integer) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invExistenciasGrupo", "posVenta")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Try
+                    Return Results.Ok(DataTableJson.AJson(ExistenciasGrupoPos.ConsultarSinFiltro(articuloId)))
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
     End Sub
 
 End Module
