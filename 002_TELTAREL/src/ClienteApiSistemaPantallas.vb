@@ -374,6 +374,38 @@ Partial Public Module ClienteApi
         PostearJson(Of VideoPos.ConfigVideoDTO, ResultadoSimpleDTO)("/api/video/config", c)
     End Sub
 
+    ''' <summary>Las sucursales de la empresa que ningun sitio tiene todavia (empresa 0 = todas).</summary>
+    Public Function ObtenerSucursalesLibresSync(empresaId As Integer) As List(Of OpcionIdentidadDTO)
+        Return If(ObtenerJson(Of List(Of OpcionIdentidadDTO))($"/api/sync/sucursales-libres?empresa={empresaId}"), New List(Of OpcionIdentidadDTO)())
+    End Function
+
+    ''' <summary>El central registra un sitio remoto con sus sucursales; devuelve el token en claro (se da una sola vez).</summary>
+    Public Function RegistrarSitioRemoto(sitio As SitioSyncDTO, sucursales As List(Of Integer), sucursalFuentePrecios As Integer) As String
+        Return If(PostearJson(Of RegistrarSitioRequestDTO, RegistrarSitioResponseDTO)("/api/sync/sitios/registrar",
+            New RegistrarSitioRequestDTO With {.Sitio = sitio, .Sucursales = sucursales, .SucursalFuentePrecios = sucursalFuentePrecios})?.Token, "")
+    End Function
+
+    ''' <summary>Este sitio se conecta a su central con la URL y el token que el central le dio.</summary>
+    Public Sub ConfigurarCentral(codigo As String, nombre As String, url As String, token As String)
+        PostearJson(Of ConfigurarCentralRequestDTO, Object)("/api/sync/configurar-central",
+            New ConfigurarCentralRequestDTO With {.Codigo = codigo, .Nombre = nombre, .Url = url, .Token = token})
+    End Sub
+
+    ''' <summary>Saluda al central con la configuracion guardada.</summary>
+    Public Function ProbarConexionCentral() As RespuestaHolaDTO
+        Return PostearJson(Of Object, RespuestaHolaDTO)("/api/sync/probar", Nothing)
+    End Function
+
+    ''' <summary>Las ordenes (traspasos, pedidos...) que viajan entre sitios; abiertas = solo las que no se aplicaron.</summary>
+    Public Function ObtenerOrdenesRemotas(abiertas As Boolean) As List(Of OrdenRemotaDTO)
+        Return If(ObtenerJson(Of List(Of OrdenRemotaDTO))("/api/sync/ordenes-remotas?abiertas=" & abiertas.ToString().ToLowerInvariant()),
+                  New List(Of OrdenRemotaDTO)())
+    End Function
+
+    Public Function ReenviarOrdenRemota(uid As String) As ResultadoSimpleDTO
+        Return PostearJson(Of Object, ResultadoSimpleDTO)($"/api/sync/ordenes-remotas/{Uri.EscapeDataString(uid)}/reenviar", Nothing)
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
