@@ -346,6 +346,14 @@ Partial Public Module ClienteApi
         Return ApiTabla("/api/maquila/maquiladores/para-combo")
     End Function
 
+    ''' <summary>Envia material de un almacen propio al maquilador; devuelve el id del envio.</summary>
+    Public Function RegistrarEnvioMaquila(maquiladorId As Integer, almacenOrigenId As Integer, lineas As List(Of LineaMaterialMaquilaDTO),
+                                          usuarioId As Integer, observaciones As String, Optional ordenId As Integer? = Nothing) As Integer
+        Return If(PostearJson(Of RegistrarEnvioMaquilaRequestDTO, IdResponseDTO)("/api/maquila/envio", New RegistrarEnvioMaquilaRequestDTO With {
+            .MaquiladorId = maquiladorId, .AlmacenOrigenId = almacenOrigenId, .Lineas = lineas, .UsuarioId = usuarioId,
+            .Observaciones = observaciones, .OrdenId = ordenId})?.Id, 0)
+    End Function
+
 #End Region
 
 End Module
