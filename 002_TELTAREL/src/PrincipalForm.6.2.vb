@@ -1,3 +1,6 @@
+Imports Logistica = TELTAREL
+Imports Nomina = TELTAREL
+Imports Produccion = TELTAREL
 Partial Public Class PrincipalForm
 
 #Region "Gastos"
