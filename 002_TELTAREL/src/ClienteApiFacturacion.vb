@@ -386,4 +386,37 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Descarga masiva del SAT"
+
+    ''' <summary>La e.firma registrada de la empresa (Nothing si no hay).</summary>
+    Public Function ObtenerEfirmaRegistrada() As EfirmaRegistradaPos.EfirmaDTO
+        Return ObtenerJson(Of EfirmaRegistradaPos.EfirmaDTO)("/api/sat/efirma")
+    End Function
+
+    Public Function SolicitarDescargaSat(req As SolicitarDescargaSatRequestDTO) As DescargaSatPos.SolicitudDTO
+        Return PostearJson(Of SolicitarDescargaSatRequestDTO, DescargaSatPos.SolicitudDTO)("/api/sat/descarga/solicitar", req)
+    End Function
+
+    Public Function VerificarDescargaSat(req As VerificarDescargaSatRequestDTO) As DescargaSatPos.VerificacionDTO
+        Return PostearJson(Of VerificarDescargaSatRequestDTO, DescargaSatPos.VerificacionDTO)("/api/sat/descarga/verificar", req)
+    End Function
+
+    Public Function DescargarPaqueteSat(req As PaqueteDescargaSatRequestDTO) As PaqueteDescargaSatResponseDTO
+        Return PostearJson(Of PaqueteDescargaSatRequestDTO, PaqueteDescargaSatResponseDTO)("/api/sat/descarga/paquete", req)
+    End Function
+
+    ''' <summary>Guarda los paquetes en el archivo de CFDI de la empresa y cierra la solicitud que los pidio.</summary>
+    Public Function GuardarPaquetesSat(idSolicitud As String, paquetesBase64 As List(Of String), rfcPropio As String) As ArchivoCfdiPos.ResumenGuardadoDTO
+        Return ApiPost(Of ArchivoCfdiPos.ResumenGuardadoDTO)("/api/sat/archivo/guardar", New With {
+            .IdSolicitud = idSolicitud, .PaquetesBase64 = paquetesBase64, .RfcPropio = rfcPropio})
+    End Function
+
+    ''' <summary>Los CFDI guardados del periodo; tipo EMITIDO, RECIBIDO o vacio para ambos.</summary>
+    Public Function ListarArchivoCfdi(desde As Date, hasta As Date, tipo As String) As List(Of ArchivoCfdiPos.CfdiGuardadoDTO)
+        Return ObtenerJson(Of List(Of ArchivoCfdiPos.CfdiGuardadoDTO))(
+            $"/api/sat/archivo?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&tipo={Uri.EscapeDataString(If(tipo, ""))}")
+    End Function
+
+#End Region
+
 End Module
