@@ -30,7 +30,8 @@ Public Class EmpleadosNominaForm
     Private ReadOnly txtRfc As New TextBox With {.Name = "txtRfc", .CharacterCasing = CharacterCasing.Upper}
     Private ReadOnly txtNss As New TextBox With {.Name = "txtNss"}
     Private ReadOnly txtTelefono As New TextBox With {.Name = "txtTelefono"}
-    Private ReadOnly chkCheca As New CheckBox With {.Name = "chkCheca", .Text = "Checa en reloj", .Checked = True, .AutoSize = True}
+    Private ReadOnly cboTipoChecada As New ComboBox With {.Name = "cboTipoChecada"}
+    Private ReadOnly chkCheca As New CheckBox With {.Name = "chkCheca", .Text = "Checa", .Checked = True, .AutoSize = True}
     Private ReadOnly chkActivo As New CheckBox With {.Name = "chkActivo", .Text = "Activo", .Checked = True, .AutoSize = True}
     Private ReadOnly lblEstado As New Label With {.Name = "lblEstado"}
 
@@ -59,7 +60,7 @@ Public Class EmpleadosNominaForm
         Dim y = 26
         For Each campo In {("Numero", CType(txtNumero, Control), 100), ("Nombre(s)", txtNombre, 300), ("Apellidos", txtApellido, 300),
                            ("Sucursal", cboSucursal, 250), ("Puesto", cboPuesto, 250), ("Periodo", cboPeriodo, 250),
-                           ("Tipo de pago", cboTipoPago, 150), ("Sueldo", nudSueldo, 130), ("Entrada", dtpEntrada, 80),
+                           ("Tipo de pago", cboTipoPago, 150), ("Checada", cboTipoChecada, 200), ("Sueldo", nudSueldo, 130), ("Entrada", dtpEntrada, 80),
                            ("Salida", dtpSalida, 80), ("Descansa", cboDescanso, 150), ("Ingreso", dtpIngreso, 120),
                            ("CURP", txtCurp, 250), ("RFC", txtRfc, 180), ("NSS", txtNss, 150), ("Telefono", txtTelefono, 150)}
             If campo.Item2 Is nudSueldo AndAlso Not verSueldos Then Continue For
@@ -111,6 +112,7 @@ Public Class EmpleadosNominaForm
             modNominaUi.PoblarComboSucursales(cboSucursal, False)
             modNominaUi.PoblarComboDe(cboPuesto, ClienteApi.NominaPuestos(), "id", "descripcion", "(Sin puesto)")
             modNominaUi.PoblarComboDe(cboPeriodo, ClienteApi.NominaPeriodos(), "id", "descripcion", "(Sin periodo)")
+            modNominaUi.PoblarComboDe(cboTipoChecada, ClienteApi.ChecadoresTiposEmpleado(), "id", "nombre", "(Sin tipo)")
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try
@@ -168,6 +170,9 @@ Public Class EmpleadosNominaForm
         dtpIngreso.Value = If(e.FechaIngreso, Date.Today)
         txtCurp.Text = e.Curp : txtRfc.Text = e.Rfc : txtNss.Text = e.Nss : txtTelefono.Text = e.Telefono
         chkCheca.Checked = e.Checa
+        If cboTipoChecada.Items.Count > 0 Then cboTipoChecada.SelectedIndex = 0
+        ' Un empleado nuevo checa en el reloj (tipo 2): solo asi la prenomina le cuenta faltas y retardos.
+        modNominaUi.SeleccionarId(cboTipoChecada, If(e.Id = 0, 2, e.TipoEmpleadoChecadaId.GetValueOrDefault()))
         chkActivo.Checked = e.Activo
     End Sub
 
@@ -225,6 +230,8 @@ Public Class EmpleadosNominaForm
         e.FechaIngreso = dtpIngreso.Value.Date
         e.Curp = txtCurp.Text.Trim() : e.Rfc = txtRfc.Text.Trim() : e.Nss = txtNss.Text.Trim() : e.Telefono = txtTelefono.Text.Trim()
         e.Checa = chkCheca.Checked
+        Dim tipoChecada = modNominaUi.IdSeleccionado(cboTipoChecada)
+        e.TipoEmpleadoChecadaId = If(tipoChecada > 0, tipoChecada, CType(Nothing, Integer?))
         e.Activo = chkActivo.Checked
         e.Foto = Nothing
         Try
