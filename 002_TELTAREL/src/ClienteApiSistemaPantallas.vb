@@ -406,6 +406,22 @@ Partial Public Module ClienteApi
         Return PostearJson(Of Object, ResultadoSimpleDTO)($"/api/sync/ordenes-remotas/{Uri.EscapeDataString(uid)}/reenviar", Nothing)
     End Function
 
+    ''' <summary>Las impresoras que ve el servidor y las que tiene elegidas para tickets y para hojas.</summary>
+    Friend Function ObtenerImpresoraServidor() As ImpresoraServidorRespuestaDTO
+        Return ObtenerJson(Of ImpresoraServidorRespuestaDTO)("/api/tickets/impresora-servidor")
+    End Function
+
+    ''' <summary>Guarda las impresoras del servidor; una en Nothing no se cambia.</summary>
+    Public Function GuardarImpresoraServidor(elegida As String, elegidaHojas As String) As ResultadoSimpleDTO
+        Return PostearJson(Of ImpresoraServidorRespuestaDTO, ResultadoSimpleDTO)("/api/tickets/impresora-servidor",
+            New ImpresoraServidorRespuestaDTO With {.Elegida = elegida, .ElegidaHojas = elegidaHojas})
+    End Function
+
+    ''' <summary>Un ticket (hojas = False) o una hoja de prueba en la impresora del servidor.</summary>
+    Public Function ProbarImpresoraServidor(hojas As Boolean) As ResultadoSimpleDTO
+        Return PostearJson(Of Object, ResultadoSimpleDTO)(If(hojas, "/api/tickets/impresora-servidor/probar-hojas", "/api/tickets/impresora-servidor/probar"), Nothing)
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
