@@ -262,9 +262,9 @@ Partial Public Class DocumentoVentaForm
         ' La lista despliega mas ancha que el combo para que se vean los textos largos.
         cboFormaSat.DropDownWidth = 300
         ' SelectionChangeCommitted fires only when the user picks an item, not when code sets the
-        ' selection, so filling or setting these combos never runs SatElegidoAMano.
-        AddHandler cboMetodoSat.SelectionChangeCommitted, Sub() SatElegidoAMano()
-        AddHandler cboFormaSat.SelectionChangeCommitted, Sub() SatElegidoAMano()
+        ' selection, so filling or setting these combos never runs MarcarSatAMano.
+        AddHandler cboMetodoSat.SelectionChangeCommitted, Sub() MarcarSatAMano()
+        AddHandler cboFormaSat.SelectionChangeCommitted, Sub() MarcarSatAMano()
 
         chkEnviaDomicilio.SetBounds(20, 235, 320, 24)
         AddHandler chkEnviaDomicilio.CheckedChanged, AddressOf EnviaDomicilioCambio

@@ -552,7 +552,7 @@ Public Class FranjaTickets
 
         ' Con cuatro o mas tickets que se pueden retomar la franja cambia
         ' de color como aviso.
-        Dim cuantos = todas.Count(Function(f) Not f.EnPantalla AndAlso f.AlTocar IsNot Nothing AndAlso f.Texto.IndexOf("⚠"c) < 0)
+        Dim cuantos = Enumerable.Count(todas, Function(f) Not f.EnPantalla AndAlso f.AlTocar IsNot Nothing AndAlso f.Texto.IndexOf("⚠"c) < 0)
         BackColor = If(cuantos >= 4, ColorMuchos, ColorNormal)
         ayuda.SetToolTip(Me, If(cuantos >= 4, cuantos & " tickets abiertos: con muchos es facil cobrar el equivocado.", ""))
         ResumeLayout()

@@ -10,6 +10,8 @@ Public Class TecladoTactil
     Private ReadOnly _letras As TecladoAlfanumericoControl
 
     Public Event EnterPresionado()
+    ''' <summary>Cada tecla tocada, ya escrita en la caja asociada (para filtrar mientras se escribe).</summary>
+    Public Event Escrito()
 
     Public ReadOnly Property Modo As ModoTeclado
 
@@ -25,6 +27,15 @@ Public Class TecladoTactil
             Size = _letras.Size
             Controls.Add(_letras)
         End If
+        ' Las teclas escriben en su propio Click; este se engancha despues y avisa ya escrito.
+        Dim pendientes As New Stack(Of Control)(Controls.Cast(Of Control)())
+        While pendientes.Count > 0
+            Dim c = pendientes.Pop()
+            If TypeOf c Is Button Then AddHandler c.Click, Sub() RaiseEvent Escrito()
+            For Each hijo As Control In c.Controls
+                pendientes.Push(hijo)
+            Next
+        End While
     End Sub
 
     ''' <summary>La caja donde escriben las teclas.</summary>

@@ -432,7 +432,7 @@ Partial Public Class VentaForm
         If folio > 0 Then
             ' The ticket is printed with zero amounts and the deliverer; a print failure only
             ' warns and does not undo the send.
-            Dim errorImpresion = TicketPos.IntentarImprimir(Function() TicketPos.ConstruirTexto(folio, 0D, 0D, surtidorId))
+            Dim errorImpresion = TicketPos.IntentarImprimir(Function() ClienteApi.ConstruirTextoEnvio(folio))
             If errorImpresion <> "" Then
                 MessageBox.Show(Me, errorImpresion.Trim(), Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If

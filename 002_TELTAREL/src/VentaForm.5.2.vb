@@ -11,8 +11,6 @@ Partial Public Class VentaForm
 
     ' Capacidades operativas de la caja del turno (para el menu Inventarios).
 
-    Private pendienteAutorizacionPrecio As (articuloId As Integer, precio As String,
-        filas As List(Of DataRow))?
 
     ' Modo carrito compartido (GEN): el turno en el que se cargan las ventas.
     ' Nothing = ninguno elegido.
