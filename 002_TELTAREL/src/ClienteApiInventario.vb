@@ -354,6 +354,36 @@ Partial Public Module ClienteApi
             .Observaciones = observaciones, .OrdenId = ordenId})?.Id, 0)
     End Function
 
+    ''' <summary>La receta activa del articulo (id, version, cantidad_rendimiento, unidad_id, notas); vacia si no tiene.</summary>
+    Public Function ObtenerRecetaPorArticulo(articuloId As Integer) As DataTable
+        Return ApiTabla($"/api/produccion/receta/por-articulo/{articuloId}")
+    End Function
+
+    Public Function ObtenerLineasReceta(recetaId As Integer) As DataTable
+        Return ApiTabla($"/api/produccion/receta/{recetaId}/lineas")
+    End Function
+
+    Public Function ObtenerCentrosTrabajoReceta(recetaId As Integer) As DataTable
+        Return ApiTabla($"/api/produccion/receta/{recetaId}/centros-trabajo")
+    End Function
+
+    ''' <summary>Guarda la receta del articulo como su version vigente; devuelve el id de la receta.</summary>
+    Public Function GuardarReceta(articuloId As Integer, cantidadRendimiento As Decimal, unidadId As Integer, lineas As List(Of LineaRecetaDTO),
+                                  centrosTrabajo As List(Of CentroTrabajoRecetaDTO), notas As String) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/produccion/receta", New With {.ArticuloId = articuloId, .CantidadRendimiento = cantidadRendimiento,
+            .UnidadId = unidadId, .Lineas = lineas, .CentrosTrabajo = centrosTrabajo, .Notas = notas, .UsuarioId = Sesion.UsuarioActualID})?.Id, 0)
+    End Function
+
+    ''' <summary>Borra (o da de baja, si ya se uso) la receta del articulo.</summary>
+    Public Sub BorrarReceta(articuloId As Integer)
+        ApiPost(Of Object)($"/api/produccion/receta/borrar/{articuloId}", Nothing)
+    End Sub
+
+    ''' <summary>Marca el articulo como de fabricacion; False si ya lo era.</summary>
+    Public Function MarcarArticuloFabricado(articuloId As Integer) As Boolean
+        Return If(ApiPost(Of BooleanResponseDTO)($"/api/produccion/articulo-fabricado/{articuloId}", Nothing)?.Valor, False)
+    End Function
+
 #End Region
 
 End Module
