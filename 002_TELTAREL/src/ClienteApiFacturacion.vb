@@ -419,4 +419,14 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Variaciones de costo"
+
+    ''' <summary>Los renglones cuyo costo se aleja del de la ultima compra (vacio si ninguno).</summary>
+    Public Function EvaluarVariacionCosto(tipoCodigo As String, sucursalId As Integer, cajaSesionId As Long?, lineas As List(Of LineaCompraDTO)) As List(Of VariacionCostoDTO)
+        Return If(ApiPost(Of List(Of VariacionCostoDTO))("/api/compras/variacion-costo", New With {
+            .TipoDocumentoCodigo = tipoCodigo, .SucursalId = sucursalId, .CajaSesionId = cajaSesionId, .Lineas = lineas}), New List(Of VariacionCostoDTO)())
+    End Function
+
+#End Region
+
 End Module

@@ -364,6 +364,14 @@ Public Class DocumentoCompraForm
                 .DetalleReferenciaId = If(IsDBNull(r("DetalleReferenciaId")), CType(Nothing, Long?), CLng(r("DetalleReferenciaId"))),
                 .CapturaSinImpuestos = chkSinImpuestos.Checked}).ToList()}
         Try
+            If tipoCodigo <> "CN0101" Then
+                Dim variaciones = ClienteApi.EvaluarVariacionCosto(tipoCodigo, req.SucursalId, cajaSesionId, req.Lineas)
+                If variaciones.Count > 0 Then
+                    Using aviso As New VariacionesCostoForm(variaciones)
+                        If aviso.ShowDialog(Me) <> DialogResult.OK Then Return
+                    End Using
+                End If
+            End If
             Dim id = ClienteApi.RegistrarCompra(req)
             Dim modificado = modificarId.HasValue
             tabla.Rows.Clear()
