@@ -190,7 +190,7 @@ Public Class WhatsAppConsentimientoForm
 
         ' Only rows currently in BAJA are counted. RECHAZADO rows are reactivated without this
         ' warning, and marking rows as BAJA never asks for confirmation.
-        Dim darBaja As Integer = seleccionados.Count(Function(c) c.Estado = "BAJA")
+        Dim darBaja As Integer = Enumerable.Count(seleccionados, Function(c) c.Estado = "BAJA")
         If estado = "ACEPTADO" AndAlso darBaja > 0 Then
             Dim respuesta As DialogResult = MessageBox.Show(darBaja & " de los seleccionados PIDIERON QUE NO SE LES ESCRIBIERA (estado BAJA)." & vbCrLf & vbCrLf &
                 "Volver a marcarlos como aceptados hace que reciban mensajes otra vez. Si no lo autorizaron de nuevo, esto termina en un reporte a Meta y baja la calidad del numero de la empresa." & vbCrLf & vbCrLf &
