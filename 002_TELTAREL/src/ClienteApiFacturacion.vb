@@ -429,4 +429,25 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Pedidos por bajo stock"
+
+    ''' <summary>Recalcula los puntos de reorden de todos los articulos antes de listar.</summary>
+    Public Sub ActualizarCalculosBajoStock()
+        PostearJson(Of Object, ReordenResultadoDTO)("/api/compras/bajo-stock/actualizar", Nothing)
+    End Sub
+
+    ''' <summary>Los articulos bajo su minimo, por proveedor; almacen y proveedor 0 no filtran.</summary>
+    Public Function ObtenerPedidosBajoStock(almacenId As Integer, proveedorId As Integer, soloSinExistencia As Boolean, diasCritico As Integer) As PedidosBajoStockDTO
+        Return ObtenerJson(Of PedidosBajoStockDTO)($"/api/compras/bajo-stock?almacenId={almacenId}&proveedorId={proveedorId}" &
+                                                   $"&soloSinExistencia={soloSinExistencia.ToString().ToLowerInvariant()}&diasCritico={diasCritico}")
+    End Function
+
+    ''' <summary>Un pedido a proveedor por cada proveedor de la seleccion.</summary>
+    Public Function GenerarPedidosBajoStock(sucursalId As Integer, almacenId As Integer, seleccion As List(Of SeleccionBajoStockDTO)) As ResumenPedidosBajoStockDTO
+        Return PostearJson(Of GenerarPedidosBajoStockRequestDTO, ResumenPedidosBajoStockDTO)("/api/compras/bajo-stock/generar",
+            New GenerarPedidosBajoStockRequestDTO With {.SucursalId = sucursalId, .AlmacenId = almacenId, .UsuarioId = Sesion.UsuarioActualID, .Seleccion = seleccion})
+    End Function
+
+#End Region
+
 End Module
