@@ -422,6 +422,73 @@ Partial Public Module ClienteApi
         Return PostearJson(Of Object, ResultadoSimpleDTO)(If(hojas, "/api/tickets/impresora-servidor/probar-hojas", "/api/tickets/impresora-servidor/probar"), Nothing)
     End Function
 
+    ' Lo que dio la ultima lista de formatos de ticket: guardar conserva la descripcion y el codigo de cada uno.
+    Private _plantillasTicket As New List(Of PlantillaTicketClienteDTO)
+
+    ''' <summary>Los formatos de ticket (uno por documento que se imprime) con su letra y su cuerpo.</summary>
+    Public Function ObtenerPlantillasTicket() As List(Of PlantillaTicketClienteDTO)
+        _plantillasTicket = If(ObtenerJson(Of List(Of PlantillaTicketClienteDTO))("/api/plantillas-ticket"), New List(Of PlantillaTicketClienteDTO)())
+        Return _plantillasTicket
+    End Function
+
+    ''' <summary>El cuerpo del formato que se manda a guardar o a simular, con su codigo y descripcion.</summary>
+    Private Function FormatoTicket(id As Integer, codigo As String, nombre As String, ancho As Integer, negrita As Boolean, escala As Decimal,
+                                   cuerpo As String, fuente As String, tamano As Decimal, cursiva As Boolean) As Object
+        Dim p = _plantillasTicket.FirstOrDefault(Function(x) x.Id = id)
+        Return New With {.Id = id, .Codigo = If(codigo, p?.Codigo), .Nombre = nombre, .Descripcion = p?.Descripcion, .Ancho = ancho,
+                         .Negrita = negrita, .EscalaLetra = escala, .Cuerpo = cuerpo, .Activo = True, .Fuente = fuente,
+                         .TamanoLetra = tamano, .Cursiva = cursiva}
+    End Function
+
+    Public Sub GuardarPlantillaTicket(id As Integer, nombre As String, ancho As Integer, negrita As Boolean, escala As Decimal, cuerpo As String,
+                                      fuente As String, tamano As Decimal, cursiva As Boolean)
+        PostearJson(Of Object, Object)("/api/plantillas-ticket/guardar", FormatoTicket(id, Nothing, nombre, ancho, negrita, escala, cuerpo, fuente, tamano, cursiva))
+    End Sub
+
+    ''' <summary>Borra lo editado del formato y lo vuelve a sembrar de fabrica.</summary>
+    Public Sub VolverPlantillaTicketAFabrica(id As Integer)
+        PostearJson(Of Object, Object)($"/api/plantillas-ticket/{id}/fabrica", Nothing)
+    End Sub
+
+    ''' <summary>Las versiones anteriores del formato, de la mas nueva a la mas vieja.</summary>
+    Public Function HistorialPlantillaTicket(id As Integer) As List(Of VersionTicketCliente)
+        Return If(ObtenerJson(Of List(Of VersionTicketCliente))($"/api/plantillas-ticket/{id}/historial"), New List(Of VersionTicketCliente)())
+    End Function
+
+    Public Sub RestaurarPlantillaTicket(id As Integer, historialId As Integer)
+        PostearJson(Of Object, Object)($"/api/plantillas-ticket/{id}/restaurar", New With {.HistorialId = historialId})
+    End Sub
+
+    ''' <summary>El ticket de una venta (0 = la mas reciente) con los formatos guardados.</summary>
+    Public Function VistaPreviaTicket(documentoId As Long) As String
+        Return If(ObtenerJson(Of TextoTicketResponseDTO)($"/api/plantillas-ticket/vista-previa?documentoId={documentoId}")?.Texto, "")
+    End Function
+
+    ''' <summary>Como saldria el documento (0 = el mas reciente de su tipo) con el formato tal como esta en el editor, sin guardarlo.</summary>
+    Public Function SimularTicket(documentoId As Long, id As Integer, codigo As String, nombre As String, ancho As Integer, negrita As Boolean,
+                                  escala As Decimal, cuerpo As String, fuente As String, tamano As Decimal, cursiva As Boolean) As String
+        Return If(PostearJson(Of Object, TextoTicketResponseDTO)("/api/plantillas-ticket/simular", New With {.DocumentoId = documentoId,
+            .Plantilla = FormatoTicket(id, codigo, nombre, ancho, negrita, escala, cuerpo, fuente, tamano, cursiva)})?.Texto, "")
+    End Function
+
+    ''' <summary>Documentos reales del tipo del formato para simularlo; el texto busca en folio y cliente.</summary>
+    Public Function DocumentosParaSimular(texto As String, codigo As String) As List(Of DocumentoSimuladorCliente)
+        Return If(ObtenerJson(Of List(Of DocumentoSimuladorCliente))(
+            $"/api/plantillas-ticket/documentos?texto={Uri.EscapeDataString(If(texto, ""))}&codigo={Uri.EscapeDataString(If(codigo, ""))}"),
+            New List(Of DocumentoSimuladorCliente)())
+    End Function
+
+    ''' <summary>Una version guardada de un formato de ticket (la otra parte de la clase esta en ClienteApi.5.2).</summary>
+    Partial Public Class VersionTicketCliente
+        Public Property Id As Integer
+        Public Property Nombre As String
+        Public Property Ancho As Integer
+        Public Property Negrita As Boolean
+        Public Property EscalaLetra As Decimal
+        Public Property Cuerpo As String
+        Public Property Fuente As String
+    End Class
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
