@@ -307,6 +307,39 @@ Partial Public Module ClienteApi
         Return ApiTabla($"/api/inventario/existencias-grupo/{articuloId}")
     End Function
 
+    ''' <summary>Solicitudes de traspaso de la rama (EA o MS) entre fechas; estatus vacio no filtra.</summary>
+    Public Function ObtenerSolicitudesTraspaso(rama As String, estatus As String, desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/traspasos/solicitudes?rama={Uri.EscapeDataString(If(rama, ""))}&estatus={Uri.EscapeDataString(If(estatus, ""))}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
+    End Function
+
+    ''' <summary>Los documentos de una solicitud: la solicitud, sus envios, recepciones, regresos y devoluciones.</summary>
+    Public Function ObtenerCadenaSolicitud(solicitudId As Long) As DataTable
+        Return ApiTabla($"/api/traspasos/solicitud/{solicitudId}/cadena")
+    End Function
+
+    Public Function ObtenerPanelTraspasos(dias As Integer) As DataTable
+        Return ApiTabla($"/api/traspasos/panel?dias={dias}")
+    End Function
+
+    Public Function ObtenerPendientesTraspasoCaja() As PendientesTraspasoCajaDTO
+        Return ApiGet(Of PendientesTraspasoCajaDTO)("/api/traspasos/pendientes-caja")
+    End Function
+
+    ''' <summary>Cancela un envio (surtido) aun no recibido; devuelve el id del documento de cancelacion.</summary>
+    Public Function CancelarEnvioTraspaso(surtidoId As Long, usuarioId As Integer, motivo As String) As Long
+        Return If(ApiPost(Of DocumentoIdResponseDTO)("/api/traspasos/envio/cancelar", New With {.DocumentoId = surtidoId, .UsuarioId = usuarioId, .Motivo = motivo})?.DocumentoId, 0L)
+    End Function
+
+    Public Function ObtenerReporteTrazabilidad(desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/traspasos/reporte-trazabilidad?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}")
+    End Function
+
+    ''' <summary>Incidencias (faltantes, danados) de los traspasos entre fechas; motivo vacio no filtra.</summary>
+    Public Function ObtenerReporteIncidencias(desde As Date, hasta As Date, Optional motivo As String = Nothing) As DataTable
+        Return ApiTabla($"/api/traspasos/reporte-incidencias?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" &
+                        If(String.IsNullOrEmpty(motivo), "", "&motivo=" & Uri.EscapeDataString(motivo)))
+    End Function
+
 #End Region
 
 #Region "Produccion y maquila"

@@ -13,7 +13,7 @@ Public Module TicketTraspasosPos
         For copia = 1 To copias
             ' A single copy gets no "Copia x de y" legend.
             Dim leyenda = If(copias > 1, "Copia " & copia & " de " & copias, CType(Nothing, String))
-            ImprimirTicket(ClienteApi.ConstruirTextoDocumentoTraspaso(documentoId, leyenda, reimpresion))
+            TicketPos.ImprimirTicket(ClienteApi.ConstruirTextoDocumentoTraspaso(documentoId, leyenda, reimpresion))
         Next
     End Sub
 
