@@ -489,6 +489,16 @@ Partial Public Module ClienteApi
         Public Property Fuente As String
     End Class
 
+    ''' <summary>El presupuesto de un proyecto: inicial, ampliado, final y lo ejercido; Nothing si no existe.</summary>
+    Public Function ObtenerResumenProyecto(proyectoId As Integer) As ProyectoDTO
+        Return ObtenerJsonOPcional(Of ProyectoDTO)($"/api/proyectos/{proyectoId}/resumen")
+    End Function
+
+    ''' <summary>Los conceptos de gasto para los filtros de los reportes (con su familia_id).</summary>
+    Public Function ObtenerConceptosGastoParaFiltro() As DataTable
+        Return ApiTabla("/api/gastos/conceptos-para-filtro")
+    End Function
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
