@@ -499,6 +499,77 @@ Partial Public Module ClienteApi
         Return ApiTabla("/api/gastos/conceptos-para-filtro")
     End Function
 
+    ''' <summary>La letra y los tamanos de los reportes impresos de la empresa.</summary>
+    Public Function ObtenerEstiloReportes() As EstiloImpresionDTO
+        Return ObtenerJson(Of EstiloImpresionDTO)("/api/formatos/estilo-reportes")
+    End Function
+
+    Public Function GuardarEstiloReportes(estilo As EstiloImpresionDTO) As EstiloImpresionDTO
+        Return PostearJson(Of EstiloImpresionDTO, EstiloImpresionDTO)("/api/formatos/estilo-reportes", estilo)
+    End Function
+
+    ''' <summary>Los formatos de impresion (facturas, remisiones, recibos...) con su origen y version.</summary>
+    Public Function ListarFormatosImpresos() As List(Of FormatoImpresoPos.FormatoListaDTO)
+        Return If(ObtenerJson(Of List(Of FormatoImpresoPos.FormatoListaDTO))("/api/formatos"), New List(Of FormatoImpresoPos.FormatoListaDTO)())
+    End Function
+
+    ''' <summary>La plantilla que manda para un formato (la copia de la empresa o la de fabrica).</summary>
+    Friend Function ObtenerFormatoImpreso(codigo As String) As FormatoDetalleDTO
+        Return ObtenerJson(Of FormatoDetalleDTO)($"/api/formatos/{Uri.EscapeDataString(codigo)}")
+    End Function
+
+    ''' <summary>Los campos que una familia de formatos puede poner ("" = documentos comunes).</summary>
+    Public Function CamposFormatoImpreso(familia As String) As List(Of OrigenDatosDocumentoPos.CampoVocabularioDTO)
+        Return If(ObtenerJson(Of List(Of OrigenDatosDocumentoPos.CampoVocabularioDTO))($"/api/formatos/campos?familia={Uri.EscapeDataString(If(familia, ""))}"),
+                  New List(Of OrigenDatosDocumentoPos.CampoVocabularioDTO)())
+    End Function
+
+    ''' <summary>Documentos ya existentes de la familia para usarlos de muestra; q busca en ellos.</summary>
+    Public Function DocumentosMuestraFormato(familia As String, q As String) As List(Of FormatoImpresoPos.DocumentoMuestraDTO)
+        Return If(ObtenerJson(Of List(Of FormatoImpresoPos.DocumentoMuestraDTO))(
+            $"/api/formatos/documentos-muestra?familia={Uri.EscapeDataString(If(familia, ""))}&q={Uri.EscapeDataString(If(q, ""))}"),
+            New List(Of FormatoImpresoPos.DocumentoMuestraDTO)())
+    End Function
+
+    ''' <summary>El PDF del documento (0 = datos de ejemplo; o un XML de CFDI) con la plantilla tal como esta en el editor.</summary>
+    Public Function VistaPreviaFormatoImpreso(plantillaJson As String, documentoId As Long, xml As String, clave As String) As Byte()
+        Using plantilla = System.Text.Json.JsonDocument.Parse(plantillaJson)
+            Return PostearArchivo("/api/formatos/vista-previa", New With {.DocumentoId = documentoId, .Xml = xml, .Clave = clave,
+                                  .Plantilla = plantilla.RootElement}, "No se pudo armar la vista previa.")
+        End Using
+    End Function
+
+    ''' <summary>Guarda la plantilla como la copia de la empresa de ese formato.</summary>
+    Public Sub GuardarFormatoImpreso(codigo As String, plantillaJson As String)
+        Using plantilla = System.Text.Json.JsonDocument.Parse(plantillaJson)
+            PostearJson(Of System.Text.Json.JsonElement, Object)($"/api/formatos/{Uri.EscapeDataString(codigo)}", plantilla.RootElement)
+        End Using
+    End Sub
+
+    ''' <summary>Borra la copia de la empresa: el formato vuelve a ser el de fabrica.</summary>
+    Public Sub VolverFormatoImpresoAFabrica(codigo As String)
+        PostearJson(Of Object, Object)($"/api/formatos/{Uri.EscapeDataString(codigo)}/fabrica", Nothing)
+    End Sub
+
+    ''' <summary>Manda un PDF a la impresora de hojas del servidor; devuelve su leyenda.</summary>
+    Public Function ImprimirPdfEnServidor(titulo As String, pdf As Byte()) As String
+        Return PostearJson(Of Object, ResultadoSimpleDTO)("/api/tickets/imprimir-pdf",
+            New With {.Titulo = titulo, .PdfBase64 = Convert.ToBase64String(pdf)})?.Mensaje
+    End Function
+
+    ''' <summary>El detalle de un formato de impresion para su editor.</summary>
+    Friend Class FormatoDetalleDTO
+        Public Property Codigo As String = ""
+        Public Property Familia As String = ""
+        Public Property Nombre As String = ""
+        Public Property Origen As String = ""
+        Public Property FabricaMasNueva As Boolean
+        Public Property VersionFabrica As Integer
+        Public Property GuardadoPor As String = ""
+        Public Property GuardadoEl As String = ""
+        Public Property Definicion As String = ""
+    End Class
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
