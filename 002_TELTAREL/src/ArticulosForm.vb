@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Panel de articulos: a la izquierda la busqueda (activos e inactivos), a la derecha la ficha del articulo
 ''' elegido para darlo de alta o cambiarlo (GET /api/articulos/{id}/detalle, POST /api/articulos/guardar),
-''' con los componentes de un paquete. articuloId: abre ya sobre ese articulo.
+''' con sus fichas: existencias, minimos y maximos, ubicaciones, precios por sucursal, proveedores y componentes de un paquete. articuloId: abre ya sobre ese articulo.
 ''' </summary>
 Public Class ArticulosForm
     Inherits Form
@@ -26,6 +26,7 @@ Public Class ArticulosForm
     Private ReadOnly btnNuevo As New Button With {.Text = "Nuevo"}
     Private ReadOnly btnGuardar As New Button With {.Text = "Guardar"}
     Private ReadOnly btnKit As New Button With {.Text = "Componentes del paquete..."}
+    Private ReadOnly panelFichas As New FlowLayoutPanel With {.AutoSize = False}
     Private ReadOnly lblEstado As New Label With {.AutoSize = False}
     ''' <summary>El detalle leido del articulo cargado; lo que la ficha no muestra se guarda como estaba.</summary>
     Private detalle As DataRow
@@ -65,13 +66,24 @@ Public Class ArticulosForm
         btnNuevo.SetBounds(x, y, 100, 34)
         btnGuardar.SetBounds(x + 110, y, 120, 34)
         btnKit.SetBounds(x + 240, y, 190, 34)
-        lblEstado.SetBounds(x, y + 44, 580, 60)
-        Controls.AddRange({chkActivo, chkBascula, chkFraccion, btnNuevo, btnGuardar, btnKit, lblEstado})
+        panelFichas.SetBounds(x, y + 42, 590, 40)
+        For Each entrada In {("Existencias...", CType(Function(i, c, d) New ArticuloExistenciaAlmacenForm(i, c, d), Func(Of Integer, String, String, Form))),
+                           ("Minimos y maximos...", Function(i, c, d) New ArticuloLimitesInventarioForm(i, c, d)),
+                           ("Ubicaciones...", Function(i, c, d) New ArticuloUbicacionSucursalForm(i, c, d)),
+                           ("Precios por sucursal...", Function(i, c, d) New ArticuloPreciosSucursalForm(i, c, d)),
+                           ("Proveedores...", Function(i, c, d) New ArticuloProveedoresForm(i, c, d))}
+            Dim crear = entrada.Item2
+            Dim b As New Button With {.Text = entrada.Item1, .AutoSize = True, .Height = 32}
+            AddHandler b.Click, Sub() AbrirFicha(crear)
+            panelFichas.Controls.Add(b)
+        Next
+        lblEstado.SetBounds(x, y + 90, 580, 60)
+        Controls.AddRange({chkActivo, chkBascula, chkFraccion, btnNuevo, btnGuardar, btnKit, panelFichas, lblEstado})
         AddHandler txtBuscar.KeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.SuppressKeyPress = True : Buscar()
         AddHandler gridArticulos.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then CargarArticulo(Convert.ToInt32(gridArticulos.Rows(e.RowIndex).Cells("id").Value))
         AddHandler btnNuevo.Click, Sub() Limpiar()
         AddHandler btnGuardar.Click, Sub() Guardar()
-        AddHandler btnKit.Click, Sub() AbrirKit()
+        AddHandler btnKit.Click, Sub() AbrirFicha(Function(i, c, d) New ArticuloKitForm(i, c, d))
     End Sub
 
     Private Sub CargarCombos()
@@ -233,9 +245,10 @@ Public Class ArticulosForm
         Return False
     End Function
 
-    Private Sub AbrirKit()
+    ''' <summary>Abre una ficha del articulo cargado (existencias, limites, ubicaciones, precios, proveedores, componentes).</summary>
+    Private Sub AbrirFicha(crear As Func(Of Integer, String, String, Form))
         If Not ArticuloCargado() Then Return
-        Using f As New ArticuloKitForm(CInt(txtId.Text), txtCodigo.Text, txtDescripcion.Text)
+        Using f = crear(CInt(txtId.Text), txtCodigo.Text, txtDescripcion.Text)
             f.ShowDialog(Me)
         End Using
     End Sub

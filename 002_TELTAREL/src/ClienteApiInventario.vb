@@ -340,6 +340,36 @@ Partial Public Module ClienteApi
                         If(String.IsNullOrEmpty(motivo), "", "&motivo=" & Uri.EscapeDataString(motivo)))
     End Function
 
+    Public Function ObtenerExistenciaPorAlmacen(articuloId As Integer) As DataTable
+        Return ApiTabla($"/api/inventario/existencia-por-almacen/{articuloId}")
+    End Function
+
+    Public Function ObtenerLimitesInventario(articuloId As Integer, sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/inventario/limites/{articuloId}?sucursalId={sucursalId}")
+    End Function
+
+    ''' <summary>Minimo, punto de reorden y maximo del articulo en cada almacen dado.</summary>
+    Public Sub GuardarLimitesInventario(articuloId As Integer, lineas As List(Of LineaLimiteInventarioInfo))
+        ApiPost(Of Object)("/api/inventario/limites", New With {.ArticuloId = articuloId, .Lineas = lineas})
+    End Sub
+
+    Public Function ObtenerUbicacionesPorSucursal(articuloId As Integer, sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/inventario/ubicaciones/{articuloId}?sucursalId={sucursalId}")
+    End Function
+
+    Public Sub GuardarUbicaciones(articuloId As Integer, lineas As List(Of LineaUbicacionInfo))
+        ApiPost(Of Object)("/api/inventario/ubicaciones", New With {.ArticuloId = articuloId, .Lineas = lineas})
+    End Sub
+
+    Public Function ObtenerPreciosPorSucursal(articuloId As Integer) As DataTable
+        Return ApiTabla($"/api/precios/por-sucursal/{articuloId}")
+    End Function
+
+    Public Sub GuardarPreciosPorSucursal(articuloId As Integer, lineas As List(Of LineaPrecioSucursalInfo))
+        PostearJson(Of GuardarPreciosSucursalRequestDTO, Object)("/api/precios/por-sucursal/guardar",
+            New GuardarPreciosSucursalRequestDTO With {.ArticuloId = articuloId, .Lineas = lineas})
+    End Sub
+
 #End Region
 
 #Region "Produccion y maquila"

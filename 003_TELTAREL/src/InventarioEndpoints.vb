@@ -145,6 +145,45 @@ Public Module InventarioEndpoints
                     Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                 End Try
             End Function)
+        ' La ficha de inventario del articulo: existencia por almacen, limites (minimo, reorden, maximo) y ubicaciones.
+        app.MapGet("/api/inventario/existencia-por-almacen/{articuloId}",
+            Function(articuloId As Integer) As IResult
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerExistenciaPorAlmacen(articuloId)))
+            End Function)
+
+        app.MapGet("/api/inventario/limites/{articuloId}",
+            Function(articuloId As Integer, sucursalId As Integer) As IResult
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerLimitesInventario(articuloId, sucursalId)))
+            End Function)
+
+        app.MapPost("/api/inventario/limites",
+            Function(req As GuardarLimitesInventarioRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("posArticulos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Try
+                    InventarioPos.GuardarLimitesInventario(req.ArticuloId, req.Lineas)
+                    Return Results.Ok()
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
+
+        app.MapGet("/api/inventario/ubicaciones/{articuloId}",
+            Function(articuloId As Integer, sucursalId As Integer) As IResult
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.ObtenerUbicacionesPorSucursal(articuloId, sucursalId)))
+            End Function)
+
+        app.MapPost("/api/inventario/ubicaciones",
+            Function(req As GuardarUbicacionesRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("posArticulos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Try
+                    InventarioPos.GuardarUbicaciones(req.ArticuloId, req.Lineas)
+                    Return Results.Ok()
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
     End Sub
 
 End Module
