@@ -114,7 +114,7 @@ Public Class ArticuloPreciosRangoForm
         For Each col In {"precio", "limite_inferior", "limite_superior"}
             If grid.Columns.Contains(col) Then grid.Columns(col).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
         Next
-        For Each encabezado In {("lista", "Lista"),
+        For Each encabezado As (String, String) In {("lista", "Lista"),
                                 ("precio", "Precio"),
                                 ("limite_inferior", "Desde (cantidad)"),
                                 ("limite_superior", "Hasta (cantidad)")}

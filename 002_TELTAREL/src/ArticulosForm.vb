@@ -70,6 +70,7 @@ Public Class ArticulosForm
         For Each entrada In {("Existencias...", CType(Function(i, c, d) New ArticuloExistenciaAlmacenForm(i, c, d), Func(Of Integer, String, String, Form))),
                            ("Minimos y maximos...", Function(i, c, d) New ArticuloLimitesInventarioForm(i, c, d)),
                            ("Ubicaciones...", Function(i, c, d) New ArticuloUbicacionSucursalForm(i, c, d)),
+                           ("Precios...", Function(i, c, d) New ArticuloPreciosRangoForm(i, c, d)),
                            ("Precios por sucursal...", Function(i, c, d) New ArticuloPreciosSucursalForm(i, c, d)),
                            ("Proveedores...", Function(i, c, d) New ArticuloProveedoresForm(i, c, d))}
             Dim crear = entrada.Item2

@@ -370,6 +370,22 @@ Partial Public Module ClienteApi
             New GuardarPreciosSucursalRequestDTO With {.ArticuloId = articuloId, .Lineas = lineas})
     End Sub
 
+    ''' <summary>Costo promedio y ultimo del articulo, como se comparan con el precio de venta.</summary>
+    Public Function ObtenerCostosArticulo(articuloId As Integer) As VentaBajoCostoPos.CostosArticuloDTO
+        Return ApiGet(Of VentaBajoCostoPos.CostosArticuloDTO)($"/api/precios/costos/{articuloId}")
+    End Function
+
+    ''' <summary>Los precios del articulo por lista y rango de cantidad en la sucursal.</summary>
+    Public Function ObtenerPreciosRango(articuloId As Integer, sucursalId As Integer) As DataTable
+        Return ApiTabla($"/api/precios/rango?articuloId={articuloId}&sucursalId={sucursalId}")
+    End Function
+
+    ''' <summary>Guarda los precios por rango; sin permitirBajoCosto el servidor rechaza un precio bajo el costo.</summary>
+    Public Sub GuardarPreciosRango(articuloId As Integer, sucursalId As Integer, lineas As List(Of LineaPrecioRangoInfo), permitirBajoCosto As Boolean)
+        PostearJson(Of GuardarPreciosRangoRequestDTO, Object)("/api/precios/rango/guardar", New GuardarPreciosRangoRequestDTO With {
+            .ArticuloId = articuloId, .SucursalId = sucursalId, .Lineas = lineas, .PermitirBajoCosto = permitirBajoCosto})
+    End Sub
+
 #End Region
 
 #Region "Produccion y maquila"
