@@ -570,6 +570,44 @@ Partial Public Module ClienteApi
         Public Property Definicion As String = ""
     End Class
 
+    ''' <summary>Los enlaces entre empresas (que documento de una genera cual en otra).</summary>
+    Public Function ObtenerEnlacesEmpresa(soloActivos As Boolean) As List(Of EnlaceEmpresaDTO)
+        Return If(ObtenerJson(Of List(Of EnlaceEmpresaDTO))("/api/enlaces-empresa?soloActivos=" & soloActivos.ToString().ToLowerInvariant()),
+                  New List(Of EnlaceEmpresaDTO)())
+    End Function
+
+    ''' <summary>Los tipos de documento de un esquema ("" = el de esta empresa) para un enlace.</summary>
+    Public Function ObtenerTiposDocumentoParaEnlace(esquema As String) As List(Of OpcionEnlaceDTO)
+        Return If(ObtenerJson(Of List(Of OpcionEnlaceDTO))($"/api/enlaces-empresa/opciones/tipos?esquema={Uri.EscapeDataString(If(esquema, ""))}"),
+                  New List(Of OpcionEnlaceDTO)())
+    End Function
+
+    ''' <summary>Las empresas instaladas en otros esquemas de la misma base.</summary>
+    Public Function ObtenerOtrasEmpresasParaEnlace() As List(Of OpcionEnlaceDTO)
+        Return If(ObtenerJson(Of List(Of OpcionEnlaceDTO))("/api/enlaces-empresa/opciones/otras-empresas"), New List(Of OpcionEnlaceDTO)())
+    End Function
+
+    ''' <summary>Los clientes (esCliente) o proveedores de una empresa para el enlace.</summary>
+    Public Function ObtenerContrapartesParaEnlace(empresaId As Integer, esCliente As Boolean, esquema As String) As List(Of OpcionEnlaceDTO)
+        Return If(ObtenerJson(Of List(Of OpcionEnlaceDTO))($"/api/enlaces-empresa/opciones/contrapartes?empresaId={empresaId}" &
+            $"&esCliente={esCliente.ToString().ToLowerInvariant()}&esquema={Uri.EscapeDataString(If(esquema, ""))}"), New List(Of OpcionEnlaceDTO)())
+    End Function
+
+    Public Function ObtenerAlmacenesParaEnlace(empresaId As Integer, esquema As String) As List(Of OpcionEnlaceDTO)
+        Return If(ObtenerJson(Of List(Of OpcionEnlaceDTO))($"/api/enlaces-empresa/opciones/almacenes?empresaId={empresaId}&esquema={Uri.EscapeDataString(If(esquema, ""))}"),
+                  New List(Of OpcionEnlaceDTO)())
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio de un enlace; devuelve su id.</summary>
+    Public Function GuardarEnlaceEmpresa(dto As EnlaceEmpresaDTO) As Integer
+        Dim r = PostearJson(Of EnlaceEmpresaDTO, GuardarCatalogoSimpleResponseDTO)("/api/enlaces-empresa/guardar", dto)
+        Return If(r Is Nothing, 0, r.Id)
+    End Function
+
+    Public Sub EliminarEnlaceEmpresa(id As Integer)
+        PostearJson(Of Object, Object)($"/api/enlaces-empresa/{id}/eliminar", Nothing)
+    End Sub
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
