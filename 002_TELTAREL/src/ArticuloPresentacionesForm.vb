@@ -161,7 +161,7 @@ Partial Public Class ArticuloPresentacionesForm
         gridHermanos.DataSource = dt
         If gridHermanos.Columns.Contains("articulo_id") Then gridHermanos.Columns("articulo_id").Visible = False
 
-        For Each rename In {
+        For Each rename As (String, String) In {
             ("codigo", "Codigo"), ("descripcion", "Descripcion"),
             ("unidad_base", "Unidad"), ("presentacion", "Presentacion"),
             ("factor", "Factor"), ("existencia", "Existencia"),

@@ -386,6 +386,59 @@ Partial Public Module ClienteApi
             .ArticuloId = articuloId, .SucursalId = sucursalId, .Lineas = lineas, .PermitirBajoCosto = permitirBajoCosto})
     End Sub
 
+    ''' <summary>Las presentaciones del articulo: de que fuentes se surte, con factor, orden, exacto y activo.</summary>
+    Public Function ObtenerPaqueteConversion(articuloId As Integer) As DataTable
+        Return ApiTabla($"/api/conversiones/consumidor/{articuloId}")
+    End Function
+
+    ''' <summary>Los articulos que se surten de este (cuando el articulo es la fuente, el bulto).</summary>
+    Public Function ObtenerConsumidoresDeFuente(articuloId As Integer) As DataTable
+        Return ApiTabla($"/api/conversiones/fuente/{articuloId}/consumidores")
+    End Function
+
+    ''' <summary>Alta o cambio de la presentacion: el consumidor se surte de la fuente a razon del factor.</summary>
+    Public Function GuardarConversion(consumidorArticuloId As Integer, fuenteArticuloId As Integer, factorNominal As Decimal, ordenSurtido As Integer,
+                                      factorExacto As Boolean, activo As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/conversiones/guardar", New With {.ConsumidorArticuloId = consumidorArticuloId,
+            .FuenteArticuloId = fuenteArticuloId, .FactorNominal = factorNominal, .OrdenSurtido = ordenSurtido, .FactorExacto = factorExacto,
+            .Activo = activo})?.Id, 0)
+    End Function
+
+    Public Sub EliminarConversion(id As Integer)
+        ApiPost(Of Object)($"/api/conversiones/{id}/eliminar", Nothing)
+    End Sub
+
+    ''' <summary>Avisos sobre las unidades de la presentacion (una fila "aviso" por hallazgo).</summary>
+    Public Function ValidarUnidadesPresentacion(consumidorArticuloId As Integer, fuenteArticuloId As Integer) As DataTable
+        Return ApiTabla($"/api/conversiones/validar-unidades?consumidorArticuloId={consumidorArticuloId}&fuenteArticuloId={fuenteArticuloId}")
+    End Function
+
+    ''' <summary>Calcula los precios de las presentaciones desde el consumidor; devuelve cuantos calculo.</summary>
+    Public Function PropagarPreciosAPresentaciones(articuloId As Integer, soloVacias As Boolean) As Integer
+        Return If(ApiPost(Of IdResponseDTO)($"/api/conversiones/{articuloId}/propagar-precios?soloVacias={soloVacias.ToString().ToLowerInvariant()}", Nothing)?.Id, 0)
+    End Function
+
+    Public Function ValidarCoherenciaFiscalGrupo(articuloId As Integer) As DataTable
+        Return ApiTabla($"/api/conversiones/{articuloId}/coherencia-fiscal")
+    End Function
+
+    ''' <summary>Copia los datos fiscales del articulo a las presentaciones de su grupo; devuelve cuantas cambio.</summary>
+    Public Function PropagarFiscalAlGrupo(articuloId As Integer) As Integer
+        Return If(ApiPost(Of IdResponseDTO)($"/api/conversiones/{articuloId}/propagar-fiscal", Nothing)?.Id, 0)
+    End Function
+
+    ''' <summary>Las fuentes con existencia en el almacen de las que se puede surtir el consumidor.</summary>
+    Public Function ObtenerFuentesConversion(consumidorArticuloId As Integer, almacenId As Integer) As List(Of FuenteConversionInfo)
+        Return If(ApiGet(Of List(Of FuenteConversionInfo))($"/api/conversiones/fuentes?consumidorArticuloId={consumidorArticuloId}&almacenId={almacenId}"),
+                  New List(Of FuenteConversionInfo)())
+    End Function
+
+    ''' <summary>Abre bultos de la fuente en el almacen; devuelve lo que entro del consumidor.</summary>
+    Public Function ConvertirPresentacion(fuenteArticuloId As Integer, almacenId As Integer, cantidadBultos As Decimal, usuarioId As Integer, concepto As String) As Decimal
+        Return ApiPost(Of Decimal)("/api/conversiones/convertir", New With {.FuenteArticuloId = fuenteArticuloId, .AlmacenId = almacenId,
+            .CantidadBultos = cantidadBultos, .UsuarioId = usuarioId, .Concepto = concepto})
+    End Function
+
 #End Region
 
 #Region "Produccion y maquila"

@@ -184,6 +184,91 @@ Public Module InventarioEndpoints
                     Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                 End Try
             End Function)
+        ' Presentaciones: de que articulo fuente (el bulto) se surte un consumidor (el kilo), con su factor.
+        app.MapGet("/api/conversiones/consumidor/{articuloId}",
+            Function(articuloId As Integer) As IResult
+                Return Results.Ok(DataTableJson.AJson(ConversionPos.ObtenerConversionesDeConsumidor(articuloId)))
+            End Function)
+
+        app.MapGet("/api/conversiones/fuente/{articuloId}/consumidores",
+            Function(articuloId As Integer) As IResult
+                Return Results.Ok(DataTableJson.AJson(ConversionPos.ObtenerConsumidoresDeFuente(articuloId)))
+            End Function)
+
+        app.MapPost("/api/conversiones/guardar",
+            Function(req As GuardarConversionRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("posArticulos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Try
+                    Return Results.Ok(New IdResponseDTO With {.Id = ConversionPos.GuardarConversion(req.ConsumidorArticuloId, req.FuenteArticuloId,
+                        req.FactorNominal, req.OrdenSurtido, req.FactorExacto, req.Activo)})
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
+
+        app.MapPost("/api/conversiones/{id}/eliminar",
+            Function(id As Integer) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("posArticulos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Try
+                    ConversionPos.EliminarConversion(id)
+                    Return Results.Ok()
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
+
+        app.MapGet("/api/conversiones/validar-unidades",
+            Function(consumidorArticuloId As Integer, fuenteArticuloId As Integer) As IResult
+                Return Results.Ok(DataTableJson.AJson(ConversionPos.ValidarUnidadesPresentacion(consumidorArticuloId, fuenteArticuloId)))
+            End Function)
+
+        app.MapPost("/api/conversiones/{articuloId}/propagar-precios",
+            Function(articuloId As Integer, soloVacias As Boolean?) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("posArticulos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Try
+                    Return Results.Ok(New IdResponseDTO With {.Id = ConversionPos.PropagarPreciosAPresentaciones(articuloId, soloVacias.GetValueOrDefault(True))})
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
+
+        app.MapGet("/api/conversiones/{articuloId}/coherencia-fiscal",
+            Function(articuloId As Integer) As IResult
+                Return Results.Ok(DataTableJson.AJson(ConversionPos.ValidarCoherenciaFiscalGrupo(articuloId)))
+            End Function)
+
+        app.MapPost("/api/conversiones/{articuloId}/propagar-fiscal",
+            Function(articuloId As Integer) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("posArticulos")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Try
+                    Return Results.Ok(New IdResponseDTO With {.Id = ConversionPos.PropagarFiscalAlGrupo(articuloId)})
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
+
+        ' Convertir presentacion: abre bultos de la fuente y entran como su consumidor en el mismo almacen.
+        app.MapGet("/api/conversiones/fuentes",
+            Function(consumidorArticuloId As Integer, almacenId As Integer) As IResult
+                Return Results.Ok(ConversionPos.ObtenerFuentesDisponibles(consumidorArticuloId, almacenId))
+            End Function)
+
+        app.MapPost("/api/conversiones/convertir",
+            Function(req As ConvertirPresentacionRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invConvertir")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Dim bloqueoUsuario As IResult = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+                If bloqueoUsuario IsNot Nothing Then Return bloqueoUsuario
+                Try
+                    Return Results.Ok(ConversionPos.Convertir(req.FuenteArticuloId, req.AlmacenId, req.CantidadBultos, req.UsuarioId, req.Concepto))
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
     End Sub
 
 End Module
