@@ -54,7 +54,7 @@ Public Class DocumentoCompraForm
         UiHelpers.AgregarCampo(cab, "Notas", 500, 60, txtObservaciones, 400, 24, 70)
         UiHelpers.AgregarCampo(cab, "Codigo", 14, 96, txtCodigo, 220, 24, 90)
         UiHelpers.AgregarCampo(cab, "Cantidad", 340, 96, txtCantidad, 80, 24, 70)
-        Dim btnAgregar As New Button With {.Text = "Agregar", .Left = 440, .Top = 94, .Width = 90, .Height = 28}
+        Dim btnAgregar As New Button With {.Text = "Agregar", .Left = 500, .Top = 94, .Width = 90, .Height = 28}
         btnJalar.Text = If(Me.tipoCodigo = "CS0103", "Jalar orden de entrada", "Jalar pedido")
         btnJalar.Location = New Point(cab.Width - btnJalar.Width - 14, 94)
         btnJalar.Anchor = AnchorStyles.Top Or AnchorStyles.Right
@@ -379,7 +379,7 @@ Public Class DocumentoCompraForm
             pedido = Nothing
             btnJalar.Text = If(tipoCodigo = "CS0103", "Jalar orden de entrada", "Jalar pedido")
             ActualizarTotal()
-            Avisar(NombreTipo(tipoCodigo) & If(modificado, " modificado", " guardado") & " (documento " & id & ").", False)
+            Avisar(If(modificado, "Se modifico", "Se guardo") & " el documento " & id & " (" & NombreTipo(tipoCodigo) & ").", False)
         Catch ex As Exception
             Avisar("No se pudo guardar: " & ex.Message, True)
         End Try

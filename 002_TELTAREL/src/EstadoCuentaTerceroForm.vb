@@ -31,7 +31,7 @@ Public Class EstadoCuentaTerceroForm
 
         UiHelpers.AgregarCampo(Me, If(esProveedor, "Proveedor", "Cliente"), 16, 16, cboEntidad, 360, 24, 80)
         UiHelpers.AgregarCampo(Me, "Buscar", 480, 16, txtBuscar, 200, 24, 60)
-        chkSoloConSaldo.Location = New Point(710, 18)
+        chkSoloConSaldo.Location = New Point(760, 18)
         tabs.SetBounds(16, 54, ClientSize.Width - 32, ClientSize.Height - 54 - 56)
         tabs.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         Dim pagHistorial As New TabPage("Historial")
