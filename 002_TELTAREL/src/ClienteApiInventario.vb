@@ -516,6 +516,87 @@ Partial Public Module ClienteApi
         Return If(ApiPost(Of BooleanResponseDTO)($"/api/produccion/articulo-fabricado/{articuloId}", Nothing)?.Valor, False)
     End Function
 
+    ''' <summary>Los maquiladores con su proveedor, almacen de maquila, costo, unidad de cobro, IVA y tolerancia.</summary>
+    Public Function ObtenerMaquiladores(incluirInactivos As Boolean) As DataTable
+        Return ApiTabla($"/api/maquila/maquiladores?incluirInactivos={incluirInactivos.ToString().ToLowerInvariant()}")
+    End Function
+
+    Public Function ObtenerMaquilador(maquiladorId As Integer) As MaquiladorInfoDTO
+        Return ApiGet(Of MaquiladorInfoDTO)($"/api/maquila/maquilador/{maquiladorId}")
+    End Function
+
+    Public Function ObtenerAlmacenesMaquilaParaCombo() As DataTable
+        Return ApiTabla("/api/maquila/almacenes-maquila")
+    End Function
+
+    ''' <summary>Proveedores con el rol dado (MAQUILA, ...) de la empresa.</summary>
+    Public Function ObtenerProveedoresPorRolParaCombo(rol As String, empresaId As Integer) As DataTable
+        Return ApiTabla($"/api/proveedores/por-rol/para-combo?rol={Uri.EscapeDataString(If(rol, ""))}&empresaId={empresaId}")
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de un maquilador; devuelve su id.</summary>
+    Public Function GuardarMaquilador(id As Integer, proveedorId As Integer, almacenId As Integer, sucursalId As Integer, costoMaquilaDefault As Decimal,
+                                      unidadCobroId As Integer?, aplicaIva As Boolean, impuestoId As Integer?, toleranciaVariacionPct As Decimal,
+                                      observaciones As String, activo As Boolean) As Integer
+        Return If(PostearJson(Of GuardarMaquiladorRequestDTO, IdResponseDTO)("/api/maquila/maquilador/guardar", New GuardarMaquiladorRequestDTO With {
+            .Id = id, .ProveedorId = proveedorId, .AlmacenId = almacenId, .SucursalId = sucursalId, .CostoMaquilaDefault = costoMaquilaDefault,
+            .UnidadCobroId = unidadCobroId, .AplicaIva = aplicaIva, .ImpuestoId = impuestoId, .ToleranciaVariacionPct = toleranciaVariacionPct,
+            .Observaciones = observaciones, .Activo = activo})?.Id, 0)
+    End Function
+
+    Public Function ListarPreciosMaquila(maquiladorId As Integer, soloActivos As Boolean) As List(Of PrecioMaquilaDTO)
+        Return If(ApiGet(Of List(Of PrecioMaquilaDTO))($"/api/maquila/precios?maquiladorId={maquiladorId}&soloActivos={soloActivos.ToString().ToLowerInvariant()}"),
+                  New List(Of PrecioMaquilaDTO)())
+    End Function
+
+    Public Function ResolverPrecioMaquila(maquiladorId As Integer, articuloId As Integer, presentacion As String) As PrecioMaquilaResueltoDTO
+        Return ApiGet(Of PrecioMaquilaResueltoDTO)($"/api/maquila/precio?maquiladorId={maquiladorId}&articuloId={articuloId}&presentacion={Uri.EscapeDataString(If(presentacion, ""))}")
+    End Function
+
+    ''' <summary>Guarda la lista de precios del maquilador completa.</summary>
+    Public Sub GuardarPreciosMaquila(maquiladorId As Integer, renglones As List(Of PrecioMaquilaDTO))
+        PostearJson(Of GuardarPreciosMaquilaRequestDTO, IdResponseDTO)("/api/maquila/precios/guardar",
+            New GuardarPreciosMaquilaRequestDTO With {.MaquiladorId = maquiladorId, .Renglones = renglones})
+    End Sub
+
+    Public Sub EliminarPrecioMaquila(id As Integer)
+        ApiPost(Of Object)("/api/maquila/precios/eliminar", New With {.Id = id})
+    End Sub
+
+    ''' <summary>Lo que la receta del producto consumiria del almacen de maquila para la cantidad recibida.</summary>
+    Public Function ProponerConsumoMaquila(articuloId As Integer, cantidadRecibida As Decimal, almacenMaquilaId As Integer) As List(Of LineaConsumoMaquilaDTO)
+        Return If(ApiGet(Of List(Of LineaConsumoMaquilaDTO))($"/api/maquila/proponer-consumo?articuloId={articuloId}&cantidadRecibida={cantidadRecibida.ToString(Globalization.CultureInfo.InvariantCulture)}&almacenMaquilaId={almacenMaquilaId}"),
+                  New List(Of LineaConsumoMaquilaDTO)())
+    End Function
+
+    ''' <summary>El consumo propuesto desde lo que se le envio al maquilador para ese producto.</summary>
+    Public Function ProponerConsumoMaquilaDeEnvios(maquiladorId As Integer, productoArticuloId As Integer, almacenMaquilaId As Integer) As List(Of LineaConsumoMaquilaDTO)
+        Return If(ApiGet(Of List(Of LineaConsumoMaquilaDTO))($"/api/maquila/proponer-consumo-envios?maquiladorId={maquiladorId}&productoArticuloId={productoArticuloId}&almacenMaquilaId={almacenMaquilaId}"),
+                  New List(Of LineaConsumoMaquilaDTO)())
+    End Function
+
+    Public Function ObtenerEnviosPendientesMaquila(maquiladorId As Integer, almacenMaquilaId As Integer) As List(Of EnvioPendienteMaquilaDTO)
+        Return If(ApiGet(Of List(Of EnvioPendienteMaquilaDTO))($"/api/maquila/envios-pendientes?maquiladorId={maquiladorId}&almacenMaquilaId={almacenMaquilaId}"),
+                  New List(Of EnvioPendienteMaquilaDTO)())
+    End Function
+
+    ''' <summary>Existencia disponible (sin lo apartado) del articulo en el almacen.</summary>
+    Public Function ObtenerExistenciaDisponible(articuloId As Integer, almacenId As Integer) As Decimal
+        Return ApiGet(Of Decimal)($"/api/inventario/existencia-disponible?articuloId={articuloId}&almacenId={almacenId}")
+    End Function
+
+    ''' <summary>Recibe del maquilador varios productos terminados con el consumo total de insumos.</summary>
+    Public Function RegistrarRecepcionMaquilaVarios(maquiladorId As Integer, almacenPtId As Integer, productos As List(Of ProductoRecepcionMaquilaDTO),
+                                                    consumo As List(Of LineaConsumoMaquilaDTO), usuarioId As Integer, observaciones As String,
+                                                    ordenId As Integer?) As ResultadoRecepcionMaquilaDTO
+        Return ApiPost(Of ResultadoRecepcionMaquilaDTO)("/api/maquila/recepcion", New With {.MaquiladorId = maquiladorId, .AlmacenPtId = almacenPtId,
+            .Productos = productos, .Consumo = consumo, .UsuarioId = usuarioId, .Observaciones = observaciones, .OrdenId = ordenId})
+    End Function
+
+    Public Function PdfRecepcionMaquila(recepcionId As Long) As Byte()
+        Return ObtenerPdf($"/api/maquila/recepcion/{recepcionId}/pdf", "No se pudo armar la hoja de la recepcion.")
+    End Function
+
 #End Region
 
 End Module

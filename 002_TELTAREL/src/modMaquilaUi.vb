@@ -105,7 +105,7 @@ Public Module modMaquilaUi
 #End Region
 
 #Region "DataGridView"
-    Public Sub OcultarColumnas(ByVal g As DataGridView, ByVal nombres As String())
+    Public Sub OcultarColumnas(ByVal g As DataGridView, ByVal ParamArray nombres As String())
         For Each nombre In nombres
             If g.Columns.Contains(nombre) Then g.Columns(nombre).Visible = False
         Next
@@ -115,7 +115,7 @@ Public Module modMaquilaUi
         If g.Columns.Contains(nombre) Then g.Columns(nombre).HeaderText = texto
     End Sub
 
-    Public Sub FormatoNumerico(ByVal g As DataGridView, ByVal nombres As String())
+    Public Sub FormatoNumerico(ByVal g As DataGridView, ByVal ParamArray nombres As String())
         For Each nombre In nombres
             If g.Columns.Contains(nombre) Then
                 g.Columns(nombre).DefaultCellStyle.Format = FormatoPos.FormatoGrid()

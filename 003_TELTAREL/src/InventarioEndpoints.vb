@@ -269,6 +269,10 @@ Public Module InventarioEndpoints
                     Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                 End Try
             End Function)
+        app.MapGet("/api/inventario/existencia-disponible",
+            Function(articuloId As Integer, almacenId As Integer) As IResult
+                Return Results.Ok(InventarioPos.ObtenerExistenciaDisponible(articuloId, almacenId))
+            End Function)
     End Sub
 
 End Module
