@@ -12,7 +12,7 @@ Public Class ServidorDelPanel
 
     Public ReadOnly Base As String = "teltarel_pruebas_panel_" & Guid.NewGuid().ToString("N").Substring(0, 12)
     Public ReadOnly Puerto As Integer
-    Protected ReadOnly Carpeta As String
+    Public ReadOnly Carpeta As String
     Private ReadOnly cadena As String
     Private ReadOnly proceso As Process
 

@@ -1,36 +1,17 @@
 Imports Xunit
-Imports Npgsql
 Imports MySql.Data.MySqlClient
 Imports TELTAREL
 
-' 006: the checador's MySQL (MariaDB) copied into a company's PostgreSQL schema, as the server runs it.
+' 006 through the server: /api/importaciones/checador/* copies the checador's MySQL (MariaDB) into the
+' server's PostgreSQL, as the panel's ImportarChecadorForm drives it.
 ' Needs TELTAREL_TEST_PG (PostgreSQL) and TELTAREL_TEST_MYSQL (MariaDB, a user that creates databases).
-Public Class ImportacionChecadorTests
-    Private Const BasePg As String = "teltarel_test_checador"
-    Private Const BaseMy As String = "checador_test"
+Public Class ServidorDelChecador
+    Inherits ServidorDePrueba
+    Public Const BaseMy As String = "checador_test"
+    Public ReadOnly Conexion As String
 
-    Private Shared Function Raiz(<Runtime.CompilerServices.CallerFilePath> Optional fuente As String = "") As String
-        Return IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(fuente), "..", ".."))
-    End Function
-
-    Private Shared ReadOnly Preparado As Boolean = Preparar()
-
-    Private Shared Function Preparar() As Boolean
-        Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
-        Using cn As New NpgsqlConnection(pg.ConnectionString)
-            cn.Open()
-            Using cm As New NpgsqlCommand($"DROP DATABASE IF EXISTS {BasePg} WITH (FORCE); CREATE DATABASE {BasePg}", cn) : cm.ExecuteNonQuery() : End Using
-        End Using
-        pg.Database = BasePg
-        Using cn As New NpgsqlConnection(pg.ConnectionString)
-            cn.Open()
-            Dim sql = "CREATE EXTENSION citext; CREATE EXTENSION unaccent; CREATE EXTENSION pg_trgm; CREATE SCHEMA emp01; CREATE SCHEMA global; " &
-                      "SET search_path=emp01,global,public; " & IO.File.ReadAllText(IO.Path.Combine(Raiz(), "database", "pg", "esquema_postgres.sql")) &
-                      "; INSERT INTO sis_empresa_configuracion (id, nombre) VALUES (1, 'Vacia')"
-            Using cm As New NpgsqlCommand(sql, cn) : cm.ExecuteNonQuery() : End Using
-        End Using
-        Usar()
-
+    Public Sub New()
+        MyBase.New("teltarel_servidor_checador", New Dictionary(Of String, String))
         Dim my As New MySqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_MYSQL"))
         Using cn As New MySqlConnection(my.ConnectionString)
             cn.Open()
@@ -39,68 +20,61 @@ Public Class ImportacionChecadorTests
                 cm.ExecuteNonQuery()
             End Using
         End Using
-        ImportacionChecadorPos.GuardarConexionChecador(New ConexionChecadorDTO With {
-            .Server = my.Server, .Puerto = CInt(my.Port), .Usuario = my.UserID, .Password = my.Password, .BaseDatos = BaseMy})
-        Return True
-    End Function
-
-    ' Other test classes point Conexion elsewhere: each test points it back at this base.
-    Public Sub New()
-        Assert.True(Preparado)
-        Usar()
+        Conexion = Text.Json.JsonSerializer.Serialize(New With {.Server = my.Server, .Puerto = CInt(my.Port), .Usuario = my.UserID, .Password = my.Password, .BaseDatos = BaseMy})
     End Sub
 
-    Private Shared Sub Usar()
-        Dim pg As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
-        Conexion.ConfigurarComoServidor()
-        Conexion.Server = pg.Host : Conexion.Puerto = CStr(pg.Port) : Conexion.Usuario = pg.Username
-        Conexion.Password = pg.Password : Conexion.BaseDatos = BasePg : Conexion.EsquemaEmpresa = "emp01"
-    End Sub
-
-    Private Shared Function Contar(sql As String) As Long
-        Using cn = Conexion.ObtenerConexion()
-            cn.Open()
-            Using cm As New NpgsqlCommand(sql, cn)
-                Return Convert.ToInt64(cm.ExecuteScalar())
-            End Using
-        End Using
+    Private Shared Function Raiz(<Runtime.CompilerServices.CallerFilePath> Optional fuente As String = "") As String
+        Return IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(fuente), "..", ".."))
     End Function
+End Class
+
+Public Class ImportacionChecadorTests
+    Implements IClassFixture(Of ServidorDelChecador)
+    Private ReadOnly s As ServidorDelChecador
+
+    Public Sub New(servidor As ServidorDelChecador)
+        s = servidor
+        Assert.True(s.Listo)
+    End Sub
 
     <Fact>
     Public Sub ProbarConexion_ReconoceElChecadorYDaElErrorDeClaveMala()
-        Dim buena = ImportacionChecadorPos.ObtenerConexionChecador()
-        Dim r = ImportacionChecadorPos.ProbarConexion(buena)
-        Assert.True(r.Exitoso, r.Mensaje)
-        Assert.Equal($"Conexion correcta. 10 tablas en '{BaseMy}'.", r.Mensaje)
-        buena.Password &= "x"
-        r = ImportacionChecadorPos.ProbarConexion(buena)
-        Assert.False(r.Exitoso)
-        Assert.StartsWith("No fue posible conectar: ", r.Mensaje)
+        Dim r = s.Pedir("POST", "/api/importaciones/checador/probar-conexion", s.Conexion)
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensaje").GetString())
+        Assert.Equal($"Conexion correcta. 10 tablas en '{ServidorDelChecador.BaseMy}'.", r.GetProperty("mensaje").GetString())
+        r = s.Pedir("POST", "/api/importaciones/checador/probar-conexion", s.Conexion.Replace("""Password"":""", """Password"":""x"))
+        Assert.False(r.GetProperty("exitoso").GetBoolean())
+        Assert.StartsWith("No fue posible conectar: ", r.GetProperty("mensaje").GetString())
     End Sub
 
     <Fact>
     Public Sub Analizar_MapeaCadaTablaContraElEsquemaDeLaEmpresa()
-        Dim a = ImportacionChecadorPos.Analizar()
-        Assert.True(a.Exitoso, a.Mensaje)
-        Assert.True(a.PuedeImportar)
-        Assert.Equal("Abarrotes Prueba", a.Empresa)
-        Assert.Equal(10, a.Tablas.Where(Function(t) t.Listo).Count())
-        Assert.Equal(3, a.Tablas.Single(Function(t) t.TablaOrigen = "checadas").FilasOrigen)
+        s.Pedir("POST", "/api/importaciones/checador/conexion/guardar", s.Conexion)
+        Dim a = s.Pedir("GET", "/api/importaciones/checador/analizar")
+        Assert.True(a.GetProperty("exitoso").GetBoolean(), a.GetProperty("mensaje").GetString())
+        Assert.True(a.GetProperty("puedeImportar").GetBoolean())
+        Assert.Equal("Abarrotes Prueba", a.GetProperty("empresa").GetString())
+        Dim tablas = a.GetProperty("tablas").EnumerateArray().ToList()
+        Assert.Equal(10, tablas.Where(Function(t) t.GetProperty("listo").GetBoolean()).Count())
+        Assert.Equal(3, tablas.Single(Function(t) t.GetProperty("tablaOrigen").GetString() = "checadas").GetProperty("filasOrigen").GetInt64())
     End Sub
 
     <Fact>
     Public Sub Importar_SimulaSinEscribirYLuegoCopiaUnaSolaVez()
-        Dim s = CopiaChecadorPos.Importar(New OpcionesImportacionChecadorDTO())
-        Assert.True(s.Exitoso AndAlso s.Simulado, s.Mensaje)
-        Assert.Equal(0, Contar("SELECT count(*) FROM nom_empleados"))
-        Dim r = CopiaChecadorPos.Importar(New OpcionesImportacionChecadorDTO With {.Simular = False})
-        Assert.True(r.Exitoso, r.Mensaje)
-        Assert.Equal(3, Contar("SELECT count(*) FROM emp01.chk_checadas WHERE numero_checada IN ('101','102')"))
-        Assert.Equal(1, Contar("SELECT count(*) FROM nom_empleados WHERE numero_empleado='103' AND fecha_ingreso IS NULL"))
-        Assert.Equal(2, Contar("SELECT count(*) FROM sis_usuarios WHERE usuario IN ('checador_admin','rh')"))
-        Dim otra = CopiaChecadorPos.Importar(New OpcionesImportacionChecadorDTO With {.Simular = False})
-        Assert.True(otra.Exitoso, otra.Mensaje)
-        Assert.Equal(3, Contar("SELECT count(*) FROM nom_empleados"))
-        Assert.Equal(2, Contar("SELECT count(*) FROM sis_usuarios"))
+        s.Pedir("POST", "/api/importaciones/checador/conexion/guardar", s.Conexion)
+        Dim importar = Function(simular As Boolean) s.Pedir("POST", "/api/importaciones/checador/importar", "{""Simular"":" & simular.ToString().ToLower() & "}")
+        Dim r = importar(True)
+        Assert.True(r.GetProperty("exitoso").GetBoolean() AndAlso r.GetProperty("simulado").GetBoolean(), r.GetProperty("mensaje").GetString())
+        Assert.Equal(0, s.Escalar("SELECT count(*) FROM nom_empleados"))
+        r = importar(False)
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensaje").GetString())
+        Assert.Equal(3, s.Escalar("SELECT count(*) FROM chk_checadas WHERE numero_checada IN ('101','102')"))
+        Assert.Equal(1, s.Escalar("SELECT count(*) FROM nom_empleados WHERE numero_empleado='103' AND fecha_ingreso IS NULL"))
+        Dim usuarios = "SELECT count(*) FROM sis_usuarios WHERE usuario IN ('checador_admin','rh')"
+        Assert.Equal(2, s.Escalar(usuarios))
+        r = importar(False)
+        Assert.True(r.GetProperty("exitoso").GetBoolean(), r.GetProperty("mensaje").GetString())
+        Assert.Equal(3, s.Escalar("SELECT count(*) FROM nom_empleados"))
+        Assert.Equal(2, s.Escalar(usuarios))
     End Sub
 End Class
