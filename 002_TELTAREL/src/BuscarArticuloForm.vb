@@ -61,7 +61,7 @@ Public Class BuscarArticuloForm
         grid.Name = If(enPuntoDeVenta, "rejillaPuntoVenta", "rejilla")
         ' En la caja todas las columnas salen visibles; en escritorio minimo, reorden y maximo son opcionales.
         Dim opcional As Func(Of String, String, Integer, SelectorColumnasGrid.ColumnaRejilla) =
-            If(enPuntoDeVenta, AddressOf SelectorColumnasGrid.ColumnaVisible, AddressOf SelectorColumnasGrid.ColumnaOpcional)
+            If(enPuntoDeVenta, New Func(Of String, String, Integer, SelectorColumnasGrid.ColumnaRejilla)(AddressOf SelectorColumnasGrid.ColumnaVisible), AddressOf SelectorColumnasGrid.ColumnaOpcional)
         SelectorColumnasGrid.Declarar(grid,
             SelectorColumnasGrid.ColumnaVisible("codigo", "Codigo", 110),
             SelectorColumnasGrid.ColumnaVisible("descripcion", "Descripcion", 300),

@@ -597,6 +597,48 @@ Partial Public Module ClienteApi
         Return ObtenerPdf($"/api/maquila/recepcion/{recepcionId}/pdf", "No se pudo armar la hoja de la recepcion.")
     End Function
 
+    ''' <summary>Los insumos que pide la receta para la cantidad planeada y lo que falta de cada uno en el almacen de materia prima.</summary>
+    Public Function ExplotarMateriales(articuloId As Integer, cantidadPlaneada As Decimal, almacenMateriaPrimaId As Integer) As List(Of FaltanteDTO)
+        Return If(ApiPost(Of List(Of FaltanteDTO))("/api/produccion/explotar-materiales", New With {.ArticuloId = articuloId,
+            .CantidadPlaneada = cantidadPlaneada, .AlmacenMateriaPrimaId = almacenMateriaPrimaId}), New List(Of FaltanteDTO)())
+    End Function
+
+    ''' <summary>Abre una orden de produccion; sus materiales se consumen al terminarla. Devuelve el id de la orden.</summary>
+    Public Function CrearOrden(articuloId As Integer, cantidadPlaneada As Decimal, sucursalId As Integer, almacenMateriaPrimaId As Integer,
+                               almacenProductoTerminadoId As Integer, usuarioId As Integer, observaciones As String) As Integer
+        Return If(ApiPost(Of IdResponseDTO)("/api/produccion/orden", New With {.ArticuloId = articuloId, .CantidadPlaneada = cantidadPlaneada,
+            .SucursalId = sucursalId, .AlmacenMateriaPrimaId = almacenMateriaPrimaId, .AlmacenProductoTerminadoId = almacenProductoTerminadoId,
+            .UsuarioId = usuarioId, .Observaciones = observaciones})?.Id, 0)
+    End Function
+
+    ''' <summary>El costo con que se propone comprar el articulo (base y neto de impuestos).</summary>
+    Public Function ObtenerCostoSugeridoCompra(articuloId As Integer) As CostoSugeridoCompraDTO
+        Return ApiGet(Of CostoSugeridoCompraDTO)($"/api/compras/costo-sugerido/{articuloId}")
+    End Function
+
+    ''' <summary>Los almacenes activos con sucursal a los que se puede mandar mercancia (0 = todas las sucursales).</summary>
+    Public Function ObtenerAlmacenesDestinoTraspaso(Optional sucursalId As Integer = 0) As DataTable
+        Return ApiTabla($"/api/inventario/almacenes-destino-traspaso?sucursalId={sucursalId}")
+    End Function
+
+    ''' <summary>Los productos con receta que se pueden producir (con existencia de insumos en el almacen, si se da).</summary>
+    Public Function ObtenerProducibles(almacenId As Integer?) As DataTable
+        Return ApiTabla("/api/produccion/producibles" & If(almacenId.HasValue, $"?almacenId={almacenId.Value}", ""))
+    End Function
+
+    Public Function ObtenerInsumoInfo(articuloId As Integer, almacenId As Integer) As FaltanteDTO
+        Return ApiGet(Of FaltanteDTO)($"/api/produccion/insumo?articuloId={articuloId}&almacenId={almacenId}")
+    End Function
+
+    ''' <summary>Produce en el acto: consume los insumos del almacen de materia prima y da entrada al producto terminado.</summary>
+    Public Function ProducirDirecto(articuloId As Integer, cantidad As Decimal, sucursalId As Integer, almacenMateriaPrimaId As Integer,
+                                    almacenProductoTerminadoId As Integer, consumos As List(Of ConsumoProduccionDTO), observaciones As String,
+                                    mermaKg As Decimal) As ProducirResultadoDTO
+        Return ApiPost(Of ProducirResultadoDTO)("/api/produccion/producir", New With {.ArticuloId = articuloId, .Cantidad = cantidad,
+            .SucursalId = sucursalId, .AlmacenMateriaPrimaId = almacenMateriaPrimaId, .AlmacenProductoTerminadoId = almacenProductoTerminadoId,
+            .Consumos = consumos, .Observaciones = observaciones, .MermaKg = mermaKg})
+    End Function
+
 #End Region
 
 End Module

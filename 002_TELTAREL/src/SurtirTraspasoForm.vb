@@ -200,7 +200,7 @@ Public Class SurtirTraspasoForm
         t.Columns.Add("DetalleReferenciaId", GetType(Long))
         grid.DataSource = t
         ' Columnas ocultas: solo soporte para armar el envío, no se muestran al usuario.
-        For Each col In {"ArticuloId", "UnidadId", "DetalleReferenciaId", "SinLimite"}
+        For Each col As String In {"ArticuloId", "UnidadId", "DetalleReferenciaId", "SinLimite"}
             ' Helper columns hold the ids and flags needed to build each shipment line.
             If grid.Columns.Contains(col) Then grid.Columns(col).Visible = False
         Next

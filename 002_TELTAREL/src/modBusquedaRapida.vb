@@ -21,7 +21,7 @@ Public Module modBusquedaRapida
     ''' y liga el clic y F9 a la busqueda. Al aceptar, entrega el id elegido si es mayor que cero.
     ''' </summary>
     Public Function AgregarBotonBusqueda(formulario As Form, caja As Control, leyenda As String,
-                                         crear As Func(Of Form), alElegir As Action(Of Integer), botonAlta As Button) As Button
+                                         crear As Func(Of Form), alElegir As Action(Of Integer), Optional botonAlta As Button = Nothing) As Button
         Return Agregar(formulario, caja, leyenda, crear,
                        Sub(f)
                            Dim b = TryCast(f, IFormBusqueda)

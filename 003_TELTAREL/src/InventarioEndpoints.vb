@@ -273,6 +273,10 @@ Public Module InventarioEndpoints
             Function(articuloId As Integer, almacenId As Integer) As IResult
                 Return Results.Ok(InventarioPos.ObtenerExistenciaDisponible(articuloId, almacenId))
             End Function)
+        app.MapGet("/api/inventario/almacenes-destino-traspaso",
+            Function(sucursalId As Integer?) As IResult
+                Return Results.Ok(DataTableJson.AJson(InventarioPos.AlmacenesDestinoTraspaso(sucursalId.GetValueOrDefault())))
+            End Function)
     End Sub
 
 End Module
