@@ -71,6 +71,42 @@ Public Class DispositivosTests
 
     <Fact>
     Public Sub Video_SeDaDeAltaUnGrabadorYSeTomaLaFotoDeUnDocumento()
+        If Not api.Listo Then Return
+        ' The cameras module goes past the licence only through its one-time trial (once per machine).
+        Dim demo = api.Pedir("POST", "/api/sistema/licencia/demo", "{""Modulos"":[""CAMARAS""],""Dias"":30}")
+        If Not demo.GetProperty("exito").GetBoolean() Then
+            Assert.Contains("Ya se probaron", demo.GetProperty("mensaje").GetString())
+            Dim r = api.Pedir("GET", "/api/video/grabadores", esperado:=HttpStatusCode.Forbidden)
+            Assert.Equal("El modulo de Camaras no esta activo en esta instalacion.", r.GetProperty("mensaje").GetString())
+            VideoPor005()
+            Return
+        End If
+        Using g As New Aparato("grabador/grabador.py", Dispositivos.PuertoLibre(), "admin", "clave12", "2")
+            Dim id = api.Pedir("POST", "/api/video/grabadores", "{""Nombre"":""Mostrador"",""Host"":""127.0.0.1"",""PuertoHttp"":" & g.Puerto & ",""Usuario"":""admin"",""Clave"":""clave12""}").GetProperty("mensaje").GetString()
+            Assert.StartsWith("Conectado: DS-7608NI-Q2", api.Pedir("POST", "/api/video/grabadores/" & id & "/probar").GetProperty("mensaje").GetString())
+            Assert.Equal(2, api.Pedir("GET", "/api/video/grabadores/" & id & "/canales").GetArrayLength())
+            Dim caja = api.Escalar("INSERT INTO cat_cajas (sucursal_id, foto_ticket) VALUES (1, true) RETURNING id")
+            Assert.True(api.Pedir("POST", "/api/video/cajas/" & caja & "/camaras/alternar?grabadorId=" & id & "&canal=2&nombre=Cajon").GetProperty("exito").GetBoolean())
+            ' A sale on a shift of that till takes the photos of its cameras.
+            Dim turno = api.Escalar("INSERT INTO ven_caja_sesiones (caja_id, usuario_id, fecha_apertura, fondo_inicial, estatus) VALUES (" & caja & ", 1, now(), 0, 'ABIERTA') RETURNING id")
+            Dim art = api.Pedir("POST", "/api/articulos/guardar", "{""id"":0,""empresaId"":1,""codigo"":""VID1"",""descripcion"":""Cuaderno"",""precio1"":116,""activo"":true}").GetProperty("id").GetInt32()
+            Dim venta = api.Pedir("POST", "/api/documentos/venta", "{""TipoDocumentoCodigo"":""VS0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":1,""CajaSesionId"":" & turno & ",""MonedaId"":1," &
+                """Lineas"":[{""ArticuloId"":" & art & ",""AlmacenId"":1,""Cantidad"":1,""PrecioUnitario"":116}],""Pagos"":[{""FormaPagoId"":1,""Importe"":116}],""IntentoId"":""" & Guid.NewGuid().ToString() & """}").GetProperty("documentoId").GetInt64()
+            Dim fotos As JsonElement
+            For i = 1 To 100
+                fotos = api.Pedir("GET", "/api/video/documentos/" & venta & "/fotos")
+                If fotos.GetArrayLength() > 0 Then Exit For
+                Threading.Thread.Sleep(200)
+            Next
+            Dim foto = fotos.EnumerateArray().Single()
+            Assert.Equal("OK", foto.GetProperty("estado").GetString())
+            Dim jpg = api.Bytes("/api/video/fotos/" & foto.GetProperty("id").GetInt64())
+            Assert.Equal({&HFF, &HD8}, jpg.Take(2).Select(Function(b) CInt(b)).ToArray())
+        End Using
+    End Sub
+
+    ''' <summary>Behind the licence the recorder job runs through 005, as the server's code calls it.</summary>
+    Private Sub VideoPor005()
         If Not Dispositivos.Preparar() Then Return
         Using g As New Aparato("grabador/grabador.py", Dispositivos.PuertoLibre(), "admin", "clave12", "2")
             Dim id = VideoPos.GuardarGrabador(New VideoPos.GrabadorDTO With {.Nombre = "Mostrador", .Host = "127.0.0.1", .PuertoHttp = g.Puerto, .Usuario = "admin", .Clave = "clave12"}, Dispositivos.UsuarioId)
@@ -274,6 +310,13 @@ Public Class ServidorDePrueba
                 Assert.True(r.StatusCode = esperado, metodo & " " & ruta & ": " & CInt(r.StatusCode) & " " & texto)
                 Return Text.Json.JsonDocument.Parse(If(texto = "", "{}", texto)).RootElement.Clone()
             End Using
+        End Using
+    End Function
+
+    Public Function Bytes(ruta As String) As Byte()
+        Using r = http.GetAsync(Url & ruta).Result
+            Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+            Return r.Content.ReadAsByteArrayAsync().Result
         End Using
     End Function
 
