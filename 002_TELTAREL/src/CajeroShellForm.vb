@@ -28,6 +28,8 @@ Public Class CajeroShellForm
         Boton("Traspasos", Sesion.TienePermiso("invTraspasoAlmacen"), Sub() TraspasosCajaForm.Abrir(Me, False))
         Boton("Cerrar caja", Sesion.TienePermiso("posCaja"), Sub() CerrarCaja(Nothing, EventArgs.Empty))
         barra.Items.Add(New ToolStripSeparator())
+        ' Lo que sigue al separador es del sistema, no de la caja: en la barra compacta va angosto.
+        angostas = True
         Boton("Actualizar sistema", True, Sub() ActualizacionDisponibleForm.RevisarAPeticion(Me))
         Boton("Salir", True, Sub() Close())
         barraEstado.Items.Add(lblTurno)
@@ -40,8 +42,34 @@ Public Class CajeroShellForm
                           End Sub
     End Sub
 
+    ''' <summary>Un boton de la barra como accion que la venta tactil pone en su propia linea.</summary>
+    Public Class AccionCaja
+        Public Property Texto As String
+        Public Property Ayuda As String
+        Public Property Ejecutar As Action
+        Public Property Angosto As Boolean
+    End Class
+
+    Private ReadOnly acciones As New List(Of AccionCaja)
+    Private angostas As Boolean
+
+    ''' <summary>La venta tactil ocupa toda la ventana y lleva las acciones: la barra se esconde.</summary>
+    Public Sub UsarBarraCompacta()
+        barra.Visible = False
+    End Sub
+
+    ''' <summary>Las acciones de la barra, en su orden, para la linea de acciones de la venta tactil.</summary>
+    Public Function AccionesCompactas() As List(Of AccionCaja)
+        Return acciones
+    End Function
+
     Private Sub Boton(texto As String, visible As Boolean, accion As Action)
         If Not visible Then Return
+        acciones.Add(New AccionCaja With {.Texto = texto, .Ayuda = texto, .Angosto = angostas,
+                                          .Ejecutar = Sub()
+                                                          accion()
+                                                          PintarTurno()
+                                                      End Sub})
         Dim b As New ToolStripButton(texto) With {.ForeColor = Color.White, .Image = IconosPos.CrearIconoTexto(texto, 26),
             .DisplayStyle = ToolStripItemDisplayStyle.ImageAndText, .TextImageRelation = TextImageRelation.ImageAboveText}
         AddHandler b.Click, Sub()
