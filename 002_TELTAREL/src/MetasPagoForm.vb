@@ -58,8 +58,9 @@ Public Class MetasPagoForm
         AddHandler gridMetas.SelectionChanged, AddressOf MostrarSeleccionada
 
         Try
+            ' El renglon 0 ("todas") no es una sucursal que pague.
             For Each r As DataRow In ClienteApi.ObtenerSucursalesConAcceso().Rows
-                cboSucursal.Items.Add(New ElementoCombo(CInt(r("id")), Convert.ToString(r("nombre"))))
+                If CInt(r("id")) > 0 Then cboSucursal.Items.Add(New ElementoCombo(CInt(r("id")), Convert.ToString(r("nombre"))))
             Next
             For Each r As DataRow In ClienteApi.ObtenerProveedoresParaCombo().Rows
                 cboProveedor.Items.Add(New ElementoCombo(CInt(r("id")), Convert.ToString(r("nombre"))))

@@ -59,8 +59,9 @@ Public Class PagosProgramadosForm
         AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
 
         Try
+            ' El renglon 0 ("todas") no es una sucursal que pague.
             For Each r As DataRow In ClienteApi.ObtenerSucursalesConAcceso().Rows
-                cboSucursal.Items.Add(New ElementoCombo(CInt(r("id")), Convert.ToString(r("nombre"))))
+                If CInt(r("id")) > 0 Then cboSucursal.Items.Add(New ElementoCombo(CInt(r("id")), Convert.ToString(r("nombre"))))
             Next
             cboConceptoGasto.Items.Add(New ElementoCombo(0, "(ninguno)"))
             For Each r As DataRow In ClienteApi.ObtenerConceptosGastoActivosParaCombo(False).Rows

@@ -700,7 +700,7 @@ Public Module TesoreriaPos
             cn.Open()
             Using tx = cn.BeginTransaction()
                 Try
-                    Using cmd As New NpgsqlCommand("UPDATE tes_repositorios_financieros SET responsable_usuario_id=@ru, solo_responsable_saca=COALESCE(@sr, solo_responsable_saca)," &
+                    Using cmd As New NpgsqlCommand("UPDATE tes_repositorios_financieros SET responsable_usuario_id=COALESCE(@ru, responsable_usuario_id), solo_responsable_saca=COALESCE(@sr, solo_responsable_saca)," &
                             " recibe_con_validacion=COALESCE(@rv, recibe_con_validacion), faltante_recepcion_a_nomina=COALESCE(@fn, faltante_recepcion_a_nomina) WHERE id=@id", cn, tx)
                         cmd.Parameters.AddWithValue("@id", id)
                         cmd.Parameters.Add(New NpgsqlParameter("@ru", NpgsqlDbType.Integer) With {.Value = If(responsableUsuarioId.HasValue, CObj(responsableUsuarioId.Value), DBNull.Value)})

@@ -1,0 +1,164 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: treasury jobs typed in the client's screens against the built server, logged in as the factory admin:
+' repositories from the cash and banks catalogue, money in, a transfer and an expense that move the balances,
+' a scheduled payment; each with one harmless mistake the screen refuses with its own message.
+Public Class ClienteMovimientosTesoreriaTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        ' One login for the class: the server refuses a burst of logins in a row.
+        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+            puertoSesion = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = sesion
+        Assert.NotNull(TELTAREL.Sesion.Actual)
+    End Sub
+
+    Private Shared sesion As TELTAREL.ContextoSesion
+    Private Shared puertoSesion As Integer
+
+    Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Sub Llamar(f As Form, metodo As String, ParamArray args As Object())
+        f.GetType().GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic).First(Function(m) m.Name = metodo AndAlso m.GetParameters().Length = args.Length).Invoke(f, args)
+    End Sub
+
+    Private Shared Sub Elegir(cbo As ComboBox, texto As String)
+        For i = 0 To cbo.Items.Count - 1
+            If cbo.GetItemText(cbo.Items(i)).Contains(texto) Then cbo.SelectedIndex = i : Return
+        Next
+        Throw New InvalidOperationException("'" & texto & "' no esta en la lista")
+    End Sub
+
+    Private Function Saldo(id As Integer) As Decimal
+        Return CDec(servidor.Consultar("SELECT saldo_actual FROM tes_repositorios_financieros WHERE id = " & id))
+    End Function
+
+    ' A repository saved through the cash and banks catalogue, then chosen in its list to untick
+    ' "receives with validation", so money sent to it enters at once instead of waiting to be received.
+    Private Function NuevoRepositorio(nombre As String, tipo As String, Optional responsable As String = Nothing) As Integer
+        Using f As New TELTAREL.RepositoriosFinancierosForm()
+            f.Show() : Application.DoEvents()
+            Llamar(f, "Limpiar")
+            Campo(Of TextBox)(f, "txtCodigo").Text = nombre.Substring(0, 3) & nombre.Substring(nombre.Length - 6)
+            Campo(Of TextBox)(f, "txtNombre").Text = nombre
+            Campo(Of ComboBox)(f, "cboTipo").Text = tipo
+            If responsable IsNot Nothing Then Elegir(Campo(Of ComboBox)(f, "cboResponsable"), responsable)
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Dim id = f.IdGuardado
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            Dim renglon = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id").Value) = id)
+            grid.CurrentCell = renglon.Cells(grid.Columns.Cast(Of DataGridViewColumn)().First(Function(c) c.Visible).Index)
+            Assert.Equal(id.ToString(), Campo(Of TextBox)(f, "txtId").Text)
+            Campo(Of CheckBox)(f, "chkRecibeValidacion").Checked = False
+            Return id
+        End Using
+    End Function
+
+    Private Shared Sub Depositar(repositorioId As Integer, importe As Decimal)
+        Using f As New TELTAREL.DepositoRetiroForm(repositorioId)
+            Campo(Of TextBox)(f, "txtImporte").Text = importe.ToString()
+            Campo(Of TextBox)(f, "txtConcepto").Text = "Fondo de prueba"
+            Llamar(f, "Registrar")
+            Assert.True(f.MovimientoId > 0, Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+    End Sub
+
+    ' A transfer typed in the treasury movements screen takes the money out of one repository and into the other;
+    ' the same repository on both sides is refused by the screen.
+    <Fact>
+    Public Sub Traspaso_MueveLosSaldosYElMismoRepositorioSeRechaza()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim banco = NuevoRepositorio("Banco prueba " & sufijo, "BANCO")
+        Dim caja = NuevoRepositorio("Caja prueba " & sufijo, "EFECTIVO")
+        Depositar(banco, 1000D)
+        Using f As New TELTAREL.TesoreriaMovimientosForm()
+            f.Show() : Application.DoEvents()
+            Elegir(Campo(Of ComboBox)(f, "cboOrigen"), "Banco prueba " & sufijo)
+            Elegir(Campo(Of ComboBox)(f, "cboDestino"), "Banco prueba " & sufijo)
+            Campo(Of TextBox)(f, "txtImporte").Text = "300"
+            Llamar(f, "Traspasar")
+            Assert.Contains("mismo repositorio", Campo(Of Label)(f, "lblEstado").Text)
+            Assert.Equal(1000D, Saldo(banco))
+
+            Elegir(Campo(Of ComboBox)(f, "cboDestino"), "Caja prueba " & sufijo)
+            Campo(Of TextBox)(f, "txtImporte").Text = "300"
+            Llamar(f, "Traspasar")
+            Assert.Contains("registrado", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal(700D, Saldo(banco))
+        Assert.Equal(300D, Saldo(caja))
+    End Sub
+
+    ' An expense concept typed in its catalogue and an expense paid from the user's own cash lower its balance;
+    ' an expense without a concept is refused by the screen.
+    <Fact>
+    Public Sub Gasto_DelEfectivoPropioBajaElSaldoYSinConceptoSeRechaza()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 6)
+        ' The user's own cash: a cash repository with the admin as its responsable.
+        NuevoRepositorio("Efectivo prueba " & sufijo, "EFECTIVO", CStr(servidor.Consultar("SELECT nombre FROM sis_usuarios WHERE usuario = 'admin'")))
+        Dim familiaId As Integer
+        Using f As New TELTAREL.FamiliasGastoForm()
+            Llamar(f, "Limpiar")
+            Campo(Of TextBox)(f, "txtNombre").Text = "Familia " & sufijo
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            familiaId = CInt(servidor.Consultar("SELECT id FROM cat_familias_gasto WHERE nombre = 'Familia " & sufijo & "'"))
+        End Using
+        Using f As New TELTAREL.ConceptosGastoForm()
+            Llamar(f, "Limpiar")
+            Campo(Of TextBox)(f, "txtNombre").Text = "Papeleria " & sufijo
+            Llamar(f, "FijarFamilia", familiaId)
+            Llamar(f, "Guardar")
+            Assert.True(Campo(Of Integer)(f, "idActual") > 0, Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Using f As New TELTAREL.RepositorioPropioForm(True)
+            f.Show() : Application.DoEvents()
+            Dim repo = Campo(Of TELTAREL.RepositorioPropioDTO)(f, "repo")
+            Assert.True(repo.Existe, Campo(Of Label)(f, "lblResumen").Text)
+            Dim antes = Saldo(repo.Id)
+            Campo(Of ComboBox)(f, "cboTipo").SelectedIndex = 2
+            Campo(Of TextBox)(f, "txtImporte").Text = "500"
+            Llamar(f, "Registrar")
+            Assert.Contains("registrado", Campo(Of Label)(f, "lblEstado").Text)
+
+            Campo(Of ComboBox)(f, "cboTipo").SelectedIndex = 1
+            Campo(Of TextBox)(f, "txtImporte").Text = "120"
+            Llamar(f, "Registrar")
+            Assert.Contains("concepto del gasto", Campo(Of Label)(f, "lblEstado").Text)
+            Assert.Equal(antes + 500D, Saldo(repo.Id))
+
+            Elegir(Campo(Of ComboBox)(f, "cboConceptoGasto"), "Papeleria " & sufijo)
+            Campo(Of TextBox)(f, "txtImporte").Text = "120"
+            Llamar(f, "Registrar")
+            Assert.Contains("registrado", Campo(Of Label)(f, "lblEstado").Text)
+            Assert.Equal(antes + 380D, Saldo(repo.Id))
+        End Using
+    End Sub
+
+    ' A weekly scheduled payment is saved on its day; without an amount the screen refuses it.
+    <Fact>
+    Public Sub PagoProgramado_SeGuardaConSuDiaYSinMontoSeRechaza()
+        Dim concepto = "Renta " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Using f As New TELTAREL.PagosProgramadosForm()
+            f.Show() : Application.DoEvents()
+            Campo(Of ComboBox)(f, "cboSucursal").SelectedIndex = 0
+            Campo(Of TextBox)(f, "txtConcepto").Text = concepto
+            Campo(Of ComboBox)(f, "cboDiaSemana").SelectedIndex = 4
+            Llamar(f, "Guardar")
+            Assert.Contains("monto aproximado", Campo(Of Label)(f, "lblEstado").Text)
+            Campo(Of TextBox)(f, "txtMonto").Text = "8500"
+            Llamar(f, "Guardar")
+            Assert.Contains("guardado", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal(5, CInt(servidor.Consultar("SELECT dia_semana FROM fin_pagos_programados WHERE concepto = '" & concepto & "'")))
+    End Sub
+End Class
