@@ -439,6 +439,30 @@ Partial Public Module ClienteApi
             .CantidadBultos = cantidadBultos, .UsuarioId = usuarioId, .Concepto = concepto})
     End Function
 
+    ''' <summary>Desde cuando registra la auditoria de existencias (Nothing si nunca).</summary>
+    Public Function ObtenerInicioAuditoriaExistencias() As Date?
+        Dim r = ApiGet(Of JsonElement)("/api/inventario/auditoria-existencias/inicio")
+        Dim fecha As JsonElement
+        If r.ValueKind = JsonValueKind.Object AndAlso r.TryGetProperty("fecha", fecha) AndAlso fecha.ValueKind = JsonValueKind.String Then Return fecha.GetDateTime()
+        Return Nothing
+    End Function
+
+    ''' <summary>Articulos cuya existencia no cuadra con su kardex (almacen Nothing = todos).</summary>
+    Public Function ObtenerDescuadresExistencia(almacenId As Integer?, incluirSinKardex As Boolean) As DataTable
+        Return ApiTabla($"/api/inventario/auditoria-existencias/descuadres?incluirSinKardex={incluirSinKardex.ToString().ToLowerInvariant()}" &
+                        If(almacenId.HasValue, $"&almacenId={almacenId.Value}", ""))
+    End Function
+
+    Public Function ObtenerEvidenciaExistencia(articuloId As Integer, almacenId As Integer) As DataTable
+        Return ApiTabla($"/api/inventario/auditoria-existencias/evidencia?articuloId={articuloId}&almacenId={almacenId}")
+    End Function
+
+    ''' <summary>Recompone la existencia desde el kardex con un documento de ajuste; devuelve lo que hizo.</summary>
+    Public Function RecomponerExistencia(articuloId As Integer, almacenId As Integer, usuarioId As Integer, motivo As String) As AuditoriaExistenciasPos.RecomposicionResultadoDTO
+        Return ApiPost(Of AuditoriaExistenciasPos.RecomposicionResultadoDTO)("/api/inventario/auditoria-existencias/recomponer",
+            New With {.ArticuloId = articuloId, .AlmacenId = almacenId, .UsuarioId = usuarioId, .Motivo = motivo})
+    End Function
+
 #End Region
 
 #Region "Produccion y maquila"

@@ -277,6 +277,40 @@ Public Module InventarioEndpoints
             Function(sucursalId As Integer?) As IResult
                 Return Results.Ok(DataTableJson.AJson(InventarioPos.AlmacenesDestinoTraspaso(sucursalId.GetValueOrDefault())))
             End Function)
+        ' Auditoria de existencias: descuadres entre la existencia y su kardex, la evidencia de cada uno y su recomposicion.
+        app.MapGet("/api/inventario/auditoria-existencias/inicio",
+            Function() As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invAuditoriaExistencias")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(New FechaOpcionalResponseDTO With {.Fecha = AuditoriaExistenciasPos.ObtenerInicioAuditoria()})
+            End Function)
+
+        app.MapGet("/api/inventario/auditoria-existencias/descuadres",
+            Function(almacenId As Integer?, incluirSinKardex As Boolean?) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invAuditoriaExistencias")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(DataTableJson.AJson(AuditoriaExistenciasPos.VerificarDescuadres(almacenId, incluirSinKardex.GetValueOrDefault())))
+            End Function)
+
+        app.MapGet("/api/inventario/auditoria-existencias/evidencia",
+            Function(articuloId As Integer, almacenId As Integer) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invAuditoriaExistencias")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Return Results.Ok(DataTableJson.AJson(AuditoriaExistenciasPos.ObtenerEvidencia(articuloId, almacenId)))
+            End Function)
+
+        app.MapPost("/api/inventario/auditoria-existencias/recomponer",
+            Function(req As RecomponerExistenciaRequestDTO) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("invAuditoriaRecomponer")
+                If bloqueo IsNot Nothing Then Return bloqueo
+                Dim bloqueoUsuario As IResult = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+                If bloqueoUsuario IsNot Nothing Then Return bloqueoUsuario
+                Try
+                    Return Results.Ok(AuditoriaExistenciasPos.Recomponer(req.ArticuloId, req.AlmacenId, req.UsuarioId, req.Motivo))
+                Catch ex As Exception
+                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
+                End Try
+            End Function)
     End Sub
 
 End Module
