@@ -56,7 +56,7 @@ Public Class AcomodarMatrizForm
         For Each c As DataGridViewColumn In grid.Columns
             If {"id", "nombre_corto", "imagen_hash"}.Contains(c.Name) Then c.Visible = False
         Next
-        If grid.Columns.Contains("precio_venta1") Then grid.Columns("precio_venta1").DefaultCellStyle.Format = "C2"
+        If grid.Columns.Contains("precio_venta1") Then grid.Columns("precio_venta1").DefaultCellStyle.Format = "N2"
         For Each r As DataGridViewRow In grid.Rows
             If CInt(r.Cells("id").Value) = articuloId Then grid.CurrentCell = r.Cells("codigo") : Exit For
         Next

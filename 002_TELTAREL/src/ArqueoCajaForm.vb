@@ -59,7 +59,7 @@ Public Class ArqueoCajaForm
     End Sub
 
     Private Sub MostrarTotal()
-        lblTotal.Text = "Contado: " & conteo.Total.ToString("C2")
+        lblTotal.Text = "Contado: " & FormatoPos.MonedaConSigno(conteo.Total)
     End Sub
 
     ''' <summary>Manda el conteo; con la caja vacia pide confirmarlo.</summary>
@@ -71,10 +71,10 @@ Public Class ArqueoCajaForm
         Try
             Dim r = ClienteApi.RegistrarArqueoCaja(sesionCaja.Id, total, txtObservaciones.Text.Trim(), conteo.ObtenerConteo(), Nothing)
             lblResultado.Text = "Arqueo " & r.Id & Environment.NewLine &
-                "Esperado: " & r.EfectivoEsperado.ToString("C2") & Environment.NewLine &
-                "Contado: " & r.EfectivoContado.ToString("C2") & Environment.NewLine &
-                If(r.Diferencia = 0D, "Sin diferencia", If(r.Diferencia > 0D, "Sobrante: ", "Faltante: ") & Math.Abs(r.Diferencia).ToString("C2")) &
-                If(r.ExcedeLimite, Environment.NewLine & "Excede el limite de " & r.Limite.ToString("C2"), "")
+                "Esperado: " & FormatoPos.MonedaConSigno(r.EfectivoEsperado) & Environment.NewLine &
+                "Contado: " & FormatoPos.MonedaConSigno(r.EfectivoContado) & Environment.NewLine &
+                If(r.Diferencia = 0D, "Sin diferencia", If(r.Diferencia > 0D, "Sobrante: ", "Faltante: ") & FormatoPos.MonedaConSigno(Math.Abs(r.Diferencia))) &
+                If(r.ExcedeLimite, Environment.NewLine & "Excede el limite de " & FormatoPos.MonedaConSigno(r.Limite), "")
             lblResultado.ForeColor = If(r.Diferencia = 0D, Color.DarkGreen, Color.Firebrick)
             btnRegistrar.Enabled = False
             conteo.Enabled = False

@@ -116,8 +116,8 @@ Public Class CobrosForm
     End Sub
 
     Private Sub MostrarSaldo()
-        lblSaldo.Text = "Saldo del cliente: " & rejilla.Sum(Function(r) r.Documento.Saldo).ToString("C2") &
-            "   Elegidos: " & rejilla.Where(Function(r) r.Selec).Count() & " por " & rejilla.SaldoPendiente.ToString("C2")
+        lblSaldo.Text = "Saldo del cliente: " & FormatoPos.MonedaConSigno(rejilla.Sum(Function(r) r.Documento.Saldo)) &
+            "   Elegidos: " & rejilla.Where(Function(r) r.Selec).Count() & " por " & FormatoPos.MonedaConSigno(rejilla.SaldoPendiente)
     End Sub
 
     ''' <summary>Reparte el importe entre los documentos elegidos (o los mas viejos) y registra el cobro.</summary>
@@ -139,7 +139,7 @@ Public Class CobrosForm
         Dim destino = If(rejilla.Any(Function(r) r.Selec), rejilla.Where(Function(r) r.Selec), rejilla).ToList()
         Dim cubre = destino.Sum(Function(r) r.Documento.Saldo)
         If importe > cubre Then
-            MessageBox.Show("El importe (" & importe.ToString("C2") & ") es mayor que el saldo a cobrar (" & cubre.ToString("C2") & ").", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("El importe (" & FormatoPos.MonedaConSigno(importe) & ") es mayor que el saldo a cobrar (" & FormatoPos.MonedaConSigno(cubre) & ").", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             txtMonto.Focus()
             Return
         End If

@@ -93,7 +93,7 @@ Public Class GestorDevolucionesForm
         gridTickets.DataSource = tabla
         For Each c As DataGridViewColumn In gridTickets.Columns
             c.Visible = Not {"id", "sucursal_id", "cliente_id"}.Contains(c.Name)
-            If c.Name = "total" OrElse c.Name = "saldo" Then c.DefaultCellStyle.Format = "C2"
+            If c.Name = "total" OrElse c.Name = "saldo" Then c.DefaultCellStyle.Format = "N2"
         Next
         If tabla.Rows.Count = 0 Then
             LimpiarTicket()
@@ -132,14 +132,14 @@ Public Class GestorDevolucionesForm
             For Each c As DataGridViewColumn In gridRenglones.Columns
                 c.ReadOnly = c.Name <> "cantidad_devolver"
                 If c.Name = "id" Then c.Visible = False
-                If c.Name = "precio_unitario" OrElse c.Name = "total_linea" Then c.DefaultCellStyle.Format = "C2"
+                If c.Name = "precio_unitario" OrElse c.Name = "total_linea" Then c.DefaultCellStyle.Format = "N2"
             Next
             gridRenglones.Columns("cantidad_devolver").HeaderText = "Devolver"
             gridRenglones.Columns("cantidad_devolver").DefaultCellStyle.BackColor = Color.LightYellow
             Dim formas = ClienteApi.FormasDevolucion(id)
             ticketId = id
             ticketFolio = Convert.ToString(fila.Cells("folio").Value)
-            lblTicket.Text = "Ticket " & ticketFolio & "  " & Convert.ToString(fila.Cells("cliente").Value) & "  total " & Convert.ToDecimal(fila.Cells("total").Value).ToString("C2")
+            lblTicket.Text = "Ticket " & ticketFolio & "  " & Convert.ToString(fila.Cells("cliente").Value) & "  total " & FormatoPos.MonedaConSigno(Convert.ToDecimal(fila.Cells("total").Value))
             btnRegistrar.Enabled = True
             btnVale.Enabled = True
             btnSaldo.Visible = formas IsNot Nothing AndAlso formas.Debe > 0.005D
@@ -180,17 +180,17 @@ Public Class GestorDevolucionesForm
             Return
         End If
         Dim como = If(forma = "VALE", "en vale de cambio", If(forma = "SALDO", "a su saldo", If(forma = "MEDIO", btnMedio.Text.ToLower(), "en efectivo")))
-        If MessageBox.Show($"Devolver {lineas.Count} renglon{If(lineas.Count = 1, "", "es")} del ticket {ticketFolio} por {importe:C2} {como}?", Text,
+        If MessageBox.Show($"Devolver {lineas.Count} renglon{If(lineas.Count = 1, "", "es")} del ticket {ticketFolio} por {FormatoPos.MonedaConSigno(importe)} {como}?", Text,
                            MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
         Try
             Dim turno = ClienteApi.ObtenerSesionAbiertaParaDevolucion(Sesion.SucursalPrincipalID, Sesion.UsuarioActualID)
             Dim r = ClienteApi.RegistrarDevolucion(ticketId, lineas, Sesion.UsuarioActualID, turno?.Id, txtMotivo.Text.Trim(), forma)
             Dim aviso = TicketPos.IntentarAccion(Sub() If Not TicketPos.SinImprimir Then ClienteApi.ImprimirTicketDevolucion(r.DocumentoDevolucionId, turno?.Id))
-            Dim detalle = If(r.MontoVale > 0D, $"VALE DE CAMBIO {r.FolioTexto} por {r.MontoVale:C2}",
-                          If(r.MontoMismoMedio > 0D, $"Regresa {r.MontoMismoMedio:C2} al mismo medio de pago.",
-                          If(r.MontoEfectivoDevuelto > 0D, $"Entrega {r.MontoEfectivoDevuelto:C2} en efectivo.", "")))
-            If r.MontoNotaCredito > 0D Then detalle &= Environment.NewLine & $"Se abonan {r.MontoNotaCredito:C2} a su saldo."
-            MessageBox.Show($"Devolucion {r.FolioTexto} registrada por {r.TotalDevuelto:C2}." & Environment.NewLine & detalle & aviso, Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Dim detalle = If(r.MontoVale > 0D, $"VALE DE CAMBIO {r.FolioTexto} por {FormatoPos.MonedaConSigno(r.MontoVale)}",
+                          If(r.MontoMismoMedio > 0D, $"Regresa {FormatoPos.MonedaConSigno(r.MontoMismoMedio)} al mismo medio de pago.",
+                          If(r.MontoEfectivoDevuelto > 0D, $"Entrega {FormatoPos.MonedaConSigno(r.MontoEfectivoDevuelto)} en efectivo.", "")))
+            If r.MontoNotaCredito > 0D Then detalle &= Environment.NewLine & $"Se abonan {FormatoPos.MonedaConSigno(r.MontoNotaCredito)} a su saldo."
+            MessageBox.Show($"Devolucion {r.FolioTexto} registrada por {FormatoPos.MonedaConSigno(r.TotalDevuelto)}." & Environment.NewLine & detalle & aviso, Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             DialogResult = DialogResult.OK
             Close()
         Catch ex As Exception

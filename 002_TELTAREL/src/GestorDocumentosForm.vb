@@ -84,10 +84,10 @@ Public Class GestorDocumentosForm
             grid.DataSource = tabla
             If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
             For Each c In {"total", "saldo"}
-                If grid.Columns.Contains(c) Then grid.Columns(c).DefaultCellStyle.Format = "C2" : grid.Columns(c).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+                If grid.Columns.Contains(c) Then grid.Columns(c).DefaultCellStyle.Format = "N2" : grid.Columns(c).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
             Next
             Dim total = tabla.Rows.Cast(Of DataRow)().Where(Function(r) Convert.ToString(r("estatus")) <> "CANCELADO").Sum(Function(r) Convert.ToDecimal(r("total")))
-            lblResumen.Text = tabla.Rows.Count & " documentos, total sin cancelados " & total.ToString("C2")
+            lblResumen.Text = tabla.Rows.Count & " documentos, total sin cancelados " & FormatoPos.MonedaConSigno(total)
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try

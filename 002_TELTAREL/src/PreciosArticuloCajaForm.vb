@@ -42,7 +42,7 @@ Public Class PreciosArticuloCajaForm
     Private Sub Cargar(dto As PreciosCajaDTO)
         lblArticulo.Text = dto.Codigo & " - " & dto.Descripcion & Environment.NewLine &
             If(dto.SucursalId = 0, "Precios generales", "Sucursal " & dto.Sucursal & If(dto.HeredaGeneral, " (hereda los generales)", ""))
-        If dto.Costos IsNot Nothing Then lblCostos.Text = "Costo promedio " & dto.Costos.CostoPromedio.ToString("C2") & "   Ultimo costo " & dto.Costos.CostoUltimo.ToString("C2")
+        If dto.Costos IsNot Nothing Then lblCostos.Text = "Costo promedio " & FormatoPos.MonedaConSigno(dto.Costos.CostoPromedio) & "   Ultimo costo " & FormatoPos.MonedaConSigno(dto.Costos.CostoUltimo)
         panel.Controls.Clear()
         filas.Clear()
         Dim y = 4

@@ -61,7 +61,7 @@ Public Class PreciosProductoForm
             Dim dto = ClienteApi.ObtenerPreciosCaja(id, Sesion.SucursalPrincipalID, sesionCaja?.Id)
             lblArticulo.Text = dto.Codigo & " - " & dto.Descripcion
             For Each l In dto.Lineas
-                gridPrecios.Rows.Add(l.Lista, If(l.Desde <= 0D AndAlso l.Hasta >= 99999D, "Cualquiera", $"{l.Desde:0.###} a {If(l.Hasta >= 99999D, "en adelante", l.Hasta.ToString("0.###"))}"), l.Precio.ToString("C2"))
+                gridPrecios.Rows.Add(l.Lista, If(l.Desde <= 0D AndAlso l.Hasta >= 99999D, "Cualquiera", $"{l.Desde:0.###} a {If(l.Hasta >= 99999D, "en adelante", l.Hasta.ToString("0.###"))}"), FormatoPos.MonedaConSigno(l.Precio))
             Next
         Catch ex As Exception
             lblArticulo.Text = "No se pudieron leer los precios: " & ex.Message

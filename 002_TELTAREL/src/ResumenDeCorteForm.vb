@@ -35,14 +35,14 @@ Public Class ResumenDeCorteForm
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
         grid.Rows.Clear()
-        grid.Rows.Add("Efectivo contado", Contado.ToString("C2"))
-        grid.Rows.Add("Fondo de vuelto que se queda", Fondo.ToString("C2"))
-        grid.Rows.Add("Se entrega en el corte", MontoCorte.ToString("C2"))
+        grid.Rows.Add("Efectivo contado", FormatoPos.MonedaConSigno(Contado))
+        grid.Rows.Add("Fondo de vuelto que se queda", FormatoPos.MonedaConSigno(Fondo))
+        grid.Rows.Add("Se entrega en el corte", FormatoPos.MonedaConSigno(MontoCorte))
         If MontoCorte < 0D Then
-            lblAviso.Text = "Este corte CORTA el vuelto: faltan " & (-MontoCorte).ToString("C2") & " para dejar el fondo completo en la caja."
+            lblAviso.Text = "Este corte CORTA el vuelto: faltan " & FormatoPos.MonedaConSigno(-MontoCorte) & " para dejar el fondo completo en la caja."
             lblAviso.ForeColor = Color.Firebrick
         Else
-            lblAviso.Text = "El corte DEJA " & Fondo.ToString("C2") & " de vuelto en la caja y entrega " & MontoCorte.ToString("C2") & "."
+            lblAviso.Text = "El corte DEJA " & FormatoPos.MonedaConSigno(Fondo) & " de vuelto en la caja y entrega " & FormatoPos.MonedaConSigno(MontoCorte) & "."
         End If
     End Sub
 
