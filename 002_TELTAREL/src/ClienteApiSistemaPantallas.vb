@@ -386,7 +386,7 @@ Partial Public Module ClienteApi
     End Function
 
     ''' <summary>Este sitio se conecta a su central con la URL y el token que el central le dio.</summary>
-    Public Sub ConfigurarCentral(codigo As String, nombre As String, url As String, token As String)
+    Public Sub ConfigurarCentralSincronizacion(codigo As String, nombre As String, url As String, token As String)
         PostearJson(Of ConfigurarCentralRequestDTO, Object)("/api/sync/configurar-central",
             New ConfigurarCentralRequestDTO With {.Codigo = codigo, .Nombre = nombre, .Url = url, .Token = token})
     End Sub
@@ -607,6 +607,115 @@ Partial Public Module ClienteApi
     Public Sub EliminarEnlaceEmpresa(id As Integer)
         PostearJson(Of Object, Object)($"/api/enlaces-empresa/{id}/eliminar", Nothing)
     End Sub
+
+    ''' <summary>Las series de folios; el texto filtra.</summary>
+    Public Function ObtenerGridFolios(filtro As String) As DataTable
+        Return ApiTabla($"/api/folios/grid?filtroTexto={Uri.EscapeDataString(If(filtro, ""))}")
+    End Function
+
+    ''' <summary>Los sitios de replica (este, el central y los remotos) con su ultima conexion.</summary>
+    Public Function ObtenerSitiosSincronizacion() As List(Of SitioSyncDTO)
+        Return If(ObtenerJson(Of List(Of SitioSyncDTO))("/api/sync/sitios"), New List(Of SitioSyncDTO)())
+    End Function
+
+    ''' <summary>El tablero de la replica: este sitio, los demas y lo que tienen pendiente.</summary>
+    Public Function ObtenerTableroReplica() As TableroReplicaDTO
+        Return ObtenerJson(Of TableroReplicaDTO)("/api/sync/tablero")
+    End Function
+
+    Public Function ObtenerIdentidadSitio() As IdentidadSitioDTO
+        Return ObtenerJson(Of IdentidadSitioDTO)("/api/sync/identidad")
+    End Function
+
+    Public Function ObtenerEstadoSincronizacion() As EstadoSyncDTO
+        Return ObtenerJson(Of EstadoSyncDTO)("/api/sync/estado")
+    End Function
+
+    ''' <summary>Declara esta instalacion como sitio (central o remoto con su bloque); devuelve su codigo.</summary>
+    Public Function ActivarSitioLocal(codigo As String, nombre As String, esCentral As Boolean, bloqueId As Integer) As String
+        Return PostearJson(Of ActivarSitioRequestDTO, ActivarSitioResponseDTO)("/api/sync/activar-local", New ActivarSitioRequestDTO With {
+            .Codigo = If(codigo, "").Trim(), .Nombre = If(nombre, "").Trim(), .EsCentral = esCentral, .BloqueId = bloqueId})?.Codigo
+    End Function
+
+    ''' <summary>El archivo de nacimiento (JSON) con que el sitio remoto se inicializa contra la URL del central.</summary>
+    Public Function ObtenerInicializacionSitio(codigo As String, urlCentral As String) As String
+        Return Encoding.UTF8.GetString(ObtenerPdf($"/api/sync/inicializacion/{Uri.EscapeDataString(codigo)}?url={Uri.EscapeDataString(If(urlCentral, ""))}",
+                                                  "No se pudo armar el archivo de inicializacion."))
+    End Function
+
+    ''' <summary>Este sitio baja el catalogo completo del central.</summary>
+    Public Function AdoptarCatalogoDelCentral() As ResultadoCicloDTO
+        Return PostearJson(Of Object, ResultadoCicloDTO)("/api/sync/adoptar-catalogo", Nothing)
+    End Function
+
+    Public Sub EliminarSitioSincronizacion(codigo As String)
+        PostearJson(Of Object, Object)($"/api/sync/sitios/{Uri.EscapeDataString(codigo)}/eliminar", Nothing)
+    End Sub
+
+    ''' <summary>Vuelve a mandar todo a un sitio; direccion "" = subida y bajada.</summary>
+    Public Sub ReiniciarMarcasSincronizacion(codigo As String, direccion As String)
+        PostearJson(Of Object, Object)($"/api/sync/sitios/{Uri.EscapeDataString(codigo)}/reiniciar-marcas?direccion={Uri.EscapeDataString(If(direccion, ""))}", Nothing)
+    End Sub
+
+    ''' <summary>El central encola sus precios para un sitio.</summary>
+    Public Function EmpujarPreciosASitio(codigo As String) As ResultadoSyncDTO
+        Return PostearJson(Of EmpujarPreciosRequestDTO, ResultadoSyncDTO)("/api/sync/empujar-precios", New EmpujarPreciosRequestDTO With {.SitioCodigo = codigo})
+    End Function
+
+    ''' <summary>Un ciclo de replica ahora (subir y bajar).</summary>
+    Public Function SincronizarAhora() As ResultadoCicloDTO
+        Return PostearJson(Of Object, ResultadoCicloDTO)("/api/sync/ciclo", Nothing)
+    End Function
+
+    ''' <summary>Compara lo de este sitio con el central.</summary>
+    Public Function VerificarSincronizacion() As (Ok As Boolean, Texto As String)
+        Dim r = PostearJson(Of Object, VerificacionSyncDTO)("/api/sync/verificar", Nothing)
+        Return (r IsNot Nothing AndAlso r.Ok, If(r?.Texto, ""))
+    End Function
+
+    ''' <summary>Los paquetes que el canal no pudo aplicar (todos = tambien los ya resueltos).</summary>
+    Public Function ObtenerCuarentenaReplica(todos As Boolean) As List(Of CuarentenaSyncDTO)
+        Return If(ObtenerJson(Of List(Of CuarentenaSyncDTO))("/api/sync/cuarentena?todos=" & todos.ToString().ToLowerInvariant()), New List(Of CuarentenaSyncDTO)())
+    End Function
+
+    ''' <summary>Vuelve a aplicar un paquete en cuarentena (0 = todos).</summary>
+    Public Function ReintentarCuarentenaReplica(id As Long) As (Aplicados As Integer, Pendientes As Integer, Filas As Integer)
+        Dim r = PostearJson(Of Object, ReintentoCuarentenaDTO)("/api/sync/cuarentena/reintentar" & If(id > 0, $"?id={id}", ""), Nothing)
+        Return If(r Is Nothing, (0, 0, 0), (r.Aplicados, r.Pendientes, r.Filas))
+    End Function
+
+    Public Function DescartarCuarentenaResuelta() As Integer
+        Return If(PostearJson(Of Object, DescarteCuarentenaDTO)("/api/sync/cuarentena/descartar-resueltos", Nothing)?.Descartados, 0)
+    End Function
+
+    ''' <summary>Los dias que se guardan los paquetes ya resueltos.</summary>
+    Public Function ObtenerDiasCuarentenaResuelta() As Integer
+        Return If(ObtenerJson(Of DiasCuarentenaDTO)("/api/sync/cuarentena/dias")?.Dias, 0)
+    End Function
+
+    Public Sub GuardarDiasCuarentenaResuelta(dias As Integer)
+        PostearJson(Of Object, DiasCuarentenaDTO)($"/api/sync/cuarentena/dias?dias={dias}", Nothing)
+    End Sub
+
+    ''' <summary>Los movimientos que suben al central en cuanto se hacen, y cada cuanto.</summary>
+    Public Function ObtenerInmediatosSync() As InmediatosSyncDTO
+        Return ObtenerJson(Of InmediatosSyncDTO)("/api/sync/inmediatos")
+    End Function
+
+    Public Function GuardarInmediatosSync(req As GuardarInmediatosRequestDTO) As InmediatosSyncDTO
+        Return PostearJson(Of GuardarInmediatosRequestDTO, InmediatosSyncDTO)("/api/sync/inmediatos/guardar", req)
+    End Function
+
+    Private Class VerificacionSyncDTO
+        Public Property Ok As Boolean
+        Public Property Texto As String
+    End Class
+
+    Private Class ReintentoCuarentenaDTO
+        Public Property Aplicados As Integer
+        Public Property Pendientes As Integer
+        Public Property Filas As Integer
+    End Class
 
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String

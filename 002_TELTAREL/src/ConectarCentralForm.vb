@@ -47,7 +47,7 @@ Public Class ConectarCentralForm
             Return
         End If
         Try
-            ClienteApi.ConfigurarCentral(txtCodigo.Text.Trim(), txtNombre.Text.Trim(), url.TrimEnd("/"c), txtToken.Text.Trim())
+            ClienteApi.ConfigurarCentralSincronizacion(txtCodigo.Text.Trim(), txtNombre.Text.Trim(), url.TrimEnd("/"c), txtToken.Text.Trim())
             txtToken.Clear()
         Catch ex As Exception
             Avisar("No se pudo guardar: " & ex.Message, False)

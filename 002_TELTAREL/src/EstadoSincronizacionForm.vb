@@ -44,7 +44,7 @@ Public Class EstadoSincronizacionForm
         lblConexion.SetBounds(16, 60, 1400, 22)
         lblPendientes.SetBounds(16, 86, 1400, 22)
         lblError.SetBounds(16, 112, 1400, 30)
-        For Each etiqueta In {lblSitio, lblConexion, lblPendientes, lblError}
+        For Each etiqueta As Label In {lblSitio, lblConexion, lblPendientes, lblError}
             etiqueta.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
             grupo.Controls.Add(etiqueta)
         Next

@@ -64,7 +64,7 @@ Partial Public Class TableroReplicaForm
         lblLinea1.SetBounds(16, 54, 1410, 22)
         lblLinea2.SetBounds(16, 80, 1410, 30)
         lblVerificacion.SetBounds(16, 114, 1410, 26)
-        For Each etiqueta In {lblPapel, lblLinea1, lblLinea2, lblVerificacion}
+        For Each etiqueta As Label In {lblPapel, lblLinea1, lblLinea2, lblVerificacion}
             etiqueta.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
             pnlLocal.Controls.Add(etiqueta)
         Next
