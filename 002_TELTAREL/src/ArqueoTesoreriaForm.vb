@@ -53,7 +53,7 @@ Public Class ArqueoTesoreriaForm
         Dim repo = TryCast(cboRepositorio.SelectedItem, ElementoCombo)
         If repo Is Nothing Then Return
         Try
-            lblSaldo.Text = "Saldo del sistema: " & ClienteApi.ObtenerSaldoRepositorio(repo.Id).ToString("C2")
+            lblSaldo.Text = "Saldo del sistema: " & FormatoPos.MonedaConSigno(ClienteApi.ObtenerSaldoRepositorio(repo.Id))
         Catch ex As Exception
             lblSaldo.Text = ""
         End Try
@@ -71,8 +71,8 @@ Public Class ArqueoTesoreriaForm
         If Not Decimal.TryParse(txtContado.Text.Trim(), contado) OrElse contado < 0 Then Resultado("Escribe el dinero contado (cero o mas).", False) : Return
         Try
             Dim r = ClienteApi.RegistrarArqueoTesoreria(repo.Id, contado, txtObservaciones.Text.Trim())
-            Resultado($"Arqueo #{r.Id}: sistema {r.SaldoSistema:C2}, contado {r.SaldoContado:C2}, " &
-                      If(r.Diferencia = 0, "cuadra.", If(r.Diferencia > 0, "sobran ", "faltan ") & Math.Abs(r.Diferencia).ToString("C2") & "."), r.Diferencia = 0)
+            Resultado($"Arqueo #{r.Id}: sistema {FormatoPos.MonedaConSigno(r.SaldoSistema)}, contado {FormatoPos.MonedaConSigno(r.SaldoContado)}, " &
+                      If(r.Diferencia = 0, "cuadra.", If(r.Diferencia > 0, "sobran ", "faltan ") & FormatoPos.MonedaConSigno(Math.Abs(r.Diferencia)) & "."), r.Diferencia = 0)
             txtContado.Clear() : txtObservaciones.Clear()
             Refrescar()
         Catch ex As Exception

@@ -88,9 +88,11 @@ Public Class ConceptosGastoForm
         Limpiar()
     End Sub
 
+    ' Al mostrarse, la rejilla elige sola su primer renglon: la ficha empieza vacia, como concepto nuevo.
     Protected Overrides Sub OnShown(e As EventArgs)
         MyBase.OnShown(e)
-        If modoAlta Then Limpiar()
+        grid.ClearSelection()
+        Limpiar()
     End Sub
 
     Private Sub CargarCombos()

@@ -128,7 +128,7 @@ Public Class ConciliacionBancariaForm
             Dim r = ClienteApi.EmparejarConciliacion(BancoId, dtpDesde.Value, dtpHasta.Value, l, conciliar)
             gridResultado.DataSource = r.Emparejados.Select(Function(p) New With {.Fecha = p.Grupo.Fecha.ToString("dd/MM/yyyy"), p.Grupo.Tipo,
                 p.Grupo.Descripcion, .Sistema = p.Grupo.Importe, .Banco = p.Linea.Importe, p.Linea.Referencia, p.Diferencia, p.DiasDesfase}).ToList()
-            Avisar($"{r.Emparejados.Count} parejas por {r.ImporteEmparejado:C2}; sin pareja: {r.GruposSinPareja.Count} del sistema y {r.LineasSinPareja.Count} del banco." &
+            Avisar($"{r.Emparejados.Count} parejas por {FormatoPos.MonedaConSigno(r.ImporteEmparejado)}; sin pareja: {r.GruposSinPareja.Count} del sistema y {r.LineasSinPareja.Count} del banco." &
                    If(conciliar, $" Conciliados {r.MovimientosConciliados} movimientos.", ""), True)
             If conciliar Then Cargar()
         Catch ex As Exception

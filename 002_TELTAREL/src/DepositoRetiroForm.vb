@@ -58,7 +58,7 @@ Public Class DepositoRetiroForm
         Dim repo = TryCast(cboRepositorio.SelectedItem, ElementoCombo)
         If repo Is Nothing Then Return
         Try
-            lblSaldo.Text = "Saldo: " & ClienteApi.ObtenerSaldoRepositorio(repo.Id).ToString("C2")
+            lblSaldo.Text = "Saldo: " & FormatoPos.MonedaConSigno(ClienteApi.ObtenerSaldoRepositorio(repo.Id))
         Catch ex As Exception
             lblSaldo.Text = ""
         End Try

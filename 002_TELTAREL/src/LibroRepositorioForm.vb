@@ -106,7 +106,7 @@ Public Class LibroRepositorioForm
             Filtrar()
             Dim ultimo = libro.Rows.Cast(Of DataRow)().LastOrDefault()
             lblSaldo.Text = titulo & " — saldo al " & dtpHasta.Value.ToString("dd/MM/yyyy") & ": " &
-                If(ultimo Is Nothing OrElse IsDBNull(ultimo("saldo")), 0D, Convert.ToDecimal(ultimo("saldo"))).ToString("C2")
+                FormatoPos.MonedaConSigno(If(ultimo Is Nothing OrElse IsDBNull(ultimo("saldo")), 0D, Convert.ToDecimal(ultimo("saldo"))))
         Catch ex As Exception
             lblSaldo.Text = "No se pudo leer el libro: " & ex.Message
         End Try

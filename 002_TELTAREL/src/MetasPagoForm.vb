@@ -73,6 +73,13 @@ Public Class MetasPagoForm
         TemaVisual.AplicarTema(Me)
     End Sub
 
+    ' Al mostrarse, la rejilla elige sola su primer renglon: la ficha empieza vacia.
+    Protected Overrides Sub OnShown(e As EventArgs)
+        MyBase.OnShown(e)
+        gridMetas.ClearSelection()
+        Limpiar()
+    End Sub
+
     Private Sub Cargar()
         Try
             metas = ClienteApi.ObtenerMetasPago(0, chkCumplidas.Checked)
@@ -106,13 +113,13 @@ Public Class MetasPagoForm
             If meta IsNot Nothing Then
                 For Each d In meta.Documentos
                     facturas.Add(d.DocumentoId)
-                    lstFacturas.Items.Add($"{d.Folio}  {d.Fecha:dd/MM/yyyy}  total {d.Total:C2}  saldo {d.Saldo:C2}", True)
+                    lstFacturas.Items.Add($"{d.Folio}  {d.Fecha:dd/MM/yyyy}  total {FormatoPos.MonedaConSigno(d.Total)}  saldo {FormatoPos.MonedaConSigno(d.Saldo)}", True)
                 Next
             End If
             For Each d In If(ClienteApi.ObtenerDocumentosAbiertosProveedor(prov.Id), New List(Of DocumentoAbiertoDTO))
                 If facturas.Contains(d.DocumentoId) Then Continue For
                 facturas.Add(d.DocumentoId)
-                lstFacturas.Items.Add($"{d.Folio}  {d.Fecha:dd/MM/yyyy}  total {d.Total:C2}  saldo {d.Saldo:C2}", False)
+                lstFacturas.Items.Add($"{d.Folio}  {d.Fecha:dd/MM/yyyy}  total {FormatoPos.MonedaConSigno(d.Total)}  saldo {FormatoPos.MonedaConSigno(d.Saldo)}", False)
             Next
         Catch ex As Exception
             Avisar(ex.Message, False)
@@ -136,7 +143,7 @@ Public Class MetasPagoForm
             For Each p In m.Parcialidades
                 gridDias.Rows.Add(p.Fecha.ToString("dd/MM/yyyy"), p.Monto.ToString("0.00"))
             Next
-            Avisar($"Objetivo {m.Objetivo:C2}, pagado {m.Pagado:C2}, falta {m.Falta:C2}.", True)
+            Avisar($"Objetivo {FormatoPos.MonedaConSigno(m.Objetivo)}, pagado {FormatoPos.MonedaConSigno(m.Pagado)}, falta {FormatoPos.MonedaConSigno(m.Falta)}.", True)
         Catch ex As Exception
             Avisar(ex.Message, False)
         End Try

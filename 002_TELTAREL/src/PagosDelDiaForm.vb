@@ -69,7 +69,7 @@ Public Class PagosDelDiaForm
             .Fecha = p.FechaOriginal.ToString("dd/MM/yyyy"), p.JuntaEnCaja, p.Nota}).ToList()
         gridSucursales.DataSource = dia.Sucursales.Select(Function(s) New With {s.Sucursal, s.Juntado, .PorPagar = s.PorPagar}).ToList()
         lblEstado.ForeColor = Color.Black
-        lblEstado.Text = $"{dia.Pagos.Count} pagos por {dia.Pagos.Sum(Function(p) p.Monto):C2}; pendientes {dia.Pagos.Where(Function(p) p.Estado <> "Saldado").Sum(Function(p) p.Monto - p.Aplicado):C2}."
+        lblEstado.Text = $"{dia.Pagos.Count} pagos por {FormatoPos.MonedaConSigno(dia.Pagos.Sum(Function(p) p.Monto))}; pendientes {FormatoPos.MonedaConSigno(dia.Pagos.Where(Function(p) p.Estado <> "Saldado").Sum(Function(p) p.Monto - p.Aplicado))}."
     End Sub
 
     Private Sub Marcar(accion As String)

@@ -75,6 +75,13 @@ Public Class PagosProgramadosForm
         TemaVisual.AplicarTema(Me)
     End Sub
 
+    ' Al mostrarse, la rejilla elige sola su primer renglon: la ficha empieza vacia.
+    Protected Overrides Sub OnShown(e As EventArgs)
+        MyBase.OnShown(e)
+        grid.ClearSelection()
+        Limpiar()
+    End Sub
+
     Private Sub Cargar()
         Try
             pagos = ClienteApi.ObtenerPagosProgramados(0)

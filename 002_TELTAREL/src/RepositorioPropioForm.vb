@@ -82,8 +82,8 @@ Public Class RepositorioPropioForm
                 lblResumen.Text = "No tienes un repositorio de efectivo a tu cargo."
                 Return
             End If
-            lblResumen.Text = $"{repo.Nombre}: saldo {repo.Saldo:C2}" & Environment.NewLine &
-                $"Hoy entro {repo.EntroHoy:C2} y salio {repo.SalioHoy:C2}" & If(repo.EntregaA <> "", "   —   entrega a " & repo.EntregaA, "")
+            lblResumen.Text = $"{repo.Nombre}: saldo {FormatoPos.MonedaConSigno(repo.Saldo)}" & Environment.NewLine &
+                $"Hoy entro {FormatoPos.MonedaConSigno(repo.EntroHoy)} y salio {FormatoPos.MonedaConSigno(repo.SalioHoy)}" & If(repo.EntregaA <> "", "   —   entrega a " & repo.EntregaA, "")
             grid.DataSource = ClienteApi.ObtenerMovimientosMiRepositorio(Date.Today.AddDays(-7), Date.Today)
             If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
         Catch ex As Exception

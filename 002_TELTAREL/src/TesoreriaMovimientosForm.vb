@@ -74,7 +74,7 @@ Public Class TesoreriaMovimientosForm
         Try
             For Each cbo In {cboOrigen, cboDestino}
                 Dim repo = TryCast(cbo.SelectedItem, ElementoCombo)
-                If repo IsNot Nothing Then texto.Add(repo.Etiqueta & ": " & ClienteApi.ObtenerSaldoRepositorio(repo.Id).ToString("C2"))
+                If repo IsNot Nothing Then texto.Add(repo.Etiqueta & ": " & FormatoPos.MonedaConSigno(ClienteApi.ObtenerSaldoRepositorio(repo.Id)))
             Next
             lblSaldos.Text = "Saldos" & Environment.NewLine & String.Join(Environment.NewLine, texto)
         Catch ex As Exception
@@ -104,7 +104,7 @@ Public Class TesoreriaMovimientosForm
         If concepto = "" Then concepto = "Traspaso de " & origen.Etiqueta & " a " & destino.Etiqueta
         Try
             Dim id = ClienteApi.RegistrarTraspasoTesoreria(origen.Id, destino.Id, importe, concepto)
-            Avisar($"Traspaso #{id} registrado: {importe:C2} de {origen.Etiqueta} a {destino.Etiqueta}.", True)
+            Avisar($"Traspaso #{id} registrado: {FormatoPos.MonedaConSigno(importe)} de {origen.Etiqueta} a {destino.Etiqueta}.", True)
             txtImporte.Clear() : txtConcepto.Clear()
             Refrescar()
         Catch ex As Exception

@@ -161,4 +161,15 @@ Public Class ClienteMovimientosTesoreriaTests
         End Using
         Assert.Equal(5, CInt(servidor.Consultar("SELECT dia_semana FROM fin_pagos_programados WHERE concepto = '" & concepto & "'")))
     End Sub
+
+    ' The terminals screen lists this client's machine as the server noted it on its requests, with no error.
+    <Fact>
+    Public Sub Terminales_ListaEstaTerminalSinError()
+        Using f As New TELTAREL.TerminalesForm()
+            f.Show() : Application.DoEvents()
+            Dim estado = Campo(Of Label)(f, "lblEstado").Text
+            Assert.DoesNotContain("error", estado)
+            Assert.True(Campo(Of DataGridView)(f, "grid").Rows.Count > 0, estado)
+        End Using
+    End Sub
 End Class
