@@ -84,6 +84,9 @@ Public Class CargoForm
         If id = 0 Then Return
         Try
             grid.DataSource = If(esProveedor, ClienteApi.ObtenerDocumentosAbiertosProveedor(id), ClienteApi.ObtenerDocumentosAbiertosCliente(id))
+            For Each oculta In {"DocumentoId", "FolioNumero", "Cancelacion"}
+                If grid.Columns.Contains(oculta) Then grid.Columns(oculta).Visible = False
+            Next
             grid.ClearSelection()
             btnCarta.Enabled = False
         Catch ex As Exception

@@ -104,8 +104,8 @@ Public Class PagoProveedorCajaForm
 
     Private Sub MostrarSaldo()
         lblSaldo.ForeColor = SystemColors.ControlText
-        lblSaldo.Text = "Se le debe: " & rejilla.Sum(Function(r) r.Documento.Saldo).ToString("C2") &
-            "   Elegidos: " & rejilla.Where(Function(r) r.Selec).Count() & " por " & rejilla.SaldoPendiente.ToString("C2")
+        lblSaldo.Text = "Se le debe: " & FormatoPos.MonedaConSigno(rejilla.Sum(Function(r) r.Documento.Saldo)) &
+            "   Elegidos: " & rejilla.Where(Function(r) r.Selec).Count() & " por " & FormatoPos.MonedaConSigno(rejilla.SaldoPendiente)
     End Sub
 
     ''' <summary>Reparte el importe entre los documentos elegidos (o los mas viejos) y registra el pago.</summary>
@@ -123,7 +123,7 @@ Public Class PagoProveedorCajaForm
         Dim destino = If(rejilla.Any(Function(r) r.Selec), rejilla.Where(Function(r) r.Selec), rejilla).ToList()
         Dim cubre = destino.Sum(Function(r) r.Documento.Saldo)
         If importe > cubre Then
-            Avisar("El importe (" & importe.ToString("C2") & ") es mayor que lo que se le debe (" & cubre.ToString("C2") & ").")
+            Avisar("El importe (" & FormatoPos.MonedaConSigno(importe) & ") es mayor que lo que se le debe (" & FormatoPos.MonedaConSigno(cubre) & ").")
             txtMonto.Focus()
             Return
         End If
