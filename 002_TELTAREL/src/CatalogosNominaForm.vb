@@ -31,6 +31,13 @@ Public Class CatalogosNominaForm
         TemaVisual.AplicarTema(Me)
     End Sub
 
+    ''' <summary>Abre en la pestaña cuyo titulo empieza con <paramref name="pestana"/> (vacio: la primera).</summary>
+    Public Sub New(pestana As String)
+        Me.New()
+        Dim elegida = pestanas.TabPages.Cast(Of TabPage)().FirstOrDefault(Function(t) pestana <> "" AndAlso t.Text.StartsWith(pestana, StringComparison.OrdinalIgnoreCase))
+        If elegida IsNot Nothing Then pestanas.SelectedTab = elegida
+    End Sub
+
     Private Sub CargarTodo()
         CargarPeriodos()
         CargarPuestos()
