@@ -1,0 +1,261 @@
+Imports System.Net
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports TELTAREL.Panel
+
+''' <summary>
+''' Answers the message boxes a form shows while it is alive (under Mono each box is a Form whose
+''' text is in msgbox_text) with Yes or OK, and keeps their texts.
+''' </summary>
+Friend Class Dialogos
+    Implements IDisposable
+    Public ReadOnly Textos As New List(Of String)
+    Private ReadOnly reloj As New Timer With {.Interval = 150}
+    Private ReadOnly vistas As New HashSet(Of Form)
+
+    Public Sub New()
+        AddHandler reloj.Tick, Sub()
+                                   For Each caja In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.GetType().Name = "MessageBoxForm" AndAlso Not vistas.Contains(x)).ToList()
+                                       vistas.Add(caja)
+                                       Textos.Add(CStr(caja.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(caja)))
+                                       caja.Controls.OfType(Of Button)().First(Function(b) {"Yes", "OK"}.Contains(b.Text.Replace("&", ""))).PerformClick()
+                                   Next
+                               End Sub
+        reloj.Start()
+    End Sub
+
+    Public Function Ultimo() As String
+        Return Textos.LastOrDefault()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        reloj.Dispose()
+    End Sub
+End Class
+
+' 004: the panel's jobs against the local server, from its window and its forms, with the panel pointed at
+' the fixture's copy of the server (the choice it keeps under the machine's common data folder).
+Public Class PanelTrabajosTests
+    Implements IClassFixture(Of ServidorDelPanel), IDisposable
+
+    Private ReadOnly servidor As ServidorDelPanel
+    Private ReadOnly eleccion As String = ServicioRp.RutaEleccionExe
+    Private ReadOnly antes As String
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        antes = If(File.Exists(eleccion), File.ReadAllText(eleccion), Nothing)
+        ServicioRp.GuardarRutaExe(Path.Combine(s.Carpeta, "TELTAREL.Server.dll"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If antes Is Nothing Then File.Delete(eleccion) Else File.WriteAllText(eleccion, antes)
+    End Sub
+
+    Friend Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Friend Shared Sub Llamar(f As Object, metodo As String, ParamArray args As Object())
+        f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
+    End Sub
+
+    ' Pumps the message loop (the forms finish their work there) until the condition holds.
+    Friend Shared Sub Esperar(listo As Func(Of Boolean), Optional segundos As Integer = 60)
+        Dim limite = Date.Now.AddSeconds(segundos)
+        Do Until listo() OrElse Date.Now > limite
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Assert.True(listo())
+    End Sub
+
+    Private Function Entrar(clave As String) As HttpStatusCode
+        Dim req = CType(WebRequest.Create($"http://127.0.0.1:{servidor.Puerto}/api/sesion/login"), HttpWebRequest)
+        req.Method = "POST" : req.ContentType = "application/json"
+        Using w As New StreamWriter(req.GetRequestStream())
+            w.Write("{""Usuario"":""admin"",""Password"":""" & clave & """}")
+        End Using
+        Try
+            Using r = CType(req.GetResponse(), HttpWebResponse)
+                Return r.StatusCode
+            End Using
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Return CType(ex.Response, HttpWebResponse).StatusCode
+        End Try
+    End Function
+
+    ' The window shows the server's health; the connection is tested and saved to appsettings.Production.json;
+    ' the admin's factory password is restored through the server.
+    <Fact>
+    Public Sub Ventana_SaludConexionYClaveDelAdmin()
+        Using dialogos As New Dialogos(), f As New PanelForm()
+            f.Show()
+            Esperar(Function() Campo(Of Label)(f, "lblBd").Text = "Base de datos: alcanzable")
+            Assert.Equal("API: responde en el puerto " & servidor.Puerto, Campo(Of Label)(f, "lblApi").Text)
+            Assert.Equal(servidor.Base, Campo(Of TextBox)(f, "txtBaseDatos").Text)
+
+            Llamar(f, "ProbarConexion", Nothing, EventArgs.Empty)
+            Esperar(Function() dialogos.Textos.Count = 1)
+            Assert.StartsWith("Conecta a PostgreSQL ", dialogos.Ultimo())
+            Assert.Matches("La base '" & servidor.Base & "' existe, esquema '\w+': empresa Empresa 1\.$", dialogos.Ultimo())
+            Campo(Of TextBox)(f, "txtPassword").Text = "mala"
+            Llamar(f, "ProbarConexion", Nothing, EventArgs.Empty)
+            Esperar(Function() dialogos.Textos.Count = 2)
+            Assert.Equal("Usuario o contrasena incorrectos para 'postgres'.", dialogos.Ultimo())
+            Llamar(f, "CargarConfiguracion")
+
+            Campo(Of TextBox)(f, "txtUrlServidor").Text = "http://127.0.0.1:" & servidor.Puerto
+            Llamar(f, "GuardarConfiguracion", Nothing, EventArgs.Empty)
+            Esperar(Function() dialogos.Textos.Count = 3)
+            Assert.StartsWith("Configuracion guardada.", dialogos.Ultimo())
+            Assert.Equal("http://127.0.0.1:" & servidor.Puerto, ServicioRp.LeerConexion().UrlServidor)
+
+            servidor.Consultar("UPDATE sis_usuarios SET password_hash = 'x' WHERE usuario = 'admin'")
+            Assert.Equal(HttpStatusCode.Unauthorized, Entrar("TeltaRel2026"))
+            Llamar(f, "RestaurarClaveAdmin", Nothing, EventArgs.Empty)
+            Esperar(Function() dialogos.Textos.Count = 5)
+            Assert.StartsWith("Listo: el usuario admin entra otra vez", dialogos.Ultimo())
+            Assert.Equal(HttpStatusCode.OK, Entrar("TeltaRel2026"))
+        End Using
+    End Sub
+    ' The databases window lists the server's databases with their company.
+    <Fact>
+    Public Sub BasesDatos_ListaLaBaseConSuEmpresa()
+        Dim c = ServicioRp.LeerConexion()
+        Using dialogos As New Dialogos(), f As New BasesDatosForm(c.Host, c.PuertoBd, c.Usuario, c.Password, c.BaseDatos)
+            Dim filas = CType(Campo(Of DataGridView)(f, "grid").DataSource, DataTable).Rows.Cast(Of DataRow)()
+            Assert.Contains(filas, Function(r) CStr(r("Base")) = servidor.Base & "  <-- la que usa ahora" AndAlso CStr(r("Empresa")) = "Empresa 1")
+            Assert.Empty(dialogos.Textos)
+        End Using
+    End Sub
+
+    ' "Respaldar ahora": the server makes the local backup (pg_dump) and says so.
+    <Fact>
+    Public Sub Respaldo_RespaldarAhoraHaceElRespaldoLocal()
+        Dim c = ServicioRp.LeerConexion()
+        Using dialogos As New Dialogos(), f As New RespaldoForm(c.Host, c.PuertoBd, c.Usuario, c.Password, c.BaseDatos, servidor.Puerto)
+            f.Show()
+            Llamar(f, "RespaldarAhora", Nothing, EventArgs.Empty)
+            Esperar(Function() dialogos.Textos.Count = 2)
+            Dim archivo = Text.RegularExpressions.Regex.Match(dialogos.Ultimo(), "^Respaldo guardado en (.+\.backup) \(").Groups(1).Value
+            Assert.True(File.Exists(archivo), dialogos.Ultimo())
+            Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM sis_respaldo_bitacora WHERE disparador = 'MANUAL'")))
+        End Using
+    End Sub
+
+    ' The read-only user for copies is made in PostgreSQL and its password shown once.
+    <Fact>
+    Public Sub UsuarioLectura_SeCreaYSoloLee()
+        Using f As New UsuarioLecturaForm()
+            f.Show()
+            Llamar(f, "Crear", Nothing, EventArgs.Empty)
+            Dim clave = Campo(Of TextBox)(f, "txtPassword")
+            Esperar(Function() clave.Text <> "" OrElse Campo(Of Label)(f, "lblNota").Text.StartsWith("No se pudo"))
+            Assert.True(clave.Text <> "", Campo(Of Label)(f, "lblNota").Text)
+            Dim c = ServicioRp.LeerConexion()
+            Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username=teltarel_copias;Password={clave.Text};Database={c.BaseDatos};Pooling=false")
+                cn.Open()
+                Using cmd As New Npgsql.NpgsqlCommand("SELECT count(*) FROM sis_usuarios", cn)
+                    Assert.True(CLng(cmd.ExecuteScalar()) > 0)
+                End Using
+                Using cmd As New Npgsql.NpgsqlCommand("DELETE FROM sis_usuarios", cn)
+                    Assert.Throws(Of Npgsql.PostgresException)(Sub() cmd.ExecuteNonQuery())
+                End Using
+            End Using
+        End Using
+    End Sub
+End Class
+
+''' <summary>The panel's server with the licence and update portal stand-ins (stubs/licencias, which always
+''' refuses, and stubs/actualizaciones, which offers what the test leaves in <see cref="Paquetes"/>).</summary>
+Public Class ServidorDelPanelConPortales
+    Inherits ServidorDelPanel
+    Implements IDisposable
+    Public Shared ReadOnly Paquetes As String = Path.Combine(Path.GetTempPath(), "paquetes_" & Guid.NewGuid().ToString("N"))
+    Private Shared ReadOnly portales As New List(Of Process)
+
+    ' Before the server starts, so that it is started pointing at them.
+    Shared Sub New()
+        Directory.CreateDirectory(Paquetes)
+        Dim stubs = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs"))
+        For Each p In {("TELTAREL_PORTAL_LICENCIAS", "licencias/portal_licencias.py", ""), ("TELTAREL_PORTAL", "actualizaciones/portal_actualizaciones.py", Paquetes)}
+            Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+            l.Start()
+            Dim puerto = CType(l.LocalEndpoint, IPEndPoint).Port
+            l.Stop()
+            portales.Add(Process.Start(New ProcessStartInfo("python3", $"{Path.Combine(stubs, p.Item2)} {puerto} {p.Item3}") With {.UseShellExecute = False}))
+            Environment.SetEnvironmentVariable(p.Item1, "http://127.0.0.1:" & puerto)
+            PanelTrabajosTests.Esperar(Function()
+                                           Try
+                                               Using c As New Sockets.TcpClient("127.0.0.1", puerto)
+                                                   Return True
+                                               End Using
+                                           Catch
+                                               Return False
+                                           End Try
+                                       End Function, 20)
+        Next
+    End Sub
+
+    Private Sub Terminar() Implements IDisposable.Dispose
+        MyBase.Dispose()
+        portales.ForEach(Sub(p) p.Kill())
+        Environment.SetEnvironmentVariable("TELTAREL_PORTAL_LICENCIAS", Nothing)
+        Environment.SetEnvironmentVariable("TELTAREL_PORTAL", Nothing)
+    End Sub
+End Class
+
+' 004: activating the server and installing an update from the panel, against the portal stand-ins.
+Public Class PanelPortalesTests
+    Implements IClassFixture(Of ServidorDelPanelConPortales), IDisposable
+    Private ReadOnly servidor As ServidorDelPanelConPortales
+    Private ReadOnly eleccion As String = ServicioRp.RutaEleccionExe
+    Private ReadOnly antes As String
+
+    Public Sub New(s As ServidorDelPanelConPortales)
+        servidor = s
+        antes = If(File.Exists(eleccion), File.ReadAllText(eleccion), Nothing)
+        ServicioRp.GuardarRutaExe(Path.Combine(s.Carpeta, "TELTAREL.Server.dll"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If antes Is Nothing Then File.Delete(eleccion) Else File.WriteAllText(eleccion, antes)
+    End Sub
+
+    ' The portal refuses the serie with the code's own message and the server keeps running in AVISO.
+    <Fact>
+    Public Sub Activar_ElPortalRechazaYElServidorSigueEnAviso()
+        Using f As New ActivarServidorForm()
+            f.Show()
+            PanelTrabajosTests.Campo(Of TextBox)(f, "txtSerie").Text = "TEL-2026-0001"
+            PanelTrabajosTests.Llamar(f, "Activar", Nothing, EventArgs.Empty)
+            Dim boton = PanelTrabajosTests.Campo(Of Button)(f, "btnActivar")
+            PanelTrabajosTests.Esperar(Function() boton.Enabled)
+            Assert.StartsWith("Esa serie no tiene contrato de TELTAREL en el portal.", PanelTrabajosTests.Campo(Of Label)(f, "lblResultado").Text)
+        End Using
+        Using w As New WebClient()
+            Assert.Contains("""licenciaCandado"":""AVISO""", w.DownloadString($"http://127.0.0.1:{servidor.Puerto}/api/sistema/salud"))
+        End Using
+    End Sub
+
+    ' The portal offers a package made here; the panel installs it through the server.
+    <Fact>
+    Public Sub Actualizaciones_ElPortalOfreceYSeInstala()
+        Dim obra = Path.Combine(Path.GetTempPath(), "obra_" & Guid.NewGuid().ToString("N"))
+        Dim marca = Path.Combine(obra, "instalada.txt")
+        Directory.CreateDirectory(Path.Combine(obra, "teltarel-linux"))
+        File.WriteAllText(Path.Combine(obra, "teltarel-linux", "instalar.sh"), "#!/bin/sh" & vbLf & "echo 3.800 > '" & marca & "'" & vbLf)
+        Process.Start("tar", $"czf {Path.Combine(ServidorDelPanelConPortales.Paquetes, "TELTAREL-Servidor-Linux-3.800.tar.gz")} -C {obra} teltarel-linux").WaitForExit()
+        Using f As New ActualizacionesForm()
+            f.Show()
+            Dim boton = PanelTrabajosTests.Campo(Of Button)(f, "btnInstalar")
+            PanelTrabajosTests.Esperar(Function() boton.Visible)
+            Assert.StartsWith("Publicada: 3.800", PanelTrabajosTests.Campo(Of Label)(f, "lblPublicada").Text)
+            PanelTrabajosTests.Llamar(f, "Instalar", Nothing, EventArgs.Empty)
+            PanelTrabajosTests.Esperar(Function() File.Exists(marca))
+            Assert.Equal("Instalando la version 3.800. El servidor se va a reiniciar; vuelve a entrar en un minuto.", PanelTrabajosTests.Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal("3.800", File.ReadAllText(marca).Trim())
+    End Sub
+End Class
