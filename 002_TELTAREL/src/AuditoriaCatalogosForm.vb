@@ -47,6 +47,7 @@ Public Class AuditoriaCatalogosForm
         AddHandler btnBuscar.Click, Sub() Buscar()
         AddHandler dtpDesde.ValueChanged, Sub() CargarFiltros()
         AddHandler dtpHasta.ValueChanged, Sub() CargarFiltros()
+        AddHandler grid.DataBindingComplete, Sub() modNominaUi.OcultarColumnasGrid(grid, {"tabla", "origen"})
         AddHandler grid.CellDoubleClick, AddressOf VerHistorial
 
         Try
@@ -93,9 +94,6 @@ Public Class AuditoriaCatalogosForm
             Dim t = ClienteApi.ObtenerAuditoriaCatalogos(dtpDesde.Value.Date, dtpHasta.Value.Date, Elegido(cboTabla), Elegido(cboUsuario),
                                                         Elegido(cboCampo), txtFiltro.Text.Trim(), chkFuera.Checked)
             grid.DataSource = t
-            For Each c In {"tabla", "origen"}
-                If grid.Columns.Contains(c) Then grid.Columns(c).Visible = False
-            Next
             gridHistorial.DataSource = Nothing
             lblEstado.ForeColor = SystemColors.ControlText
             lblEstado.Text = $"{t.Rows.Count} cambio(s). Doble clic en uno para ver la historia del registro."

@@ -62,6 +62,7 @@ Public Class CatalogoTiposDocumentoForm
         AddHandler cboFiltroGenero.SelectedIndexChanged, Sub() Cargar()
         AddHandler cboFiltroModulo.SelectedIndexChanged, Sub() Cargar()
         AddHandler txtFiltro.TextChanged, Sub() Cargar()
+        AddHandler grid.DataBindingComplete, Sub() modNominaUi.OcultarColumnasGrid(grid, {"id"})
         AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
 
         CargarOpciones()
@@ -97,7 +98,6 @@ Public Class CatalogoTiposDocumentoForm
             grid.DataSource = ClienteApi.ObtenerTiposDocumentoGrid(Filtro(cboFiltroGenero), Filtro(cboFiltroModulo), txtFiltro.Text.Trim())
             grid.ClearSelection()
             AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
-            If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
         Catch ex As Exception
             Avisar(ex.Message, False)
         End Try

@@ -63,6 +63,7 @@ Public Class EmpresasForm
         AddHandler btnNuevo.Click, Sub() Limpiar()
         AddHandler btnGuardar.Click, AddressOf Guardar
         AddHandler btnDesactivar.Click, AddressOf Desactivar
+        AddHandler grid.DataBindingComplete, Sub() modNominaUi.OcultarColumnasGrid(grid, {"id"})
         AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
 
         Cargar()
@@ -76,7 +77,6 @@ Public Class EmpresasForm
             grid.DataSource = ClienteApi.ObtenerEmpresasParaGrid()
             grid.ClearSelection()
             AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
-            If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
         Catch ex As Exception
             Avisar(ex.Message, False)
         End Try

@@ -21,6 +21,8 @@ Public Class PapelTicketPanel
 
     ''' <summary>Muestra el ticket (con o sin directiva en su primer renglon).</summary>
     Public Sub Mostrar(texto As String)
+        ' The editor's debounce timer can still tick once its window is closed.
+        If IsDisposed Then Return
         Dim d = PlantillaTicketPos.LeerDirectiva(texto)
         Dim estilo = If(d.Negrita, FontStyle.Bold, FontStyle.Regular) Or If(d.Cursiva, FontStyle.Italic, FontStyle.Regular)
         hoja.Fuente?.Dispose()
@@ -28,7 +30,7 @@ Public Class PapelTicketPanel
         hoja.Lineas = d.Cuerpo.Replace(vbCr, "").Split(CChar(vbLf))
         hoja.Logo = Logo
         Dim ancho As Integer
-        Using g = hoja.CreateGraphics()
+        Using lienzo As New Bitmap(1, 1), g = Graphics.FromImage(lienzo)
             ancho = CInt(Math.Ceiling(g.MeasureString(New String("M"c, d.Ancho), hoja.Fuente, PointF.Empty, StringFormat.GenericTypographic).Width))
         End Using
         hoja.Size = New Size(ancho + 2 * HojaTicket.Margen, hoja.AltoNecesario())

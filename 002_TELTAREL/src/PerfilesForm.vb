@@ -50,6 +50,7 @@ Public Class PerfilesForm
         cboInicio.Items.AddRange({"", "PUNTO_VENTA", "SUPERVISOR_TOUCH", "ALMACEN"})
         AddHandler btnNuevo.Click, Sub() Limpiar()
         AddHandler btnGuardar.Click, AddressOf Guardar
+        AddHandler grid.DataBindingComplete, Sub() modNominaUi.OcultarColumnasGrid(grid, {"id"})
         AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
         AddHandler txtFiltro.TextChanged, Sub() FiltrarPermisos(gridPermisos, pantallas, txtFiltro.Text)
 
@@ -87,7 +88,6 @@ Public Class PerfilesForm
             grid.DataSource = ClienteApi.ObtenerPerfiles()
             grid.ClearSelection()
             AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
-            If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
         Catch ex As Exception
             Avisar(ex.Message, False)
         End Try

@@ -63,6 +63,7 @@ Public Class UsuariosForm
         Controls.AddRange({grid, datos, lblSuc, gridSucursales, lblAlm, gridAlmacenes, btnNuevo, btnGuardar, lblEstado})
         AddHandler btnNuevo.Click, Sub() Limpiar()
         AddHandler btnGuardar.Click, AddressOf Guardar
+        AddHandler grid.DataBindingComplete, Sub() modNominaUi.OcultarColumnasGrid(grid, {"id", "sucursal_id", "perfil_id", "empleado_id"})
         AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
 
         CargarCombos()
@@ -89,9 +90,6 @@ Public Class UsuariosForm
             grid.DataSource = ClienteApi.ObtenerUsuariosGrid()
             grid.ClearSelection()
             AddHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
-            For Each c In {"id", "sucursal_id", "perfil_id", "empleado_id"}
-                If grid.Columns.Contains(c) Then grid.Columns(c).Visible = False
-            Next
         Catch ex As Exception
             Avisar(ex.Message, False)
         End Try
