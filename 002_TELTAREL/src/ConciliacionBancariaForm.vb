@@ -85,8 +85,9 @@ Public Class ConciliacionBancariaForm
         If BancoId = 0 Then Return
         Try
             gridGrupos.DataSource = ClienteApi.ObtenerGruposConciliacion(BancoId, dtpDesde.Value, dtpHasta.Value)
+            For Each c As DataGridViewColumn In gridGrupos.Columns : If c.ValueType Is GetType(Decimal) Then c.DefaultCellStyle.Format = "N2"
+            Next
             gridHistorial.DataSource = ClienteApi.ObtenerHistorialConciliacion(BancoId, dtpDesde.Value, dtpHasta.Value)
-            Avisar("", True)
         Catch ex As Exception
             Avisar(ex.Message, False)
         End Try

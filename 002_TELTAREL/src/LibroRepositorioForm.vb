@@ -119,6 +119,8 @@ Public Class LibroRepositorioForm
         Dim t = txtTexto.Text.Trim().Replace("'", "''")
         If t <> "" Then filtros.Add($"(concepto LIKE '%{t}%' OR repositorio_contraparte LIKE '%{t}%' OR usuario LIKE '%{t}%')")
         grid.DataSource = New DataView(libro) With {.RowFilter = String.Join(" AND ", filtros)}
+        For Each c As DataGridViewColumn In grid.Columns : If c.ValueType Is GetType(Decimal) Then c.DefaultCellStyle.Format = "N2"
+        Next
         For Each col In {"id", "tipo_movimiento", "documento_id"}
             If grid.Columns.Contains(col) Then grid.Columns(col).Visible = False
         Next

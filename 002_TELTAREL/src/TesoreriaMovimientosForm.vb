@@ -87,6 +87,8 @@ Public Class TesoreriaMovimientosForm
         If repo Is Nothing Then Return
         Try
             grid.DataSource = ClienteApi.ObtenerLibroRepositorio(repo.Id, dtpDesde.Value.Date, dtpHasta.Value.Date)
+            For Each c As DataGridViewColumn In grid.Columns : If c.ValueType Is GetType(Decimal) Then c.DefaultCellStyle.Format = "N2"
+            Next
             If grid.Columns.Contains("documento_id") Then grid.Columns("documento_id").Visible = False
         Catch ex As Exception
             Avisar(ex.Message, False)

@@ -172,4 +172,34 @@ Public Class ClienteMovimientosTesoreriaTests
             Assert.True(Campo(Of DataGridView)(f, "grid").Rows.Count > 0, estado)
         End Using
     End Sub
+
+    ' A bank statement line matched to a deposit reconciles its movement; a line without a valid date is refused.
+    ' Then a count of the bank against its balance is registered with its difference; a count left empty is refused.
+    <Fact>
+    Public Sub Conciliacion_YArqueo_DelBanco()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim banco = NuevoRepositorio("Banco conciliar " & sufijo, "BANCO")
+        Depositar(banco, 777D)
+        Using f As New TELTAREL.ConciliacionBancariaForm()
+            f.Show() : Application.DoEvents()
+            Elegir(Campo(Of ComboBox)(f, "cboBanco"), "Banco conciliar " & sufijo)
+            Dim lineas = Campo(Of DataGridView)(f, "gridLineas")
+            lineas.Rows.Add("ayer", "777", "REF-" & sufijo)
+            Llamar(f, "Emparejar", True)
+            Assert.Contains("fecha (dd/mm/aaaa)", Campo(Of Label)(f, "lblEstado").Text)
+            lineas.Rows(0).Cells(0).Value = Date.Today.ToString("dd/MM/yyyy")
+            Llamar(f, "Emparejar", True)
+            Assert.Contains("Conciliados 1 movimientos", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.True(CBool(servidor.Consultar("SELECT conciliado FROM tes_movimientos_tesoreria WHERE repositorio_id = " & banco)))
+        Using f As New TELTAREL.ArqueoTesoreriaForm()
+            f.Show() : Application.DoEvents()
+            Elegir(Campo(Of ComboBox)(f, "cboRepositorio"), "Banco conciliar " & sufijo)
+            Llamar(f, "Registrar")
+            Assert.Contains("dinero contado", Campo(Of Label)(f, "lblResultado").Text)
+            Campo(Of TextBox)(f, "txtContado").Text = "770"
+            Llamar(f, "Registrar")
+            Assert.Contains("faltan $7.00", Campo(Of Label)(f, "lblResultado").Text)
+        End Using
+    End Sub
 End Class
