@@ -33,17 +33,14 @@ Friend Class Dialogos
     End Sub
 End Class
 
-' 004: the panel's jobs against the local server, from its window and its forms, with the panel pointed at
-' the fixture's copy of the server (the choice it keeps under the machine's common data folder).
-Public Class PanelTrabajosTests
-    Implements IClassFixture(Of ServidorDelPanel), IDisposable
+' The panel pointed at a fixture's copy of the server (the choice it keeps under the machine's common data folder).
+Public MustInherit Class PanelContraServidor
+    Implements IDisposable
 
-    Private ReadOnly servidor As ServidorDelPanel
     Private ReadOnly eleccion As String = ServicioRp.RutaEleccionExe
     Private ReadOnly antes As String
 
-    Public Sub New(s As ServidorDelPanel)
-        servidor = s
+    Protected Sub New(s As ServidorDelPanel)
         antes = If(File.Exists(eleccion), File.ReadAllText(eleccion), Nothing)
         ServicioRp.GuardarRutaExe(Path.Combine(s.Carpeta, "TELTAREL.Server.dll"))
     End Sub
@@ -68,6 +65,19 @@ Public Class PanelTrabajosTests
             Threading.Thread.Sleep(20)
         Loop
         Assert.True(listo())
+    End Sub
+End Class
+
+' 004: the panel's jobs against the local server, from its window and its forms.
+Public Class PanelTrabajosTests
+    Inherits PanelContraServidor
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        MyBase.New(s)
+        servidor = s
     End Sub
 
     Private Function Entrar(clave As String) As HttpStatusCode
@@ -167,6 +177,50 @@ Public Class PanelTrabajosTests
     End Sub
 End Class
 
+' 004: copies from the panel's command line; importing replaces the working database, so a server of its own.
+Public Class PanelCopiasTests
+    Inherits PanelContraServidor
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        MyBase.New(s)
+        servidor = s
+    End Sub
+
+    Private Function Consola(ParamArray args As String()) As (Codigo As Integer, Salida As String)
+        Dim salida As New StringWriter(), antes = Console.Out
+        Console.SetOut(salida)
+        Try
+            Programa.Main(args)
+        Finally
+            Console.SetOut(antes)
+        End Try
+        Dim codigo = Environment.ExitCode
+        Environment.ExitCode = 0
+        Return (codigo, salida.ToString())
+    End Function
+
+    ' Copies from the command line: this installation exported to a .rpcopia, imported back as a copy, and its state.
+    <Fact>
+    Public Sub Copias_ExportaImportaYDaElEstado()
+        Dim archivo = Path.Combine(Path.GetTempPath(), "copia_" & Guid.NewGuid().ToString("N") & ".rpcopia")
+        Dim r = Consola("--copia", "exportar", archivo, "*", "prueba")
+        Assert.Equal(0, r.Codigo)
+        Assert.Contains("Exportado: prueba: la instalacion completa de la base " & servidor.Base, r.Salida)
+        Assert.True(File.Exists(archivo))
+        ' A server that is not a development machine takes the copy as its working database.
+        servidor.Consultar("DELETE FROM cat_articulos")
+        r = Consola("--copia", "importar", archivo)
+        Assert.Equal(0, r.Codigo)
+        Assert.Contains("este servidor trabaja ahora sobre " & servidor.Base & ".", r.Salida)
+        Assert.Equal(3L, CLng(servidor.Consultar("SELECT count(*) FROM cat_articulos")))
+        r = Consola("--copia", "estado", "prueba")
+        Assert.Equal("teltarel_prueba: no existe", r.Salida.Trim())
+    End Sub
+End Class
+
 ''' <summary>The panel's server with the licence and update portal stand-ins (stubs/licencias, which always
 ''' refuses, and stubs/actualizaciones, which offers what the test leaves in <see cref="Paquetes"/>).</summary>
 Public Class ServidorDelPanelConPortales
@@ -186,7 +240,7 @@ Public Class ServidorDelPanelConPortales
             l.Stop()
             portales.Add(Process.Start(New ProcessStartInfo("python3", $"{Path.Combine(stubs, p.Item2)} {puerto} {p.Item3}") With {.UseShellExecute = False}))
             Environment.SetEnvironmentVariable(p.Item1, "http://127.0.0.1:" & puerto)
-            PanelTrabajosTests.Esperar(Function()
+            PanelContraServidor.Esperar(Function()
                                            Try
                                                Using c As New Sockets.TcpClient("127.0.0.1", puerto)
                                                    Return True
@@ -208,19 +262,13 @@ End Class
 
 ' 004: activating the server and installing an update from the panel, against the portal stand-ins.
 Public Class PanelPortalesTests
-    Implements IClassFixture(Of ServidorDelPanelConPortales), IDisposable
+    Inherits PanelContraServidor
+    Implements IClassFixture(Of ServidorDelPanelConPortales)
     Private ReadOnly servidor As ServidorDelPanelConPortales
-    Private ReadOnly eleccion As String = ServicioRp.RutaEleccionExe
-    Private ReadOnly antes As String
 
     Public Sub New(s As ServidorDelPanelConPortales)
+        MyBase.New(s)
         servidor = s
-        antes = If(File.Exists(eleccion), File.ReadAllText(eleccion), Nothing)
-        ServicioRp.GuardarRutaExe(Path.Combine(s.Carpeta, "TELTAREL.Server.dll"))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If antes Is Nothing Then File.Delete(eleccion) Else File.WriteAllText(eleccion, antes)
     End Sub
 
     ' The portal refuses the serie with the code's own message and the server keeps running in AVISO.
@@ -228,11 +276,11 @@ Public Class PanelPortalesTests
     Public Sub Activar_ElPortalRechazaYElServidorSigueEnAviso()
         Using f As New ActivarServidorForm()
             f.Show()
-            PanelTrabajosTests.Campo(Of TextBox)(f, "txtSerie").Text = "TEL-2026-0001"
-            PanelTrabajosTests.Llamar(f, "Activar", Nothing, EventArgs.Empty)
-            Dim boton = PanelTrabajosTests.Campo(Of Button)(f, "btnActivar")
-            PanelTrabajosTests.Esperar(Function() boton.Enabled)
-            Assert.StartsWith("Esa serie no tiene contrato de TELTAREL en el portal.", PanelTrabajosTests.Campo(Of Label)(f, "lblResultado").Text)
+            Campo(Of TextBox)(f, "txtSerie").Text = "TEL-2026-0001"
+            Llamar(f, "Activar", Nothing, EventArgs.Empty)
+            Dim boton = Campo(Of Button)(f, "btnActivar")
+            Esperar(Function() boton.Enabled)
+            Assert.StartsWith("Esa serie no tiene contrato de TELTAREL en el portal.", Campo(Of Label)(f, "lblResultado").Text)
         End Using
         Using w As New WebClient()
             Assert.Contains("""licenciaCandado"":""AVISO""", w.DownloadString($"http://127.0.0.1:{servidor.Puerto}/api/sistema/salud"))
@@ -249,12 +297,13 @@ Public Class PanelPortalesTests
         Process.Start("tar", $"czf {Path.Combine(ServidorDelPanelConPortales.Paquetes, "TELTAREL-Servidor-Linux-3.800.tar.gz")} -C {obra} teltarel-linux").WaitForExit()
         Using f As New ActualizacionesForm()
             f.Show()
-            Dim boton = PanelTrabajosTests.Campo(Of Button)(f, "btnInstalar")
-            PanelTrabajosTests.Esperar(Function() boton.Visible)
-            Assert.StartsWith("Publicada: 3.800", PanelTrabajosTests.Campo(Of Label)(f, "lblPublicada").Text)
-            PanelTrabajosTests.Llamar(f, "Instalar", Nothing, EventArgs.Empty)
-            PanelTrabajosTests.Esperar(Function() File.Exists(marca))
-            Assert.Equal("Instalando la version 3.800. El servidor se va a reiniciar; vuelve a entrar en un minuto.", PanelTrabajosTests.Campo(Of Label)(f, "lblEstado").Text)
+            Dim boton = Campo(Of Button)(f, "btnInstalar")
+            Esperar(Function() boton.Visible)
+            Assert.StartsWith("Publicada: 3.800", Campo(Of Label)(f, "lblPublicada").Text)
+            Llamar(f, "Instalar", Nothing, EventArgs.Empty)
+            Dim estado = Campo(Of Label)(f, "lblEstado")
+            Esperar(Function() estado.Text.StartsWith("Instalando") AndAlso File.Exists(marca))
+            Assert.Equal("Instalando la version 3.800. El servidor se va a reiniciar; vuelve a entrar en un minuto.", estado.Text)
         End Using
         Assert.Equal("3.800", File.ReadAllText(marca).Trim())
     End Sub
