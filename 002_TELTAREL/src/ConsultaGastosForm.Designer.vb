@@ -11,5 +11,4 @@ Partial Class ConsultaGastosForm
     Private ReadOnly dtpDesde As New DateTimePicker() With {.Format = DateTimePickerFormat.Short}
     Private ReadOnly dtpHasta As New DateTimePicker() With {.Format = DateTimePickerFormat.Short}
     Private ReadOnly grid As New DataGridView()
-    Private ReadOnly txtMotivo As New TextBox()
 End Class
