@@ -308,3 +308,65 @@ Public Class PanelPortalesTests
         Assert.Equal("3.800", File.ReadAllText(marca).Trim())
     End Sub
 End Class
+
+' 004: a new installation created from the panel: the server, installed as the service (stubs/servicios on PATH),
+' builds its database with --preparar-base and starts on it; the installation lands in the panel's saved connections.
+Public Class PanelAltaTests
+    Implements IClassFixture(Of ServidorDelPanel)
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+    End Sub
+
+    <Fact>
+    Public Sub CrearInstalacion_ElServicioConstruyeLaBaseYArrancaSobreElla()
+        Dim raiz = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."))
+        Environment.SetEnvironmentVariable("PATH", Path.Combine(raiz, "stubs", "servicios") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Environment.SetEnvironmentVariable("TELTAREL_SERVICIOS", Path.Combine(Path.GetTempPath(), "servicios_" & Guid.NewGuid().ToString("N")))
+        ' A copy of the server of its own, on a free port, as the service.
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "teltarel-alta-" & Guid.NewGuid().ToString("N"))
+        For Each f In Directory.GetFiles(servidor.Carpeta, "*", SearchOption.AllDirectories).Where(Function(x) Not x.Contains(Path.DirectorySeparatorChar & "datos" & Path.DirectorySeparatorChar))
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(carpeta, f.Substring(servidor.Carpeta.Length + 1))))
+            File.Copy(f, Path.Combine(carpeta, f.Substring(servidor.Carpeta.Length + 1)))
+        Next
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim puerto = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Dim exe = Path.Combine(carpeta, "TELTAREL.Server")
+        l = New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Environment.SetEnvironmentVariable("TELTAREL_PUERTO_HTTPS", CType(l.LocalEndpoint, IPEndPoint).Port.ToString())
+        l.Stop()
+        Dim eleccion = ServicioRp.RutaEleccionExe
+        Dim antes = If(File.Exists(eleccion), File.ReadAllText(eleccion), Nothing)
+        Dim base = "teltarel_alta_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Try
+            ServicioRp.GuardarRutaExe(exe)
+            ServicioRp.GuardarPuertoHttp(puerto)
+            ServicioRp.Instalar(exe, puerto)
+            Using dialogos As New Dialogos(), f As New CrearInstalacionForm(True)
+                f.Show()
+                PanelContraServidor.Campo(Of TextBox)(f, "txtCliente").Text = "Ferreteria Alta"
+                PanelContraServidor.Campo(Of TextBox)(f, "txtBase").Text = base
+                PanelContraServidor.Campo(Of TextBox)(f, "txtRazonSocial").Text = "Ferreteria Alta SA"
+                PanelContraServidor.Campo(Of TextBox)(f, "txtEsquema").Text = "norte"
+                PanelContraServidor.Llamar(f, "Crear", Nothing, EventArgs.Empty)
+                Dim estado = PanelContraServidor.Campo(Of Label)(f, "lblEstado")
+                PanelContraServidor.Esperar(Function() dialogos.Textos.Count > 0 OrElse PanelContraServidor.Campo(Of Button)(f, "btnCrear").Enabled, 600)
+                Assert.True(dialogos.Textos.Count > 0, estado.Text)
+                Assert.StartsWith("Instalacion 'Ferreteria Alta' creada en ", dialogos.Ultimo())
+            End Using
+            Assert.Equal(ServiceProcess.ServiceControllerStatus.Running, ServicioRp.Estado())
+            Using w As New WebClient()
+                Assert.Contains("""baseDatos"":""" & base & """", w.DownloadString($"http://127.0.0.1:{puerto}/api/sistema/salud"))
+            End Using
+            Assert.Equal(base, ConexionesGuardadas.Cargar().Buscar("Ferreteria Alta").BaseDatos)
+        Finally
+            Try : ServicioRp.Desinstalar() : Catch : End Try
+            If antes Is Nothing Then File.Delete(eleccion) Else File.WriteAllText(eleccion, antes)
+            servidor.Consultar("DROP DATABASE IF EXISTS " & base & " WITH (FORCE)")
+        End Try
+    End Sub
+End Class
