@@ -1,0 +1,175 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: purchases, receivables and payables screens against the built server.
+Public Class ClienteComprasTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+        Entrar("admin", "TeltaRel2026")
+    End Sub
+
+    Private Shared Sub Entrar(usuario As String, clave As String)
+        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login(usuario, clave, "")
+        Assert.NotNull(TELTAREL.Sesion.Actual)
+        TELTAREL.Sesion.SucursalPrincipalID = 1
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
+        Dim tipo = f.GetType()
+        Do
+            Dim c = tipo.GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+            If c IsNot Nothing Then Return CType(c.GetValue(f), T)
+            tipo = tipo.BaseType
+        Loop
+    End Function
+
+    Private Shared Sub Bombear()
+        For i = 1 To 20
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Next
+    End Sub
+
+    Private Shared Sub Pulsar(padre As Control, texto As String)
+        For Each c As Control In padre.Controls
+            If TypeOf c Is Button AndAlso c.Text.StartsWith(texto) AndAlso c.Visible Then
+                DirectCast(c, Button).PerformClick()
+                Application.DoEvents()
+                Return
+            End If
+            Pulsar(c, texto)
+        Next
+    End Sub
+
+    ' The supplier (with credit) typed in its screen, saved; returns its id.
+    Private Function Proveedor(codigo As String) As Integer
+        Using f As New TELTAREL.ProveedoresForm()
+            f.Show()
+            Bombear()
+            Campo(Of TextBox)(f, "txtCodigo").Text = codigo
+            Campo(Of TextBox)(f, "txtNombre").Text = "Proveedor " & codigo
+            Campo(Of TextBox)(f, "txtLimite").Text = "50000"
+            Campo(Of TextBox)(f, "txtPlazo").Text = "30"
+            Pulsar(f, "Guardar")
+        End Using
+        Return CInt(servidor.Consultar("SELECT id FROM cat_proveedores WHERE codigo='" & codigo & "'"))
+    End Function
+
+    Private Sub Articulo(codigo As String, costo As String)
+        Using f As New TELTAREL.ArticulosForm(Nothing)
+            f.Show()
+            Bombear()
+            Campo(Of TextBox)(f, "txtCodigo").Text = codigo
+            Campo(Of TextBox)(f, "txtDescripcion").Text = "Articulo " & codigo
+            Dim unidad = Campo(Of ComboBox)(f, "cboUnidadBase")
+            If unidad.SelectedIndex < 0 Then unidad.SelectedIndex = 0
+            Campo(Of TextBox)(f, "txtCosto").Text = costo
+            Campo(Of TextBox)(f, "txtPrecio").Text = "10"
+            Pulsar(f, "Guardar")
+        End Using
+    End Sub
+
+    ' A purchase of two articles typed in CompraForm raises their stock and leaves its total owed to the supplier;
+    ' saving it without a supplier is refused by the screen's message.
+    <Fact>
+    Public Sub Compra_DeDosArticulosSubeExistenciaYSaldoDelProveedor()
+        Dim proveedorId = Proveedor("PC-T1")
+        Articulo("AC-T1", "2.50")
+        Articulo("AC-T2", "1.20")
+        Using f As New TELTAREL.CompraForm()
+            f.Show()
+            Bombear()
+            Pulsar(f, "Guardar")
+            Assert.Equal("Elige el proveedor.", Campo(Of Label)(f, "lblEstado").Text)
+            Campo(Of ComboBox)(f, "cboProveedor").SelectedValue = proveedorId
+            For Each renglon In {New String() {"AC-T1", "100"}, New String() {"AC-T2", "50"}}
+                Campo(Of TextBox)(f, "txtCodigo").Text = renglon(0)
+                Campo(Of TextBox)(f, "txtCantidad").Text = renglon(1)
+                Pulsar(f, "Agregar")
+            Next
+            Pulsar(f, "Guardar")
+            Assert.StartsWith("Se guardo el documento", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal(150D, CDec(servidor.Consultar("SELECT SUM(e.existencia) FROM cat_existencias_articulo e JOIN cat_articulos a ON a.id=e.articulo_id WHERE a.codigo IN ('AC-T1','AC-T2')")))
+        Assert.Equal(310D, TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedorId).Sum(Function(d) d.Saldo))
+    End Sub
+
+    ' A charge typed in CargoForm is owed by the customer and shows in the customer's statement;
+    ' one without an amount is refused by the screen's message.
+    <Fact>
+    Public Sub Cargo_QuedaEnElEstadoDeCuentaDelCliente()
+        Dim clienteId = CInt(servidor.Consultar("INSERT INTO cat_clientes (codigo, nombre, limite_credito, plazo_credito_dias, activo) VALUES ('CC-T1', 'Cliente CC-T1', 10000, 30, TRUE) RETURNING id"))
+        Using f As New TELTAREL.CargoForm(TELTAREL.FamiliaCobranza.CuentasPorCobrar, clienteId)
+            f.Show()
+            Bombear()
+            Pulsar(f, "Registrar cargo")
+            Assert.Equal("Captura un importe mayor que cero.", Campo(Of Label)(f, "lblEstado").Text)
+            Campo(Of TextBox)(f, "txtImporte").Text = "500"
+            Campo(Of TextBox)(f, "txtConcepto").Text = "Flete"
+            Pulsar(f, "Registrar cargo")
+            Assert.StartsWith("Cargo registrado", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Using f As New TELTAREL.EstadoCuentaClienteForm(clienteId)
+            f.Show()
+            Bombear()
+            Assert.Equal(1, Campo(Of DataGridView)(f, "gridHistorial").Rows.Count)
+            Assert.StartsWith("Debe $500.00", Campo(Of Label)(f, "lblResumen").Text)
+        End Using
+    End Sub
+
+    ' A supplier paid at the till from PagoProveedorCajaForm owes less by what was paid; paying more than is owed
+    ' is refused by the screen's message. The till shift is a till supervisor's, typed in UsuariosForm.
+    <Fact>
+    Public Sub PagoEnCaja_BajaLoQueSeLeDebeAlProveedor()
+        Dim proveedorId = Proveedor("PC-T2")
+        Articulo("AC-T3", "3.00")
+        Using f As New TELTAREL.CompraForm()
+            f.Show()
+            Bombear()
+            Campo(Of ComboBox)(f, "cboProveedor").SelectedValue = proveedorId
+            Campo(Of TextBox)(f, "txtCodigo").Text = "AC-T3"
+            Campo(Of TextBox)(f, "txtCantidad").Text = "100"
+            Pulsar(f, "Agregar")
+            Pulsar(f, "Guardar")
+        End Using
+        Using f As New TELTAREL.UsuariosForm()
+            f.Show()
+            Bombear()
+            Pulsar(f, "Nuevo")
+            Campo(Of TextBox)(f, "txtNombre").Text = "Supervisora de caja"
+            Campo(Of TextBox)(f, "txtUsuario").Text = "supcajat"
+            Campo(Of TextBox)(f, "txtPassword").Text = "Caja2026t"
+            Campo(Of TextBox)(f, "txtConfirmar").Text = "Caja2026t"
+            Dim perfil = Campo(Of ComboBox)(f, "cboPerfil")
+            perfil.SelectedIndex = Enumerable.Range(0, perfil.Items.Count).First(Function(i) perfil.Items(i).ToString().StartsWith("SUPERVISOR_CAJA"))
+            Dim sucursales = Campo(Of DataGridView)(f, "gridSucursales")
+            sucursales.Rows(0).Cells("Asignada").Value = True
+            sucursales.Rows(0).Cells("Cajero").Value = True
+            Pulsar(f, "Guardar")
+        End Using
+        Try
+            Entrar("supcajat", "Caja2026t")
+            TELTAREL.ClienteApi.AbrirCaja(1, TELTAREL.Sesion.UsuarioActualID, 1000D, "", 1, Nothing)
+            Dim turno = TELTAREL.ClienteApi.ObtenerSesionAbiertaParaPagoProveedores(1, TELTAREL.Sesion.UsuarioActualID)
+            TELTAREL.TicketPos.SinImprimir = True
+            Using f As New TELTAREL.PagoProveedorCajaForm(turno)
+                f.Show()
+                f.GetType().GetMethod("BuscarDocs", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, {proveedorId})
+                Campo(Of TextBox)(f, "txtMonto").Text = "301"
+                Pulsar(f, "Pagar")
+                Assert.StartsWith("El importe ($301.00) es mayor", Campo(Of Label)(f, "lblSaldo").Text)
+                Campo(Of TextBox)(f, "txtMonto").Text = "120"
+                Pulsar(f, "Pagar")
+                Assert.Equal(DialogResult.OK, f.DialogResult)
+            End Using
+            Assert.Equal(180D, TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedorId).Sum(Function(d) d.Saldo))
+        Finally
+            Entrar("admin", "TeltaRel2026")
+        End Try
+    End Sub
+End Class
