@@ -233,8 +233,8 @@ Partial Public Class WhatsAppConversacionesForm
 
         Dim linea = New System.Text.StringBuilder()
         For Each m As WhatsAppPanelPos.MensajeDTO In detalle.Mensajes
-            ' Any direction other than ENTRANTE, in any case, is shown as ours.
-            Dim de = If(String.Equals(m.Direccion, "ENTRANTE", StringComparison.OrdinalIgnoreCase), "Cliente", "Nosotros")
+            ' Any direction other than ENTRADA (what the webhook records), in any case, is shown as ours.
+            Dim de = If(String.Equals(m.Direccion, "ENTRADA", StringComparison.OrdinalIgnoreCase), "Cliente", "Nosotros")
             ' PadRight(8) lines up the text under Consolas, since "Nosotros" is 8 characters.
             ' Messages without text show their Tipo in brackets.
             linea.AppendLine(m.CreatedAt.ToString("dd/MM HH:mm") & "  " & de.PadRight(8) & " " & If(m.Texto = "", "[" & m.Tipo & "]", m.Texto))
