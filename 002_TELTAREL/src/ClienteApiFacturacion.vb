@@ -450,4 +450,47 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Facturar documentos capturados"
+
+    ''' <summary>Los documentos del periodo que aun no tienen CFDI; sucursal Nothing = todas.</summary>
+    Public Function ObtenerDocumentosPorFacturar(sucursalId As Integer?, desde As Date, hasta As Date) As DataTable
+        Return ApiTabla($"/api/facturacion/documentos-por-facturar?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" &
+                        If(sucursalId.HasValue, $"&sucursalId={sucursalId.Value}", ""))
+    End Function
+
+    ''' <summary>El tope de pago en efectivo por factura (0 = sin tope).</summary>
+    Public Function LimiteEfectivoFactura() As Decimal
+        Return ObtenerJson(Of LimiteEfectivoFacturaDTO)("/api/facturacion/limite-efectivo").Limite
+    End Function
+
+    ''' <summary>Pone al documento el cliente a quien se factura; devuelve su nombre.</summary>
+    Public Function CambiarClienteDocumento(documentoId As Long, clienteId As Integer, usuarioId As Integer) As String
+        Return PostearJson(Of CambiarClienteDocumentoRequestDTO, CambiarClienteDocumentoResponseDTO)($"/api/facturacion/{documentoId}/cliente",
+            New CambiarClienteDocumentoRequestDTO With {.ClienteId = clienteId, .UsuarioId = usuarioId})?.Cliente
+    End Function
+
+    ''' <summary>Cambia el uso del CFDI del documento; devuelve el que quedo.</summary>
+    Public Function CambiarUsoCfdi(documentoId As Long, usoCfdi As String, usuarioId As Integer) As String
+        Return PostearJson(Of CambiarUsoCfdiRequestDTO, CambiarUsoCfdiResponseDTO)($"/api/facturacion/{documentoId}/uso-cfdi",
+            New CambiarUsoCfdiRequestDTO With {.UsoCfdi = usoCfdi, .UsuarioId = usuarioId})?.UsoCfdi
+    End Function
+
+    Public Function ProponerPartesTicket(ticketId As Long) As FacturacionElectronicaPos.PropuestaPartesTicketDTO
+        Return ObtenerJson(Of FacturacionElectronicaPos.PropuestaPartesTicketDTO)($"/api/facturacion/ticket/{ticketId}/proponer-partes")
+    End Function
+
+    ''' <summary>Factura el ticket en las partes que propone el tope de efectivo, timbrando cada una.</summary>
+    Public Function FacturarTicketEnPartes(ticketId As Long, usuarioId As Integer) As FacturacionElectronicaPos.ResultadoFacturaEnPartesDTO
+        Return ApiPost(Of FacturacionElectronicaPos.ResultadoFacturaEnPartesDTO)($"/api/facturacion/ticket/{ticketId}/facturar-en-partes",
+            New With {.TicketIds = New List(Of Long) From {ticketId}, .UsuarioId = usuarioId})
+    End Function
+
+    ''' <summary>Arma la factura global de los tickets dados; devuelve el documento sin timbrar.</summary>
+    Public Function GenerarFacturaGlobal(ticketIds As List(Of Long), usuarioId As Integer) As Long
+        Return PostearJson(Of GenerarFacturaGlobalRequestDTO, DocumentoIdResponseDTO)("/api/facturacion/factura-global",
+            New GenerarFacturaGlobalRequestDTO With {.TicketIds = ticketIds, .UsuarioId = usuarioId}).DocumentoId
+    End Function
+
+#End Region
+
 End Module
