@@ -75,7 +75,7 @@ Public Class BonificacionForm
 
         AgregarCampo(grpDatos, If(esCliente, "Cliente", "Proveedor"), 16, y, cboEntidad, 340, 24, 95)
         cboEntidad.DropDownStyle = ComboBoxStyle.DropDownList
-        AddHandler cboEntidad.SelectedIndexChanged, AddressOf RecargarDeuda
+        AddHandler cboEntidad.SelectedIndexChanged, Sub() RecargarDeuda()
 
         Dim btnEntidad As Button = CrearBotonAltaRapida(If(esCliente, "Agregar cliente nuevo", "Agregar proveedor nuevo"))
         AgregarJuntoA(btnEntidad, cboEntidad)
@@ -83,7 +83,7 @@ Public Class BonificacionForm
         btnEntidad.Location = New Point(cboEntidad.Right + 4, cboEntidad.Top)
         btnEntidad.Size = New Size(26, cboEntidad.Height)
         If esCliente Then
-            VincularAltaRapida(btnEntidad, cboEntidad, "posClientes", Function() New ClientesForm(), AddressOf CargarEntidades)
+            VincularAltaRapida(btnEntidad, cboEntidad, "posClientes", Function() New ClientesForm(Nothing), AddressOf CargarEntidades)
         Else
             VincularAltaRapida(btnEntidad, cboEntidad, "posProveedores", Function() New ProveedoresForm(), AddressOf CargarEntidades)
         End If
@@ -98,7 +98,7 @@ Public Class BonificacionForm
         AgregarCampo(grpDatos, "Documento", 525, y, txtFolio, 150, 24, 95)
         AgregarBotonBusquedaDocumento(Me, txtFolio, "Buscar documento a bonificar (F9)",
                                       Function() New BuscarDocumentoForm(If(esCliente, "VENTAS", "COMPRAS"), txtFolio.Text, Nothing),
-                                      AddressOf SeleccionarDocumento)
+                                      AddressOf SeleccionarDocumento, Nothing)
 
         AgregarCampo(grpDatos, "Importe", 815, y, txtImporte, 120, 24, 70)
         txtImporte.TextAlign = HorizontalAlignment.Right

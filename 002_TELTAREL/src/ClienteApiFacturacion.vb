@@ -493,4 +493,32 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Consulta de compras"
+
+    ''' <summary>Cancela la compra (revierte su existencia y su saldo); devuelve el documento de cancelacion.</summary>
+    Public Function CancelarCompra(documentoId As Long, usuarioId As Integer, motivo As String) As Long
+        Return ApiPost(Of DocumentoIdResponseDTO)("/api/documentos/compra/cancelar", New With {
+            .DocumentoId = documentoId, .UsuarioId = usuarioId, .Motivo = motivo}).DocumentoId
+    End Function
+
+    ''' <summary>Da por surtidos los pedidos a proveedor aunque les falte mercancia.</summary>
+    Public Function SaldarPedidos(documentoIds As List(Of Long), usuarioId As Integer, motivo As String) As SaldarPedidosResultadoDTO
+        Return ApiPost(Of SaldarPedidosResultadoDTO)("/api/compras/pedidos/saldar", New With {
+            .DocumentoIds = documentoIds, .UsuarioId = usuarioId, .Motivo = motivo})
+    End Function
+
+#End Region
+
+#Region "Bonificaciones"
+
+    ''' <summary>Baja la deuda de un documento sin que entre dinero; devuelve el documento de la bonificacion.</summary>
+    Public Function RegistrarBonificacion(familia As FamiliaCobranza, entidadId As Integer, sucursalId As Integer, usuarioId As Integer,
+                                          documentoId As Long, importe As Decimal, concepto As String) As Long
+        Return PostearJson(Of RegistrarBonificacionRequestDTO, DocumentoIdResponseDTO)("/api/cobranza/bonificacion", New RegistrarBonificacionRequestDTO With {
+            .Familia = NombreFamilia(familia), .EntidadId = entidadId, .SucursalId = sucursalId, .UsuarioId = usuarioId,
+            .DocumentoReferenciaId = documentoId, .Importe = importe, .Concepto = concepto}).DocumentoId
+    End Function
+
+#End Region
+
 End Module

@@ -109,7 +109,7 @@ Partial Public Class ConsultaComprasForm
                                              If buscar.ShowDialog(Me) <> DialogResult.OK OrElse buscar.SelectedProveedorId <= 0 Then Exit Sub
                                              proveedorFiltroId = buscar.SelectedProveedorId
                                              txtProveedor.Text = buscar.SelectedNombre
-                                             Buscar()
+                                             Me.Buscar()
                                          End Using
                                      End Sub
         AddHandler btnBuscarProveedor.Click, Sub() AbrirBusquedaProveedor()
@@ -372,7 +372,7 @@ Partial Public Class ConsultaComprasForm
                                          ' its row is selected. If the dates or status exclude the
                                          ' document, nothing gets selected.
                                          txtFolio.Text = buscar.SelectedFolio.ToString()
-                                         Buscar()
+                                         Me.Buscar()
                                          SeleccionarPorId(buscar.SelectedDocumentoId)
                                      End Using
                                  End Sub
