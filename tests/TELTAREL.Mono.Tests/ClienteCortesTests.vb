@@ -80,6 +80,31 @@ Public Class ClienteCortesTests
         ' The scale keeps the price before tax; the till reads it back with its tax, as typed.
         Assert.Equal(125.5D, Math.Round(TELTAREL.ClienteApi.ObtenerPreciosCaja(id, 1, Nothing).Lineas.Single(Function(l) l.ListaPrecioId = 1).Precio, 2))
     End Sub
+    ' Touch matrix: moving the second product of a line up puts it first.
+    <Fact>
+    Public Sub AcomodarMatriz_SubirPoneElProductoPrimero()
+        Dim linea = CInt(servidor.Consultar($"INSERT INTO cat_lineas_articulo (codigo, descripcion, empresa_id) VALUES ('L{Guid.NewGuid().ToString("N").Substring(0, 6)}', 'Linea de prueba', 1) RETURNING id"))
+        Dim ids = {"X", "Y"}.Select(Function(c) CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id) VALUES ('{c}{Guid.NewGuid().ToString("N").Substring(0, 6)}', 'Producto {c}', {linea}, 'PRODUCTO', 2, 1, true, 1) RETURNING id"))).ToList()
+        Using f As New TELTAREL.AcomodarMatrizForm()
+            Campo(Of ComboBox)(f, "cboLinea").SelectedValue = linea
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            Dim segundo = CInt(grid.Rows(1).Cells("id").Value)
+            grid.CurrentCell = grid.Rows(1).Cells("codigo")
+            Llamar(f, "Mover", -1)
+            Assert.Equal(segundo, CInt(grid.Rows(0).Cells("id").Value))
+        End Using
+    End Sub
+
+    ' Documents manager: the day's documents of the branch list a sale registered on the server.
+    <Fact>
+    Public Sub GestorDocumentos_ListaLaVentaDelDia()
+        Dim folio = CLng(servidor.Consultar("INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, usuario_id, moneda_id, fecha, folio, total, saldo, estatus) SELECT id, 1, 1, 1, now(), 987654, 10, 0, 'PAGADO' FROM ven_tipos_documento WHERE codigo = 'VS0201' RETURNING folio"))
+        Using f As New TELTAREL.GestorDocumentosForm()
+            Campo(Of TextBox)(f, "txtFiltro").Text = "987654"
+            Llamar(f, "Buscar")
+            Assert.Equal(1, Campo(Of DataGridView)(f, "grid").Rows.Count)
+        End Using
+    End Sub
 End Class
 
 ' 002: the till jobs (surprise count, returns, collections) as the factory till supervisor, who opens
