@@ -144,22 +144,37 @@ Public Class ClienteMovimientosTesoreriaTests
         End Using
     End Sub
 
-    ' A weekly scheduled payment is saved on its day; without an amount the screen refuses it.
+    ' A weekly scheduled payment is saved on today's weekday (without an amount the screen refuses it), shows in
+    ' the day's payments and is moved to tomorrow there (moving it to the same day is refused).
     <Fact>
-    Public Sub PagoProgramado_SeGuardaConSuDiaYSinMontoSeRechaza()
+    Public Sub PagoProgramado_SeGuardaYSeReprogramaEnElCalendario()
         Dim concepto = "Renta " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim diaIso = If(Date.Today.DayOfWeek = DayOfWeek.Sunday, 7, CInt(Date.Today.DayOfWeek))
         Using f As New TELTAREL.PagosProgramadosForm()
             f.Show() : Application.DoEvents()
-            Campo(Of ComboBox)(f, "cboSucursal").SelectedIndex = 0
             Campo(Of TextBox)(f, "txtConcepto").Text = concepto
-            Campo(Of ComboBox)(f, "cboDiaSemana").SelectedIndex = 4
+            Campo(Of ComboBox)(f, "cboDiaSemana").SelectedIndex = diaIso - 1
             Llamar(f, "Guardar")
             Assert.Contains("monto aproximado", Campo(Of Label)(f, "lblEstado").Text)
             Campo(Of TextBox)(f, "txtMonto").Text = "8500"
             Llamar(f, "Guardar")
             Assert.Contains("guardado", Campo(Of Label)(f, "lblEstado").Text)
         End Using
-        Assert.Equal(5, CInt(servidor.Consultar("SELECT dia_semana FROM fin_pagos_programados WHERE concepto = '" & concepto & "'")))
+        Dim id = CInt(servidor.Consultar("SELECT id FROM fin_pagos_programados WHERE concepto = '" & concepto & "' AND dia_semana = " & diaIso))
+        Using f As New TELTAREL.PagosDelDiaForm()
+            f.Show() : Application.DoEvents()
+            Dim grid = Campo(Of DataGridView)(f, "gridPagos")
+            Dim renglon = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("Concepto").Value) = concepto)
+            grid.CurrentCell = renglon.Cells("Concepto")
+            Campo(Of DateTimePicker)(f, "dtpNueva").Value = Date.Today
+            Llamar(f, "Marcar", "REPROGRAMAR")
+            Assert.Contains("misma", Campo(Of Label)(f, "lblEstado").Text)
+            grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("Concepto").Value) = concepto).Cells("Concepto")
+            Campo(Of DateTimePicker)(f, "dtpNueva").Value = Date.Today.AddDays(1)
+            Llamar(f, "Marcar", "REPROGRAMAR")
+            Assert.Contains("Listo", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal("REPROGRAMADO", CStr(servidor.Consultar("SELECT estado FROM fin_pagos_programados_dia WHERE programado_id = " & id)))
     End Sub
 
     ' The terminals screen lists this client's machine as the server noted it on its requests, with no error.
