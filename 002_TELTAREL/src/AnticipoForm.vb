@@ -430,7 +430,7 @@ Public Class AnticipoForm
         tabla.Columns.Add("saldo", GetType(Decimal))
         tabla.Columns.Add("aplicar", GetType(Decimal))
 
-        For Each documento In deuda
+        For Each documento As DocumentoAbiertoDTO In deuda
             ' Aplicar starts at 0 on every repaint, so amounts typed before a reload are
             ' discarded.
             tabla.Rows.Add(documento.DocumentoId, documento.Folio, documento.Fecha, documento.Total, documento.Saldo, 0D)

@@ -521,4 +521,38 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Anticipos"
+
+    ''' <summary>Los anticipos (y pagos con saldo a favor) de la entidad que aun tienen disponible.</summary>
+    Public Function ObtenerAnticiposDisponibles(familia As FamiliaCobranza, entidadId As Integer) As List(Of DocumentoAbiertoDTO)
+        Return ObtenerJson(Of List(Of DocumentoAbiertoDTO))($"/api/cobranza/anticipos-disponibles?familia={NombreFamilia(familia)}&entidadId={entidadId}")
+    End Function
+
+    Public Function ObtenerAplicacionesDeAnticipo(familia As FamiliaCobranza, anticipoId As Long) As DataTable
+        Return ApiTabla($"/api/cobranza/anticipo/{anticipoId}/aplicaciones?familia={NombreFamilia(familia)}")
+    End Function
+
+    ''' <summary>Registra el anticipo y devuelve su documento.</summary>
+    Public Function RegistrarAnticipo(familia As FamiliaCobranza, entidadId As Integer, sucursalId As Integer, usuarioId As Integer, importe As Decimal,
+                                      concepto As String, formaPagoId As Integer?, cajaSesionId As Long?, repositorioId As Integer?) As Long
+        Return ApiPost(Of DocumentoIdResponseDTO)("/api/cobranza/anticipo", New With {
+            .Familia = NombreFamilia(familia), .EntidadId = entidadId, .SucursalId = sucursalId, .UsuarioId = usuarioId, .Importe = importe,
+            .Concepto = concepto, .FormaPagoId = formaPagoId, .CajaSesionId = cajaSesionId, .RepositorioFinancieroId = repositorioId}).DocumentoId
+    End Function
+
+    ''' <summary>Aplica el anticipo a los documentos (id, importe); devuelve lo que respondio el servidor.</summary>
+    Public Function AplicarAnticipo(familia As FamiliaCobranza, anticipoId As Long, usuarioId As Integer, aplicaciones As List(Of Tuple(Of Long, Decimal))) As Decimal
+        Return ApiPost(Of DecimalResponseDTO)("/api/cobranza/anticipo/aplicar", New With {
+            .Familia = NombreFamilia(familia), .AnticipoId = anticipoId, .UsuarioId = usuarioId,
+            .Aplicaciones = aplicaciones.Select(Function(a) New With {.DocumentoId = a.Item1, .Importe = a.Item2}).ToList()}).Valor
+    End Function
+
+    ''' <summary>Deshace la aplicacion del anticipo a un documento; devuelve lo que vuelve a quedar disponible.</summary>
+    Public Function DesaplicarAnticipo(familia As FamiliaCobranza, anticipoId As Long, documentoId As Long, usuarioId As Integer, motivo As String) As Decimal
+        Return ApiPost(Of DecimalResponseDTO)("/api/cobranza/anticipo/desaplicar", New With {
+            .Familia = NombreFamilia(familia), .AnticipoId = anticipoId, .DocumentoId = documentoId, .UsuarioId = usuarioId, .Motivo = motivo}).Valor
+    End Function
+
+#End Region
+
 End Module
