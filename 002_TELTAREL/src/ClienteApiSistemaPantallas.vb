@@ -717,6 +717,23 @@ Partial Public Module ClienteApi
         Public Property Filas As Integer
     End Class
 
+    ''' <summary>La serie de folios que ya existe para esa sucursal, tipo y serie (Id 0 si no hay).</summary>
+    Public Function BuscarSerieFolioExistente(sucursalId As Integer, tipoDocumentoId As Integer, serie As String) As FolioSerieExistenteDTO
+        Return If(ObtenerJson(Of FolioSerieExistenteDTO)($"/api/folios/serie-existente?sucursalId={sucursalId}&tipoDocumentoId={tipoDocumentoId}" &
+                                                          $"&serie={Uri.EscapeDataString(If(serie, ""))}"), New FolioSerieExistenteDTO())
+    End Function
+
+    ''' <summary>Alta (Id 0) o cambio del consecutivo de una serie; devuelve su id.</summary>
+    Public Function GuardarSerieFolio(dto As SerieFolioGuardarDTO) As Integer
+        Dim r = PostearJson(Of SerieFolioGuardarDTO, GuardarCatalogoSimpleResponseDTO)("/api/folios/guardar", dto)
+        Return If(r Is Nothing, 0, r.Id)
+    End Function
+
+    ''' <summary>Deja esa serie como la activa de su sucursal y tipo.</summary>
+    Public Sub MarcarSerieFolioActiva(id As Integer)
+        PostearJson(Of Object, Object)($"/api/folios/{id}/marcar-activa", Nothing)
+    End Sub
+
     ''' <summary>"&amp;nombre=valor" escapado, o nada si el valor es Nothing o vacio.</summary>
     Private Function ParametroOpcional(nombre As String, valor As String) As String
         If String.IsNullOrEmpty(valor) Then Return ""
