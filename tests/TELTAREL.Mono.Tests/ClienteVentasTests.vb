@@ -1,0 +1,155 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: the sales screens written for issue 14 (customer file, charge, pending ticket settlement)
+' against the built server, logged in as the factory admin, on a shift of CAJA1.
+Public Class ClienteVentasTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+    Private Shared sesion As TELTAREL.ContextoSesion
+    Private Shared puertoSesion As Integer
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+            puertoSesion = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = sesion
+        TELTAREL.Sesion.SucursalPrincipalID = 1
+        TELTAREL.TicketPos.SinImprimir = True
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
+        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
+    End Function
+
+    ''' <summary>Corre la accion contestando (Si/Aceptar) cada aviso que abra el formulario; devuelve sus textos.</summary>
+    Private Shared Function Contestando(f As Form, accion As Action) As List(Of String)
+        Dim textos As New List(Of String)
+        Using reloj As New Timer With {.Interval = 200}
+            AddHandler reloj.Tick, Sub()
+                                       For Each ventana In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f AndAlso x.Text = f.Text AndAlso x.Visible).ToList()
+                                           textos.Add(String.Join(" ", ventana.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).
+                                               Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(ventana)))))
+                                           Dim boton = ventana.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes OrElse b.DialogResult = DialogResult.OK)
+                                           If boton IsNot Nothing Then boton.PerformClick() Else ventana.DialogResult = DialogResult.OK
+                                       Next
+                                   End Sub
+            reloj.Start()
+            accion()
+        End Using
+        Return textos
+    End Function
+
+    Private Function FormaPago(codigo As String) As Integer
+        Return CInt(servidor.Consultar($"SELECT id FROM cat_formas_pago WHERE codigo = '{codigo}' ORDER BY empresa_id LIMIT 1"))
+    End Function
+
+    ''' <summary>Escribe el importe (y la referencia) en el renglon de la forma dada del cobro.</summary>
+    Private Shared Sub Renglon(pago As TELTAREL.PagoForm, formaId As Integer, importe As Decimal, Optional referencia As String = Nothing)
+        Dim grid = Campo(Of DataGridView)(pago, "grid")
+        If Not grid.Rows.Cast(Of DataGridViewRow)().Any(Function(r) CInt(r.Cells("forma").Value) = formaId) Then Llamar(pago, "ElegirFormaDePago", formaId)
+        Dim fila = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("forma").Value) = formaId)
+        fila.Cells("importe").Value = importe.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
+        If referencia IsNot Nothing Then fila.Cells("referencia").Value = referencia
+        Llamar(pago, "RecalcularTotales")
+    End Sub
+
+    ' Customers: a file without a name is refused by the screen's message; with name and RFC it is
+    ' saved, and reopening it loads what was saved.
+    <Fact>
+    Public Sub Clientes_SinNombreSeRechazaYConNombreSeGuarda()
+        Dim rfc = "XAX" & Date.Now.ToString("yyMMdd") & Guid.NewGuid().ToString("N").Substring(0, 3).ToUpperInvariant()
+        Dim id As Integer
+        Using f As New TELTAREL.ClientesForm(Nothing)
+            f.Show()
+            Campo(Of TextBox)(f, "txtRfc").Text = rfc
+            Dim avisos = Contestando(f, Sub() Assert.False(CBool(Llamar(f, "Guardar"))))
+            Assert.Contains(avisos, Function(a) a.Contains("Escribe el nombre del cliente."))
+            Campo(Of TextBox)(f, "txtNombre").Text = "Cliente " & rfc
+            Campo(Of TextBox)(f, "txtCpFiscal").Text = "64000"
+            Assert.True(CBool(Llamar(f, "Guardar")))
+            id = f.IdGuardado
+        End Using
+        Assert.Equal(rfc, CStr(servidor.Consultar($"SELECT rfc FROM cat_clientes WHERE id = {id} AND cp_fiscal = '64000'")))
+        Using f As New TELTAREL.ClientesForm(id)
+            Assert.Equal("Cliente " & rfc, Campo(Of TextBox)(f, "txtNombre").Text)
+        End Using
+    End Sub
+
+    ' Charge: cash and card on one ticket; the card needs its reference, a card may not pass the
+    ' total, and the cash handed over gives change.
+    <Fact>
+    Public Sub Cobro_EfectivoYTarjetaConCambio()
+        Dim efe = FormaPago("EFE"), tdc = FormaPago("TDC")
+        Using pago As New TELTAREL.PagoForm(290D, Nothing, 1, 1, Nothing, False, "", False, "", True, "Cobro", False)
+            pago.Show()
+            Renglon(pago, efe, 200D)
+            Renglon(pago, tdc, 90D)
+            Dim avisos = Contestando(pago, Sub() Llamar(pago, "Aceptar", Nothing, EventArgs.Empty))
+            Assert.Contains(avisos, Function(a) a.Contains("pide una referencia"))
+            Renglon(pago, efe, 0D)
+            Renglon(pago, tdc, 300D, "AUT123")
+            avisos = Contestando(pago, Sub() Llamar(pago, "Aceptar", Nothing, EventArgs.Empty))
+            Assert.Contains(avisos, Function(a) a.Contains("Solo el efectivo da cambio"))
+            Renglon(pago, tdc, 90D)
+            Renglon(pago, efe, 250D)
+            Llamar(pago, "Aceptar", Nothing, EventArgs.Empty)
+            Assert.Equal(DialogResult.OK, pago.DialogResult)
+            Assert.Equal(50D, pago.Cambio)
+            Assert.Equal(290D, pago.Pagos.Sum(Function(p) p.Importe))
+            Assert.Equal(200D, pago.Pagos.Single(Function(p) p.FormaPagoId = efe).Importe)
+            Assert.Equal("AUT123", pago.Pagos.Single(Function(p) p.FormaPagoId = tdc).Referencia)
+        End Using
+    End Sub
+
+    ' A ticket left pending payment (a till that does not charge) is settled at a charging till:
+    ' the screen shows it, the charge takes cash with change, and the ticket ends LIQUIDADO.
+    <Fact>
+    Public Sub TicketPendiente_SeLiquidaEnCaja()
+        ' The ticket is made at a floor till that does not charge (its shift seeded, then closed);
+        ' the admin has no cashier profile to open tills, so its CAJA1 shift is seeded too.
+        Dim usuario = TELTAREL.Sesion.UsuarioActualID
+        Dim piso = CInt(servidor.Consultar($"INSERT INTO cat_cajas (codigo, descripcion, sucursal_id, almacen_id, cobra, activo) VALUES ('P{Guid.NewGuid().ToString("N").Substring(0, 5)}', 'Piso', 1, 1, false, true) RETURNING id"))
+        Dim turnoPiso = CLng(servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES ({piso}, 'ABIERTA', 0, 1, {usuario}, now()) RETURNING id"))
+        Dim codigo = "T" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim art = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({art}, 1, 100)")
+        Dim lineas = New List(Of TELTAREL.LineaVentaDTO) From {New TELTAREL.LineaVentaDTO With {.ArticuloId = art, .AlmacenId = 1, .Cantidad = 3, .PrecioUnitario = 10D}}
+        Dim ticket = TELTAREL.ClienteApi.RegistrarDocumentoVenta("VS0201", 1, 1, Nothing, usuario, turnoPiso, 1, lineas, Nothing, "", True,
+            Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Assert.Equal("PENDIENTE_PAGO", CStr(servidor.Consultar($"SELECT estatus FROM ven_documentos WHERE id = {ticket}")))
+        Dim total = CDec(servidor.Consultar($"SELECT total FROM ven_documentos WHERE id = {ticket}"))
+        servidor.Consultar($"UPDATE ven_caja_sesiones SET estatus = 'CERRADA', fecha_cierre = now() WHERE id = {turnoPiso}")
+        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
+            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
+        End If
+
+        Using f As New TELTAREL.LiquidarTicketForm(ticket)
+            f.Show()
+            Llamar(f, "Cargar")
+            Assert.True(Campo(Of Button)(f, "btnCobrar").Enabled)
+            ' The charge window opens modally: its cash row is set over the total and accepted.
+            Dim pagado As Decimal = Math.Ceiling(total / 100D) * 100D + 100D
+            Using reloj As New Timer With {.Interval = 200}
+                AddHandler reloj.Tick, Sub()
+                                           Dim pago = Application.OpenForms.OfType(Of TELTAREL.PagoForm)().FirstOrDefault(Function(p) p.Visible)
+                                           If pago IsNot Nothing Then
+                                               Campo(Of DataGridView)(pago, "grid").Rows(0).Cells("importe").Value = pagado.ToString(Globalization.CultureInfo.InvariantCulture)
+                                               Llamar(pago, "Aceptar", Nothing, EventArgs.Empty)
+                                           End If
+                                       End Sub
+                reloj.Start()
+                Contestando(f, Sub() Llamar(f, "Cobrar", Nothing, EventArgs.Empty))
+            End Using
+        End Using
+        Assert.Equal("LIQUIDADO", CStr(servidor.Consultar($"SELECT estatus FROM ven_documentos WHERE id = {ticket}")))
+    End Sub
+End Class
