@@ -217,4 +217,28 @@ Public Class ClienteMovimientosTesoreriaTests
             Assert.Contains("faltan $7.00", Campo(Of Label)(f, "lblResultado").Text)
         End Using
     End Sub
+
+    ' A payment goal for a supplier's open invoice with two payment days is saved with the sum of the days as
+    ' its target; one with no invoice chosen is refused by the screen.
+    <Fact>
+    Public Sub MetaPago_SeGuardaConSuFacturaYSusDias()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim proveedor = TELTAREL.ClienteApi.GuardarProveedor(New TELTAREL.ProveedorGuardarDTO With {
+            .EmpresaId = TELTAREL.Sesion.EmpresaActivaId, .Codigo = "P" & sufijo, .Nombre = "Proveedor " & sufijo, .Activo = True}).Id
+        TELTAREL.ClienteApi.RegistrarCargo(TELTAREL.FamiliaCobranza.Proveedor, proveedor, TELTAREL.Sesion.SucursalPrincipalID,
+                                           TELTAREL.Sesion.UsuarioActualID, 1000D, "Factura " & sufijo, Date.Today, Date.Today.AddDays(30))
+        Using f As New TELTAREL.MetasPagoForm()
+            f.Show() : Application.DoEvents()
+            Elegir(Campo(Of ComboBox)(f, "cboProveedor"), "Proveedor " & sufijo)
+            Dim dias = Campo(Of DataGridView)(f, "gridDias")
+            dias.Rows.Add(Date.Today.AddDays(7).ToString("dd/MM/yyyy"), "400")
+            dias.Rows.Add(Date.Today.AddDays(14).ToString("dd/MM/yyyy"), "600")
+            Llamar(f, "Guardar")
+            Assert.Contains("al menos una factura", Campo(Of Label)(f, "lblEstado").Text)
+            Campo(Of CheckedListBox)(f, "lstFacturas").SetItemChecked(0, True)
+            Llamar(f, "Guardar")
+            Assert.Contains("guardada", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal(1000D, CDec(servidor.Consultar("SELECT monto_aproximado FROM fin_pagos_programados WHERE origen = 'PROVEEDOR' AND proveedor_id = " & proveedor)))
+    End Sub
 End Class
