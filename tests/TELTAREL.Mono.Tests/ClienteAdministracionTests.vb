@@ -160,4 +160,22 @@ Public Class ClienteAdministracionTests
         End Using
         Assert.Equal("APROBADA", CStr(servidor.Consultar("SELECT estado FROM sis_solicitudes_autorizacion WHERE id = " & id)))
     End Sub
+
+    ' Replication: a remote site without its name is refused by the screen; registered, its token is
+    ' shown once and the central keeps the site with its folio block.
+    <Fact>
+    Public Sub SitioRemoto_SinNombreSeRechazaYRegistradoDaSuToken()
+        Dim codigo = "S" & Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Using f As New TELTAREL.AltaSitioRemotoForm(7)
+            Campo(Of TextBox)(f, "txtCodigo").Text = codigo
+            Clic(f, "Registrar")
+            Assert.Equal("El sitio necesita codigo y nombre.", Estado(f))
+            Campo(Of TextBox)(f, "txtNombre").Text = "Sitio " & codigo
+            Clic(f, "Registrar")
+            Assert.Equal("Sitio registrado. Copia el token: es la unica vez que se ve.", Estado(f))
+            Assert.Equal(f.TokenEmitido, Campo(Of TextBox)(f, "txtToken").Text)
+            Assert.False(String.IsNullOrEmpty(f.TokenEmitido))
+        End Using
+        Assert.Equal(7, CInt(servidor.Consultar("SELECT bloque_id FROM sync_sitios WHERE codigo = '" & codigo & "'")))
+    End Sub
 End Class
