@@ -37,15 +37,26 @@ Partial Public Class VentaForm
         productosFiltrados.Columns.Add("en_cero", GetType(Boolean))
 
         grid.AutoGenerateColumns = True
+        ' Las columnas se generan al enlazar (con la ventana ya creada): ahi se dejan las del cajero.
+        AddHandler grid.DataBindingComplete, Sub() ConfigurarColumnasDetalle()
         grid.DataSource = detalle
+    End Sub
+
+    Private Sub ConfigurarColumnasDetalle()
+        If Not grid.Columns.Contains("descripcion") OrElse grid.Columns("descripcion").FillWeight = 260 Then Return
         Dim visibles As New Dictionary(Of String, String) From {
             {"codigo", "Codigo"}, {"descripcion", "Articulo"}, {"cantidad", "Cantidad"}, {"precio_unitario", "Precio"},
             {"descuento_importe", "Desc."}, {"total_linea", "Importe"}, {"margen_pct", "Margen %"}}
         For Each col As DataGridViewColumn In grid.Columns
-            col.Visible = visibles.ContainsKey(col.Name) AndAlso col.Name <> "margen_pct"
+            col.Visible = visibles.ContainsKey(col.Name) AndAlso (col.Name <> "margen_pct" OrElse cajaAceptaPrecioMargen)
             If visibles.ContainsKey(col.Name) Then col.HeaderText = visibles(col.Name)
             col.ReadOnly = col.Name <> "cantidad" AndAlso col.Name <> "precio_unitario"
             If col.ValueType Is GetType(Decimal) Then col.DefaultCellStyle.Format = If(col.Name = "cantidad", "0.###", "N2")
+        Next
+        ' Anchos fijos: el relleno automatico no reparte bien con tantas columnas ocultas.
+        grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
+        For Each ancho In {("codigo", 110), ("descripcion", 290), ("cantidad", 80), ("precio_unitario", 95), ("descuento_importe", 70), ("total_linea", 105), ("margen_pct", 80)}
+            grid.Columns(ancho.Item1).Width = ancho.Item2
         Next
         grid.Columns("descripcion").FillWeight = 260
         ' Precio y cantidad se cambian con el teclado de la derecha; el precio a mano solo con permiso.
@@ -692,7 +703,7 @@ Partial Public Class VentaForm
 
     ''' <summary>La columna de margen para quien ve el costo.</summary>
     Private Sub AplicarVisibilidadCosto()
-        If grid.Columns.Contains("margen_pct") Then grid.Columns("margen_pct").Visible = True
+        If grid.Columns.Contains("margen_pct") Then grid.Columns("margen_pct").Visible = cajaAceptaPrecioMargen
     End Sub
 
 #End Region
