@@ -555,4 +555,17 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Unidades de un articulo"
+
+    ''' <summary>La unidad base y la alterna (con su factor) de un articulo, de su informacion para compra.</summary>
+    Public Function ObtenerUnidadesDeArticulo(articuloId As Integer) As UnidadesArticuloInfo
+        Dim a = ObtenerInfoParaRenglonCompra(articuloId)
+        If a Is Nothing Then Return Nothing
+        Return New UnidadesArticuloInfo With {.UnidadBaseId = a.UnidadBaseId, .UnidadBaseCodigo = a.UnidadBaseCodigo,
+            .UnidadAlternaId = If(a.UnidadAltId > 0, CType(a.UnidadAltId, Integer?), Nothing), .UnidadAlternaCodigo = a.UnidadAltCodigo,
+            .FactorConversion = If(a.FactorConversion > 0, a.FactorConversion, 1D)}
+    End Function
+
+#End Region
+
 End Module
