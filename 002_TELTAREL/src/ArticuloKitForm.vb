@@ -38,6 +38,7 @@ Public Class ArticuloKitForm
         lblEstado.SetBounds(16, 548, 810, 40)
         lblEstado.Anchor = AnchorStyles.Left Or AnchorStyles.Bottom Or AnchorStyles.Right
         Controls.AddRange({btnGuardar, btnQuitar, btnPrevisualizar, gridReparto, lblEstado})
+        AddHandler grid.DataBindingComplete, Sub() OcultarColumnas(grid, "id", "componente_articulo_id", "unidad_id", "renglon")
         AddHandler grid.SelectionChanged, Sub() Elegir()
         AddHandler txtComponente.Leave, Sub() BuscarComponente()
         AddHandler btnGuardar.Click, Sub() Guardar()
@@ -52,9 +53,6 @@ Public Class ArticuloKitForm
 
     Private Sub Cargar()
         grid.DataSource = ClienteApi.ObtenerComponentesKit(kitArticuloId)
-        For Each c In {"id", "componente_articulo_id", "unidad_id", "renglon"}
-            If grid.Columns.Contains(c) Then grid.Columns(c).Visible = False
-        Next
         lblEstado.Text = grid.Rows.Count & " componente(s)."
     End Sub
 

@@ -65,8 +65,8 @@ Public Class ArticulosForm
         y += 36
         btnNuevo.SetBounds(x, y, 100, 34)
         btnGuardar.SetBounds(x + 110, y, 120, 34)
-        btnKit.SetBounds(x + 240, y, 190, 34)
-        panelFichas.SetBounds(x, y + 42, 590, 40)
+        btnKit.SetBounds(x + 240, y, 240, 34)
+        panelFichas.SetBounds(x, y + 42, 590, 80)
         For Each entrada In {("Existencias...", CType(Function(i, c, d) New ArticuloExistenciaAlmacenForm(i, c, d), Func(Of Integer, String, String, Form))),
                            ("Minimos y maximos...", Function(i, c, d) New ArticuloLimitesInventarioForm(i, c, d)),
                            ("Ubicaciones...", Function(i, c, d) New ArticuloUbicacionSucursalForm(i, c, d)),
@@ -78,8 +78,14 @@ Public Class ArticulosForm
             AddHandler b.Click, Sub() AbrirFicha(crear)
             panelFichas.Controls.Add(b)
         Next
-        lblEstado.SetBounds(x, y + 90, 580, 60)
+        lblEstado.SetBounds(x, y + 128, 580, 60)
         Controls.AddRange({chkActivo, chkBascula, chkFraccion, btnNuevo, btnGuardar, btnKit, panelFichas, lblEstado})
+        AddHandler gridArticulos.DataBindingComplete, Sub()
+                                                          For Each c As DataGridViewColumn In gridArticulos.Columns
+                                                              c.Visible = c.Name = "codigo" OrElse c.Name = "descripcion"
+                                                              c.Width = If(c.Name = "codigo", 120, 290)
+                                                          Next
+                                                      End Sub
         AddHandler txtBuscar.KeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.SuppressKeyPress = True : Buscar()
         AddHandler gridArticulos.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then CargarArticulo(Convert.ToInt32(gridArticulos.Rows(e.RowIndex).Cells("id").Value))
         AddHandler btnNuevo.Click, Sub() Limpiar()
@@ -119,9 +125,6 @@ Public Class ArticulosForm
     Private Sub Buscar()
         Try
             gridArticulos.DataSource = ClienteApi.BuscarArticulos(txtBuscar.Text.Trim(), Nothing, True, False)
-            For Each c As DataGridViewColumn In gridArticulos.Columns
-                c.Visible = c.Name = "codigo" OrElse c.Name = "descripcion"
-            Next
         Catch ex As Exception
             lblEstado.Text = "No se pudo buscar: " & ex.Message
         End Try

@@ -48,6 +48,7 @@ Public Class ContadoresInventarioForm
         For Each r As DataRow In almacenes.Rows
             lstAlmacenes.Items.Add(Convert.ToString(r("nombre")))
         Next
+        AddHandler grid.DataBindingComplete, Sub() OcultarColumnas(grid, "id", "usuario_id", "telefono", "identificacion", "observaciones", "vigencia_desde")
         AddHandler grid.SelectionChanged, Sub() Elegir()
         AddHandler btnNuevo.Click, Sub() Limpiar()
         AddHandler btnGuardar.Click, Sub() Guardar()
@@ -57,9 +58,6 @@ Public Class ContadoresInventarioForm
 
     Private Sub Cargar(elegirId As Integer)
         grid.DataSource = ClienteApi.ObtenerContadores(False)
-        For Each c In {"id", "usuario_id", "telefono", "identificacion", "observaciones", "vigencia_desde"}
-            If grid.Columns.Contains(c) Then grid.Columns(c).Visible = False
-        Next
         grid.ClearSelection()
         Limpiar()
         For Each f As DataGridViewRow In grid.Rows

@@ -43,6 +43,7 @@ Public Class LineasArticuloForm
         btnNuevo.SetBounds(x, 270, 80, 32) : btnGuardar.SetBounds(x + 90, 270, 100, 32)
         btnSubir.SetBounds(x, 320, 80, 32) : btnBajar.SetBounds(x + 90, 320, 80, 32)
         Controls.AddRange({chkPorArticulo, chkVenta, chkTaller, chkProduccion, chkActivo, btnNuevo, btnGuardar, btnSubir, btnBajar})
+        AddHandler grid.DataBindingComplete, Sub() OcultarColumnas(grid, "id", "impuesto_id", "impuesto2_id", "impuestos_por_articulo", "empresa_id")
         AddHandler grid.SelectionChanged, Sub() Elegir()
         AddHandler btnNuevo.Click, Sub() Limpiar()
         AddHandler btnGuardar.Click, Sub() Guardar()
@@ -71,9 +72,6 @@ Public Class LineasArticuloForm
     ''' <summary>Recarga el catalogo y deja elegida la familia dada (0 = ficha vacia).</summary>
     Private Sub Cargar(elegirId As Integer)
         grid.DataSource = ClienteApi.ObtenerLineasArticuloCatalogo()
-        For Each c In {"id", "impuesto_id", "impuesto2_id", "impuestos_por_articulo", "empresa_id"}
-            If grid.Columns.Contains(c) Then grid.Columns(c).Visible = False
-        Next
         grid.ClearSelection()
         Limpiar()
         For Each f As DataGridViewRow In grid.Rows
