@@ -113,12 +113,31 @@ Public Class ClienteAdministracionTests
         Assert.Equal("Hola {{1}}, tu pedido esta listo.", CStr(servidor.Consultar("SELECT cuerpo FROM wha_plantillas WHERE nombre = '" & nombre & "'")))
     End Sub
 
+    ' The last sale that the ticket and format previews are drawn with.
+    Private Sub UnaVenta()
+        servidor.Consultar("INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, usuario_id, folio, fecha, total, estatus) " &
+                           "SELECT MIN(t.id), (SELECT MIN(id) FROM sis_sucursales), (SELECT MIN(id) FROM sis_usuarios), 1, now(), 100, 'CERRADO' FROM ven_tipos_documento t WHERE t.genero = 'VENTA'")
+    End Sub
+
+    ' Printed formats: the factory letter-size sale format is listed and its preview is a PDF.
+    <Fact>
+    Public Sub FormatoImpreso_DeFabricaSeListaYSuVistaPreviaEsUnPdf()
+        UnaVenta()
+        Using f As New TELTAREL.FormatosImpresosForm()
+            Dim lista = Campo(Of ListBox)(f, "lstFormatos")
+            lista.SelectedIndex = Enumerable.Range(0, lista.Items.Count).First(Function(i) lista.Items(i).ToString().Contains("VENTA_CARTA"))
+            Dim plantilla = Campo(Of System.Text.Json.Nodes.JsonObject)(f, "plantilla")
+            Assert.Equal("VENTA_CARTA", plantilla("codigo").ToString())
+            Dim pdf = TELTAREL.ClienteApi.VistaPreviaFormatoImpreso(plantilla.ToJsonString(), 0, Nothing, Nothing)
+            Assert.Equal("%PDF", System.Text.Encoding.ASCII.GetString(pdf, 0, 4))
+        End Using
+    End Sub
+
     ' Ticket templates: a body edited in the editor shows in the simulation of the last sale before it
     ' is saved, and saving it keeps it on the server.
     <Fact>
     Public Sub PlantillaTicket_EditadaSeSimulaYSeGuarda()
-        servidor.Consultar("INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, usuario_id, folio, fecha, total, estatus) " &
-                           "SELECT MIN(t.id), (SELECT MIN(id) FROM sis_sucursales), (SELECT MIN(id) FROM sis_usuarios), 1, now(), 100, 'CERRADO' FROM ven_tipos_documento t WHERE t.genero = 'VENTA'")
+        UnaVenta()
         Dim marca = "PRUEBA " & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
         Using f As New TELTAREL.PlantillaTicketForm()
             f.Show()
