@@ -242,7 +242,7 @@ Public Module AdminSistemaPos
         "log_embarques_gastos", "log_ordenes_taller_documentos",
         "maq_devoluciones_detalle", "maq_devoluciones",
         "maq_recepciones_productos", "maq_recepciones_detalle", "maq_recepciones", "maq_envios_detalle", "maq_envios",
-        "maq_ordenes"
+        "maq_ordenes", "tes_envios_dinero"
     }
 
     ' Catalogos generales del negocio: cada cliente los captura con su propia estructura,
@@ -272,7 +272,9 @@ Public Module AdminSistemaPos
         "cat_tipos_documento_polizas", "tes_cuentas_contables",
         "cat_terminales_bancarias", "tes_repositorios_financieros",
         "cat_cajas_copias_ticket", "cat_cajas", "cat_articulos_conversion",
-        "maq_precios", "maq_maquiladores", "log_talleres_externos"
+        "maq_precios", "maq_maquiladores", "log_talleres_externos",
+        "log_chofer_alternos", "log_vehiculo_alternos", "log_vehiculo_polizas", "log_vehiculo_remolques",
+        "tes_repositorio_autorizados", "tes_repositorio_lectores"
     }
 
     ''' <summary>

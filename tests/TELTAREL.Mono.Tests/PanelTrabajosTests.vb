@@ -177,7 +177,7 @@ Public Class PanelTrabajosTests
     End Sub
 End Class
 
-' 004: copies from the panel's command line; importing replaces the working database, so a server of its own.
+' 004: copies from the panel's command line and initialising the company: both replace the working data, so a server of their own.
 Public Class PanelCopiasTests
     Inherits PanelContraServidor
     Implements IClassFixture(Of ServidorDelPanel)
@@ -206,18 +206,38 @@ Public Class PanelCopiasTests
     <Fact>
     Public Sub Copias_ExportaImportaYDaElEstado()
         Dim archivo = Path.Combine(Path.GetTempPath(), "copia_" & Guid.NewGuid().ToString("N") & ".rpcopia")
+        servidor.Consultar("INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'COPIA1', 'Martillo', true)")
         Dim r = Consola("--copia", "exportar", archivo, "*", "prueba")
         Assert.Equal(0, r.Codigo)
         Assert.Contains("Exportado: prueba: la instalacion completa de la base " & servidor.Base, r.Salida)
         Assert.True(File.Exists(archivo))
         ' A server that is not a development machine takes the copy as its working database.
-        servidor.Consultar("DELETE FROM cat_articulos")
+        servidor.Consultar("DELETE FROM cat_articulos WHERE codigo = 'COPIA1'")
         r = Consola("--copia", "importar", archivo)
         Assert.Equal(0, r.Codigo)
         Assert.Contains("este servidor trabaja ahora sobre " & servidor.Base & ".", r.Salida)
-        Assert.Equal(3L, CLng(servidor.Consultar("SELECT count(*) FROM cat_articulos")))
+        Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM cat_articulos WHERE codigo = 'COPIA1'")))
         r = Consola("--copia", "estado", "prueba")
         Assert.Equal("teltarel_prueba: no existe", r.Salida.Trim())
+    End Sub
+    ' Initialising the company asks for the master key (a wrong one is refused by the server) and leaves it as new.
+    <Fact>
+    Public Sub Inicializar_ConLaClaveMaestraBorraLosDatosDeLaEmpresa()
+        servidor.Consultar("INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'INIC1', 'Pinzas', true)")
+        Using dialogos As New Dialogos(), f As New InicializarForm()
+            f.Show()
+            Dim estado = Campo(Of Label)(f, "lblEstado"), boton = Campo(Of Button)(f, "btnInicializar")
+            Campo(Of TextBox)(f, "txtClave").Text = "otra"
+            Llamar(f, "Inicializar", Nothing, EventArgs.Empty)
+            Esperar(Function() boton.Enabled AndAlso estado.Text <> "" AndAlso Not estado.Text.StartsWith("Inicializando"))
+            Assert.Contains("Clave maestra incorrecta. Se cancelo la inicializacion del sistema.", estado.Text)
+            Campo(Of TextBox)(f, "txtClave").Text = "REEMPLAZAR-CON-CLAVE-MAESTRA"
+            Llamar(f, "Inicializar", Nothing, EventArgs.Empty)
+            Esperar(Function() dialogos.Textos.Count = 1, 300)
+            Assert.Contains(" quedo inicializada en ", dialogos.Ultimo())
+        End Using
+        Assert.Equal(0L, CLng(servidor.Consultar("SELECT count(*) FROM cat_articulos WHERE codigo = 'INIC1'")))
+        Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM sis_usuarios WHERE usuario = 'admin'")))
     End Sub
 End Class
 
