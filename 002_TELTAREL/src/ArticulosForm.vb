@@ -166,7 +166,7 @@ Public Class ArticulosForm
         cboImpuesto.SelectedValue = If(Entero("impuesto_id"), 0)
         cboTipoProducto.SelectedValue = If(Texto("tipo_producto") = "", "COMPRA", Texto("tipo_producto"))
         txtCosto.Text = Numero("costo_ultimo").ToString("0.####")
-        txtPrecio.Text = Numero("precio_venta1").ToString("0.####")
+        txtPrecio.Text = ""
         txtPrecio.Enabled = False
         chkActivo.Checked = Texto("activo") = "Si" : chkBascula.Checked = Texto("usa_bascula") = "Si" : chkFraccion.Checked = Texto("permite_fraccion") = "Si"
         lblEstado.Text = Texto("codigo") & ": " & If(chkActivo.Checked, "activo", "inactivo") & ". El precio se cambia en sus listas de precios."
@@ -201,7 +201,8 @@ Public Class ArticulosForm
             MessageBox.Show("Elige la unidad base del articulo.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
         End If
         Dim costo, precio As Decimal
-        If Not Decimal.TryParse(txtCosto.Text.Trim(), costo) OrElse costo < 0D OrElse Not Decimal.TryParse(txtPrecio.Text.Trim(), precio) OrElse precio < 0D Then
+        If Not Decimal.TryParse(txtCosto.Text.Trim(), costo) OrElse costo < 0D OrElse
+           (detalle Is Nothing AndAlso (Not Decimal.TryParse(txtPrecio.Text.Trim(), precio) OrElse precio < 0D)) Then
             MessageBox.Show("El costo y el precio deben ser numeros no negativos.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
         End If
         Dim dto As New ArticuloGuardarDTO With {
