@@ -806,6 +806,11 @@ Partial Public Module ClienteApi
         Return ObtenerJson(Of List(Of TerminalOpcionCobroDTO))($"/api/cajas/{cajaId}/terminales-cobro?formaPagoId={formaPagoId}")
     End Function
 
+    ''' <summary>El panel de clientes: datos, saldo, y si les falta algo para facturar.</summary>
+    Public Function ObtenerCatalogoClientes(filtro As String, soloNoListosFacturar As Boolean, soloListosFacturar As Boolean, soloPendientesValidar As Boolean) As DataTable
+        Return ApiTabla($"/api/cxc/catalogo-clientes?filtro={Uri.EscapeDataString(If(filtro, ""))}&soloNoListosFacturar={soloNoListosFacturar}&soloListosFacturar={soloListosFacturar}&soloPendientesValidar={soloPendientesValidar}")
+    End Function
+
 #End Region
 
 End Module

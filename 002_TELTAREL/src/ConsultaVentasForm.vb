@@ -7,6 +7,7 @@ Public Class ConsultaVentasForm
     Inherits Form
 
     Private ReadOnly tipoCodigo As String
+    Private procesoNegocio As String
     Private ReadOnly dtpDesde As New DateTimePicker With {.Format = DateTimePickerFormat.Short}
     Private ReadOnly dtpHasta As New DateTimePicker With {.Format = DateTimePickerFormat.Short}
     Private ReadOnly txtFiltro As New TextBox
@@ -37,11 +38,27 @@ Public Class ConsultaVentasForm
         Consultar()
     End Sub
 
+    ''' <summary>Todos los movimientos de venta, de cualquier tipo.</summary>
+    Public Sub New()
+        Me.New(CStr(Nothing))
+        Text = "Consulta de todos los movimientos de venta"
+    End Sub
+
+    ''' <summary>Los documentos de un proceso de negocio (VENTA_MOSTRADOR: los tickets), con el texto
+    ''' de busqueda (un cliente) ya puesto.</summary>
+    Public Sub New(cliente As String, procesoNegocio As String)
+        Me.New(CStr(Nothing))
+        Me.procesoNegocio = procesoNegocio
+        txtFiltro.Text = If(cliente, "")
+        Text = "Consulta de ventas " & If(procesoNegocio = "VENTA_MOSTRADOR", "de mostrador", procesoNegocio)
+        Consultar()
+    End Sub
+
     Private Sub Consultar()
         Dim folio As Long
         Dim folioFiltro As Long? = If(Long.TryParse(txtFolio.Text.Trim(), folio), folio, CType(Nothing, Long?))
         Try
-            Dim tabla = ClienteApi.ObtenerVentasParaConsulta(Nothing, Nothing, dtpDesde.Value.Date, dtpHasta.Value.Date, folioFiltro, tipoCodigo, txtFiltro.Text.Trim(), Nothing, Nothing, Nothing, Nothing)
+            Dim tabla = ClienteApi.ObtenerVentasParaConsulta(Nothing, Nothing, dtpDesde.Value.Date, dtpHasta.Value.Date, folioFiltro, tipoCodigo, txtFiltro.Text.Trim(), procesoNegocio, Nothing, Nothing, Nothing)
             grid.DataSource = tabla
             If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
             lblConteo.Text = tabla.Rows.Count & " documento(s)"
