@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Movimiento de inventario: entradas y salidas de un almacen por tipo de documento (POST /api/inventario/movimiento).
-''' esMerma: solo salida por merma; inversa: solo entrada por movimiento inverso de merma (ajuste de sobrantes);
+''' esMerma: solo salida por merma; inversa (aunque venga con esMerma): solo entrada por movimiento inverso de merma (sobrantes);
 ''' desdeCaja: abierta desde la caja, con letra grande para la pantalla tactil.
 ''' </summary>
 Public Class MovimientoInventarioForm
@@ -27,13 +27,13 @@ Public Class MovimientoInventarioForm
         ("IS1201", "Salida por muestra"), ("IS1301", "Salida por destruccion")}
 
     Public Sub New(esMerma As Boolean, desdeCaja As Boolean, inversa As Boolean)
-        Text = If(esMerma, "Merma", If(inversa, "Ajuste sobrantes (merma inversa)", "Movimiento de inventario"))
+        Text = If(inversa, "Ajuste sobrantes (merma inversa)", If(esMerma, "Merma", "Movimiento de inventario"))
         Width = 820
         Height = 560
         StartPosition = FormStartPosition.CenterParent
         If desdeCaja Then Font = New Font("Segoe UI", 12)
-        Dim tipos = TiposGenerales.Where(Function(t) Not esMerma AndAlso Not inversa OrElse
-                                                     (esMerma AndAlso t.Item1 = "IS0901") OrElse (inversa AndAlso t.Item1 = "IE0902")).ToList()
+        ' La caja abre la inversa con las dos banderas: la inversa manda.
+        Dim tipos = TiposGenerales.Where(Function(t) If(inversa, t.Item1 = "IE0902", Not esMerma OrElse t.Item1 = "IS0901")).ToList()
         Dim dtTipos As New DataTable()
         dtTipos.Columns.Add("codigo", GetType(String))
         dtTipos.Columns.Add("nombre", GetType(String))
