@@ -85,8 +85,7 @@ Public Class ChecadasEmpleadoForm
             Dim dt = ClienteApi.ChecadoresChecadasPorEmpleado(dtpDesde.Value.Date, dtpHasta.Value.Date,
                 modNominaUi.IdSeleccionado(cboEmpleado), modNominaUi.IdSeleccionado(cboSucursal), cboEstado.Text)
             grid.DataSource = dt
-            modNominaUi.OcultarColumnasGrid(grid, "id_empleado", "id_sucursal", "estado_filtro", "comida_min", "hora_apertura",
-                                            "limite_checar", "tope_entrada", "estado_jornada", "sucursal_reloj")
+            SelectorColumnasGrid.NuncaOfrecer(grid, {"id_empleado", "id_sucursal", "estado_filtro", "comida_min", "hora_apertura", "limite_checar", "tope_entrada", "estado_jornada", "sucursal_reloj"})
             lblEstado.ForeColor = Color.Black
             lblEstado.Text = $"{dt.Rows.Count} dia(s)."
         Catch ex As Exception

@@ -103,8 +103,7 @@ Public Class ConceptosNominaForm
     Private Sub CargarConceptos()
         Try
             gridConceptos.DataSource = ClienteApi.NominaConceptos(True)
-            modNominaUi.OcultarColumnasGrid(gridConceptos, "id", "regla_id", "periodo_id", "regla_codigo", "factor", "periodicidad",
-                                            "editable_prenomina", "removible", "requiere_aprobacion", "tipo_valor")
+            SelectorColumnasGrid.NuncaOfrecer(gridConceptos, {"id", "regla_id", "periodo_id", "regla_codigo", "factor", "periodicidad", "editable_prenomina", "removible", "requiere_aprobacion", "tipo_valor"})
             gridConceptos.ClearSelection()
         Catch ex As Exception
             Avisar(ex.Message, True)
@@ -265,7 +264,7 @@ Public Class ConceptosNominaForm
         Try
             Dim reglas = ClienteApi.NominaReglas(True)
             gridReglas.DataSource = reglas
-            modNominaUi.OcultarColumnasGrid(gridReglas, "id")
+            SelectorColumnasGrid.NuncaOfrecer(gridReglas, {"id"})
             gridReglas.ClearSelection()
             Dim activo = modNominaUi.IdSeleccionado(cboRegla)
             modNominaUi.PoblarComboDe(cboRegla, reglas, "id", "nombre", "(Sin regla)")

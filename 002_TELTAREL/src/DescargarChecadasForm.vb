@@ -84,7 +84,7 @@ Public Class DescargarChecadasForm
     Private Sub CargarBitacora()
         Try
             gridBitacora.DataSource = ClienteApi.ChecadoresBitacoraDescargas(Date.Today.AddDays(-30), Date.Today)
-            modNominaUi.OcultarColumnasGrid(gridBitacora, "id", "reloj_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridBitacora, {"id", "reloj_id"})
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try

@@ -96,6 +96,7 @@ Public Class EmpleadosNominaForm
         AddHandler txtBuscar.TextChanged, Sub() If Not cargando Then Cargar()
         AddHandler chkInactivos.CheckedChanged, Sub() Cargar()
         AddHandler cboFiltroSucursal.SelectedIndexChanged, Sub() If Not cargando Then Cargar()
+        SelectorColumnasGrid.NuncaOfrecer(grid, {"id", "nombre", "apellido", "sueldo", "sucursal_id", "puesto_id", "periodo_id", "jefe_id", "tipo_empleado_checada_id"})
 
         SelectorColumnasGrid.Declarar(grid,
             SelectorColumnasGrid.ColumnaVisible("numero_empleado", "Num.", 60),
@@ -131,9 +132,8 @@ Public Class EmpleadosNominaForm
         Try
             cargando = True
             grid.DataSource = ClienteApi.NominaEmpleados(modNominaUi.IdSeleccionado(cboFiltroSucursal), txtBuscar.Text.Trim(), chkInactivos.Checked)
-            For Each c As DataGridViewColumn In grid.Columns
-                If c.Name.EndsWith("_id") OrElse c.Name = "id" OrElse c.Name = "nombre" OrElse c.Name = "apellido" OrElse c.Name = "sueldo" Then c.Visible = False
-            Next
+            SelectorColumnasGrid.NuncaOfrecer(grid, grid.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.Name).
+                Where(Function(c) c.EndsWith("_id") OrElse c = "id" OrElse c = "nombre" OrElse c = "apellido" OrElse c = "sueldo").ToList())
             grid.ClearSelection()
         Catch ex As Exception
             Avisar(ex.Message, True)

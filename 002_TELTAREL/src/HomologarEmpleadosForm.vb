@@ -61,9 +61,9 @@ Public Class HomologarEmpleadosForm
     Private Sub CargarPadron()
         Try
             gridPadron.DataSource = ClienteApi.ChecadoresEmpleadosReloj(modNominaUi.IdSeleccionado(cboReloj), chkSoloSin.Checked)
-            modNominaUi.OcultarColumnasGrid(gridPadron, "id", "reloj_origen_id", "empleado_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridPadron, {"id", "reloj_origen_id", "empleado_id"})
             gridSugeridas.DataSource = ClienteApi.ChecadoresHomologacionesSugeridas()
-            modNominaUi.OcultarColumnasGrid(gridSugeridas, "empleado_reloj_id", "empleado_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridSugeridas, {"empleado_reloj_id", "empleado_id"})
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try

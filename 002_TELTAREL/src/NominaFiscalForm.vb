@@ -129,7 +129,7 @@ Public Class NominaFiscalForm
         gridEmisores.Anchor = AnchorStyles.Top Or AnchorStyles.Left
         Campos(tab, 625, 12, ("RFC", txtRfc, 160), ("Razon social", txtNombreEmisor, 380), ("Regimen fiscal", cboRegimenEmisor, 300),
                ("CP de expedicion", txtCpExpedicion, 90), ("Registro patronal", txtRegistroPatronal, 160), ("Serie", txtSerie, 80),
-               ("CURP (persona fisica)", txtCurpEmisor, 220), ("Usuario del PAC", txtUsuarioPac, 200), ("Clave del PAC", txtClavePac, 200))
+               ("CURP (si es persona)", txtCurpEmisor, 220), ("Usuario del PAC", txtUsuarioPac, 200), ("Clave del PAC", txtClavePac, 200))
         chkSandbox.Location = New Point(760, 285)
         chkEmisorDefault.Location = New Point(920, 285)
         Dim btnNuevo As New Button With {.Text = "Nuevo", .Name = "bNuevoEmisor", .Left = 625, .Top = 316, .Width = 110, .Height = 32}
@@ -137,9 +137,9 @@ Public Class NominaFiscalForm
         tab.Controls.AddRange({gridEmisores, chkSandbox, chkEmisorDefault, btnNuevo, btnGuardar})
         tab.Controls.Add(New Label With {.Text = "Emisor de cada sucursal (elige la sucursal y el emisor de arriba)", .Left = 10, .Top = 320, .Width = 600})
         modNominaUi.PrepararGrid(gridSucursales)
-        gridSucursales.SetBounds(10, 344, 600, 240)
-        Dim btnAsignar As New Button With {.Text = "Asignar emisor", .Name = "bAsignarEmisor", .Left = 10, .Top = 590, .Width = 140, .Height = 30}
-        Dim btnQuitar As New Button With {.Text = "Quitar", .Name = "bQuitarEmisor", .Left = 160, .Top = 590, .Width = 100, .Height = 30}
+        gridSucursales.SetBounds(10, 344, 600, 200)
+        Dim btnAsignar As New Button With {.Text = "Asignar emisor", .Name = "bAsignarEmisor", .Left = 10, .Top = 550, .Width = 140, .Height = 30}
+        Dim btnQuitar As New Button With {.Text = "Quitar", .Name = "bQuitarEmisor", .Left = 160, .Top = 550, .Width = 100, .Height = 30}
         tab.Controls.AddRange({gridSucursales, btnAsignar, btnQuitar})
         Catalogo(cboRegimenEmisor, "c_RegimenFiscal")
         AddHandler btnNuevo.Click, Sub() MostrarEmisor(New EmisorNominaDTO With {.Activo = True})
@@ -174,9 +174,9 @@ Public Class NominaFiscalForm
     Private Sub CargarEmisores()
         Try
             gridEmisores.DataSource = ClienteApi.NominaFiscalEmisores()
-            modNominaUi.OcultarColumnasGrid(gridEmisores, "id", "curp_emisor")
+            SelectorColumnasGrid.NuncaOfrecer(gridEmisores, {"id", "curp_emisor"})
             gridSucursales.DataSource = ClienteApi.NominaFiscalEmisorPorSucursal()
-            modNominaUi.OcultarColumnasGrid(gridSucursales, "sucursal_id", "config_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridSucursales, {"sucursal_id", "config_id"})
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try
@@ -262,7 +262,7 @@ Public Class NominaFiscalForm
     Private Sub CargarEmpleados()
         Try
             gridFiscalEmpleados.DataSource = ClienteApi.NominaFiscalEmpleados()
-            modNominaUi.OcultarColumnasGrid(gridFiscalEmpleados, "empleado_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridFiscalEmpleados, {"empleado_id"})
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try
@@ -382,9 +382,9 @@ Public Class NominaFiscalForm
     Private Sub CargarMapeo()
         Try
             gridMapeo.DataSource = ClienteApi.NominaFiscalMapeo()
-            modNominaUi.OcultarColumnasGrid(gridMapeo, "id", "concepto_id", "otorgado_forma_general")
+            SelectorColumnasGrid.NuncaOfrecer(gridMapeo, {"id", "concepto_id", "otorgado_forma_general"})
             gridPendientes.DataSource = ClienteApi.NominaFiscalMapeoPendientes()
-            modNominaUi.OcultarColumnasGrid(gridPendientes, "concepto_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridPendientes, {"concepto_id"})
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try
@@ -448,7 +448,7 @@ Public Class NominaFiscalForm
     Private Sub CargarPrenominas()
         Try
             gridPrenominas.DataSource = ClienteApi.NominaPrenominas(modNominaUi.IdSeleccionado(cboSucursalTimbrar), Date.Today.AddDays(-92), Date.Today.AddDays(31))
-            modNominaUi.OcultarColumnasGrid(gridPrenominas, "periodo_id", "sucursal_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridPrenominas, {"periodo_id", "sucursal_id"})
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try
@@ -457,7 +457,7 @@ Public Class NominaFiscalForm
     Private Sub CargarTimbres()
         Try
             gridTimbres.DataSource = ClienteApi.NominaFiscalTimbres(prenominaId)
-            modNominaUi.OcultarColumnasGrid(gridTimbres, "empleado_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridTimbres, {"empleado_id"})
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try

@@ -155,7 +155,7 @@ Public Class PrenominaForm
                         e.Retardos, e.SueldoBase, e.Bonos, e.Viajes, e.DescuentoFaltas, e.Deducciones, e.Prestamos, e.SaldoPrestamos, e.Adelantos, e.Neto)
         Next
         gridEmpleados.DataSource = dt
-        modNominaUi.OcultarColumnasGrid(gridEmpleados, "EmpleadoId", "TipoPago", "Viajes")
+        SelectorColumnasGrid.NuncaOfrecer(gridEmpleados, {"EmpleadoId", "TipoPago", "Viajes"})
         modNominaUi.FormatearColumnasMoneda(gridEmpleados, "SueldoBase", "Bonos", "DescuentoFaltas", "Deducciones", "Prestamos", "SaldoPrestamos", "Adelantos", "Neto")
         lblTotales.Text = $"{c.Empleados.Count} empleados   Sueldos {FormatoPos.Moneda(c.TotalSueldoBase)}   Bonos {FormatoPos.Moneda(c.TotalBonos)}   " &
                           $"Deducciones {FormatoPos.Moneda(c.TotalDeducciones)}   Neto {FormatoPos.Moneda(c.TotalNeto)}   Estado: {c.Estado}"

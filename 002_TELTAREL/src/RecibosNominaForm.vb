@@ -76,7 +76,7 @@ Public Class RecibosNominaForm
         End If
         Try
             gridPrenominas.DataSource = ClienteApi.NominaPrenominas(modNominaUi.IdSeleccionado(cboSucursal), dtpDesde.Value.Date, dtpHasta.Value.Date)
-            modNominaUi.OcultarColumnasGrid(gridPrenominas, "periodo_id", "sucursal_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridPrenominas, {"periodo_id", "sucursal_id"})
             modNominaUi.FormatearColumnasMoneda(gridPrenominas, "total_neto", "neto", "pagado")
             lblEstado.Text = ""
         Catch ex As Exception
@@ -103,7 +103,7 @@ Public Class RecibosNominaForm
             For Each c As DataGridViewColumn In gridEmpleados.Columns
                 c.ReadOnly = c.Name <> "imprimir"
             Next
-            modNominaUi.OcultarColumnasGrid(gridEmpleados, "empleado_id")
+            SelectorColumnasGrid.NuncaOfrecer(gridEmpleados, {"empleado_id"})
             modNominaUi.FormatearColumnasMoneda(gridEmpleados, "neto")
             Avisar($"Prenomina #{id}: {dt.Rows.Count} recibo(s).", False)
         Catch ex As Exception

@@ -95,7 +95,7 @@ Public Class RelojesForm
         Try
             RemoveHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
             grid.DataSource = ClienteApi.ChecadoresRelojes(True)
-            modNominaUi.OcultarColumnasGrid(grid, "id", "sucursal_id", "machine_number", "usa_adms")
+            SelectorColumnasGrid.NuncaOfrecer(grid, {"id", "sucursal_id", "machine_number", "usa_adms"})
             grid.ClearSelection()
         Catch ex As Exception
             Avisar(ex.Message, True)

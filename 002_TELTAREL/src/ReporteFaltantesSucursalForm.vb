@@ -82,7 +82,7 @@ Public Class ReporteFaltantesSucursalForm
         Dim vista As New DataView(datos)
         If chkSoloAgotados.Checked AndAlso datos.Columns.Contains("sin_existencia") Then vista.RowFilter = "sin_existencia = true"
         grid.DataSource = vista
-        modNominaUi.OcultarColumnasGrid(grid, "sin_existencia")
+        SelectorColumnasGrid.NuncaOfrecer(grid, {"sin_existencia"})
         lblEstado.ForeColor = Color.Black
         lblEstado.Text = $"{vista.Count} articulo(s) por surtir."
     End Sub

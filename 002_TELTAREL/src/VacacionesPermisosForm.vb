@@ -118,7 +118,7 @@ Public Class VacacionesPermisosForm
             vac.Grid.DataSource = ClienteApi.NominaVacaciones(0, sucursal, cboEstado.Text)
             per.Grid.DataSource = ClienteApi.NominaPermisos(0, sucursal, cboEstado.Text)
             For Each g In {vac.Grid, per.Grid}
-                modNominaUi.OcultarColumnasGrid(g, "id", "empleado_id", "sucursal_id", "tipo", "tomada", "pagada", "usuario_id", "con_goce_sueldo")
+                SelectorColumnasGrid.NuncaOfrecer(g, {"id", "empleado_id", "sucursal_id", "tipo", "tomada", "pagada", "usuario_id", "con_goce_sueldo"})
             Next
         Catch ex As Exception
             Avisar(ex.Message, True)
