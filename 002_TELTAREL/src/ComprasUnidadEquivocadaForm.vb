@@ -2,7 +2,7 @@
 ''' Compras capturadas en la unidad equivocada (piezas por cajas, kilos por bultos): el servidor
 ''' lista los renglones cuyo costo no cuadra con el precio de venta y propone la unidad y la
 ''' cantidad corregida. Se marcan, se ve la vista previa y, con un motivo, se corrigen en
-''' /api/inventario/unidad-compra/corregir con la ficha de la vista previa.
+''' /api/inventario/unidad-compra/corregir (con la autorizacion de un supervisor si no se tiene el permiso).
 ''' </summary>
 Public Class ComprasUnidadEquivocadaForm
     Inherits Form
@@ -15,7 +15,6 @@ Public Class ComprasUnidadEquivocadaForm
     Private ReadOnly txtMotivo As New TextBox
     Private ReadOnly lblEstado As New Label With {.AutoSize = False}
     Private renglones As New List(Of RenglonUnidadSospechosaDTO)
-    Private ficha As String
 
     Public Sub New()
         Text = "Compras con unidad equivocada"
@@ -42,7 +41,6 @@ Public Class ComprasUnidadEquivocadaForm
         AddHandler btnBuscar.Click, Sub() Buscar()
         AddHandler btnVista.Click, Sub() Corregir(False)
         AddHandler btnCorregir.Click, Sub() Corregir(True)
-        AddHandler grid.CellValueChanged, Sub() ficha = Nothing
         AddHandler grid.CurrentCellDirtyStateChanged, Sub() If grid.IsCurrentCellDirty Then grid.CommitEdit(DataGridViewDataErrorContexts.Commit)
         TemaVisual.AplicarTema(Me)
         AddHandler Shown, Sub() Buscar()
@@ -73,7 +71,6 @@ Public Class ComprasUnidadEquivocadaForm
             For Each c As DataGridViewColumn In grid.Columns
                 c.ReadOnly = c.Name <> "corregir"
             Next
-            ficha = Nothing
             Avisar(renglones.Count & " renglon(es) sospechoso(s).", False)
         Catch ex As Exception
             Avisar(ex.Message, True)
@@ -104,22 +101,11 @@ Public Class ComprasUnidadEquivocadaForm
         Dim req As New CorregirUnidadCompraRequestDTO With {.DetalleIds = ids, .Motivo = txtMotivo.Text.Trim(),
             .UsuarioId = Sesion.UsuarioActualID, .ConKardex = chkKardex.Checked}
         Try
-            If aplicar AndAlso ficha Is Nothing Then ficha = ClienteApi.CorregirUnidadCompraVistaPrevia(req).LlaveFicha
-            Dim r As CorreccionUnidadResultadoDTO
-            If aplicar Then
-                req.Aplicar = True
-                req.Ficha = ficha
-                r = ClienteApi.CorregirUnidadCompra(req)
-            Else
-                r = ClienteApi.CorregirUnidadCompraVistaPrevia(req)
-                ficha = r.LlaveFicha
-            End If
+            req.Aplicar = aplicar
+            Dim r = If(aplicar, ClienteApi.CorregirUnidadCompra(req), ClienteApi.CorregirUnidadCompraVistaPrevia(req))
             Dim texto = If(aplicar, "Listo: ", "Vista previa: ") & r.Renglones & " renglon(es) en " & r.Compras & " compra(s)" &
                 If(r.SoloEtiqueta > 0, ", " & r.SoloEtiqueta & " solo de etiqueta", "") & If(r.SoloCosto > 0, ", " & r.SoloCosto & " solo de costo", "") & "."
-            If aplicar Then
-                ficha = Nothing
-                Buscar()
-            End If
+            If aplicar Then Buscar()
             Avisar(texto, False)
         Catch ex As Exception
             Avisar("No se pudo corregir: " & ex.Message, True)

@@ -2,7 +2,8 @@
 ''' Correccion de costos de una compra ya guardada: se abre la compra (por su id o buscando su folio),
 ''' se escribe el costo correcto de los renglones equivocados (columna "nuevo") y los cargos, se ve
 ''' la vista previa (totales, saldo y kardex antes y despues) y, con un motivo, se aplica en
-''' /api/compras/{id}/corregir-costos con la ficha que dio la vista previa.
+''' /api/compras/{id}/corregir-costos (el servidor pide la autorizacion de un supervisor a quien no
+''' tiene el permiso de ajustar costos sin clave).
 ''' </summary>
 Public Class CorregirCostosCompraForm
     Inherits Form
@@ -19,7 +20,6 @@ Public Class CorregirCostosCompraForm
     Private ReadOnly lblDetalle As New Label With {.AutoSize = False}
     Private documentoId As Long
     Private vista As CorreccionCostosVistaDTO
-    Private ficha As String
 
     Public Sub New(documentoId As Long)
         Text = "Corregir costos de una compra"
@@ -52,7 +52,6 @@ Public Class CorregirCostosCompraForm
 
         AddHandler btnAbrir.Click, Sub() AbrirPorFolio()
         AddHandler txtFolio.KeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then AbrirPorFolio()
-        AddHandler grid.CellEndEdit, Sub() ficha = Nothing
         AddHandler btnVista.Click, Sub() Corregir(False)
         AddHandler btnAplicar.Click, Sub() Corregir(True)
         TemaVisual.AplicarTema(Me)
@@ -81,7 +80,6 @@ Public Class CorregirCostosCompraForm
         Try
             vista = ClienteApi.ObtenerCorreccionCostosCompra(id)
             documentoId = id
-            ficha = Nothing
             lblCompra.Text = vista.Tipo & " " & vista.Folio & "  ·  " & vista.Proveedor & "  ·  " & vista.Fecha.ToString("dd/MM/yyyy") &
                              "  ·  total " & FormatoPos.MonedaConSigno(vista.Total) & "  ·  saldo " & FormatoPos.MonedaConSigno(vista.Saldo)
             Dim t As New DataTable
@@ -147,14 +145,7 @@ Public Class CorregirCostosCompraForm
             Return
         End If
         Try
-            If aplicar AndAlso ficha Is Nothing Then
-                req.Aplicar = False
-                ficha = ClienteApi.CorregirCostosCompra(req).LlaveFicha
-                req.Aplicar = True
-            End If
-            req.Ficha = ficha
             Dim r = ClienteApi.CorregirCostosCompra(req)
-            ficha = If(aplicar, Nothing, r.LlaveFicha)
             Dim texto = If(aplicar, "Listo: costos corregidos. ", "Vista previa: ") &
                 "total " & FormatoPos.MonedaConSigno(r.TotalAntes) & " -> " & FormatoPos.MonedaConSigno(r.TotalDespues) &
                 ", saldo " & FormatoPos.MonedaConSigno(r.SaldoAntes) & " -> " & FormatoPos.MonedaConSigno(r.SaldoDespues) & Environment.NewLine &
