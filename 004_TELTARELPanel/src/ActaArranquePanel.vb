@@ -17,7 +17,8 @@ Public Module ActaArranquePanel
         IO.File.WriteAllText(archivo, html, New UTF8Encoding(True))
         ' UseShellExecute is off by default in .NET 8. Without it, starting an .html path
         ' fails instead of opening the default browser.
-        Process.Start(New ProcessStartInfo(archivo) With {.UseShellExecute = True})
+        ' Off Windows (Mono has no file associations) the desktop's opener, xdg-open, opens it.
+        Process.Start(If(Net48Compat.IsWindows(), New ProcessStartInfo(archivo) With {.UseShellExecute = True}, New ProcessStartInfo("xdg-open", """" & archivo & """")))
     End Sub
 
 End Module

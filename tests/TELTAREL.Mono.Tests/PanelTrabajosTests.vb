@@ -175,6 +175,40 @@ Public Class PanelTrabajosTests
             End Using
         End Using
     End Sub
+    ' The tablet certificate: the QR of the root's address on the LAN and the root's fingerprint from the service.
+    <Fact>
+    Public Sub CertificadoTableta_QrYHuellaDeLaRaiz()
+        Using f As New CertificadoTabletaForm()
+            f.Show()
+            Dim huella = Campo(Of Label)(f, "lblHuella")
+            Esperar(Function() huella.Text <> "")
+            Assert.StartsWith("Huella SHA-256 de la raiz (compara con la de la tableta):", huella.Text)
+            Assert.Matches(":" & servidor.Puerto & "/api/certificado/raiz$", Campo(Of Label)(f, "lblUrl").Text)
+            Assert.NotNull(Campo(Of PictureBox)(f, "imagenQr").Image)
+        End Using
+    End Sub
+
+    ' The start-up report is made by the server and opened in the machine's browser (here a recorder on PATH).
+    <Fact>
+    Public Sub ActaArranque_SeAbreEnElNavegador()
+        Dim bin = Path.Combine(Path.GetTempPath(), "navegador_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(bin)
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "cp ""$1"" '" & bin & "/abierta.html'" & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(bin, "xdg-open")).WaitForExit()
+        Dim ruta = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & ruta)
+        Try
+            Using dialogos As New Dialogos(), f As New ActaArranqueForm()
+                f.Show()
+                Llamar(f, "Abrir")
+                Esperar(Function() File.Exists(Path.Combine(bin, "abierta.html")) OrElse dialogos.Textos.Count > 0)
+                Assert.Empty(dialogos.Textos)
+            End Using
+            Assert.Contains("Empresa 1", File.ReadAllText(Path.Combine(bin, "abierta.html")))
+        Finally
+            Environment.SetEnvironmentVariable("PATH", ruta)
+        End Try
+    End Sub
 End Class
 
 ' 004: copies from the panel's command line and initialising the company: both replace the working data, so a server of their own.
