@@ -59,8 +59,8 @@ Public Class EmpresasHermanasForm
             RemoveHandler grid.SelectionChanged, AddressOf Elegir
             grid.Rows.Clear()
             For Each h In hermanas
-                grid.Rows.Add(h.Nombre, h.Rfc, h.ClienteCodigo, h.ProveedorCodigo, (h.NosDebeAqui + h.NosDebeAlla).ToString("C2"),
-                              (h.LeDebemosAqui + h.LeDebemosAlla).ToString("C2"))
+                grid.Rows.Add(h.Nombre, h.Rfc, h.ClienteCodigo, h.ProveedorCodigo, FormatoPos.Moneda(h.NosDebeAqui + h.NosDebeAlla),
+                              FormatoPos.Moneda(h.LeDebemosAqui + h.LeDebemosAlla))
             Next
             grid.ClearSelection()
             AddHandler grid.SelectionChanged, AddressOf Elegir
@@ -79,8 +79,8 @@ Public Class EmpresasHermanasForm
         chkPagosAuto.Checked = actual.PagosAutomatico
         dtpPagosDesde.Checked = actual.PagosDesde.HasValue
         If actual.PagosDesde.HasValue Then dtpPagosDesde.Value = actual.PagosDesde.Value
-        lblCuentas.Text = $"Nos debe aqui: {actual.NosDebeAqui:C2}   alla: {actual.NosDebeAlla:C2}{Environment.NewLine}" &
-            $"Le debemos aqui: {actual.LeDebemosAqui:C2}   alla: {actual.LeDebemosAlla:C2}{Environment.NewLine}" &
+        lblCuentas.Text = $"Nos debe aqui: {FormatoPos.Moneda(actual.NosDebeAqui)}   alla: {FormatoPos.Moneda(actual.NosDebeAlla)}{Environment.NewLine}" &
+            $"Le debemos aqui: {FormatoPos.Moneda(actual.LeDebemosAqui)}   alla: {FormatoPos.Moneda(actual.LeDebemosAlla)}{Environment.NewLine}" &
             $"Sus pagos llegan a: {If(actual.PagosRepositorio = "", "(sin cuenta)", actual.PagosRepositorio)} {actual.PagosBanco}"
         lblEstado.Text = ""
     End Sub

@@ -65,7 +65,7 @@ Public Class HermanasMovimientosForm
             grid.Rows.Clear()
             For Each m In movimientos
                 grid.Rows.Add(m.Direccion, If(m.ClaseTexto = "", m.Clase, m.ClaseTexto), m.OtraEmpresa, Trim(m.OrigenTipo & " " & m.OrigenFolio),
-                              m.Total.ToString("C2"), m.Estado, m.CreadoEn.ToString("g"), Trim(m.GeneradoTipo & " " & m.GeneradoFolio),
+                              FormatoPos.Moneda(m.Total), m.Estado, m.CreadoEn.ToString("g"), Trim(m.GeneradoTipo & " " & m.GeneradoFolio),
                               Trim(m.ResueltoPor & " " & If(m.ResueltoEn.HasValue, m.ResueltoEn.Value.ToString("g"), "")), m.Motivo)
             Next
             grid.ClearSelection()

@@ -13,10 +13,13 @@ Public Class WhatsAppEventosForm
     Private ReadOnly grid As New DataGridView With {.AllowUserToAddRows = False, .RowHeadersVisible = False,
         .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AutoGenerateColumns = False}
     Private ReadOnly colPlantilla As New DataGridViewComboBoxColumn With {.Name = "Plantilla", .HeaderText = "Plantilla", .Width = 220,
-        .DisplayMember = "Nombre", .ValueMember = "Id", .FlatStyle = FlatStyle.Flat}
+        .FlatStyle = FlatStyle.Flat}
     Private ReadOnly lblEstado As New Label With {.AutoSize = False}
 
     Private eventos As New List(Of EventoDTO)
+    ' La celda de plantilla lleva el texto de la opcion; el id sale de aqui al guardar.
+    Private ReadOnly plantillaPorEtiqueta As New Dictionary(Of String, Integer)
+    Private Const SinPlantilla As String = "(sin plantilla)"
     Private ReadOnly cambiados As New HashSet(Of Integer)
 
     Public Sub New()
@@ -57,14 +60,13 @@ Public Class WhatsAppEventosForm
     Private Sub Cargar()
         Try
             Dim plantillas = If(ClienteApi.ObtenerPlantillasWhatsApp(), New List(Of WhatsAppPlantillasPos.PlantillaDTO)())
-            Dim opciones As New DataTable
-            opciones.Columns.Add("Id", GetType(Integer))
-            opciones.Columns.Add("Nombre", GetType(String))
-            opciones.Rows.Add(0, "(sin plantilla)")
+            plantillaPorEtiqueta.Clear()
+            plantillaPorEtiqueta(SinPlantilla) = 0
             For Each p In plantillas
-                opciones.Rows.Add(p.Id, p.Nombre)
+                plantillaPorEtiqueta(p.Nombre & " [" & p.Id & "]") = p.Id
             Next
-            colPlantilla.DataSource = opciones
+            colPlantilla.Items.Clear()
+            colPlantilla.Items.AddRange(plantillaPorEtiqueta.Keys.ToArray())
             eventos = If(ClienteApi.ObtenerEventosWhatsApp(), New List(Of EventoDTO)())
             Dim elegido = CStr(cboModulo.SelectedItem)
             cboModulo.Items.Clear()
@@ -86,8 +88,9 @@ Public Class WhatsAppEventosForm
         For i = 0 To eventos.Count - 1
             Dim ev = eventos(i)
             If modulo <> "(todos)" AndAlso ev.Modulo <> modulo Then Continue For
+            Dim etiqueta = plantillaPorEtiqueta.FirstOrDefault(Function(kv) kv.Value = ev.PlantillaId).Key
             Dim n = grid.Rows.Add(ev.Nombre & If(ev.ModuloLicenciado, "", " (modulo sin licencia)"), ev.DestinatarioTipo, ev.Activo,
-                                  ev.PlantillaId, ev.DiasOffset, ev.HoraEnvio, ev.AdjuntarPdf, ev.AdjuntarXml, $"{ev.EnviadosMes} / {ev.CostoMes:C2}")
+                                  If(etiqueta, SinPlantilla), ev.DiasOffset, ev.HoraEnvio, ev.AdjuntarPdf, ev.AdjuntarXml, $"{ev.EnviadosMes} / {FormatoPos.Moneda(ev.CostoMes)}")
             grid.Rows(n).Tag = i
         Next
         cambiados.Clear()
@@ -110,7 +113,8 @@ Public Class WhatsAppEventosForm
                 Avisar($"'{ev.Nombre}': los dias deben ser un numero y la hora de 0 a 23.", False)
                 Return
             End If
-            Dim plantillaId = If(IsNothing(fila.Cells("Plantilla").Value), 0, CInt(fila.Cells("Plantilla").Value))
+            Dim plantillaId As Integer
+            plantillaPorEtiqueta.TryGetValue(Convert.ToString(fila.Cells("Plantilla").Value), plantillaId)
             If CBool(fila.Cells("Activo").Value) AndAlso plantillaId = 0 Then
                 Avisar($"'{ev.Nombre}': para encender el aviso elige su plantilla.", False)
                 Return
