@@ -209,6 +209,29 @@ Public Class PanelTrabajosTests
             Environment.SetEnvironmentVariable("PATH", ruta)
         End Try
     End Sub
+    ' A saved connection is dropped from the agenda together with its database, with the master key (a wrong one refused).
+    <Fact>
+    Public Sub QuitarConexion_BorraLaBaseConLaClaveMaestra()
+        Dim base = "teltarel_quitar_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        servidor.Consultar("CREATE DATABASE " & base)
+        Dim c = ServicioRp.LeerConexion()
+        Dim guardada As New ConexionesGuardadas.ConexionGuardada With {.Nombre = "Quitar " & base, .Host = c.Host, .PuertoBd = c.PuertoBd, .Usuario = c.Usuario, .Password = c.Password, .BaseDatos = base}
+        ConexionesGuardadas.GuardarConexion(guardada, "")
+        Using dialogos As New Dialogos(), f As New QuitarConexionForm(guardada)
+            f.Show()
+            Dim boton = Campo(Of Button)(f, "btnConBase"), estado = Campo(Of Label)(f, "lblEstado")
+            Esperar(Function() boton.Visible)
+            Campo(Of TextBox)(f, "txtClave").Text = "otra"
+            Llamar(f, "ConBase", Nothing, EventArgs.Empty)
+            Esperar(Function() boton.Enabled AndAlso estado.Text <> "" AndAlso Not estado.Text.StartsWith("Borrando"))
+            Assert.Equal("Clave maestra incorrecta: no se borro nada.", estado.Text)
+            Campo(Of TextBox)(f, "txtClave").Text = "REEMPLAZAR-CON-CLAVE-MAESTRA"
+            Llamar(f, "ConBase", Nothing, EventArgs.Empty)
+            Esperar(Function() dialogos.Textos.Count = 1)
+        End Using
+        Assert.Equal(0L, CLng(servidor.Consultar("SELECT count(*) FROM pg_database WHERE datname = '" & base & "'")))
+        Assert.Null(ConexionesGuardadas.Cargar().Buscar(guardada.Nombre))
+    End Sub
 End Class
 
 ' 004: copies from the panel's command line and initialising the company: both replace the working data, so a server of their own.
