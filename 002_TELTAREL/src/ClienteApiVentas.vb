@@ -811,6 +811,12 @@ Partial Public Module ClienteApi
         Return ApiTabla($"/api/cxc/catalogo-clientes?filtro={Uri.EscapeDataString(If(filtro, ""))}&soloNoListosFacturar={soloNoListosFacturar}&soloListosFacturar={soloListosFacturar}&soloPendientesValidar={soloPendientesValidar}")
     End Function
 
+    ''' <summary>Segundos que la ventana del cambio queda a la vista en la caja.</summary>
+    Public Function ObtenerSegundosCambio(cajaId As Integer) As Integer
+        Dim r = ObtenerJson(Of ValorVentaDTO(Of Integer))($"/api/caja/{cajaId}/segundos-cambio")
+        Return If(r Is Nothing OrElse r.Valor <= 0, 10, r.Valor)
+    End Function
+
 #End Region
 
 End Module

@@ -991,11 +991,24 @@ Partial Public Class VentaForm
         RegistrarHistorialCambiosPrecio(documentoId, cajaDelTurnoId)
         franjaTickets.VentaCobrada()
         Dim avisoImpresion = TicketPos.IntentarAccion(Sub() ClienteApi.ImprimirTicket(documentoId, cajaDelTurnoId))
+        Dim renglones = FilasVivas().Select(Function(f) FormatoPos.Cantidad(Convert.ToDecimal(f("cantidad"))) & "  " & Convert.ToString(f("descripcion"))).ToList()
         NuevaVenta()
         ' El cambio y el folio quedan a la vista hasta tocar el siguiente articulo.
         lblArticuloSeleccionado.Text = If(pendiente, "Ticket pendiente de pago", "Venta cobrada") & Environment.NewLine &
                                        If(cambio > 0D, "Cambio: " & FormatoPos.Moneda(cambio), "Folio " & ClienteApi.FolioVisibleDeDocumento(documentoId))
         lblExistenciaSeleccionada.Text = avisoImpresion.Trim()
+        ' Con cambio, la ventana del cambio (se cierra sola) para que el cajero lo entregue.
+        If cambio > 0D AndAlso pagos IsNot Nothing Then
+            Dim formas = ClienteApi.ObtenerCatalogoGenerico("cat_formas_pago", True).Rows.Cast(Of DataRow)().ToDictionary(Function(r) Convert.ToInt32(r("id")), Function(r) Convert.ToString(r("nombre")))
+            Dim segundos = 10
+            Try
+                If cajaDelTurnoId.HasValue Then segundos = ClienteApi.ObtenerSegundosCambio(cajaDelTurnoId.Value)
+            Catch
+            End Try
+            Using f As New CambioVentaForm(total, cambio, pagos.Select(Function(p) (If(formas.ContainsKey(p.FormaPagoId), formas(p.FormaPagoId), "Pago"), If(p.Recibido > 0D, p.Recibido, p.Importe))), renglones, "", segundos)
+                f.ShowDialog(Me)
+            End Using
+        End If
         AplicarBotonFacturarTicket(True)
     End Sub
 
