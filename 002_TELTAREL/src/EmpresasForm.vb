@@ -6,6 +6,10 @@
 ''' </summary>
 Public Class EmpresasForm
     Inherits Form
+    Implements IFormAltaRapida
+
+    ''' <summary>La ultima empresa guardada aqui (0 = ninguna): el alta rapida de otro catalogo la deja elegida.</summary>
+    Public ReadOnly Property IdGuardado As Integer Implements IFormAltaRapida.IdGuardado
 
     Private ReadOnly grid As New DataGridView With {.ReadOnly = True, .AllowUserToAddRows = False, .RowHeadersVisible = False,
         .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .MultiSelect = False}
@@ -165,6 +169,7 @@ Public Class EmpresasForm
                 .NombresImpuesto = txtImpuestos.Select(Function(t) t.Text.Trim()).ToArray(),
                 .ActivosImpuesto = chkImpuestos.Select(Function(c) c.Checked).ToArray(),
                 .NombresLista = txtListas.Select(Function(t) t.Text.Trim()).ToArray()})
+            _IdGuardado = empresaId
             ClienteApi.RegistrarBitacora("GUARDAR", "tes_empresas", empresaId.ToString(), txtNombre.Text.Trim())
             Cargar()
             Avisar("Empresa guardada.", True)
