@@ -20,9 +20,21 @@ Friend Class Dialogos
                                        Textos.Add(CStr(caja.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(caja)))
                                        caja.Controls.OfType(Of Button)().First(Function(b) {"Yes", "OK"}.Contains(b.Text.Replace("&", ""))).PerformClick()
                                    Next
+                                   ' A form's own question: a modal window whose button answers Yes.
+                                   For Each caja In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal AndAlso Not vistas.Contains(x)).ToList()
+                                       Dim si = Botones(caja).FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes)
+                                       If si Is Nothing Then Continue For
+                                       vistas.Add(caja)
+                                       Textos.Add(caja.Text)
+                                       si.PerformClick()
+                                   Next
                                End Sub
         reloj.Start()
     End Sub
+
+    Private Shared Function Botones(c As Control) As IEnumerable(Of Button)
+        Return c.Controls.OfType(Of Button)().Concat(c.Controls.Cast(Of Control)().SelectMany(AddressOf Botones))
+    End Function
 
     Public Function Ultimo() As String
         Return Textos.LastOrDefault()
@@ -231,6 +243,41 @@ Public Class PanelTrabajosTests
         End Using
         Assert.Equal(0L, CLng(servidor.Consultar("SELECT count(*) FROM pg_database WHERE datname = '" & base & "'")))
         Assert.Null(ConexionesGuardadas.Cargar().Buscar(guardada.Nombre))
+    End Sub
+    ' Kepler's catalogues (a PostgreSQL base with its k95 schema) imported through the server's routines.
+    <Fact>
+    Public Sub ImportarKepler_CopiaLosCatalogosMarcados()
+        Dim kepler = "kepler_panel_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        servidor.Consultar("CREATE DATABASE " & kepler)
+        Dim c = ServicioRp.LeerConexion()
+        Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username={c.Usuario};Password={c.Password};Database={kepler};Pooling=false"),
+              cmd As New Npgsql.NpgsqlCommand("CREATE SCHEMA k95; CREATE TABLE k95.kdfe33satpais (c1 text, c2 text, c6 text); INSERT INTO k95.kdfe33satpais VALUES ('ZZX', 'Pais de prueba', 'X');
+                CREATE TABLE k95.kdud (c2 text, c3 text, c4 text, c5 text, c6 text, c7 text, c12 text); INSERT INTO k95.kdud VALUES ('C1', 'Ana', 'Calle 1', 'Centro', 'Culiacan', '555', NULL)", cn)
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        Using dialogos As New Dialogos(), f As New ImportarKeplerForm()
+            f.Show()
+            Esperar(Function() Campo(Of Object)(f, "_api") IsNot Nothing AndAlso Not Campo(Of Boolean)(f, "_ocupado"))
+            Campo(Of TextBox)(f, "txtServidor").Text = c.Host
+            Campo(Of TextBox)(f, "txtPuerto").Text = c.PuertoBd
+            Campo(Of TextBox)(f, "txtUsuario").Text = c.Usuario
+            Campo(Of TextBox)(f, "txtPassword").Text = c.Password
+            Campo(Of TextBox)(f, "txtBase").Text = kepler
+            Llamar(f, "Conectar", Nothing, EventArgs.Empty)
+            Esperar(Function() Campo(Of Label)(f, "lblConexion").Text.EndsWith("Guardada.") AndAlso Not Campo(Of Boolean)(f, "_ocupado"))
+            For Each r In Campo(Of List(Of RutinaKepler))(f, "_rutinas")
+                r.Seleccionado = {"SAT_PAIS", "CLIENTES"}.Contains(r.Codigo)
+            Next
+            Llamar(f, "Importar", Nothing, EventArgs.Empty)
+            Dim reporte = Campo(Of TextBox)(f, "txtReporte")
+            Esperar(Function() reporte.Text.Contains("Importacion de Kepler") AndAlso Not Campo(Of Boolean)(f, "_ocupado"), 300)
+            Assert.Equal("Importar desde Kepler", dialogos.Textos.First())
+            Assert.Contains("Clientes: OK", reporte.Text)
+        End Using
+        Assert.Equal("Ana", CStr(servidor.Consultar("SELECT nombre FROM cat_clientes WHERE codigo = 'C1'")))
+        Assert.Equal("Pais de prueba", CStr(servidor.Consultar("SELECT nombre FROM cat_sat_pais WHERE clave = 'ZZX'")))
+        servidor.Consultar("DROP DATABASE " & kepler & " WITH (FORCE)")
     End Sub
 End Class
 
