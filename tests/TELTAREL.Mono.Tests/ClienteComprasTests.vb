@@ -6,18 +6,26 @@ Public Class ClienteComprasTests
     Implements IClassFixture(Of ServidorDelPanel)
 
     Private ReadOnly servidor As ServidorDelPanel
+    ' One admin login per server: the server refuses a burst of logins.
+    Private Shared admin As TELTAREL.ContextoSesion
+    Private Shared puertoAdmin As Integer
 
     Public Sub New(s As ServidorDelPanel)
         servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        Entrar("admin", "TeltaRel2026")
+        If puertoAdmin <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            admin = Entrar("admin", "TeltaRel2026")
+            puertoAdmin = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = admin
     End Sub
 
-    Private Shared Sub Entrar(usuario As String, clave As String)
+    Private Shared Function Entrar(usuario As String, clave As String) As TELTAREL.ContextoSesion
         TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login(usuario, clave, "")
         Assert.NotNull(TELTAREL.Sesion.Actual)
         TELTAREL.Sesion.SucursalPrincipalID = 1
-    End Sub
+        Return TELTAREL.Sesion.Actual
+    End Function
 
     Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
         Dim tipo = f.GetType()
@@ -169,7 +177,41 @@ Public Class ClienteComprasTests
             End Using
             Assert.Equal(180D, TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedorId).Sum(Function(d) d.Saldo))
         Finally
-            Entrar("admin", "TeltaRel2026")
+            admin = Entrar("admin", "TeltaRel2026")
         End Try
+    End Sub
+    ' A supplier order typed in DocumentoCompraForm and pulled into the till's purchase leaves the order settled and
+    ' the purchase's lines linked to it; pulling with no open order is refused by the screen's message.
+    <Fact>
+    Public Sub PedidoAProveedor_JaladoALaCompraQuedaLiquidado()
+        Dim proveedorId = Proveedor("PC-T3")
+        Articulo("AC-T4", "5.00")
+        Using f As New TELTAREL.CompraTactilForm(Nothing, "CE0104", Nothing, True)
+            f.Show()
+            Bombear()
+            Campo(Of ComboBox)(f, "cboProveedor").SelectedValue = proveedorId
+            Pulsar(f, "Jalar pedido")
+            Assert.Equal("El proveedor no tiene pedidos abiertos.", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Using f As New TELTAREL.DocumentoCompraForm("CN0101")
+            f.Show()
+            Bombear()
+            Campo(Of ComboBox)(f, "cboProveedor").SelectedValue = proveedorId
+            Campo(Of TextBox)(f, "txtCodigo").Text = "AC-T4"
+            Campo(Of TextBox)(f, "txtCantidad").Text = "30"
+            Pulsar(f, "Agregar")
+            Pulsar(f, "Guardar")
+        End Using
+        Dim pedidoId = CLng(servidor.Consultar("SELECT MAX(d.id) FROM ven_documentos d JOIN ven_tipos_documento t ON t.id=d.tipo_documento_id WHERE t.codigo='CN0101' AND d.proveedor_id=" & proveedorId))
+        Using f As New TELTAREL.CompraTactilForm(Nothing, "CE0104", Nothing, True)
+            f.Show()
+            Bombear()
+            f.TraerPedido(pedidoId)
+            Assert.Equal(pedidoId, f.PedidoLigado)
+            Assert.True(f.RenglonesParaPrueba.Single().Item4)
+            Pulsar(f, "Guardar")
+            Assert.StartsWith("Se guardo el documento", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+        Assert.Equal("LIQUIDADO", CStr(servidor.Consultar("SELECT estatus FROM ven_documentos WHERE id=" & pedidoId)))
     End Sub
 End Class
