@@ -152,4 +152,30 @@ Public Class ClienteVentasTests
         End Using
         Assert.Equal("LIQUIDADO", CStr(servidor.Consultar($"SELECT estatus FROM ven_documentos WHERE id = {ticket}")))
     End Sub
+
+    ' Orders to fill: a customer order of two articles is listed by the till's warehouse with its
+    ' lines, and choosing it hands it over for the point of sale to load.
+    <Fact>
+    Public Sub PedidosPorSurtir_ElPedidoDelClienteSeListaYSeElige()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim lineas As New List(Of TELTAREL.LineaVentaDTO)
+        For Each c In {"A", "B"}
+            Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{c}{sufijo}', 'Articulo {c}{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+            servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+            lineas.Add(New TELTAREL.LineaVentaDTO With {.ArticuloId = id, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 25D})
+        Next
+        Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
+        Dim pedido = TELTAREL.ClienteApi.RegistrarDocumentoVenta("VN0102", 1, 1, clienteId, TELTAREL.Sesion.UsuarioActualID, Nothing, 1, lineas, Nothing, "", False,
+            Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Using f As New TELTAREL.PedidosPorSurtirForm(1)
+            f.Show()
+            Dim grid = Campo(Of DataGridView)(f, "gridPedidos")
+            Dim fila = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Cliente").Value) = "Cliente " & sufijo)
+            grid.CurrentCell = fila.Cells(0)
+            Llamar(f, "Cargar")
+            Assert.Equal(DialogResult.OK, f.DialogResult)
+            Assert.Equal(pedido, f.Elegido.Id)
+            Assert.Equal(2, f.Elegido.Renglones.Count)
+        End Using
+    End Sub
 End Class
