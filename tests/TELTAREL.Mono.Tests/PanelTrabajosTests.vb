@@ -279,6 +279,36 @@ Public Class PanelTrabajosTests
         Assert.Equal("Pais de prueba", CStr(servidor.Consultar("SELECT nombre FROM cat_sat_pais WHERE clave = 'ZZX'")))
         servidor.Consultar("DROP DATABASE " & kepler & " WITH (FORCE)")
     End Sub
+    ' The server's ticket printer: a CUPS raw queue (lpadmin) to the network printer stand-in (stubs/impresora-red),
+    ' chosen in the panel and tried with its test ticket.
+    <Fact>
+    Public Sub ImpresorasServidor_LaDeTicketsSeEligeYSuPruebaSale()
+        Dim raiz = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."))
+        Dim trabajos = Path.Combine(Path.GetTempPath(), "cups_" & Guid.NewGuid().ToString("N"))
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim puerto = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Dim nombre = "Tickets_" & puerto
+        Using impresora = Process.Start(New ProcessStartInfo("python3", $"{Path.Combine(raiz, "stubs", "impresora-red", "impresora.py")} {puerto} {trabajos}") With {.UseShellExecute = False})
+            Try
+                Process.Start("lpadmin", $"-p {nombre} -E -v socket://127.0.0.1:{puerto}").WaitForExit()
+                Using f As New ImpresorasServidorForm()
+                    f.Show()
+                    Dim tickets = Campo(Of ComboBox)(f, "cboTickets")
+                    Esperar(Function() tickets.Items.Contains(nombre))
+                    tickets.SelectedItem = nombre
+                    Llamar(f, "Probar", False)
+                    Assert.Equal("Se mando el ticket de prueba. Si no sale papel, el destino esta mal puesto.", Campo(Of Label)(f, "lblEstado").Text)
+                End Using
+                Esperar(Function() Directory.Exists(trabajos) AndAlso Directory.GetFiles(trabajos).Length = 1)
+                Assert.Contains("TELTAREL - TICKET DE PRUEBA", Text.Encoding.ASCII.GetString(File.ReadAllBytes(Directory.GetFiles(trabajos)(0))))
+            Finally
+                Process.Start("lpadmin", "-x " & nombre).WaitForExit()
+                impresora.Kill()
+            End Try
+        End Using
+    End Sub
 End Class
 
 ' 004: copies from the panel's command line and initialising the company: both replace the working data, so a server of their own.
