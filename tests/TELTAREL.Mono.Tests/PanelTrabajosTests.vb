@@ -152,17 +152,47 @@ Public Class PanelTrabajosTests
         End Using
     End Sub
 
-    ' "Respaldar ahora": the server makes the local backup (pg_dump) and says so.
+    ' The cloud backup set in the panel (the cloud service's stand-in, stubs/respaldo-nube, paid by the test), then
+    ' "respaldar ahora": the server makes the local backup (pg_dump) and uploads it.
     <Fact>
-    Public Sub Respaldo_RespaldarAhoraHaceElRespaldoLocal()
+    Public Sub Respaldo_LaNubeSeConfiguraYRespaldarAhoraSube()
+        Dim raiz = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."))
+        Dim guardados = Path.Combine(Path.GetTempPath(), "nube_" & Guid.NewGuid().ToString("N"))
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim puerto = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
         Dim c = ServicioRp.LeerConexion()
-        Using dialogos As New Dialogos(), f As New RespaldoForm(c.Host, c.PuertoBd, c.Usuario, c.Password, c.BaseDatos, servidor.Puerto)
-            f.Show()
-            Llamar(f, "RespaldarAhora", Nothing, EventArgs.Empty)
-            Esperar(Function() dialogos.Textos.Count = 2)
-            Dim archivo = Text.RegularExpressions.Regex.Match(dialogos.Ultimo(), "^Respaldo guardado en (.+\.backup) \(").Groups(1).Value
-            Assert.True(File.Exists(archivo), dialogos.Ultimo())
-            Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM sis_respaldo_bitacora WHERE disparador = 'MANUAL'")))
+        Using nube = Process.Start(New ProcessStartInfo("dotnet", $"{Path.Combine(raiz, "stubs", "respaldo-nube", "bin", "Debug", "net10.0", "ServicioRespaldos.dll")} {puerto} {guardados}") With {.UseShellExecute = False}),
+              dialogos As New Dialogos(), f As New RespaldoForm(c.Host, c.PuertoBd, c.Usuario, c.Password, c.BaseDatos, servidor.Puerto)
+            Try
+                Esperar(Function()
+                            Try
+                                Using w As New WebClient()
+                                    w.UploadString($"http://127.0.0.1:{puerto}/stub/activar", "")
+                                    Return True
+                                End Using
+                            Catch
+                                Return False
+                            End Try
+                        End Function)
+                f.Show()
+                Campo(Of CheckBox)(f, "chkHabilitado").Checked = True
+                Campo(Of TextBox)(f, "txtServicioUrl").Text = "http://127.0.0.1:" & puerto
+                Campo(Of TextBox)(f, "txtClave").Text = "clave-instalacion"
+                Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+                Esperar(Function() dialogos.Textos.Count = 1)
+                Assert.StartsWith("Configuracion guardada.", dialogos.Ultimo())
+                Llamar(f, "RespaldarAhora", Nothing, EventArgs.Empty)
+                Esperar(Function() dialogos.Textos.Count = 3, 120)
+                Dim archivo = Text.RegularExpressions.Regex.Match(dialogos.Ultimo(), "^Respaldo guardado en (.+\.backup) \(").Groups(1).Value
+                Assert.True(File.Exists(archivo), dialogos.Ultimo())
+                Assert.Contains("Subido al servicio.", dialogos.Ultimo())
+                Assert.Single(Directory.GetFiles(guardados))
+                Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM sis_respaldo_bitacora WHERE disparador = 'MANUAL'")))
+            Finally
+                nube.Kill()
+            End Try
         End Using
     End Sub
 
