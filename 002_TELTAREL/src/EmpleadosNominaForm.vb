@@ -74,16 +74,18 @@ Public Class EmpleadosNominaForm
         Dim btnNuevo As New Button With {.Text = "Nuevo", .Name = "bNuevo"}
         Dim btnGuardar As New Button With {.Text = "Guardar", .Name = "bGuardar"}
         Dim btnBaja As New Button With {.Text = "Dar de baja", .Name = "bBaja"}
+        Dim btnConceptos As New Button With {.Text = "Conceptos fijos", .Name = "bConceptos"}
         Dim btnAceptar As New Button With {.Text = "Aceptar", .Name = "bAceptar", .Visible = modoSeleccion}
         Dim x = 745
-        For Each b In {btnNuevo, btnGuardar, btnBaja, btnAceptar}
+        For Each b In {btnNuevo, btnGuardar, btnBaja, If(modoSeleccion, btnAceptar, btnConceptos)}
             b.SetBounds(x, ficha.Bottom + 8, 110, 32)
             b.Anchor = AnchorStyles.Top Or AnchorStyles.Right
             x += 118
         Next
         lblEstado.SetBounds(745, ficha.Bottom + 46, 480, 44)
         lblEstado.Anchor = AnchorStyles.Top Or AnchorStyles.Right
-        Controls.AddRange({ficha, btnNuevo, btnGuardar, btnBaja, btnAceptar, lblEstado})
+        Controls.AddRange({ficha, btnNuevo, btnGuardar, btnBaja, btnAceptar, btnConceptos, lblEstado})
+        btnConceptos.Visible = Not modoSeleccion
 
         cboTipoPago.Items.AddRange({"SEMANAL", "CATORCENAL", "QUINCENAL", "MENSUAL", "DIARIO"})
         cboDescanso.Items.AddRange({"Domingo", "Lunes", "Martes", "Miercoles", "Jueves", "Viernes", "Sabado"})
@@ -91,6 +93,7 @@ Public Class EmpleadosNominaForm
         AddHandler btnGuardar.Click, Sub() Guardar()
         AddHandler btnBaja.Click, Sub() DarDeBaja()
         AddHandler btnAceptar.Click, Sub() Elegir()
+        AddHandler btnConceptos.Click, Sub() AbrirConceptos()
         AddHandler grid.DoubleClick, Sub() If modoSeleccion Then Elegir()
         AddHandler grid.SelectionChanged, Sub() If Not cargando Then MostrarSeleccionado()
         AddHandler txtBuscar.TextChanged, Sub() If Not cargando Then Cargar()
@@ -258,6 +261,17 @@ Public Class EmpleadosNominaForm
         Catch ex As Exception
             Avisar(ex.Message, True)
         End Try
+    End Sub
+
+    ''' <summary>Los bonos y deducciones fijos del empleado elegido (ConceptosDeEmpleadoForm).</summary>
+    Private Sub AbrirConceptos()
+        If actual Is Nothing OrElse actual.Id <= 0 Then
+            Avisar("Elige al empleado (o guardalo) antes de asignarle conceptos.", True)
+            Return
+        End If
+        Using f As New ConceptosDeEmpleadoForm(actual.Id, actual.Nombre & " " & actual.Apellido)
+            f.ShowDialog(Me)
+        End Using
     End Sub
 
     Private Sub Elegir()
