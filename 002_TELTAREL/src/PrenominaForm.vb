@@ -39,7 +39,8 @@ Public Class PrenominaForm
         Dim btnCalcular As New Button With {.Text = "Calcular", .Name = "bCalcular", .Left = 930, .Top = 10, .Width = 110, .Height = 32}
         Dim btnGuardar As New Button With {.Text = "Guardar", .Name = "bGuardar", .Left = 1048, .Top = 10, .Width = 110, .Height = 32}
         Dim btnCerrar As New Button With {.Text = "Cerrar nomina", .Name = "bCerrarNomina", .Left = 1166, .Top = 10, .Width = 110, .Height = 32}
-        lblEstado.SetBounds(12, 48, 1260, 36)
+        Dim btnJustificar As New Button With {.Text = "Justificar falta", .Name = "bJustificar", .Left = 1136, .Top = 48, .Width = 140, .Height = 32}
+        lblEstado.SetBounds(12, 48, 1110, 36)
         modNominaUi.PrepararGrid(gridEmpleados)
         gridEmpleados.SetBounds(12, 88, 1260, 330)
         gridEmpleados.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
@@ -47,11 +48,12 @@ Public Class PrenominaForm
         lblTotales.Font = New Font(Font, FontStyle.Bold)
         modNominaUi.PrepararGrid(gridConceptos)
         gridConceptos.SetBounds(12, 450, 1260, 220)
-        Controls.AddRange({btnCalcular, btnGuardar, btnCerrar, lblEstado, gridEmpleados, lblTotales, gridConceptos})
+        Controls.AddRange({btnCalcular, btnGuardar, btnCerrar, btnJustificar, lblEstado, gridEmpleados, lblTotales, gridConceptos})
 
         AddHandler btnCalcular.Click, Sub() Calcular()
         AddHandler btnGuardar.Click, Sub() Guardar(False)
         AddHandler btnCerrar.Click, Sub() Guardar(True)
+        AddHandler btnJustificar.Click, Sub() JustificarFalta()
         AddHandler gridEmpleados.SelectionChanged, Sub() MostrarConceptos()
         AddHandler cboSucursal.SelectedIndexChanged, Sub() If Not cargando Then Sugerir()
         AddHandler cboPeriodo.SelectedIndexChanged, Sub() If Not cargando Then Sugerir()
@@ -180,6 +182,19 @@ Public Class PrenominaForm
         If e Is Nothing Then Return
         gridConceptos.DataSource = e.Conceptos.Select(Function(k) New With {k.Concepto, k.Tipo, k.Origen, k.Regla, k.Importe, k.Aprobado, k.Observacion}).ToList()
         modNominaUi.FormatearColumnasMoneda(gridConceptos, "Importe")
+    End Sub
+
+    ''' <summary>Justifica faltas del empleado elegido en el periodo (JustificarFaltaForm) y vuelve a calcular.</summary>
+    Private Sub JustificarFalta()
+        If calculo Is Nothing OrElse gridEmpleados.CurrentRow Is Nothing Then
+            Avisar("Calcula la prenomina y elige al empleado cuya falta vas a justificar.", True)
+            Return
+        End If
+        Dim empleadoId = Convert.ToInt32(gridEmpleados.CurrentRow.Cells("EmpleadoId").Value)
+        Dim e = calculo.Empleados.First(Function(x) x.EmpleadoId = empleadoId)
+        Using f As New JustificarFaltaForm(empleadoId, e.SucursalId, e.Empleado, dtpDesde.Value.Date, dtpHasta.Value.Date)
+            If f.ShowDialog(Me) = DialogResult.OK Then Calcular()
+        End Using
     End Sub
 
     Public Sub Guardar(cerrar As Boolean)
