@@ -568,4 +568,13 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Catalogo de proveedores"
+
+    ''' <summary>Los proveedores cuyo codigo, nombre o RFC contienen el filtro (vacio: todos).</summary>
+    Public Function ObtenerCatalogoProveedores(filtro As String) As DataTable
+        Return ApiTabla("/api/cxp/catalogo-proveedores?filtro=" & Uri.EscapeDataString(If(filtro, "")))
+    End Function
+
+#End Region
+
 End Module
