@@ -252,7 +252,12 @@ Public Class DocumentoCompraForm
         End If
         Dim abiertos As DataTable
         Try
-            abiertos = ClienteApi.ObtenerComprasParaConsulta(proveedorId, "ABIERTO", Date.Today.AddYears(-1), Date.Today, Nothing, TipoAJalar, "")
+            ' An entry order that moves no money is saved settled (LIQUIDADO): only cancelled or closed ones are left out.
+            abiertos = ClienteApi.ObtenerComprasParaConsulta(proveedorId, "", Date.Today.AddYears(-1), Date.Today, Nothing, TipoAJalar, "")
+            For Each r In abiertos.Select(If(TipoAJalar = "CN0101", "estatus <> 'ABIERTO'", "estatus IN ('CANCELADO', 'SALDADO')"))
+                r.Delete()
+            Next
+            abiertos.AcceptChanges()
         Catch ex As Exception
             Avisar(ex.Message, True)
             Return
