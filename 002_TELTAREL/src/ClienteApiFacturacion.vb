@@ -577,4 +577,28 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Facturar tickets"
+
+    ''' <summary>Los tickets de la sucursal y el periodo para facturar (folio 0, caja vacia, cliente 0 y monto 0 no filtran).</summary>
+    Public Function BuscarTicketsParaFacturar(sucursalId As Integer, desde As Date, hasta As Date, folio As Long, facturadas As Boolean,
+                                              caja As String, clienteId As Integer, monto As Decimal, pendientesCliente As Boolean) As DataTable
+        Return ApiTabla($"/api/facturacion/tickets?sucursalId={sucursalId}&desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}" &
+                        $"&folio={folio}&facturadas={facturadas.ToString().ToLowerInvariant()}&caja={Uri.EscapeDataString(If(caja, ""))}" &
+                        $"&clienteId={clienteId}&monto={monto.ToString(CultureInfo.InvariantCulture)}&pendientes={pendientesCliente.ToString().ToLowerInvariant()}")
+    End Function
+
+    ''' <summary>Como se reparten los tickets en facturas (el efectivo en partes bajo el tope; lo demas, una por forma de pago).</summary>
+    Public Function PlanearTicketsJuntos(ticketIds As List(Of Long)) As List(Of FacturacionElectronicaPos.LoteFacturaTicketsDTO)
+        Return ApiPost(Of List(Of FacturacionElectronicaPos.LoteFacturaTicketsDTO))("/api/facturacion/plan-tickets-juntos",
+            New With {.TicketIds = ticketIds, .UsuarioId = Sesion.UsuarioActualID})
+    End Function
+
+    ''' <summary>Una factura de varios tickets, timbrada.</summary>
+    Public Function FacturarTicketsJuntos(ticketIds As List(Of Long), usuarioId As Integer) As FacturacionElectronicaPos.ResultadoTimbradoDTO
+        Return ApiPost(Of FacturacionElectronicaPos.ResultadoTimbradoDTO)("/api/facturacion/factura-tickets",
+            New With {.TicketIds = ticketIds, .UsuarioId = usuarioId})
+    End Function
+
+#End Region
+
 End Module
