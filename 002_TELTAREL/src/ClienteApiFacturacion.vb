@@ -601,4 +601,42 @@ Partial Public Module ClienteApi
 
 #End Region
 
+#Region "Consulta de CFDI"
+
+    ''' <summary>Las facturas (o los cobros) del periodo con su estado fiscal; sucursal y caja Nothing no filtran.</summary>
+    Public Function ObtenerPanelFacturas(sucursalId As Integer?, estado As String, desde As Date, hasta As Date,
+                                         ticketsSinPedir As Boolean, cajaId As Integer?, cobros As Boolean) As DataTable
+        Return ApiTabla($"/api/facturacion/panel?desde={desde:yyyy-MM-dd}&hasta={hasta:yyyy-MM-dd}&estado={Uri.EscapeDataString(If(estado, ""))}" &
+                        $"&ticketsSinPedir={ticketsSinPedir.ToString().ToLowerInvariant()}&cobros={cobros.ToString().ToLowerInvariant()}" &
+                        If(sucursalId.HasValue, $"&sucursalId={sucursalId.Value}", "") & If(cajaId.HasValue, $"&cajaId={cajaId.Value}", ""))
+    End Function
+
+    ''' <summary>Como quedaria el CFDI del documento (o su sustituto), con las observaciones y la correccion dadas.</summary>
+    Public Function PreviaCfdi(documentoId As Long, sustituir As Boolean,
+                               Optional observaciones As List(Of FacturacionElectronicaPos.ObservacionPartidaDTO) = Nothing,
+                               Optional correccion As FacturacionElectronicaPos.CorreccionCfdiDTO = Nothing) As FacturacionElectronicaPos.PreviaCfdiDTO
+        Return ApiPost(Of FacturacionElectronicaPos.PreviaCfdiDTO)($"/api/facturacion/{documentoId}/previa-cfdi", New With {
+            .Sustituir = sustituir, .ObservacionesPartidas = observaciones, .Correccion = correccion})
+    End Function
+
+    Public Function VerificarEstatusCancelacion(documentoId As Long) As FacturacionElectronicaPos.ResultadoTimbradoDTO
+        Return ObtenerJson(Of FacturacionElectronicaPos.ResultadoTimbradoDTO)($"/api/facturacion/{documentoId}/estatus-cancelacion")
+    End Function
+
+    ''' <summary>Lo que se hizo con el CFDI: sus impresiones y sus envios por correo.</summary>
+    Public Function ObtenerRastroCfdi(documentoId As Long) As ImpresionesCfdiPos.RastroCfdiDTO
+        Return ObtenerJson(Of ImpresionesCfdiPos.RastroCfdiDTO)($"/api/facturacion/{documentoId}/rastro")
+    End Function
+
+    Public Function ObtenerCfdiXml(documentoId As Long) As Byte()
+        Return ObtenerPdf($"/api/facturacion/{documentoId}/cfdi-xml", "Este CFDI no tiene XML.")
+    End Function
+
+    ''' <summary>El archivo (ZIP) que se envio al cliente por correo.</summary>
+    Public Function ObtenerArchivoEnvioCorreo(envioId As Long) As Byte()
+        Return ObtenerPdf($"/api/facturacion/envio-correo/{envioId}/archivo", "No se guardo el archivo de ese envio.")
+    End Function
+
+#End Region
+
 End Module

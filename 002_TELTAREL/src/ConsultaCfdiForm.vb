@@ -462,7 +462,7 @@ Partial Public Class ConsultaCfdiForm
         If errorFacturacion <> "" Then MessageBox.Show(Me, "No se pudo timbrar todo: " & errorFacturacion & vbCrLf & "Se timbraron " & CStr(If(resultado Is Nothing, 0, resultado.Facturas.Count)) & " de " & prop.Facturas.Count & ". Lo que falta se puede volver a facturar en partes.", Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         If resultado IsNot Nothing Then
             ' The email offer is made for every part stamped, even when the run stopped partway.
-            For Each timbrado In resultado.Facturas
+            For Each timbrado As FacturacionElectronicaPos.ResultadoTimbradoDTO In resultado.Facturas
                 EnviarCfdiCorreoForm.OfrecerTrasTimbrar(Me, timbrado.DocumentoId, timbrado.Uuid, Nothing, False)
             Next
         End If
