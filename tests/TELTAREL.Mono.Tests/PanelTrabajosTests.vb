@@ -384,6 +384,37 @@ Public Class PanelCopiasTests
         r = Consola("--copia", "estado", "prueba")
         Assert.Equal("teltarel_prueba: no existe", r.Salida.Trim())
     End Sub
+    ' Bringing another deploy (a saved connection of the agenda) onto this server, which then works on it.
+    <Fact>
+    Public Sub Traer_OtroDeployQuedaComoLaBaseDeTrabajo()
+        Dim c = ServicioRp.LeerConexion()
+        Dim origen = "teltarel_origen_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        servidor.Consultar("CREATE DATABASE " & origen)
+        Dim copiar As New ProcessStartInfo("sh", $"-c ""pg_dump -h {c.Host} -p {c.PuertoBd} -U {c.Usuario} {servidor.Base} | psql -q -h {c.Host} -p {c.PuertoBd} -U {c.Usuario} {origen}""") With {.UseShellExecute = False}
+        copiar.EnvironmentVariables("PGPASSWORD") = c.Password
+        Process.Start(copiar).WaitForExit()
+        Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username={c.Usuario};Password={c.Password};Database={origen};Pooling=false"),
+              cmd As New Npgsql.NpgsqlCommand("INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'TRAER1', 'Serrucho', true)", cn)
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        ConexionesGuardadas.GuardarConexion(New ConexionesGuardadas.ConexionGuardada With {.Nombre = "Deploy " & origen, .Host = c.Host, .PuertoBd = c.PuertoBd, .Usuario = c.Usuario, .Password = c.Password, .BaseDatos = origen}, "")
+        Try
+            Dim r = Consola("--copia", "traer", "Deploy " & origen, "*")
+            Assert.Equal(0, r.Codigo)
+            Assert.Contains("este servidor trabaja ahora sobre " & origen & ".", r.Salida)
+            Assert.Equal(origen, ServicioRp.LeerConexion().BaseDatos)
+            Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username={c.Usuario};Password={c.Password};Database={origen};Pooling=false"),
+                  cmd As New Npgsql.NpgsqlCommand("SELECT count(*) FROM cat_articulos WHERE codigo = 'TRAER1'", cn)
+                cn.Open()
+                Assert.Equal(1L, CLng(cmd.ExecuteScalar()))
+            End Using
+        Finally
+            ServicioRp.GuardarConexion(c)
+            servidor.Consultar("DROP DATABASE " & origen & " WITH (FORCE)")
+        End Try
+    End Sub
+
     ' Initialising the company asks for the master key (a wrong one is refused by the server) and leaves it as new.
     <Fact>
     Public Sub Inicializar_ConLaClaveMaestraBorraLosDatosDeLaEmpresa()
