@@ -1,3 +1,6 @@
+Imports System.Net.Http
+Imports System.Text.Json
+Imports TELTAREL.Offline
 ''' <summary>Las llamadas de las pantallas de punto de venta, cajas y ventas que no tenia ninguna pieza de ClienteApi.</summary>
 Partial Public Module ClienteApi
 
@@ -604,8 +607,33 @@ Partial Public Module ClienteApi
             .GenPrecios = genPrecios, .OrdenHermanaId = ordenHermanaId, .Apartar = apartar, .SurtidorId = surtidorId,
             .UsoCfdi = usoCfdi, .FichaCredito = fichaCredito, .SinAfectarRepositorios = sinAfectarRepositorios,
             .ModificarDocumentoId = modificarDocumentoId, .CorrigeDocumentoId = corrigeDocumentoId,
-            .IntentoId = Guid.NewGuid().ToString("N")}
-        Return PostearJson(Of RegistrarVentaRequestDTO, RegistrarVentaResponseDTO)("/api/documentos/venta", req).DocumentoId
+            .IntentoId = Guid.NewGuid().ToString()}
+        Return PostearVenta(req).DocumentoId
+    End Function
+
+    ''' <summary>El POST de la venta lleva su IntentoId como intento: sin servidor la contingencia firma
+    ''' la venta con ese intento, y al entregarla el servidor lo compara con el del cuerpo.</summary>
+    Private Function PostearVenta(req As RegistrarVentaRequestDTO) As RegistrarVentaResponseDTO
+        Const ruta = "/api/documentos/venta"
+        Dim json = JsonSerializer.Serialize(req, _jsonOpciones)
+        Dim url = Absoluta(ruta)
+        Dim resp As HttpResponseMessage = Nothing
+        Contingencia("POST", url, json, req.IntentoId, False, resp)
+        If resp Is Nothing Then
+            Dim pet As New HttpRequestMessage(HttpMethod.Post, url) With {.Content = New StringContent(json, Encoding.UTF8, "application/json")}
+            PonerCabeceras(pet, req.IntentoId, True)
+            Try
+                resp = _http.SendAsync(pet).GetAwaiter().GetResult()
+            Catch ex As Exception When ServidorNoDisponibleException.Es(ex)
+                Contingencia("POST", url, json, req.IntentoId, True, resp)
+                If resp Is Nothing Then Throw New ServidorNoDisponibleException(MensajeSinServidor())
+            End Try
+        End If
+        Using resp
+            AsegurarExito(resp)
+            ConfirmacionGuardado.Anotar(ruta)
+            Return JsonSerializer.Deserialize(Of RegistrarVentaResponseDTO)(resp.Content.ReadAsStringAsync().GetAwaiter().GetResult(), _jsonOpciones)
+        End Using
     End Function
 
     ''' <summary>Importes, descuentos e impuestos de los renglones, calculados por el servidor.</summary>

@@ -271,9 +271,15 @@ Partial Public Class VentaForm
         If cboCliente.Items.Count > 0 AndAlso Not TieneVentaEnCurso Then cboCliente.SelectedIndex = 0
     End Sub
 
-    ''' <summary>Ya a la vista, pinta el credito y la lista del cliente que quedo elegido.</summary>
+    ''' <summary>Ya a la vista, pinta el credito y la lista del cliente que quedo elegido, y lee el
+    ''' tipo de documento con que vende la caja (asi lo tiene tambien si luego falta el servidor).</summary>
     Private Sub WireCambioCliente(sender As Object, e As EventArgs)
         ClienteCambio(cboCliente, EventArgs.Empty)
+        Try
+            ObtenerTipoDocumentoVenta()
+        Catch
+            ' Sin servidor se vuelve a pedir al cobrar.
+        End Try
     End Sub
 
     Private Function NombreListaPrecio(listaId As Integer) As String
