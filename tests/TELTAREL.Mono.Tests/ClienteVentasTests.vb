@@ -178,4 +178,22 @@ Public Class ClienteVentasTests
             Assert.Equal(2, f.Elegido.Renglones.Count)
         End Using
     End Sub
+
+    ' Bulk SAT validation: the SAT's answer file applied in ValidarClientesSatForm marks the
+    ' customer whose RFC, name and zip it confirms as validated, and one it refuses as not.
+    <Fact>
+    Public Sub ValidacionSat_LaRespuestaDelSatMarcaAlCliente()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 3).ToUpperInvariant()
+        Dim rfcBueno = "AAA" & Date.Now.ToString("yyMMdd") & sufijo, rfcMalo = "BBB" & Date.Now.ToString("yyMMdd") & sufijo
+        Dim bueno = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, rfc, cp_fiscal, activo) VALUES (1, 'V{sufijo}', 'Cliente Bueno {sufijo}', '{rfcBueno}', '64000', true) RETURNING id"))
+        Dim malo = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, rfc, cp_fiscal, activo) VALUES (1, 'W{sufijo}', 'Cliente Malo {sufijo}', '{rfcMalo}', '64000', true) RETURNING id"))
+        Using f As New TELTAREL.ValidarClientesSatForm()
+            f.Show()
+            Llamar(f, "AplicarRespuesta", $"1|{rfcBueno}|CLIENTE BUENO {sufijo}|64000|RFC valido, y susceptible de recibir facturas" & vbCrLf &
+                                           $"2|{rfcMalo}|CLIENTE MALO {sufijo}|64000|RFC no registrado en el padron de contribuyentes")
+            Assert.Contains("1 validado(s)", Campo(Of Label)(f, "lblResultado").Text)
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM cat_clientes WHERE id = {bueno} AND sat_validado_datos IS NOT NULL")))
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM cat_clientes WHERE id = {malo} AND sat_validado_datos IS NULL AND sat_validacion_resultado LIKE '%no registrado%'")))
+    End Sub
 End Class
