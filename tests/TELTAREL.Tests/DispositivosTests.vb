@@ -88,7 +88,7 @@ Public Class DispositivosTests
             Dim caja = api.Escalar("INSERT INTO cat_cajas (sucursal_id, foto_ticket) VALUES (1, true) RETURNING id")
             Assert.True(api.Pedir("POST", "/api/video/cajas/" & caja & "/camaras/alternar?grabadorId=" & id & "&canal=2&nombre=Cajon").GetProperty("exito").GetBoolean())
             ' A sale on a shift of that till takes the photos of its cameras.
-            Dim turno = api.Escalar("INSERT INTO ven_caja_sesiones (caja_id, usuario_id, fecha_apertura, fondo_inicial, estatus) VALUES (" & caja & ", 1, now(), 0, 'ABIERTA') RETURNING id")
+            Dim turno = api.Escalar("INSERT INTO ven_caja_sesiones (caja_id, usuario_apertura_id, fecha_apertura, fondo_inicial, estatus) VALUES (" & caja & ", 1, now(), 0, 'ABIERTA') RETURNING id")
             Dim art = api.Pedir("POST", "/api/articulos/guardar", "{""id"":0,""empresaId"":1,""codigo"":""VID1"",""descripcion"":""Cuaderno"",""precio1"":116,""activo"":true}").GetProperty("id").GetInt32()
             Dim venta = api.Pedir("POST", "/api/documentos/venta", "{""TipoDocumentoCodigo"":""VS0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":1,""CajaSesionId"":" & turno & ",""MonedaId"":1," &
                 """Lineas"":[{""ArticuloId"":" & art & ",""AlmacenId"":1,""Cantidad"":1,""PrecioUnitario"":116}],""Pagos"":[{""FormaPagoId"":1,""Importe"":116}],""IntentoId"":""" & Guid.NewGuid().ToString() & """}").GetProperty("documentoId").GetInt64()
