@@ -31,7 +31,11 @@ Public Class TecladoTactil
         Dim pendientes As New Stack(Of Control)(Controls.Cast(Of Control)())
         While pendientes.Count > 0
             Dim c = pendientes.Pop()
-            If TypeOf c Is Button Then AddHandler c.Click, Sub() RaiseEvent Escrito()
+            If TypeOf c Is Button Then
+                AddHandler c.Click, Sub() RaiseEvent Escrito()
+                ' Al tocarla, antes de que escriba, la tecla toma la caja que diga ObtenerDestino.
+                AddHandler c.MouseDown, Sub() If ObtenerDestino IsNot Nothing Then TextoAsociado = ObtenerDestino()
+            End If
             For Each hijo As Control In c.Controls
                 pendientes.Push(hijo)
             Next
@@ -47,6 +51,9 @@ Public Class TecladoTactil
             If _numerico IsNot Nothing Then _numerico.TextoAsociado = value Else _letras.TextoAsociado = value
         End Set
     End Property
+
+    ''' <summary>Si se da, la caja donde escribe cada tecla se pide al tocarla (una pantalla con varias cajas).</summary>
+    Public Property ObtenerDestino As Func(Of TextBox)
 
     ''' <summary>El teclado numerico ofrece el punto decimal (no en claves).</summary>
     Public Property PermitirPunto As Boolean
