@@ -34,7 +34,7 @@ Public Class TecladoTactil
             If TypeOf c Is Button Then
                 AddHandler c.Click, Sub() RaiseEvent Escrito()
                 ' Al tocarla, antes de que escriba, la tecla toma la caja que diga ObtenerDestino.
-                AddHandler c.MouseDown, Sub() If ObtenerDestino IsNot Nothing Then TextoAsociado = ObtenerDestino()
+                AddHandler c.MouseDown, Sub() If ObtenerDestino IsNot Nothing Then TextoAsociado = ObtenerDestino.Invoke()
             End If
             For Each hijo As Control In c.Controls
                 pendientes.Push(hijo)
