@@ -1,0 +1,74 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: quotes, orders and delivery notes (DocumentoVentaForm) on the built server: an order for a
+' customer with two articles is saved; without articles the screen refuses with its message.
+Public Class ClienteDocumentoVentaTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+    Private Shared sesion As TELTAREL.ContextoSesion
+    Private Shared puertoSesion As Integer
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+            puertoSesion = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = sesion
+        TELTAREL.Sesion.SucursalPrincipalID = 1
+        TELTAREL.TicketPos.SinImprimir = True
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
+        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
+    End Function
+
+    Private Shared Function Contestando(f As Form, accion As Action) As List(Of String)
+        Dim textos As New List(Of String)
+        Using reloj As New Timer With {.Interval = 200}
+            AddHandler reloj.Tick, Sub()
+                                       For Each ventana In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f AndAlso x.Visible AndAlso (x.Text = f.Text OrElse x.GetType().Name = "MessageBoxForm")).ToList()
+                                           textos.Add(String.Join(" ", ventana.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).
+                                               Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(ventana)))))
+                                           ventana.DialogResult = DialogResult.Yes
+                                       Next
+                                   End Sub
+            reloj.Start()
+            accion()
+        End Using
+        Return textos
+    End Function
+
+    <Fact>
+    Public Sub Pedido_SinArticulosSeRechazaYConDosSeGuarda()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        For Each c In {"A", "B"}
+            Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{c}{sufijo}', 'Articulo {c}{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+            servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 50)")
+            servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+        Next
+        Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
+        Using f As New TELTAREL.DocumentoVentaForm("VN0102")
+            f.Show()
+            Application.DoEvents()
+            Dim avisos = Contestando(f, Sub() Llamar(f, "Guardar", Nothing, EventArgs.Empty))
+            Assert.Contains(avisos, Function(a) a.Contains("Agrega al menos un articulo."))
+            Campo(Of ComboBox)(f, "cboCliente").SelectedValue = clienteId
+            For Each c In {"A", "B"}
+                Dim txt = Campo(Of TextBox)(f, "txtBuscarArticulo")
+                txt.Text = c & sufijo
+                Llamar(f, "AgregarPorCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+            Next
+            Contestando(f, Sub() Llamar(f, "Guardar", Nothing, EventArgs.Empty))
+        End Using
+        Dim doc = CLng(servidor.Consultar($"SELECT MAX(d.id) FROM ven_documentos d JOIN ven_tipos_documento t ON t.id = d.tipo_documento_id WHERE t.codigo = 'VN0102' AND d.cliente_id = {clienteId}"))
+        Assert.Equal(2L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_documentos_detalle WHERE documento_id = {doc}")))
+    End Sub
+End Class

@@ -1,0 +1,130 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: the counter point of sale (VentaForm) on the built server: two articles scanned by code, a
+' customer chosen, charged in cash with change; the sale lands in ven_documentos with its lines.
+Public Class ClienteVentaMostradorTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+    Private Shared sesion As TELTAREL.ContextoSesion
+    Private Shared puertoSesion As Integer
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+            puertoSesion = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = sesion
+        TELTAREL.Sesion.SucursalPrincipalID = 1
+        TELTAREL.TicketPos.SinImprimir = True
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
+        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
+    End Function
+
+    Private Function Articulo(codigo As String, precio As Decimal) As Integer
+        Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+        servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, {precio})")
+        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+        Return id
+    End Function
+
+    <Fact>
+    Public Sub Mostrador_DosArticulosClienteYCobroEnEfectivo()
+        Dim usuario = TELTAREL.Sesion.UsuarioActualID
+        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
+            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
+        End If
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Articulo("A" & sufijo, 116D)
+        Articulo("B" & sufijo, 58D)
+        Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
+        Dim antes = CLng(servidor.Consultar("SELECT COUNT(*) FROM ven_documentos"))
+        Using f As New TELTAREL.VentaForm()
+            f.Show()
+            Application.DoEvents()
+            Campo(Of ComboBox)(f, "cboCliente").SelectedValue = clienteId
+            For Each codigo In {"A" & sufijo, "A" & sufijo, "B" & sufijo}
+                Dim txt = Campo(Of TextBox)(f, "txtCodigo")
+                txt.Text = codigo
+                Llamar(f, "TxtCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+            Next
+            Assert.Equal(2, CInt(Campo(Of Label)(f, "lblPartidas").Text))
+            Dim vioCambio = False
+            Using reloj As New Timer With {.Interval = 200}
+                AddHandler reloj.Tick, Sub()
+                                           For Each c In Application.OpenForms.OfType(Of TELTAREL.CambioVentaForm)().Where(Function(x) x.Visible).ToList()
+                                               vioCambio = True
+                                               c.Close()
+                                           Next
+                                           Dim pago = Application.OpenForms.OfType(Of TELTAREL.PagoForm)().FirstOrDefault(Function(p) p.Visible)
+                                           If pago Is Nothing Then Return
+                                           Campo(Of DataGridView)(pago, "grid").Rows(0).Cells("importe").Value = "400.00"
+                                           Llamar(pago, "Aceptar", Nothing, EventArgs.Empty)
+                                       End Sub
+                reloj.Start()
+                Llamar(f, "Cobrar", Nothing, EventArgs.Empty)
+            End Using
+            Assert.True(vioCambio)
+            Assert.Contains("Cambio", Campo(Of Label)(f, "lblArticuloSeleccionado").Text)
+            Assert.Equal(0, CInt(Campo(Of Label)(f, "lblPartidas").Text))
+        End Using
+        Assert.Equal(antes + 1, CLng(servidor.Consultar("SELECT COUNT(*) FROM ven_documentos")))
+        Dim doc = CLng(servidor.Consultar("SELECT MAX(id) FROM ven_documentos"))
+        Assert.Equal(clienteId, CInt(servidor.Consultar($"SELECT cliente_id FROM ven_documentos WHERE id = {doc}")))
+        Assert.Equal(2L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_documentos_detalle WHERE documento_id = {doc}")))
+    End Sub
+
+    ' An order to fill is loaded into the ticket from "Pedidos" and charged: its lines end filled.
+    <Fact>
+    Public Sub Mostrador_PedidoPorSurtirSeCargaYSeCobra()
+        Dim usuario = TELTAREL.Sesion.UsuarioActualID
+        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
+            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
+        End If
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim lineas As New List(Of TELTAREL.LineaVentaDTO)
+        For Each c In {"A", "B"}
+            Dim id = Articulo(c & sufijo, 30D)
+            lineas.Add(New TELTAREL.LineaVentaDTO With {.ArticuloId = id, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 30D})
+        Next
+        Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
+        Dim pedido = TELTAREL.ClienteApi.RegistrarDocumentoVenta("VN0102", 1, 1, clienteId, usuario, Nothing, 1, lineas, Nothing, "", False,
+            Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Using f As New TELTAREL.VentaForm()
+            f.Show()
+            Application.DoEvents()
+            Using reloj As New Timer With {.Interval = 200}
+                AddHandler reloj.Tick, Sub()
+                                           Dim lista = Application.OpenForms.OfType(Of TELTAREL.PedidosPorSurtirForm)().FirstOrDefault(Function(p) p.Visible)
+                                           If lista IsNot Nothing Then
+                                               Dim g = Campo(Of DataGridView)(lista, "gridPedidos")
+                                               g.CurrentCell = g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("Cliente").Value) = "Cliente " & sufijo).Cells(0)
+                                               Llamar(lista, "Cargar")
+                                           End If
+                                           For Each c In Application.OpenForms.OfType(Of TELTAREL.CambioVentaForm)().Where(Function(x) x.Visible).ToList()
+                                               c.Close()
+                                           Next
+                                           Dim pago = Application.OpenForms.OfType(Of TELTAREL.PagoForm)().FirstOrDefault(Function(p) p.Visible)
+                                           If pago Is Nothing Then Return
+                                           Campo(Of DataGridView)(pago, "grid").Rows(0).Cells("importe").Value = "500.00"
+                                           Llamar(pago, "Aceptar", Nothing, EventArgs.Empty)
+                                       End Sub
+                reloj.Start()
+                Llamar(f, "AbrirPedidosPorSurtir", Nothing, EventArgs.Empty)
+                Assert.Equal(2, CInt(Campo(Of Label)(f, "lblPartidas").Text))
+                Assert.Equal(clienteId, CInt(Campo(Of ComboBox)(f, "cboCliente").SelectedValue))
+                Llamar(f, "Cobrar", Nothing, EventArgs.Empty)
+            End Using
+        End Using
+        Assert.Equal(0L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_documentos_detalle WHERE documento_id = {pedido} AND cantidad - COALESCE(cantidad_referenciada, 0) > 0")))
+    End Sub
+End Class

@@ -1,0 +1,65 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: the touch point of sale (VentaTactilForm) on the built server: two articles to the cart,
+' charged in cash; the sale lands in ven_documentos with its two lines.
+Public Class ClienteVentaTactilTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+    Private Shared sesion As TELTAREL.ContextoSesion
+    Private Shared puertoSesion As Integer
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+            puertoSesion = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = sesion
+        TELTAREL.Sesion.SucursalPrincipalID = 1
+        TELTAREL.TicketPos.SinImprimir = True
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
+        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
+    End Function
+
+    <Fact>
+    Public Sub Tactil_DosArticulosCobradosEnEfectivo()
+        Dim usuario = TELTAREL.Sesion.UsuarioActualID
+        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
+            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
+        End If
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim ids As New List(Of Integer)
+        For Each c In {"A", "B"}
+            Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{c}{sufijo}', 'Articulo {c}{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+            servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 40)")
+            servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+            ids.Add(id)
+        Next
+        Dim efe = CInt(servidor.Consultar("SELECT id FROM cat_formas_pago WHERE codigo = 'EFE' ORDER BY empresa_id LIMIT 1"))
+        Dim antes = CLng(servidor.Consultar("SELECT COUNT(*) FROM ven_documentos"))
+        Using f As New TELTAREL.VentaTactilForm()
+            f.Show()
+            Application.DoEvents()
+            Llamar(f, "QaUsarAlmacen", 1)
+            Llamar(f, "QaAgregar", ids(0), 2D)
+            Llamar(f, "QaAgregar", ids(1), 1D)
+            Llamar(f, "AbrirCobro")
+            Llamar(f, "ElegirFormaPago", New Button(), efe, "EFE", "Efectivo")
+            Campo(Of TextBox)(f, "txtCbRecibido").Text = "500"
+            Llamar(f, "CalcularCambio")
+            Llamar(f, "ConfirmarCobro")
+        End Using
+        Assert.Equal(antes + 1, CLng(servidor.Consultar("SELECT COUNT(*) FROM ven_documentos")))
+        Dim doc = CLng(servidor.Consultar("SELECT MAX(id) FROM ven_documentos"))
+        Assert.Equal(2L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_documentos_detalle WHERE documento_id = {doc}")))
+    End Sub
+End Class
