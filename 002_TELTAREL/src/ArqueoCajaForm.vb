@@ -68,8 +68,16 @@ Public Class ArqueoCajaForm
         Dim total = conteo.Total
         If total = 0D AndAlso MessageBox.Show("No se conto efectivo. ¿Registrar el arqueo con el cajon vacio?", Text,
                                               MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+        ' Quien no es administrador ni supervisor de caja lo hace con la autorizacion de uno.
+        Dim ficha As String = Nothing
+        If Not (Sesion.EsAdministradorPerfil OrElse ClienteApi.EsSupervisorCaja(Sesion.UsuarioActualID, sesionCaja.SucursalId)) Then
+            Dim aut = MotorAutorizacionesPos.SolicitarAutorizacion(True, "Arqueo de caja", "Arqueo del turno " & sesionCaja.Id & ": contado " & FormatoPos.MonedaConSigno(total),
+                Nothing, Nothing, "ven_caja_sesiones", sesionCaja.Id.ToString(), Nothing, Nothing, "ARQUEO_CAJA", sesionCaja.SucursalId, False)
+            If Not aut.Autorizado Then Return
+            ficha = aut.Ficha
+        End If
         Try
-            Dim r = ClienteApi.RegistrarArqueoCaja(sesionCaja.Id, total, txtObservaciones.Text.Trim(), conteo.ObtenerConteo(), Nothing)
+            Dim r = ClienteApi.RegistrarArqueoCaja(sesionCaja.Id, total, txtObservaciones.Text.Trim(), conteo.ObtenerConteo(), ficha)
             lblResultado.Text = "Arqueo " & r.Id & Environment.NewLine &
                 "Esperado: " & FormatoPos.MonedaConSigno(r.EfectivoEsperado) & Environment.NewLine &
                 "Contado: " & FormatoPos.MonedaConSigno(r.EfectivoContado) & Environment.NewLine &
