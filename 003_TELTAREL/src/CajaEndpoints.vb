@@ -611,7 +611,9 @@ Public Module CajaEndpoints
             Function(req As AbrirCajaRequestDTO) As IResult
                 Dim denegado As IResult = PermisosApi.Denegado("posCaja")
                 If denegado IsNot Nothing Then Return denegado
-                Dim denegadoUsuario As IResult = ValidarUsuarioDeLaSesion(req.UsuarioId)
+                ' El supervisor abre la caja a nombre del cajero que elige (CajaAperturaForm).
+                Dim supervisa As Boolean = Sesion.EsSuperAdmin OrElse Sesion.EsAdministradorPerfil OrElse Sesion.TienePermiso("autorizaSupervisor")
+                Dim denegadoUsuario As IResult = If(supervisa, Nothing, ValidarUsuarioDeLaSesion(req.UsuarioId))
                 If denegadoUsuario IsNot Nothing Then Return denegadoUsuario
                 Try
                     Dim id = CajaPos.AbrirCaja(req.SucursalId, req.UsuarioId, req.FondoInicial, req.Observaciones,

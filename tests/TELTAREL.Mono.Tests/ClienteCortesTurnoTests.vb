@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 ' 002: opening and closing a till through its screens, on a server of its own (no sale touches the shift):
-' the factory till supervisor, also a cashier of the branch, opens CAJA1 in its own name and closes it.
+' the factory till supervisor opens CAJA1 in the name of the factory cashier and closes it in supervision.
 Public Class ClienteCortesTurnoTests
     Implements IClassFixture(Of ServidorDelPanel)
 
@@ -16,25 +16,25 @@ Public Class ClienteCortesTurnoTests
     End Sub
 
     ' A till opened without a change fund is refused by the screen's message; opened with 0 it holds
-    ' the supervisor's shift, a deposit of 200 enters it, and closing it counting one 200 bill leaves
+    ' the cashier's shift, a deposit of 200 enters it, and closing it counting one 200 bill leaves
     ' the shift CERRADA with that count, and the corte's detail lists the deposit.
     <Fact>
     Public Sub Turno_SeAbreRecibeUnDepositoYSeCierraConSuConteo()
-        servidor.Consultar("UPDATE sis_usuario_sucursales SET es_cajero = true WHERE usuario_id = (SELECT id FROM sis_usuarios WHERE usuario = 'supervisor') RETURNING usuario_id")
+        Dim cajero = CInt(servidor.Consultar("SELECT id FROM sis_usuarios WHERE usuario = 'caja'"))
         Using f As New TELTAREL.CajaAperturaForm()
             f.Show()
             Dim cboCaja = ClienteCortesTests.Campo(Of ComboBox)(f, "cboCaja")
             cboCaja.SelectedItem = cboCaja.Items.Cast(Of KeyValuePair(Of Integer, String))().Single(Function(k) k.Key = 1)
             Dim cboCajero = ClienteCortesTests.Campo(Of ComboBox)(f, "cboCajero")
-            cboCajero.SelectedItem = cboCajero.Items.Cast(Of KeyValuePair(Of Integer, String))().Single(Function(k) k.Key = TELTAREL.Sesion.UsuarioActualID)
+            cboCajero.SelectedItem = cboCajero.Items.Cast(Of KeyValuePair(Of Integer, String))().Single(Function(k) k.Key = cajero)
             ClienteCortesTests.Campo(Of TextBox)(f, "txtFondoInicial").Text = ""
             Assert.Contains(ClienteCortesTests.Contestando(f, Sub() ClienteCortesTests.Llamar(f, "Aceptar", Nothing, EventArgs.Empty)), Function(a) a.Contains("Captura un fondo inicial valido."))
             ClienteCortesTests.Campo(Of TextBox)(f, "txtFondoInicial").Text = "0"
             Dim avisos = ClienteCortesTests.Contestando(f, Sub() ClienteCortesTests.Llamar(f, "Aceptar", Nothing, EventArgs.Empty))
             Assert.True(f.DialogResult = DialogResult.OK, String.Join(" | ", avisos))
         End Using
-        Dim turno = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
-        Assert.Equal(1, turno.CajaId)
+        Dim turno = TELTAREL.ClienteApi.ObtenerSesionesAbiertas(1).Single(Function(x) x.CajaId = 1)
+        Assert.Equal(cajero, turno.UsuarioAperturaId)
         Using f As New TELTAREL.CajaMovimientoForm(turno, "DEPOSITO")
             f.Show()
             ClienteCortesTests.Campo(Of TextBox)(f, "txtImporte").Text = "200"
@@ -42,7 +42,7 @@ Public Class ClienteCortesTurnoTests
             ClienteCortesTests.Contestando(f, Sub() ClienteCortesTests.Llamar(f, "Registrar", Nothing, EventArgs.Empty))
         End Using
         Assert.Equal(200D, CDec(servidor.Consultar($"SELECT SUM(importe) FROM ven_caja_movimientos WHERE caja_sesion_id = {turno.Id}")))
-        Using f As New TELTAREL.CajaCierreForm(turno, False)
+        Using f As New TELTAREL.CajaCierreForm(turno, True)
             f.Show()
             Dim conteo = ClienteCortesTests.Campo(Of TELTAREL.ConteoDenominacionesControl)(f, "conteo")
             Dim rejilla = ClienteCortesTests.Campo(Of DataGridView)(conteo, "grid")
