@@ -105,6 +105,22 @@ Public Class ClienteCortesTests
             Assert.Equal(1, Campo(Of DataGridView)(f, "grid").Rows.Count)
         End Using
     End Sub
+    ' Promotions: a 3x2 without its article is refused by the screen's message; with it, it is saved.
+    <Fact>
+    Public Sub Promociones_TresPorDosSeGuardaConSuArticulo()
+        Dim codigo = "N" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim articulo = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1) RETURNING id"))
+        Using f As New TELTAREL.PromocionesForm()
+            f.Show()
+            Campo(Of TextBox)(f, "txtCodigo").Text = codigo
+            Campo(Of TextBox)(f, "txtNombre").Text = "Tres por dos " & codigo
+            Assert.Contains(Contestando(f, Sub() Llamar(f, "CrearNxM", Nothing, EventArgs.Empty)), Function(a) a.Contains("Elige el articulo del N x M con F9."))
+            f.GetType().GetField("nxmArticuloId", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, CType(articulo, Integer?))
+            Dim avisos = Contestando(f, Sub() Llamar(f, "CrearNxM", Nothing, EventArgs.Empty))
+            Assert.True(avisos.Count = 0, String.Join(" | ", avisos))
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_promociones WHERE codigo = '{codigo}'")))
+    End Sub
 End Class
 
 ' 002: the till jobs (surprise count, returns, collections) as the factory till supervisor, who opens
