@@ -197,4 +197,58 @@ Public Class ClienteAdministracionTests
         End Using
         Assert.Equal(7, CInt(servidor.Consultar("SELECT bloque_id FROM sync_sitios WHERE codigo = '" & codigo & "'")))
     End Sub
+
+    ' Runs the action answering each message box with its last button; returns what the boxes said.
+    Private Shared Function ConAvisosCerrados(accion As Action) As List(Of String)
+        Dim avisos As New List(Of String)
+        Using reloj As New Timer With {.Interval = 200}
+            AddHandler reloj.Tick, Sub()
+                                       For Each cuadro In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.GetType().Name = "MessageBoxForm" AndAlso x.Visible).ToList()
+                                           avisos.Add(String.Join(" ", cuadro.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).
+                                               Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(cuadro)))))
+                                           cuadro.Controls.OfType(Of Button)().Last().PerformClick()
+                                       Next
+                                   End Sub
+            reloj.Start()
+            accion()
+        End Using
+        Return avisos
+    End Function
+
+    ' Password: a new one that does not match its repetition is stopped by the screen; matching, the
+    ' server stores it.
+    <Fact>
+    Public Sub Contrasena_SinCoincidirSeDetieneYCoincidiendoSeCambia()
+        Dim antes = CStr(servidor.Consultar("SELECT password_hash FROM sis_usuarios WHERE usuario = 'admin'"))
+        Using f As New TELTAREL.CambiarPasswordForm()
+            Campo(Of TextBox)(f, "txtActual").Text = "TeltaRel2026"
+            Campo(Of TextBox)(f, "txtNueva").Text = "TeltaRel2027x"
+            Campo(Of TextBox)(f, "txtRepetir").Text = "TeltaRel2027"
+            Clic(f, "CambiarClick")
+            Assert.Equal("La contraseña nueva y su repetición no coinciden.", Campo(Of Label)(f, "lblError").Text)
+            Campo(Of TextBox)(f, "txtRepetir").Text = "TeltaRel2027x"
+            Dim avisos = ConAvisosCerrados(Sub() Clic(f, "CambiarClick"))
+            Assert.Contains(avisos, Function(a) a.Contains("Tu contraseña se cambió"))
+        End Using
+        Assert.NotEqual(antes, CStr(servidor.Consultar("SELECT password_hash FROM sis_usuarios WHERE usuario = 'admin'")))
+    End Sub
+
+    ' Reports: one without a code is refused with the server's reason; designed with its SQL and
+    ' saved, it runs in the viewer.
+    <Fact>
+    Public Sub Reporte_SinCodigoSeRechazaYDisenadoSeCorre()
+        Dim codigo = "PRB_" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Using f As New TELTAREL.DisenadorReportesForm()
+            Llamar(f, "NuevoReporte")
+            Campo(Of TextBox)(f, "txtNombre").Text = "Empresa activa " & codigo
+            Campo(Of TextBox)(f, "txtSql").Text = "SELECT nombre FROM tes_empresas WHERE id = @empresa_id"
+            Assert.Contains(ConAvisosCerrados(Sub() Llamar(f, "GuardarReporte")), Function(a) a.Contains("El reporte necesita un codigo."))
+            Campo(Of TextBox)(f, "txtCodigo").Text = codigo
+            Assert.Contains(ConAvisosCerrados(Sub() Llamar(f, "GuardarReporte")), Function(a) a.Contains("Reporte guardado."))
+        End Using
+        Dim reporte = TELTAREL.ClienteApi.ObtenerReportesTodos().Single(Function(r) r.Codigo = codigo)
+        Using v As New TELTAREL.VisorReporteForm(reporte)
+            Assert.Equal(1, Campo(Of System.Data.DataTable)(v, "tablaBase").Rows.Count)
+        End Using
+    End Sub
 End Class
