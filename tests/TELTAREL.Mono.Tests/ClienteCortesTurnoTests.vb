@@ -42,6 +42,10 @@ Public Class ClienteCortesTurnoTests
             ClienteCortesTests.Contestando(f, Sub() ClienteCortesTests.Llamar(f, "Registrar", Nothing, EventArgs.Empty))
         End Using
         Assert.Equal(200D, CDec(servidor.Consultar($"SELECT SUM(importe) FROM ven_caja_movimientos WHERE caja_sesion_id = {turno.Id}")))
+        ' The open shifts screen lists it among the branch's open shifts.
+        Using f As New TELTAREL.TurnosAbiertosForm()
+            Assert.Contains(ClienteCortesTests.Campo(Of List(Of TELTAREL.TurnoAbiertoDTO))(f, "turnos"), Function(x) x.Id = turno.Id)
+        End Using
         Using f As New TELTAREL.CajaCierreForm(turno, True)
             f.Show()
             Dim conteo = ClienteCortesTests.Campo(Of TELTAREL.ConteoDenominacionesControl)(f, "conteo")
