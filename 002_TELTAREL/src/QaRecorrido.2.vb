@@ -78,7 +78,7 @@ Partial Public Module QaRecorrido
                            End Sub
         e.Start()
 
-        Dim Caja As New CajeroShellForm()
+        Dim Caja As Object = New CajeroShellForm()
         ' Forms in conocidas are excluded from the "no extra window left open" wait used by
         ' the accounting and purchase processes.
         conocidas.Add(Caja)
@@ -175,7 +175,7 @@ Partial Public Module QaRecorrido
                 dormir(800)
                 ' SelecAgregar runs on the form's thread when called from elsewhere, and is
                 ' called directly when already on it.
-                Dim prepararVenta = Sub() venta.SelecAgregar(True)
+                Dim prepararVenta = Sub() CType(venta, Object).SelecAgregar(True)
                 If venta.InvokeRequired Then
                     venta.Invoke(prepararVenta)
                 Else

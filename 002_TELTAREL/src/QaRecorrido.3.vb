@@ -184,7 +184,7 @@ Partial Public Module QaRecorrido
             cuenta.Close()
             pausaMs(800)
 
-            anticipoBuscador = New AnticipoForm(FamiliaCobranza.PagoTercero)
+            anticipoBuscador = New AnticipoForm(FamiliaCobranza.Proveedor)
             conocidas.Add(anticipoBuscador)
             anticipoBuscador.StartPosition = FormStartPosition.CenterScreen
             anticipoBuscador.Show()

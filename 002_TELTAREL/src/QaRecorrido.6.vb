@@ -250,14 +250,14 @@ Partial Public Module QaRecorrido
         ' 1. EL TURNO ABIERTO.
         Dim sesion = ClienteApi.ObtenerSesionesAbiertas(0).
             Concat(ClienteApi.ObtenerSesionesAbiertas(1)).
-            FirstOrDefault(Function(s) s.CajaSesionID = turno)
+            FirstOrDefault(Function(s) s.Id = turno)
         revisar(sesion IsNot Nothing, $"el turno {turno} esta abierto")
         ' The steps below need the session, so the run ends here with the failures counted so far.
         If sesion Is Nothing Then Return fallas
 
         ' 2. LA NOMINA ABIERTA: se aparta la que va a pagar.
         Dim prenominas = ClienteApi.ObtenerNominasPorPagarDeSesion(turno)
-        Dim nomina = prenominas.FirstOrDefault(Function(n) n.NominaID = prenomina)
+        Dim nomina = prenominas.FirstOrDefault(Function(n) n.PrenominaId = prenomina)
         revisar(nomina IsNot Nothing, $"la nomina {prenomina} esta por pagar en ese turno")
         If nomina Is Nothing Then Return fallas
 
@@ -337,13 +337,13 @@ Partial Public Module QaRecorrido
         Bombear(2500)
         vigilante.Stop()
         vigilante.Dispose()
-        For Each aviso In pagosPruebaGlobales
+        For Each aviso As String In pagosPruebaGlobales
             Escribir("   aviso: " & aviso)
         Next
 
         ' Y el saldo de la nomina bajo de verdad.
         Dim regreso = ClienteApi.ObtenerNominasPorPagarDeSesion(turno).
-            FirstOrDefault(Function(n) n.NominaID = prenomina)
+            FirstOrDefault(Function(n) n.PrenominaId = prenomina)
         ' The saved balance must drop by exactly the payment. For example, 1500.00 owed and a
         ' payment of 100 must leave 1400.00. A payroll missing from the list afterwards also
         ' counts as a failure.

@@ -112,7 +112,7 @@ Partial Public Module QaRecorrido
                                CajearSi(shell, articulo)
                                Bombear(500)
                                Dim r = ventaClasica.Controls.Find("btnSumar", True)
-                               If r.Length > 0 Then r(0).PerformClick()
+                               If r.Length > 0 Then CType(r(0), Button).PerformClick()
                                Bombear(1300)
                                yaBuscado = BuscarRenglon(ventaClasica, articulo)
                            End Sub

@@ -1383,7 +1383,8 @@ Partial Public Module QaRecorrido
             ' The log is flushed before the update check. The check may start the installer and
             ' close the program, and flushing keeps the lines written so far.
             escritor.Flush()
-            Dim seAbrio = ActualizacionDisponibleForm.AvisarSiElServidorEsMasNuevo(Nothing)
+            ActualizacionDisponibleForm.AvisarSiElServidorEsMasNuevo(Nothing) : Bombear(5000)
+            Dim seAbrio = Application.OpenForms.OfType(Of ActualizacionDisponibleForm)().Any()
             Escribir(If(seAbrio, " FIN: arranco el instalador; el programa se cierra",
                                  " FIN sin actualizar (no hacia falta, o no se pudo: ver el aviso)"))
             escritor.Dispose()

@@ -19,7 +19,7 @@ Public Module TextoGuia
                                      .TextAlign = ContentAlignment.MiddleLeft, .Cursor = Cursors.IBeam}
             _guias.Add(caja, guia)
             caja.Controls.Add(guia)
-            Dim actualizar = Sub()
+            Dim actualizar As Action = Sub()
                                  guia.BackColor = caja.BackColor
                                  guia.Font = caja.Font
                                  guia.Visible = caja.Text = "" AndAlso Not caja.Focused AndAlso guia.Text <> ""
