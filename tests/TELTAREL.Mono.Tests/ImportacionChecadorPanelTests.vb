@@ -7,6 +7,8 @@ Public Class ImportacionChecadorPanelTests
     Implements IClassFixture(Of ServidorDelPanel)
 
     Private ReadOnly servidor As ServidorDelPanel
+    ' A checador base of its own per run: other runs on this machine make theirs at the same time.
+    Private Shared ReadOnly Base As String = "checador_panel_" & Guid.NewGuid().ToString("N").Substring(0, 8)
 
     Public Sub New(s As ServidorDelPanel)
         servidor = s
@@ -34,7 +36,7 @@ Public Class ImportacionChecadorPanelTests
         Dim c = Environment.GetEnvironmentVariable("TELTAREL_TEST_MYSQL").Split(";"c).Where(Function(p) p.Contains("=")) _
             .ToDictionary(Function(p) p.Split("="c)(0).Trim().ToLowerInvariant(), Function(p) p.Split("="c)(1).Trim())
         Dim sql = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "TELTAREL.Tests", "checador", "checador_mariadb.sql"))
-        Dim proceso = Process.Start(New ProcessStartInfo("sh", $"-c ""mysql -h{c("server")} -P{c("port")} -u{c("uid")} -p{c("pwd")} -e 'DROP DATABASE IF EXISTS checador_panel; CREATE DATABASE checador_panel' && mysql -h{c("server")} -P{c("port")} -u{c("uid")} -p{c("pwd")} checador_panel < {sql}""") With {.UseShellExecute = False})
+        Dim proceso = Process.Start(New ProcessStartInfo("sh", $"-c ""mysql -h{c("server")} -P{c("port")} -u{c("uid")} -p{c("pwd")} -e 'DROP DATABASE IF EXISTS {Base}; CREATE DATABASE {Base}' && mysql -h{c("server")} -P{c("port")} -u{c("uid")} -p{c("pwd")} {Base} < {sql}""") With {.UseShellExecute = False})
         proceso.WaitForExit()
         Assert.Equal(0, proceso.ExitCode)
         Return c
@@ -63,7 +65,7 @@ Public Class ImportacionChecadorPanelTests
             Campo(Of TextBox)(f, "txtPuerto").Text = c("port")
             Campo(Of TextBox)(f, "txtUsuario").Text = c("uid")
             Campo(Of TextBox)(f, "txtPassword").Text = c("pwd") & "x"
-            Campo(Of TextBox)(f, "txtBase").Text = "checador_panel"
+            Campo(Of TextBox)(f, "txtBase").Text = Base
             Dim etiqueta = Campo(Of Label)(f, "lblConexion")
             Llamar(f, "Conectar", Nothing, EventArgs.Empty)
             Esperar(f, Function() etiqueta.Text.EndsWith("No se guardo."))
@@ -71,7 +73,7 @@ Public Class ImportacionChecadorPanelTests
             Campo(Of TextBox)(f, "txtPassword").Text = c("pwd")
             Llamar(f, "Conectar", Nothing, EventArgs.Empty)
             Esperar(f, Function() etiqueta.Text.EndsWith("Guardada."))
-            Assert.StartsWith("Conexion correcta. 10 tablas en 'checador_panel'.", etiqueta.Text)
+            Assert.StartsWith("Conexion correcta. 10 tablas en '" & Base & "'.", etiqueta.Text)
             Llamar(f, "Analizar", Nothing, EventArgs.Empty)
             Esperar(f, Function() Campo(Of Object)(f, "_analisis") IsNot Nothing)
             Assert.True(Campo(Of Button)(f, "btnSimular").Enabled)

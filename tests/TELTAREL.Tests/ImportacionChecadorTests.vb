@@ -7,7 +7,7 @@ Imports TELTAREL
 ' Needs TELTAREL_TEST_PG (PostgreSQL) and TELTAREL_TEST_MYSQL (MariaDB, a user that creates databases).
 Public Class ServidorDelChecador
     Inherits ServidorDePrueba
-    Public Const BaseMy As String = "checador_test"
+    Public Shared ReadOnly BaseMy As String = "checador_test_" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Public ReadOnly Conexion As String
 
     Public Sub New()
