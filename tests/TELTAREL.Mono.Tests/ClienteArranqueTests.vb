@@ -5,12 +5,17 @@ Imports System.Windows.Forms
 ' admin gets the main window with the menus his licence opens, a user whose profile starts at the point
 ' of sale gets the cashier shell, which offers to open his till.
 Public Class ClienteArranqueTests
-    Implements IClassFixture(Of ServidorDelCliente)
+    Implements IClassFixture(Of ServidorDelCliente), IDisposable
 
     Private ReadOnly servidor As ServidorDelCliente
 
     Public Sub New(s As ServidorDelCliente)
         servidor = s
+    End Sub
+
+    ' The login starts the terminal's contingency; the other client tests run in this process.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        TELTAREL.Offline.ModoOffline.Habilitada = False
     End Sub
 
     Private Shared Function Campo(Of T)(forma As Form, nombre As String) As T
@@ -19,6 +24,7 @@ Public Class ClienteArranqueTests
 
     ''' <summary>Entra por la pantalla de login contestando No a cada aviso; devuelve la pantalla de inicio y los avisos.</summary>
     Private Shared Function Entrar(usuario As String, clave As String, avisos As List(Of String)) As Form
+        Dim antes = Application.OpenForms.Cast(Of Form)().ToList()
         Dim login As New TELTAREL.LoginForm()
         login.Show()
         Application.DoEvents()
@@ -40,7 +46,7 @@ Public Class ClienteArranqueTests
             login.Close()
             Assert.Fail(Campo(Of Label)(login, "lblMensaje").Text)
         End If
-        Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot login AndAlso f.Visible AndAlso f.GetType().Name <> "MessageBoxForm")
+        Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot login AndAlso Not antes.Contains(f) AndAlso f.Visible AndAlso f.GetType().Name <> "MessageBoxForm")
     End Function
 
     <Fact>

@@ -123,6 +123,8 @@ Namespace Offline
         End Sub
 
         Private Shared Sub CargarDeDisco()
+            ' The register prepared belongs to the store just opened (another server or company has its own).
+            _cajaId = 0
             Dim paquete As String = OfflineStore.LeerValor("paquete")
             Dim llave As String = OfflineStore.LeerValor("llave")
             ' Offline mode is enabled only when the package and the key are both stored and the
