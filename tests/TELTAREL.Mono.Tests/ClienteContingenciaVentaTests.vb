@@ -18,7 +18,8 @@ Public Class ClienteContingenciaVentaTests
     Public Sub VentaSinServidor_LlegaAlServidorAlVolver()
         TELTAREL.ClienteApi.AplicarUrlServidor(servidor.Url)
         Assert.NotNull(TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", ""))
-        TELTAREL.ClienteApi.PostearJson(Of Object, Object)("/api/caja/1/casilla?nombre=vende_sin_servidor&valor=true", Nothing)
+        ' A till of its own: the contingency prepares a till once every five minutes, and other tests use till 1.
+        Dim caja = CInt(servidor.Consultar("INSERT INTO cat_cajas (sucursal_id, almacen_id, codigo, descripcion, activo, cobra, vende_sin_servidor) VALUES (1, 1, 'CSS', 'Caja sin servidor', true, true, true) RETURNING id"))
         TELTAREL.ClienteApi.PostearJson(Of Object, Object)("/api/articulos/guardar", New With {.id = 0, .empresaId = 1, .codigo = "OFF1", .descripcion = "Foco sin servidor", .precio1 = 10D, .activo = True})
         ' On sale at the till: in a line sold at the counter, with its unit.
         Dim linea = CInt(servidor.Consultar("INSERT INTO cat_lineas_articulo (empresa_id, codigo, descripcion, ambitos) VALUES (1, 'FOC', 'Focos', 'VENTA') RETURNING id"))
@@ -27,7 +28,7 @@ Public Class ClienteContingenciaVentaTests
         TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("caja", "caja", "")
         Assert.NotNull(TELTAREL.Sesion.Actual)
         TELTAREL.Offline.ContingenciaCliente.Iniciar(servidor.Url, "", TELTAREL.ConfigCliente.TerminalId())
-        TELTAREL.Offline.ContingenciaCliente.Preparar(1)
+        TELTAREL.Offline.ContingenciaCliente.Preparar(caja)
         Dim limite = Date.Now.AddSeconds(60)
         While Not TELTAREL.Offline.ModoOffline.Habilitada AndAlso Date.Now < limite
             Threading.Thread.Sleep(200)
@@ -41,7 +42,7 @@ Public Class ClienteContingenciaVentaTests
                         Assert.True(CInt(r.StatusCode) = 200, texto)
                         Return Text.RegularExpressions.Regex.Match(texto, """documentoId"":(-?\d+)").Groups(1).Value
                     End Function
-        Dim turno = local("/api/caja/abrir", "{""SucursalId"":1,""UsuarioId"":" & cajero & ",""FondoInicial"":100,""CajaId"":1}")
+        Dim turno = local("/api/caja/abrir", "{""SucursalId"":1,""UsuarioId"":" & cajero & ",""FondoInicial"":100,""CajaId"":" & caja & "}")
         Assert.StartsWith("-", turno)
         local("/api/documentos/venta", "{""TipoDocumentoCodigo"":""VS0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":" & cajero & ",""CajaSesionId"":" & turno & ",""MonedaId"":1," &
               """Lineas"":[{""ArticuloId"":" & articulo & ",""AlmacenId"":1,""Cantidad"":2,""PrecioUnitario"":10}],""Pagos"":[{""FormaPagoId"":1,""Importe"":20,""Recibido"":50}],""IntentoId"":""INTENTO""}")
@@ -50,6 +51,6 @@ Public Class ClienteContingenciaVentaTests
         TELTAREL.Offline.ContingenciaCliente.Entregar()
         Assert.Empty(TELTAREL.Offline.ContingenciaCliente.ListarRechazadas())
         Assert.Equal(2D, CDec(servidor.Consultar("SELECT sum(cantidad) FROM ven_documentos_detalle WHERE articulo_id = " & articulo)))
-        Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM ven_caja_sesiones WHERE caja_id = 1 AND usuario_apertura_id = " & cajero & " AND estatus = 'ABIERTA'")))
+        Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM ven_caja_sesiones WHERE caja_id = " & caja & " AND usuario_apertura_id = " & cajero & " AND estatus = 'ABIERTA'")))
     End Sub
 End Class
