@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Panel de articulos: a la izquierda la busqueda (activos e inactivos), a la derecha la ficha del articulo
 ''' elegido para darlo de alta o cambiarlo (GET /api/articulos/{id}/detalle, POST /api/articulos/guardar),
-''' con sus fichas: existencias, minimos y maximos, ubicaciones, precios por sucursal, proveedores y componentes de un paquete. articuloId: abre ya sobre ese articulo.
+''' con sus fichas: presentaciones, existencias, minimos y maximos, ubicaciones, precios por sucursal, proveedores y componentes de un paquete. articuloId: abre ya sobre ese articulo.
 ''' </summary>
 Public Class ArticulosForm
     Inherits Form
@@ -67,7 +67,8 @@ Public Class ArticulosForm
         btnGuardar.SetBounds(x + 110, y, 120, 34)
         btnKit.SetBounds(x + 240, y, 240, 34)
         panelFichas.SetBounds(x, y + 42, 590, 80)
-        For Each entrada In {("Existencias...", CType(Function(i, c, d) New ArticuloExistenciaAlmacenForm(i, c, d), Func(Of Integer, String, String, Form))),
+        For Each entrada In {("Presentaciones...", CType(Function(i, c, d) New ArticuloPresentacionesForm(i, c, d), Func(Of Integer, String, String, Form))),
+                           ("Existencias...", Function(i, c, d) New ArticuloExistenciaAlmacenForm(i, c, d)),
                            ("Minimos y maximos...", Function(i, c, d) New ArticuloLimitesInventarioForm(i, c, d)),
                            ("Ubicaciones...", Function(i, c, d) New ArticuloUbicacionSucursalForm(i, c, d)),
                            ("Precios...", Function(i, c, d) New ArticuloPreciosRangoForm(i, c, d)),

@@ -26,12 +26,12 @@ Public Class ClienteInventarioTests
         Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(f, args)
     End Function
 
-    ''' <summary>Corre la accion aceptando cada aviso que abra el formulario; devuelve sus textos.</summary>
+    ''' <summary>Corre la accion aceptando cada aviso (ventana modal) que se abra; devuelve sus textos.</summary>
     Private Shared Function Contestando(f As Form, accion As Action) As String
         Dim textos As New List(Of String)
         Using reloj As New Timer With {.Interval = 200}
             AddHandler reloj.Tick, Sub()
-                                       For Each ventana In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f AndAlso x.Text = f.Text AndAlso x.Visible).ToList()
+                                       For Each ventana In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f AndAlso x.Modal AndAlso x.Visible).ToList()
                                            textos.Add(String.Join(" ", ventana.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).
                                                Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(ventana)))))
                                            Dim boton = ventana.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes OrElse b.DialogResult = DialogResult.OK)
@@ -78,6 +78,25 @@ Public Class ClienteInventarioTests
             Assert.False(f.EsCatalogo())
             Assert.Equal(3, CInt(servidor.Consultar($"SELECT unidad_base_id FROM cat_articulos WHERE id = {id} AND codigo = '{cod}' AND activo")))
         End Using
+    End Sub
+
+    ' An article with two presentations: the kilo opened from the articles card gets its 25 and 50 kg packs in the
+    ' presentations screen (the kilo as its own pack is refused by the screen's message).
+    <Fact>
+    Public Sub Articulos_ElKiloQuedaConDosPresentaciones()
+        Dim cod = Codigo("T-KG")
+        Dim kilo = Articulo(cod), b25 = Articulo(cod & "-B25"), b50 = Articulo(cod & "-B50")
+        Using f As New TELTAREL.ArticuloPresentacionesForm(kilo, cod, "FRIJOL KILO")
+            f.Show()
+            Assert.Contains("si mismo", Contestando(f, Sub() Llamar(f, "AplicarFuente", kilo)))
+            For Each bulto In {(b25, "25"), (b50, "50")}
+                Llamar(f, "AplicarFuente", bulto.Item1)
+                Campo(Of TextBox)(f, "txtFactor").Text = bulto.Item2
+                Contestando(f, Sub() Llamar(f, "Guardar", Nothing, EventArgs.Empty))
+            Next
+        End Using
+        Dim presentaciones = TELTAREL.ClienteApi.ObtenerPaqueteConversion(kilo).Rows.Cast(Of DataRow)()
+        Assert.Equal({25D, 50D}, presentaciones.Select(Function(r) CDec(r("factor_nominal"))).OrderBy(Function(x) x).ToArray())
     End Sub
 
     ' A stock adjustment: an entry typed in the movement screen shows in the article's kardex, an unknown code is refused by the
