@@ -1677,6 +1677,7 @@ Partial Public Module QaRecorrido
             pantalla.Close()
         Catch
         End Try
+        Application.Exit()
         Return If(evaluacion > 0, 1, 0)
     End Function
 
