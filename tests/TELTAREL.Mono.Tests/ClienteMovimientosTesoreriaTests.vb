@@ -64,6 +64,41 @@ Public Class ClienteMovimientosTesoreriaTests
         End Using
     End Function
 
+    ' An expense concept typed in its catalogue, in a family typed in the families screen; returns its id.
+    Private Function NuevoConcepto(nombre As String) As Integer
+        Dim familia = "Familia " & nombre
+        Using f As New TELTAREL.FamiliasGastoForm()
+            Llamar(f, "Limpiar")
+            Campo(Of TextBox)(f, "txtNombre").Text = familia
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+        End Using
+        Using f As New TELTAREL.ConceptosGastoForm()
+            Llamar(f, "Limpiar")
+            Campo(Of TextBox)(f, "txtNombre").Text = nombre
+            Llamar(f, "FijarFamilia", CInt(servidor.Consultar("SELECT id FROM cat_familias_gasto WHERE nombre = '" & familia & "'")))
+            Llamar(f, "Guardar")
+            Assert.True(Campo(Of Integer)(f, "idActual") > 0, Campo(Of Label)(f, "lblEstado").Text)
+            Return Campo(Of Integer)(f, "idActual")
+        End Using
+    End Function
+
+    ' Runs the action answering OK to every message box it opens (the screen's own and the ticket printer's); returns their texts.
+    Private Shared Function Contestando(accion As Action) As String
+        Dim textos As New List(Of String)
+        Using reloj As New Timer With {.Interval = 200}
+            AddHandler reloj.Tick, Sub()
+                                       For Each caja In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.GetType().Name.Contains("MessageBox")).ToList()
+                                           textos.Add(String.Join(" ", caja.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).
+                                               Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(caja)))))
+                                           caja.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "OK")?.PerformClick()
+                                       Next
+                                   End Sub
+            reloj.Start()
+            accion()
+        End Using
+        Return String.Join(" ", textos)
+    End Function
+
     Private Shared Sub Depositar(repositorioId As Integer, importe As Decimal)
         Using f As New TELTAREL.DepositoRetiroForm(repositorioId)
             Campo(Of TextBox)(f, "txtImporte").Text = importe.ToString()
@@ -99,27 +134,14 @@ Public Class ClienteMovimientosTesoreriaTests
         Assert.Equal(300D, Saldo(caja))
     End Sub
 
-    ' An expense concept typed in its catalogue and an expense paid from the user's own cash lower its balance;
+    ' An expense paid from the user's own cash, with a concept typed in its catalogue, lowers its balance;
     ' an expense without a concept is refused by the screen.
     <Fact>
     Public Sub Gasto_DelEfectivoPropioBajaElSaldoYSinConceptoSeRechaza()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 6)
         ' The user's own cash: a cash repository with the admin as its responsable.
         NuevoRepositorio("Efectivo prueba " & sufijo, "EFECTIVO", CStr(servidor.Consultar("SELECT nombre FROM sis_usuarios WHERE usuario = 'admin'")))
-        Dim familiaId As Integer
-        Using f As New TELTAREL.FamiliasGastoForm()
-            Llamar(f, "Limpiar")
-            Campo(Of TextBox)(f, "txtNombre").Text = "Familia " & sufijo
-            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
-            familiaId = CInt(servidor.Consultar("SELECT id FROM cat_familias_gasto WHERE nombre = 'Familia " & sufijo & "'"))
-        End Using
-        Using f As New TELTAREL.ConceptosGastoForm()
-            Llamar(f, "Limpiar")
-            Campo(Of TextBox)(f, "txtNombre").Text = "Papeleria " & sufijo
-            Llamar(f, "FijarFamilia", familiaId)
-            Llamar(f, "Guardar")
-            Assert.True(Campo(Of Integer)(f, "idActual") > 0, Campo(Of Label)(f, "lblEstado").Text)
-        End Using
+        NuevoConcepto("Papeleria " & sufijo)
         Using f As New TELTAREL.RepositorioPropioForm(True)
             f.Show() : Application.DoEvents()
             Dim repo = Campo(Of TELTAREL.RepositorioPropioDTO)(f, "repo")
@@ -240,5 +262,24 @@ Public Class ClienteMovimientosTesoreriaTests
             Assert.Contains("guardada", Campo(Of Label)(f, "lblEstado").Text)
         End Using
         Assert.Equal(1000D, CDec(servidor.Consultar("SELECT monto_aproximado FROM fin_pagos_programados WHERE origen = 'PROVEEDOR' AND proveedor_id = " & proveedor)))
+    End Sub
+
+    ' An expense typed in the expense screen, its concept chosen in the tiles, comes out of the bank it names;
+    ' without an amount the screen refuses it with its message.
+    <Fact>
+    Public Sub GastoForm_SaleDelBancoYSinImporteSeRechaza()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim banco = NuevoRepositorio("Banco gastos " & sufijo, "BANCO")
+        Depositar(banco, 400D)
+        Dim conceptoId = NuevoConcepto("Limpieza " & sufijo)
+        Using f As New TELTAREL.GastoForm(banco)
+            f.Show() : Application.DoEvents()
+            Dim selector = f.GetType().GetField("selector", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)
+            selector.GetType().GetMethod("ElegirConceptoPorId", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(selector, {conceptoId})
+            Assert.Contains("importe valido", Contestando(Sub() Llamar(f, "Registrar", Nothing, EventArgs.Empty)))
+            Campo(Of TextBox)(f, "txtImporte").Text = "150"
+            Assert.Contains("Gasto registrado", Contestando(Sub() Llamar(f, "Registrar", Nothing, EventArgs.Empty)))
+        End Using
+        Assert.Equal(250D, Saldo(banco))
     End Sub
 End Class
