@@ -85,12 +85,14 @@ Public Class DispositivosTests
             Dim id = api.Pedir("POST", "/api/video/grabadores", "{""Nombre"":""Mostrador"",""Host"":""127.0.0.1"",""PuertoHttp"":" & g.Puerto & ",""Usuario"":""admin"",""Clave"":""clave12""}").GetProperty("mensaje").GetString()
             Assert.StartsWith("Conectado: DS-7608NI-Q2", api.Pedir("POST", "/api/video/grabadores/" & id & "/probar").GetProperty("mensaje").GetString())
             Assert.Equal(2, api.Pedir("GET", "/api/video/grabadores/" & id & "/canales").GetArrayLength())
-            Dim caja = api.Escalar("INSERT INTO cat_cajas (sucursal_id, foto_ticket) VALUES (1, true) RETURNING id")
+            Dim caja = api.Escalar("INSERT INTO cat_cajas (sucursal_id, codigo, foto_ticket, cobra, activo) VALUES (1, 'VID', true, true, true) RETURNING id")
             Assert.True(api.Pedir("POST", "/api/video/cajas/" & caja & "/camaras/alternar?grabadorId=" & id & "&canal=2&nombre=Cajon").GetProperty("exito").GetBoolean())
             ' A sale on a shift of that till takes the photos of its cameras.
-            Dim turno = api.Escalar("INSERT INTO ven_caja_sesiones (caja_id, usuario_apertura_id, fecha_apertura, fondo_inicial, estatus) VALUES (" & caja & ", 1, now(), 0, 'ABIERTA') RETURNING id")
+            Dim cajero = api.Escalar("SELECT id FROM sis_usuarios WHERE usuario = 'caja'")
+            Dim turno = api.Escalar("INSERT INTO ven_caja_sesiones (caja_id, usuario_apertura_id, fecha_apertura, fondo_inicial, estatus) VALUES (" & caja & ", " & cajero & ", now(), 0, 'ABIERTA') RETURNING id")
             Dim art = api.Pedir("POST", "/api/articulos/guardar", "{""id"":0,""empresaId"":1,""codigo"":""VID1"",""descripcion"":""Cuaderno"",""precio1"":116,""activo"":true}").GetProperty("id").GetInt32()
-            Dim venta = api.Pedir("POST", "/api/documentos/venta", "{""TipoDocumentoCodigo"":""VS0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":1,""CajaSesionId"":" & turno & ",""MonedaId"":1," &
+            api.Pedir("POST", "/api/inventario/movimiento", "{""TipoDocumentoCodigo"":""IE0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":1,""Lineas"":[{""ArticuloId"":" & art & ",""Cantidad"":5,""CostoUnitario"":50}]}")
+            Dim venta = api.Pedir("POST", "/api/documentos/venta", "{""TipoDocumentoCodigo"":""VS0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":" & cajero & ",""CajaSesionId"":" & turno & ",""MonedaId"":1," &
                 """Lineas"":[{""ArticuloId"":" & art & ",""AlmacenId"":1,""Cantidad"":1,""PrecioUnitario"":116}],""Pagos"":[{""FormaPagoId"":1,""Importe"":116}],""IntentoId"":""" & Guid.NewGuid().ToString() & """}").GetProperty("documentoId").GetInt64()
             Dim fotos As JsonElement
             For i = 1 To 100
