@@ -1,4 +1,4 @@
-﻿Partial Module Program
+Module Program
 
     Sub Main(args As String())
         ' This makes legacy Windows code pages available through Encoding.GetEncoding on .NET 8.
@@ -9,26 +9,13 @@
         ' Recorridos de QA: no abren la app y cierran con su código de salida.
         If args IsNot Nothing AndAlso args.Any(Function(a) a.StartsWith("--qa-", StringComparison.OrdinalIgnoreCase)) Then
             ' QA runs end here, before the global exception handler is installed.
-            Dim codigo As Integer = -1
-            EjecutarRecorrido(args, codigo)
-            If codigo = -1 Then
-                Console.Error.WriteLine("Este programa no trae los recorridos de QA (QaRecorrido).")
-                codigo = 2
-            End If
-            Environment.ExitCode = codigo
+            Environment.ExitCode = QaRecorrido.Ejecutar(args)
             Return
         End If
         ' Manejo global de excepciones no capturadas (a nivel de UI).
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
         AddHandler Application.ThreadException, AddressOf ManejarExcepcionDeInterfaz
         Application.Run(New LoginForm())
-    End Sub
-
-    ''' <summary>
-    ''' Los recorridos de QA (Program.Qa.vb llama a QaRecorrido.Ejecutar): deja en codigo el de
-    ''' salida. QaRecorrido abre todas las pantallas, asi que entra al build con ellas.
-    ''' </summary>
-    Partial Private Sub EjecutarRecorrido(args As String(), ByRef codigo As Integer)
     End Sub
 
     Private Sub ManejarExcepcionDeInterfaz(remitente As Object, e As System.Threading.ThreadExceptionEventArgs)
