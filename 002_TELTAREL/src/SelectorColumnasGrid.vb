@@ -77,6 +77,11 @@ Public Module SelectorColumnasGrid
         Next
     End Sub
 
+    ''' <summary>Una sola columna interna (algunas pantallas la nombran sola).</summary>
+    Public Sub NuncaOfrecer(grid As DataGridView, nombre As String)
+        NuncaOfrecer(grid, {nombre})
+    End Sub
+
     ''' <summary>La clave de la rejilla: la pantalla y el nombre (o el lugar) de la rejilla en ella.</summary>
     Private Function Clave(grid As DataGridView) As String
         Dim f = grid.FindForm()
