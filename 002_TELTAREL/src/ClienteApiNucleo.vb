@@ -143,6 +143,8 @@ Partial Public Module ClienteApi
                 Dim r = JsonSerializer.Deserialize(Of LoginResponseDTO)(resp.Content.ReadAsStringAsync().GetAwaiter().GetResult(), _jsonOpciones)
                 If r Is Nothing OrElse r.Contexto Is Nothing Then Return Nothing
                 _token = If(r.Token, "")
+                ' The first commit's pieces also call _http.GetAsync/PostAsync directly: the token goes on them too.
+                _http.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", _token)
                 _ultimoLogin = (usuario, clave, esquema)
                 Return r.Contexto
             End Using
@@ -159,6 +161,7 @@ Partial Public Module ClienteApi
     ''' <summary>Olvida la sesion de esta terminal (cerrar sesion).</summary>
     Public Sub OlvidarSesion()
         _token = ""
+        _http.DefaultRequestHeaders.Authorization = Nothing
         _ultimoLogin = Nothing
     End Sub
 

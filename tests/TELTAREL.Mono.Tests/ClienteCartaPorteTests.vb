@@ -45,7 +45,8 @@ Public Class ClienteCartaPorteTests
         Using lista As New TELTAREL.CartaPorteForm("")
             lista.Show()
             Application.DoEvents()
-            Dim conocidas As New List(Of Form) From {lista}
+            ' Every window already open (other tests of this process leave theirs) counts as known.
+            Dim conocidas As New List(Of Form)(Application.OpenForms.Cast(Of Form)())
             Dim caja = Function(d As Form, n As String) Todos(d).OfType(Of TextBox)().First(Function(x) x.Name = n)
             Dim guardar = Sub(d As Form) Todos(d).OfType(Of Button)().First(Function(b) b.Name = "bGuardar").PerformClick()
             AlAbrir(conocidas, Sub(d)
