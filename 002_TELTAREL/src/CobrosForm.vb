@@ -6,24 +6,8 @@
 Public Class CobrosForm
     Inherits Form
 
-    ''' <summary>Un documento con saldo y si esta elegido para el cobro.</summary>
-    Private Class Renglon
-        Public Documento As DocumentoAbiertoDTO
-        Public Selec As Boolean
-    End Class
-
-    ''' <summary>Los renglones de la rejilla; SaldoPendiente es lo que suman los elegidos.</summary>
-    Private Class RenglonesCobro
-        Inherits List(Of Renglon)
-        Public ReadOnly Property SaldoPendiente As Decimal
-            Get
-                Return Where(Function(r) r.Selec).Sum(Function(r) r.Documento.Saldo)
-            End Get
-        End Property
-    End Class
-
     Private ReadOnly turno As CajaSesionDTO
-    Private ReadOnly rejilla As New RenglonesCobro
+    Private ReadOnly rejilla As New RenglonesConSaldo
     Private clienteId As Integer
     Private ReadOnly lblCliente As New Label With {.Left = 16, .Top = 16, .Width = 520, .Height = 28, .Font = New Font("Segoe UI", 12.0F, FontStyle.Bold), .Text = "Elige al cliente"}
     Private ReadOnly grid As New DataGridView With {.Left = 16, .Top = 56, .Width = 700, .Height = 300, .ReadOnly = True,
@@ -95,7 +79,7 @@ Public Class CobrosForm
         grid.Rows.Clear()
         Try
             For Each d In If(ClienteApi.ObtenerDocumentosAbiertosCliente(idCliente), New List(Of DocumentoAbiertoDTO)).OrderBy(Function(x) x.Fecha)
-                rejilla.Add(New Renglon With {.Documento = d})
+                rejilla.Add(New RenglonesConSaldo.Renglon With {.Documento = d})
                 grid.Rows.Add(d.Folio, d.Fecha.ToString("dd/MM/yyyy"), If(d.Vence.HasValue, d.Vence.Value.ToString("dd/MM/yyyy"), ""),
                               d.Total.ToString("N2"), d.Saldo, False)
             Next
@@ -136,21 +120,14 @@ Public Class CobrosForm
             MessageBox.Show("Elige la forma de pago.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
-        Dim destino = If(rejilla.Any(Function(r) r.Selec), rejilla.Where(Function(r) r.Selec), rejilla).ToList()
+        Dim destino = rejilla.Destino()
         Dim cubre = destino.Sum(Function(r) r.Documento.Saldo)
         If importe > cubre Then
             MessageBox.Show("El importe (" & FormatoPos.MonedaConSigno(importe) & ") es mayor que el saldo a cobrar (" & FormatoPos.MonedaConSigno(cubre) & ").", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             txtMonto.Focus()
             Return
         End If
-        Dim aplicaciones As New List(Of AplicacionDTO)
-        Dim resta = importe
-        For Each r In destino
-            If resta <= 0D Then Exit For
-            Dim parte = Math.Min(resta, r.Documento.Saldo)
-            aplicaciones.Add(New AplicacionDTO With {.DocumentoId = r.Documento.DocumentoId, .Importe = parte})
-            resta -= parte
-        Next
+        Dim aplicaciones = RenglonesConSaldo.Repartir(destino, importe)
         Dim pagos As New List(Of PagoDTO) From {New PagoDTO With {.FormaPagoId = CInt(cboFormaPago.SelectedValue), .Importe = importe, .Recibido = importe}}
         Try
             btnCobrar.Enabled = False

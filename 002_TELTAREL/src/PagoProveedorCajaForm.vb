@@ -6,24 +6,8 @@
 Public Class PagoProveedorCajaForm
     Inherits Form
 
-    ''' <summary>Un documento con saldo y si esta elegido para el pago.</summary>
-    Private Class Renglon
-        Public Documento As DocumentoAbiertoDTO
-        Public Selec As Boolean
-    End Class
-
-    ''' <summary>Los renglones de la rejilla; SaldoPendiente es lo que suman los elegidos.</summary>
-    Private Class RenglonesPago
-        Inherits List(Of Renglon)
-        Public ReadOnly Property SaldoPendiente As Decimal
-            Get
-                Return Where(Function(r) r.Selec).Sum(Function(r) r.Documento.Saldo)
-            End Get
-        End Property
-    End Class
-
     Private ReadOnly turno As CajaSesionDTO
-    Private ReadOnly rejilla As New RenglonesPago
+    Private ReadOnly rejilla As New RenglonesConSaldo
     Private proveedorId As Integer
     Private ReadOnly lblProveedor As New Label With {.Left = 16, .Top = 16, .Width = 520, .Height = 28, .Font = New Font("Segoe UI", 12.0F, FontStyle.Bold), .Text = "Elige al proveedor"}
     Private ReadOnly grid As New DataGridView With {.Left = 16, .Top = 56, .Width = 700, .Height = 300, .ReadOnly = True,
@@ -82,7 +66,7 @@ Public Class PagoProveedorCajaForm
         grid.Rows.Clear()
         Try
             For Each d In If(ClienteApi.ObtenerDocumentosAbiertosProveedor(idProveedor), New List(Of DocumentoAbiertoDTO)).OrderBy(Function(x) x.Fecha)
-                rejilla.Add(New Renglon With {.Documento = d})
+                rejilla.Add(New RenglonesConSaldo.Renglon With {.Documento = d})
                 grid.Rows.Add(d.Folio, d.Fecha.ToString("dd/MM/yyyy"), If(d.Vence.HasValue, d.Vence.Value.ToString("dd/MM/yyyy"), ""),
                               d.Total.ToString("N2"), d.Saldo, False)
             Next
@@ -120,21 +104,14 @@ Public Class PagoProveedorCajaForm
             txtMonto.Focus()
             Return
         End If
-        Dim destino = If(rejilla.Any(Function(r) r.Selec), rejilla.Where(Function(r) r.Selec), rejilla).ToList()
+        Dim destino = rejilla.Destino()
         Dim cubre = destino.Sum(Function(r) r.Documento.Saldo)
         If importe > cubre Then
             Avisar("El importe (" & FormatoPos.MonedaConSigno(importe) & ") es mayor que lo que se le debe (" & FormatoPos.MonedaConSigno(cubre) & ").")
             txtMonto.Focus()
             Return
         End If
-        Dim aplicaciones As New List(Of AplicacionDTO)
-        Dim resta = importe
-        For Each r In destino
-            If resta <= 0D Then Exit For
-            Dim parte = Math.Min(resta, r.Documento.Saldo)
-            aplicaciones.Add(New AplicacionDTO With {.DocumentoId = r.Documento.DocumentoId, .Importe = parte})
-            resta -= parte
-        Next
+        Dim aplicaciones = RenglonesConSaldo.Repartir(destino, importe)
         Try
             btnPagar.Enabled = False
             Dim pagoId = ClienteApi.RegistrarPagoProveedor(proveedorId, turno.SucursalId, Nothing, Sesion.UsuarioActualID, aplicaciones,
