@@ -617,6 +617,15 @@ Partial Public Module ClienteApi
             .Productos = productos, .Consumo = consumo, .UsuarioId = usuarioId, .Observaciones = observaciones, .OrdenId = ordenId})
     End Function
 
+    ''' <summary>Recibe del maquilador un solo producto (la recepcion por lista manda uno por renglon).</summary>
+    Public Function RegistrarRecepcionMaquila(maquiladorId As Integer, articuloId As Integer, cantidadRecibida As Decimal, almacenPtId As Integer,
+                                              costoMaquilaUnitario As Decimal, consumo As List(Of LineaConsumoMaquilaDTO), usuarioId As Integer,
+                                              observaciones As String, unidadId As Integer?, ordenId As Integer?, presentacion As String) As ResultadoRecepcionMaquilaDTO
+        Return ApiPost(Of ResultadoRecepcionMaquilaDTO)("/api/maquila/recepcion", New RegistrarRecepcionMaquilaRequestDTO With {.MaquiladorId = maquiladorId,
+            .ArticuloId = articuloId, .CantidadRecibida = cantidadRecibida, .AlmacenPtId = almacenPtId, .CostoMaquilaUnitario = costoMaquilaUnitario,
+            .Consumo = consumo, .UsuarioId = usuarioId, .Observaciones = observaciones, .UnidadId = unidadId, .OrdenId = ordenId, .Presentacion = presentacion})
+    End Function
+
     Public Function PdfRecepcionMaquila(recepcionId As Long) As Byte()
         Return ObtenerPdf($"/api/maquila/recepcion/{recepcionId}/pdf", "No se pudo armar la hoja de la recepcion.")
     End Function

@@ -33,8 +33,8 @@ Public Class PuntosReordenForm
         grpConfig.Controls.Add(lblUltimo)
         ' Only cover days and history are part of the button text. The hour does not change
         ' the text, so it has no handler.
-        AddHandler numCobertura.ValueChanged, AddressOf RotularBoton
-        AddHandler numHistoria.ValueChanged, AddressOf RotularBoton
+        AddHandler numCobertura.ValueChanged, Sub() RotularBoton()
+        AddHandler numHistoria.ValueChanged, Sub() RotularBoton()
         Controls.Add(grpConfig)
 
         Dim grpCalc As New GroupBox With {.Text = "Calcular", .Left = 15, .Top = 300, .Width = 1055, .Height = 280, .Anchor = CType(AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Bottom, AnchorStyles)}
