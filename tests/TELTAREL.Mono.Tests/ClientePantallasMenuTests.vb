@@ -113,5 +113,20 @@ Public Class ClientePantallasMenuTests
         End Using
         Dim guardados = TELTAREL.ClienteApi.ListarPreciosMaquila(maquilador, True)
         Assert.Equal({"|3.5", "Granel|4"}, guardados.Where(Function(p) p.ArticuloId = articuloId).Select(Function(p) p.Presentacion & "|" & p.Precio.ToString("0.##", Globalization.CultureInfo.InvariantCulture)).OrderBy(Function(x) x).ToArray())
+
+        ' The receiving sheet of that list: 10 kg of the Granel product brought in consume its recipe (1.1 of the input a kilo)
+        ' from the maquila warehouse, and the receipt is charged at the list's price.
+        Dim insumo = Articulo(Codigo("T-INS"))
+        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({insumo}, {almacen}, 50)")
+        TELTAREL.ClienteApi.GuardarReceta(articuloId, 1D, 2, New List(Of TELTAREL.LineaRecetaDTO) From {New TELTAREL.LineaRecetaDTO With {.InsumoArticuloId = insumo, .Cantidad = 1.1D, .UnidadId = 2}}, New List(Of TELTAREL.CentroTrabajoRecetaDTO), "")
+        Using dialogos As New Dialogos(), f As New TELTAREL.RecepcionPorListaForm(maquilador)
+            f.Show()
+            Campo(Of ComboBox)(f, "cboAlmacenPt").SelectedValue = 1
+            Campo(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow)().Single(Function(r) "Granel".Equals(r.Cells("Presentacion").Value)).Cells("Kilos").Value = 10D
+            Llamar(f, "Registrar")
+            Assert.Contains("Total a pagar por la maquila: $40.00", dialogos.Textos.First())
+        End Using
+        Assert.Equal(40D, CDec(servidor.Consultar($"SELECT importe_maquila FROM maq_recepciones WHERE maquilador_id = {maquilador}")))
+        Assert.Equal(39D, CDec(servidor.Consultar($"SELECT existencia FROM cat_existencias_articulo WHERE articulo_id = {insumo} AND almacen_id = {almacen}")))
     End Sub
 End Class
