@@ -190,7 +190,7 @@ Partial Public Class AltaProveedorTactilForm
             Dim res = ClienteApi.GuardarProveedor(reg)
             ' On a duplicate code the dialog stays open with focus on the code. The service
             ' message is shown when present, otherwise the fixed text.
-            If res.codigoDuplicado Then
+            If res.Duplicado Then
                 MessageBox.Show(If(res.mensaje, "Esa clave ya existe. Deja la clave vacia y la pone el sistema."),
                                 Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 txtCodigo.Focus()

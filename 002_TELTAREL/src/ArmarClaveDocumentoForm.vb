@@ -50,7 +50,7 @@ Public Class ArmarClaveDocumentoForm
         cboProceso.DropDownStyle = ComboBoxStyle.DropDown
         cboProceso.AutoCompleteMode = AutoCompleteMode.SuggestAppend
         cboProceso.AutoCompleteSource = AutoCompleteSource.ListItems
-        For Each p In ClienteApi.ObtenerProcesosNegocioDistintos()
+        For Each p In ClienteApi.ObtenerProcesosTiposDocumento()
             cboProceso.Items.Add(p)
         Next
         ' A null current process starts with an empty field.

@@ -43,7 +43,7 @@ Public Class TicketsUtilidadForm
         grid.SetBounds(16, 44, ClientSize.Width - 32, altoSup - 30)
         grid.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(grid)
-        Mostrar(grid, False)
+        ConteoGrid.Mostrar(grid, False)
         FijarSustantivo(grid, "tickets")
 
         lblRen.SetBounds(16, 44 + altoSup + 2, 800, 22)
@@ -63,7 +63,7 @@ Public Class TicketsUtilidadForm
         gridRen.SetBounds(16, 44 + altoSup + 30, ClientSize.Width - 32, ClientSize.Height - (44 + altoSup + 30) - 40)
         gridRen.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(gridRen)
-        Mostrar(gridRen, False)
+        ConteoGrid.Mostrar(gridRen, False)
         FijarSustantivo(gridRen, "renglones")
 
         AddHandler grid.SelectionChanged, Sub() CargarRenglones()
@@ -78,7 +78,7 @@ Public Class TicketsUtilidadForm
         ' Loading waits until the form is visible, so "Cargando…" shows and the warning box has an
         ' owner window.
         AddHandler Shown, Sub() Cargar(dias, forma, fecha)
-        NoAplica(Me)
+        ConteoGrid.NoAplica(Me)
         AplicarTema(Me)
     End Sub
 

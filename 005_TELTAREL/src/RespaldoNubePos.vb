@@ -24,6 +24,8 @@ Public Module RespaldoNubePos
         Public Property LocalCarpeta As String = ""
         Public Property LocalConservar As Integer = 7
         Public Property UltimoRespaldo As Date?
+        ''' <summary>Solo de salida: el servidor de base de datos de esta configuracion.</summary>
+        Public Property ServidorConectadoA As String = ""
     End Class
 
     Public Class RespaldoNubeEstadoDTO
@@ -110,7 +112,7 @@ Public Module RespaldoNubePos
                     "COALESCE(respaldo_nube_horarios,''), COALESCE(respaldo_local_carpeta,''), COALESCE(respaldo_local_conservar,7), respaldo_nube_ultimo_respaldo " &
                     "FROM sis_config_respaldo WHERE id=1", cn)
                 Using rd = cmd.ExecuteReader()
-                    Dim c As New RespaldoNubeConfigDTO
+                    Dim c As New RespaldoNubeConfigDTO With {.ServidorConectadoA = cn.Host & ":" & cn.Port & "/" & cn.Database}
                     If rd.Read() Then
                         c.Habilitado = rd.GetBoolean(0) : c.ServicioUrl = rd.GetString(1) : c.ClaveConfigurada = rd.GetBoolean(2)
                         c.Horarios = rd.GetString(3) : c.LocalCarpeta = rd.GetString(4) : c.LocalConservar = rd.GetInt32(5)
