@@ -12,6 +12,8 @@ Public Class PagoForm
     Private ReadOnly referencia As String
     Private ReadOnly soloUnaForma As Boolean
     Private ReadOnly sinCambio As Boolean
+    Private ReadOnly cajaId As Integer?
+    Private ReadOnly cajaSesionId As Long?
     Private ReadOnly formas As DataTable
     Private ReadOnly grid As New DataGridView()
     Private ReadOnly colForma As New DataGridViewComboBoxColumn With {.Name = "forma", .HeaderText = "Forma de pago", .FillWeight = 160}
@@ -42,6 +44,8 @@ Public Class PagoForm
         Me.referencia = If(referencia, "")
         Me.soloUnaForma = soloUnaForma
         Me.sinCambio = sinCambio
+        Me.cajaId = cajaId
+        Me.cajaSesionId = cajaSesionId
         Text = If(String.IsNullOrWhiteSpace(titulo), "Cobro", titulo) & If(cajaSesionId.HasValue, "  -  turno " & cajaSesionId.Value, "")
         StartPosition = FormStartPosition.CenterParent
         MinimizeBox = False
@@ -247,6 +251,11 @@ Public Class PagoForm
             Dim pago As New PagoDTO With {.FormaPagoId = Convert.ToInt32(r.Cells(colForma.Index).Value), .Importe = monto, .Recibido = monto,
                                           .Referencia = Convert.ToString(r.Cells(colReferencia.Index).Value)}
             If r.Cells(colValeId.Index).Value IsNot Nothing Then pago.DocumentoValeId = Convert.ToInt64(r.Cells(colValeId.Index).Value)
+            ' La tarjeta lleva el banco emisor, la autorizacion y la terminal que pide la conciliacion.
+            If CodigoDe(r) = "TDC" OrElse CodigoDe(r) = "TDD" Then
+                pago = modCobroTarjeta.Cobrar(Me, Convert.ToString(FilaForma(pago.FormaPagoId)("nombre")), pago.FormaPagoId, monto, cajaId, cajaSesionId, pago.Referencia)
+                If pago Is Nothing Then Return
+            End If
             ' El efectivo registra lo que cubre; lo entregado queda en Recibido.
             If CodigoDe(r) = "EFE" AndAlso cambioPendiente > 0D Then
                 Dim quita = Math.Min(cambioPendiente, monto)

@@ -101,12 +101,14 @@ Public Class ClienteVentasTests
             Assert.Contains(avisos, Function(a) a.Contains("Solo el efectivo da cambio"))
             Renglon(pago, tdc, 90D)
             Renglon(pago, efe, 250D)
-            Llamar(pago, "Aceptar", Nothing, EventArgs.Empty)
+            ' The card's bank and authorization are asked in its own window (TarjetaPagoForm).
+            ClienteCorteFormasPagoTests.ConTarjeta("AUT123", Sub() Llamar(pago, "Aceptar", Nothing, EventArgs.Empty))
             Assert.Equal(DialogResult.OK, pago.DialogResult)
             Assert.Equal(50D, pago.Cambio)
             Assert.Equal(290D, pago.Pagos.Sum(Function(p) p.Importe))
             Assert.Equal(200D, pago.Pagos.Single(Function(p) p.FormaPagoId = efe).Importe)
-            Assert.Equal("AUT123", pago.Pagos.Single(Function(p) p.FormaPagoId = tdc).Referencia)
+            Assert.Equal("Auth AUT123", pago.Pagos.Single(Function(p) p.FormaPagoId = tdc).Referencia)
+            Assert.NotEmpty(pago.Pagos.Single(Function(p) p.FormaPagoId = tdc).Banco)
         End Using
     End Sub
 
