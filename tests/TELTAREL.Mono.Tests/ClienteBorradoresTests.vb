@@ -1,0 +1,44 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: a sales document capture keeps itself as a draft on the server while its grid has rows (BorradorDocumento, which
+' DocumentoVentaForm joins), and the list of unfinished captures (RetomarBorradorForm) shows it with who left it.
+Public Class ClienteBorradoresTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        TELTAREL.Sesion.SucursalPrincipalID = 1
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    <Fact>
+    Public Sub PedidoSinTerminar_QuedaComoBorradorYSeListaParaRetomar()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('B{sufijo}', 'Articulo B{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+        servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 50)")
+        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+        Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
+        Using dialogos As New Dialogos(), f As New TELTAREL.DocumentoVentaForm("VN0102")
+            f.Show()
+            Campo(Of ComboBox)(f, "cboCliente").SelectedValue = clienteId
+            Dim txt = Campo(Of TextBox)(f, "txtBuscarArticulo")
+            txt.Text = "B" & sufijo
+            f.GetType().GetMethod("AgregarPorCodigoKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, {txt, New KeyEventArgs(Keys.Enter)})
+            f.Close()
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT renglones_cuenta FROM sis_documentos_borrador WHERE titulo = 'Cliente {sufijo}' AND documento_id IS NULL")))
+        Using f As New TELTAREL.RetomarBorradorForm("VN0102", "Pedido")
+            f.Show()
+            Dim fila = Campo(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("titulo").Value) = "Cliente " & sufijo)
+            Assert.Equal("Administrador", CStr(fila.Cells("usuario").Value))
+        End Using
+    End Sub
+End Class
