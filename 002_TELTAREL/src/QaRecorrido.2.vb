@@ -135,7 +135,7 @@ Partial Public Module QaRecorrido
                             Date.Today, Date.Today, "").Rows.Count
                         ' Queued with BeginInvoke so this method keeps control and can poll
                         ' for the payment forms while they are open.
-                        Caja.BeginInvoke(Sub() Caja.Cobrar())
+                        Caja.BeginInvoke(Sub() invocarClick(venta, "Cobrar"))
                         dormir(500)
                         ' Up to 60 s for the payment and change forms to close. It also exits
                         ' at once if they never appeared, which is why there is a short pause
@@ -155,7 +155,7 @@ Partial Public Module QaRecorrido
                                "la venta de 40 kg quedo cobrada"))
                     End If
                     nombreCaptura = "exist-" & momento
-                    Caja.BeginInvoke(Sub() Caja.Existencias())
+                    Caja.BeginInvoke(Sub() ExistenciasGrupoForm.AbrirDesdeCaja(Caja, 0, ""))
                     dormir(800)
                     ' Up to 30 s for the stock window to close before the next capture or the
                     ' end of the loop.
@@ -202,7 +202,7 @@ Partial Public Module QaRecorrido
                 pasoCaja("con el carrito lleno")
                 Dim ticketsAntes = ClienteApi.BuscarTicketsPorFecha(0,
                     Date.Today, Date.Today, "").Rows.Count
-                Caja.BeginInvoke(Sub() Caja.Cobrar())
+                Caja.BeginInvoke(Sub() invocarClick(venta, "Cobrar"))
                 dormir(500)
                 For espera3 = 1 To 240
                     dormir(250)
@@ -250,7 +250,7 @@ Partial Public Module QaRecorrido
                         If destacado IsNot Nothing Then _
                             aviso.BeginInvoke(Sub() destacado.PerformClick())
                     Else
-                        Caja.BeginInvoke(Sub() Caja.Traspasos())
+                        Caja.BeginInvoke(Sub() TraspasosCajaForm.Abrir(Caja, False))
                     End If
                     dormir(1500)
                     ' Up to 150 s for every transfer window to close, since a phase can step
@@ -272,7 +272,7 @@ Partial Public Module QaRecorrido
                 ' Opens the movement form twice, once for the deposit and once for the
                 ' withdrawal, which is why the check expects exactly 2.
                 For intento = 1 To 2
-                    Caja.BeginInvoke(Sub() Caja.Movimiento())
+                    Caja.BeginInvoke(Sub() invocarClick(Caja, "DepositoRetiro"))
                     dormir(800)
                     For espera = 1 To 200
                         dormir(250)
@@ -284,7 +284,7 @@ Partial Public Module QaRecorrido
                 marcar(Caja, "deposito-fin")
                 nCaja(hechos = 2, "se registraron el deposito y el retiro (" & hechos & ")")
             Case "merma"
-                Caja.BeginInvoke(Sub() Caja.Merma())
+                Caja.BeginInvoke(Sub() invocarClick(Caja, "RegistrarMerma"))
                 dormir(800)
                 For espera = 1 To 200
                     dormir(250)
@@ -299,7 +299,7 @@ Partial Public Module QaRecorrido
                     Not h.EndsWith("art", StringComparison.Ordinal)),
                           "la merma se capturo y se guardo")
             Case "cerrar"
-                Caja.BeginInvoke(Sub() Caja.Cierre())
+                Caja.BeginInvoke(Sub() invocarClick(Caja, "CerrarCaja"))
                 dormir(800)
                 For espera = 1 To 240
                     dormir(250)
@@ -330,17 +330,17 @@ Partial Public Module QaRecorrido
                 Dim mCaja As Action = Nothing
                 Select Case proceso
                     Case "cxc"
-                        mCaja = Sub() Caja.Cxc()
+                        mCaja = Sub() invocar(Caja, "AbrirCobros", Array.Empty(Of Object)())
                     Case "cxp"
-                        mCaja = Sub() Caja.Cxp()
+                        mCaja = Sub() invocar(Caja, "AbrirPagoProveedores", Array.Empty(Of Object)())
                     Case "gasto"
-                        mCaja = Sub() Caja.Gasto()
+                        mCaja = Sub() invocarClick(Caja, "DepositoRetiro")
                     Case "compra"
-                        mCaja = Sub() Caja.Compra()
+                        mCaja = Sub() invocar(Caja, "AbrirCompras", Array.Empty(Of Object)())
                     Case "precios"
-                        mCaja = Sub() Caja.Precios()
+                        mCaja = Sub() invocar(Caja, "AbrirPrecios", Array.Empty(Of Object)())
                     Case "existencias"
-                        mCaja = Sub() Caja.Existencias()
+                        mCaja = Sub() ExistenciasGrupoForm.AbrirDesdeCaja(Caja, 0, "")
                 End Select
                 Caja.BeginInvoke(mCaja)
                 dormir(800)
@@ -357,7 +357,7 @@ Partial Public Module QaRecorrido
                 marcar(Caja, proceso & "-fin")
                 nCaja(hechos > 0, "el proceso " & proceso & " se capturo y se termino")
             Case "sobrantes"
-                Caja.BeginInvoke(Sub() Caja.Sobrantes())
+                Caja.BeginInvoke(Sub() invocarClick(Caja, "RegistrarMerma"))
                 dormir(800)
                 For espera = 1 To 200
                     dormir(250)
@@ -375,7 +375,7 @@ Partial Public Module QaRecorrido
                 If venta Is Nothing Then Exit Select
                 CampoQa(Of DataTable)(venta, "detalle").Rows.Clear()
                 dormir(800)
-                Caja.BeginInvoke(Sub() Caja.CreditoPendiente())
+                Caja.BeginInvoke(Sub() invocar(venta, "BuscarClienteTactil", Array.Empty(Of Object)()))
                 dormir(800)
                 ' Up to 20 s for the customer search opened by the credit action to close.
                 For esperaBusca = 1 To 80
@@ -389,7 +389,7 @@ Partial Public Module QaRecorrido
                 dormir(1500)
                 marcar(Caja, "venta-carrito")
                 Dim ticketsAntesCredito = ClienteApi.BuscarTicketsPorFecha(0, Date.Today, Date.Today, "").Rows.Count
-                Caja.BeginInvoke(Sub() Caja.Cobrar())
+                Caja.BeginInvoke(Sub() invocarClick(venta, "Cobrar"))
                 dormir(500)
                 For espera = 1 To 240
                     dormir(250)
@@ -440,7 +440,7 @@ Partial Public Module QaRecorrido
                 dormir(2000)
                 marcar(Caja, "espera-retomado")
             Case "mas"
-                Caja.BeginInvoke(Sub() Caja.Bascula())
+                Caja.BeginInvoke(Sub() Call New BasculaConfigForm().ShowDialog(Caja))
                 dormir(800)
                 For espera = 1 To 80
                     dormir(250)
@@ -448,7 +448,7 @@ Partial Public Module QaRecorrido
                         Cast(Of Form).Any(Function(x) TypeOf x Is BasculaConfigForm) Then Exit For
                 Next
                 dormir(800)
-                Caja.BeginInvoke(Sub() Caja.Imp())
+                Caja.BeginInvoke(Sub() Call New ImpresoraConfigForm().ShowDialog(Caja))
                 dormir(800)
                 For espera = 1 To 80
                     dormir(250)
@@ -457,7 +457,7 @@ Partial Public Module QaRecorrido
                 Next
                 dormir(800)
                 marcar(Caja, "mas-actualizar")
-                Caja.BeginInvoke(Sub() Caja.Actualizar())
+                Caja.BeginInvoke(Sub() ActualizacionDisponibleForm.RevisarAPeticion(Caja))
                 ' Updating opens no form to wait on, so it gets a fixed 6 s.
                 dormir(6000)
                 marcar(Caja, "mas-fin")

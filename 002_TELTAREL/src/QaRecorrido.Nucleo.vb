@@ -100,8 +100,17 @@ Partial Public Module QaRecorrido
             eventosDelPaso.Add($"abrio {ventana.GetType().Name} '{ventana.Text}'{If(texto <> "", ": " & texto.Replace(Environment.NewLine, " "), "")}")
             If ventana.GetType().Name = "MessageBoxForm" AndAlso (ventana.Text & texto).IndexOf("error", StringComparison.OrdinalIgnoreCase) >= 0 Then erroresDelPaso.Add($"{ventana.Text}: {texto}")
             GuardarImagen(ventana, "aviso-" & ventana.GetType().Name)
+            ' --aceptar-apertura: la caja se abre (la pregunta del punto de venta se contesta que si y la apertura se acepta
+            ' con su boton); si el servidor la rechaza, la ventana se cierra como las demas.
+            If aceptarApertura AndAlso TypeOf ventana Is CajaAperturaForm Then
+                ventana.BeginInvoke(New Action(Sub()
+                                                   ventana.AcceptButton.PerformClick()
+                                                   If ventana.Visible Then ventana.Close()
+                                               End Sub))
+                Continue For
+            End If
             If ventana.Modal Then
-                ventana.DialogResult = If(contestarSi, DialogResult.Yes, DialogResult.Cancel)
+                ventana.DialogResult = If(contestarSi OrElse (aceptarApertura AndAlso ventana.Text = "Punto de venta"), DialogResult.Yes, DialogResult.Cancel)
                 If ventana.Visible Then ventana.Close()
             End If
         Next
@@ -256,6 +265,8 @@ Partial Public Module QaRecorrido
                     Where(Function(h) h.Item1.IndexOf("checad", StringComparison.OrdinalIgnoreCase) >= 0).ToList()
         Escribir($"Items del checador en el menu: {hojas.Count}")
         If hojas.Count = 0 Then fallas += 1
+        ' Sin la licencia del modulo el menu no trae el checador: se dice, y el recorrido sigue fallando.
+        If hojas.Count = 0 AndAlso Not ModulosPorCategoria.CategoriaDisponible(ModulosPorCategoria.CatCheckadores) Then Escribir("  FALLA el menu Checadores no sale: este servidor no da licencia al modulo CHECADORES (limite de la licencia, no de las pantallas)")
         For i = 0 To hojas.Count - 1
             Dim hoja = hojas(i)
             Dim ok = Paso(i, hoja.Item1, Sub() hoja.Item2.PerformClick())
