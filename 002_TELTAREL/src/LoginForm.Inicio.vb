@@ -5,6 +5,14 @@ Imports TELTAREL.Offline
 Partial Public Class LoginForm
 
     Private Sub AbrirPantallaDeInicio(comoCaja As Boolean, ByRef inicio As Form)
+        ' El cajero de prueba elige antes la caja que opera (el servidor le abre ahi el turno y lo
+        ' ubica en su sucursal); sin eleccion no hay pantalla de inicio.
+        If CajaPruebaPos.EsCajaPrueba(txtUsuario.Text) Then
+            Using f As New CajaPruebaElegirForm()
+                If f.ShowDialog(Me) <> DialogResult.OK Then Return
+                Sesion.SucursalPrincipalID = f.Resultado.SucursalId
+            End Using
+        End If
         inicio = PantallaDeInicio(comoCaja)
     End Sub
 
