@@ -71,8 +71,8 @@ Public Class ServidorConPac
     End Sub
 
     Private Sub Terminar() Implements IDisposable.Dispose
-        MyBase.Dispose()
         pac.Kill()
+        MyBase.Dispose()
         Environment.SetEnvironmentVariable("TELTAREL_PAC_URL", Nothing)
     End Sub
 End Class
@@ -100,7 +100,7 @@ Public Class ClienteNominaFiscalTests
     Public Sub NominaFiscal_RfcCortoSeRechaza_LaPrenominaCerradaSeTimbraConSuUuid()
         Const Rfc = "EKU9003173C9"
         ServidorConPac.EmpresaConCsd(Rfc)
-        ' An employee who punched in Monday to Saturday of last week, in a weekly pre-payroll that is closed.
+        ' An employee who punched in Monday to Saturday of last week and pays a loan, in a weekly pre-payroll that is closed.
         Dim periodoId = TELTAREL.ClienteApi.NominaGuardarPeriodo(0, "SEMANAL", 7, True)
         Dim lunes = ClienteNominaTests.LunesPasado()
         Dim empleado = TELTAREL.ClienteApi.NominaGuardarEmpleado(New TELTAREL.EmpleadoNominaDTO With {.Nombre = "Carla", .Apellido = "Timbrada",
@@ -109,6 +109,8 @@ Public Class ClienteNominaFiscalTests
         For d = 0 To 5
             TELTAREL.ClienteApi.ChecadoresChecadaManual(empleado, lunes.AddDays(d).AddHours(7.9), 0, "prueba")
         Next
+        TELTAREL.ClienteApi.NominaCrearPrestamo(New TELTAREL.PrestamoEmpleadoDTO With {.EmpleadoId = empleado, .PeriodoId = periodoId,
+            .FechaPrestamo = lunes.AddDays(-7), .MontoTotal = 1000D, .MontoDescuento = 200D, .Periodicidad = "SEMANAL", .Observaciones = "prueba"})
         Dim prenominaId = TELTAREL.ClienteApi.NominaGuardarPrenomina(periodoId, 1, lunes, lunes.AddDays(6), True).PrenominaId
 
         Using f As New TELTAREL.NominaFiscalForm()
@@ -139,13 +141,15 @@ Public Class ClienteNominaFiscalTests
             ClienteNominaTests.Campo(Of DateTimePicker)(f, "dtpSbc").Value = lunes.AddDays(-60)
             ClienteNominaTests.Llamar(f, "GuardarSbc")
             Assert.Equal("SBC guardado.", ClienteNominaTests.Mensaje(f))
-            ' 3. Each concept of the pre-payroll still without its SAT key.
+            ' 3. Each concept of the pre-payroll still without its SAT key (the loan's deduction among them).
             Dim pendientes = ClienteNominaTests.Campo(Of DataGridView)(f, "gridPendientes")
+            Assert.NotEqual(0, pendientes.Rows.Count)
             While pendientes.Rows.Count > 0
                 pendientes.CurrentCell = pendientes.Rows(0).Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
                 Dim deduccion = Convert.ToString(pendientes.Rows(0).Cells("tipo").Value).ToUpperInvariant().StartsWith("DEDUC")
                 cbo("cboTratamiento").SelectedItem = If(deduccion, "DEDUCCION", "PERCEPCION")
-                cbo("cboCodigoSat").Text = If(deduccion, "004", "038")
+                Dim clave = If(deduccion, "004 - ", "038 - ")
+                cbo("cboCodigoSat").SelectedItem = cbo("cboCodigoSat").Items.Cast(Of String)().First(Function(x) x.StartsWith(clave))
                 ClienteNominaTests.Llamar(f, "GuardarMapeo")
                 Assert.StartsWith("Mapeo de ", ClienteNominaTests.Mensaje(f))
             End While
@@ -158,5 +162,6 @@ Public Class ClienteNominaFiscalTests
         Dim uuid = CStr(servidor.Consultar($"SELECT uuid FROM nom_fiscal_timbres WHERE prenomina_id = {prenominaId} AND empleado_id = {empleado} AND estado = 'TIMBRADO'"))
         Assert.Matches("^[0-9A-F]{8}-[0-9A-F]{4}-[0-9A-F]{4}-[0-9A-F]{4}-[0-9A-F]{12}$", uuid)
         Assert.Contains("UUID=""" & uuid & """", CStr(servidor.Consultar($"SELECT xml FROM nom_fiscal_timbres WHERE uuid = '{uuid}'")))
+        Assert.Matches("""DeduccionType"":""004"",""Code"":""004"",""Description"":""[^""]+"",""Amount"":200\.0", CStr(servidor.Consultar($"SELECT request_json FROM nom_fiscal_timbres WHERE uuid = '{uuid}'")))
     End Sub
 End Class

@@ -32,8 +32,8 @@ Public Class ServidorConMensajeria
     End Sub
 
     Private Sub Terminar() Implements IDisposable.Dispose
-        MyBase.Dispose()
         stub.Kill()
+        MyBase.Dispose()
         Environment.SetEnvironmentVariable("TELTAREL_GRAPH_URL", Nothing)
     End Sub
 End Class
