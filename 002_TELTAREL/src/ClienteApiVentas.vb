@@ -742,9 +742,9 @@ Partial Public Module ClienteApi
             New With {.FormaPago = formaPago, .MetodoPago = metodoPago, .UsuarioId = Sesion.UsuarioActualID})
     End Function
 
-    ''' <summary>Timbra el documento; con uso, forma o metodo los cambia antes. El receptor no viaja: es el cliente del documento.</summary>
-    Public Function TimbrarDocumento(documentoId As Long, usuarioId As Integer, formaPago As String, Optional receptorId As Integer? = Nothing,
-                                     Optional usoCfdi As String = Nothing, Optional metodoPago As String = Nothing) As FacturacionElectronicaPos.ResultadoTimbradoDTO
+    ''' <summary>Timbra el documento; con uso, forma o metodo (el orden de TimbrarDocumentoRequestDTO) los cambia antes.</summary>
+    Public Function TimbrarDocumento(documentoId As Long, usuarioId As Integer, usoCfdi As String,
+                                     Optional formaPago As String = Nothing, Optional metodoPago As String = Nothing) As FacturacionElectronicaPos.ResultadoTimbradoDTO
         Return ApiPost(Of FacturacionElectronicaPos.ResultadoTimbradoDTO)("/api/facturacion/timbrar",
             New With {.DocumentoId = documentoId, .UsuarioId = usuarioId, .UsoCfdi = usoCfdi, .FormaPago = formaPago, .MetodoPago = metodoPago})
     End Function

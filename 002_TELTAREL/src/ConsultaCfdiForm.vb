@@ -484,8 +484,8 @@ Partial Public Class ConsultaCfdiForm
         Dim f = Fila()
         If Clave(f) <> "PENDIENTE" Then Return
         Dim id = IdDe(f)
-        ' Both values start empty and go to Pedir, then on to TimbrarDocumento as the receptor and
-        ' uso.
+        ' Both values start empty; Pedir fills them with the payment form and method that go on to
+        ' TimbrarDocumento.
         Dim receptorId = "", uso = ""
         If ResumenTimbradoForm.Pedir(Me, id, receptorId, uso) Then
             Dim r = ClienteApi.TimbrarDocumento(id, Sesion.UsuarioActualID, Nothing, receptorId, uso)
