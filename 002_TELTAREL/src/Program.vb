@@ -10,6 +10,7 @@ Module Program
         If args IsNot Nothing AndAlso args.Any(Function(a) a.StartsWith("--qa-", StringComparison.OrdinalIgnoreCase)) Then
             ' QA runs end here, before the global exception handler is installed.
             Environment.ExitCode = QaRecorrido.Ejecutar(args)
+            QaRecorrido.DesecharVentanas()
             Return
         End If
         ' Manejo global de excepciones no capturadas (a nivel de UI).

@@ -116,6 +116,22 @@ Partial Public Module QaRecorrido
         Next
     End Sub
 
+    ''' <summary>
+    ''' Al terminar, las ventanas que quedaron (las del recorrido y los avisos que contesto) se desechan con la
+    ''' interfaz viva: Mono las finalizaria al salir, con GDI+ ya cerrado, y el proceso caeria con otro codigo.
+    ''' </summary>
+    Public Sub DesecharVentanas()
+        For Each ventana In conocidas.Concat(Application.OpenForms.Cast(Of Form)()).Distinct().ToList()
+            Try
+                If Not ventana.IsDisposed Then ventana.Dispose()
+            Catch ex As Exception
+                Console.WriteLine($"(al desechar {ventana.GetType().Name}: {Resumir(ex)})")
+            End Try
+        Next
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+    End Sub
+
     ''' <summary>El texto de un MessageBox de Mono (un Form que pinta su mensaje) o de las etiquetas de la ventana.</summary>
     Private Function TextoDelAviso(ventana As Form) As String
         Dim campo = ventana.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
