@@ -18,6 +18,7 @@ Public Class ClienteCuentasTests
         End If
         TELTAREL.Sesion.Actual = sesion
         TELTAREL.Sesion.SucursalPrincipalID = 1
+        TELTAREL.TicketPos.SinImprimir = True
     End Sub
 
     ' A private field or method of the form's class or of the class it inherits (CompraForm's are DocumentoCompraForm's).
@@ -70,5 +71,29 @@ Public Class ClienteCuentasTests
         End Using
         Assert.Equal(4D, CDec(servidor.Consultar($"SELECT precio_unitario FROM ven_documentos_detalle WHERE documento_id = {compra}")))
         Assert.Equal(antes - 11.6D, TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedor).Sum(Function(d) d.Saldo))
+    End Sub
+    ' A customer charged $500 in CargoForm pays $200 by transfer in CobranzaForm: the customer then owes $300;
+    ' registering with no amount is refused by the screen's message.
+    <Fact>
+    Public Sub Cobranza_ElCobroBajaElSaldoDelCliente()
+        Dim cliente = CInt(servidor.Consultar("INSERT INTO cat_clientes (codigo, nombre, limite_credito, plazo_credito_dias, activo, empresa_id) VALUES ('CK-T1', 'Cliente CK-T1', 10000, 30, true, 1) RETURNING id"))
+        Using f As New TELTAREL.CargoForm(TELTAREL.FamiliaCobranza.CuentasPorCobrar, cliente)
+            f.Show()
+            Application.DoEvents()
+            Campo(Of TextBox)(f, "txtImporte").Text = "500"
+            Campo(Of TextBox)(f, "txtConcepto").Text = "Flete"
+            Llamar(f, "Registrar", Nothing, EventArgs.Empty)
+        End Using
+        Using f As New TELTAREL.CobranzaForm(cliente)
+            f.Show()
+            Application.DoEvents()
+            Assert.Contains(ClienteCortesTests.Contestando(f, Sub() Llamar(f, "Registrar", Nothing, EventArgs.Empty)), Function(a) a.Contains("Captura el importe o lo que se aplica a cada documento."))
+            Dim formas = Campo(Of ComboBox)(f, "cboFormaPago")
+            formas.SelectedIndex = Enumerable.Range(0, formas.Items.Count).First(Function(i) CStr(CType(formas.Items(i), DataRowView)("codigo")) <> "EFE")
+            Campo(Of ComboBox)(f, "cboRepositorio").SelectedIndex = 0
+            Campo(Of TextBox)(f, "txtImporte").Text = "200"
+            Dim avisos = ClienteCortesTests.Contestando(f, Sub() Llamar(f, "Registrar", Nothing, EventArgs.Empty))
+            Assert.True(TELTAREL.ClienteApi.ObtenerDocumentosAbiertosCliente(cliente).Sum(Function(d) d.Saldo) = 300D, String.Join(" | ", avisos))
+        End Using
     End Sub
 End Class
