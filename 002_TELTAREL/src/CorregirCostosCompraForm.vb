@@ -54,6 +54,7 @@ Public Class CorregirCostosCompraForm
         AddHandler txtFolio.KeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then AbrirPorFolio()
         AddHandler btnVista.Click, Sub() Corregir(False)
         AddHandler btnAplicar.Click, Sub() Corregir(True)
+        AddHandler FormClosing, AddressOf OfrecerAlCerrar
         TemaVisual.AplicarTema(Me)
         If documentoId > 0 Then Cargar(documentoId)
     End Sub
@@ -115,14 +116,15 @@ Public Class CorregirCostosCompraForm
         Return valor
     End Function
 
-    Private Sub Corregir(aplicar As Boolean)
+    ''' <summary>Lo escrito (renglones y cargos) como peticion simulada; Nothing, con su aviso, si no hay nada que corregir.</summary>
+    Private Function Solicitud() As CorregirCostosCompraRequestDTO
         grid.EndEdit()
         If vista Is Nothing Then
             Avisar("Abre primero la compra.", True)
-            Return
+            Return Nothing
         End If
         Dim req As New CorregirCostosCompraRequestDTO With {.DocumentoId = documentoId, .ConKardex = chkKardex.Checked,
-            .UsuarioId = Sesion.UsuarioActualID, .Motivo = txtMotivo.Text.Trim(), .Aplicar = aplicar,
+            .UsuarioId = Sesion.UsuarioActualID, .Motivo = txtMotivo.Text.Trim(),
             .FleteNuevo = Cargo(txtFlete, vista.Flete), .IndirectosNuevo = Cargo(txtIndirectos, vista.Indirectos),
             .ManiobrasNuevo = Cargo(txtManiobras, vista.Maniobras)}
         For Each fila As DataGridViewRow In grid.Rows
@@ -130,15 +132,22 @@ Public Class CorregirCostosCompraForm
             If nuevo IsNot Nothing AndAlso Not IsDBNull(nuevo) Then
                 If CDec(nuevo) < 0 Then
                     Avisar("El costo de " & CStr(fila.Cells("codigo").Value) & " no puede ser negativo.", True)
-                    Return
+                    Return Nothing
                 End If
                 req.Renglones.Add(New CorregirCostosCompraRenglonDTO With {.DetalleId = CLng(fila.Cells("detalle_id").Value), .PrecioNuevo = CDec(nuevo)})
             End If
         Next
         If req.Renglones.Count = 0 AndAlso Not req.FleteNuevo.HasValue AndAlso Not req.IndirectosNuevo.HasValue AndAlso Not req.ManiobrasNuevo.HasValue Then
             Avisar("Escribe el costo correcto de algun renglon (columna nuevo) o un cargo distinto.", True)
-            Return
+            Return Nothing
         End If
+        Return req
+    End Function
+
+    Private Sub Corregir(aplicar As Boolean)
+        Dim req = Solicitud()
+        If req Is Nothing Then Return
+        req.Aplicar = aplicar
         If aplicar AndAlso req.Motivo = "" Then
             Avisar("Escribe el motivo de la correccion.", True)
             txtMotivo.Focus()
@@ -154,6 +163,35 @@ Public Class CorregirCostosCompraForm
             Avisar(texto, False)
             If aplicar Then Cargar(documentoId)
             If aplicar Then Avisar(texto, False)
+        Catch ex As Exception
+            Avisar("No se pudo corregir: " & ex.Message, True)
+        End Try
+    End Sub
+
+    ''' <summary>Al cerrar con costos escritos que no se aplicaron, ofrece revisarlos y aplicarlos.</summary>
+    Private Sub OfrecerAlCerrar(sender As Object, e As FormClosingEventArgs)
+        grid.EndEdit()
+        If vista Is Nothing OrElse Not grid.Rows.Cast(Of DataGridViewRow)().Any(Function(f) f.Cells("nuevo").Value IsNot Nothing AndAlso Not IsDBNull(f.Cells("nuevo").Value)) Then Return
+        If MessageBox.Show(Me, "Escribiste costos que no se aplicaron. ¿Revisarlos y aplicarlos antes de cerrar?", Text,
+                           MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then RevisarYAplicar()
+    End Sub
+
+    ''' <summary>
+    ''' La vista previa de todo lo que mueve la correccion (RecalculoVistaPreviaForm): ahi se escribe el
+    ''' motivo, se pide la autorizacion a quien no ajusta costos sin clave y se aplica con esa ficha.
+    ''' </summary>
+    Private Sub RevisarYAplicar()
+        Dim req = Solicitud()
+        If req Is Nothing Then Return
+        Try
+            Dim r = ClienteApi.CorregirCostosCompra(req)
+            Using prev As New RecalculoVistaPreviaForm(Text, r.Recalculo, r.LlaveFicha, "inv_costo_compra", lblCompra.Text,
+                                                       Function(motivo, ficha)
+                                                           req.Aplicar = True : req.Motivo = motivo : req.Ficha = ficha
+                                                           Return ClienteApi.CorregirCostosCompra(req).Recalculo
+                                                       End Function, Nothing, req.Motivo)
+                If prev.ShowDialog(Me) = DialogResult.OK Then Cargar(documentoId)
+            End Using
         Catch ex As Exception
             Avisar("No se pudo corregir: " & ex.Message, True)
         End Try

@@ -38,26 +38,31 @@ Public Class ClienteCuentasTests
         tipo.GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly).Invoke(f, args)
     End Sub
 
-    ' A purchase of 10 at $5.00 saved in CompraForm, opened in CorregirCostosCompraForm and corrected to $4.00: the
-    ' line keeps the new cost and the supplier is owed $10.00 less (with VAT); applying without a reason is refused
-    ' by the screen's message.
-    <Fact>
-    Public Sub CorregirCostos_ElCostoCorregidoBajaLaCompraYElSaldo()
-        Dim proveedor = CInt(servidor.Consultar("INSERT INTO cat_proveedores (codigo, nombre, limite_credito, plazo_credito_dias, activo, empresa_id) VALUES ('PK-T1', 'Proveedor PK-T1', 50000, 30, true, 1) RETURNING id"))
-        Dim articulo = CInt(servidor.Consultar("INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('AK-T1', 'Articulo AK-T1', 1, 'PRODUCTO', 2, 1, true, 1, 5, 5) RETURNING id"))
+    ' A supplier's purchase of 10 at $5.00 (before VAT) saved in CompraForm: the supplier and the purchase.
+    Private Function CompraGuardada(sufijo As String) As (Proveedor As Integer, Id As Long)
+        Dim proveedor = CInt(servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, limite_credito, plazo_credito_dias, activo, empresa_id) VALUES ('PK-{sufijo}', 'Proveedor PK-{sufijo}', 50000, 30, true, 1) RETURNING id"))
+        Dim articulo = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('AK-{sufijo}', 'Articulo AK-{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 5, 5) RETURNING id"))
         servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({articulo}, 1, NULL, 0, 999999.999, 9)")
         Using f As New TELTAREL.CompraForm()
             f.Show()
             Application.DoEvents()
             Campo(Of ComboBox)(f, "cboProveedor").SelectedValue = proveedor
             Campo(Of CheckBox)(f, "chkSinImpuestos").Checked = True
-            Campo(Of TextBox)(f, "txtCodigo").Text = "AK-T1"
+            Campo(Of TextBox)(f, "txtCodigo").Text = "AK-" & sufijo
             Campo(Of TextBox)(f, "txtCantidad").Text = "10"
             Llamar(f, "AgregarPorCodigo")
             Llamar(f, "Guardar", Nothing, EventArgs.Empty)
             Assert.True(Campo(Of Label)(f, "lblEstado").Text.StartsWith("Se guardo el documento"), Campo(Of Label)(f, "lblEstado").Text)
         End Using
-        Dim compra = CLng(servidor.Consultar($"SELECT MAX(id) FROM ven_documentos WHERE proveedor_id = {proveedor}"))
+        Return (proveedor, CLng(servidor.Consultar($"SELECT MAX(id) FROM ven_documentos WHERE proveedor_id = {proveedor}")))
+    End Function
+
+    ' The purchase opened in CorregirCostosCompraForm and corrected to $4.00: the line keeps the new cost and the
+    ' supplier is owed $11.60 less (with VAT); applying without a reason is refused by the screen's message.
+    <Fact>
+    Public Sub CorregirCostos_ElCostoCorregidoBajaLaCompraYElSaldo()
+        Dim c = CompraGuardada("T1")
+        Dim compra = c.Id, proveedor = c.Proveedor
         Dim antes = TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedor).Sum(Function(d) d.Saldo)
         Using f As New TELTAREL.CorregirCostosCompraForm(compra)
             f.Show()
@@ -72,6 +77,34 @@ Public Class ClienteCuentasTests
         Assert.Equal(4D, CDec(servidor.Consultar($"SELECT precio_unitario FROM ven_documentos_detalle WHERE documento_id = {compra}")))
         Assert.Equal(antes - 11.6D, TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedor).Sum(Function(d) d.Saldo))
     End Sub
+    ' Closing CorregirCostosCompraForm with a cost typed and not applied offers to review it: the preview
+    ' (RecalculoVistaPreviaForm) takes the reason and applies it, and the purchase keeps the new cost.
+    <Fact>
+    Public Sub CorregirCostos_AlCerrarOfreceLaVistaPreviaYAplica()
+        Dim compra = CompraGuardada("T2").Id
+        Dim textos As New List(Of String)
+        Using reloj As New Timer With {.Interval = 200}, f As New TELTAREL.CorregirCostosCompraForm(compra)
+            AddHandler reloj.Tick, Sub()
+                                       For Each v In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible).ToList()
+                                           If v.GetType().Name = "MessageBoxForm" Then
+                                               textos.Add(CStr(v.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(v)))
+                                               v.Controls.OfType(Of Button)().First(Function(b) {"Yes", "OK"}.Contains(b.Text.Replace("&", ""))).PerformClick()
+                                           ElseIf TypeOf v Is TELTAREL.RecalculoVistaPreviaForm AndAlso Campo(Of TextBox)(v, "txtMotivo").Text = "" Then
+                                               Campo(Of TextBox)(v, "txtMotivo").Text = "El proveedor facturo a $4.00"
+                                               v.BeginInvoke(New Action(Sub() Llamar(v, "AplicarCorreccion")))
+                                           End If
+                                       Next
+                                   End Sub
+            reloj.Start()
+            f.Show()
+            Application.DoEvents()
+            Campo(Of DataGridView)(f, "grid").Rows(0).Cells("nuevo").Value = 4D
+            f.Close()
+        End Using
+        Assert.True(textos.Count = 2 AndAlso textos(0).StartsWith("Escribiste costos que no se aplicaron.") AndAlso textos(1).StartsWith("Listo (registro "), String.Join(" | ", textos))
+        Assert.Equal(4D, CDec(servidor.Consultar($"SELECT precio_unitario FROM ven_documentos_detalle WHERE documento_id = {compra}")))
+    End Sub
+
     ' A customer charged $500 in CargoForm pays $200 by transfer in CobranzaForm: the customer then owes $300;
     ' registering with no amount is refused by the screen's message.
     <Fact>
