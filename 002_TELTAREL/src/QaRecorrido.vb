@@ -1420,6 +1420,9 @@ Partial Public Module QaRecorrido
             ' sin respuesta del servidor.
             Dim evaluaciones = 0
             Try
+                ' La contingencia de la terminal arranca como al entrar por LoginForm.
+                Offline.ContingenciaCliente.Iniciar(ClienteApi.UrlBase, Argumento(args, "--empresa", ""), ConfigCliente.TerminalId())
+                Offline.ContingenciaCliente.RecordarUsuario(usuario, clave, System.Text.Json.JsonSerializer.Serialize(Sesion.Actual))
                 evaluaciones = Offline.ContingenciaCliente.ProbarAperturaQueChoco(
                     New Action(Of String)(AddressOf Escribir),
                     CInt(Val(Argumento(args, "--caja", "0"))),
@@ -1474,6 +1477,9 @@ Partial Public Module QaRecorrido
             ' caido.
             Dim evaluaciones = 0
             Try
+                ' La contingencia de la terminal arranca como al entrar por LoginForm.
+                Offline.ContingenciaCliente.Iniciar(ClienteApi.UrlBase, Argumento(args, "--empresa", ""), ConfigCliente.TerminalId())
+                Offline.ContingenciaCliente.RecordarUsuario(usuario, clave, System.Text.Json.JsonSerializer.Serialize(Sesion.Actual))
                 evaluaciones = Offline.ContingenciaCliente.ProbarTicketCredito(
                     New Action(Of String)(AddressOf Escribir),
                     CInt(Val(Argumento(args, "--caja", "0"))), Sesion.SucursalPrincipalID,

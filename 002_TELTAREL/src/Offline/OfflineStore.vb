@@ -79,8 +79,8 @@ Public NotInheritable Class OfflineStore
             Ejecutar(cn,
                 "CREATE TABLE IF NOT EXISTS espejo (ruta TEXT PRIMARY KEY, cuerpo TEXT NOT NULL, ts TEXT NOT NULL);" &
                 "CREATE TABLE IF NOT EXISTS kv (clave TEXT PRIMARY KEY, valor TEXT NOT NULL);" &
-                "CREATE TABLE IF NOT EXISTS cola (seq INTEGER PRIMARY KEY AUTOINCREMENT, tipo TEXT NOT NULL, ruta TEXT NOT NULL, intento TEXT NOT NULL UNIQUE, " &
-                "  cuerpo TEXT NOT NULL, turno_local TEXT, creado TEXT NOT NULL, estado TEXT NOT NULL DEFAULT 'PENDIENTE', resultado TEXT, nota TEXT," &
+                "CREATE TABLE IF NOT EXISTS cola (seq INTEGER PRIMARY KEY AUTOINCREMENT, tipo TEXT NOT NULL DEFAULT '', ruta TEXT NOT NULL DEFAULT '', intento TEXT NOT NULL UNIQUE, " &
+                "  cuerpo TEXT NOT NULL, turno_local TEXT, creado TEXT NOT NULL DEFAULT '', estado TEXT NOT NULL DEFAULT 'PENDIENTE', resultado TEXT, nota TEXT," &
                 "  intentos INTEGER NOT NULL DEFAULT 0, siguiente TEXT);" &
                 "CREATE INDEX IF NOT EXISTS ix_cola_estado ON cola(estado, seq);" &
                 "CREATE TABLE IF NOT EXISTS usuarios (usuario TEXT PRIMARY KEY, verificador TEXT NOT NULL, contexto TEXT NOT NULL, actualizado TEXT NOT NULL);")
