@@ -102,6 +102,7 @@ Public Class DocumentoCompraForm
         AddHandler btnGuardar.Click, AddressOf Guardar
 
         CargarCombos(almacenId)
+        AddHandler cboProveedor.SelectedIndexChanged, Sub() ModoDelProveedor()
         TemaVisual.AplicarTema(Me)
         ActualizarTotal()
     End Sub
@@ -163,6 +164,16 @@ Public Class DocumentoCompraForm
         Return Convert.ToInt32(cboProveedor.SelectedValue)
     End Function
 
+    ' The supplier chosen brings its own capture mode (cat_proveedores.capturar_sin_impuestos) to the box.
+    Private Sub ModoDelProveedor()
+        If ProveedorElegido() = 0 Then Return
+        Try
+            chkSinImpuestos.Checked = ClienteApi.ObtenerJson(Of BooleanResponseDTO)($"/api/compras/proveedor/{ProveedorElegido()}/captura-sin-impuestos").Valor
+        Catch ex As Exception
+            Avisar(ex.Message, True)
+        End Try
+    End Sub
+
     Private Sub AgregarPorCodigo()
         Dim texto = txtCodigo.Text.Trim()
         If texto = "" Then Return
@@ -193,8 +204,11 @@ Public Class DocumentoCompraForm
             Return
         End If
         Dim unidad = If(unidadId.HasValue AndAlso unidadId.Value = info.UnidadAltId AndAlso info.UnidadAltId > 0, info.UnidadAltCodigo, info.UnidadBaseCodigo)
+        ' The last cost in the capture mode: before tax with the box ticked, with its tax otherwise.
+        Dim sugerido = ClienteApi.ObtenerCostoSugeridoCompra(articuloId)
+        Dim costo = If(chkSinImpuestos.Checked, sugerido.Base, sugerido.Neto)
         tabla.Rows.Add(articuloId, If(unidadId.HasValue, CObj(unidadId.Value), DBNull.Value), DBNull.Value, info.Codigo, info.Descripcion,
-                       unidad, cantidad, info.CostoUltimo, cantidad * info.CostoUltimo)
+                       unidad, cantidad, costo, cantidad * costo)
         ActualizarTotal()
         Avisar("", False)
     End Sub
@@ -295,8 +309,9 @@ Public Class DocumentoCompraForm
             End If
             For Each l In lineas
                 Dim info = ClienteApi.ObtenerInfoParaRenglonCompra(l.ArticuloId)
+                Dim precio = If(chkSinImpuestos.Checked, l.PrecioUnitarioBase, l.PrecioUnitario)
                 tabla.Rows.Add(l.ArticuloId, DBNull.Value, l.DetalleReferenciaId, l.Codigo, l.Descripcion,
-                               If(info?.UnidadBaseCodigo, ""), l.CantidadDisponible, l.PrecioUnitario, l.CantidadDisponible * l.PrecioUnitario)
+                               If(info?.UnidadBaseCodigo, ""), l.CantidadDisponible, precio, l.CantidadDisponible * precio)
             Next
             pedido = pedidoId
             btnJalar.Text = "Pedido jalado"

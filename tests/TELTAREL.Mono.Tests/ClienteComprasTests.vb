@@ -82,13 +82,14 @@ Public Class ClienteComprasTests
         End Using
     End Sub
 
-    ' A purchase of two articles typed in CompraForm raises their stock and leaves its total owed to the supplier;
-    ' saving it without a supplier is refused by the screen's message.
+    ' A purchase of two articles typed in CompraForm (one with 16% VAT, its last cost proposed with the tax) raises their
+    ' stock and leaves its total owed to the supplier; saving it without a supplier is refused by the screen's message.
     <Fact>
     Public Sub Compra_DeDosArticulosSubeExistenciaYSaldoDelProveedor()
         Dim proveedorId = Proveedor("PC-T1")
         Articulo("AC-T1", "2.50")
         Articulo("AC-T2", "1.20")
+        servidor.Consultar("UPDATE cat_articulos SET impuesto_id=1 WHERE codigo='AC-T1'")
         Using f As New TELTAREL.CompraForm()
             f.Show()
             Bombear()
@@ -100,11 +101,12 @@ Public Class ClienteComprasTests
                 Campo(Of TextBox)(f, "txtCantidad").Text = renglon(1)
                 Pulsar(f, "Agregar")
             Next
+            Assert.Equal(2.9D, f.RenglonesParaPrueba(0).Item3)
             Pulsar(f, "Guardar")
             Assert.StartsWith("Se guardo el documento", Campo(Of Label)(f, "lblEstado").Text)
         End Using
         Assert.Equal(150D, CDec(servidor.Consultar("SELECT SUM(e.existencia) FROM cat_existencias_articulo e JOIN cat_articulos a ON a.id=e.articulo_id WHERE a.codigo IN ('AC-T1','AC-T2')")))
-        Assert.Equal(310D, TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedorId).Sum(Function(d) d.Saldo))
+        Assert.Equal(350D, TELTAREL.ClienteApi.ObtenerDocumentosAbiertosProveedor(proveedorId).Sum(Function(d) d.Saldo))
     End Sub
 
     ' A charge typed in CargoForm is owed by the customer and shows in the customer's statement;

@@ -38,16 +38,16 @@ Public Class ClienteCuentasTests
         tipo.GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly).Invoke(f, args)
     End Sub
 
-    ' A supplier's purchase of 10 at $5.00 (before VAT) saved in CompraForm: the supplier and the purchase.
+    ' A purchase of 10 at $5.00 (before VAT, the supplier's capture mode) saved in CompraForm: the supplier and the purchase.
     Private Function CompraGuardada(sufijo As String) As (Proveedor As Integer, Id As Long)
-        Dim proveedor = CInt(servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, limite_credito, plazo_credito_dias, activo, empresa_id) VALUES ('PK-{sufijo}', 'Proveedor PK-{sufijo}', 50000, 30, true, 1) RETURNING id"))
+        Dim proveedor = CInt(servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, limite_credito, plazo_credito_dias, activo, empresa_id, capturar_sin_impuestos) VALUES ('PK-{sufijo}', 'Proveedor PK-{sufijo}', 50000, 30, true, 1, true) RETURNING id"))
         Dim articulo = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('AK-{sufijo}', 'Articulo AK-{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 5, 5) RETURNING id"))
         servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({articulo}, 1, NULL, 0, 999999.999, 9)")
         Using f As New TELTAREL.CompraForm()
             f.Show()
             Application.DoEvents()
             Campo(Of ComboBox)(f, "cboProveedor").SelectedValue = proveedor
-            Campo(Of CheckBox)(f, "chkSinImpuestos").Checked = True
+            Assert.True(Campo(Of CheckBox)(f, "chkSinImpuestos").Checked)
             Campo(Of TextBox)(f, "txtCodigo").Text = "AK-" & sufijo
             Campo(Of TextBox)(f, "txtCantidad").Text = "10"
             Llamar(f, "AgregarPorCodigo")
