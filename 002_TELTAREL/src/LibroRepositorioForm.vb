@@ -55,7 +55,7 @@ Public Class LibroRepositorioForm
         UiHelpers.AgregarCampo(Me, "Texto", 300, 48, txtTexto, 200, 24, 45)
         Dim btnVer As New Button With {.Text = "Ver", .Left = x + 300, .Top = 12, .Width = 80, .Height = 28}
         Dim btnEntrada As New Button With {.Text = "Entrada…", .Left = 560, .Top = 46, .Width = 100, .Height = 28}
-        Dim btnSalida As New Button With {.Text = "Salida…", .Left = 670, .Top = 46, .Width = 100, .Height = 28}
+        Dim btnSalida As New Button With {.Text = "Salida", .Left = 670, .Top = 46, .Width = 100, .Height = 28}
         Dim btnImprimir As New Button With {.Text = "Imprimir", .Left = 780, .Top = 46, .Width = 100, .Height = 28}
         lblSaldo.SetBounds(20, 82, 1000, 24)
         grid.SetBounds(20, 110, 1050, 490)
