@@ -1,0 +1,112 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: links between companies, the licence screen and the replication logs, opened directly behind
+' the licence check against the built server, logged in as the factory admin.
+Public Class ClienteEnlacesLicenciaTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
+            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+            puertoSesion = s.Puerto
+        End If
+        TELTAREL.Sesion.Actual = sesion
+        Assert.NotNull(TELTAREL.Sesion.Actual)
+    End Sub
+
+    Private Shared sesion As TELTAREL.ContextoSesion
+    Private Shared puertoSesion As Integer
+
+    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Sub Llamar(f As Object, metodo As String, ParamArray args As Object())
+        f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
+    End Sub
+
+    Private Shared Sub Elegir(cbo As ComboBox, texto As String)
+        cbo.SelectedIndex = Enumerable.Range(0, cbo.Items.Count).First(Function(i) cbo.GetItemText(cbo.Items(i)).Contains(texto))
+    End Sub
+
+    ' A link from a second company's sales document to a supplier's purchase in the main company: saved
+    ' before the origin company is chosen, the wizard says what is missing; complete, the server keeps it
+    ' and the links screen lists its rule.
+    <Fact>
+    Public Sub Enlace_SinEmpresaFaltanDatosYCompletoSeGuardaYSeLista()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim empresa = CInt(servidor.Consultar($"INSERT INTO tes_empresas (codigo, nombre, activo) VALUES ('H{sufijo}', 'Hermana {sufijo}', true) RETURNING id"))
+        servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, activo, empresa_id) VALUES ('PH{sufijo}', 'Proveedor hermana {sufijo}', true, 1) RETURNING id")
+        Using dialogos As New Dialogos(), f As New TELTAREL.AsistenteEnlaceForm(Nothing)
+            f.Show()
+            Llamar(f, "Guardar")
+            Assert.StartsWith("Faltan datos:", dialogos.Ultimo())
+            Llamar(Campo(Of Object)(f, "selEmpresaOrigen"), "Elegir", empresa)
+            Llamar(Campo(Of Object)(f, "selEmpresaDestino"), "Elegir", 1)
+            Elegir(Campo(Of ComboBox)(f, "cboContraparteDestino"), "PH" & sufijo)
+            Campo(Of TextBox)(f, "txtNombre").Text = "Enlace " & sufijo
+            Llamar(f, "Guardar")
+            Assert.Equal(DialogResult.OK, f.DialogResult)
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM sis_enlaces_empresa WHERE nombre = 'Enlace {sufijo}' AND empresa_origen_id = {empresa} AND empresa_destino_id = 1 AND modo = 'BORRADOR'")))
+        Using f As New TELTAREL.EnlacesEmpresaForm()
+            Dim fila = CType(Campo(Of DataGridView)(f, "grid").DataSource, DataTable).Rows.Cast(Of DataRow)().Single(Function(r) CStr(r("nombre")) = "Enlace " & sufijo)
+            Assert.Contains("Hermana " & sufijo, CStr(fila("regla")))
+        End Using
+    End Sub
+
+    ' Licence: the screen shows the state, the request text comes from the server, and a file that is no
+    ' licence is refused by the screen's message while the state stays as it was.
+    <Fact>
+    Public Sub Licencia_SolicitudSeGeneraYUnArchivoInvalidoSeRechaza()
+        Dim archivo = Path.Combine(Path.GetTempPath(), "h18b-" & Guid.NewGuid().ToString("N") & ".lic")
+        File.WriteAllText(archivo, "esto no es una licencia")
+        Using dialogos As New Dialogos(), archivos As New Timer With {.Interval = 200}, f As New TELTAREL.ModulosLicenciaForm()
+            f.Show()
+            Dim antes = Campo(Of Label)(f, "lblLicencia").Text
+            Assert.Contains("Estado:", antes)
+            Llamar(f, "CopiarSolicitud", Nothing, EventArgs.Empty)
+            Assert.StartsWith("Solicitud copiada", dialogos.Ultimo())
+            Assert.Contains("TELTAREL-REQUEST-1", dialogos.Ultimo())
+            ' The open dialog: the file's path typed in its name box and Open pressed, as a user does.
+            AddHandler archivos.Tick, Sub()
+                                          For Each d In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Text = "Selecciona el archivo de licencia").ToList()
+                                              archivos.Stop()
+                                              Dim controles = Todos(d)
+                                              controles.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = archivo
+                                              controles.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                                          Next
+                                      End Sub
+            archivos.Start()
+            Llamar(f, "ImportarLicencia", Nothing, EventArgs.Empty)
+            Assert.Equal("El archivo no es una licencia valida de TELTAREL.", dialogos.Ultimo())
+            Assert.Contains("Estado: " & TELTAREL.ClienteApi.ObtenerAboutInfo().EstadoLicencia & " ", antes)
+        End Using
+        File.Delete(archivo)
+    End Sub
+
+    Private Shared Function Todos(c As Control) As List(Of Control)
+        Dim lista = c.Controls.Cast(Of Control)().ToList()
+        Return lista.Concat(lista.SelectMany(AddressOf Todos)).ToList()
+    End Function
+
+    ' Replication: the quarantine opens without a message from the server, and the log lists what the
+    ' server wrote in its sync log.
+    <Fact>
+    Public Sub Replica_CuarentenaYBitacoraCarganDelServidor()
+        Dim detalle = "Paquete de prueba " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        servidor.Consultar($"INSERT INTO sync_bitacora (sitio_id, operacion, estado, detalle, fecha_inicio) VALUES (0, 'ENVIAR', 'OK', '{detalle}', now()) RETURNING id")
+        Using dialogos As New Dialogos(), c As New TELTAREL.CuarentenaReplicaForm(), b As New TELTAREL.BitacoraReplicaForm()
+            c.Show()
+            b.Show()
+            Assert.Empty(dialogos.Textos)
+            Dim filas = CType(Campo(Of DataGridView)(b, "grid").DataSource, DataTable).Rows.Cast(Of DataRow)()
+            Assert.Contains(filas, Function(r) CStr(r("detalle")) = detalle AndAlso CStr(r("sitio")) = "(principal)")
+        End Using
+    End Sub
+End Class
