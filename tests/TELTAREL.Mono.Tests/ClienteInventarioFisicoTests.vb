@@ -1,0 +1,87 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' 002: the physical inventory (counting by tags) and the maquila material screens against the built server, as the factory admin.
+Public Class ClienteInventarioFisicoTests
+    Implements IClassFixture(Of ServidorDelPanel)
+
+    Private ReadOnly servidor As ServidorDelPanel
+
+    Public Sub New(s As ServidorDelPanel)
+        servidor = s
+        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        Assert.NotNull(TELTAREL.Sesion.Actual)
+    End Sub
+
+    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
+        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
+        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(f, args)
+    End Function
+
+    Private Shared Function Articulo(cod As String) As Integer
+        Return TELTAREL.ClienteApi.GuardarArticulo(New TELTAREL.ArticuloGuardarDTO With {
+            .EmpresaId = 1, .Codigo = cod, .Descripcion = "ARTICULO " & cod, .UnidadBaseId = 2, .ImpuestoId = 1, .TipoProducto = "COMPRA",
+            .CostoUltimo = 10D, .Precio1 = 20D, .Activo = True, .FactorConversion = 1D, .PermiteFraccion = True})
+    End Function
+
+    Private Function Existencia(articuloId As Integer, almacenId As Integer) As Decimal
+        Return CDec(If(servidor.Consultar($"SELECT existencia FROM cat_existencias_articulo WHERE articulo_id = {articuloId} AND almacen_id = {almacenId}"), 0D))
+    End Function
+
+    ' Physical inventory: a blind double count of one article is opened in its screen, its tag is counted twice with
+    ' different totals in the capture screen, the difference is resolved (a resolution without reason is refused by the
+    ' form's message) and closing the count leaves the stock at what was settled.
+    <Fact>
+    Public Sub InventarioFisico_ContadoResueltoYCerradoDejaLaExistencia()
+        Dim cod = "T-IFI" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim id = Articulo(cod)
+        TELTAREL.ClienteApi.RegistrarMovimientoInventario("IE0201", 1, 1, New List(Of TELTAREL.LineaMovimientoInventarioDTO) From {
+            New TELTAREL.LineaMovimientoInventarioDTO With {.ArticuloId = id, .Cantidad = 7D, .CostoUnitario = 10D}}, "existencia inicial")
+        Dim inventario As Long
+        Using dialogos As New Dialogos(), f As New TELTAREL.InventarioFisicoForm()
+            f.Show()
+            Campo(Of ComboBox)(f, "cboAlmacen").SelectedValue = 1
+            Campo(Of List(Of Integer))(f, "articulosPuntuales").Add(id)
+            Campo(Of ComboBox)(f, "cboTipo").SelectedIndex = 3
+            Campo(Of NumericUpDown)(f, "numConteos").Value = 2
+            Llamar(f, "IniciarConteo", Nothing, EventArgs.Empty)
+            Assert.Contains("iniciado", dialogos.Ultimo())
+            inventario = CLng(servidor.Consultar($"SELECT inventario_fisico_id FROM inv_inventarios_fisicos_marbetes WHERE articulo_id = {id}"))
+
+            Using c As New TELTAREL.CapturaMarbeteForm(inventario)
+                c.Show()
+                For Each contado In {"5", "6"}
+                    Campo(Of TextBox)(c, "txtNumero").Text = "1"
+                    Llamar(c, "BuscarMarbete")
+                    Campo(Of TextBox)(c, "txtCantidad").Text = contado
+                    Llamar(c, "GuardarCaptura", Nothing, EventArgs.Empty, False)
+                Next
+                Assert.Contains("DISCREPANCIA", Campo(Of Label)(c, "lblResultado").Text)
+            End Using
+
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            Llamar(f, "CargarInventarios")
+            grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CLng(r.Cells("id").Value) = inventario).Cells("id")
+            Llamar(f, "CargarDetalle", Nothing, EventArgs.Empty)
+            Dim discrepancia = Campo(Of DataGridView)(f, "gridDiscrepancias").Rows(0)
+            Assert.Equal({5D, 6D}, CStr(discrepancia.Cells("conteos").Value).Split("/"c).Select(Function(x) Decimal.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray())
+            Using r As New TELTAREL.ResolverMarbeteForm(CLng(discrepancia.Cells("id").Value), CStr(discrepancia.Cells("descripcion").Value), CStr(discrepancia.Cells("conteos").Value))
+                r.Show()
+                Campo(Of TextBox)(r, "txtCantidad").Text = "6"
+                Llamar(r, "Aceptar", Nothing, EventArgs.Empty)
+                Assert.Contains("Escribe el motivo", dialogos.Ultimo())
+                Campo(Of TextBox)(r, "txtMotivo").Text = "Se encontro una caja mas en el rack"
+                Llamar(r, "Aceptar", Nothing, EventArgs.Empty)
+                Assert.Equal(DialogResult.OK, r.DialogResult)
+            End Using
+            Llamar(f, "CerrarInventario", Nothing, EventArgs.Empty)
+            Assert.Contains("Ajustes generados: 1", dialogos.Ultimo())
+        End Using
+        Assert.Equal("CERRADO", CStr(servidor.Consultar($"SELECT estatus FROM inv_inventarios_fisicos WHERE id = {inventario}")))
+        Assert.Equal(6D, Existencia(id, 1))
+    End Sub
+End Class
