@@ -84,4 +84,50 @@ Public Class ClienteInventarioFisicoTests
         Assert.Equal("CERRADO", CStr(servidor.Consultar($"SELECT estatus FROM inv_inventarios_fisicos WHERE id = {inventario}")))
         Assert.Equal(6D, Existencia(id, 1))
     End Sub
+
+    ' Maquila material: 20 of the input sent to the maquilador from the general warehouse in the send screen (saving with no
+    ' line is refused by its message), 5 returned in the return screen, and a receipt that declares 12 consumed against the
+    ' recipe's 11 shows its 9.09% deviation in the yield report.
+    <Fact>
+    Public Sub Maquila_EnvioYDevolucionMuevenElMaterialYElRendimientoMideLoDeclarado()
+        Dim cod = "T-MQE" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim insumo = Articulo(cod), producto = Articulo(cod & "-PT")
+        TELTAREL.ClienteApi.RegistrarMovimientoInventario("IE0201", 1, 1, New List(Of TELTAREL.LineaMovimientoInventarioDTO) From {
+            New TELTAREL.LineaMovimientoInventarioDTO With {.ArticuloId = insumo, .Cantidad = 30D, .CostoUnitario = 10D}}, "existencia inicial")
+        Dim proveedor = CInt(servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, activo) VALUES ('{cod}', 'Maquiladora {cod}', true) RETURNING id"))
+        Dim almacen = CInt(servidor.Consultar($"INSERT INTO cat_almacenes (codigo, nombre, sucursal_id, activo, tipo) VALUES ('{cod}', 'Maquila {cod}', 1, true, 'MAQUILA') RETURNING id"))
+        Dim maquilador = TELTAREL.ClienteApi.GuardarMaquilador(0, proveedor, almacen, 1, 0D, Nothing, False, Nothing, 0D, "", True)
+        For Each movimiento In {(False, "20"), (True, "5")}
+            Using dialogos As New Dialogos(), f As New TELTAREL.MovimientoMaterialMaquilaForm(movimiento.Item1)
+                f.Show()
+                Campo(Of ComboBox)(f, "cboMaquilador").SelectedValue = maquilador
+                Campo(Of ComboBox)(f, "cboAlmacen").SelectedValue = 1
+                If Not movimiento.Item1 Then
+                    Llamar(f, "Guardar")
+                    Assert.Contains("al menos un material", dialogos.Ultimo())
+                End If
+                Campo(Of TextBox)(f, "txtArticulo").Text = cod
+                Campo(Of TextBox)(f, "txtCantidad").Text = movimiento.Item2
+                Llamar(f, "Agregar")
+                Llamar(f, "Guardar")
+                Assert.Contains("registrado (folio", Campo(Of Label)(f, "lblResultado").Text)
+            End Using
+        Next
+        Assert.Equal(15D, Existencia(insumo, 1))
+        Assert.Equal(15D, Existencia(insumo, almacen))
+
+        TELTAREL.ClienteApi.GuardarReceta(producto, 1D, 2, New List(Of TELTAREL.LineaRecetaDTO) From {New TELTAREL.LineaRecetaDTO With {.InsumoArticuloId = insumo, .Cantidad = 1.1D, .UnidadId = 2}}, New List(Of TELTAREL.CentroTrabajoRecetaDTO), "")
+        Dim consumo = TELTAREL.ClienteApi.ProponerConsumoMaquila(producto, 10D, almacen)
+        consumo.Single().CantidadDeclarada = 12D
+        TELTAREL.ClienteApi.RegistrarRecepcionMaquila(maquilador, producto, 10D, 1, 4D, consumo, TELTAREL.Sesion.UsuarioActualID, "", Nothing, Nothing, "")
+        Assert.Equal(3D, Existencia(insumo, almacen))
+        Using dialogos As New Dialogos(), f As New TELTAREL.ReporteRendimientoMaquilaForm()
+            f.Show()
+            Campo(Of ComboBox)(f, "cboMaquilador").SelectedValue = maquilador
+            Llamar(f, "Buscar")
+            Dim renglon = Campo(Of DataGridView)(f, "grid").Rows(0)
+            Assert.Equal({11D, 12D, 9.09D}, {"cantidad_teorica", "cantidad_declarada", "desviacion_pct"}.Select(Function(c) CDec(renglon.Cells(c).Value)).ToArray())
+            Assert.StartsWith("1 recepcion(es), 1 insumo(s)", Campo(Of Label)(f, "lblTotal").Text)
+        End Using
+    End Sub
 End Class
