@@ -34,30 +34,64 @@ Public Class ClienteEnlacesLicenciaTests
         cbo.SelectedIndex = Enumerable.Range(0, cbo.Items.Count).First(Function(i) cbo.GetItemText(cbo.Items(i)).Contains(texto))
     End Sub
 
-    ' A link from a second company's sales document to a supplier's purchase in the main company: saved
-    ' before the origin company is chosen, the wizard says what is missing; complete, the server keeps it
-    ' and the links screen lists its rule.
+    ' A link from the main company's till sales to a purchase of a second company from its supplier: saved
+    ' before the origin company is chosen, the wizard says what is missing; complete, the server keeps it and
+    ' the links screen lists its rule. A sale then waits in the pending screen: without the article in the second company it is
+    ' refused with the screen's message; with it, its purchase is generated.
     <Fact>
-    Public Sub Enlace_SinEmpresaFaltanDatosYCompletoSeGuardaYSeLista()
+    Public Sub Enlace_SeGuardaYLaVentaGeneraLaCompraDeLaOtraEmpresa()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         Dim empresa = CInt(servidor.Consultar($"INSERT INTO tes_empresas (codigo, nombre, activo) VALUES ('H{sufijo}', 'Hermana {sufijo}', true) RETURNING id"))
-        servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, activo, empresa_id) VALUES ('PH{sufijo}', 'Proveedor hermana {sufijo}', true, 1) RETURNING id")
+        Dim sucursal = CInt(servidor.Consultar($"INSERT INTO sis_sucursales (codigo, nombre, empresa_id, activo) VALUES ('S1', 'Sucursal {sufijo}', {empresa}, true) RETURNING id"))
+        servidor.Consultar($"INSERT INTO cat_almacenes (sucursal_id, nombre, activo) VALUES ({sucursal}, 'Almacen {sufijo}', true) RETURNING id")
+        servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, activo, empresa_id, limite_credito, plazo_credito_dias) VALUES ('PH{sufijo}', 'Proveedor hermana {sufijo}', true, {empresa}, 50000, 30) RETURNING id")
         Using dialogos As New Dialogos(), f As New TELTAREL.AsistenteEnlaceForm(Nothing)
             f.Show()
             Llamar(f, "Guardar")
             Assert.StartsWith("Faltan datos:", dialogos.Ultimo())
-            Llamar(Campo(Of Object)(f, "selEmpresaOrigen"), "Elegir", empresa)
-            Llamar(Campo(Of Object)(f, "selEmpresaDestino"), "Elegir", 1)
+            Llamar(Campo(Of Object)(f, "selEmpresaOrigen"), "Elegir", 1)
+            Elegir(Campo(Of ComboBox)(f, "cboTipoOrigen"), "VS0201")
+            Llamar(Campo(Of Object)(f, "selEmpresaDestino"), "Elegir", empresa)
+            Elegir(Campo(Of ComboBox)(f, "cboTipoDestino"), "CE0104")
             Elegir(Campo(Of ComboBox)(f, "cboContraparteDestino"), "PH" & sufijo)
             Campo(Of TextBox)(f, "txtNombre").Text = "Enlace " & sufijo
             Llamar(f, "Guardar")
             Assert.Equal(DialogResult.OK, f.DialogResult)
         End Using
-        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM sis_enlaces_empresa WHERE nombre = 'Enlace {sufijo}' AND empresa_origen_id = {empresa} AND empresa_destino_id = 1 AND modo = 'BORRADOR'")))
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM sis_enlaces_empresa WHERE nombre = 'Enlace {sufijo}' AND empresa_origen_id = 1 AND empresa_destino_id = {empresa} AND modo = 'BORRADOR'")))
         Using f As New TELTAREL.EnlacesEmpresaForm()
             Dim fila = CType(Campo(Of DataGridView)(f, "grid").DataSource, DataTable).Rows.Cast(Of DataRow)().Single(Function(r) CStr(r("nombre")) = "Enlace " & sufijo)
             Assert.Contains("Hermana " & sufijo, CStr(fila("regla")))
         End Using
+
+        Dim articulo = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('A{sufijo}', 'Articulo {sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({articulo}, 1, 100)")
+        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("supervisor", "supervisor", "")
+        Dim t = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
+        If t Is Nothing Then
+            TELTAREL.ClienteApi.AbrirCaja(1, TELTAREL.Sesion.UsuarioActualID, 500D, "", 1, Nothing)
+            t = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
+        End If
+        Dim lineas = New List(Of TELTAREL.LineaVentaDTO) From {New TELTAREL.LineaVentaDTO With {.ArticuloId = articulo, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 50D}}
+        Dim pagos = New List(Of TELTAREL.PagoDTO) From {New TELTAREL.PagoDTO With {.FormaPagoId = 1, .Importe = 100D, .Recibido = 100D}}
+        Dim venta = TELTAREL.ClienteApi.RegistrarDocumentoVenta("VS0201", 1, 1, Nothing, TELTAREL.Sesion.UsuarioActualID, t.Id, 1, lineas, pagos, "", False,
+            Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        Using dialogos As New Dialogos(), f As New TELTAREL.EnlacesPendientesForm()
+            f.Show()
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            Dim fila = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("destino").Value).Contains("Hermana " & sufijo))
+            grid.CurrentCell = fila.Cells("origen")
+            Llamar(f, "Generar")
+            Assert.StartsWith("Se va a generar en Hermana " & sufijo, dialogos.Textos(dialogos.Textos.Count - 2))
+            Assert.Equal($"No hay equivalencia en la empresa destino para: A{sufijo}", dialogos.Ultimo().Split("."c)(0))
+            servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id) VALUES ('A{sufijo}', 'Articulo {sufijo}', 1, 'PRODUCTO', 2, 1, true, {empresa}) RETURNING id")
+            grid = Campo(Of DataGridView)(f, "grid")
+            grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("destino").Value).Contains("Hermana " & sufijo)).Cells("origen")
+            Llamar(f, "Generar")
+        End Using
+        Assert.Equal("GENERADO PH" & sufijo, CStr(servidor.Consultar($"SELECT p.estado || ' ' || pr.codigo FROM sis_enlaces_pendientes p JOIN sis_enlaces_empresa e ON e.id = p.enlace_id " &
+            $"JOIN ven_documentos d ON d.id = p.documento_destino_id JOIN cat_proveedores pr ON pr.id = d.proveedor_id WHERE e.nombre = 'Enlace {sufijo}' AND d.sucursal_id = {sucursal}")))
     End Sub
 
     ' Licence: the screen shows the state, the request text comes from the server, and a file that is no
