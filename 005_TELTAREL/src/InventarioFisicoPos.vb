@@ -319,9 +319,12 @@ Public Module InventarioFisicoPos
 
     Private Const SqlInventarios As String =
         "SELECT f.id, f.almacen_id, al.nombre almacen, COALESCE(s.nombre,'') sucursal, f.tipo, COALESCE(f.politica,'') politica, COALESCE(f.conteos_requeridos,2) conteos_requeridos, " &
-        "COALESCE(f.filtro_descripcion,'') alcance, f.fecha_inicio, f.fecha_cierre, f.estatus, COALESCE(f.bloquea_movimientos,false) bloquea_movimientos, " &
+        "COALESCE(f.filtro_descripcion,'') filtro_descripcion, f.fecha_inicio, f.fecha_cierre, f.estatus, COALESCE(f.bloquea_movimientos,false) bloquea_movimientos, " &
+        "CASE WHEN f.bloquea_movimientos THEN 'Apartada' ELSE 'Sin apartar' END mercancia, " &
         "(SELECT COUNT(*) FROM inv_inventarios_fisicos_marbetes m WHERE m.inventario_fisico_id=f.id AND m.estatus<>'ANULADO') marbetes, " &
-        "(SELECT COUNT(*) FROM inv_inventarios_fisicos_marbetes m WHERE m.inventario_fisico_id=f.id AND m.estatus='RECONCILIADO') reconciliados " &
+        "(SELECT COUNT(*) FROM inv_inventarios_fisicos_marbetes m WHERE m.inventario_fisico_id=f.id AND m.estatus='PENDIENTE') sin_contar, " &
+        "(SELECT COUNT(*) FROM inv_inventarios_fisicos_marbetes m WHERE m.inventario_fisico_id=f.id AND m.estatus='CONTADO') por_recontar, " &
+        "(SELECT COUNT(*) FROM inv_inventarios_fisicos_marbetes m WHERE m.inventario_fisico_id=f.id AND m.estatus='RECONCILIADO') listos " &
         "FROM inv_inventarios_fisicos f INNER JOIN cat_almacenes al ON al.id=f.almacen_id LEFT JOIN sis_sucursales s ON s.id=f.sucursal_id "
 
     Public Function ObtenerInventariosAbiertos() As DataTable

@@ -80,6 +80,7 @@ Public Class ClienteInventarioFisicoTests
             End Using
             Llamar(f, "CerrarInventario", Nothing, EventArgs.Empty)
             Assert.Contains("Ajustes generados: 1", dialogos.Ultimo())
+            Assert.Equal({"1 articulo(s)", "0", "1"}, {"filtro_descripcion", "sin_contar", "listos"}.Select(Function(c) CStr(grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CLng(r.Cells("id").Value) = inventario).Cells(c).Value)).ToArray())
         End Using
         Assert.Equal("CERRADO", CStr(servidor.Consultar($"SELECT estatus FROM inv_inventarios_fisicos WHERE id = {inventario}")))
         Assert.Equal(6D, Existencia(id, 1))
