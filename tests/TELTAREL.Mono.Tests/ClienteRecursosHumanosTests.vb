@@ -1,9 +1,9 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: the Human Resources screens written for issue 17 against the built server, logged in as the
-' factory admin: a document type required of everyone, entered in its catalogue, is filed in a new
-' employee's record with its scan.
+' 002: the Human Resources and shipment screens written for issue 17 against the built server, logged in
+' as the factory admin: a document type required of everyone, entered in its catalogue, is filed in a
+' new employee's record with its scan; a shipment of a sale is created and its freight charged.
 Public Class ClienteRecursosHumanosTests
     Implements IClassFixture(Of ServidorDelPanel)
 
@@ -67,5 +67,68 @@ Public Class ClienteRecursosHumanosTests
             Assert.Equal("Validado", fila().Cells("situacion").Value)
         End Using
         Assert.Equal(1L, CLng(servidor.Consultar("SELECT COUNT(*) FROM rh_empleado_documentos WHERE estado = 'VALIDADO' AND archivo_nombre = 'acta.pdf' AND archivo_bytes = 13 AND length(archivo_blob) = 13 AND empleado_id = " & empleadoId & " AND documento_tipo_id = " & tipoId)))
+    End Sub
+
+    ''' <summary>Runs accion on the dialog of type T that the form opens while hacer runs.</summary>
+    Private Shared Sub AlAbrir(Of T As Form)(accion As Action(Of T), hacer As Action)
+        Dim hecho = False
+        Using reloj As New Timer With {.Interval = 200}
+            AddHandler reloj.Tick, Sub()
+                                       Dim v = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                                       If hecho OrElse v Is Nothing Then Return
+                                       hecho = True
+                                       accion(v)
+                                   End Sub
+            reloj.Start()
+            hacer()
+        End Using
+        Assert.True(hecho, GetType(T).Name & " no se abrio")
+    End Sub
+
+    Private Shared Sub Elegir(grid As DataGridView, id As Long)
+        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CLng(r.Cells("id").Value) = id).Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub Embarque_UnaVentaSeEmbarcaYSuFleteSeCobra()
+        Dim s = Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim veh = CInt(servidor.Consultar($"INSERT INTO log_vehiculos (placa, aplica_carta_porte, activo, sucursal_id) VALUES ('E{s}', FALSE, TRUE, 1) RETURNING id"))
+        Dim cho = CInt(servidor.Consultar($"INSERT INTO log_choferes (codigo, nombre, activo) VALUES ('E{s}', 'Chofer E{s}', TRUE) RETURNING id"))
+        Dim cliente = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id, limite_credito, plazo_credito_dias) VALUES (1, 'E{s}', 'Cliente E{s}', true, 1, 10000, 30) RETURNING id"))
+        Dim servicio = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id) VALUES ('FL{s}', 'Flete {s}', 1, 'SERVICIO', 2, 1, true, 1) RETURNING id"))
+        Dim venta = CLng(servidor.Consultar($"INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, usuario_id, moneda_id, cliente_id, fecha, folio, total, saldo, estatus, envia_domicilio) SELECT id, 1, 1, 1, {cliente}, now(), {New Random().Next(800000, 900000)}, 500, 0, 'PAGADO', TRUE FROM ven_tipos_documento WHERE codigo = 'VS0201' RETURNING id"))
+
+        Dim embarque As Integer
+        Using f As New TELTAREL.EmbarqueForm(), d As New Dialogos()
+            f.Show()
+            Application.DoEvents()
+            Campo(Of ComboBox)(f, "cboVehiculo").SelectedValue = veh
+            Campo(Of ComboBox)(f, "cboChofer").SelectedValue = cho
+            ' A trip with nothing to carry: the form says so and saves nothing.
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Assert.Equal("Agrega al menos un documento.", d.Ultimo())
+            AlAbrir(Of TELTAREL.BuscarDocumentoEmbarqueForm)(Sub(b)
+                                                                 Elegir(Campo(Of DataGridView)(b, "grid"), venta)
+                                                                 Llamar(b, "Seleccionar", Nothing, EventArgs.Empty)
+                                                             End Sub, Sub() Llamar(f, "AgregarDocumento", Nothing, EventArgs.Empty))
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            embarque = CInt(servidor.Consultar($"SELECT e.id FROM log_embarques e JOIN log_embarques_documentos ed ON ed.embarque_id = e.id WHERE ed.documento_id = {venta} AND e.vehiculo_id = {veh} AND e.chofer_id = {cho}"))
+            Assert.Equal("Embarque creado (#" & embarque & ").", d.Ultimo())
+        End Using
+
+        Using f As New TELTAREL.ConsultaEmbarquesForm(), d As New Dialogos()
+            f.Show()
+            Application.DoEvents()
+            Elegir(Campo(Of DataGridView)(f, "grid"), embarque)
+            AlAbrir(Of TELTAREL.CobrarFleteForm)(Sub(c)
+                                                     Campo(Of ComboBox)(c, "cboTipoDocumento").SelectedValue = "VS0103"
+                                                     Llamar(c, "SeleccionarCliente", cliente)
+                                                     Llamar(c, "SeleccionarArticulo", servicio)
+                                                     Campo(Of TextBox)(c, "txtImporte").Text = "250"
+                                                     Llamar(c, "Aceptar", Nothing, EventArgs.Empty)
+                                                 End Sub, Sub() Llamar(f, "CobrarFleteClick", Nothing, EventArgs.Empty))
+            Assert.StartsWith("Documento generado (#", d.Ultimo())
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM log_embarques e JOIN ven_documentos v ON v.id = e.documento_venta_id JOIN ven_documentos_detalle dd ON dd.documento_id = v.id WHERE e.id = {embarque} AND e.importe_flete = 250 AND v.cliente_id = {cliente} AND dd.articulo_id = {servicio}")))
     End Sub
 End Class
