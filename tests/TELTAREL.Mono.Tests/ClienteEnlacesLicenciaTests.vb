@@ -94,6 +94,43 @@ Public Class ClienteEnlacesLicenciaTests
             $"JOIN ven_documentos d ON d.id = p.documento_destino_id JOIN cat_proveedores pr ON pr.id = d.proveedor_id WHERE e.nombre = 'Enlace {sufijo}' AND d.sucursal_id = {sucursal}")))
     End Sub
 
+    ' Sister companies: two more companies of this installation (each its own schema in the installation's
+    ' registry, as the server of a company with a schema writes it). One is chosen from a customer's card;
+    ' the sisters screen refuses rules for the other, which has no customer here, and saves the first's.
+    <Fact>
+    Public Sub Hermana_SeDeclaraDesdeElClienteYSusReglasSeGuardan()
+        Dim esquema = "h18b_" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        servidor.Consultar("CREATE SCHEMA IF NOT EXISTS global; CREATE TABLE IF NOT EXISTS global.sis_instalacion_empresas (esquema varchar(63) PRIMARY KEY, " &
+                           "codigo varchar(20) NOT NULL DEFAULT '', nombre varchar(200) NOT NULL DEFAULT '', activo boolean NOT NULL DEFAULT true, orden int NOT NULL DEFAULT 0)")
+        For Each e In {"norte", "sur"}
+            servidor.Consultar($"CREATE SCHEMA {esquema}{e}; CREATE TABLE {esquema}{e}.tes_empresas (LIKE tes_empresas INCLUDING ALL); " &
+                               $"INSERT INTO {esquema}{e}.tes_empresas (codigo, nombre, activo) VALUES ('N1', '{e} {esquema}', true); " &
+                               $"INSERT INTO global.sis_instalacion_empresas (esquema, codigo, nombre) VALUES ('{esquema}{e}', 'N1', '{e} {esquema}')")
+        Next
+        Dim cliente = CInt(servidor.Consultar($"INSERT INTO cat_clientes (codigo, nombre, activo, empresa_id) VALUES ('C{esquema}', 'Norte como cliente', true, 1) RETURNING id"))
+        Using dialogos As New Dialogos(), f As New TELTAREL.EmpresaHermanaForm("clientes", cliente, "Norte como cliente")
+            f.Show()
+            f.Controls.OfType(Of Button)().Single(Function(x) x.Text = "norte " & esquema).PerformClick()
+            Assert.StartsWith("Listo: este registro representa a la empresa hermana.", dialogos.Ultimo())
+            Assert.Equal(DialogResult.OK, f.DialogResult)
+        End Using
+        Using f As New TELTAREL.EmpresasHermanasForm()
+            f.Show()
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            Dim filas = grid.Rows.Cast(Of DataGridViewRow)().ToList()
+            grid.CurrentCell = filas.Single(Function(r) CStr(r.Cells("Nombre").Value) = "sur " & esquema).Cells(0)
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Assert.Equal("Esta hermana no tiene cuenta de cliente aqui; declarala primero en el catalogo de clientes.", Campo(Of Label)(f, "lblEstado").Text)
+            Dim norte = filas.Single(Function(r) CStr(r.Cells("Nombre").Value) = "norte " & esquema)
+            Assert.Equal("C" & esquema, CStr(norte.Cells("Cliente").Value))
+            grid.CurrentCell = norte.Cells(0)
+            Campo(Of CheckBox)(f, "chkAlCosto").Checked = True
+            Campo(Of ComboBox)(f, "cboCosto").SelectedItem = "ULTIMO"
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+        End Using
+        Assert.True(CBool(servidor.Consultar($"SELECT hermana_vende_al_costo AND hermana_costo_base = 'ULTIMO' FROM cat_clientes WHERE id = {cliente}")))
+    End Sub
+
     ' Licence: the screen shows the state, the request text comes from the server, and a file that is no
     ' licence is refused by the screen's message while the state stays as it was.
     <Fact>
