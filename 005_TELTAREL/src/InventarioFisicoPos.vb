@@ -235,7 +235,9 @@ Public Module InventarioFisicoPos
         "SELECT m.id, m.inventario_fisico_id inventario_id, m.numero_marbete::int numero_marbete, m.articulo_id, a.codigo::text codigo, a.descripcion::text descripcion, " &
         "COALESCE(u.codigo::text,'') unidad, COALESCE(m.ubicacion,'') ubicacion, COALESCE(al.nombre,'') almacen, m.numero_marbete::text qr, m.estatus, " &
         "(SELECT COUNT(DISTINCT c.numero_conteo) FROM inv_marbetes_conteos c WHERE c.marbete_id=m.id) conteos_hechos, COALESCE(f.conteos_requeridos,2) conteos_requeridos, " &
-        "COALESCE((SELECT string_agg(DISTINCT c.ubicacion, ', ') FROM inv_marbetes_conteos c WHERE c.marbete_id=m.id AND COALESCE(c.ubicacion,'')<>''),'') ubicaciones_previas " &
+        "COALESCE((SELECT string_agg(DISTINCT c.ubicacion, ', ') FROM inv_marbetes_conteos c WHERE c.marbete_id=m.id AND COALESCE(c.ubicacion,'')<>''),'') ubicaciones_previas, " &
+        "COALESCE((SELECT string_agg(t.total::text, ' / ' ORDER BY t.numero_conteo) FROM (SELECT numero_conteo, SUM(cantidad) total FROM inv_marbetes_conteos WHERE marbete_id=m.id GROUP BY numero_conteo) t),'') conteos, " &
+        "COALESCE((SELECT string_agg(DISTINCT COALESCE(ct.nombre, us.nombre), ', ') FROM inv_marbetes_conteos c LEFT JOIN inv_contadores ct ON ct.id=c.contador_id LEFT JOIN sis_usuarios us ON us.id=c.usuario_captura_id WHERE c.marbete_id=m.id),'') conto " &
         "FROM inv_inventarios_fisicos_marbetes m INNER JOIN inv_inventarios_fisicos f ON f.id=m.inventario_fisico_id " &
         "INNER JOIN cat_articulos a ON a.id=m.articulo_id LEFT JOIN cat_almacenes al ON al.id=f.almacen_id " &
         "LEFT JOIN cat_unidades_medida u ON u.id=a.unidad_base_id "
@@ -283,7 +285,8 @@ Public Module InventarioFisicoPos
 
     Public Function ObtenerDiscrepancias(inventarioFisicoId As Long) As DataTable
         Return Tabla("SELECT m.id, m.numero_marbete::int numero_marbete, a.codigo::text codigo, a.descripcion::text descripcion, m.existencia_teorica, m.cantidad_contada, " &
-                     "COALESCE((SELECT string_agg(t.total::text, ' / ' ORDER BY t.numero_conteo) FROM (SELECT numero_conteo, SUM(cantidad) total FROM inv_marbetes_conteos WHERE marbete_id=m.id GROUP BY numero_conteo) t),'') conteos " &
+                     "COALESCE((SELECT string_agg(t.total::text, ' / ' ORDER BY t.numero_conteo) FROM (SELECT numero_conteo, SUM(cantidad) total FROM inv_marbetes_conteos WHERE marbete_id=m.id GROUP BY numero_conteo) t),'') conteos, " &
+                     "(SELECT COUNT(DISTINCT numero_conteo) FROM inv_marbetes_conteos WHERE marbete_id=m.id) veces " &
                      "FROM inv_inventarios_fisicos_marbetes m INNER JOIN cat_articulos a ON a.id=m.articulo_id WHERE m.inventario_fisico_id=@i AND m.estatus='DISCREPANCIA' ORDER BY m.numero_marbete::int",
                      Sub(c) c.Parameters.AddWithValue("@i", inventarioFisicoId))
     End Function
@@ -337,10 +340,11 @@ Public Module InventarioFisicoPos
     End Function
 
     Public Function ObtenerProductividadContadores(inventarioFisicoId As Long) As DataTable
-        Return Tabla("SELECT COALESCE(ct.nombre, us.nombre, '(sin contador)') contador, COUNT(DISTINCT c.marbete_id) marbetes, COUNT(*) capturas, MIN(c.fecha) primero, MAX(c.fecha) ultimo " &
+        Return Tabla("SELECT COALESCE(ct.codigo,'') codigo, COALESCE(ct.nombre, us.nombre, '(sin contador)') contador, COUNT(DISTINCT c.marbete_id) marbetes_contados, COUNT(*) capturas, MIN(c.fecha) primero, MAX(c.fecha) ultimo, " &
+                     "ROUND(EXTRACT(EPOCH FROM MAX(c.fecha) - MIN(c.fecha)) / 60) minutos, COUNT(DISTINCT c.marbete_id) FILTER (WHERE m.estatus='DISCREPANCIA') en_discrepancia " &
                      "FROM inv_marbetes_conteos c INNER JOIN inv_inventarios_fisicos_marbetes m ON m.id=c.marbete_id " &
                      "LEFT JOIN inv_contadores ct ON ct.id=c.contador_id LEFT JOIN sis_usuarios us ON us.id=c.usuario_captura_id " &
-                     "WHERE m.inventario_fisico_id=@i GROUP BY 1 ORDER BY marbetes DESC",
+                     "WHERE m.inventario_fisico_id=@i GROUP BY 1, 2 ORDER BY marbetes_contados DESC",
                      Sub(c) c.Parameters.AddWithValue("@i", inventarioFisicoId))
     End Function
 

@@ -68,6 +68,9 @@ Public Class ClienteInventarioFisicoTests
             grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CLng(r.Cells("id").Value) = inventario).Cells("id")
             Llamar(f, "CargarDetalle", Nothing, EventArgs.Empty)
             Dim discrepancia = Campo(Of DataGridView)(f, "gridDiscrepancias").Rows(0)
+            ' The follow-up tabs: twice counted, by the one user, whose one tag is in discrepancy.
+            Assert.Equal({"2", CStr(servidor.Consultar($"SELECT nombre FROM sis_usuarios WHERE id = {TELTAREL.Sesion.UsuarioActualID}")), "1"}, {(Campo(Of DataGridView)(f, "gridDiscrepancias"), "veces"), (Campo(Of DataGridView)(f, "gridRecuento"), "conto"),
+                (Campo(Of DataGridView)(f, "gridProductividad"), "en_discrepancia")}.Select(Function(t) CStr(t.Item1.Rows(0).Cells(t.Item2).Value)).ToArray())
             Assert.Equal({5D, 6D}, CStr(discrepancia.Cells("conteos").Value).Split("/"c).Select(Function(x) Decimal.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray())
             Using r As New TELTAREL.ResolverMarbeteForm(CLng(discrepancia.Cells("id").Value), CStr(discrepancia.Cells("descripcion").Value), CStr(discrepancia.Cells("conteos").Value))
                 r.Show()
