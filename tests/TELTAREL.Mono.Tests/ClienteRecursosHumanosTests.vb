@@ -3,7 +3,8 @@ Imports System.Windows.Forms
 
 ' 002: the Human Resources and shipment screens written for issue 17 against the built server, logged in
 ' as the factory admin: a document type required of everyone, entered in its catalogue, is filed in a
-' new employee's record with its scan; a shipment of a sale is created and its freight charged.
+' new employee's record with its scan; a shipment of a sale is created and its freight charged; a
+' payroll loan is granted and paid off.
 Public Class ClienteRecursosHumanosTests
     Implements IClassFixture(Of ServidorDelPanel)
 
@@ -130,5 +131,29 @@ Public Class ClienteRecursosHumanosTests
             Assert.StartsWith("Documento generado (#", d.Ultimo())
         End Using
         Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM log_embarques e JOIN ven_documentos v ON v.id = e.documento_venta_id JOIN ven_documentos_detalle dd ON dd.documento_id = v.id WHERE e.id = {embarque} AND e.importe_flete = 250 AND v.cliente_id = {cliente} AND dd.articulo_id = {servicio}")))
+    End Sub
+
+    <Fact>
+    Public Sub Prestamo_SeOtorgaEnSuPantallaYSeLiquida()
+        Dim s = Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim periodoId = TELTAREL.ClienteApi.NominaGuardarPeriodo(0, "SEMANAL", 7, True)
+        Dim empleado = TELTAREL.ClienteApi.NominaGuardarEmpleado(New TELTAREL.EmpleadoNominaDTO With {
+            .Nombre = "Luis", .Apellido = s, .Checa = False, .SucursalId = 1, .PeriodoId = periodoId, .Sueldo = 2100D, .FechaIngreso = Date.Today.AddYears(-1)})
+        Dim prestamo As Integer
+        Using f As New TELTAREL.PrestamosEmpleadosForm(), d As New Dialogos()
+            f.Show()
+            Application.DoEvents()
+            ' Granting with no employee chosen: the form asks for one.
+            Llamar(f, "Otorgar", Nothing, EventArgs.Empty)
+            Assert.Equal("Elige el empleado (F9 en el campo).", d.Ultimo())
+            Llamar(f, "SeleccionarEmpleado", empleado)
+            Campo(Of TextBox)(f, "txtMonto").Text = "1000"
+            Campo(Of TextBox)(f, "txtDescuento").Text = "200"
+            Llamar(f, "Otorgar", Nothing, EventArgs.Empty)
+            prestamo = CInt(servidor.Consultar($"SELECT id FROM nom_prestamos WHERE empleado_id = {empleado} AND monto_total = 1000 AND monto_descuento = 200 AND saldo_pendiente = 1000"))
+            Elegir(Campo(Of DataGridView)(f, "grid"), prestamo)
+            Llamar(f, "Liquidar", Nothing, EventArgs.Empty)
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM nom_prestamos WHERE id = {prestamo} AND estado = 'LIQUIDADO' AND saldo_pendiente = 0")))
     End Sub
 End Class
