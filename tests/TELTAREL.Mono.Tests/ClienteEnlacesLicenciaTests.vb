@@ -1,8 +1,8 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: links between companies, the licence screen and the replication logs, opened directly behind
-' the licence check against the built server, logged in as the factory admin.
+' 002: sister companies, links between companies, the licence screen and the replication logs, opened
+' directly behind the licence check against the built server, logged in as the factory admin.
 Public Class ClienteEnlacesLicenciaTests
     Implements IClassFixture(Of ServidorDelPanel)
 
@@ -36,8 +36,8 @@ Public Class ClienteEnlacesLicenciaTests
 
     ' A link from the main company's till sales to a purchase of a second company from its supplier: saved
     ' before the origin company is chosen, the wizard says what is missing; complete, the server keeps it and
-    ' the links screen lists its rule. A sale then waits in the pending screen: without the article in the second company it is
-    ' refused with the screen's message; with it, its purchase is generated.
+    ' the links screen lists its rule. A sale then waits in the pending screen: without the article in the
+    ' second company it is refused with the screen's message; with it, its purchase is generated.
     <Fact>
     Public Sub Enlace_SeGuardaYLaVentaGeneraLaCompraDeLaOtraEmpresa()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
@@ -74,7 +74,7 @@ Public Class ClienteEnlacesLicenciaTests
         End If
         Dim lineas = New List(Of TELTAREL.LineaVentaDTO) From {New TELTAREL.LineaVentaDTO With {.ArticuloId = articulo, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 50D}}
         Dim pagos = New List(Of TELTAREL.PagoDTO) From {New TELTAREL.PagoDTO With {.FormaPagoId = 1, .Importe = 100D, .Recibido = 100D}}
-        Dim venta = TELTAREL.ClienteApi.RegistrarDocumentoVenta("VS0201", 1, 1, Nothing, TELTAREL.Sesion.UsuarioActualID, t.Id, 1, lineas, pagos, "", False,
+        TELTAREL.ClienteApi.RegistrarDocumentoVenta("VS0201", 1, 1, Nothing, TELTAREL.Sesion.UsuarioActualID, t.Id, 1, lineas, pagos, "", False,
             Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
         Using dialogos As New Dialogos(), f As New TELTAREL.EnlacesPendientesForm()
