@@ -33,8 +33,9 @@ Public Class ClienteInventarioFisicoTests
     End Function
 
     ' Physical inventory: a blind double count of one article is opened in its screen, its tag is counted twice with
-    ' different totals in the capture screen, the difference is resolved (a resolution without reason is refused by the
-    ' form's message) and closing the count leaves the stock at what was settled.
+    ' different totals in the capture screen (the second time by a counter given in the counters screen), the difference
+    ' is resolved (a resolution without reason is refused by the form's message) and closing the count leaves the stock
+    ' at what was settled.
     <Fact>
     Public Sub InventarioFisico_ContadoResueltoYCerradoDejaLaExistencia()
         Dim cod = "T-IFI" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
@@ -52,9 +53,18 @@ Public Class ClienteInventarioFisicoTests
             Assert.Contains("iniciado", dialogos.Ultimo())
             inventario = CLng(servidor.Consultar($"SELECT inventario_fisico_id FROM inv_inventarios_fisicos_marbetes WHERE articulo_id = {id}"))
 
+            ' The second count is another person's: a counter given in the counters screen.
+            Dim contador = "CONTADOR " & cod
+            Using k As New TELTAREL.ContadoresInventarioForm()
+                k.Show()
+                Campo(Of TextBox)(k, "txtCodigo").Text = cod
+                Campo(Of TextBox)(k, "txtNombre").Text = contador
+                Llamar(k, "Guardar")
+            End Using
             Using c As New TELTAREL.CapturaMarbeteForm(inventario)
                 c.Show()
                 For Each contado In {"5", "6"}
+                    If contado = "6" Then Campo(Of ComboBox)(c, "cboContador").SelectedIndex = Campo(Of ComboBox)(c, "cboContador").FindStringExact(cod & " - " & contador)
                     Campo(Of TextBox)(c, "txtNumero").Text = "1"
                     Llamar(c, "BuscarMarbete")
                     Campo(Of TextBox)(c, "txtCantidad").Text = contado
@@ -68,9 +78,10 @@ Public Class ClienteInventarioFisicoTests
             grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CLng(r.Cells("id").Value) = inventario).Cells("id")
             Llamar(f, "CargarDetalle", Nothing, EventArgs.Empty)
             Dim discrepancia = Campo(Of DataGridView)(f, "gridDiscrepancias").Rows(0)
-            ' The follow-up tabs: twice counted, by the one user, whose one tag is in discrepancy.
-            Assert.Equal({"2", CStr(servidor.Consultar($"SELECT nombre FROM sis_usuarios WHERE id = {TELTAREL.Sesion.UsuarioActualID}")), "1"}, {(Campo(Of DataGridView)(f, "gridDiscrepancias"), "veces"), (Campo(Of DataGridView)(f, "gridRecuento"), "conto"),
-                (Campo(Of DataGridView)(f, "gridProductividad"), "en_discrepancia")}.Select(Function(t) CStr(t.Item1.Rows(0).Cells(t.Item2).Value)).ToArray())
+            ' The follow-up tabs: counted twice, the counter among who counted, each counter's one tag in discrepancy.
+            Assert.Equal("2", CStr(discrepancia.Cells("veces").Value))
+            Assert.Contains(contador, CStr(Campo(Of DataGridView)(f, "gridRecuento").Rows(0).Cells("conto").Value))
+            Assert.Equal({"1", "1"}, Campo(Of DataGridView)(f, "gridProductividad").Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("en_discrepancia").Value)).ToArray())
             Assert.Equal({5D, 6D}, CStr(discrepancia.Cells("conteos").Value).Split("/"c).Select(Function(x) Decimal.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray())
             Using r As New TELTAREL.ResolverMarbeteForm(CLng(discrepancia.Cells("id").Value), CStr(discrepancia.Cells("descripcion").Value), CStr(discrepancia.Cells("conteos").Value))
                 r.Show()
