@@ -2605,7 +2605,7 @@ observaciones TEXT,
 saldo_actual NUMERIC(18,6) DEFAULT 0,
 saldo_inicial NUMERIC(18,6) DEFAULT 0,
 tipo TEXT,
-tipo_descuento NUMERIC(18,6) DEFAULT 0,
+tipo_descuento TEXT,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 valor_descuento NUMERIC(18,6) DEFAULT 0
 );

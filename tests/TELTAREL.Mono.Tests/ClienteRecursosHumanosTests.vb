@@ -1,10 +1,10 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: the Human Resources and shipment screens written for issue 17 against the built server, logged in
-' as the factory admin: a document type required of everyone, entered in its catalogue, is filed in a
-' new employee's record with its scan; a shipment of a sale is created and its freight charged; a
-' payroll loan is granted and paid off.
+' 002: the Human Resources, shipment and loan screens written for issue 17 against the built server,
+' logged in as the factory admin: a document type required of everyone, entered in its catalogue, is
+' filed in a new employee's record with its scan; an INFONAVIT credit is entered; a shipment of a sale
+' is created and its freight charged; a payroll loan is granted and paid off.
 Public Class ClienteRecursosHumanosTests
     Implements IClassFixture(Of ServidorDelPanel)
 
@@ -155,5 +155,23 @@ Public Class ClienteRecursosHumanosTests
             Llamar(f, "Liquidar", Nothing, EventArgs.Empty)
         End Using
         Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM nom_prestamos WHERE id = {prestamo} AND estado = 'LIQUIDADO' AND saldo_pendiente = 0")))
+    End Sub
+
+    <Fact>
+    Public Sub Credito_InfonavitSeCapturaConSuTipoDeDescuento()
+        Dim s = Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim empleado = TELTAREL.ClienteApi.NominaGuardarEmpleado(New TELTAREL.EmpleadoNominaDTO With {
+            .Nombre = "Eva", .Apellido = s, .Checa = False, .SucursalId = 1, .Sueldo = 2100D, .FechaIngreso = Date.Today.AddYears(-1)})
+        Using f As New TELTAREL.RhCreditosForm(), d As New Dialogos()
+            f.Show()
+            Application.DoEvents()
+            Llamar(f, "SeleccionarEmpleado", empleado)
+            Campo(Of TextBox)(f, "txtNumero").Text = "INF" & s
+            Campo(Of NumericUpDown)(f, "nudValor").Value = 350D
+            Campo(Of NumericUpDown)(f, "nudSaldoInicial").Value = 5000D
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Assert.Equal("Credito guardado.", d.Ultimo())
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM rh_creditos WHERE empleado_id = {empleado} AND tipo = 'INFONAVIT' AND tipo_descuento = 'CUOTA_FIJA' AND valor_descuento = 350 AND saldo_actual = 5000")))
     End Sub
 End Class
