@@ -4,31 +4,12 @@ Imports System.Windows.Forms
 ' 002: the users, profiles, companies, WhatsApp, ticket-template and authorisation screens written
 ' for the Sistema menu, against the built server, logged in as the factory admin.
 Public Class ClienteAdministracionTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
-            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-            puertoSesion = s.Puerto
-        End If
-        TELTAREL.Sesion.Actual = sesion
+        MyBase.New(s)
         Assert.NotNull(TELTAREL.Sesion.Actual)
     End Sub
-
-    Private Shared sesion As TELTAREL.ContextoSesion
-    Private Shared puertoSesion As Integer
-
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
-        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
-    End Function
 
     Private Shared Sub Clic(f As Form, metodo As String)
         Llamar(f, metodo, Nothing, EventArgs.Empty)

@@ -3,34 +3,13 @@ Imports System.Windows.Forms
 
 ' 002: issue 15's purchase corrections and receivables against the built server, logged in as the factory admin.
 Public Class ClienteCuentasTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
-    Private Shared sesion As TELTAREL.ContextoSesion
-    Private Shared puertoSesion As Integer
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
-            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-            puertoSesion = s.Puerto
-        End If
-        TELTAREL.Sesion.Actual = sesion
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, True)
     End Sub
 
-    ' A private field or method of the form's class or of the class it inherits (CompraForm's are DocumentoCompraForm's).
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Dim tipo = f.GetType()
-        While tipo.GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic) Is Nothing
-            tipo = tipo.BaseType
-        End While
-        Return CType(tipo.GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Sub Llamar(f As Object, metodo As String, ParamArray args As Object())
+    Private Shared Shadows Sub Llamar(f As Object, metodo As String, ParamArray args As Object())
         Dim tipo = f.GetType()
         While tipo.GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly) Is Nothing
             tipo = tipo.BaseType

@@ -4,31 +4,11 @@ Imports System.Windows.Forms
 ' 002: quotes, orders and delivery notes (DocumentoVentaForm) on the built server: an order for a
 ' customer with two articles is saved; without articles the screen refuses with its message.
 Public Class ClienteDocumentoVentaTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
-    Private Shared sesion As TELTAREL.ContextoSesion
-    Private Shared puertoSesion As Integer
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
-            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-            puertoSesion = s.Puerto
-        End If
-        TELTAREL.Sesion.Actual = sesion
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, True)
     End Sub
-
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
-        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
-    End Function
 
     Private Shared Function Contestando(f As Form, accion As Action) As List(Of String)
         Dim textos As New List(Of String)

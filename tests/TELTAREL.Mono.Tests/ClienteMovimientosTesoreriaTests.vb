@@ -5,30 +5,14 @@ Imports System.Windows.Forms
 ' repositories from the cash and banks catalogue, money in, a transfer and an expense that move the balances,
 ' a scheduled payment; each with one harmless mistake the screen refuses with its own message.
 Public Class ClienteMovimientosTesoreriaTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        ' One login for the class: the server refuses a burst of logins in a row.
-        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
-            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-            puertoSesion = s.Puerto
-        End If
-        TELTAREL.Sesion.Actual = sesion
+        MyBase.New(s)
         Assert.NotNull(TELTAREL.Sesion.Actual)
     End Sub
 
-    Private Shared sesion As TELTAREL.ContextoSesion
-    Private Shared puertoSesion As Integer
-
-    Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Sub Llamar(f As Form, metodo As String, ParamArray args As Object())
+    Private Shared Shadows Sub Llamar(f As Form, metodo As String, ParamArray args As Object())
         f.GetType().GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic).First(Function(m) m.Name = metodo AndAlso m.GetParameters().Length = args.Length).Invoke(f, args)
     End Sub
 

@@ -5,28 +5,14 @@ Imports System.Windows.Forms
 ' logged in as the factory admin: two hires, a pre-payroll with a loan and an absence closed and its
 ' receipts in PDF; a clock saved and the punches shown per employee; a workshop order.
 Public Class ClienteNominaTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
-    Private Shared sesion As TELTAREL.ContextoSesion
-    Private Shared puertoSesion As Integer
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
-            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-            puertoSesion = s.Puerto
-        End If
-        TELTAREL.Sesion.Actual = sesion
+        MyBase.New(s)
         TELTAREL.Sesion.SucursalPrincipalID = 1
     End Sub
 
-    Friend Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Friend Shared Sub Llamar(f As Object, metodo As String, ParamArray args As Object())
+    Friend Shared Shadows Sub Llamar(f As Object, metodo As String, ParamArray args As Object())
         f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(f, args)
     End Sub
 

@@ -4,31 +4,11 @@ Imports System.Windows.Forms
 ' 002: the counter point of sale (VentaForm) on the built server: two articles scanned by code, a
 ' customer chosen, charged in cash with change; the sale lands in ven_documentos with its lines.
 Public Class ClienteVentaMostradorTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
-    Private Shared sesion As TELTAREL.ContextoSesion
-    Private Shared puertoSesion As Integer
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
-            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-            puertoSesion = s.Puerto
-        End If
-        TELTAREL.Sesion.Actual = sesion
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, True)
     End Sub
-
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
-        Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
-    End Function
 
     Private Function Articulo(codigo As String, precio As Decimal) As Integer
         Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
