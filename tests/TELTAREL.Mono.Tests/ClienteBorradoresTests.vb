@@ -4,20 +4,12 @@ Imports System.Windows.Forms
 ' 002: a sales document capture keeps itself as a draft on the server while its grid has rows (BorradorDocumento, which
 ' DocumentoVentaForm joins), and the list of unfinished captures (RetomarBorradorForm) shows it with who left it.
 Public Class ClienteBorradoresTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        MyBase.New(s)
         TELTAREL.Sesion.SucursalPrincipalID = 1
     End Sub
-
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
 
     <Fact>
     Public Sub PedidoSinTerminar_QuedaComoBorradorYSeListaParaRetomar()

@@ -7,21 +7,12 @@ Imports System.Windows.Forms
 
 ' 002: the till-side screens against the built server, logged in as the factory admin.
 Public Class ClienteCajaTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        ' As LoginForm does: the session that the screens read is the one the login returns.
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        MyBase.New(s)
         Assert.NotNull(TELTAREL.Sesion.Actual)
     End Sub
-
-    Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
 
     ' Locks: the screen loads the branch's locks, and ticking one saves it on the server.
     <Fact>

@@ -3,14 +3,10 @@ Imports System.Windows.Forms
 ' 002: the carta porte list of issue 17 against the built server: a trailer without plate is refused by
 ' its dialog and saved with it; a new carta porte armed from the catalogues opens its ficha ready to stamp.
 Public Class ClienteCartaPorteTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        MyBase.New(s)
         TELTAREL.Sesion.SucursalPrincipalID = 1
     End Sub
 

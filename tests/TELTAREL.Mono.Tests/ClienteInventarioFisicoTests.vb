@@ -3,22 +3,14 @@ Imports System.Windows.Forms
 
 ' 002: the physical inventory (counting by tags) and the maquila material screens against the built server, as the factory admin.
 Public Class ClienteInventarioFisicoTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        MyBase.New(s)
         Assert.NotNull(TELTAREL.Sesion.Actual)
     End Sub
 
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
+    Private Shared Shadows Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object
         Return f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(f, args)
     End Function
 

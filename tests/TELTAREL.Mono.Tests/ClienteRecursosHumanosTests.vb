@@ -6,23 +6,11 @@ Imports System.Windows.Forms
 ' filed in a new employee's record with its scan; an INFONAVIT credit is entered; a shipment of a sale
 ' is created and its freight charged; a payroll loan is granted and paid off.
 Public Class ClienteRecursosHumanosTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        MyBase.New(s)
         Assert.NotNull(TELTAREL.Sesion.Actual)
-    End Sub
-
-    Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Sub Llamar(f As Form, metodo As String, ParamArray args As Object())
-        f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
     End Sub
 
     <Fact>

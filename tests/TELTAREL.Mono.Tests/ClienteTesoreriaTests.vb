@@ -3,23 +3,11 @@ Imports System.Windows.Forms
 
 ' 002: the treasury and production catalogue screens against the built server, logged in as the factory admin.
 Public Class ClienteTesoreriaTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        MyBase.New(s)
         Assert.NotNull(TELTAREL.Sesion.Actual)
-    End Sub
-
-    Private Shared Function Campo(Of T)(f As Form, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Sub Llamar(f As Form, metodo As String, ParamArray args As Object())
-        f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
     End Sub
 
     Private Shared Function Nombre(prefijo As String) As String
