@@ -4,30 +4,11 @@ Imports System.Windows.Forms
 ' 002: sister companies, links between companies, the licence screen and the replication logs, opened
 ' directly behind the licence check against the built server, logged in as the factory admin.
 Public Class ClienteEnlacesLicenciaTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        If sesion Is Nothing OrElse puertoSesion <> s.Puerto Then
-            TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-            sesion = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-            puertoSesion = s.Puerto
-        End If
-        TELTAREL.Sesion.Actual = sesion
+        MyBase.New(s)
         Assert.NotNull(TELTAREL.Sesion.Actual)
-    End Sub
-
-    Private Shared sesion As TELTAREL.ContextoSesion
-    Private Shared puertoSesion As Integer
-
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Sub Llamar(f As Object, metodo As String, ParamArray args As Object())
-        f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
     End Sub
 
     Private Shared Sub Elegir(cbo As ComboBox, texto As String)
