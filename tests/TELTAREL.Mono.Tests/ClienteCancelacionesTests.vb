@@ -3,16 +3,10 @@ Imports System.Windows.Forms
 ' 002: cancelling a sale and returning a card sale, as the factory till supervisor on a shift of CAJA1
 ' (two articles with 100 in stock each, sold through the server as the till does).
 Public Class ClienteCancelacionesTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("supervisor", "supervisor", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, "supervisor", "supervisor")
     End Sub
 
     ''' <summary>Una venta de dos articulos (2 x 116 y 1 x 58) en el turno del supervisor, pagada con la forma dada.</summary>
@@ -95,16 +89,10 @@ End Class
 ' cash and the rest by card (its bank and authorization in the card window), and the closing screen shows each form's total as the server computes it; closed counting the
 ' 200 bill, the corte expects 200 and has no difference.
 Public Class ClienteCorteFormasPagoTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("supervisor", "supervisor", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, "supervisor", "supervisor")
     End Sub
 
     ''' <summary>Corre la accion contestando la ventana de la tarjeta: el primer banco y la autorizacion dada.</summary>

@@ -25,6 +25,15 @@ Public MustInherit Class ClienteContraServidor
         End If
     End Sub
 
+    ''' <summary>Logged in afresh as another user (the till supervisor), on a till.</summary>
+    Protected Sub New(s As ServidorDelPanel, usuario As String, clave As String)
+        servidor = s
+        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
+        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login(usuario, clave, "")
+        TELTAREL.Sesion.SucursalPrincipalID = 1
+        TELTAREL.TicketPos.SinImprimir = True
+    End Sub
+
     ' A private field of the form's class or of the class it inherits (CompraForm's are DocumentoCompraForm's).
     Friend Shared Function Campo(Of T)(f As Object, nombre As String) As T
         Dim tipo = f.GetType()

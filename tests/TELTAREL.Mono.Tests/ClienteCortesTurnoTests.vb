@@ -3,16 +3,10 @@ Imports System.Windows.Forms
 ' 002: opening and closing a till through its screens, on a server of its own (no sale touches the shift):
 ' the factory till supervisor opens CAJA1 in the name of the factory cashier and closes it in supervision.
 Public Class ClienteCortesTurnoTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("supervisor", "supervisor", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, "supervisor", "supervisor")
     End Sub
 
     ' A till opened without a change fund is refused by the screen's message; opened with 0 it holds
