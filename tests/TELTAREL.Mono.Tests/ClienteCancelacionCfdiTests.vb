@@ -70,7 +70,8 @@ Public Class ClienteCancelacionCfdiTests
 
     ' A stamped ticket's invoice cancelled from FacturarTicketForm: reason 01 without the replacement UUID is
     ' refused by CancelarCfdiForm's message; with reason 02 and the supervisor's authorization the PAC cancels
-    ' it and the server marks that CFDI cancelled.
+    ' it, the server marks that CFDI cancelled and
+    ' CancelacionesCfdiForm lists it with its reason.
     <Fact>
     Public Sub CancelarFactura_ElPacLaCancelaYQuedaRegistrada()
         Dim ticket = TicketFacturado("T1", True, "PUE")
@@ -85,6 +86,10 @@ Public Class ClienteCancelacionCfdiTests
             Dim avisos = Contestando(Sub() ClienteCortesTests.Llamar(f, "CancelarTicket"))
             Assert.True(avisos.Any(Function(a) a.Contains("El motivo 01 exige el UUID del CFDI que sustituye a este.")), String.Join(" | ", avisos))
             Assert.True(CStr(servidor.Consultar($"SELECT cfdi_estatus FROM ven_documentos WHERE id = {ticket} AND cfdi_uuid = '{uuid}'")) = "CANCELADO", String.Join(" | ", avisos))
+        End Using
+        Using l As New TELTAREL.CancelacionesCfdiForm()
+            Dim filas = CType(ClienteCortesTests.Campo(Of DataGridView)(l, "grid").DataSource, DataTable).Rows.Cast(Of DataRow)()
+            Assert.Contains(filas, Function(r) CStr(r("uuid")) = uuid AndAlso CStr(r("motivo")) = "02")
         End Using
     End Sub
 
