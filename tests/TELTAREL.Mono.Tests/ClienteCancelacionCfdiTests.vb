@@ -1,8 +1,10 @@
+Imports System.Net
 Imports System.Reflection
 Imports System.Windows.Forms
 
 ' 002: issue 15's stamped CFDIs after the stamping, against the server started with the PAC stand-in: a ticket's
-' invoice cancelled from FacturarTicketForm, and a PPD invoice's payment complement stamped once it is collected.
+' invoice cancelled from FacturarTicketForm, a PPD invoice's payment complement stamped once it is collected, and an
+' invoice sent by mail from EnviarCfdiCorreoForm.
 Public Class ClienteCancelacionCfdiTests
     Implements IClassFixture(Of ServidorConPac)
 
@@ -15,13 +17,23 @@ Public Class ClienteCancelacionCfdiTests
         TELTAREL.TicketPos.SinImprimir = True
     End Sub
 
+    ''' <summary>Logs in as the user; the server takes 5 logins a minute from one address, so a refusal waits that minute.</summary>
+    Private Shared Sub Entrar(usuario As String, clave As String)
+        Try
+            TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login(usuario, clave, "")
+        Catch ex As InvalidOperationException When ex.Message.StartsWith("Demasiados intentos")
+            Threading.Thread.Sleep(61000)
+            TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login(usuario, clave, "")
+        End Try
+    End Sub
+
     ''' <summary>A ticket of 2 x 58 to a new customer rung up by the till supervisor (paid in cash, or on credit
     ''' when pagado is False), invoiced through the server with the given method; back as the admin.</summary>
     Private Function TicketFacturado(codigo As String, pagado As Boolean, metodo As String) As Long
         Dim cliente = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo, lista_precio_id, limite_credito, plazo_credito_dias) VALUES (1, 'CC-{codigo}', 'UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true, 1, 10000, 30) RETURNING id"))
         Dim articulo = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo, clave_prod_serv_sat, clave_unidad_sat, objeto_impuesto) VALUES ('AC-{codigo}', 'Cuaderno', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1, '14111500', 'H87', '02') RETURNING id"))
         servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({articulo}, 1, 100)")
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("supervisor", "supervisor", "")
+        Entrar("supervisor", "supervisor")
         Dim turno = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
         If turno Is Nothing Then
             TELTAREL.ClienteApi.AbrirCaja(1, TELTAREL.Sesion.UsuarioActualID, 500D, "", 1, Nothing)
@@ -31,7 +43,7 @@ Public Class ClienteCancelacionCfdiTests
             New List(Of TELTAREL.LineaVentaDTO) From {New TELTAREL.LineaVentaDTO With {.ArticuloId = articulo, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 58D}},
             New List(Of TELTAREL.PagoDTO) From {New TELTAREL.PagoDTO With {.FormaPagoId = If(pagado, 1, 5), .Importe = 116D, .Recibido = 116D}}, "", False,
             Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        Entrar("admin", "TeltaRel2026")
         If CLng(servidor.Consultar("SELECT COUNT(*) FROM cat_clientes WHERE codigo LIKE 'CC-%'")) = 1 Then ServidorConPac.EmpresaConCsd("EKU9003173C9")
         Dim r = TELTAREL.ClienteApi.TimbrarDocumento(ticket, TELTAREL.Sesion.UsuarioActualID, Nothing, If(pagado, "01", "99"), metodo)
         Assert.True(r.Exitoso, r.MensajeError)
@@ -122,6 +134,51 @@ Public Class ClienteCancelacionCfdiTests
             Dim avisos = Contestando(Sub() boton.PerformClick())
             Dim uuid = Convert.ToString(servidor.Consultar($"SELECT cfdi_uuid FROM ven_documentos WHERE id = {cobro}"))
             Assert.True(uuid <> "" AndAlso avisos.Contains("Complemento de pago timbrado. UUID: " & uuid), String.Join(" | ", avisos))
+        End Using
+    End Sub
+
+    ' A stamped invoice sent from EnviarCfdiCorreoForm through the company's outgoing mail server (the SMTP stand-in
+    ' of stubs/mensajeria): with no address the screen says so; with one, the mail reaches the server and the
+    ' sending is recorded on the invoice.
+    <Fact>
+    Public Sub EnviarCorreo_LaFacturaLlegaAlServidorDeCorreo()
+        Dim ticket = TicketFacturado("T3", True, "PUE")
+        Dim puertos = {0, 1}.Select(Function(i)
+                                        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+                                        l.Start()
+                                        Dim puerto = CType(l.LocalEndpoint, IPEndPoint).Port
+                                        l.Stop()
+                                        Return puerto
+                                    End Function).ToArray()
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "correo_" & Guid.NewGuid().ToString("N"))
+        Dim dll = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "mensajeria", "bin", "Debug", "net10.0", "TELTAREL.Stubs.Mensajeria.dll"))
+        Using correo = Process.Start(New ProcessStartInfo("dotnet", $"{dll} {puertos(0)} {puertos(1)} ventas@ejemplo.mx clave-smtp {carpeta}") With {.UseShellExecute = False})
+            Try
+                PanelContraServidor.Esperar(Function()
+                                                Try
+                                                    Using c As New Sockets.TcpClient("127.0.0.1", puertos(1))
+                                                        Return True
+                                                    End Using
+                                                Catch
+                                                    Return False
+                                                End Try
+                                            End Function, 30)
+                TELTAREL.ClienteApi.GuardarCorreoSalida(New TELTAREL.CorreoSalidaPos.CorreoSalidaConfigDTO With {.EmpresaId = 1, .Servidor = "127.0.0.1", .Puerto = puertos(1),
+                    .Seguridad = "NINGUNA", .Usuario = "ventas@ejemplo.mx", .NuevaContrasena = "clave-smtp", .NombreRemitente = "Ventas", .CorreoRemitente = "ventas@ejemplo.mx", .Activo = True, .EnviarAlTimbrar = False})
+                Using f As New TELTAREL.EnviarCfdiCorreoForm(ticket)
+                    f.Show()
+                    Application.DoEvents()
+                    ClienteCortesTests.Campo(Of TextBox)(f, "txtPara").Text = ""
+                    ClienteCortesTests.Llamar(f, "Enviar", Nothing, EventArgs.Empty)
+                    Assert.Equal("Escribe a que correo mandar la factura.", ClienteCortesTests.Campo(Of Label)(f, "lblAviso").Text)
+                    ClienteCortesTests.Campo(Of TextBox)(f, "txtPara").Text = "compras@ure.mx"
+                    Dim avisos = Contestando(Sub() ClienteCortesTests.Llamar(f, "Enviar", Nothing, EventArgs.Empty))
+                    Assert.True(CBool(servidor.Consultar($"SELECT bool_and(exito) FROM fis_cfdi_envios_correo WHERE documento_id = {ticket} AND para = 'compras@ure.mx'")), String.Join(" | ", avisos) & ClienteCortesTests.Campo(Of Label)(f, "lblAviso").Text)
+                End Using
+                Assert.Contains(Directory.GetFiles(carpeta, "*.eml"), Function(a) File.ReadAllText(a).Contains("compras@ure.mx"))
+            Finally
+                correo.Kill()
+            End Try
         End Using
     End Sub
 End Class
