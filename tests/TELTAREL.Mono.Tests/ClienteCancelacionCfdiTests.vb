@@ -51,7 +51,7 @@ Public Class ClienteCancelacionCfdiTests
     End Function
 
     ''' <summary>Runs the action answering what it opens: message boxes accepted, CancelarCfdiForm first sent with
-    ''' reason 01 and no replacement UUID, then with reason 02, and the supervisor's authorization signed; returns
+    ''' reason 01 and no replacement UUID, then with reason 02, and the supervisor's authorization signed, the mail addressed; returns
     ''' the message boxes' texts. A click that opens a dialog is posted, so that the timer goes on ticking.</summary>
     Private Shared Function Contestando(accion As Action) As List(Of String)
         Dim textos As New List(Of String)
@@ -67,6 +67,9 @@ Public Class ClienteCancelacionCfdiTests
                                                intentos += 1
                                                Dim boton = v.Controls.OfType(Of Button)().First(Function(b) b.Text = "Cancelar CFDI")
                                                v.BeginInvoke(New Action(Sub() boton.PerformClick()))
+                                           ElseIf TypeOf v Is TELTAREL.EnviarCfdiCorreoForm AndAlso ClienteCortesTests.Campo(Of TextBox)(v, "txtPara").Text = "" Then
+                                               ClienteCortesTests.Campo(Of TextBox)(v, "txtPara").Text = "compras@ure.mx"
+                                               v.BeginInvoke(New Action(Sub() ClienteCortesTests.Llamar(v, "Enviar", Nothing, EventArgs.Empty)))
                                            ElseIf TypeOf v Is TELTAREL.AutorizacionSupervisorForm Then
                                                ClienteCortesTests.Campo(Of TextBox)(v, "txtUsuario").Text = "supervisor"
                                                ClienteCortesTests.Campo(Of TextBox)(v, "txtPassword").Text = "supervisor"
@@ -137,7 +140,7 @@ Public Class ClienteCancelacionCfdiTests
         End Using
     End Sub
 
-    ' A stamped invoice sent from EnviarCfdiCorreoForm through the company's outgoing mail server (the SMTP stand-in
+    ' A stamped invoice chosen in ConsultaCfdiForm and sent from its EnviarCfdiCorreoForm through the company's outgoing mail server (the SMTP stand-in
     ' of stubs/mensajeria): with no address the screen says so; with one, the mail reaches the server and the
     ' sending is recorded on the invoice.
     <Fact>
@@ -171,9 +174,14 @@ Public Class ClienteCancelacionCfdiTests
                     ClienteCortesTests.Campo(Of TextBox)(f, "txtPara").Text = ""
                     ClienteCortesTests.Llamar(f, "Enviar", Nothing, EventArgs.Empty)
                     Assert.Equal("Escribe a que correo mandar la factura.", ClienteCortesTests.Campo(Of Label)(f, "lblAviso").Text)
-                    ClienteCortesTests.Campo(Of TextBox)(f, "txtPara").Text = "compras@ure.mx"
-                    Dim avisos = Contestando(Sub() ClienteCortesTests.Llamar(f, "Enviar", Nothing, EventArgs.Empty))
-                    Assert.True(CBool(servidor.Consultar($"SELECT bool_and(exito) FROM fis_cfdi_envios_correo WHERE documento_id = {ticket} AND para = 'compras@ure.mx'")), String.Join(" | ", avisos) & ClienteCortesTests.Campo(Of Label)(f, "lblAviso").Text)
+                End Using
+                Using f As New TELTAREL.ConsultaCfdiForm()
+                    f.Show()
+                    Application.DoEvents()
+                    Dim grid = ClienteCortesTests.Campo(Of DataGridView)(f, "grid")
+                    grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CLng(CType(r.DataBoundItem, DataRowView)("id")) = ticket).Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
+                    Dim avisos = Contestando(Sub() ClienteCortesTests.Llamar(f, "EnviarPorCorreo"))
+                    Assert.True(CBool(servidor.Consultar($"SELECT bool_and(exito) FROM fis_cfdi_envios_correo WHERE documento_id = {ticket} AND para = 'compras@ure.mx'")), String.Join(" | ", avisos))
                 End Using
                 Assert.Contains(Directory.GetFiles(carpeta, "*.eml"), Function(a) File.ReadAllText(a).Contains("compras@ure.mx"))
             Finally
