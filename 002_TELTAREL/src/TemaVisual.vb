@@ -17,6 +17,11 @@ Public Module TemaVisual
     Public ReadOnly FuenteBase As New Font("Segoe UI", 9.75F)
     Public ReadOnly FuenteNegrita As New Font("Segoe UI", 9.75F, FontStyle.Bold)
     Private ReadOnly FuenteTactil As New Font("Segoe UI", 12.0F)
+    ' Bajo Mono el boton dibuja su texto con LineLimit (la bandera TextBoxControl) y libgdiplus tira el renglon
+    ' entero si lo juzga mas alto que el boton menos 8 px (FuenteBase, alli DejaVu Sans, en los 23 px por omision).
+    ' .NET Framework no tiene ese campo.
+    Private ReadOnly FormatoTextoBotonMono As Reflection.FieldInfo =
+        GetType(ButtonBase).GetField("text_format_flags", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
 
     ''' <summary>Con --tactil, todo se arma con la fuente grande de las pantallas tactiles.</summary>
     Public Property ForzarTactil As Boolean = False
@@ -58,6 +63,7 @@ Public Module TemaVisual
     End Sub
 
     Public Sub EstilarBoton(b As Button)
+        FormatoTextoBotonMono?.SetValue(b, CType(FormatoTextoBotonMono.GetValue(b), TextFormatFlags) And Not TextFormatFlags.TextBoxControl)
         If b.BackColor <> SystemColors.Control AndAlso Not b.UseVisualStyleBackColor Then Return
         b.FlatStyle = FlatStyle.Flat
         b.FlatAppearance.BorderColor = Borde

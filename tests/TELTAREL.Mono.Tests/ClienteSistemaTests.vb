@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.Reflection
 Imports System.Windows.Forms
 
@@ -93,5 +94,24 @@ Public Class ClienteSistemaTests
             Assert.Equal("Almacen guardado.", Campo(Of Label)(f, "lblEstado").Text)
         End Using
         Assert.Equal("Almacen " & codigo, CStr(servidor.Consultar("SELECT nombre FROM cat_almacenes WHERE codigo = '" & codigo & "'")))
+    End Sub
+
+    ' Company data: the theme's Save button at the default height (23 px) shows its caption on the screen
+    ' (Mono's LineLimit dropped the theme font's line there and left the button blank).
+    <Fact>
+    Public Sub DatosEmpresa_ElBotonGuardarMuestraSuTexto()
+        Using f As New TELTAREL.ConfiguracionEmpresaForm() With {.StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0)}
+            f.Show()
+            Dim btn = f.Controls.OfType(Of FlowLayoutPanel)().Single().Controls.OfType(Of Button)().Single()
+            Assert.Equal(23, btn.Height)
+            Dim oscuros = Function()
+                              btn.Refresh()
+                              Using bmp As New Bitmap(btn.Width, btn.Height), g = Graphics.FromImage(bmp)
+                                  g.CopyFromScreen(btn.PointToScreen(Point.Empty), Point.Empty, bmp.Size)
+                                  Return Enumerable.Range(0, bmp.Width * bmp.Height).Count(Function(i) bmp.GetPixel(i Mod bmp.Width, i \ bmp.Width).GetBrightness() < 0.4F)
+                              End Using
+                          End Function
+            PanelContraServidor.Esperar(Function() oscuros() > 20, 10)
+        End Using
     End Sub
 End Class
