@@ -114,34 +114,6 @@ Public Module ImpresionTicketServerPos
         Return Cups("lpstat", {"-e"}).Split({vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()).Where(Function(l) l <> "").ToList()
     End Function
 
-    ''' <summary>ESC/POS: texto en CP850, codigo de barras CODE128, QR, cajon y corte.</summary>
-    Private Function EscPos(texto As String, codigoBarras As String, qr As String, abrirCajon As Boolean, qrFiscal As Boolean) As Byte()
-        Dim b As New List(Of Byte) From {&H1B, &H40, &H1B, &H74, 2}
-        Dim cp850 = Encoding.GetEncoding(850)
-        b.AddRange(cp850.GetBytes(texto.Replace(vbCrLf, vbLf)))
-        If Not texto.EndsWith(vbLf) Then b.Add(&HA)
-        b.AddRange({&H1B, &H61, 1})
-        If Not String.IsNullOrEmpty(codigoBarras) Then
-            Dim datos = Encoding.ASCII.GetBytes("{B" & codigoBarras)
-            b.AddRange({&H1D, &H68, 80, &H1D, &H48, 2, &H1D, &H6B, 73, CByte(datos.Length)})
-            b.AddRange(datos)
-            b.Add(&HA)
-        End If
-        If Not String.IsNullOrEmpty(qr) Then
-            Dim datos = Encoding.UTF8.GetBytes(qr)
-            Dim largo = datos.Length + 3
-            b.AddRange({&H1D, &H28, &H6B, 4, 0, &H31, &H41, &H32, 0})
-            b.AddRange({&H1D, &H28, &H6B, 3, 0, &H31, &H43, CByte(If(qrFiscal, 6, 4))})
-            b.AddRange({&H1D, &H28, &H6B, 3, 0, &H31, &H45, &H31})
-            b.AddRange({&H1D, &H28, &H6B, CByte(largo Mod 256), CByte(largo \ 256), &H31, &H50, &H30})
-            b.AddRange(datos)
-            b.AddRange({&H1D, &H28, &H6B, 3, 0, &H31, &H51, &H30, &HA})
-        End If
-        b.AddRange({&H1B, &H61, 0, &HA, &HA, &HA, &H1D, &H56, 66, 0})
-        If abrirCajon Then b.AddRange({&H1B, &H70, 0, 25, 250})
-        Return b.ToArray()
-    End Function
-
     Private Sub MandarCrudo(impresora As String, titulo As String, datos As Byte())
         If impresora = "" Then Throw New InvalidOperationException("No hay impresora de tickets configurada en el servidor.")
         Cups("lp", {"-d", impresora, "-t", titulo, "-o", "raw"}, datos)
@@ -152,7 +124,7 @@ Public Module ImpresionTicketServerPos
         If String.IsNullOrWhiteSpace(texto) Then Throw New InvalidOperationException("El ticket no tiene contenido que imprimir.")
         Dim imp = ImpresoraDe(cajaId)
         If ImpresionTicketRedPos.EsDestinoCrudo(imp) Then ImpresionTicketRedPos.Imprimir(texto, imp, codigoBarras, abrirCajon, qr) : Return
-        MandarCrudo(imp, "Ticket TELTAREL", EscPos(texto, codigoBarras, qr, abrirCajon, qrFiscal))
+        MandarCrudo(imp, "Ticket TELTAREL", ImpresionTicketRedPos.ArmarEscPos(texto, codigoBarras, abrirCajon, qr))
     End Sub
 
     ''' <summary>Hay cajon si la caja tiene a que impresora mandar el pulso.</summary>

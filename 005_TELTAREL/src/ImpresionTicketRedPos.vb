@@ -413,7 +413,7 @@ Public Module ImpresionTicketRedPos
     '   [[G]]   línea en DOBLE ANCHO y DOBLE ALTO
     '   [[M]]   línea en DOBLE ALTO — p. ej. el monto final
     '   [[A]]   línea en DOBLE ALTO
-    Private Function ArmarEscPos(ByVal texto As String, ByVal codigoBarras As String, Optional ByVal abrirCajon As Boolean = False, Optional ByVal qrTexto As String = Nothing, Optional ByVal logo As Byte() = Nothing, Optional ByVal anchoPuntos As Integer = 384) As Byte()
+    Public Function ArmarEscPos(ByVal texto As String, ByVal codigoBarras As String, Optional ByVal abrirCajon As Boolean = False, Optional ByVal qrTexto As String = Nothing, Optional ByVal logo As Byte() = Nothing, Optional ByVal anchoPuntos As Integer = 384) As Byte()
         Dim bytes As New List(Of Byte)()
 
         ' Separa las directivas de la plantilla del cuerpo del ticket:

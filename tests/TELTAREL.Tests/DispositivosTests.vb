@@ -58,6 +58,29 @@ Public Class DispositivosTests
         End Using
     End Sub
 
+    ' No till printer: the server's own, a CUPS raw queue (lpadmin) to the same stand-in; the ticket's layout codes go out as ESC/POS.
+    <Fact>
+    Public Sub Impresora_ElTicketSaleEnEscPosPorLaColaCupsDelServidor()
+        If Not api.Listo Then Return
+        Dim carpeta = Dispositivos.CarpetaNueva()
+        Using imp As New Aparato("impresora-red/impresora.py", Dispositivos.PuertoLibre(), carpeta)
+            Dim cola = "Tickets_" & imp.Puerto
+            Process.Start("lpadmin", $"-p {cola} -E -v socket://127.0.0.1:{imp.Puerto}").WaitForExit()
+            Try
+                api.Pedir("POST", "/api/tickets/impresora-servidor", "{""Elegida"":""" & cola & """}")
+                Dim venta = api.Con(Function(cn) Dispositivos.Venta(cn))
+                api.Pedir("POST", "/api/tickets/venta/" & venta & "/imprimir")
+                Dim trabajo = Text.Encoding.ASCII.GetString(Dispositivos.Trabajos(carpeta, 1, 60)(0))
+                Assert.Contains(Text.Encoding.ASCII.GetString({29, 33, 17}) & "TOTAL", trabajo) ' GS ! 17: doble ancho y alto
+                Assert.DoesNotContain("[[G]]", trabajo)
+                Assert.DoesNotContain("#TELTAREL-TICKET", trabajo)
+            Finally
+                api.Pedir("POST", "/api/tickets/impresora-servidor", "{""Elegida"":""""}")
+                Process.Start("lpadmin", "-x " & cola).WaitForExit()
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Impresora_ElCajonDeLaCajaAbre()
         If Not api.Listo Then Return
@@ -378,8 +401,8 @@ Friend Module Dispositivos
     End Function
 
     ''' <summary>The jobs the printer stand-in kept, once it holds <paramref name="cuantos"/>.</summary>
-    Friend Function Trabajos(carpeta As String, cuantos As Integer) As List(Of Byte())
-        Dim limite = Date.Now.AddSeconds(5)
+    Friend Function Trabajos(carpeta As String, cuantos As Integer, Optional segundos As Integer = 5) As List(Of Byte())
+        Dim limite = Date.Now.AddSeconds(segundos)
         While Directory.GetFiles(carpeta, "*.bin").Length < cuantos AndAlso Date.Now < limite
             Threading.Thread.Sleep(50)
         End While
