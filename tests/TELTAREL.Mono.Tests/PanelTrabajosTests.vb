@@ -120,7 +120,7 @@ Public Class PanelTrabajosTests
             Llamar(f, "ProbarConexion", Nothing, EventArgs.Empty)
             Esperar(Function() dialogos.Textos.Count = 1)
             Assert.StartsWith("Conecta a PostgreSQL ", dialogos.Ultimo())
-            Assert.Matches("La base '" & servidor.Base & "' existe, esquema '\w+': empresa Empresa 1\.$", dialogos.Ultimo())
+            Assert.EndsWith("La base '" & servidor.Base & "' existe: empresa Empresa 1.", dialogos.Ultimo())
             Campo(Of TextBox)(f, "txtPassword").Text = "mala"
             Llamar(f, "ProbarConexion", Nothing, EventArgs.Empty)
             Esperar(Function() dialogos.Textos.Count = 2)
@@ -366,14 +366,15 @@ Public Class PanelCopiasTests
         Return (codigo, salida.ToString())
     End Function
 
-    ' Copies from the command line: this installation exported to a .rpcopia, imported back as a copy, and its state.
+    ' Copies from the command line: this installation exported to a .rpcopia (no schema given: the shipped settings'
+    ' schema, the one the server built on), imported back as a copy, and its state.
     <Fact>
     Public Sub Copias_ExportaImportaYDaElEstado()
         Dim archivo = Path.Combine(Path.GetTempPath(), "copia_" & Guid.NewGuid().ToString("N") & ".rpcopia")
         servidor.Consultar("INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'COPIA1', 'Martillo', true)")
-        Dim r = Consola("--copia", "exportar", archivo, "*", "prueba")
+        Dim r = Consola("--copia", "exportar", archivo)
         Assert.Equal(0, r.Codigo)
-        Assert.Contains("Exportado: prueba: la instalacion completa de la base " & servidor.Base, r.Salida)
+        Assert.Contains(": la instalacion completa de la base " & servidor.Base, r.Salida)
         Assert.True(File.Exists(archivo))
         ' A server that is not a development machine takes the copy as its working database.
         servidor.Consultar("DELETE FROM cat_articulos WHERE codigo = 'COPIA1'")
