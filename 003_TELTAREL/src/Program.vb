@@ -454,6 +454,16 @@ Module Program
 
         CartaPorteEndpoints.Mapear(app)
         CancelacionFiscalEndpoints.Mapear(app)
+        CultivoAgricolaEndpoints.Mapear(app)
+        CatalogosAgricolaEndpoints.Mapear(app)
+        ConfiguracionAgricolaEndpoints.Mapear(app)
+        AjustesAgricolaEndpoints.Mapear(app)
+        LotesAgricolaEndpoints.Mapear(app)
+        RemisionesAgricolaEndpoints.Mapear(app)
+        LiquidacionesAgricolaEndpoints.Mapear(app)
+        GastosCicloAgricolaEndpoints.Mapear(app)
+        ManoObraAgricolaEndpoints.Mapear(app)
+        EstadisticasAgricolaEndpoints.Mapear(app)
 
         ' Al terminar de arrancar: pone al dia las demas empresas y las guardas
         ' de la instalacion en segundo plano, y anota la URL HTTP local.
