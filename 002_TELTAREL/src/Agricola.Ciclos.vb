@@ -503,7 +503,7 @@ Partial Public Class EstadisticasAgricolaForm
     ' Cajas por hectárea por cultivo, sólo con los códigos que ya tienen cosecha; los que tienen
     ' superficie y todavía no cosechan se avisan aparte y sí van a la tabla.
     Private Sub VistaRendimiento()
-        Dim sinCosecha = cods.Count(Function(c) c.Hectareas > 0 AndAlso c.Cajas = 0)
+        Dim sinCosecha = cods.Where(Function(c) c.Hectareas > 0 AndAlso c.Cajas = 0).Count()
         ' Only codes with both area and boxes are grouped, so cajas / ha never divides by zero.
         ' Codes with area and no boxes are counted in sinCosecha and still appear in the table.
         Dim grupos = cods.Where(Function(c) c.Hectareas > 0 AndAlso c.Cajas > 0) _

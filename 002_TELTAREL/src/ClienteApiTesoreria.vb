@@ -270,6 +270,34 @@ Partial Public Module ClienteApi
         ApiPost(Of JsonElement)("/api/terminal/credenciales", New With {.Proveedor = proveedor, .Token = token, .WebhookUrl = webhookUrl, .Activo = activo})
     End Sub
 
+    ''' <summary>Las terminales bancarias de una caja, con su comision efectiva y su cobro integrado.</summary>
+    Public Function ObtenerTerminalesDeCaja(cajaId As Integer) As DataTable
+        Return ApiTabla($"/api/cajas/{cajaId}/terminales")
+    End Function
+
+    ''' <summary>Los adquirentes del cobro integrado (sin MANUAL, que la pantalla ya pone primero).</summary>
+    Public Function ObtenerAdquirentesTerminal() As List(Of String)
+        Return If(ApiGet(Of List(Of String))("/api/terminal/adquirentes"), New List(Of String)).Where(Function(p) p <> "MANUAL").ToList()
+    End Function
+
+    ''' <summary>Alta (id 0) o cambio de una terminal de la caja; comision en Nothing = la de la cuenta. Devuelve su id.</summary>
+    Public Function GuardarTerminal(id As Integer, cajaId As Integer, formaPagoId As Integer?, repositorioId As Integer, afiliacion As String,
+                                    comisionPorcentaje As Decimal?, comisionFija As Decimal?, comisionIvaTasa As Decimal?, activo As Boolean, esDefault As Boolean) As Integer
+        Return ApiPost(Of GuardarCatalogoSimpleResponseDTO)("/api/terminales", New GuardarTerminalRequestDTO With {
+            .Id = id, .CajaId = cajaId, .FormaPagoId = formaPagoId, .RepositorioId = repositorioId, .Afiliacion = afiliacion,
+            .ComisionPorcentaje = comisionPorcentaje, .ComisionFija = comisionFija, .ComisionIvaTasa = comisionIvaTasa,
+            .Activo = activo, .EsDefault = esDefault, .UsuarioId = Sesion.UsuarioActualID}).Id
+    End Function
+
+    ''' <summary>Con que adquirente cobra la terminal y el numero de serie de su equipo.</summary>
+    Public Sub ConfigurarTerminalCobro(terminalId As Integer, proveedor As String, serialPos As String)
+        ApiPost(Of JsonElement)("/api/terminal/configurar", New With {.TerminalId = terminalId, .Proveedor = proveedor, .SerialPos = serialPos})
+    End Sub
+
+    Public Sub EliminarTerminal(id As Integer)
+        ApiPost(Of BooleanResponseDTO)($"/api/terminales/{id}/eliminar", Nothing)
+    End Sub
+
 #End Region
 
 End Module

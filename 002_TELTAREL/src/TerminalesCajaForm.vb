@@ -96,7 +96,7 @@ Public Class TerminalesCajaForm
         ' Limpiar and in GridSeleccion rely on that.
         cboProveedor.Items.Add("MANUAL")
         Try
-            For Each proveedor In ClienteApi.ObtenerAdquirentesTerminal()
+            For Each proveedor As String In ClienteApi.ObtenerAdquirentesTerminal()
                 cboProveedor.Items.Add(proveedor)
             Next
         Catch

@@ -77,6 +77,36 @@ Public Class VisorReporteForm
         listo = True
     End Sub
 
+    ''' <summary>
+    ''' Abierto desde otra pantalla (Estadisticas): el reporte con los filtros ya puestos en
+    ''' <paramref name="valores"/> (nombre del parametro -> valor) y un boton para regresar a ella.
+    ''' </summary>
+    Public Sub New(definicion As ReporteDTO, valores As Dictionary(Of String, String), origen As Form, nombreOrigen As String)
+        Me.New(definicion, Nothing)
+        listo = False
+        For Each v In valores
+            Dim c As Control = Nothing
+            If Not controles.TryGetValue(v.Key, c) Then Continue For
+            If TypeOf c Is DateTimePicker Then
+                CType(c, DateTimePicker).Value = FechaDefault(v.Value)
+            ElseIf TypeOf c Is CheckBox Then
+                CType(c, CheckBox).Checked = String.Equals(v.Value, "true", StringComparison.OrdinalIgnoreCase)
+            ElseIf TypeOf c Is ComboBox Then
+                Dim cbo = CType(c, ComboBox)
+                cbo.SelectedItem = cbo.Items.OfType(Of OpcionLista)().FirstOrDefault(Function(o) o.Clave = v.Value)
+            Else
+                c.Text = v.Value
+            End If
+        Next
+        listo = True
+        Navegacion.Registrar(Me, origen)
+        Dim btnRegresar As New Button With {.Name = "btnRegresarOrigen", .Text = "← Regresar a " & nombreOrigen, .Width = 200, .Height = 28,
+                                            .Location = New Point(grpFiltros.Width - 350, 24), .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
+        AddHandler btnRegresar.Click, Sub() Close()
+        grpFiltros.Controls.Add(btnRegresar)
+        Consultar(Nothing, EventArgs.Empty)
+    End Sub
+
     ''' <summary>Re-consulta sola cuando cambia un filtro (lo dispara DibujarFiltros).</summary>
     Private Sub AutoConsultar()
         If Not listo OrElse limpiandoOpuesto Then Return

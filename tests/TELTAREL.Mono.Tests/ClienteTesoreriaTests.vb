@@ -31,6 +31,35 @@ Public Class ClienteTesoreriaTests
         End Using
     End Sub
 
+    ' A till's bank terminals (TerminalesCajaForm): a terminal of CAJA1 on a bank account, with the integrated acquirer and its
+    ' serial, is saved and listed; picked in the grid and deleted (the form asks first), it leaves the list and the table.
+    <Fact>
+    Public Sub TerminalesCaja_SeGuardaSeListaYSeElimina()
+        Dim cuenta = Nombre("Cuenta terminal")
+        Dim repo = TELTAREL.ClienteApi.GuardarRepositorio(0, 1, 1, "BANCO", "T" & cuenta.Substring(cuenta.Length - 6), cuenta, Nothing, 1, Nothing, True, Nothing, Nothing, False)
+        Dim afiliacion = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Using dialogos As New Dialogos(), f As New TELTAREL.TerminalesCajaForm(1, "CAJA1")
+            f.Show()
+            Campo(Of ComboBox)(f, "cboRepositorio").SelectedValue = repo
+            Campo(Of TextBox)(f, "txtAfiliacion").Text = afiliacion
+            Dim redes = Campo(Of ComboBox)(f, "cboProveedor")
+            Assert.Equal(1, redes.Items.Cast(Of String)().Count(Function(r) r = "MANUAL"))
+            redes.SelectedIndex = redes.Items.Count - 1
+            Dim red = CStr(redes.SelectedItem)
+            Campo(Of TextBox)(f, "txtSerial").Text = "SN-" & afiliacion
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            Dim fila = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("afiliacion").Value) = afiliacion)
+            Assert.Equal({cuenta, red, "SN-" & afiliacion}, {CStr(fila.Cells("repositorio").Value), CStr(fila.Cells("proveedor").Value), CStr(fila.Cells("serial_pos").Value)})
+            grid.CurrentCell = Nothing
+            grid.CurrentCell = fila.Cells("afiliacion")
+            Llamar(f, "Eliminar", Nothing, EventArgs.Empty)
+            Assert.Contains("Eliminar la terminal seleccionada?", dialogos.Ultimo())
+            Assert.DoesNotContain(grid.Rows.Cast(Of DataGridViewRow)(), Function(r) CStr(r.Cells("afiliacion").Value) = afiliacion)
+        End Using
+        Assert.Equal(0L, CLng(servidor.Consultar($"SELECT count(*) FROM cat_terminales_bancarias WHERE afiliacion = '{afiliacion}'")))
+    End Sub
+
     ' Expense families: clearing the screen takes the code the server proposes, and the family is saved with it.
     <Fact>
     Public Sub FamiliasGasto_NuevaTomaElCodigoDelServidorYSeGuarda()
