@@ -113,7 +113,7 @@ freight NUMERIC(18,6) DEFAULT 0,
 liquidada TIMESTAMP,
 origen TEXT,
 remision_id INTEGER,
-tipo_cambio NUMERIC(18,6) DEFAULT 0,
+tipo_cambio NUMERIC(18,6),
 usuario TEXT,
 venta_reportada NUMERIC(18,6) DEFAULT 0
 );
