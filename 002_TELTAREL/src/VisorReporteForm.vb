@@ -79,14 +79,15 @@ Public Class VisorReporteForm
 
     ''' <summary>
     ''' Abierto desde otra pantalla (Estadisticas): el reporte con los filtros ya puestos en
-    ''' <paramref name="valores"/> (nombre del parametro -> valor) y un boton para regresar a ella.
+    ''' <paramref name="valores"/> (nombre del parametro -> valor; "buscar" va al buscador) y un
+    ''' boton para regresar a ella.
     ''' </summary>
     Public Sub New(definicion As ReporteDTO, valores As Dictionary(Of String, String), origen As Form, nombreOrigen As String)
         Me.New(definicion, Nothing)
         listo = False
         For Each v In valores
-            Dim c As Control = Nothing
-            If Not controles.TryGetValue(v.Key, c) Then Continue For
+            Dim c As Control = If(String.Equals(v.Key, "buscar", StringComparison.OrdinalIgnoreCase), txtBuscar, Nothing)
+            If c Is Nothing AndAlso Not controles.TryGetValue(v.Key, c) Then Continue For
             If TypeOf c Is DateTimePicker Then
                 CType(c, DateTimePicker).Value = FechaDefault(v.Value)
             ElseIf TypeOf c Is CheckBox Then
