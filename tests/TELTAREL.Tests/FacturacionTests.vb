@@ -97,6 +97,18 @@ Public Class FacturacionTests
     End Sub
 
     <Fact>
+    Public Sub ArchivoSat_ElPaqueteGuardadoSeListaConSusImpuestos()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim uuid = EntornoCfdi.Facturada(150D).GetProperty("uuid").GetString()
+        EntornoCfdi.Api("POST", "/api/sat/archivo/guardar", New With {.PaquetesBase64 = {Convert.ToBase64String(EntornoCfdi.Descargar())}, .RfcPropio = EntornoCfdi.Rfc})
+        ' The list as ClienteApiFacturacion.ListarArchivoCfdi asks for it.
+        Dim lista = EntornoCfdi.Api("GET", "/api/sat/archivo?desde=" & Date.Today.AddDays(-1).ToString("yyyy-MM-dd") & "&hasta=" & Date.Today.AddDays(1).ToString("yyyy-MM-dd") & "&tipo=EMITIDO")
+        Dim cfdi = lista.EnumerateArray().Single(Function(c) String.Equals(c.GetProperty("uuid").GetString(), uuid, StringComparison.OrdinalIgnoreCase))
+        Assert.Equal(24D, cfdi.GetProperty("impuestosTrasladados").GetDecimal())
+        Assert.Equal(0D, cfdi.GetProperty("impuestosRetenidos").GetDecimal())
+    End Sub
+
+    <Fact>
     Public Sub DescargaMasiva_SeSolicitaYSuPaqueteTraeLosCfdiEmitidos()
         If Not EntornoCfdi.Preparar() Then Return
         Dim uuid = EntornoCfdi.Facturada(80D).GetProperty("uuid").GetString()
