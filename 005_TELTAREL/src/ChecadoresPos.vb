@@ -130,6 +130,14 @@ Public Module ChecadoresPos
             For Each grupo In lecturas.GroupBy(Function(l) l.RelojId)
                 Dim nuevas = 0, repetidas = 0, errores = 0
                 Dim nombreReloj = Escalar(cn, "SELECT nombre FROM chk_relojes WHERE id=@id", grupo.Key)
+                ' El nombre de cada numero en el padron del reloj (lo deja SincronizarPadronReloj).
+                Dim padron As New Dictionary(Of Integer, String)
+                Using cmd As New NpgsqlCommand("SELECT numero_checada, nombre FROM chk_empleados_reloj WHERE reloj_origen_id=@id AND numero_checada IS NOT NULL AND COALESCE(nombre,'') <> ''", cn)
+                    cmd.Parameters.AddWithValue("@id", grupo.Key)
+                    Using rd = cmd.ExecuteReader()
+                        While rd.Read() : padron(rd.GetInt32(0)) = rd.GetString(1) : End While
+                    End Using
+                End Using
                 Using tx = cn.BeginTransaction()
                     For Each l In grupo
                         Dim det As New ResultadoLecturaDTO With {.NumeroChecada = l.NumeroChecada, .FechaHora = l.FechaHora,
@@ -140,6 +148,7 @@ Public Module ChecadoresPos
                         ElseIf Not Integer.TryParse(If(l.NumeroChecada, "").Trim(), numero) Then
                             det.Resultado = "ERROR" : det.Mensaje = "Numero de checada no valido."
                         Else
+                            If padron.ContainsKey(numero) Then det.EmpleadoChecador = padron(numero)
                             Using cmd As New NpgsqlCommand(
                                 "INSERT INTO chk_checadas (reloj_id, numero_checada, empleado_id, fecha_hora, tipo_marca, verify_mode, work_code, " &
                                 "origen_registro, sucursal_reloj_id, es_excepcion, fecha_descarga) " &

@@ -38,6 +38,8 @@ Public Class RelojAgenteServidorTests
         Assert.True(r.Ok, r.Mensaje)
         Assert.Equal(3, r.Insertados)
         Assert.Equal(2, r.Padron)
+        ' Each line carries the name that the clock's roster gives its number.
+        Assert.Equal({"Ana Lopez", "Ana Lopez", "Beto Ruiz"}, r.Detalle.OrderBy(Function(d) d.NumeroChecada).Select(Function(d) d.EmpleadoChecador).ToArray())
         r = RelojAgentePos.SincronizarReloj(1, New Date(2026, 11, 30))
         Assert.True(r.Ok, r.Mensaje)
         Assert.Equal(0, r.Insertados) : Assert.Equal(3, r.Duplicados)
