@@ -382,17 +382,7 @@ Partial Public Module SistemaBootstrap
             Ejecutar(cn, "ALTER TABLE wha_mensajes       ADD COLUMN IF NOT EXISTS canal_id int DEFAULT NULL")
             Ejecutar(cn, "ALTER TABLE wha_cola           ADD COLUMN IF NOT EXISTS canal_id int DEFAULT NULL")
             Ejecutar(cn, "ALTER TABLE wha_comprobantes   ADD COLUMN IF NOT EXISTS canal_id int DEFAULT NULL")
-            ' Migracion (una sola vez por empresa, solo si aun no tiene canales): toma la
-            ' configuracion plana y crea un canal COBRANZA con ella.
-            Ejecutar(cn, "INSERT INTO wha_canales (empresa_id, codigo, nombre, flujo, habilitado, phone_number_id, waba_id, 
-        token, numero_visible, verify_token, relevo_url, relevo_clave, hora_inicio, hora_fin,
-        enviar_domingos, limite_diario, orden)
- SELECT c.empresa_id, 'COBRANZA', 'Cobranza y cobros', 'COBRANZA', c.habilitado, c.phone_number_id,
-        c.waba_id, c.token, c.numero_visible, c.verify_token, c.relevo_url, c.relevo_clave,
-        c.hora_inicio, c.hora_fin, c.enviar_domingos, c.limite_diario, 1
-   FROM wha_config c
-  WHERE NOT EXISTS (SELECT 1 FROM wha_canales k WHERE k.empresa_id = c.empresa_id)
-")
+            CrearCanalesDeWhatsApp(cn)
             ' Amarra lo que ya existia antes de los canales al canal cobranza de su empresa.
             Ejecutar(cn, "UPDATE wha_conversaciones s SET canal_id = (SELECT MIN(k.id) FROM wha_canales k WHERE k.empresa_id = s.empresa_id) WHERE s.canal_id IS NULL")
             ' If a company has no channel, because it had no wha_config row and the migration made
@@ -441,6 +431,22 @@ Partial Public Module SistemaBootstrap
             ' failure, and the next start runs every step again.
             Log.Warning(ex, "No se pudo asegurar la estructura de WhatsApp")
         End Try
+    End Sub
+
+    ''' <summary>Crea el canal COBRANZA de cada empresa que tiene wha_config y aun no tiene
+    ''' canales. La llaman el arranque y WhatsAppPos.GuardarConfig.</summary>
+    Friend Sub CrearCanalesDeWhatsApp(cn As NpgsqlConnection)
+        ' Migracion (una sola vez por empresa, solo si aun no tiene canales): toma la
+        ' configuracion plana y crea un canal COBRANZA con ella.
+        Ejecutar(cn, "INSERT INTO wha_canales (empresa_id, codigo, nombre, flujo, habilitado, phone_number_id, waba_id, 
+        token, numero_visible, verify_token, relevo_url, relevo_clave, hora_inicio, hora_fin,
+        enviar_domingos, limite_diario, orden)
+ SELECT c.empresa_id, 'COBRANZA', 'Cobranza y cobros', 'COBRANZA', c.habilitado, c.phone_number_id,
+        c.waba_id, c.token, c.numero_visible, c.verify_token, c.relevo_url, c.relevo_clave,
+        c.hora_inicio, c.hora_fin, c.enviar_domingos, c.limite_diario, 1
+   FROM wha_config c
+  WHERE NOT EXISTS (SELECT 1 FROM wha_canales k WHERE k.empresa_id = c.empresa_id)
+")
     End Sub
 
 End Module

@@ -221,7 +221,8 @@ Public Module WhatsAppPanelPos
     Public Function CanalDeTelefono(empresaId As Integer, telefono As String) As Integer
         Using cn = Conexion.ObtenerConexion
             cn.Open()
-            Using cmd As New NpgsqlCommand("SELECT COALESCE(canal_id,0) FROM wha_conversaciones WHERE empresa_id=@e AND telefono=@t LIMIT 1", cn)
+            ' Un telefono puede tener una conversacion por canal: cuenta aquella a la que escribio al ultimo.
+            Using cmd As New NpgsqlCommand("SELECT COALESCE(canal_id,0) FROM wha_conversaciones WHERE empresa_id=@e AND telefono=@t ORDER BY ultimo_entrante_at DESC NULLS LAST, id DESC LIMIT 1", cn)
                 cmd.Parameters.AddWithValue("@e", empresaId)
                 ' A Nothing phone is bound as "", which matches no row, so the result is 0.
                 cmd.Parameters.AddWithValue("@t", If(telefono, ""))

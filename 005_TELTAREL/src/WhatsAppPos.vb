@@ -235,6 +235,8 @@ Public Module WhatsAppPos
                 cmd.Parameters.AddWithValue("@rc", (If(dto.NuevaRelevoClave, "")).Trim())
                 cmd.ExecuteNonQuery()
             End Using
+            ' La primera configuracion da su canal a la empresa, como lo haria el arranque.
+            SistemaBootstrap.CrearCanalesDeWhatsApp(cn)
         End Using
         Bitacora.RegistrarBitacora("CONFIGURAR", "wha_config", dto.EmpresaId, "WhatsApp " & If(dto.Habilitado, "habilitado", "deshabilitado") & " para la empresa " & dto.EmpresaId)
     End Sub

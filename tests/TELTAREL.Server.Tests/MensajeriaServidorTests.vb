@@ -86,15 +86,6 @@ Public Class MensajeriaServidorTests
     <Fact>
     Public Sub WhatsApp_ElWebhookDelStandInLlegaASuConversacionYElClienteLaContesta()
         ConfigurarWhatsApp()
-        ' The channel that the next start makes from the saved configuration (SistemaBootstrap's migration).
-        Using cn As New NpgsqlConnection(New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")) With {.Database = ServidorEnMarcha.Base}.ConnectionString)
-            cn.Open()
-            Using cmd As New NpgsqlCommand("INSERT INTO wha_canales (empresa_id, codigo, nombre, flujo, habilitado, phone_number_id, token, orden) " &
-                                           "SELECT empresa_id, 'COBRANZA', 'Cobranza y cobros', 'COBRANZA', habilitado, phone_number_id, token, 1 FROM wha_config " &
-                                           "WHERE NOT EXISTS (SELECT 1 FROM wha_canales)", cn)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
         Dim webhook = f.Http.PostAsJsonAsync(f.UrlStub & "/stub/whatsapp/webhook", New With {
             .url = s.Url & "/api/whatsapp/webhook", .secreto = "secreto-de-la-app", .de = "525587654321", .texto = "quiero hablar con alguien"}).Result
         Assert.True(webhook.IsSuccessStatusCode)
