@@ -106,6 +106,8 @@ Public Class FacturacionTests
         Dim cfdi = lista.EnumerateArray().Single(Function(c) String.Equals(c.GetProperty("uuid").GetString(), uuid, StringComparison.OrdinalIgnoreCase))
         Assert.Equal(24D, cfdi.GetProperty("impuestosTrasladados").GetDecimal())
         Assert.Equal(0D, cfdi.GetProperty("impuestosRetenidos").GetDecimal())
+        ' The download's request stands among the archive's ranges.
+        Assert.Contains(EntornoCfdi.Api("GET", "/api/sat/archivo/rangos?tipo=EMITIDO").EnumerateArray(), Function(r) r.GetProperty("desde").GetDateTime() = Date.Today.AddDays(-1))
     End Sub
 
     <Fact>
