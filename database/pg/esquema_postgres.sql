@@ -4313,3 +4313,42 @@ renglones_sin_resolver int NOT NULL DEFAULT 0, usuario_procesa_id int DEFAULT NU
 CONSTRAINT ck_enlaces_pendientes_estado CHECK (estado IN ('PENDIENTE', 'GENERADO', 'ERROR', 'DESCARTADO')),
 CONSTRAINT uq_enlaces_pendientes_origen UNIQUE (enlace_id, documento_origen_id)
 );
+-- Generaciones de permisos y precios (GeneracionesCambios, CambiosEnBaseListener, PreciosCambiosPos):
+-- cada cambio de modulos, perfiles, permisos o usuarios sube la generacion "permisos" del esquema de
+-- la tabla, cada cambio de un precio sube "precios" y deja su fila en sis_precios_cambios, y los dos
+-- avisan por el canal teltarel_cambios con "esquema|tema".
+CREATE TABLE IF NOT EXISTS sis_generaciones (tema VARCHAR(40) PRIMARY KEY, gen BIGINT NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS sis_precios_cambios (gen BIGINT NOT NULL, fecha TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP, articulo_id INTEGER, cliente_id INTEGER);
+CREATE OR REPLACE FUNCTION fn_generaciones_cambio() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE g bigint;
+BEGIN
+  EXECUTE format('INSERT INTO %I.sis_generaciones AS s (tema, gen) VALUES ($1, 1) ON CONFLICT (tema) DO UPDATE SET gen = s.gen + 1 RETURNING gen', TG_TABLE_SCHEMA) INTO g USING TG_ARGV[0];
+  IF TG_TABLE_NAME = 'cat_clientes' THEN
+    EXECUTE format('INSERT INTO %I.sis_precios_cambios (gen, cliente_id) VALUES ($1, $2)', TG_TABLE_SCHEMA) USING g, NEW.id;
+  ELSIF TG_ARGV[0] = 'precios' THEN
+    EXECUTE format('INSERT INTO %I.sis_precios_cambios (gen, articulo_id) VALUES ($1, $2)', TG_TABLE_SCHEMA) USING g, CASE WHEN TG_OP = 'DELETE' THEN OLD.articulo_id ELSE NEW.articulo_id END;
+  END IF;
+  PERFORM pg_notify('teltarel_cambios', TG_TABLE_SCHEMA || '|' || TG_ARGV[0]);
+  RETURN NULL;
+END $$;
+DO $$
+DECLARE t text;
+BEGIN
+  -- perfiles y permisos pasan a global (MoverCatalogoDePermisosAGlobal): alli llevan su generacion
+  IF current_schema() <> 'global' AND to_regnamespace('global') IS NOT NULL THEN
+    CREATE TABLE IF NOT EXISTS global.sis_generaciones (tema VARCHAR(40) PRIMARY KEY, gen BIGINT NOT NULL DEFAULT 0);
+  END IF;
+  FOREACH t IN ARRAY ARRAY['sis_modulos', 'sis_perfiles', 'sis_perfil_permisos', 'sis_permisos', 'sis_usuarios', 'sis_usuario_sucursales', 'sis_usuario_almacenes'] LOOP
+    IF to_regclass(t) IS NOT NULL THEN
+      EXECUTE format('DROP TRIGGER IF EXISTS tr_generacion_permisos ON %s', to_regclass(t));
+      EXECUTE format('CREATE TRIGGER tr_generacion_permisos AFTER INSERT OR UPDATE OR DELETE OR TRUNCATE ON %s FOR EACH STATEMENT EXECUTE FUNCTION fn_generaciones_cambio(''permisos'')', to_regclass(t));
+    END IF;
+  END LOOP;
+  FOREACH t IN ARRAY ARRAY['cat_articulo_precios', 'cat_articulo_precios_rango', 'cat_articulo_precios_sucursal'] LOOP
+    EXECUTE format('DROP TRIGGER IF EXISTS tr_generacion_precios ON %I', t);
+    EXECUTE format('CREATE TRIGGER tr_generacion_precios AFTER INSERT OR UPDATE OR DELETE ON %I FOR EACH ROW EXECUTE FUNCTION fn_generaciones_cambio(''precios'')', t);
+  END LOOP;
+  DROP TRIGGER IF EXISTS tr_generacion_precios ON cat_clientes;
+  CREATE TRIGGER tr_generacion_precios AFTER UPDATE OF lista_precio_id ON cat_clientes FOR EACH ROW
+    WHEN (OLD.lista_precio_id IS DISTINCT FROM NEW.lista_precio_id) EXECUTE FUNCTION fn_generaciones_cambio('precios');
+END $$;

@@ -1,8 +1,16 @@
+Imports System.Net
+Imports System.Net.Http
 Imports Npgsql
 Imports Xunit
 Imports TELTAREL
 
 Public Class SesionLicenciaTests
+    Implements IClassFixture(Of ServidorDeSesiones)
+    Private ReadOnly api As ServidorDeSesiones
+
+    Public Sub New(servidor As ServidorDeSesiones)
+        api = servidor
+    End Sub
 
     ' Una base nueva propia de estas pruebas, en el PostgreSQL que da TELTAREL_TEST_PG; con
     ' apuntar, Conexion la usa.
@@ -89,6 +97,33 @@ Public Class SesionLicenciaTests
         Assert.True(Sesion.TienePermiso("frmOtro"))
     End Function
 
+    ''' <summary>The server keeps each token's permissions in memory: a profile that loses a screen takes
+    ''' it from a user who is already logged in.</summary>
+    <Fact>
+    Public Sub Perfil_QueDejaUnPermisoSeLoQuitaAlUsuarioYaDentro()
+        If Not api.Listo Then Return
+        Dim formulario = api.Escalar("SELECT id FROM sis_formularios WHERE nombre_formulario = 'frmUsuarios'")
+        Dim guardarPerfil = Function(id As Integer, permiso As String) api.Pedir("POST", "/api/perfiles/guardar", "{""Id"":" & id & ",""Codigo"":""CAPTURA"",""Descripcion"":""Captura"",""PantallaInicio"":""PRINCIPAL"",""EsAdministrador"":false,""Activo"":true," &
+            """Permisos"":[{""FormularioId"":" & formulario & ",""Permiso"":" & permiso & "}]}").GetProperty("id").GetInt32()
+        Dim perfil = guardarPerfil(0, "true")
+        api.Pedir("POST", "/api/usuarios-admin/guardar", "{""Id"":0,""Nombre"":""Capturista"",""Usuario"":""captura"",""Password"":""Captura2026"",""Activo"":true,""SucursalId"":1,""PerfilId"":" & perfil & "}")
+        Using http As New HttpClient()
+            Dim token = api.Pedir("POST", "/api/sesion/login", "{""Usuario"":""captura"",""Password"":""Captura2026""}").GetProperty("token").GetString()
+            http.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
+            Assert.Equal(HttpStatusCode.OK, http.GetAsync(api.Url & "/api/usuarios-admin/grid").Result.StatusCode)
+            guardarPerfil(perfil, "false")
+            ' The server hears of the change by PostgreSQL's notice, which its listener reads a moment after the commit.
+            Dim r = http.GetAsync(api.Url & "/api/usuarios-admin/grid").Result
+            For intento = 1 To 50
+                If r.StatusCode <> HttpStatusCode.OK Then Exit For
+                Threading.Thread.Sleep(100)
+                r = http.GetAsync(api.Url & "/api/usuarios-admin/grid").Result
+            Next
+            Assert.Equal(HttpStatusCode.Forbidden, r.StatusCode)
+            Assert.Contains("No tienes permiso para administrar usuarios.", r.Content.ReadAsStringAsync().Result)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub RutinaKepler_CopiaSuCatalogoYAlRepetirseNoDuplica()
         Dim b = BaseNueva("teltarel_test_h005a_imp")
@@ -130,4 +165,12 @@ Public Class SesionLicenciaTests
         End Using
     End Sub
 
+End Class
+
+''' <summary>The built server on a database of its own, for the session tests.</summary>
+Public Class ServidorDeSesiones
+    Inherits ServidorDePrueba
+    Public Sub New()
+        MyBase.New("teltarel_servidor_sesiones", New Dictionary(Of String, String))
+    End Sub
 End Class
