@@ -2,7 +2,8 @@ Imports System.Reflection
 Imports System.Windows.Forms
 
 ' 002: quotes, orders and delivery notes (DocumentoVentaForm) on the built server: an order for a
-' customer with two articles is saved; without articles the screen refuses with its message.
+' customer with two articles is saved; without articles the screen refuses with its message; a quotation
+' pulled into a delivery note after a price change brings the screen's warning.
 Public Class ClienteDocumentoVentaTests
     Inherits ClienteContraServidor
 
@@ -50,5 +51,47 @@ Public Class ClienteDocumentoVentaTests
         End Using
         Dim doc = CLng(servidor.Consultar($"SELECT MAX(d.id) FROM ven_documentos d JOIN ven_tipos_documento t ON t.id = d.tipo_documento_id WHERE t.codigo = 'VN0102' AND d.cliente_id = {clienteId}"))
         Assert.Equal(2L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_documentos_detalle WHERE documento_id = {doc}")))
+    End Sub
+
+    ''' <summary>A quotation pulled into a delivery note after its article's price changed: the screen warns
+    ''' that the list price moved and keeps the quotation's price.</summary>
+    <Fact>
+    Public Sub Remision_AlJalarUnaCotizacionAvisaDelPrecioQueCambio()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('P{sufijo}', 'Articulo P{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
+        servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 50)")
+        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+        Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
+        Using f As New TELTAREL.DocumentoVentaForm("VN0101")
+            f.Show()
+            Application.DoEvents()
+            Campo(Of ComboBox)(f, "cboCliente").SelectedValue = clienteId
+            Dim txt = Campo(Of TextBox)(f, "txtBuscarArticulo")
+            txt.Text = "P" & sufijo
+            Llamar(f, "AgregarPorCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+            Contestando(f, Sub() Llamar(f, "Guardar", Nothing, EventArgs.Empty))
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_documentos WHERE cliente_id = {clienteId}")))
+        servidor.Consultar($"UPDATE cat_articulo_precios_rango SET precio = 60 WHERE articulo_id = {id}")
+        Using f As New TELTAREL.DocumentoVentaForm("VS0103")
+            f.Show()
+            Application.DoEvents()
+            Campo(Of ComboBox)(f, "cboCliente").SelectedValue = clienteId
+            Dim avisos As List(Of String)
+            Using elegir As New Timer With {.Interval = 200}
+                AddHandler elegir.Tick, Sub()
+                                            For Each dialogo In Application.OpenForms.OfType(Of TELTAREL.BuscarDocumentoCadenaForm)().Where(Function(x) x.Visible).ToList()
+                                                Dim grid = Campo(Of DataGridView)(dialogo, "grid")
+                                                If grid.Rows.Count = 0 Then Continue For
+                                                grid.CurrentCell = grid.Rows(0).Cells("folio")
+                                                Llamar(dialogo, "Seleccionar", Nothing, EventArgs.Empty)
+                                            Next
+                                        End Sub
+                elegir.Start()
+                avisos = Contestando(f, Sub() Llamar(f, "JalarDocumento", Nothing, EventArgs.Empty))
+            End Using
+            Assert.Contains(avisos, Function(a) a.Contains("Cambio el precio de lista de 1 partida(s)") AndAlso a.Contains("P" & sufijo))
+            Assert.Equal(1, Campo(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+        End Using
     End Sub
 End Class
