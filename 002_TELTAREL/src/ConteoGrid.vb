@@ -278,6 +278,7 @@ Public Module ConteoGrid
                     .Width = 80,
                     .Dock = DockStyle.Right
                 }
+                TemaVisual.EstilarBoton(btn)
                 Dim click = acc.Item2
                 ' Each handler closes over its own copy of the action, not the loop variable.
                 AddHandler btn.Click, Sub(s, a) click()
@@ -325,6 +326,7 @@ Public Module ConteoGrid
             lbl.Width -= 86
             btn.SetBounds(derecha - 80, lbl.Top - 2, 80, lbl.Height + 4)
             btn.Anchor = If(pegadaAbajo, AnchorStyles.Bottom, AnchorStyles.Top) Or If(porLaDerecha, AnchorStyles.Right, AnchorStyles.Left)
+            TemaVisual.EstilarBoton(btn)
             Dim click = acc.Item2
             AddHandler btn.Click, Sub(s, a) click()
             lbl.Parent.Controls.Add(btn)
