@@ -4,11 +4,10 @@ Imports System.Windows.Forms
 ' started by ServidorDelPanelConPortales): with nothing published the terminal is told it is up to date; once the
 ' portal publishes a newer client installer, ActualizacionDisponibleForm offers it.
 Public Class ClienteActualizacionTests
-    Implements IClassFixture(Of ServidorDelPanelConPortales)
+    Inherits ClienteContraServidor(Of ServidorDelPanelConPortales)
 
     Public Sub New(s As ServidorDelPanelConPortales)
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        MyBase.New(s)
     End Sub
 
     <Fact>

@@ -6,25 +6,10 @@ Imports System.Windows.Forms
 ' invoice cancelled from FacturarTicketForm, a PPD invoice's payment complement stamped once it is collected, and an
 ' invoice sent by mail from EnviarCfdiCorreoForm.
 Public Class ClienteCancelacionCfdiTests
-    Implements IClassFixture(Of ServidorConPac)
-
-    Private ReadOnly servidor As ServidorConPac
+    Inherits ClienteContraServidor(Of ServidorConPac)
 
     Public Sub New(s As ServidorConPac)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
-    End Sub
-
-    ''' <summary>Logs in as the user; the server takes 5 logins a minute from one address, so a refusal waits that minute.</summary>
-    Private Shared Sub Entrar(usuario As String, clave As String)
-        Try
-            TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login(usuario, clave, "")
-        Catch ex As InvalidOperationException When ex.Message.StartsWith("Demasiados intentos")
-            Threading.Thread.Sleep(61000)
-            TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login(usuario, clave, "")
-        End Try
+        MyBase.New(s, enCaja:=True)
     End Sub
 
     ''' <summary>A ticket of 2 x 58 to a new customer rung up by the till supervisor (paid in cash, or on credit
@@ -33,17 +18,7 @@ Public Class ClienteCancelacionCfdiTests
         Dim cliente = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo, lista_precio_id, limite_credito, plazo_credito_dias) VALUES (1, 'CC-{codigo}', 'UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true, 1, 10000, 30) RETURNING id"))
         Dim articulo = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo, clave_prod_serv_sat, clave_unidad_sat, objeto_impuesto) VALUES ('AC-{codigo}', 'Cuaderno', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1, '14111500', 'H87', '02') RETURNING id"))
         servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({articulo}, 1, 100)")
-        Entrar("supervisor", "supervisor")
-        Dim turno = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
-        If turno Is Nothing Then
-            TELTAREL.ClienteApi.AbrirCaja(1, TELTAREL.Sesion.UsuarioActualID, 500D, "", 1, Nothing)
-            turno = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
-        End If
-        Dim ticket = TELTAREL.ClienteApi.RegistrarDocumentoVenta("VS0201", 1, 1, cliente, TELTAREL.Sesion.UsuarioActualID, turno.Id, 1,
-            New List(Of TELTAREL.LineaVentaDTO) From {New TELTAREL.LineaVentaDTO With {.ArticuloId = articulo, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 58D}},
-            New List(Of TELTAREL.PagoDTO) From {New TELTAREL.PagoDTO With {.FormaPagoId = If(pagado, 1, 5), .Importe = 116D, .Recibido = 116D}}, "", False,
-            Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Entrar("admin", "TeltaRel2026")
+        Dim ticket = VentaDelSupervisor(articulo, cliente, 2, 58D, pagado)
         If CLng(servidor.Consultar("SELECT COUNT(*) FROM cat_clientes WHERE codigo LIKE 'CC-%'")) = 1 Then ServidorConPac.EmpresaConCsd("EKU9003173C9")
         Dim r = TELTAREL.ClienteApi.TimbrarDocumento(ticket, TELTAREL.Sesion.UsuarioActualID, Nothing, If(pagado, "01", "99"), metodo)
         Assert.True(r.Exitoso, r.MensajeError)

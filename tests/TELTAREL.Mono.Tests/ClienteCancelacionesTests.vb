@@ -18,9 +18,7 @@ Public Class ClienteCancelacionesTests
         End If
         Dim ids = {116D, 58D}.Select(Function(precio)
                                          Dim codigo = "D" & Guid.NewGuid().ToString("N").Substring(0, 6)
-                                         Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
-                                         servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, {precio})")
-                                         servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+                                         Dim id = ArticuloConPrecio(codigo, precio)
                                          Return id
                                      End Function).ToArray()
         Dim lineas = New List(Of TELTAREL.LineaVentaDTO) From {

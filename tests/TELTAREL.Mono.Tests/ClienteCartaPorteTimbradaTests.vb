@@ -4,15 +4,10 @@ Imports System.Windows.Forms
 ' (CartaPorteFichaForm) through the PAC stand-in, company 1 being the issuer with its CSD; until the km to a
 ' first-time destination are typed the ficha lists them as missing.
 Public Class ClienteCartaPorteTimbradaTests
-    Implements IClassFixture(Of ServidorConPac)
-
-    Private ReadOnly servidor As ServidorConPac
+    Inherits ClienteContraServidor(Of ServidorConPac)
 
     Public Sub New(s As ServidorConPac)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
+        MyBase.New(s, enCaja:=True)
     End Sub
 
     Private Shared Function Boton(f As Form, inicio As String) As Button

@@ -31,9 +31,7 @@ Public Class ClienteDocumentoVentaTests
     Public Sub Pedido_SinArticulosSeRechazaYConDosSeGuarda()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         For Each c In {"A", "B"}
-            Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{c}{sufijo}', 'Articulo {c}{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
-            servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 50)")
-            servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+            Dim id = ArticuloConPrecio(c & sufijo, 50D)
         Next
         Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
         Using f As New TELTAREL.DocumentoVentaForm("VN0102")
@@ -58,9 +56,7 @@ Public Class ClienteDocumentoVentaTests
     <Fact>
     Public Sub Remision_AlJalarUnaCotizacionAvisaDelPrecioQueCambio()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
-        Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('P{sufijo}', 'Articulo P{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
-        servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 50)")
-        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+        Dim id = ArticuloConPrecio("P" & sufijo, 50D)
         Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
         Using f As New TELTAREL.DocumentoVentaForm("VN0101")
             f.Show()

@@ -4,15 +4,10 @@ Imports System.Windows.Forms
 ' 002: issue 15's invoicing against the server started with the PAC stand-in: a till ticket invoiced and stamped
 ' from FacturarTicketForm, as a user answers its summary and its stamped notice.
 Public Class ClienteFacturacionTests
-    Implements IClassFixture(Of ServidorConPac)
-
-    Private ReadOnly servidor As ServidorConPac
+    Inherits ClienteContraServidor(Of ServidorConPac)
 
     Public Sub New(s As ServidorConPac)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, enCaja:=True)
     End Sub
 
     ''' <summary>Runs the action answering what it opens: the summary is stamped (or left, with its notice, when it
@@ -43,20 +38,12 @@ Public Class ClienteFacturacionTests
     ' CFDI stamped by the PAC leaves its UUID on the ticket; a search without a folio is refused by the screen.
     <Fact>
     Public Sub FacturarTicket_ElTicketSeTimbraYGuardaSuUuid()
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
         ServidorConPac.EmpresaConCsd("EKU9003173C9")
         Dim cliente = CInt(servidor.Consultar("INSERT INTO cat_clientes (empresa_id, codigo, nombre, rfc, regimen_fiscal, cp_fiscal, uso_cfdi_default, activo, lista_precio_id) VALUES (1, 'CF-T1', 'UNIVERSIDAD ROBOTICA ESPANOLA', 'URE180429TM6', '601', '65000', 'G03', true, 1) RETURNING id"))
         Dim articulo = CInt(servidor.Consultar("INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo, clave_prod_serv_sat, clave_unidad_sat, objeto_impuesto) VALUES ('AF-T1', 'Cuaderno', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1, '14111500', 'H87', '02') RETURNING id"))
         servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({articulo}, 1, 100)")
         ' The sale, as the till supervisor rings it up on a shift of CAJA1.
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("supervisor", "supervisor", "")
-        TELTAREL.ClienteApi.AbrirCaja(1, TELTAREL.Sesion.UsuarioActualID, 500D, "", 1, Nothing)
-        Dim turno = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
-        Dim ticket = TELTAREL.ClienteApi.RegistrarDocumentoVenta("VS0201", 1, 1, cliente, TELTAREL.Sesion.UsuarioActualID, turno.Id, 1,
-            New List(Of TELTAREL.LineaVentaDTO) From {New TELTAREL.LineaVentaDTO With {.ArticuloId = articulo, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 58D}},
-            New List(Of TELTAREL.PagoDTO) From {New TELTAREL.PagoDTO With {.FormaPagoId = 1, .Importe = 116D, .Recibido = 116D}}, "", False,
-            Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
+        Dim ticket = VentaDelSupervisor(articulo, cliente, 2, 58D)
         Using f As New TELTAREL.FacturarTicketForm()
             Assert.Equal({"Captura un folio válido."}, Contestando(Sub()
                                                                      f.Show()

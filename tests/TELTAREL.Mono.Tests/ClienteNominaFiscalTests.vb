@@ -80,15 +80,10 @@ End Class
 ' 002: issue 17's payroll stamping: NominaFiscalForm's issuer, employee SAT data, concept mapping and the closed
 ' pre-payroll stamped through the PAC stand-in, logged in as the factory admin.
 Public Class ClienteNominaFiscalTests
-    Implements IClassFixture(Of ServidorConPac)
-
-    Private ReadOnly servidor As ServidorConPac
+    Inherits ClienteContraServidor(Of ServidorConPac)
 
     Public Sub New(s As ServidorConPac)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
+        MyBase.New(s, enCaja:=True)
     End Sub
 
     Private Shared Sub Elegir(grid As DataGridView, columna As String, valor As Object)

@@ -162,15 +162,10 @@ End Class
 ' 002: the time-clock screens of issue 17: a clock typed in its catalogue, its punches downloaded,
 ' its numbers tied to the payroll employees and the punches shown per employee and day.
 Public Class ClienteChecadoresTests
-    Implements IClassFixture(Of ServidorConReloj)
-
-    Private ReadOnly servidor As ServidorConReloj
+    Inherits ClienteContraServidor(Of ServidorConReloj)
 
     Public Sub New(s As ServidorConReloj)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
+        MyBase.New(s, enCaja:=True)
     End Sub
 
     <Fact>

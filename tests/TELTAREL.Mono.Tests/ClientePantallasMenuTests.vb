@@ -4,60 +4,26 @@ Imports System.Windows.Forms
 ' 002: screens that the main menu opens and that were empty forms until their code joined the build (reorder points,
 ' maquila price list, last prices of an article), against the built server, logged in as the factory admin.
 Public Class ClientePantallasMenuTests
-    Implements IClassFixture(Of ServidorDelPanel)
-
-    Private ReadOnly servidor As ServidorDelPanel
+    Inherits ClienteContraServidor
 
     Public Sub New(s As ServidorDelPanel)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
-        TELTAREL.TicketPos.SinImprimir = True
+        MyBase.New(s, enCaja:=True)
     End Sub
 
-    Private Shared Function Campo(Of T)(f As Object, nombre As String) As T
-        Return CType(f.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
-    End Function
-
-    Private Shared Sub Llamar(f As Object, metodo As String)
-        f.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, Nothing)
-    End Sub
-
-    Private Function Articulo(codigo As String, Optional puntoReorden As Decimal = 0D) As Integer
-        Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
-        servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 60)")
-        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia, punto_reorden) VALUES ({id}, 1, 100, {puntoReorden})")
-        Return id
-    End Function
 
     Private Shared Function Codigo(prefijo As String) As String
         Return prefijo & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
     End Function
 
-    ''' <summary>Una venta de mostrador de 3 piezas a 58 al cliente dado, en el turno del supervisor (un cajero) en CAJA1.</summary>
-    Private Sub Vender(articuloId As Integer, clienteId As Integer)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("supervisor", "supervisor", "")
-        Dim t = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
-        If t Is Nothing Then
-            TELTAREL.ClienteApi.AbrirCaja(1, TELTAREL.Sesion.UsuarioActualID, 500D, "", 1, Nothing)
-            t = TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, TELTAREL.Sesion.UsuarioActualID)
-        End If
-        Dim lineas = New List(Of TELTAREL.LineaVentaDTO) From {New TELTAREL.LineaVentaDTO With {.ArticuloId = articuloId, .AlmacenId = 1, .Cantidad = 3, .PrecioUnitario = 58D}}
-        Dim pagos = New List(Of TELTAREL.PagoDTO) From {New TELTAREL.PagoDTO With {.FormaPagoId = 1, .Importe = 174D, .Recibido = 174D}}
-        TELTAREL.ClienteApi.RegistrarDocumentoVenta("VS0201", 1, 1, clienteId, TELTAREL.Sesion.UsuarioActualID, t.Id, 1, lineas, pagos, "", False,
-            Nothing, Nothing, False, "", Nothing, 0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-    End Sub
 
     ' Reorder points: after a sale of 3 today, the calculation on the screen (7 days of cover, the daily hour off) gives the
     ' sold article 3 a day x 7 = 21, an unsold one with a typed point goes back to 0, and the settings stay saved.
     ' Then the last prices of the sold article list the customer with the price charged; without an article the screen asks for one.
     <Fact>
     Public Sub VentaDelDia_FijaElPuntoDeReordenYSaleEnLosUltimosPrecios()
-        Dim vendido = Articulo(Codigo("T-REO")), quieto = Articulo(Codigo("T-QUI"), 5D)
+        Dim vendido = ArticuloConPrecio(Codigo("T-REO"), 60D), quieto = ArticuloConPrecio(Codigo("T-QUI"), 60D, 5D)
         Dim cliente = CInt(servidor.Consultar($"INSERT INTO cat_clientes (codigo, nombre, activo, empresa_id) VALUES ('{Codigo("K")}', 'Cliente de ultimos precios', true, 1) RETURNING id"))
-        Vender(vendido, cliente)
+        VentaDelSupervisor(vendido, cliente, 3, 58D)
         Using dialogos As New Dialogos(), f As New TELTAREL.PuntosReordenForm()
             f.Show()
             Campo(Of NumericUpDown)(f, "numCobertura").Value = 7
@@ -90,7 +56,7 @@ Public Class ClientePantallasMenuTests
     <Fact>
     Public Sub PreciosMaquila_LaListaSeGuardaConUnaPresentacionPorRenglon()
         Dim prod = Codigo("T-MAQ")
-        Dim articuloId = Articulo(prod)
+        Dim articuloId = ArticuloConPrecio(prod, 60D)
         Dim proveedor = CInt(servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, activo) VALUES ('{prod}', 'Maquiladora {prod}', true) RETURNING id"))
         Dim almacen = CInt(servidor.Consultar($"INSERT INTO cat_almacenes (codigo, nombre, sucursal_id, activo, tipo) VALUES ('{prod}', 'Maquila {prod}', 1, true, 'MAQUILA') RETURNING id"))
         Dim maquilador = TELTAREL.ClienteApi.GuardarMaquilador(0, proveedor, almacen, 1, 0D, Nothing, False, Nothing, 0D, "", True)
@@ -116,7 +82,7 @@ Public Class ClientePantallasMenuTests
 
         ' The receiving sheet of that list: 10 kg of the Granel product brought in consume its recipe (1.1 of the input a kilo)
         ' from the maquila warehouse, and the receipt is charged at the list's price.
-        Dim insumo = Articulo(Codigo("T-INS"))
+        Dim insumo = ArticuloConPrecio(Codigo("T-INS"), 60D)
         servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({insumo}, {almacen}, 50)")
         TELTAREL.ClienteApi.GuardarReceta(articuloId, 1D, 2, New List(Of TELTAREL.LineaRecetaDTO) From {New TELTAREL.LineaRecetaDTO With {.InsumoArticuloId = insumo, .Cantidad = 1.1D, .UnidadId = 2}}, New List(Of TELTAREL.CentroTrabajoRecetaDTO), "")
         Using dialogos As New Dialogos(), f As New TELTAREL.RecepcionPorListaForm(maquilador)

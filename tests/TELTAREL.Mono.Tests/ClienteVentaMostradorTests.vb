@@ -10,12 +10,6 @@ Public Class ClienteVentaMostradorTests
         MyBase.New(s, True)
     End Sub
 
-    Private Function Articulo(codigo As String, precio As Decimal) As Integer
-        Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
-        servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, {precio})")
-        servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
-        Return id
-    End Function
 
     <Fact>
     Public Sub Mostrador_DosArticulosClienteYCobroEnEfectivo()
@@ -24,8 +18,8 @@ Public Class ClienteVentaMostradorTests
             servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
         End If
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
-        Articulo("A" & sufijo, 116D)
-        Articulo("B" & sufijo, 58D)
+        ArticuloConPrecio("A" & sufijo, 116D)
+        ArticuloConPrecio("B" & sufijo, 58D)
         Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))
         Dim antes = CLng(servidor.Consultar("SELECT COUNT(*) FROM ven_documentos"))
         Using f As New TELTAREL.VentaForm()
@@ -73,7 +67,7 @@ Public Class ClienteVentaMostradorTests
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         Dim lineas As New List(Of TELTAREL.LineaVentaDTO)
         For Each c In {"A", "B"}
-            Dim id = Articulo(c & sufijo, 30D)
+            Dim id = ArticuloConPrecio(c & sufijo, 30D)
             lineas.Add(New TELTAREL.LineaVentaDTO With {.ArticuloId = id, .AlmacenId = 1, .Cantidad = 2, .PrecioUnitario = 30D})
         Next
         Dim clienteId = CInt(servidor.Consultar($"INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo, lista_precio_id) VALUES (1, 'C{sufijo}', 'Cliente {sufijo}', true, 1) RETURNING id"))

@@ -19,9 +19,7 @@ Public Class ClienteVentaTactilTests
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         Dim ids As New List(Of Integer)
         For Each c In {"A", "B"}
-            Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{c}{sufijo}', 'Articulo {c}{sufijo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))
-            servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 1, NULL, 0, 999999.999, 40)")
-            servidor.Consultar($"INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia) VALUES ({id}, 1, 100)")
+            Dim id = ArticuloConPrecio(c & sufijo, 40D)
             ids.Add(id)
         Next
         Dim efe = CInt(servidor.Consultar("SELECT id FROM cat_formas_pago WHERE codigo = 'EFE' ORDER BY empresa_id LIMIT 1"))

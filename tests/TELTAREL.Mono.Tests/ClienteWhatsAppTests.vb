@@ -42,15 +42,10 @@ End Class
 ' the server's webhook (posted by the stand-in, signed with the App Secret) shown in WhatsAppConversacionesForm and
 ' answered there; the stand-in receives the answer.
 Public Class ClienteWhatsAppTests
-    Implements IClassFixture(Of ServidorConMensajeria)
-
-    Private ReadOnly servidor As ServidorConMensajeria
+    Inherits ClienteContraServidor(Of ServidorConMensajeria)
 
     Public Sub New(s As ServidorConMensajeria)
-        servidor = s
-        TELTAREL.ClienteApi.AplicarUrlServidor("http://127.0.0.1:" & s.Puerto)
-        TELTAREL.Sesion.Actual = TELTAREL.ClienteApi.Login("admin", "TeltaRel2026", "")
-        TELTAREL.Sesion.SucursalPrincipalID = 1
+        MyBase.New(s, enCaja:=True)
     End Sub
 
     <Fact>
