@@ -53,8 +53,7 @@ Partial Module QaRecorrido
         '   completa la autorizacion del supervisor o el folio del vale y la acepta.
         Dim atender = Function(frm As Form) As Boolean
                           nroAvisoDevoluciones += 1
-                          Dim textos As IEnumerable(Of String) = frm.Controls.OfType(Of Label)().Select(Function(lbl) lbl.Text)
-                          avisos.Add(frm.Text & ": " & String.Join(" ", textos))
+                          avisos.Add(frm.Text & ": " & TextoDelAviso(frm))
 
                           Dim cajas As List(Of TextBox) = frm.Controls.OfType(Of TextBox)().ToList()
                           ' Two or more boxes are taken as supervisor user then password, in
@@ -128,7 +127,7 @@ Partial Module QaRecorrido
             Bombear(1500)
 
             Dim renglon As DataGridViewRow = grilla.Rows.Cast(Of DataGridViewRow)().
-                FirstOrDefault(Function(r) Convert.ToInt64(r.Cells("nro_remito").Value) = nroTicket)
+                FirstOrDefault(Function(r) Convert.ToInt64(r.Cells("folio").Value) = nroTicket)
             ' A missing ticket counts one failure and skips every other check for that mode,
             ' including the return itself.
             If renglon Is Nothing Then
@@ -183,9 +182,10 @@ Partial Module QaRecorrido
 
             ' Any value other than VALE, SALDO or MEDIO uses the cash button.
             Dim btnACobrarConEsto As Button = If(formaPrueba = "VALE", btnVale, If(formaPrueba = "SALDO", btnSaldo, If(formaPrueba = "MEDIO", btnMedio, btnRegistrar)))
-            ' Counted just before the click; the check below wants exactly one more, so a
-            ' duplicate registration fails too.
-            Dim devolucionesAntes As Integer = ClienteApi.ObtenerDevolucionesDelTicket(nroTicket).Rows.Count
+            ' Counted just before the click, by the ticket's id; the check below wants exactly one
+            ' more, so a duplicate registration fails too.
+            Dim idTicket As Long = Convert.ToInt64(renglon.Cells("id").Value)
+            Dim devolucionesAntes As Integer = ClienteApi.ObtenerDevolucionesDelTicket(idTicket).Rows.Count
             ' Cleared so only popups raised by this click are checked.
             avisos.Clear()
             If usarVideo Then
@@ -196,7 +196,7 @@ Partial Module QaRecorrido
             btnACobrarConEsto.PerformClick()
             Bombear(If(usarVideo, 6500, 4000))
             ' El alta se refleja en las devoluciones del ticket.
-            Dim devolucionesDespues As Integer = ClienteApi.ObtenerDevolucionesDelTicket(nroTicket).Rows.Count
+            Dim devolucionesDespues As Integer = ClienteApi.ObtenerDevolucionesDelTicket(idTicket).Rows.Count
             ok(devolucionesDespues = devolucionesAntes + 1,
                $"tocar '{btnACobrarConEsto.Text}' registro la devolucion ({devolucionesAntes} -> {devolucionesDespues})")
             ' Los avisos que se atendieron dicen como se devuelve.

@@ -4,12 +4,12 @@ Partial Public Module QaRecorrido
     ''' la pantalla que edita la lista en la misma ventana del artículo sin guardar nada, y el añadido a un
     ''' comprador en cuya bandera confluyen todas las faltas; la lista del servidor queda como estaba.</summary>
     Private Function ProbarProveedoresArticulo(args() As String) As Integer
-        Dim paso As Integer = 0
-        ' Each call adds one step and prints OK or FALLO. The function returns the number of steps
-        ' run, not the number of failures.
+        Dim paso As Integer = 0, fallas As Integer = 0
+        ' Each call adds one step and writes OK or FALLO. The function returns the number of failures.
         Dim ok = Sub(bien As Boolean, nombre As String)
                      paso += 1
-                     Console.WriteLine($"[{paso}] {nombre}: {If(bien, "OK", "FALLO")}")
+                     If Not bien Then fallas += 1
+                     Escribir($"[{paso}] {nombre}: {If(bien, "OK", "FALLO")}")
                  End Sub
 
         Dim articulo As Integer = CInt(Val(Argumento(args, "--articulo", "0")))
@@ -18,7 +18,7 @@ Partial Public Module QaRecorrido
         ' Proveedores reales del servidor: los tres primeros del catálogo.
         Dim proveedores = ClienteApi.ObtenerCatalogoGenerico("cat_proveedores", True).Rows.Cast(Of Data.DataRow)() _
             .Select(Function(r) Convert.ToInt32(r("id"))).Take(3).ToList()
-        ' This check only prints. The run goes on even with fewer than three suppliers.
+        ' With fewer than three suppliers this check fails and the list below can't be built.
         ok(proveedores.Count = 3, "hay al menos 3 proveedores para probar")
 
         ' Everything that changes the server sits inside Try, so the original list is restored
@@ -67,7 +67,7 @@ Partial Public Module QaRecorrido
         ' Compares only the number of entries, not their contents.
         ok(ClienteApi.ObtenerProveedoresDeArticulo(articulo).Count = original.Count, "el articulo quedo como estaba")
 
-        Return paso
+        Return fallas
     End Function
 
     ''' <summary>Prueba de los pendientes del cliente (Fase T, antes «Listo para facturar» / jalar toda la semana de un
@@ -75,10 +75,11 @@ Partial Public Module QaRecorrido
     ''' facturar de cualquier fecha (no solo el periodo puesto, que se oculta), el botón del cliente delata cuántos y
     ''' cuánto suman, "Marcar los N" marca todos y el botón de facturar queda listo a su lado.</summary>
     Private Function ProbarTicketsCliente(args() As String) As Integer
-        Dim paso As Integer = 0
+        Dim paso As Integer = 0, fallas As Integer = 0
         Dim ok = Sub(bien As Boolean, nombre As String)
                      paso += 1
-                     Console.WriteLine($"[{paso}] {nombre}: {If(bien, "OK", "FALLO")}")
+                     If Not bien Then fallas += 1
+                     Escribir($"[{paso}] {nombre}: {If(bien, "OK", "FALLO")}")
                  End Sub
 
         Dim cliente As Integer = CInt(Val(Argumento(args, "--cliente", "0")))
@@ -136,7 +137,7 @@ Partial Public Module QaRecorrido
         ' The form is closed but stays in the set of known windows.
         frm.Close()
 
-        Return paso
+        Return fallas
     End Function
 
 End Module
