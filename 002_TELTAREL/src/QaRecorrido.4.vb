@@ -30,12 +30,13 @@ Partial Public Module QaRecorrido
                               System.Threading.Thread.Sleep(15)
                           Loop
                       End Sub
-        ' finds only non-public instance methods, and takes the first one with that name; First
-        ' throws when there is none
+        ' finds the public or non-public instance method with that name and that many parameters;
+        ' First throws when there is none
         Dim invocar = Function(o As Object, metodo As String, parametros As Object()) As Object
-                          Return o.GetType().GetMethods(BindingFlags.NonPublic Or BindingFlags.Instance).First(Function(m) m.Name = metodo).Invoke(o, parametros)
+                          Return o.GetType().GetMethods(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance).First(Function(m) m.Name = metodo AndAlso m.GetParameters().Length = parametros.Length).Invoke(o, parametros)
                       End Function
-        Dim guardar = Sub(o As Object, metodo As String) invocar(o, metodo, {})
+        ' a Guardar that is also a click handler takes (sender, e)
+        Dim guardar = Sub(o As Object, metodo As String) invocar(o, metodo, If(o.GetType().GetMethod(metodo, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance).GetParameters().Length = 2, {o, EventArgs.Empty}, New Object() {}))
         ' case-insensitive substring match, the first item that matches wins; with no match the
         ' selection is left as it was and False is returned
         Dim eligeTexto = Function(cbo As ComboBox, texto As String) As Boolean
