@@ -55,6 +55,8 @@ Public Class TicketContingenciaDTO
     Public Property Cursiva As Boolean
     Public Property Decimales As Integer
     Public Property Campos As Dictionary(Of String, String)
+    ''' <summary>Nombre de cada tipo de documento que se vende sin servidor, por su codigo ({tipo}).</summary>
+    Public Property Tipos As Dictionary(Of String, String)
 End Class
 
 Public Class ArticuloContingenciaDTO

@@ -198,7 +198,17 @@ Public Module PaqueteContingenciaPos
             End Using
         Catch ex As Exception
         End Try
+        ' El {tipo} del ticket es el nombre del tipo de documento, como lo imprime el servidor.
+        Dim tipos As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Using cmdTipos As New NpgsqlCommand("SELECT codigo, nombre FROM ven_tipos_documento WHERE codigo IN (@a, @b)", cn)
+            cmdTipos.Parameters.AddWithValue("@a", TiposDocumento.VentaPos)
+            cmdTipos.Parameters.AddWithValue("@b", TiposDocumento.TicketMostrador)
+            Using dr = cmdTipos.ExecuteReader()
+                While dr.Read() : tipos(dr.GetString(0)) = dr.GetString(1).ToUpperInvariant() : End While
+            End Using
+        End Using
         Return New TicketContingenciaDTO() With {
+            .Tipos = tipos,
             .Cuerpo = plantilla.Cuerpo,
             .Ancho = plantilla.Ancho,
             .Negrita = plantilla.Negrita,

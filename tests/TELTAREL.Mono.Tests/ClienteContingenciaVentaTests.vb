@@ -44,9 +44,11 @@ Public Class ClienteContingenciaVentaTests
                     End Function
         Dim turno = local("/api/caja/abrir", "{""SucursalId"":1,""UsuarioId"":" & cajero & ",""FondoInicial"":100,""CajaId"":" & caja & "}")
         Assert.StartsWith("-", turno)
-        local("/api/documentos/venta", "{""TipoDocumentoCodigo"":""VS0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":" & cajero & ",""CajaSesionId"":" & turno & ",""MonedaId"":1," &
+        Dim venta = local("/api/documentos/venta", "{""TipoDocumentoCodigo"":""VS0201"",""SucursalId"":1,""AlmacenId"":1,""UsuarioId"":" & cajero & ",""CajaSesionId"":" & turno & ",""MonedaId"":1," &
               """Lineas"":[{""ArticuloId"":" & articulo & ",""AlmacenId"":1,""Cantidad"":2,""PrecioUnitario"":10}],""Pagos"":[{""FormaPagoId"":1,""Importe"":20,""Recibido"":50}],""IntentoId"":""INTENTO""}")
         Assert.Equal(0L, CLng(servidor.Consultar("SELECT count(*) FROM ven_documentos_detalle WHERE articulo_id = " & articulo)))
+        ' Its ticket, printed without the server, names the document type ({tipo}) as the server's does.
+        Assert.Contains("VENTA PUNTO DE VENTA ", TELTAREL.Offline.ContingenciaCliente.RespuestaLocal("/api/tickets/venta/" & venta).Content.ReadAsStringAsync().Result)
 
         TELTAREL.Offline.ContingenciaCliente.Entregar()
         Assert.Empty(TELTAREL.Offline.ContingenciaCliente.ListarRechazadas())

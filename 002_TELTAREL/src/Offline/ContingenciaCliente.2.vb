@@ -234,6 +234,9 @@ Partial Public NotInheritable Class ContingenciaCliente
             ' Fills caja only when the template does not already define it.
             If Not campos.TryGetValue("caja", valor) OrElse String.IsNullOrWhiteSpace(valor) Then campos("caja") = CatalogoLocal.Paquete.CajaId.ToString(_inv)
             campos("usuario") = Sesion.NombreUsuarioActual
+            Dim nombreTipo As String = Nothing
+            If ticket.Tipos IsNot Nothing Then ticket.Tipos.TryGetValue(If(Campo(venta, "TipoDocumentoCodigo")?.ToString(), ""), nombreTipo)
+            campos("tipo") = If(nombreTipo, "")
             campos("fecha") = If(hayFecha, fechaHora.ToString("dd/MM/yyyy", _inv), fechaOriginal)
             campos("hora") = If(hayFecha, fechaHora.ToString("HH:mm", _inv), "")
             Dim nombreCliente As String = NombreDeCliente(clienteId)
