@@ -164,9 +164,10 @@ Partial Public Class VentaForm
         If cantidad <= 0 Then Return
 
         ' An existing non-kit row for the same article and warehouse absorbs the quantity instead
-        ' of adding a duplicate row; it keeps its current unit price.
+        ' of adding a duplicate row; it keeps its current unit price. In detail mode each capture
+        ' is a row of its own.
         For Each row As DataRow In detalle.Rows
-            If Not EsFilaDeKit(row) AndAlso Convert.ToInt32(row("articulo_id")) = articuloId AndAlso Convert.ToInt32(row("almacen_id")) = almacenId.Value Then
+            If Not modoDetalleCaja AndAlso Not EsFilaDeKit(row) AndAlso Convert.ToInt32(row("articulo_id")) = articuloId AndAlso Convert.ToInt32(row("almacen_id")) = almacenId.Value Then
                 row("cantidad") = Convert.ToDecimal(row("cantidad")) + cantidad
                 RecalcularRenglon(row)
                 RecalcularTotales()
@@ -199,6 +200,7 @@ Partial Public Class VentaForm
         nueva("precio_lista_base") = ClienteApi.ObtenerPrecioVenta(articuloId, Sesion.SucursalPrincipalID, precioListaId, 1D)
         detalle.Rows.Add(nueva)
         RecalcularRenglon(nueva)
+        If modoDetalleCaja Then RepreciarDetalle(articuloId, Nothing)
         RecalcularTotales()
         DesplazarGridAlFinal()
         txtCantidad.Clear()

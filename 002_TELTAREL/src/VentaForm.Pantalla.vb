@@ -168,9 +168,13 @@ Partial Public Class VentaForm
         Dim quitar = If(EsFilaDeKit(fila),
                         FilasVivas().Where(Function(f) EsFilaDeKit(f) AndAlso Convert.ToInt32(f("kit_grupo")) = Convert.ToInt32(fila("kit_grupo"))).ToList(),
                         New List(Of DataRow) From {fila})
+        ' En modo detalle los renglones que quedan del articulo vuelven al precio de su nueva suma.
+        Dim articuloQuitado = If(modoDetalleCaja AndAlso Not IsDBNull(fila("articulo_id")), CType(Convert.ToInt32(fila("articulo_id")), Integer?), Nothing)
+        Dim unidadQuitada = If(IsDBNull(fila("unidad_id")), CType(Nothing, Integer?), Convert.ToInt32(fila("unidad_id")))
         For Each f In quitar
             detalle.Rows.Remove(f)
         Next
+        If articuloQuitado.HasValue Then RepreciarDetalle(articuloQuitado.Value, unidadQuitada)
         RecalcularTotales()
         txtCantidad.Focus()
     End Sub
@@ -206,7 +210,8 @@ Partial Public Class VentaForm
     Private Sub RepreciarPorTotal(articuloId As Integer, unidadId As Integer?, precio As Decimal?)
         Dim filas = FilasVivas().Where(Function(f) Not EsFilaDeKit(f) AndAlso Not EsFilaDePromocion(f) AndAlso Convert.ToInt32(f("articulo_id")) = articuloId AndAlso
                                            Nullable.Equals(If(IsDBNull(f("unidad_id")), CType(Nothing, Integer?), Convert.ToInt32(f("unidad_id"))), unidadId)).ToList()
-        If filas.Count < 2 AndAlso Not precio.HasValue Then Return
+        ' Un renglon solo ya trae el precio de su cantidad, salvo en modo detalle (quedo solo al quitar otro).
+        If filas.Count = 0 OrElse (filas.Count < 2 AndAlso Not precio.HasValue AndAlso Not modoDetalleCaja) Then Return
         Dim nuevo = If(precio, ClienteApi.ObtenerPrecioParaCantidadEnUnidad(articuloId, Sesion.SucursalPrincipalID, ObtenerListaPrecioActual(),
                                                                          filas.Sum(Function(f) Convert.ToDecimal(f("cantidad"))), unidadId, ClienteActualId()))
         actualizandoGrid = True
@@ -216,6 +221,15 @@ Partial Public Class VentaForm
         Next
         actualizandoGrid = False
         RecalcularRenglonesLote(filas)
+    End Sub
+
+    ''' <summary>Modo detalle: cada captura es su renglon, y los del articulo en esa unidad van al precio de la suma
+    ''' de sus cantidades, o al que se le puso a mano a uno de ellos (el renglon que llega despues lo hereda).</summary>
+    Private Sub RepreciarDetalle(articuloId As Integer, unidadId As Integer?)
+        Dim aMano = FilasVivas().FirstOrDefault(Function(f) Not EsFilaDeKit(f) AndAlso Not EsFilaDePromocion(f) AndAlso Convert.ToInt32(f("articulo_id")) = articuloId AndAlso
+                                                    Nullable.Equals(If(IsDBNull(f("unidad_id")), CType(Nothing, Integer?), Convert.ToInt32(f("unidad_id"))), unidadId) AndAlso
+                                                    Not f("precio_unitario").Equals(f("precio_catalogo")))
+        RepreciarPorTotal(articuloId, unidadId, If(aMano Is Nothing, CType(Nothing, Decimal?), Convert.ToDecimal(aMano("precio_unitario"))))
     End Sub
 
 #End Region
@@ -597,6 +611,7 @@ Partial Public Class VentaForm
         nueva("costo_promedio") = info.CostoPromedio * If(factor > 0D, factor, 1D)
         detalle.Rows.Add(nueva)
         RecalcularRenglon(nueva)
+        If modoDetalleCaja Then RepreciarDetalle(articuloId, unidadId)
         RecalcularTotales()
         DesplazarGridAlFinal()
     End Sub

@@ -57,6 +57,40 @@ Public Class ClienteVentaMostradorTests
         Assert.Equal(2L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_documentos_detalle WHERE documento_id = {doc}")))
     End Sub
 
+    ' Detail mode (the till's lines AMBOS, detail on): four scans of one article are four rows of 1, all at the
+    ' price of the tier their sum reaches.
+    <Fact>
+    Public Sub Mostrador_ModoDetalle_CadaCapturaEsUnRenglonAlPrecioDeLaSuma()
+        Dim usuario = TELTAREL.Sesion.UsuarioActualID
+        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
+            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
+        End If
+        Dim codigo = "D" & Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim id = ArticuloConPrecio(codigo, 100D)
+        servidor.Consultar($"UPDATE cat_articulo_precios_rango SET limite_superior = 2.99 WHERE articulo_id = {id}")
+        servidor.Consultar($"INSERT INTO cat_articulo_precios_rango (articulo_id, lista_precio_id, sucursal_id, limite_inferior, limite_superior, precio) VALUES ({id}, 2, NULL, 3, 999999.999, 80)")
+        servidor.Consultar("UPDATE cat_cajas SET modo_renglones = 'AMBOS', modo_detalle = true WHERE id = 1")
+        Try
+            Using f As New TELTAREL.VentaForm()
+                f.Show()
+                Application.DoEvents()
+                For i = 1 To 4
+                    Dim txt = Campo(Of TextBox)(f, "txtCodigo")
+                    txt.Text = codigo
+                    Llamar(f, "TxtCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+                Next
+                Dim filas = Campo(Of DataTable)(f, "detalle").Rows.Cast(Of DataRow)().ToList()
+                Dim escala = TELTAREL.ClienteApi.ObtenerPrecioVenta(id, 1, 1, 4D)
+                Assert.NotEqual(TELTAREL.ClienteApi.ObtenerPrecioVenta(id, 1, 1, 1D), escala)
+                Assert.Equal(4, filas.Count)
+                Assert.All(filas, Sub(r) Assert.Equal(1D, CDec(r("cantidad"))))
+                Assert.All(filas, Sub(r) Assert.Equal(escala, CDec(r("precio_unitario"))))
+            End Using
+        Finally
+            servidor.Consultar("UPDATE cat_cajas SET modo_renglones = 'AGRUPADO', modo_detalle = false WHERE id = 1")
+        End Try
+    End Sub
+
     ' An order to fill is loaded into the ticket from "Pedidos" and charged: its lines end filled.
     <Fact>
     Public Sub Mostrador_PedidoPorSurtirSeCargaYSeCobra()
