@@ -174,6 +174,21 @@ Public Class FacturacionTests
         Assert.StartsWith("Facturama rechazo el CSD (400): ", r.GetProperty("mensajeError").GetString())
     End Sub
 
+    <Fact>
+    Public Sub LimiteDeEfectivo_EnUnaBaseNuevaEsElDeFabrica()
+        If Not EntornoCfdi.Preparar() Then Return
+        Assert.Equal(2000D, EntornoCfdi.Api("GET", "/api/facturacion/limite-efectivo").GetProperty("limite").GetDecimal())
+    End Sub
+
+    <Fact>
+    Public Sub OperacionRepetida_ConElMismoIntentoDaLaRespuestaGuardada()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim cuerpo = New With {.TicketIds = {EntornoCfdi.Ticket(Nothing, 20D)}, .UsuarioId = EntornoCfdi.AdminId}
+        Dim intento = Guid.NewGuid().ToString()
+        Dim primera = EntornoCfdi.Api("POST", "/api/facturacion/factura-global", cuerpo, intento).GetProperty("documentoId").GetInt64()
+        Assert.Equal(primera, EntornoCfdi.Api("POST", "/api/facturacion/factura-global", cuerpo, intento).GetProperty("documentoId").GetInt64())
+    End Sub
+
 End Class
 
 Public Class FinCfdi
@@ -342,13 +357,15 @@ Friend Module EntornoCfdi
     End Sub
 
     ''' <summary>Calls the server; the answer must be 200, and JSON here.</summary>
-    Friend Function Api(metodo As String, ruta As String, Optional cuerpo As Object = Nothing) As Text.Json.JsonElement
-        Return Text.Json.JsonDocument.Parse(Text.Encoding.UTF8.GetString(Bytes(metodo, ruta, cuerpo))).RootElement.Clone()
+    Friend Function Api(metodo As String, ruta As String, Optional cuerpo As Object = Nothing, Optional intento As String = Nothing) As Text.Json.JsonElement
+        Return Text.Json.JsonDocument.Parse(Text.Encoding.UTF8.GetString(Bytes(metodo, ruta, cuerpo, intento))).RootElement.Clone()
     End Function
 
-    Friend Function Bytes(metodo As String, ruta As String, Optional cuerpo As Object = Nothing) As Byte()
+    ''' <summary>With <paramref name="intento"/>, the request carries it as the client's X-TELTAREL-Intento.</summary>
+    Friend Function Bytes(metodo As String, ruta As String, Optional cuerpo As Object = Nothing, Optional intento As String = Nothing) As Byte()
         Using req As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod(metodo), Url & ruta)
             If cuerpo IsNot Nothing Then req.Content = Net.Http.Json.JsonContent.Create(cuerpo)
+            If intento IsNot Nothing Then req.Headers.Add("X-TELTAREL-Intento", intento)
             Using r = http.Send(req)
                 Dim datos = r.Content.ReadAsByteArrayAsync().Result
                 Assert.True(r.IsSuccessStatusCode, metodo & " " & ruta & ": " & CInt(r.StatusCode) & " " & Text.Encoding.UTF8.GetString(datos))

@@ -145,6 +145,20 @@ Public Class InventarioComprasTests
         Assert.Equal(1060D, Convert.ToDecimal(Base.Escalar("SELECT saldo FROM ven_documentos WHERE id=" & compra)))
     End Sub
 
+    <Fact>
+    Public Sub ProveedoresDeArticulo_SeGuardanYElPrincipalPasaAlArticulo()
+        If Not Base.Preparar() Then Return
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, empresa_id) VALUES ('F1', 'Frijol', true, " & Sesion.EmpresaActivaId & ") RETURNING id"))
+        Dim prov = CInt(Base.Escalar("INSERT INTO cat_proveedores (nombre) VALUES ('Granos') RETURNING id"))
+        ' Los disparadores que el arranque pone entre la relacion y el articulo.
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            ProveedoresDeArticuloPos.AsegurarEstructura(cn)
+        End Using
+        ProveedoresDeArticuloPos.Guardar(art, {New ArticuloProveedorDTO With {.ProveedorId = prov, .ClaveProveedor = "G-7"}})
+        Assert.Equal(prov, CInt(Base.Escalar("SELECT proveedor_principal_id FROM cat_articulos WHERE id=" & art)))
+    End Sub
+
     ''' <summary>A database of its own, built from database/pg/esquema_postgres.sql.</summary>
     Private NotInheritable Class Base
         Private Shared _cadena As String
