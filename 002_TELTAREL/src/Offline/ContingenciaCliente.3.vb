@@ -319,6 +319,8 @@ Partial Public NotInheritable Class ContingenciaCliente
                         Exit For
                     Else
                         rechazar(Mensaje(r.Item2, r.Item1))
+                        ' Una apertura que choco se reintenta en este mismo barrido, antes que lo que cuelga de ella.
+                        If tipo = "ABRIR" Then ReintentarAperturasQueChocaron() : Exit For
                     End If
                     Try
                         RaiseEvent ColaCambio()
