@@ -124,6 +124,26 @@ Public Class SesionLicenciaTests
         End Using
     End Sub
 
+    ''' <summary>A second company in the same base (--preparar-base --esquema hermana, as the sister-company jobs
+    ''' make it) leaves the first one, in the shipped settings' schema, with its logins: a user saved by the admin and the admin.</summary>
+    <Fact>
+    Public Sub SegundaEmpresa_LaPrimeraConservaSusAccesos()
+        Dim esquema = Text.Json.Nodes.JsonNode.Parse(IO.File.ReadAllText(IO.Path.Combine(Dispositivos.Raiz(), "003_TELTAREL", "src", "appsettings.Production.json")))("Conexion")("Esquema").ToString()
+        Using s As New ServidorDePrueba("teltarel_servidor_hermana", New Dictionary(Of String, String), Sub(c) c("Conexion")("Esquema") = esquema, copia:=True)
+            If Not s.Listo Then Return
+            s.Pedir("POST", "/api/usuarios-admin/guardar", "{""Id"":0,""Nombre"":""Ana"",""Usuario"":""ana"",""Password"":""Ana2026x"",""Activo"":true,""SucursalId"":1,""PerfilId"":1}")
+            s.Pedir("POST", "/api/sesion/login", "{""Usuario"":""ana"",""Password"":""Ana2026x""}")
+            ' What TELTAREL.Server --preparar-base --esquema hermana does to the base.
+            Dim b As New NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
+            Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
+            Conexion.Password = b.Password : Conexion.BaseDatos = "teltarel_servidor_hermana" : Conexion.EsquemaEmpresa = "hermana"
+            Conexion.ConfigurarComoServidor()
+            SistemaBootstrap.AsegurarBase()
+            s.Pedir("POST", "/api/sesion/login", "{""Usuario"":""ana"",""Password"":""Ana2026x""}")
+            s.Pedir("POST", "/api/sesion/login", "{""Usuario"":""admin"",""Password"":""TeltaRel2026""}")
+        End Using
+    End Sub
+
     <Fact>
     Public Sub RutinaKepler_CopiaSuCatalogoYAlRepetirseNoDuplica()
         Dim b = BaseNueva("teltarel_test_h005a_imp")
