@@ -73,21 +73,24 @@ Public Module RespaldoNubePos
         Dim cn = Conexion.ObtenerConexion()
         cn.Open()
         If Not _estructuraLista Then
+            ' El respaldo es de la instalacion: con esquema de empresa su configuracion y su
+            ' bitacora viven en global (ver MoverRespaldoAGlobal), no en la empresa.
+            Dim g As String = If(String.IsNullOrWhiteSpace(Conexion.EsquemaEfectivo), "", "global.")
             For Each orden In {
-                "CREATE TABLE IF NOT EXISTS sis_config_respaldo (id SERIAL PRIMARY KEY)",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_habilitado BOOLEAN DEFAULT FALSE",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_servicio_url TEXT",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_clave TEXT",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_horarios TEXT",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_ultimo_respaldo TIMESTAMP",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_vence DATE",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_activo BOOLEAN",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_estado_mensaje TEXT",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_estado_consultado TIMESTAMP",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_local_carpeta TEXT",
-                "ALTER TABLE sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_local_conservar INTEGER DEFAULT 7",
-                "INSERT INTO sis_config_respaldo (id) VALUES (1) ON CONFLICT (id) DO NOTHING",
-                "CREATE TABLE IF NOT EXISTS sis_respaldo_bitacora (id BIGSERIAL PRIMARY KEY, inicio TIMESTAMP NOT NULL DEFAULT NOW(), fin TIMESTAMP, " &
+                "CREATE TABLE IF NOT EXISTS " & g & "sis_config_respaldo (id SERIAL PRIMARY KEY)",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_habilitado BOOLEAN DEFAULT FALSE",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_servicio_url TEXT",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_clave TEXT",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_horarios TEXT",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_ultimo_respaldo TIMESTAMP",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_vence DATE",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_activo BOOLEAN",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_estado_mensaje TEXT",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_nube_estado_consultado TIMESTAMP",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_local_carpeta TEXT",
+                "ALTER TABLE " & g & "sis_config_respaldo ADD COLUMN IF NOT EXISTS respaldo_local_conservar INTEGER DEFAULT 7",
+                "INSERT INTO " & g & "sis_config_respaldo (id) VALUES (1) ON CONFLICT (id) DO NOTHING",
+                "CREATE TABLE IF NOT EXISTS " & g & "sis_respaldo_bitacora (id BIGSERIAL PRIMARY KEY, inicio TIMESTAMP NOT NULL DEFAULT NOW(), fin TIMESTAMP, " &
                     "disparador VARCHAR(20) NOT NULL DEFAULT 'HORARIO', horario VARCHAR(5), resultado VARCHAR(20) NOT NULL DEFAULT 'ERROR', mensaje TEXT, " &
                     "archivo VARCHAR(400), objeto VARCHAR(400), bytes BIGINT NOT NULL DEFAULT 0, base_datos VARCHAR(120), equipo VARCHAR(120))",
                 "CREATE TABLE IF NOT EXISTS sis_respaldo_aviso_visto (usuario_id INTEGER PRIMARY KEY, fecha DATE NOT NULL)"}

@@ -31,7 +31,7 @@ Public Class ServidorDelPanel
         cfg("Kestrel")("Endpoints")("Http")("Url") = "http://127.0.0.1:" & Puerto
         File.WriteAllText(ruta, cfg.ToJsonString())
         Dim c = cfg("Conexion")
-        cadena = $"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Pooling=false;Database="
+        cadena = $"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Pooling=false;Search Path={c("Esquema")},global,public;Database="
         Consultar("postgres", "DROP DATABASE IF EXISTS " & Base & " WITH (FORCE)")
         Environment.SetEnvironmentVariable("TELTAREL_DATOS", Path.Combine(carpeta, "datos"))
         Dim psi As New ProcessStartInfo("sh", "-c ""exec dotnet TELTAREL.Server.dll > servidor.log 2>&1""") With {.WorkingDirectory = carpeta, .UseShellExecute = False}

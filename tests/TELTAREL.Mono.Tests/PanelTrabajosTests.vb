@@ -116,11 +116,14 @@ Public Class PanelTrabajosTests
             Esperar(Function() Campo(Of Label)(f, "lblBd").Text = "Base de datos: alcanzable")
             Assert.Equal("API: responde en el puerto " & servidor.Puerto, Campo(Of Label)(f, "lblApi").Text)
             Assert.Equal(servidor.Base, Campo(Of TextBox)(f, "txtBaseDatos").Text)
+            ' The schema the server built the company in and inscribed.
+            Dim esquema = CStr(servidor.Consultar("SELECT string_agg(esquema, ',') FROM global.sis_instalacion_empresas"))
+            Assert.Equal(esquema, Campo(Of TextBox)(f, "txtEsquema").Text)
 
             Llamar(f, "ProbarConexion", Nothing, EventArgs.Empty)
             Esperar(Function() dialogos.Textos.Count = 1)
             Assert.StartsWith("Conecta a PostgreSQL ", dialogos.Ultimo())
-            Assert.EndsWith("La base '" & servidor.Base & "' existe: empresa Empresa 1.", dialogos.Ultimo())
+            Assert.EndsWith("La base '" & servidor.Base & "' existe, esquema '" & esquema & "': empresa Empresa 1.", dialogos.Ultimo())
             Campo(Of TextBox)(f, "txtPassword").Text = "mala"
             Llamar(f, "ProbarConexion", Nothing, EventArgs.Empty)
             Esperar(Function() dialogos.Textos.Count = 2)
@@ -133,7 +136,7 @@ Public Class PanelTrabajosTests
             Assert.StartsWith("Configuracion guardada.", dialogos.Ultimo())
             Assert.Equal("http://127.0.0.1:" & servidor.Puerto, ServicioRp.LeerConexion().UrlServidor)
 
-            servidor.Consultar("UPDATE sis_usuarios SET password_hash = 'x' WHERE usuario = 'admin'")
+            servidor.Consultar("UPDATE sis_usuarios SET password_hash = 'x' WHERE usuario = 'admin'; UPDATE sis_identidades SET password_hash = 'x' WHERE usuario = 'admin'")
             Assert.Equal(HttpStatusCode.Unauthorized, Entrar("TeltaRel2026"))
             Llamar(f, "RestaurarClaveAdmin", Nothing, EventArgs.Empty)
             Esperar(Function() dialogos.Textos.Count = 5)
@@ -145,7 +148,7 @@ Public Class PanelTrabajosTests
     <Fact>
     Public Sub BasesDatos_ListaLaBaseConSuEmpresa()
         Dim c = ServicioRp.LeerConexion()
-        Using dialogos As New Dialogos(), f As New BasesDatosForm(c.Host, c.PuertoBd, c.Usuario, c.Password, c.BaseDatos)
+        Using dialogos As New Dialogos(), f As New BasesDatosForm(c.Host, c.PuertoBd, c.Usuario, c.Password, c.BaseDatos, c.Esquema)
             Dim filas = CType(Campo(Of DataGridView)(f, "grid").DataSource, DataTable).Rows.Cast(Of DataRow)()
             Assert.Contains(filas, Function(r) CStr(r("Base")) = servidor.Base & "  <-- la que usa ahora" AndAlso CStr(r("Empresa")) = "Empresa 1")
             Assert.Empty(dialogos.Textos)
@@ -206,7 +209,7 @@ Public Class PanelTrabajosTests
             Esperar(Function() clave.Text <> "" OrElse Campo(Of Label)(f, "lblNota").Text.StartsWith("No se pudo"))
             Assert.True(clave.Text <> "", Campo(Of Label)(f, "lblNota").Text)
             Dim c = ServicioRp.LeerConexion()
-            Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username=teltarel_copias;Password={clave.Text};Database={c.BaseDatos};Pooling=false")
+            Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username=teltarel_copias;Password={clave.Text};Database={c.BaseDatos};Search Path={c.Esquema};Pooling=false")
                 cn.Open()
                 Using cmd As New Npgsql.NpgsqlCommand("SELECT count(*) FROM sis_usuarios", cn)
                     Assert.True(CLng(cmd.ExecuteScalar()) > 0)
@@ -394,7 +397,7 @@ Public Class PanelCopiasTests
         Dim copiar As New ProcessStartInfo("sh", $"-c ""pg_dump -h {c.Host} -p {c.PuertoBd} -U {c.Usuario} {servidor.Base} | psql -q -h {c.Host} -p {c.PuertoBd} -U {c.Usuario} {origen}""") With {.UseShellExecute = False}
         copiar.EnvironmentVariables("PGPASSWORD") = c.Password
         Process.Start(copiar).WaitForExit()
-        Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username={c.Usuario};Password={c.Password};Database={origen};Pooling=false"),
+        Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username={c.Usuario};Password={c.Password};Database={origen};Search Path={c.Esquema};Pooling=false"),
               cmd As New Npgsql.NpgsqlCommand("INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'TRAER1', 'Serrucho', true)", cn)
             cn.Open()
             cmd.ExecuteNonQuery()
@@ -405,7 +408,7 @@ Public Class PanelCopiasTests
             Assert.Equal(0, r.Codigo)
             Assert.Contains("este servidor trabaja ahora sobre " & origen & ".", r.Salida)
             Assert.Equal(origen, ServicioRp.LeerConexion().BaseDatos)
-            Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username={c.Usuario};Password={c.Password};Database={origen};Pooling=false"),
+            Using cn As New Npgsql.NpgsqlConnection($"Host={c.Host};Port={c.PuertoBd};Username={c.Usuario};Password={c.Password};Database={origen};Search Path={c.Esquema};Pooling=false"),
                   cmd As New Npgsql.NpgsqlCommand("SELECT count(*) FROM cat_articulos WHERE codigo = 'TRAER1'", cn)
                 cn.Open()
                 Assert.Equal(1L, CLng(cmd.ExecuteScalar()))
