@@ -2,7 +2,7 @@ Partial Public Module QaRecorrido
 
     ' El aviso de prestamos por ajustar: sale al entrar, cada prestamo trae sus botones y dice en
     ' palabras como queda; luego se pulsan los botones y queda la foto de antes y de despues.
-    Private Sub CorrerAvisosPorAjustar()
+    Private Function CorrerAvisosPorAjustar() As Integer
         Escribir("== Prestamos que dio la caja: espera que salga el aviso y recorre sus opciones ==")
         Dim fallas = 0
         Dim reloj As New Timer() With {.Interval = 1000}
@@ -100,13 +100,16 @@ Partial Public Module QaRecorrido
                                    ventana.Close()
                                End Sub
         CorrridaConResumen(fallas)
-    End Sub
+        Return fallas
+    End Function
 
-    Private Sub CorrerAvisoCorteReabierto()
+    Private Function CorrerAvisoCorteReabierto() As Integer
         Escribir("== El supervisor reabrio el corte de la cajera: la sesion aparece ofreciendo corregirlo ==")
         Dim fallas = 0
         Dim reloj As New Timer() With {.Interval = 1000}
         Dim ventana As Form = NuevoFormularioPruebas("Corte reabierto (GUI)", UsuarioDeProbar("Lucia"))
+        ' La franja del corte reabierto se engancha a la ventana, como en la pantalla principal.
+        AvisoCorteReabierto.Iniciar(ventana)
         AddHandler ventana.Shown, Sub()
                                       reloj.Start()
                                   End Sub
@@ -152,11 +155,12 @@ Partial Public Module QaRecorrido
                                    ventana.Close()
                                End Sub
         CorrridaConResumen(fallas)
-    End Sub
+        Return fallas
+    End Function
 
     ' En cada pantalla de aviso: que se alcanza a ver lo que contiene y que dice en texto al
     ' lado lo que uno va a hacer. "avisos" son los comienzos de los textos que se esperan.
-    Private Sub CorrerPantallasDeAviso()
+    Private Function CorrerPantallasDeAviso() As Integer
         Escribir("== En cada pantalla de aviso: se ve bien y el texto de al lado dice que va a hacer ==")
         Dim fallas = 0
         Dim avisoCorte = Sub(f As Form, foto As String, avisos As String())
@@ -177,7 +181,7 @@ Partial Public Module QaRecorrido
                          End Sub
 
         ' LA CAJA: el corte que reabrio el supervisor lleva a la cajera a cerrarlo de nuevo.
-        CorrerAvisoCorteReabierto()
+        fallas += CorrerAvisoCorteReabierto()
 
         ' With a negative amount only the "CORTA" text is accepted; the default form accepts
         ' either text.
@@ -186,7 +190,8 @@ Partial Public Module QaRecorrido
         avisoCorte(New ResumenDeCorteForm(), "aviso-vuelto-en-caja",
                    New String() {"El corte DEJA", "El corte CORTA"})
         CorrridaConResumen(fallas)
-    End Sub
+        Return fallas
+    End Function
 
     ' Busca en la ventana la caja de texto con ese nombre.
     Private Function CampoDeTexto(d As Form, nombre As String) As TextBox

@@ -727,48 +727,28 @@ Partial Public Module QaRecorrido
         End If
 
         If args.Any(Function(a) a.Equals("--qa-prestamos-ajustar", StringComparison.OrdinalIgnoreCase)) Then
-            ' El ajuste de prestamos sobre una ventana de prueba propia.
+            ' El aviso de prestamos por ajustar: sale al entrar y se recorren sus botones.
             Dim evaluaciones = 0
-            Dim formulario As New Form With {.Text = "QA prestamos"}
-            formulario.Width = 300
-            formulario.Height = 200
-            Dim temporizador As New System.Windows.Forms.Timer() With {.Interval = 1500}
-            AddHandler temporizador.Tick, Sub(remitente, e)
-                                              temporizador.Stop()
-                                              GuardarPantalla(formulario, "prestamos")
-                                              formulario.Close()
-                                          End Sub
-            ' The timer starts only once the form is shown. It saves the screenshot after 1.5 s
-            ' and closes the form, which lets Application.Run return.
-            AddHandler formulario.Shown, Sub(remitente, e)
-                                             temporizador.Start()
-                                         End Sub
-            Application.Run(formulario)
+            Try
+                evaluaciones = CorrerAvisosPorAjustar()
+            Catch excepcion As Exception
+                Escribir($"   *** LA PRUEBA SE INTERRUMPIO: {Resumir(excepcion)}")
+                evaluaciones += 1
+            End Try
             Escribir($" FIN. Comprobaciones que fallaron: {evaluaciones}")
             escritor.Dispose()
             Return If(evaluaciones > 0, 1, 0)
         End If
 
         If args.Any(Function(a) a.Equals("--qa-corte-reabierto", StringComparison.OrdinalIgnoreCase)) Then
-            ' El aviso del corte de caja reabierto, sobre una ventana de
-            ' prueba.
+            ' El aviso del corte de caja reabierto y las pantallas de aviso del corte.
             Dim evaluaciones = 0
-            Dim formulario As New Form With {.Text = "QA corte reabierto"}
-            formulario.Width = 1300
-            formulario.Height = 700
-            formulario.StartPosition = FormStartPosition.CenterScreen
-            Dim temporizador As New System.Windows.Forms.Timer() With {.Interval = 3000}
-            AddHandler temporizador.Tick, Sub(remitente, e)
-                                              temporizador.Stop()
-                                              GuardarPantalla(formulario, "corte-reabierto")
-                                              formulario.Close()
-                                          End Sub
-            AddHandler formulario.Shown, Sub(remitente, e)
-                                             temporizador.Start()
-                                         End Sub
-            ' The notice is attached to the form before Application.Run starts its message loop.
-            AvisoCorteReabierto.Iniciar(formulario)
-            Application.Run(formulario)
+            Try
+                evaluaciones = CorrerPantallasDeAviso()
+            Catch excepcion As Exception
+                Escribir($"   *** LA PRUEBA SE INTERRUMPIO: {Resumir(excepcion)}")
+                evaluaciones += 1
+            End Try
             Escribir($" FIN. Comprobaciones que fallaron: {evaluaciones}")
             escritor.Dispose()
             Return If(evaluaciones > 0, 1, 0)
@@ -876,10 +856,9 @@ Partial Public Module QaRecorrido
                 conocidas.Add(ficha)
                 ficha.Show()
                 Bombear(1500)
-                ficha.BeginInvoke(New Action(Sub()
-                                                 Dim validar = BotonesDentro(ficha).FirstOrDefault(Function(b) b.Text.StartsWith("Validar en el SAT"))
-                                                 If validar IsNot Nothing Then validar.PerformClick()
-                                             End Sub))
+                ' Con --pdf se lee esa constancia; si no, se capturan --rfc, --razon, --direccion,
+                ' --colonia y --cp y se valida en el SAT.
+                ficha.BeginInvoke(If(Argumento(args, "--pdf", "") <> "", LecturaDeConstancia(ficha, args), CapturaDeCliente(ficha, args)))
                 Bombear(If(contestarSi, 22000, 8000))
                 Escribir($"  Estado: {ficha.QaEstado()}")
                 For Each li In eventosDelPaso
@@ -1251,6 +1230,8 @@ Partial Public Module QaRecorrido
                                                            GuardarPantalla(ventana, "corte-" & capturas)
                                                        End If
                                                    Next
+                                                   ' Then its questions ("Fondo del turno") are answered as in the other walks.
+                                                   VigilarVentanas(remitente, e)
                                                End Sub
                     vigilante.Start()
                     Using corte As New CajaCierreForm(turno, False)
@@ -1262,10 +1243,8 @@ Partial Public Module QaRecorrido
                         If corte.Visible Then corte.Close()
                     End Using
                     vigilante.Stop()
-                    ' This counts every .png in carpetaImagenes, not only the ones taken here. The
-                    ' check therefore expects the folder to hold only this run's pictures, and at
-                    ' least 3 of them.
-                    Dim cuantas = System.IO.Directory.GetFiles(carpetaImagenes, "*.png").Length
+                    ' The windows this walk saw (each photographed once with --imagenes); at least 3.
+                    Dim cuantas = capturas
                     Escribir($"  {If(cuantas >= 3, "OK   ", "FALLA")} se fotografiaron {cuantas} pantallas")
                     If cuantas < 3 Then evaluaciones += 1
                 End If
