@@ -81,10 +81,11 @@ Partial Public Module QaRecorrido
                                            Escribir($"  PRESTAMO_BIEN {otro.Cells("id").Value}")
                                            pulsar(otro, "bien")
                                        End If
-                                       ' A closed notice counts as success; an open one needs a
+                                       ' A closed notice counts as success (it hides at once and is
+                                       ' disposed only when its dialog returns); an open one needs a
                                        ' visible label starting with "Listo:", or hecho stays
                                        ' Nothing and counts as a failure.
-                                       hecho = If(aviso.IsDisposed, "(se cerro: ya no quedaban)",
+                                       hecho = If(aviso.IsDisposed OrElse Not aviso.Visible, "(se cerro: ya no quedaban)",
                                            aviso.Controls.OfType(Of Label)().Where(Function(lb) lb.Visible AndAlso lb.Text.StartsWith("Listo:")) _
                                                .Select(Function(lb) lb.Text).FirstOrDefault())
                                        Escribir($"  {If(hecho IsNot Nothing, "OK   ", "FALLA")} arriba dice lo que se hizo: {If(hecho, "(nada)")}")
