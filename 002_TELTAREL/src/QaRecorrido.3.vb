@@ -86,30 +86,40 @@ Partial Public Module QaRecorrido
         Dim enEspera As Boolean = False
         ' "0.##" drops trailing zeros: a price of 12.50 shows as "$12.5" and 12 shows as "$12".
         Dim aviso As String = "Precio final $" & precio.ToString("0.##") & ": el proveedor bonifico la diferencia y queda a cuenta"
-        ' Every 250 ms, finds dialogs this test did not open itself, logs their titles and
-        ' photographs them.
+        ' Every 250 ms, finds dialogs this test did not open itself, logs their titles and text and
+        ' photographs them; then answers them as the other walks do (VigilarVentanas, "Si").
         Dim espia As New Timer With {.Interval = 250}
         AddHandler espia.Tick,
             Sub(sender As Object, ea As EventArgs)
+                ' Stopped while it works: the photo pumps messages and would run this tick again.
+                espia.Stop()
                 ticket += 1
                 For Each dialogo As Form In Application.OpenForms.OfType(Of Form)().ToList()
                     If dialogo Is compraFicha OrElse dialogo.IsDisposed OrElse conocidas.Contains(dialogo) Then Continue For
-                    ' Only a change from the last seen title counts, so one title reappearing
-                    ' after a different one is logged again.
-                    If dialogo.Text <> ultimoTitulo Then
-                        ultimoTitulo = dialogo.Text
-                        logCola.Add(dialogo.Text)
+                    ' A box keeps its owner's title, so its message is logged with it ("Listo...").
+                    Dim dice As String = dialogo.Text & " " & TextoDelAviso(dialogo)
+                    If dice <> ultimoTitulo Then
+                        ultimoTitulo = dice
+                        logCola.Add(dice)
                         foliosEmitidos += 1
                         ' Numbering starts after the two photos taken by hand: the first dialog
                         ' becomes paso-03.
                         guardarFoto(dialogo, "paso-" & (2 + foliosEmitidos).ToString("00") & "-" & dialogo.Name)
                     End If
-                    For Each caja As TextBox In dialogo.Controls.OfType(Of TextBox)()
+                    For Each caja As TextBox In TodosLosControles(dialogo).OfType(Of TextBox)()
                         ' Fills only empty editable boxes with the notice, so a dialog asking for
-                        ' text gets an answer and typed text is kept.
+                        ' text (the preview's motive) gets an answer and typed text is kept.
                         If Not caja.ReadOnly AndAlso caja.Text = "" Then caja.Text = aviso
                     Next
+                    ' The preview, its motive written, is applied with its own button.
+                    If TypeOf dialogo Is RecalculoVistaPreviaForm Then
+                        conocidas.Add(dialogo)
+                        Dim aplicar As Button = BotonesDentro(dialogo).FirstOrDefault(Function(b) b.Text = "Aplicar la correccion")
+                        If aplicar IsNot Nothing Then dialogo.BeginInvoke(New Action(AddressOf aplicar.PerformClick))
+                    End If
                 Next
+                VigilarVentanas(sender, ea)
+                espia.Start()
             End Sub
         espia.Start()
         Try
