@@ -533,6 +533,10 @@ Partial Public Module QaRecorrido
             ' carpeta de pruebas.
             Dim evaluaciones = 0
             Try
+                ' Los avisos ("No hay nada que imprimir") se contestan como en los demas recorridos.
+                vigilante = New System.Windows.Forms.Timer With {.Interval = 250}
+                AddHandler vigilante.Tick, AddressOf VigilarVentanas
+                vigilante.Start()
                 Dim codigo = Argumento(args, "--codigo", "")
                 ' Se escoge entre los reportes que el servidor tiene
                 ' publicados, igual que hace el menu.
