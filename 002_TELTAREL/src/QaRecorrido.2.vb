@@ -218,8 +218,9 @@ Partial Public Module QaRecorrido
                                            ' one of the two phase tests matches.
                                            If ((proceso = "vender" OrElse proceso = "presentacion" OrElse proceso = "kit") AndAlso cuentaFase = 18 OrElse
                                                ((proceso = "tarjeta" OrElse proceso = "cxc") AndAlso ocupado AndAlso cuentaFase = 38)) AndAlso claves.Add(llaveInst) Then
+                                               ' PagoForm accepts through its Aceptar (F12) button; it sets no AcceptButton.
                                                frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.AcceptButton.PerformClick()
+                                                                              invocar(frm, "Aceptar", New Object() {Nothing, EventArgs.Empty})
                                                                           End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is TarjetaPagoForm Then
@@ -762,9 +763,9 @@ Partial Public Module QaRecorrido
                 If venta Is Nothing Then Exit Select
                 CampoQa(Of DataTable)(venta, "detalle").Rows.Clear()
                 dormir(800)
-                ' SelecAgregar runs on the form's thread when called from elsewhere, and is
-                ' called directly when already on it.
-                Dim prepararVenta = Sub() CType(venta, Object).SelecAgregar(True)
+                ' NuevaVenta (the sale's fresh ticket, selection and matrix) runs on the form's thread
+                ' when called from elsewhere, and is called directly when already on it.
+                Dim prepararVenta = Sub() invocar(venta, "NuevaVenta", Array.Empty(Of Object)())
                 If venta.InvokeRequired Then
                     venta.Invoke(prepararVenta)
                 Else
@@ -775,7 +776,7 @@ Partial Public Module QaRecorrido
                 pasoCaja("con la caja lista")
                 ' Selecting the item shows its unit row for the screenshot; the selection is
                 ' cleared before adding so the add starts from a clean state.
-                invocar(venta, "SeleccionarArticuloParaCaptura", New Object() {nPresent})
+                invocar(venta, "SeleccionarArticulo", New Object() {nPresent})
                 dormir(1500)
                 marcar(Caja, "venta-captura")
                 pasoCaja("con el articulo elegido (fila de unidades a la vista)")
