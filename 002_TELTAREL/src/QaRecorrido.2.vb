@@ -123,8 +123,12 @@ Partial Public Module QaRecorrido
                                                marcar(frm, "abrir-fondo")
                                            End If
                                            If cuentaFase = 16 AndAlso claves.Add(llaveInst) Then
-                                               ' Its accept button opens the till (Aceptar) and closes it with OK.
-                                               frm.BeginInvoke(DirectCast(Sub() frm.AcceptButton.PerformClick(), System.Action))
+                                               ' Its accept button opens the till (Aceptar) and closes it with OK; one the
+                                               ' server refuses is closed, so the walk goes on without a sale screen.
+                                               frm.BeginInvoke(DirectCast(Sub()
+                                                                              frm.AcceptButton.PerformClick()
+                                                                              If frm.Visible Then frm.Close()
+                                                                          End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is InicioTurnoCajaForm Then
                                            If cuentaFase = 6 Then marcar(frm, "abrir-revision")
