@@ -503,7 +503,9 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 5 Then marcar(frm, nombreCaptura & "-ventana")
                                            If cuentaFase = 8 Then
                                                CampoQa(Of TextBox)(frm, "txtBuscar").Text = nombreProveedor
-                                               invocar(frm, "Buscar", Array.Empty(Of Object)())
+                                               ' Posted: its notice (no text to search) is a modal, and under Mono the
+                                               ' timer does not tick again while this handler waits on it.
+                                               frm.BeginInvoke(DirectCast(Sub() invocar(frm, "Buscar", Array.Empty(Of Object)()), System.Action))
                                            End If
                                            If cuentaFase = 14 Then
                                                Dim rejX = CampoQa(Of DataGridView)(frm, "gridArticulos")
