@@ -171,7 +171,8 @@ Partial Public Module QaRecorrido
                                                End If
                                            End If
                                            If cuentaFase = 20 AndAlso proceso = "credito" AndAlso claves.Add(llaveInst) Then
-                                               frm.BeginInvoke(DirectCast(Sub() frm.DialogResult = System.Windows.Forms.DialogResult.OK, System.Action))
+                                               ' Aceptar fills the form's Pagos before closing it with OK.
+                                               frm.BeginInvoke(DirectCast(Sub() invocar(frm, "Aceptar", New Object() {Nothing, EventArgs.Empty}), System.Action))
                                            End If
                                            ' For cxc, a fixed 300 is paid in cash first. The card charge below is
                                            ' posted with BeginInvoke, so it runs after this cash step in the same
@@ -470,9 +471,11 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 3 AndAlso proceso = "traspasos" Then CampoQa(Of TextBox)(frm, "txtFiltro").Text = Argumento(args, "--codigo", "")
                                            If cuentaFase = 8 Then marcar(frm, "articulo-buscado")
                                            If cuentaFase = 12 AndAlso claves.Add(llaveInst) Then
+                                               ' Its Seleccionar button takes the current row (SelectedArticuloId) and
+                                               ' closes with OK; with no row the search is closed.
                                                frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.DialogResult = System.Windows.Forms.DialogResult.OK
-                                                                              frm.Close()
+                                                                              frm.AcceptButton.PerformClick()
+                                                                              If frm.Visible Then frm.Close()
                                                                           End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is PreciosArticuloCajaForm Then
