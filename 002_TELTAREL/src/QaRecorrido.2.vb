@@ -602,6 +602,10 @@ Partial Public Module QaRecorrido
                                                    Function(b) b.Visible AndAlso b.Text.StartsWith(modIC))
                                                If botIC IsNot Nothing Then
                                                    frm.BeginInvoke(DirectCast(Sub() botIC.PerformClick(), System.Action))
+                                               Else
+                                                   ' The till or the user lacks that option: the chooser is closed and
+                                                   ' the walk's check tells it.
+                                                   frm.BeginInvoke(DirectCast(Sub() frm.Close(), System.Action))
                                                End If
                                            End If
                                        ElseIf TypeOf frm Is MovimientoInventarioForm Then
