@@ -294,8 +294,13 @@ Partial Public Module QaRecorrido
                                            ' The OK is posted seven ticks after the phase stored under "listo". If no
                                            ' concept ever qualified, this form is never accepted here.
                                            If codigos.TryGetValue(llaveInst & "listo", gL) AndAlso cuentaFase = gL + 7 AndAlso claves.Add(llaveInst) Then
-                                               hechos += 1
-                                               frm.BeginInvoke(DirectCast(Sub() frm.DialogResult = System.Windows.Forms.DialogResult.OK, System.Action))
+                                               frm.BeginInvoke(DirectCast(Sub()
+                                                                              ' Registrar (its accept button) saves the movement and closes with
+                                                                              ' OK; one refused is closed and not counted.
+                                                                              frm.AcceptButton.PerformClick()
+                                                                              If frm.DialogResult = System.Windows.Forms.DialogResult.OK Then hechos += 1
+                                                                              If frm.Visible Then frm.Close()
+                                                                          End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is CobrosForm OrElse TypeOf frm Is PagoProveedorCajaForm Then
                                            Dim esC As Boolean = TypeOf frm Is CobrosForm
@@ -580,7 +585,8 @@ Partial Public Module QaRecorrido
                                            ' withdrawal.
                                            Dim modoCM As String = If(hechos = 0, "DEPOSITO", "RETIRO")
                                            If cuentaFase = 5 Then marcar(frm, If(modoCM = "DEPOSITO", "deposito-ventana", "retiro-ventana"))
-                                           If cuentaFase = 9 Then
+                                           ' Closing the till, the window withdraws the shift's fund (FONDO) as it comes.
+                                           If cuentaFase = 9 AndAlso proceso <> "cerrar" Then
                                                invocar(frm, "ElegirModo", New Object() {modoCM})
                                                CampoQa(Of TextBox)(frm, "txtImporte").Text = If(modoCM = "DEPOSITO", "500", "300")
                                                CampoQa(Of TextBox)(frm, "txtConcepto").Text = If(modoCM = "DEPOSITO", "Cambio para la caja", "Retiro a tesoreria")
@@ -589,8 +595,13 @@ Partial Public Module QaRecorrido
                                                marcar(frm, If(modoCM = "DEPOSITO", "deposito-capturado", "retiro-capturado"))
                                            End If
                                            If cuentaFase = 16 AndAlso claves.Add(llaveInst) Then
-                                               hechos += 1
-                                               frm.BeginInvoke(DirectCast(Sub() frm.DialogResult = System.Windows.Forms.DialogResult.OK, System.Action))
+                                               frm.BeginInvoke(DirectCast(Sub()
+                                                                              ' Registrar (its accept button) saves the movement and closes with
+                                                                              ' OK; one refused is closed and not counted.
+                                                                              frm.AcceptButton.PerformClick()
+                                                                              If frm.DialogResult = System.Windows.Forms.DialogResult.OK Then hechos += 1
+                                                                              If frm.Visible Then frm.Close()
+                                                                          End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is InventariosCajaForm Then
                                            If cuentaFase = 4 Then marcar(frm, "merma-elegir")
