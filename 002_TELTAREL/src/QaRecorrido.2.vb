@@ -669,7 +669,7 @@ Partial Public Module QaRecorrido
                                                ' The capture is taken before Aceptar is posted, so it shows the count
                                                ' as entered.
                                                marcar(frm, "cerrar-aceptar")
-                                               frm.BeginInvoke(DirectCast(Sub() invocar(frm, "Aceptar", Array.Empty(Of Object)()), System.Action))
+                                               frm.BeginInvoke(DirectCast(Sub() invocar(frm, "Aceptar", New Object() {Nothing, EventArgs.Empty}), System.Action))
                                            End If
                                        ElseIf frm.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog AndAlso Not TypeOf frm Is VentaForm Then
                                            ' Diálogos genéricos: se aceptan solos con su botón OK.
