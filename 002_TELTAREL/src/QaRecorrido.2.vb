@@ -356,8 +356,13 @@ Partial Public Module QaRecorrido
                                                End If
                                            End If
                                            If cuentaFase = 36 AndAlso claves.Add(llaveInst) Then
-                                               hechos += 1
-                                               frm.BeginInvoke(DirectCast(Sub() frm.DialogResult = System.Windows.Forms.DialogResult.OK, System.Action))
+                                               frm.BeginInvoke(DirectCast(Sub()
+                                                                              ' Aceptar registers the collection or payment and closes with OK;
+                                                                              ' one refused (no balance to apply) is closed and not counted.
+                                                                              invocar(frm, "Aceptar", Array.Empty(Of Object)())
+                                                                              If frm.DialogResult = System.Windows.Forms.DialogResult.OK Then hechos += 1
+                                                                              If frm.Visible Then frm.Close()
+                                                                          End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is BusquedaClienteForm Then
                                            ' The search text is typed at phase 3 and captured at phase 9. This leaves
@@ -365,18 +370,22 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 3 Then CampoQa(Of TextBox)(frm, "txtBusqueda").Text = cliente
                                            If cuentaFase = 9 Then marcar(frm, "cliente-buscado")
                                            If cuentaFase = 13 AndAlso claves.Add(llaveInst) Then
+                                               ' Its accept button takes the current row and closes with OK; with no
+                                               ' row the search is closed.
                                                frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.DialogResult = System.Windows.Forms.DialogResult.OK
-                                                                              frm.Close()
+                                                                              frm.AcceptButton.PerformClick()
+                                                                              If frm.Visible Then frm.Close()
                                                                           End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is BuscarProveedorForm Then
                                            If cuentaFase = 3 Then CampoQa(Of TextBox)(frm, "txtFiltro").Text = proveedor
                                            If cuentaFase = 9 Then marcar(frm, "proveedor-buscado")
                                            If cuentaFase = 13 AndAlso claves.Add(llaveInst) Then
+                                               ' Its accept button takes the current row and closes with OK; with no
+                                               ' row the search is closed.
                                                frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.DialogResult = System.Windows.Forms.DialogResult.OK
-                                                                              frm.Close()
+                                                                              frm.AcceptButton.PerformClick()
+                                                                              If frm.Visible Then frm.Close()
                                                                           End Sub, System.Action))
                                            End If
                                        ElseIf TypeOf frm Is TraspasosCajaForm Then
