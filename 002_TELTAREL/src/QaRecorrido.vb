@@ -612,8 +612,9 @@ Partial Public Module QaRecorrido
                             ' The trace is cleared just before the child opens, so the lines
                             ' logged below are only that child's layout trace.
                             TemaVisual.Traza.Clear()
-                            Dim hija = New VisorReporteForm(reporte) With {.MdiParent = principal}
-                            hija.Show()
+                            ' Se abre por donde la abre el menu, con sus pasadas por formulario.
+                            Dim hija = New VisorReporteForm(reporte)
+                            SesionUI.AbrirFormularioConPermiso(reporte.Permiso, hija, principal)
                             Bombear(800)
                             Dim consultarM = BotonesDentro(hija).FirstOrDefault(Function(b) b.Text = "Consultar")
                             If consultarM IsNot Nothing Then consultarM.PerformClick()

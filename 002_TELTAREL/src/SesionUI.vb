@@ -39,6 +39,11 @@ Public Module SesionUI
             formulario.MdiParent = mdiParent
             ActivarSeleccionTextoAlEntrar(formulario)
             TemaVisual.AplicarTema(formulario)
+            ' Las pasadas por formulario (F5 y letrero de conteo) corren ya mostrado, con las rejillas en su tamaño.
+            AddHandler formulario.Shown, Sub()
+                                             CambiosEnVivo.AplicarF5Automatico(formulario)
+                                             ConteoGrid.AplicarEnFormulario(formulario)
+                                         End Sub
 
 
             ' Visible aunque se abra detras. Como el shell no siempre es el MDI

@@ -95,4 +95,27 @@ Public Class ClientePantallasMenuTests
         Assert.Equal(40D, CDec(servidor.Consultar($"SELECT importe_maquila FROM maq_recepciones WHERE maquilador_id = {maquilador}")))
         Assert.Equal(39D, CDec(servidor.Consultar($"SELECT existencia FROM cat_existencias_articulo WHERE articulo_id = {insumo} AND almacen_id = {almacen}")))
     End Sub
+
+    ' A listing with a filter opened through the hub gets, once shown, its count label under the grid and only the
+    ' buttons it lacks: the report viewer brings Imprimir, so Excel and PDF are added beside it.
+    <Fact>
+    Public Sub ListadoAbiertoPorElMenu_LlevaConteoYLosBotonesQueLeFaltan()
+        Dim reporte = TELTAREL.ClienteApi.ObtenerReportesDisponibles().First(Function(r) r.Codigo = "VENTAS_POR_DIA")
+        Using f As New TELTAREL.VisorReporteForm(reporte)
+            TELTAREL.SesionUI.AbrirFormularioConPermiso(reporte.Permiso, f, Nothing)
+            Application.DoEvents()
+            Dim todos = Controles(f).ToList()
+            Assert.Contains(todos.OfType(Of Label)(), Function(l) l.Name.StartsWith("lblConteoGrid"))
+            Assert.Equal({"Excel", "Imprimir", "PDF"}, todos.OfType(Of Button)().Select(Function(b) b.Text).Where(Function(t) t = "Imprimir" OrElse t = "Excel" OrElse t = "PDF").OrderBy(Function(t) t).ToArray())
+        End Using
+    End Sub
+
+    Private Shared Iterator Function Controles(c As Control) As IEnumerable(Of Control)
+        For Each hijo As Control In c.Controls
+            Yield hijo
+            For Each nieto In Controles(hijo)
+                Yield nieto
+            Next
+        Next
+    End Function
 End Class
