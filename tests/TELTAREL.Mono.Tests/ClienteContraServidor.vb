@@ -34,6 +34,14 @@ Public MustInherit Class ClienteContraServidor(Of TServidor As ServidorDelPanel)
         TELTAREL.TicketPos.SinImprimir = True
     End Sub
 
+    ''' <summary>The user's shift at CAJA1, opened with a fund of 500 when he has none.</summary>
+    Protected Sub TurnoAbiertoEnCaja1()
+        Dim usuario = TELTAREL.Sesion.UsuarioActualID
+        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
+            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
+        End If
+    End Sub
+
     ''' <summary>An article 'Articulo {codigo}' with its public price (list 1) and 100 in the general warehouse.</summary>
     Protected Function ArticuloConPrecio(codigo As String, precio As Decimal, Optional puntoReorden As Decimal = 0D) As Integer
         Dim id = CInt(servidor.Consultar($"INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('{codigo}', 'Articulo {codigo}', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1) RETURNING id"))

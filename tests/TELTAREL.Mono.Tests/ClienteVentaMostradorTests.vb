@@ -13,10 +13,7 @@ Public Class ClienteVentaMostradorTests
 
     <Fact>
     Public Sub Mostrador_DosArticulosClienteYCobroEnEfectivo()
-        Dim usuario = TELTAREL.Sesion.UsuarioActualID
-        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
-            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
-        End If
+        TurnoAbiertoEnCaja1()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         ArticuloConPrecio("A" & sufijo, 116D)
         ArticuloConPrecio("B" & sufijo, 58D)
@@ -61,10 +58,7 @@ Public Class ClienteVentaMostradorTests
     ' price of the tier their sum reaches.
     <Fact>
     Public Sub Mostrador_ModoDetalle_CadaCapturaEsUnRenglonAlPrecioDeLaSuma()
-        Dim usuario = TELTAREL.Sesion.UsuarioActualID
-        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
-            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
-        End If
+        TurnoAbiertoEnCaja1()
         Dim codigo = "D" & Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         Dim id = ArticuloConPrecio(codigo, 100D)
         servidor.Consultar($"UPDATE cat_articulo_precios_rango SET limite_superior = 2.99 WHERE articulo_id = {id}")
@@ -95,9 +89,7 @@ Public Class ClienteVentaMostradorTests
     <Fact>
     Public Sub Mostrador_PedidoPorSurtirSeCargaYSeCobra()
         Dim usuario = TELTAREL.Sesion.UsuarioActualID
-        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
-            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
-        End If
+        TurnoAbiertoEnCaja1()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         Dim lineas As New List(Of TELTAREL.LineaVentaDTO)
         For Each c In {"A", "B"}

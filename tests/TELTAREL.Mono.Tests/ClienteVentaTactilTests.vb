@@ -12,10 +12,7 @@ Public Class ClienteVentaTactilTests
 
     <Fact>
     Public Sub Tactil_DosArticulosCobradosEnEfectivo()
-        Dim usuario = TELTAREL.Sesion.UsuarioActualID
-        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
-            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
-        End If
+        TurnoAbiertoEnCaja1()
         Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
         Dim ids As New List(Of Integer)
         For Each c In {"A", "B"}

@@ -110,9 +110,7 @@ Public Class ClienteVentasTests
         Assert.Equal("PENDIENTE_PAGO", CStr(servidor.Consultar($"SELECT estatus FROM ven_documentos WHERE id = {ticket}")))
         Dim total = CDec(servidor.Consultar($"SELECT total FROM ven_documentos WHERE id = {ticket}"))
         servidor.Consultar($"UPDATE ven_caja_sesiones SET estatus = 'CERRADA', fecha_cierre = now() WHERE id = {turnoPiso}")
-        If TELTAREL.ClienteApi.ObtenerSesionAbiertaDelUsuario(1, usuario) Is Nothing Then
-            servidor.Consultar($"INSERT INTO ven_caja_sesiones (caja_id, estatus, fondo_inicial, sucursal_id, usuario_apertura_id, fecha_apertura) VALUES (1, 'ABIERTA', 500, 1, {usuario}, now())")
-        End If
+        TurnoAbiertoEnCaja1()
 
         Using f As New TELTAREL.LiquidarTicketForm(ticket)
             f.Show()
