@@ -5,6 +5,7 @@ Imports Xunit
 Imports TELTAREL
 
 ''' <summary>Reglas del dinero: el corte de caja y la tesoreria.</summary>
+<Collection("BaseDeDatos")>
 Public Class CajaTesoreriaTests
 
     <Fact>
@@ -35,6 +36,30 @@ Public Class CajaTesoreriaTests
             Assert.Equal(CorteTicketConfigPos.FaltantePermitidoDeFabrica, nada.Permitido)
             Assert.Equal(New String() {"AUTORIZACIONES"}, nada.Ocultas.ToArray())
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Corte_ElTicketListaLoContadoDelBilleteMayorAlMenor()
+        If Not Dispositivos.Preparar() Then Return
+        Dim turno As Long
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            turno = CLng(Dispositivos.Escalar(cn, "INSERT INTO ven_caja_sesiones (caja_id, sucursal_id, usuario_apertura_id, estatus, fondo_inicial, fecha_apertura) VALUES (" & Dispositivos.CajaId & ", 1, " & Dispositivos.UsuarioId & ", 'ABIERTA', 270, now()) RETURNING id"))
+            Dispositivos.Escalar(cn, "INSERT INTO ven_caja_movimientos (caja_sesion_id, tipo_movimiento, naturaleza, importe, concepto, usuario_id, fecha) VALUES (" & turno & ", 'FONDO_INICIAL', 'INGRESO', 270, 'Fondo', " & Dispositivos.UsuarioId & ", now())")
+        End Using
+        Dim contado As New List(Of DenominacionConteoDTO) From {
+            New DenominacionConteoDTO With {.Tipo = "BILLETE", .Denominacion = 20D, .Cantidad = 1},
+            New DenominacionConteoDTO With {.Tipo = "BILLETE", .Denominacion = 200D, .Cantidad = 1},
+            New DenominacionConteoDTO With {.Tipo = "BILLETE", .Denominacion = 50D, .Cantidad = 1}}
+        Sesion.EsAdministradorPerfil = True
+        Try
+            CajaPos.CerrarCaja(turno, Dispositivos.UsuarioId, 270D, "", contado)
+        Finally
+            Sesion.EsAdministradorPerfil = False
+        End Try
+        Dim texto = TicketServerPos.ConstruirTextoCorte(turno)
+        Dim b200 = texto.IndexOf("1 x billete $200.00"), b50 = texto.IndexOf("1 x billete $50.00"), b20 = texto.IndexOf("1 x billete $20.00")
+        Assert.True(b200 > 0 AndAlso b200 < b50 AndAlso b50 < b20, texto)
     End Sub
 
 End Class
