@@ -31,6 +31,20 @@ Public Class NominaTests
     End Sub
 
     <Fact>
+    Public Sub ValeDePrestamo_LlevaElNombreDeQuienLoCapturo()
+        If Not Dispositivos.Preparar() Then Return
+        Dim vale As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim empleado = Dispositivos.Escalar(cn, "INSERT INTO nom_empleados (nombre, apellido, activo) VALUES ('Juan', 'Perez', true) RETURNING id")
+            vale = CInt(Dispositivos.Escalar(cn, "INSERT INTO nom_prestamos (empleado_id, fecha_prestamo, monto_total, monto_descuento, saldo_pendiente, estado, entrega, sucursal_entrega_id, capturado_por) " &
+                "VALUES (" & empleado & ", current_date, 1000, 250, 1000, 'POR_ENTREGAR', 'CAJA', 1, " & Dispositivos.UsuarioId & ") RETURNING id"))
+        End Using
+        Dim texto = TicketServerPos.ConstruirTextoValePrestamo(vale)
+        Assert.Contains("Autoriza (Recursos Humanos)" & Environment.NewLine & "Cajero", texto)
+    End Sub
+
+    <Fact>
     Public Sub CasillasDeLaNomina_SeMarcanDesdeCasillasIniciales()
         If Not Dispositivos.Preparar() Then Return
         For Each clave In {NominaPrenominaPos.ClaveElegirFuentes, NominaPrenominaPos.ClaveDejarPorPagar, NominaPrenominaPos.ClavePagarDeCualquierRepositorio, "ConsultaCfdiForm.chkConservarTotal"}
