@@ -3953,7 +3953,7 @@ tipo_cambio NUMERIC(18,6) DEFAULT 0,
 tipo_documento_id INTEGER,
 total NUMERIC(18,6) DEFAULT 0,
 traspaso_rama citext,
-uid TEXT,
+uid uuid,
 updated_at TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 uso_cfdi TEXT,
 usuario_id INTEGER,
@@ -4008,7 +4008,7 @@ promocion_tomado NUMERIC(18,6) DEFAULT 0,
 redondeo NUMERIC(18,6) DEFAULT 0,
 renglon INTEGER DEFAULT 0,
 total_linea NUMERIC(18,6) DEFAULT 0,
-uid TEXT,
+uid uuid,
 unidad_id INTEGER
 );
 CREATE TABLE IF NOT EXISTS ven_documentos_detalle_auxiliar (
@@ -4359,7 +4359,7 @@ END $$;
 -- los defaults que leen GastosPos y la facturacion, los tipos que escribe y lee IntentoMiddleware, y
 -- las columnas y tipos con que el codigo escribe y lee ordenes de maquila, tramos y ubicaciones de
 -- embarque, estado de canales de video, cache de timbres, grupos de sync, mapa y factores de
--- impuestos y el uid de los movimientos de tesoreria.
+-- impuestos y el uid de los movimientos de tesoreria y de los documentos y sus renglones.
 ALTER TABLE cat_articulos DROP COLUMN IF EXISTS v_art;
 ALTER TABLE sis_usuarios DROP COLUMN IF EXISTS v_autorizaciones_pos;
 ALTER TABLE cat_conceptos_gasto ALTER COLUMN nom_modalidad SET DEFAULT 'PRESTAMO';
@@ -4380,7 +4380,8 @@ BEGIN
       ('fis_timbres_cache', 'comprados', 'integer'), ('fis_timbres_cache', 'consumidos', 'integer'),
       ('fis_timbres_cache', 'disponibles', 'integer'), ('fis_timbres_cache', 'vencidos', 'integer'),
       ('sync_inmediatos', 'inmediato', 'boolean'), ('pn_mapa', 'viejo', 'integer'), ('pn_mapa', 'nuevo', 'integer'),
-      ('pn_factor', 'otros', 'numeric(18,6)')) AS v (tabla, columna, tipo) LOOP
+      ('pn_factor', 'otros', 'numeric(18,6)'), ('ven_documentos', 'uid', 'uuid'),
+      ('ven_documentos_detalle', 'uid', 'uuid')) AS v (tabla, columna, tipo) LOOP
     IF EXISTS (SELECT 1 FROM information_schema.columns WHERE table_schema = current_schema() AND table_name = c.tabla AND column_name = c.columna AND data_type = 'text') THEN
       EXECUTE format('ALTER TABLE %I ALTER COLUMN %I TYPE %s USING NULLIF(%I, '''')::%s', c.tabla, c.columna, c.tipo, c.columna, c.tipo);
     END IF;
