@@ -11,15 +11,15 @@ Public Class DocumentoCompraForm
 
     Protected ReadOnly tipoCodigo As String
     Private ReadOnly cboProveedor As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
-    Private ReadOnly cboAlmacen As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Protected ReadOnly cboAlmacen As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
     Private ReadOnly dtpVence As New DateTimePicker With {.Format = DateTimePickerFormat.Short, .ShowCheckBox = True, .Checked = False}
-    Private ReadOnly chkSinImpuestos As New CheckBox With {.Text = "Costos sin impuestos", .AutoSize = True}
+    Protected ReadOnly chkSinImpuestos As New CheckBox With {.Text = "Costos sin impuestos", .AutoSize = True}
     Private ReadOnly txtObservaciones As New TextBox
-    Private ReadOnly txtCodigo As New TextBox
+    Protected ReadOnly txtCodigo As New TextBox
     Private ReadOnly txtCantidad As New TextBox With {.Text = "1", .TextAlign = HorizontalAlignment.Right}
     Private ReadOnly grid As New DataGridView With {.AllowUserToAddRows = False, .RowHeadersVisible = False,
         .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .MultiSelect = False}
-    Private ReadOnly tabla As New DataTable
+    Protected ReadOnly tabla As New DataTable
     Private ReadOnly lblTotal As New Label With {.AutoSize = False, .Font = New Font("Segoe UI", 12.0!, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleRight}
     Private ReadOnly lblEstado As New Label With {.AutoSize = False}
     Protected ReadOnly btnGuardar As New Button With {.Text = "Guardar", .Width = 160, .Height = 44}
@@ -174,7 +174,7 @@ Public Class DocumentoCompraForm
         End Try
     End Sub
 
-    Private Sub AgregarPorCodigo()
+    Protected Overridable Sub AgregarPorCodigo()
         Dim texto = txtCodigo.Text.Trim()
         If texto = "" Then Return
         Dim cantidad As Decimal
@@ -345,7 +345,7 @@ Public Class DocumentoCompraForm
         ActualizarTotal()
     End Sub
 
-    Private Sub Guardar(sender As Object, e As EventArgs)
+    Protected Overridable Sub Guardar(sender As Object, e As EventArgs)
         grid.EndEdit()
         ActualizarTotal()
         Dim proveedorId = ProveedorElegido()
@@ -405,7 +405,7 @@ Public Class DocumentoCompraForm
         End Try
     End Sub
 
-    Private Sub Avisar(texto As String, esError As Boolean)
+    Protected Sub Avisar(texto As String, esError As Boolean)
         lblEstado.ForeColor = If(esError, Color.Firebrick, Color.SeaGreen)
         lblEstado.Text = texto
     End Sub
