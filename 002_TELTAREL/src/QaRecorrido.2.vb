@@ -547,7 +547,9 @@ Partial Public Module QaRecorrido
                                                frm.BeginInvoke(DirectCast(Sub() invocar(frm, "AgregarArticulo1", Array.Empty(Of Object)()), System.Action))
                                            End If
                                            If cuentaFase = 32 Then marcar(frm, "compra-renglon")
-                                           If cuentaFase = 38 AndAlso claves.Add(llaveInst) Then
+                                           ' Saved once its line is in the grid: the article search and the line's own
+                                           ' screen take their turns first.
+                                           If cuentaFase >= 38 AndAlso DirectCast(frm, CompraTactilForm).RenglonesParaPrueba.Count > 0 AndAlso claves.Add(llaveInst) Then
                                                hechos += 1
                                                frm.BeginInvoke(DirectCast(Sub() invocar(frm, "GuardarInterno", Array.Empty(Of Object)()), System.Action))
                                            End If
@@ -570,13 +572,9 @@ Partial Public Module QaRecorrido
                                                    Function(x) CDec(x.GetType().GetField("Factor").GetValue(x)) = 1D)
                                                If uRC Is Nothing Then uRC = unidadesLinea.FirstOrDefault()
                                                If uRC IsNot Nothing Then
-                                                   frm.BeginInvoke(DirectCast(Sub()
-                                                                                  ' Selecting the unit and accepting run in the same
-                                                                                  ' posted call, so the selection is already in place
-                                                                                  ' when Aceptar runs.
-                                                                                  invocar(frm, "SeleccionarUnidad", New Object() {uRC})
-                                                                                  invocar(frm, "Aceptar", Array.Empty(Of Object)())
-                                                                              End Sub, System.Action))
+                                                   ' Tapping the unit's button accepts the line in that unit (Aceptar).
+                                                   Dim botonRC = DirectCast(uRC.GetType().GetField("Boton").GetValue(uRC), Button)
+                                                   frm.BeginInvoke(DirectCast(Sub() botonRC.PerformClick(), System.Action))
                                                End If
                                            End If
                                        ElseIf TypeOf frm Is VariacionesCostoForm Then
