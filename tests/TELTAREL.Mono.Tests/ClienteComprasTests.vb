@@ -216,4 +216,32 @@ Public Class ClienteComprasTests
         End Using
         Assert.Equal("LIQUIDADO", CStr(servidor.Consultar("SELECT estatus FROM ven_documentos WHERE id=" & pedidoId)))
     End Sub
+
+    ' A line of the touch purchase (the till's) typed in RenglonCompraTactilForm, 10 at 6.50 tapped in its unit, is
+    ' saved with that quantity and cost and raises the stock by 10; once saved the touch purchase closes.
+    <Fact>
+    Public Sub CompraTactil_RenglonDeSuPantallaSeGuarda()
+        Dim proveedorId = Proveedor("PC-T4")
+        Articulo("AC-T5", "6.40")
+        Using f As New TELTAREL.CompraTactilForm(Nothing, "CE0104", Nothing, True), reloj As New Timer With {.Interval = 200}
+            AddHandler reloj.Tick, Sub()
+                                       For Each r In Application.OpenForms.OfType(Of TELTAREL.RenglonCompraTactilForm)().Where(Function(x) x.Visible).ToList()
+                                           Campo(Of TextBox)(r, "txtCantidad").Text = "10"
+                                           Campo(Of TextBox)(r, "txtCosto").Text = "6.5"
+                                           DirectCast(Campo(Of FlowLayoutPanel)(r, "panelUnidades").Controls(0), Button).PerformClick()
+                                       Next
+                                   End Sub
+            f.Show()
+            Bombear()
+            Campo(Of ComboBox)(f, "cboProveedor").SelectedValue = proveedorId
+            Campo(Of TextBox)(f, "txtCodigo").Text = "AC-T5"
+            reloj.Start()
+            Pulsar(f, "Agregar")
+            Assert.Equal(Tuple.Create(10D, "AC-T5", 6.5D, False), f.RenglonesParaPrueba.Single())
+            Pulsar(f, "Guardar")
+            Assert.False(f.Visible)
+        End Using
+        Assert.Equal("10 6.5", CStr(servidor.Consultar("SELECT d.cantidad::float8 || ' ' || d.costo_unitario::float8 FROM ven_documentos_detalle d JOIN ven_documentos c ON c.id=d.documento_id WHERE c.proveedor_id=" & proveedorId)))
+        Assert.Equal(10D, CDec(servidor.Consultar("SELECT SUM(e.existencia) FROM cat_existencias_articulo e JOIN cat_articulos a ON a.id=e.articulo_id WHERE a.codigo='AC-T5'")))
+    End Sub
 End Class
