@@ -486,7 +486,10 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 8 Then marcar(frm, "articulo-buscado")
                                            If cuentaFase = 12 AndAlso claves.Add(llaveInst) Then
                                                ' Its Seleccionar button takes the current row (SelectedArticuloId) and
-                                               ' closes with OK; with no row the search is closed.
+                                               ' closes with OK; with no row the search is closed. The purchase takes --articulo's row.
+                                               Dim rejA = CampoQa(Of DataGridView)(frm, "grid")
+                                               Dim filaA = rejA.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) proceso = "compra" AndAlso CInt(r.Cells("id").Value) = nPresent)
+                                               If filaA IsNot Nothing Then rejA.CurrentCell = filaA.Cells("codigo")
                                                frm.BeginInvoke(DirectCast(Sub()
                                                                               frm.AcceptButton.PerformClick()
                                                                               If frm.Visible Then frm.Close()
