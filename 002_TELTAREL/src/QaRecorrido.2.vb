@@ -69,6 +69,15 @@ Partial Public Module QaRecorrido
         Dim vistas As New Dictionary(Of Form, Integer)
         Dim claves As New HashSet(Of String)
         Dim hechos As Integer = 0
+        ' Posted: the window's accept button, counted in hechos when asked and the window closed with OK; a
+        ' window still open afterwards (no row, or refused) is closed.
+        Dim aceptarConSuBoton = Sub(f As Form, contar As Boolean)
+                                    f.BeginInvoke(DirectCast(Sub()
+                                                                 f.AcceptButton.PerformClick()
+                                                                 If contar AndAlso f.DialogResult = System.Windows.Forms.DialogResult.OK Then hechos += 1
+                                                                 If f.Visible Then f.Close()
+                                                             End Sub, System.Action))
+                                End Sub
         Dim ocupado As Boolean = False
         Dim mFase As Integer = 0
         ' Ticks every 250 ms, but only while messages are pumped in dormir; it is stopped on
@@ -125,10 +134,7 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 16 AndAlso claves.Add(llaveInst) Then
                                                ' Its accept button opens the till (Aceptar) and closes it with OK; one the
                                                ' server refuses is closed, so the walk goes on without a sale screen.
-                                               frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.AcceptButton.PerformClick()
-                                                                              If frm.Visible Then frm.Close()
-                                                                          End Sub, System.Action))
+                                               aceptarConSuBoton(frm, False)
                                            End If
                                        ElseIf TypeOf frm Is InicioTurnoCajaForm Then
                                            If cuentaFase = 6 Then marcar(frm, "abrir-revision")
@@ -294,13 +300,9 @@ Partial Public Module QaRecorrido
                                            ' The OK is posted seven ticks after the phase stored under "listo". If no
                                            ' concept ever qualified, this form is never accepted here.
                                            If codigos.TryGetValue(llaveInst & "listo", gL) AndAlso cuentaFase = gL + 7 AndAlso claves.Add(llaveInst) Then
-                                               frm.BeginInvoke(DirectCast(Sub()
-                                                                              ' Registrar (its accept button) saves the movement and closes with
-                                                                              ' OK; one refused is closed and not counted.
-                                                                              frm.AcceptButton.PerformClick()
-                                                                              If frm.DialogResult = System.Windows.Forms.DialogResult.OK Then hechos += 1
-                                                                              If frm.Visible Then frm.Close()
-                                                                          End Sub, System.Action))
+                                               ' Registrar (its accept button) saves the movement and closes with
+                                               ' OK; one refused is closed and not counted.
+                                               aceptarConSuBoton(frm, True)
                                            End If
                                        ElseIf TypeOf frm Is CobrosForm OrElse TypeOf frm Is PagoProveedorCajaForm Then
                                            Dim esC As Boolean = TypeOf frm Is CobrosForm
@@ -372,10 +374,7 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 13 AndAlso claves.Add(llaveInst) Then
                                                ' Its accept button takes the current row and closes with OK; with no
                                                ' row the search is closed.
-                                               frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.AcceptButton.PerformClick()
-                                                                              If frm.Visible Then frm.Close()
-                                                                          End Sub, System.Action))
+                                               aceptarConSuBoton(frm, False)
                                            End If
                                        ElseIf TypeOf frm Is BuscarProveedorForm Then
                                            If cuentaFase = 3 Then CampoQa(Of TextBox)(frm, "txtFiltro").Text = proveedor
@@ -383,10 +382,7 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 13 AndAlso claves.Add(llaveInst) Then
                                                ' Its accept button takes the current row and closes with OK; with no
                                                ' row the search is closed.
-                                               frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.AcceptButton.PerformClick()
-                                                                              If frm.Visible Then frm.Close()
-                                                                          End Sub, System.Action))
+                                               aceptarConSuBoton(frm, False)
                                            End If
                                        ElseIf TypeOf frm Is TraspasosCajaForm Then
                                            ' The transfers sheet is captured only on the first stage.
@@ -490,10 +486,7 @@ Partial Public Module QaRecorrido
                                                Dim rejA = CampoQa(Of DataGridView)(frm, "grid")
                                                Dim filaA = rejA.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) proceso = "compra" AndAlso CInt(r.Cells("id").Value) = nPresent)
                                                If filaA IsNot Nothing Then rejA.CurrentCell = filaA.Cells("codigo")
-                                               frm.BeginInvoke(DirectCast(Sub()
-                                                                              frm.AcceptButton.PerformClick()
-                                                                              If frm.Visible Then frm.Close()
-                                                                          End Sub, System.Action))
+                                               aceptarConSuBoton(frm, False)
                                            End If
                                        ElseIf TypeOf frm Is PreciosArticuloCajaForm Then
                                            If cuentaFase = 6 Then marcar(frm, "precios-ventana")
@@ -605,13 +598,9 @@ Partial Public Module QaRecorrido
                                                marcar(frm, If(modoCM = "DEPOSITO", "deposito-capturado", "retiro-capturado"))
                                            End If
                                            If cuentaFase = 16 AndAlso claves.Add(llaveInst) Then
-                                               frm.BeginInvoke(DirectCast(Sub()
-                                                                              ' Registrar (its accept button) saves the movement and closes with
-                                                                              ' OK; one refused is closed and not counted.
-                                                                              frm.AcceptButton.PerformClick()
-                                                                              If frm.DialogResult = System.Windows.Forms.DialogResult.OK Then hechos += 1
-                                                                              If frm.Visible Then frm.Close()
-                                                                          End Sub, System.Action))
+                                               ' Registrar (its accept button) saves the movement and closes with
+                                               ' OK; one refused is closed and not counted.
+                                               aceptarConSuBoton(frm, True)
                                            End If
                                        ElseIf TypeOf frm Is InventariosCajaForm Then
                                            If cuentaFase = 4 Then marcar(frm, "merma-elegir")

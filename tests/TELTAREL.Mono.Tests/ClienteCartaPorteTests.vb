@@ -10,10 +10,6 @@ Public Class ClienteCartaPorteTests
         TELTAREL.Sesion.SucursalPrincipalID = 1
     End Sub
 
-    Private Shared Function Todos(c As Control) As IEnumerable(Of Control)
-        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(Todos(x)))
-    End Function
-
     ''' <summary>Cuando se abra la siguiente ventana que no sea de las conocidas, le aplica la accion.</summary>
     Private Shared Sub AlAbrir(conocidas As List(Of Form), accion As Action(Of Form))
         Dim t As New Timer With {.Interval = 300}

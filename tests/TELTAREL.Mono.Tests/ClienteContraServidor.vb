@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports System.Windows.Forms
 
 ' What the client test classes share: the built server (ServidorDelPanel, or one with stand-ins beside it), the
 ' factory admin's session and the reflection helpers that reach a form's private controls and handlers.
@@ -87,6 +88,11 @@ Public MustInherit Class ClienteContraServidor(Of TServidor As ServidorDelPanel)
             tipo = tipo.BaseType
         End While
         Return CType(tipo.GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), T)
+    End Function
+
+    ' Every control of a container, at any depth.
+    Friend Shared Function Todos(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(Todos(x)))
     End Function
 
     Friend Shared Function Llamar(f As Object, metodo As String, ParamArray args As Object()) As Object

@@ -104,18 +104,9 @@ Public Class ClientePantallasMenuTests
         Using f As New TELTAREL.VisorReporteForm(reporte)
             TELTAREL.SesionUI.AbrirFormularioConPermiso(reporte.Permiso, f, Nothing)
             Application.DoEvents()
-            Dim todos = Controles(f).ToList()
-            Assert.Contains(todos.OfType(Of Label)(), Function(l) l.Name.StartsWith("lblConteoGrid"))
-            Assert.Equal({"Excel", "Imprimir", "PDF"}, todos.OfType(Of Button)().Select(Function(b) b.Text).Where(Function(t) t = "Imprimir" OrElse t = "Excel" OrElse t = "PDF").OrderBy(Function(t) t).ToArray())
+            Dim controles = Todos(f).ToList()
+            Assert.Contains(controles.OfType(Of Label)(), Function(l) l.Name.StartsWith("lblConteoGrid"))
+            Assert.Equal({"Excel", "Imprimir", "PDF"}, controles.OfType(Of Button)().Select(Function(b) b.Text).Where(Function(t) t = "Imprimir" OrElse t = "Excel" OrElse t = "PDF").OrderBy(Function(t) t).ToArray())
         End Using
     End Sub
-
-    Private Shared Iterator Function Controles(c As Control) As IEnumerable(Of Control)
-        For Each hijo As Control In c.Controls
-            Yield hijo
-            For Each nieto In Controles(hijo)
-                Yield nieto
-            Next
-        Next
-    End Function
 End Class
