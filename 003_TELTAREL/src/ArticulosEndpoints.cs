@@ -11,7 +11,7 @@ public static class ArticulosEndpoints
 {
     public static void Mapear(WebApplication app)
     {
-        app.MapGet("/api/articulos/buscar", (string filtro, int? almacenId, bool? incluirInactivos, bool? ocultarSinExistencia, string ambito) =>
+        app.MapGet("/api/articulos/buscar", (string filtro, int? almacenId, bool? incluirInactivos, bool? ocultarSinExistencia, string? ambito) =>
             Results.Ok(DataTableJson.AJson(ArticulosPos.BuscarArticulos(filtro, almacenId, incluirInactivos ?? false, ocultarSinExistencia ?? false, ambito ?? ""))));
 
         // Retorna el articulo_unidad_id de la unidad que coincide con un codigo de barras del articulo, o null si no hay coincidencia
