@@ -63,6 +63,7 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/terminales/{id}/eliminar", (int id) =>
         {
+            var denegado = PermisosApi.Denegado("tesComisionesTerminalEditar"); if (denegado != null) return denegado;
             try { BancosTerminalesPos.EliminarTerminal(id); return Results.Ok(new BooleanResponseDTO { Valor = true }); }
             catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
         });
