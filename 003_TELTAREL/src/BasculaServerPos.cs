@@ -126,11 +126,12 @@ namespace TELTAREL
                 catch (Exception ex)
                 {
                     _ = ex;
+                    throw;
                 }
             }
 
-            // An unreadable or non-object file is replaced by a fresh object, which drops whatever
-            // else it held.
+            // A non-object file is replaced by a fresh object, which drops whatever
+            // else it held; an unreadable file makes the save fail instead.
             raiz ??= new JsonObject();
 
             var b = new JsonObject

@@ -46,12 +46,10 @@ Namespace TELTAREL
         Public Sub GuardarConfiguracion(c As ConfiguracionBasculaServidor)
             Dim raiz As JsonObject = Nothing
             If File.Exists(RutaConfiguracion) Then
-                Try
-                    ' A file that does not parse as a JSON object is treated as absent, so saving
-                    ' writes a new file holding only the Bascula section.
-                    raiz = TryCast(JsonNode.Parse(File.ReadAllText(RutaConfiguracion)), JsonObject)
-                Catch
-                End Try
+                ' A file that parses but is not a JSON object is treated as absent, so saving
+                ' writes a new file holding only the Bascula section; one that can't be read or
+                ' parsed makes the save fail, so the connection and other sections stay.
+                raiz = TryCast(JsonNode.Parse(File.ReadAllText(RutaConfiguracion)), JsonObject)
             End If
             If raiz Is Nothing Then raiz = New JsonObject
 
