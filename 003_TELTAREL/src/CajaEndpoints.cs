@@ -298,6 +298,9 @@ namespace TELTAREL
                     if (negado != null) return negado;
                     try
                     {
+                        // El supervisor abre la caja a nombre del cajero que elige (CajaAperturaForm).
+                        var denegBody = Sesion.EsSuperAdmin || Sesion.EsAdministradorPerfil || Sesion.TienePermiso("autorizaSupervisor") ? null : ValidarUsuarioDeLaSesion(req.UsuarioId);
+                        if (denegBody != null) return denegBody;
                         var id = CajaPos.AbrirCaja(req.SucursalId, req.UsuarioId, req.FondoInicial, req.Observaciones, req.CajaId, req.Ficha, req.Automatica);
                         return Results.Ok(new DocumentoIdResponseDTO { DocumentoId = id });
                     }
