@@ -228,6 +228,7 @@ namespace TELTAREL
 
             app.MapPost("/api/cobranza/ledger/reconstruir", (string familia) =>
             {
+                var denegado = PermisosApi.Denegado("tesAuditoriaDinero"); if (denegado != null) return denegado;
                 try { return Results.Ok(new DecimalResponseDTO { Valor = LedgerCobranzaPos.ReconstruirTodo(ResolverFamilia(familia)) }); }
                 catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
             });
