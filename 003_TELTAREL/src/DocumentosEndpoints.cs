@@ -109,6 +109,15 @@ namespace TELTAREL
 
             app.MapPost("/api/documentos/{documentoId}/confirmar", (long documentoId, int usuarioId) =>
             {
+                IResult denegado = PermisosApi.Denegado("posGestorDocumentos");
+                if (denegado is not null)
+                {
+                    return denegado;
+                }
+                if (Sesion.UsuarioActualID == 0 || usuarioId != Sesion.UsuarioActualID)
+                {
+                    return Results.BadRequest(new ErrorResponseDTO() { Mensaje = "Sesion invalida." });
+                }
                 IResult result;
                 try
                 {
@@ -149,6 +158,15 @@ namespace TELTAREL
 
             app.MapPost("/api/documentos/liquidar-ticket-pendiente", delegate (LiquidarTicketPendienteRequestDTO req)
             {
+                IResult denegado = PermisosApi.Denegado("posVenta");
+                if (denegado is not null)
+                {
+                    return denegado;
+                }
+                if (Sesion.UsuarioActualID == 0 || req.UsuarioId != Sesion.UsuarioActualID)
+                {
+                    return Results.BadRequest(new ErrorResponseDTO() { Mensaje = "Sesion invalida." });
+                }
                 IResult result;
                 try
                 {
