@@ -116,6 +116,10 @@ static class Program
                 // The port is read again inside the callback because the callback runs later, when
                 // Kestrel is configured.
                 int puertoHttps = CertificadoLan.PuertoHttpsEfectivo();
+                if (!builder.Configuration.GetSection("Kestrel:Endpoints").Exists())
+                {
+                    opcionesKestrel.Listen(System.Net.IPAddress.Any, 5080);
+                }
                 opcionesKestrel.ListenAnyIP(puertoHttps, escucha => escucha.UseHttps(certificadoLan));
             });
             Log.Information("Pagina movil por HTTPS en https://<ip>:{Puerto}/inventario/  (IPs: {Ips})",

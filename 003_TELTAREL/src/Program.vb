@@ -224,9 +224,10 @@ Module Program
 
         ' Sin configuracion de endpoints (appsettings / Kestrel:Endpoints) se
         ' amarra a :5080 en todas las interfaces, en HTTP plano, para que sea
-        ' accesible por la red local (otras PCs, celular).
+        ' accesible por la red local (otras PCs, celular). Va como escucha de Kestrel:
+        ' las del HTTPS y el 80 de abajo harian a un lado una direccion de UseUrls.
         If Not builder.Configuration.GetSection("Kestrel:Endpoints").Exists() Then
-            builder.WebHost.UseUrls("http://0.0.0.0:5080")
+            builder.WebHost.ConfigureKestrel(Sub(opcionesKestrel) opcionesKestrel.ListenAnyIP(5080))
         End If
 
         ' --- HTTPS local con certificado autofirmado ---
