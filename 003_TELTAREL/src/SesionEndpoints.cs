@@ -328,6 +328,8 @@ AND COALESCE(
             });
             app.MapPost("/api/sistema/empresa-configuracion/guardar", (EmpresaConfiguracionDTO req) =>
             {
+                var denegado = PermisosApi.Denegado("configuracionEmpresa");
+                if (denegado != null) return denegado;
                 EmpresaConfigPos.GuardarConfiguracion(req);
                 return Results.Ok();
             });
