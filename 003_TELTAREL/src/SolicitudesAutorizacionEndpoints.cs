@@ -91,6 +91,9 @@ public static class SolicitudesAutorizacionEndpoints
         // Consumir la clave al ejecutar la operacion real
         app.MapPost("/api/solicitudes-autorizacion/{id}/consumir", (long id) =>
         {
+            if (Sesion.UsuarioActualID == 0)
+                return Results.BadRequest(new ErrorResponseDTO { Mensaje = "Sesion invalida." });
+
             var resultado = SolicitudesAutorizacionPos.ConsumirSolicitud(id);
             return Results.Ok(resultado);
         }).RequireRateLimiting("auth");
