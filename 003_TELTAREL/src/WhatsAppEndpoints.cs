@@ -67,7 +67,7 @@ namespace TELTAREL
                     // Las propias: la empresa activa. Si se guardan como base de fábrica
                     // (sin empresa), se guardan como plantilla propia para no sobreescribir
                     // la base de otras empresas.
-                    if (req.EmpresaId is null) { req.EmpresaId = EmpresaDeLaSesion(); req.Id = 0; }
+                    if (req.EmpresaId is null || req.EmpresaId != EmpresaDeLaSesion()) { req.EmpresaId = EmpresaDeLaSesion(); req.Id = 0; }
                     return Results.Ok(new WhatsAppIdResponseDTO { Id = WhatsAppPlantillasPos.Guardar(req) });
                 }
                 catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
