@@ -334,16 +334,16 @@ namespace TELTAREL
                         }
                     }
 
-                    // Forward-only state update: the CASE maps the stored state to 1..3 (anything
-                    // else, including FALLIDO, to 0) and writes @es only when its rank is higher.
+                    // Forward-only state update: the CASE maps the stored state to 1..4 (anything
+                    // else to 0) and writes @es only when its rank is higher.
                     // A late "delivered" (2) after "read" (3) is ignored; FALLIDO (4) beats every
-                    // success state, but once stored as FALLIDO any later status ranks above 0 and
-                    // replaces it. Category, cost and error only overwrite when the event brings a
+                    // success state, and once stored as FALLIDO no later status outranks it.
+                    // Category, cost and error only overwrite when the event brings a
                     // non-empty or positive value, so a status without pricing keeps what an
                     // earlier one stored.
                     using (var cmdC = new NpgsqlCommand(
                         "UPDATE wha_cola SET estado = CASE WHEN @rango > CASE estado " +
-                        "  WHEN 'ENVIADO' THEN 1 WHEN 'ENTREGADO' THEN 2 WHEN 'LEIDO' THEN 3 ELSE 0 END" +
+                        "  WHEN 'ENVIADO' THEN 1 WHEN 'ENTREGADO' THEN 2 WHEN 'LEIDO' THEN 3 WHEN 'FALLIDO' THEN 4 ELSE 0 END" +
                         "  THEN @es ELSE estado END, " +
                         "categoria_cobrada = CASE WHEN @cat <> '' THEN @cat ELSE categoria_cobrada END, " +
                         "costo = CASE WHEN @costo > 0 THEN @costo ELSE costo END, " +

@@ -284,14 +284,14 @@ Public Module WhatsAppWebhookEndpoints
                 ' Subimos el estado sin bajarlo (las palomitas solo avanzan).
                 Using Cmd As New NpgsqlCommand(
                     "UPDATE wha_cola SET estado = CASE WHEN @rango > CASE estado " &
-                    "  WHEN 'ENVIADO' THEN 1 WHEN 'ENTREGADO' THEN 2 WHEN 'LEIDO' THEN 3 ELSE 0 END " &
+                    "  WHEN 'ENVIADO' THEN 1 WHEN 'ENTREGADO' THEN 2 WHEN 'LEIDO' THEN 3 WHEN 'FALLIDO' THEN 4 ELSE 0 END " &
                     "  THEN @es ELSE estado END, " &
                     "categoria_cobrada = CASE WHEN @cat <> '' THEN @cat ELSE categoria_cobrada END, " &
                     "costo = CASE WHEN @costo > 0 THEN @costo ELSE costo END, " &
                     "error = CASE WHEN @det <> '' THEN @det ELSE error END " &
                     "WHERE empresa_id=@e AND wa_message_id=@wa", Conn)
                     ' Ranks follow delivery order. A stored ENTREGADO (2) stays when ENVIADO (1)
-                    ' arrives, but is replaced by LEIDO (3) or FALLIDO (4).
+                    ' arrives, but is replaced by LEIDO (3) or FALLIDO (4); a stored FALLIDO stays.
                     Cmd.Parameters.AddWithValue("@rango", Rango(estado))
                     Cmd.Parameters.AddWithValue("@es", estado)
                     Cmd.Parameters.AddWithValue("@cat", categoria)
