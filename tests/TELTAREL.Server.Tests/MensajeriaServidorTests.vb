@@ -99,6 +99,30 @@ Public Class MensajeriaServidorTests
     End Sub
 
     <Fact>
+    Public Sub WhatsApp_UnMensajeFallidoNoVuelveAEntregadoConUnEstadoTardio()
+        ConfigurarWhatsApp()
+        Dim c = JsonNode.Parse(IO.File.ReadAllText(IO.Path.Combine(s.Carpeta, "appsettings.Production.json")))("Conexion")
+        Using cn As New NpgsqlConnection($"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Database={c("BaseDatos")};Search Path={c("Esquema")}")
+            cn.Open()
+            Using alta As New NpgsqlCommand("INSERT INTO wha_cola (empresa_id, evento_codigo, telefono, estado, wa_message_id) VALUES (1, 'PRUEBA', '525512345678', 'ENVIADO', 'wamid.tardio')", cn)
+                alta.ExecuteNonQuery()
+            End Using
+            ' Meta's status events, signed with the App Secret: the failure, then a late "delivered".
+            For Each estado In {"failed", "delivered"}
+                Dim evento = "{""entry"":[{""changes"":[{""field"":""messages"",""value"":{""statuses"":[{""id"":""wamid.tardio"",""status"":""" & estado & """}]}}]}]}"
+                Dim firma = Convert.ToHexStringLower(Security.Cryptography.HMACSHA256.HashData(Text.Encoding.UTF8.GetBytes("secreto-de-la-app"), Text.Encoding.UTF8.GetBytes(evento)))
+                Using req As New HttpRequestMessage(HttpMethod.Post, s.Url & "/api/whatsapp/webhook") With {.Content = New StringContent(evento, Text.Encoding.UTF8, "application/json")}
+                    req.Headers.Add("X-Hub-Signature-256", "sha256=" & firma)
+                    f.Http.SendAsync(req).Result.EnsureSuccessStatusCode()
+                End Using
+            Next
+            Using leer As New NpgsqlCommand("SELECT estado FROM wha_cola WHERE wa_message_id = 'wamid.tardio'", cn)
+                Assert.Equal("FALLIDO", CStr(leer.ExecuteScalar()))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Telegram_ElServicioLeeElEngancheYContesta_YLaPruebaLlegaAlChat()
         Assert.Equal("bot4242", Post("/api/telegram/config", New With {.habilitado = True, .token = "4242:CLAVE"})("botUsuario").ToString())
         Post("/api/telegram/destinos", New With {.nombre = "Gerencia"})

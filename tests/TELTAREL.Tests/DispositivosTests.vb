@@ -44,6 +44,17 @@ Public Class DispositivosTests
     End Sub
 
     <Fact>
+    Public Sub Bascula_ConSusAjustesOcupadosNoSeGuardaYElArchivoSeQueda()
+        If Not api.Listo Then Return
+        Dim ajustes = Path.Combine(AppContext.BaseDirectory, "Servidor", "appsettings.Production.json")
+        Dim antes = File.ReadAllText(ajustes)
+        Using ocupado As New FileStream(ajustes, FileMode.Open, FileAccess.Read, FileShare.None)
+            api.Pedir("POST", "/api/bascula/configurar", "{""Puerto"":""127.0.0.1:1"",""CajaId"":7}", esperado:=HttpStatusCode.BadRequest)
+        End Using
+        Assert.Equal(antes, File.ReadAllText(ajustes))
+    End Sub
+
+    <Fact>
     Public Sub Impresora_ElTicketDeUnaVentaSaleEnLaImpresoraDeRedDeLaCaja()
         If Not api.Listo Then Return
         Dim carpeta = Dispositivos.CarpetaNueva()
