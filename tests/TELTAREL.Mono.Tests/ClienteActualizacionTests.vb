@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-' 002: issue 18's "Buscar actualizaciones" of AboutForm against the update portal's stand-in (stubs/actualizaciones,
+' 002: the "Buscar actualizaciones" of AboutForm against the update portal's stand-in (stubs/actualizaciones,
 ' started by ServidorDelPanelConPortales): with nothing published the terminal is told it is up to date; once the
 ' portal publishes a newer client installer, ActualizacionDisponibleForm offers it.
 Public Class ClienteActualizacionTests

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: issue 15's stamped CFDIs after the stamping, against the server started with the PAC stand-in: a ticket's
+' 002: the stamped CFDIs after the stamping, against the server started with the PAC stand-in: a ticket's
 ' invoice cancelled from FacturarTicketForm, a PPD invoice's payment complement stamped once it is collected, and an
 ' invoice sent by mail from EnviarCfdiCorreoForm.
 Public Class ClienteCancelacionCfdiTests

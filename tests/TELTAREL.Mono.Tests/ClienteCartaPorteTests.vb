@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-' 002: the carta porte list of issue 17 against the built server: a trailer without plate is refused by
+' 002: the carta porte list against the built server: a trailer without plate is refused by
 ' its dialog and saved with it; a new carta porte armed from the catalogues opens its ficha ready to stamp.
 Public Class ClienteCartaPorteTests
     Inherits ClienteContraServidor

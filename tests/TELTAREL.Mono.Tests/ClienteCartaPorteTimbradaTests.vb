@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-' 002: issue 17's shipment stamped: a carta porte armed from the catalogues is stamped from its ficha
+' 002: a shipment stamped: a carta porte armed from the catalogues is stamped from its ficha
 ' (CartaPorteFichaForm) through the PAC stand-in, company 1 being the issuer with its CSD; until the km to a
 ' first-time destination are typed the ficha lists them as missing.
 Public Class ClienteCartaPorteTimbradaTests

@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: the till screens written for issue 14 (tills catalogue, surprise count, collections, returns,
+' 002: the till screens (tills catalogue, surprise count, collections, returns,
 ' till prices) against the built server, logged in as the factory admin, on a shift of CAJA1.
 Public Class ClienteCortesTests
     Inherits ClienteContraServidor

@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: issue 15's purchase corrections and receivables against the built server, logged in as the factory admin.
+' 002: the purchase corrections and receivables against the built server, logged in as the factory admin.
 Public Class ClienteCuentasTests
     Inherits ClienteContraServidor
 

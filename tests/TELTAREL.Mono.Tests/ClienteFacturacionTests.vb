@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: issue 15's invoicing against the server started with the PAC stand-in: a till ticket invoiced and stamped
+' 002: the invoicing against the server started with the PAC stand-in: a till ticket invoiced and stamped
 ' from FacturarTicketForm, as a user answers its summary and its stamped notice.
 Public Class ClienteFacturacionTests
     Inherits ClienteContraServidor(Of ServidorConPac)

@@ -77,7 +77,7 @@ Public Class ServidorConPac
     End Sub
 End Class
 
-' 002: issue 17's payroll stamping: NominaFiscalForm's issuer, employee SAT data, concept mapping and the closed
+' 002: the payroll stamping: NominaFiscalForm's issuer, employee SAT data, concept mapping and the closed
 ' pre-payroll stamped through the PAC stand-in, logged in as the factory admin.
 Public Class ClienteNominaFiscalTests
     Inherits ClienteContraServidor(Of ServidorConPac)

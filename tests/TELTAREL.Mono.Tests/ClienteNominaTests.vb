@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: the payroll, time-clock and workshop screens written for issue 17 against the built server,
+' 002: the payroll, time-clock and workshop screens against the built server,
 ' logged in as the factory admin: two hires, a pre-payroll with a loan and an absence closed and its
 ' receipts in PDF; a clock saved and the punches shown per employee; a workshop order.
 Public Class ClienteNominaTests
@@ -159,7 +159,7 @@ Public Class ServidorConReloj
     End Function
 End Class
 
-' 002: the time-clock screens of issue 17: a clock typed in its catalogue, its punches downloaded,
+' 002: the time-clock screens: a clock typed in its catalogue, its punches downloaded,
 ' its numbers tied to the payroll employees and the punches shown per employee and day.
 Public Class ClienteChecadoresTests
     Inherits ClienteContraServidor(Of ServidorConReloj)

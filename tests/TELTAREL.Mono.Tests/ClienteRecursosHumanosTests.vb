@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: the Human Resources, shipment and loan screens written for issue 17 against the built server,
+' 002: the Human Resources, shipment and loan screens against the built server,
 ' logged in as the factory admin: a document type required of everyone, entered in its catalogue, is
 ' filed in a new employee's record with its scan; an INFONAVIT credit is entered; a shipment of a sale
 ' is created and its freight charged; a payroll loan is granted and paid off.

@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' 002: the sales screens written for issue 14 (customer file, charge, pending ticket settlement)
+' 002: the sales screens (customer file, charge, pending ticket settlement)
 ' against the built server, logged in as the factory admin, on a shift of CAJA1.
 Public Class ClienteVentasTests
     Inherits ClienteContraServidor

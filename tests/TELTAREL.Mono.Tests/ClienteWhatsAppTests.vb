@@ -38,7 +38,7 @@ Public Class ServidorConMensajeria
     End Sub
 End Class
 
-' 002: issue 18's WhatsApp conversation: the number set in WhatsAppConfigForm, a customer's message received through
+' 002: the WhatsApp conversation: the number set in WhatsAppConfigForm, a customer's message received through
 ' the server's webhook (posted by the stand-in, signed with the App Secret) shown in WhatsAppConversacionesForm and
 ' answered there; the stand-in receives the answer.
 Public Class ClienteWhatsAppTests
