@@ -1,585 +1,585 @@
 Partial Public Module QaRecorrido
 
-    Partial Friend NotInheritable Class aiv
+    Partial Friend NotInheritable Class EstadoVideoCaja
 
-        Public nlb As Action(Of Object, String, Object())
-        Public nlq As CajeroShellForm
+        Public Invocar As Action(Of Object, String, Object())
+        Public Caja As CajeroShellForm
 
-        Friend Sub nly()
-            ExistenciasGrupoForm.AbrirDesdeCaja(nlq, 0, "")
+        Friend Sub MostrarExistencias()
+            ExistenciasGrupoForm.AbrirDesdeCaja(Caja, 0, "")
         End Sub
 
-        Friend Sub nlz()
-            TraspasosCajaForm.Abrir(nlq, False)
+        Friend Sub AbrirTraspasos()
+            TraspasosCajaForm.Abrir(Caja, False)
         End Sub
 
-        Friend Sub nma()
-            nlb.Invoke(nlq, "DepositoRetiro", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub AbrirDeposito()
+            Invocar.Invoke(Caja, "DepositoRetiro", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmb()
-            nlb.Invoke(nlq, "RegistrarMerma", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub AbrirMerma()
+            Invocar.Invoke(Caja, "RegistrarMerma", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmc()
-            nlb.Invoke(nlq, "CerrarCaja", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub AbrirCierre()
+            Invocar.Invoke(Caja, "CerrarCaja", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmd()
-            nlb.Invoke(nlq, "AbrirCobros", Array.Empty(Of Object)())
+        Friend Sub AbrirCxc()
+            Invocar.Invoke(Caja, "AbrirCobros", Array.Empty(Of Object)())
         End Sub
 
-        Friend Sub nme()
-            nlb.Invoke(nlq, "AbrirPagoProveedores", Array.Empty(Of Object)())
+        Friend Sub AbrirCxp()
+            Invocar.Invoke(Caja, "AbrirPagoProveedores", Array.Empty(Of Object)())
         End Sub
 
-        Friend Sub nmf()
-            nlb.Invoke(nlq, "DepositoRetiro", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub AbrirGasto()
+            Invocar.Invoke(Caja, "DepositoRetiro", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmg()
-            nlb.Invoke(nlq, "AbrirCompras", Array.Empty(Of Object)())
+        Friend Sub AbrirCompra()
+            Invocar.Invoke(Caja, "AbrirCompras", Array.Empty(Of Object)())
         End Sub
 
-        Friend Sub nmh()
-            nlb.Invoke(nlq, "AbrirPrecios", Array.Empty(Of Object)())
+        Friend Sub AbrirPrecios()
+            Invocar.Invoke(Caja, "AbrirPrecios", Array.Empty(Of Object)())
         End Sub
 
-        Friend Sub nmi()
-            ExistenciasGrupoForm.AbrirDesdeCaja(nlq, 0, "")
+        Friend Sub AbrirExistencias()
+            ExistenciasGrupoForm.AbrirDesdeCaja(Caja, 0, "")
         End Sub
 
-        Friend Sub nmj()
-            nlb.Invoke(nlq, "RegistrarMerma", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub AbrirSobrantes()
+            Invocar.Invoke(Caja, "RegistrarMerma", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmk()
+        Friend Sub AbrirBascula()
             ' Using disposes the configuration screen once the modal ShowDialog returns.
             Using pantalla As New BasculaConfigForm()
-                pantalla.ShowDialog(nlq)
+                pantalla.ShowDialog(Caja)
             End Using
         End Sub
 
-        Friend Sub nml()
+        Friend Sub AbrirImpresora()
             Using pantalla As New ImpresoraConfigForm()
-                pantalla.ShowDialog(nlq)
+                pantalla.ShowDialog(Caja)
             End Using
         End Sub
 
-        Friend Sub nmm()
-            ActualizacionDisponibleForm.RevisarAPeticion(nlq)
+        Friend Sub ActualizarBase()
+            ActualizacionDisponibleForm.RevisarAPeticion(Caja)
         End Sub
     End Class
 
-    Friend NotInheritable Class aiw
+    Friend NotInheritable Class EstadoVentana
 
-        Public nmn As Form
-        Public nmo As aiv
+        Public Forma As Form
+        Public Estado As EstadoVideoCaja
 
         ''' <summary>
-        ''' Only nmn is copied. nmo must be assigned before any member that goes through it is
+        ''' Only Forma is copied. Estado must be assigned before any member that goes through it is
         ''' called.
         ''' </summary>
-        Public Sub New(origen As aiw)
+        Public Sub New(origen As EstadoVentana)
             If origen IsNot Nothing Then
-                nmn = origen.nmn
+                Forma = origen.Forma
             End If
         End Sub
 
-        Friend Sub nmp()
-            CampoQa(Of Button)(nmn, "btnAutorizar").PerformClick()
+        Friend Sub ClicAutorizar()
+            CampoQa(Of Button)(Forma, "btnAutorizar").PerformClick()
         End Sub
 
-        Friend Sub nmq()
-            nmo.nlb.Invoke(nmn, "Aceptar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Aceptar()
+            Estado.Invocar.Invoke(Forma, "Aceptar", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmr()
-            CampoQa(Of Button)(nmn, "btnContinuar").PerformClick()
+        Friend Sub ClicContinuar()
+            CampoQa(Of Button)(Forma, "btnContinuar").PerformClick()
         End Sub
 
-        Friend Sub nms()
-            nmo.nlb.Invoke(nmn, "Aceptar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Aceptar2()
+            Estado.Invocar.Invoke(Forma, "Aceptar", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmt()
-            nmo.nlb.Invoke(nmn, "Aceptar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Aceptar3()
+            Estado.Invocar.Invoke(Forma, "Aceptar", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmu()
-            nmo.nlb.Invoke(nmn, "Aceptar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Aceptar4()
+            Estado.Invocar.Invoke(Forma, "Aceptar", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmv()
-            nmo.nlb.Invoke(nmn, "Registrar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Registrar()
+            Estado.Invocar.Invoke(Forma, "Registrar", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nmw()
-            nmo.nlg.Invoke(nmn, "Seleccionar")
+        Friend Sub Seleccionar()
+            Estado.Pulsar.Invoke(Forma, "Seleccionar")
         End Sub
 
-        Friend Sub nmx()
-            nmo.nlg.Invoke(nmn, "Seleccionar")
+        Friend Sub Seleccionar2()
+            Estado.Pulsar.Invoke(Forma, "Seleccionar")
         End Sub
 
-        Friend Sub nmy()
-            nmo.nlg.Invoke(nmn, "AgregarRenglon")
+        Friend Sub AgregarRenglon()
+            Estado.Pulsar.Invoke(Forma, "AgregarRenglon")
         End Sub
 
-        Friend Sub nmz()
-            nmo.nlg.Invoke(nmn, "Guardar")
+        Friend Sub Guardar()
+            Estado.Pulsar.Invoke(Forma, "Guardar")
         End Sub
 
-        Friend Sub nna()
-            nmo.nlg.Invoke(nmn, "BuscarSolicitud")
+        Friend Sub BuscarSolicitud()
+            Estado.Pulsar.Invoke(Forma, "BuscarSolicitud")
         End Sub
 
-        Friend Sub nnb()
-            nmo.nlg.Invoke(nmn, "Guardar")
+        Friend Sub Guardar2()
+            Estado.Pulsar.Invoke(Forma, "Guardar")
         End Sub
 
-        Friend Sub nnc()
-            nmo.nlg.Invoke(nmn, "BuscarSurtido")
+        Friend Sub BuscarSurtido()
+            Estado.Pulsar.Invoke(Forma, "BuscarSurtido")
         End Sub
 
-        Friend Sub nnd()
-            nmo.nlg.Invoke(nmn, "Guardar")
+        Friend Sub Guardar3()
+            Estado.Pulsar.Invoke(Forma, "Guardar")
         End Sub
 
-        Friend Sub nne()
-            nmo.nlg.Invoke(nmn, "Seleccionar")
+        Friend Sub Seleccionar3()
+            Estado.Pulsar.Invoke(Forma, "Seleccionar")
         End Sub
 
-        Friend Sub nnf()
-            nmo.nlg.Invoke(nmn, "Seleccionar")
+        Friend Sub Seleccionar4()
+            Estado.Pulsar.Invoke(Forma, "Seleccionar")
         End Sub
 
-        Friend Sub nng()
-            nmo.nlb.Invoke(nmn, "Guardar", Array.Empty(Of Object)())
+        Friend Sub Guardar4()
+            Estado.Invocar.Invoke(Forma, "Guardar", Array.Empty(Of Object)())
         End Sub
 
-        Friend Sub nnh()
-            ' Touches article nlo with a quantity argument of 0D. The literal is Decimal, so it
+        Friend Sub TocarArticulo()
+            ' Touches article Articulo with a quantity argument of 0D. The literal is Decimal, so it
             ' must not become an Integer.
-            nmo.nlb.Invoke(nmn, "TocarArticulo", New Object() {nmo.nlo, 0D})
+            Estado.Invocar.Invoke(Forma, "TocarArticulo", New Object() {Estado.Articulo, 0D})
         End Sub
 
-        Friend Sub nni()
-            nmo.nlb.Invoke(nmn, "Registrar", Array.Empty(Of Object)())
+        Friend Sub Registrar2()
+            Estado.Invocar.Invoke(Forma, "Registrar", Array.Empty(Of Object)())
         End Sub
 
-        Friend Sub nnj()
-            nmo.nlb.Invoke(nmn, "Registrar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Registrar3()
+            Estado.Invocar.Invoke(Forma, "Registrar", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nnk()
-            nmo.nlb.Invoke(nmn, "Guardar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Guardar5()
+            Estado.Invocar.Invoke(Forma, "Guardar", New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nnl()
-            nmo.nlb.Invoke(nmn, "Aceptar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Aceptar5()
+            Estado.Invocar.Invoke(Forma, "Aceptar", New Object() {Nothing, EventArgs.Empty})
         End Sub
     End Class
 
-    Friend NotInheritable Class aix
+    Friend NotInheritable Class BotonPorTexto
 
-        Public nnm As String
-        Public nnn As Button
+        Public Prefijo As String
+        Public Boton As Button
 
-        Public Sub New(origen As aix)
+        Public Sub New(origen As BotonPorTexto)
             If origen IsNot Nothing Then
-                nnm = origen.nnm
-                nnn = origen.nnn
+                Prefijo = origen.Prefijo
+                Boton = origen.Boton
             End If
         End Sub
 
-        Friend Function nno(x As Button) As Boolean
-            ' Prefix match ignores case. An empty nnm matches every visible button.
-            Return x.Visible AndAlso x.Text.StartsWith(nnm, StringComparison.OrdinalIgnoreCase)
+        Friend Function Coincide(x As Button) As Boolean
+            ' Prefix match ignores case. An empty Prefijo matches every visible button.
+            Return x.Visible AndAlso x.Text.StartsWith(Prefijo, StringComparison.OrdinalIgnoreCase)
         End Function
 
-        Friend Sub nnp()
-            nnn.PerformClick()
+        Friend Sub Clic()
+            Boton.PerformClick()
         End Sub
     End Class
 
-    Friend NotInheritable Class aiy
+    Friend NotInheritable Class ClicBoton
 
-        Public nnq As Button
+        Public Boton As Button
 
-        Public Sub New(origen As aiy)
+        Public Sub New(origen As ClicBoton)
             If origen IsNot Nothing Then
-                nnq = origen.nnq
+                Boton = origen.Boton
             End If
         End Sub
 
-        Friend Sub nnr()
-            nnq.PerformClick()
+        Friend Sub Clic()
+            Boton.PerformClick()
         End Sub
     End Class
 
-    Friend NotInheritable Class aiz
+    Friend NotInheritable Class EstadoKit
 
-        Public nns As VentaForm
-        Public nnt As aiv
+        Public Venta As VentaForm
+        Public Estado As EstadoVideoCaja
         Public nnu As Action
 
         ''' <summary>
-        ''' Only nns is copied. nnt must be assigned before nnv is called.
+        ''' Only Venta is copied. Estado must be assigned before Cobrar is called.
         ''' </summary>
-        Public Sub New(origen As aiz)
+        Public Sub New(origen As EstadoKit)
             If origen IsNot Nothing Then
-                nns = origen.nns
+                Venta = origen.Venta
             End If
         End Sub
 
-        Friend Sub nnv()
-            nnt.nlb.Invoke(nns, "Cobrar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Cobrar()
+            Estado.Invocar.Invoke(Venta, "Cobrar", New Object() {Nothing, EventArgs.Empty})
         End Sub
     End Class
 
-    Friend NotInheritable Class aja
+    Friend NotInheritable Class EstadoVenta
 
-        Public nnw As VentaForm
-        Public nnx As aiv
+        Public Venta As VentaForm
+        Public Estado As EstadoVideoCaja
 
-        Public Sub New(origen As aja)
+        Public Sub New(origen As EstadoVenta)
             If origen IsNot Nothing Then
-                nnw = origen.nnw
+                Venta = origen.Venta
             End If
         End Sub
 
-        Friend Sub nny()
-            nnw.WindowState = FormWindowState.Maximized
+        Friend Sub Preparar()
+            Venta.WindowState = FormWindowState.Maximized
         End Sub
 
-        Friend Sub nnz(momento As String)
-            Dim limite As ajb = Nothing
-            ' Built from Nothing, so nob stays 0 until the client width is assigned below. That
+        Friend Sub Confirmar(momento As String)
+            Dim limite As LimiteDerecho = Nothing
+            ' Built from Nothing, so Ancho stays 0 until the client width is assigned below. That
             ' assignment must come before the query runs.
-            limite = New ajb(limite)
+            limite = New LimiteDerecho(limite)
             Dim hallazgos As New List(Of String)
-            RevisarContenedor(nnw, "", hallazgos)
+            RevisarContenedor(Venta, "", hallazgos)
             ' Only findings prefixed "EMPALME" count as overlaps. Any other findings from
             ' RevisarContenedor are ignored here.
             Dim se_encima As List(Of String) = hallazgos.Where(Function(h) h.StartsWith("EMPALME")).ToList()
-            nnx.nlr.Invoke(se_encima.Count = 0, "nada se encima " & momento & If(se_encima.Count > 0, ": " & String.Join(" | ", se_encima), ""))
-            limite.nob = nnw.ClientSize.Width
+            Estado.Verificar.Invoke(se_encima.Count = 0, "nada se encima " & momento & If(se_encima.Count > 0, ": " & String.Join(" | ", se_encima), ""))
+            limite.Ancho = Venta.ClientSize.Width
             ' Only the form's direct children are checked against the right edge. Nested controls
             ' are not.
-            Dim se_sale As List(Of String) = nnw.Controls.Cast(Of Control)().Where(AddressOf limite.noc).Select(AddressOf limite.nod).ToList()
+            Dim se_sale As List(Of String) = Venta.Controls.Cast(Of Control)().Where(AddressOf limite.SeSale).Select(AddressOf limite.DescribirSalida).ToList()
 
-            nnx.nlr.Invoke(se_sale.Count = 0, "nada se sale por la derecha " & momento & If(se_sale.Count > 0, ": " & String.Join(" | ", se_sale), ""))
+            Estado.Verificar.Invoke(se_sale.Count = 0, "nada se sale por la derecha " & momento & If(se_sale.Count > 0, ": " & String.Join(" | ", se_sale), ""))
         End Sub
 
-        Friend Sub noa()
-            nnx.nlb.Invoke(nnw, "Cobrar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Cobrar()
+            Estado.Invocar.Invoke(Venta, "Cobrar", New Object() {Nothing, EventArgs.Empty})
         End Sub
     End Class
 
-    Friend NotInheritable Class ajb
+    Friend NotInheritable Class LimiteDerecho
 
-        Public nob As Integer
+        Public Ancho As Integer
 
-        Public Sub New(origen As ajb)
+        Public Sub New(origen As LimiteDerecho)
             If origen IsNot Nothing Then
-                nob = origen.nob
+                Ancho = origen.Ancho
             End If
         End Sub
 
-        Friend Function noc(c As Control) As Boolean
+        Friend Function SeSale(c As Control) As Boolean
             ' Allows a 2-pixel overrun. With a client width of 1024, a control ending at 1026
             ' passes and one ending at 1027 is reported. Docked controls and the touch keyboard
             ' are never reported.
-            Return c.Visible AndAlso c.Dock = DockStyle.None AndAlso c.Right > nob + 2 AndAlso Not TypeOf c Is TecladoTactil
+            Return c.Visible AndAlso c.Dock = DockStyle.None AndAlso c.Right > Ancho + 2 AndAlso Not TypeOf c Is TecladoTactil
         End Function
 
-        Friend Function nod(c As Control) As String
-            Return $"{Describir(c)} termina en {c.Right} (la ventana ensena {nob})"
+        Friend Function DescribirSalida(c As Control) As String
+            Return $"{Describir(c)} termina en {c.Right} (la ventana ensena {Ancho})"
         End Function
     End Class
 
-    Friend NotInheritable Class ajc
+    Friend NotInheritable Class ClicBoton2
 
-        Public noe As Button
+        Public Boton As Button
 
-        Public Sub New(origen As ajc)
+        Public Sub New(origen As ClicBoton2)
             If origen IsNot Nothing Then
-                noe = origen.noe
+                Boton = origen.Boton
             End If
         End Sub
 
-        Friend Sub nof()
-            noe.PerformClick()
+        Friend Sub Clic()
+            Boton.PerformClick()
         End Sub
     End Class
 
-    Friend NotInheritable Class ajd
+    Friend NotInheritable Class EstadoCredito
 
-        Public nog As VentaForm
-        Public noh As aiv
+        Public Venta As VentaForm
+        Public Estado As EstadoVideoCaja
 
-        Public Sub New(origen As ajd)
+        Public Sub New(origen As EstadoCredito)
             If origen IsNot Nothing Then
-                nog = origen.nog
+                Venta = origen.Venta
             End If
         End Sub
 
-        Friend Sub noi()
-            noh.nlb.Invoke(nog, "BuscarClienteTactil", Array.Empty(Of Object)())
+        Friend Sub ElegirCliente()
+            Estado.Invocar.Invoke(Venta, "BuscarClienteTactil", Array.Empty(Of Object)())
         End Sub
 
-        Friend Sub noj()
-            noh.nlb.Invoke(nog, "Cobrar", New Object() {Nothing, EventArgs.Empty})
+        Friend Sub Cobrar()
+            Estado.Invocar.Invoke(Venta, "Cobrar", New Object() {Nothing, EventArgs.Empty})
         End Sub
     End Class
 
-    Friend NotInheritable Class aje
+    Friend NotInheritable Class ClicBoton3
 
-        Public nok As Button
+        Public Boton As Button
 
-        Public Sub New(origen As aje)
+        Public Sub New(origen As ClicBoton3)
             If origen IsNot Nothing Then
-                nok = origen.nok
+                Boton = origen.Boton
             End If
         End Sub
 
-        Friend Sub nol()
-            nok.PerformClick()
+        Friend Sub Clic()
+            Boton.PerformClick()
         End Sub
     End Class
 
-    Friend NotInheritable Class ajf
+    Friend NotInheritable Class FormaDePagoCredito
 
-        Public nom As Integer
-        Public non As aiw
+        Public Indice As Integer
+        Public Ventana As EstadoVentana
 
         ''' <summary>
-        ''' Only nom is copied. non must be assigned before noo runs.
+        ''' Only Indice is copied. Ventana must be assigned before ElegirYMarcar runs.
         ''' </summary>
-        Public Sub New(origen As ajf)
+        Public Sub New(origen As FormaDePagoCredito)
             If origen IsNot Nothing Then
-                nom = origen.nom
+                Indice = origen.Indice
             End If
         End Sub
 
-        Friend Sub noo()
-            ' Picks the payment method at index nom, then captures the screen as the
+        Friend Sub ElegirYMarcar()
+            ' Picks the payment method at index Indice, then captures the screen as the
             ' credit-payment step.
-            non.nmo.nlb.Invoke(non.nmn, "ElegirFormaDePago", New Object() {nom})
-            non.nmo.nkx.Invoke(non.nmn, "cobro-credito")
+            Ventana.Estado.Invocar.Invoke(Ventana.Forma, "ElegirFormaDePago", New Object() {Indice})
+            Ventana.Estado.Marcar.Invoke(Ventana.Forma, "cobro-credito")
         End Sub
     End Class
 
-    Friend NotInheritable Class ajg
+    Friend NotInheritable Class FormaDePago
 
-        Public nop As Integer
-        Public noq As aiw
+        Public Indice As Integer
+        Public Ventana As EstadoVentana
 
-        Public Sub New(origen As ajg)
+        Public Sub New(origen As FormaDePago)
             If origen IsNot Nothing Then
-                nop = origen.nop
+                Indice = origen.Indice
             End If
         End Sub
 
-        Friend Sub nor()
-            noq.nmo.nlb.Invoke(noq.nmn, "ElegirFormaDePago", New Object() {nop})
+        Friend Sub Elegir()
+            Ventana.Estado.Invocar.Invoke(Ventana.Forma, "ElegirFormaDePago", New Object() {Indice})
         End Sub
     End Class
 
-    Friend NotInheritable Class ajh
+    Friend NotInheritable Class FilaAuth
 
-        Public nos As DataGridViewTextBoxColumn
+        Public Columna As DataGridViewTextBoxColumn
 
-        Public Sub New(origen As ajh)
+        Public Sub New(origen As FilaAuth)
             If origen IsNot Nothing Then
-                nos = origen.nos
+                Columna = origen.Columna
             End If
         End Sub
 
-        Friend Function nou(r As DataGridViewRow) As Boolean
+        Friend Function EsAuth(r As DataGridViewRow) As Boolean
             ' Skips the grid's new-row placeholder. An empty or null cell converts to "" and never
             ' matches the case-sensitive "Auth" prefix.
-            Return Not r.IsNewRow AndAlso Convert.ToString(r.Cells(nos.Index).Value).StartsWith("Auth", StringComparison.Ordinal)
+            Return Not r.IsNewRow AndAlso Convert.ToString(r.Cells(Columna.Index).Value).StartsWith("Auth", StringComparison.Ordinal)
         End Function
     End Class
 
-    Friend NotInheritable Class aji
+    Friend NotInheritable Class BusquedaCuenta
 
-        Public nov As Boolean
-        Public now As aiw
+        Public EsCliente As Boolean
+        Public Ventana As EstadoVentana
 
         ''' <summary>
-        ''' Only nov is copied. now must be assigned before nox or noy is called.
+        ''' Only EsCliente is copied. Ventana must be assigned before Buscar or Confirmar is called.
         ''' </summary>
-        Public Sub New(origen As aji)
+        Public Sub New(origen As BusquedaCuenta)
             If origen IsNot Nothing Then
-                nov = origen.nov
+                EsCliente = origen.EsCliente
             End If
         End Sub
 
-        Friend Sub nox()
-            ' nov selects the customer-side actions when True and the supplier-side ones when
+        Friend Sub Buscar()
+            ' EsCliente selects the customer-side actions when True and the supplier-side ones when
             ' False.
-            now.nmo.nlg.Invoke(now.nmn, If(nov, "BuscarCliente", "BuscarProveedor"))
+            Ventana.Estado.Pulsar.Invoke(Ventana.Forma, If(EsCliente, "BuscarCliente", "BuscarProveedor"))
         End Sub
 
-        Friend Sub noy()
-            now.nmo.nlg.Invoke(now.nmn, If(nov, "ConfirmarCobro", "ConfirmarPago"))
+        Friend Sub Confirmar()
+            Ventana.Estado.Pulsar.Invoke(Ventana.Forma, If(EsCliente, "ConfirmarCobro", "ConfirmarPago"))
         End Sub
     End Class
 
-    Friend NotInheritable Class ajj
+    Friend NotInheritable Class LecturaTotalAplicado
 
-        Public noz As Object
+        Public Fuente As Object
 
-        Public Sub New(origen As ajj)
+        Public Sub New(origen As LecturaTotalAplicado)
             If origen IsNot Nothing Then
-                noz = origen.noz
+                Fuente = origen.Fuente
             End If
         End Sub
 
-        Friend Function npa() As Decimal
+        Friend Function Leer() As Decimal
             ' Reads TotalAplicado by reflection. If the runtime type has no public property by
             ' that name, GetProperty returns Nothing and this line throws.
-            Return CDec(noz.GetType().GetProperty("TotalAplicado").GetValue(noz))
+            Return CDec(Fuente.GetType().GetProperty("TotalAplicado").GetValue(Fuente))
         End Function
     End Class
 
-    Friend NotInheritable Class ajk
+    Friend NotInheritable Class BotonPorTextoExacto
 
-        Public npb As String
-        Public npc As Button
+        Public Prefijo As String
+        Public Boton As Button
 
-        Public Sub New(origen As ajk)
+        Public Sub New(origen As BotonPorTextoExacto)
             If origen IsNot Nothing Then
-                npb = origen.npb
-                npc = origen.npc
+                Prefijo = origen.Prefijo
+                Boton = origen.Boton
             End If
         End Sub
 
-        Friend Function npd(b As Button) As Boolean
+        Friend Function Coincide(b As Button) As Boolean
             ' Unlike the other button filter, this prefix match is case-sensitive.
-            Return b.Visible AndAlso b.Text.StartsWith(npb, StringComparison.Ordinal)
+            Return b.Visible AndAlso b.Text.StartsWith(Prefijo, StringComparison.Ordinal)
         End Function
 
-        Friend Sub npe()
-            npc.PerformClick()
+        Friend Sub Clic()
+            Boton.PerformClick()
         End Sub
     End Class
 
-    Friend NotInheritable Class ajl
+    Friend NotInheritable Class AceptarConDato
 
-        Public npf As Object
-        Public npg As aiw
+        Public Dato As Object
+        Public Ventana As EstadoVentana
 
-        Public Sub New(origen As ajl)
+        Public Sub New(origen As AceptarConDato)
             If origen IsNot Nothing Then
-                npf = origen.npf
+                Dato = origen.Dato
             End If
         End Sub
 
-        Friend Sub nph()
+        Friend Sub Aceptar()
             ' Looks up a non-public instance method named Aceptar. If the form declares more than
             ' one overload of Aceptar, GetMethod throws an ambiguous-match error.
-            npg.nmn.GetType().GetMethod("Aceptar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(npg.nmn, New Object() {npf})
+            Ventana.Forma.GetType().GetMethod("Aceptar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Ventana.Forma, New Object() {Dato})
         End Sub
     End Class
 
-    Friend NotInheritable Class ajm
+    Friend NotInheritable Class RecorridoRecalculo
 
-        Public npi As Integer
-        Public npj As Integer
-        Public npk As String
-        Public npl As Action(Of Form, String)
-        Public npm As Form
-        Public npn As List(Of String)
-        Public npo As Boolean
-        Public npp As Integer
-        Public npq As String
-        Public npr As Func(Of Object, String, Object(), Object)
-        Public nps As String
+        Public Fallas As Integer
+        Public TicksConDialogo As Integer
+        Public CapturaPendiente As String
+        Public Marcar As Action(Of Form, String)
+        Public FormaCaptura As Form
+        Public Dialogos As List(Of String)
+        Public Aplicado As Boolean
+        Public TicksVistaPrevia As Integer
+        Public Motivo As String
+        Public Invocar As Func(Of Object, String, Object(), Object)
+        Public Codigo As String
 
-        Public Sub New(origen As ajm)
+        Public Sub New(origen As RecorridoRecalculo)
             If origen IsNot Nothing Then
-                npi = origen.npi
-                npj = origen.npj
-                npk = origen.npk
-                npl = origen.npl
-                npm = origen.npm
-                npn = origen.npn
-                npo = origen.npo
-                npp = origen.npp
-                npq = origen.npq
-                npr = origen.npr
-                nps = origen.nps
+                Fallas = origen.Fallas
+                TicksConDialogo = origen.TicksConDialogo
+                CapturaPendiente = origen.CapturaPendiente
+                Marcar = origen.Marcar
+                FormaCaptura = origen.FormaCaptura
+                Dialogos = origen.Dialogos
+                Aplicado = origen.Aplicado
+                TicksVistaPrevia = origen.TicksVistaPrevia
+                Motivo = origen.Motivo
+                Invocar = origen.Invocar
+                Codigo = origen.Codigo
             End If
         End Sub
 
         ''' <summary>
-        ''' Logs the check. Every failed check adds one to npi, the failure count.
+        ''' Logs the check. Every failed check adds one to Fallas, the failure count.
         ''' </summary>
-        Friend Sub npt(c As Boolean, m As String)
+        Friend Sub RegistrarVerificacion(c As Boolean, m As String)
             Escribir(If(c, "  OK    ", "  FALLA ") & m)
             If Not c Then
-                npi += 1
+                Fallas += 1
             End If
         End Sub
 
-        Friend Sub npu(sender As Object, e As EventArgs)
-            npv()
+        Friend Sub Vigilar(sender As Object, e As EventArgs)
+            Atender()
         End Sub
 
         ''' <summary>
         ''' Runs on every timer tick and advances the recalculation steps by tick count rather than
         ''' by elapsed time, so changing the timer interval changes how long each step waits.
         ''' </summary>
-        Friend Sub npv()
-            Dim estado As ajo = Nothing
+        Friend Sub Atender()
+            Dim estado As TickRecalculo = Nothing
             Try
-                estado = New ajo(estado)
-                estado.nqc = Me
-                estado.nqa = False
+                estado = New TickRecalculo(estado)
+                estado.Recorrido = Me
+                estado.HayDialogo = False
                 ' Counts consecutive ticks with a visible native dialog open. The count resets to
                 ' zero on any tick without one.
-                EnumThreadWindows(GetCurrentThreadId(), New EnumWindowsProc(AddressOf estado.nqd), IntPtr.Zero)
-                If estado.nqa Then
-                    npj += 1
+                EnumThreadWindows(GetCurrentThreadId(), New EnumWindowsProc(AddressOf estado.RevisarVentana), IntPtr.Zero)
+                If estado.HayDialogo Then
+                    TicksConDialogo += 1
                     ' The pending capture fires once, on the fourth consecutive tick a dialog is
-                    ' up. Clearing npk stops it from firing again.
-                    If npj = 4 AndAlso npk <> "" Then
-                        npl.Invoke(npm, npk)
-                        npk = ""
+                    ' up. Clearing CapturaPendiente stops it from firing again.
+                    If TicksConDialogo = 4 AndAlso CapturaPendiente <> "" Then
+                        Marcar.Invoke(FormaCaptura, CapturaPendiente)
+                        CapturaPendiente = ""
                     End If
                 Else
-                    npj = 0
+                    TicksConDialogo = 0
                 End If
 
                 ' Native dialogs are handled after the capture check, so a dialog that stays open
                 ' long enough is photographed before it is dismissed.
                 For Each d As String In AtenderDialogosNativos()
-                    npn.Add(d)
+                    Dialogos.Add(d)
                     Escribir("    " & d)
                 Next
 
                 ' Each step starts on one exact tick: capture at 10, reason text at 12, capture at
-                ' 16, apply at 20. Setting npo at tick 20 stops the sequence from repeating on a
+                ' 16, apply at 20. Setting Aplicado at tick 20 stops the sequence from repeating on a
                 ' still-visible preview.
-                estado.nqb = Application.OpenForms.OfType(Of RecalculoVistaPreviaForm)().FirstOrDefault(Function(x) x.Visible)
-                If estado.nqb IsNot Nothing AndAlso Not npo Then
-                    npp += 1
-                    If npp = 10 Then npl.Invoke(estado.nqb, "paso-03-vista-previa")
-                    If npp = 12 Then CampoQa(Of TextBox)(estado.nqb, "txtMotivo").Text = npq
-                    If npp = 16 Then npl.Invoke(estado.nqb, "paso-04-motivo")
-                    If npp = 20 Then
-                        npo = True
+                estado.VistaPrevia = Application.OpenForms.OfType(Of RecalculoVistaPreviaForm)().FirstOrDefault(Function(x) x.Visible)
+                If estado.VistaPrevia IsNot Nothing AndAlso Not Aplicado Then
+                    TicksVistaPrevia += 1
+                    If TicksVistaPrevia = 10 Then Marcar.Invoke(estado.VistaPrevia, "paso-03-vista-previa")
+                    If TicksVistaPrevia = 12 Then CampoQa(Of TextBox)(estado.VistaPrevia, "txtMotivo").Text = Motivo
+                    If TicksVistaPrevia = 16 Then Marcar.Invoke(estado.VistaPrevia, "paso-04-motivo")
+                    If TicksVistaPrevia = 20 Then
+                        Aplicado = True
                         ' Points the pending native-dialog capture at the preview form, so the
                         ' dialog raised by applying the correction is saved as "paso-05-listo".
-                        npm = estado.nqb
-                        npk = "paso-05-listo"
+                        FormaCaptura = estado.VistaPrevia
+                        CapturaPendiente = "paso-05-listo"
                         ' BeginInvoke queues the apply call on the preview form's thread, so this
                         ' tick handler returns before the correction runs.
-                        estado.nqb.BeginInvoke(New Action(AddressOf estado.nqe))
+                        estado.VistaPrevia.BeginInvoke(New Action(AddressOf estado.AplicarCorreccion))
                     End If
                 End If
             Catch ex As Exception
@@ -587,117 +587,117 @@ Partial Public Module QaRecorrido
             End Try
         End Sub
 
-        Friend Function npw(rw As DataGridViewRow) As Boolean
-            Return Convert.ToString(rw.Cells("codigo").Value) = nps
+        Friend Function EsFilaDelCodigo(rw As DataGridViewRow) As Boolean
+            Return Convert.ToString(rw.Cells("codigo").Value) = Codigo
         End Function
     End Class
 
-    Friend NotInheritable Class ajn
+    Friend NotInheritable Class MetodoPorNombre
 
-        Public npx As String
-        Public npy As Object()
+        Public Nombre As String
+        Public Argumentos As Object()
 
-        Public Sub New(origen As ajn)
+        Public Sub New(origen As MetodoPorNombre)
             If origen IsNot Nothing Then
-                npx = origen.npx
-                npy = origen.npy
+                Nombre = origen.Nombre
+                Argumentos = origen.Argumentos
             End If
         End Sub
 
-        Friend Function npz(x As Reflection.MethodInfo) As Boolean
+        Friend Function Coincide(x As Reflection.MethodInfo) As Boolean
             ' Matches on name and parameter count only. Overloads with the same count are not told
             ' apart.
-            Return x.Name = npx AndAlso x.GetParameters().Length = npy.Length
+            Return x.Name = Nombre AndAlso x.GetParameters().Length = Argumentos.Length
         End Function
     End Class
 
-    Friend NotInheritable Class ajo
+    Friend NotInheritable Class TickRecalculo
 
-        Public nqa As Boolean
-        Public nqb As RecalculoVistaPreviaForm
-        Public nqc As ajm
+        Public HayDialogo As Boolean
+        Public VistaPrevia As RecalculoVistaPreviaForm
+        Public Recorrido As RecorridoRecalculo
 
-        Public Sub New(origen As ajo)
+        Public Sub New(origen As TickRecalculo)
             If origen IsNot Nothing Then
-                nqa = origen.nqa
-                nqb = origen.nqb
+                HayDialogo = origen.HayDialogo
+                VistaPrevia = origen.VistaPrevia
             End If
         End Sub
 
-        Friend Function nqd(hWnd As IntPtr, lParam As IntPtr) As Boolean
+        Friend Function RevisarVentana(hWnd As IntPtr, lParam As IntPtr) As Boolean
             ' "#32770" is the Win32 dialog window class that message boxes use. Returning True
             ' keeps the enumeration going over every window of the thread.
             If IsWindowVisible(hWnd) AndAlso ClaseDe(hWnd) = "#32770" Then
-                nqa = True
+                HayDialogo = True
             End If
             Return True
         End Function
 
-        Friend Sub nqe()
-            nqc.npr.Invoke(nqb, "AplicarCorreccion", Array.Empty(Of Object)())
+        Friend Sub AplicarCorreccion()
+            Recorrido.Invocar.Invoke(VistaPrevia, "AplicarCorreccion", Array.Empty(Of Object)())
         End Sub
     End Class
 
-    Friend NotInheritable Class ajp
+    Friend NotInheritable Class CorreccionCostos
 
-        Public nqf As CorregirCostosCompraForm
-        Public nqg As ajm
+        Public Correccion As CorregirCostosCompraForm
+        Public Recorrido As RecorridoRecalculo
 
-        Public Sub New(origen As ajp)
+        Public Sub New(origen As CorreccionCostos)
             If origen IsNot Nothing Then
-                nqf = origen.nqf
+                Correccion = origen.Correccion
             End If
         End Sub
 
-        Friend Sub nqh()
-            nqg.npr.Invoke(nqf, "RevisarYAplicar", Array.Empty(Of Object)())
+        Friend Sub RevisarYAplicar()
+            Recorrido.Invocar.Invoke(Correccion, "RevisarYAplicar", Array.Empty(Of Object)())
         End Sub
     End Class
 
-    Friend NotInheritable Class ajq
+    Friend NotInheritable Class RecorridoPreciosRango
 
-        Public nqi As Integer
-        Public nqj As Func(Of Object, String, Object(), Object)
-        Public nqk As Dictionary(Of Form, Integer)
-        Public nql As Action(Of Form, String)
-        Public nqm As String
-        Public nqn As Action(Of Object, String)
+        Public Fallas As Integer
+        Public Invocar As Func(Of Object, String, Object(), Object)
+        Public VueltasPorVentana As Dictionary(Of Form, Integer)
+        Public Marcar As Action(Of Form, String)
+        Public NombreCaptura As String
+        Public Pulsar As Action(Of Object, String)
 
-        Public Sub New(origen As ajq)
+        Public Sub New(origen As RecorridoPreciosRango)
             If origen IsNot Nothing Then
-                nqi = origen.nqi
-                nqj = origen.nqj
-                nqk = origen.nqk
-                nql = origen.nql
-                nqm = origen.nqm
-                nqn = origen.nqn
+                Fallas = origen.Fallas
+                Invocar = origen.Invocar
+                VueltasPorVentana = origen.VueltasPorVentana
+                Marcar = origen.Marcar
+                NombreCaptura = origen.NombreCaptura
+                Pulsar = origen.Pulsar
             End If
         End Sub
 
         ''' <summary>
-        ''' Logs the check. Every failed check adds one to nqi, the failure count.
+        ''' Logs the check. Every failed check adds one to Fallas, the failure count.
         ''' </summary>
-        Friend Sub nqo(c As Boolean, m As String)
+        Friend Sub RegistrarVerificacion(c As Boolean, m As String)
             Escribir(If(c, "  OK    ", "  FALLA ") & m)
             If Not c Then
-                nqi += 1
+                Fallas += 1
             End If
         End Sub
 
-        Friend Sub nqp(o As Object, metodo As String)
-            nqj.Invoke(o, metodo, New Object() {Nothing, EventArgs.Empty})
+        Friend Sub InvocarManejador(o As Object, metodo As String)
+            Invocar.Invoke(o, metodo, New Object() {Nothing, EventArgs.Empty})
         End Sub
 
-        Friend Sub nqq(sender As Object, e As EventArgs)
-            nqr()
+        Friend Sub Vigilar(sender As Object, e As EventArgs)
+            Atender()
         End Sub
 
-        Friend Sub nqr()
+        Friend Sub Atender()
             For Each d As String In AtenderDialogosNativos()
                 Escribir("    " & d)
             Next
 
-            Dim aviso As ajs = Nothing
+            Dim aviso As ClicAviso = Nothing
             ' Iterates over a snapshot because closing a form inside the loop changes
             ' Application.OpenForms, and the live collection would throw.
             For Each ventana As Form In Application.OpenForms.Cast(Of Form)().ToList()
@@ -705,26 +705,26 @@ Partial Public Module QaRecorrido
                     Dim vueltas As Integer = 0
                     ' A form's tick count starts at 0 when it is missing from the dictionary. It
                     ' only rises on ticks where the form is visible and not in conocidas.
-                    nqk.TryGetValue(ventana, vueltas)
+                    VueltasPorVentana.TryGetValue(ventana, vueltas)
                     vueltas += 1
-                    nqk(ventana) = vueltas
+                    VueltasPorVentana(ventana) = vueltas
                     Try
                         If TypeOf ventana Is ArticuloPreciosRangoForm Then
                             ' Price-range forms are captured on their 8th tick and closed on their
                             ' 20th.
-                            If vueltas = 8 Then nql.Invoke(ventana, nqm)
+                            If vueltas = 8 Then Marcar.Invoke(ventana, NombreCaptura)
                             If vueltas = 20 Then ventana.Close()
                         ElseIf ventana.FormBorderStyle = FormBorderStyle.FixedDialog Then
                             ' A fresh holder is made for each dialog, so the queued click goes to
                             ' that dialog's OK button and not to one found later in the loop.
-                            aviso = New ajs(aviso)
-                            aviso.nqv = BotonesDentro(ventana).FirstOrDefault(Function(b) b.Visible AndAlso b.DialogResult = DialogResult.OK)
-                            If aviso.nqv IsNot Nothing Then
+                            aviso = New ClicAviso(aviso)
+                            aviso.Boton = BotonesDentro(ventana).FirstOrDefault(Function(b) b.Visible AndAlso b.DialogResult = DialogResult.OK)
+                            If aviso.Boton IsNot Nothing Then
                                 ' Dialogs with a visible OK button are captured on their 6th tick
                                 ' and accepted on their 12th. Fixed dialogs without such a button
                                 ' are left open.
-                                If vueltas = 6 Then nql.Invoke(ventana, "aviso-" & ventana.GetType().Name)
-                                If vueltas = 12 Then ventana.BeginInvoke(New Action(AddressOf aviso.nqw))
+                                If vueltas = 6 Then Marcar.Invoke(ventana, "aviso-" & ventana.GetType().Name)
+                                If vueltas = 12 Then ventana.BeginInvoke(New Action(AddressOf aviso.Clic))
                             End If
                         End If
                     Catch ex As Exception
@@ -735,64 +735,64 @@ Partial Public Module QaRecorrido
         End Sub
     End Class
 
-    Friend NotInheritable Class ajr
+    Friend NotInheritable Class MetodoPorNombre2
 
-        Public nqs As String
-        Public nqt As Object()
+        Public Nombre As String
+        Public Argumentos As Object()
 
-        Public Sub New(origen As ajr)
+        Public Sub New(origen As MetodoPorNombre2)
             If origen IsNot Nothing Then
-                nqs = origen.nqs
-                nqt = origen.nqt
+                Nombre = origen.Nombre
+                Argumentos = origen.Argumentos
             End If
         End Sub
 
-        Friend Function nqu(x As Reflection.MethodInfo) As Boolean
+        Friend Function Coincide(x As Reflection.MethodInfo) As Boolean
             ' Matches on name and parameter count only. Overloads with the same count are not told
             ' apart.
-            Return x.Name = nqs AndAlso x.GetParameters().Length = nqt.Length
+            Return x.Name = Nombre AndAlso x.GetParameters().Length = Argumentos.Length
         End Function
     End Class
 
-    Friend NotInheritable Class ajs
+    Friend NotInheritable Class ClicAviso
 
-        Public nqv As Button
+        Public Boton As Button
 
-        Public Sub New(origen As ajs)
+        Public Sub New(origen As ClicAviso)
             If origen IsNot Nothing Then
-                nqv = origen.nqv
+                Boton = origen.Boton
             End If
         End Sub
 
-        Friend Sub nqw()
-            nqv.PerformClick()
+        Friend Sub Clic()
+            Boton.PerformClick()
         End Sub
     End Class
 
-    Friend NotInheritable Class ajt
+    Friend NotInheritable Class PreciosRangoArticulos
 
-        Public nqx As ArticulosForm
+        Public Articulos As ArticulosForm
         Public nqy As Dictionary(Of Integer, Integer)
-        Public nqz As ajq
+        Public Recorrido As RecorridoPreciosRango
         Public nra As Action
         Public nrb As Func(Of (String, Integer, Integer), Boolean)
 
-        Public Sub New(origen As ajt)
+        Public Sub New(origen As PreciosRangoArticulos)
             If origen IsNot Nothing Then
-                nqx = origen.nqx
+                Articulos = origen.Articulos
                 nqy = origen.nqy
             End If
         End Sub
 
-        Friend Sub nrc()
-            nqz.nqn.Invoke(nqx, "AbrirPreciosRango")
+        Friend Sub AbrirPreciosRango()
+            Recorrido.Pulsar.Invoke(Articulos, "AbrirPreciosRango")
         End Sub
 
-        Friend Sub nrd()
-            nqz.nqn.Invoke(nqx, "AbrirPreciosRango")
+        Friend Sub AbrirPreciosRango2()
+            Recorrido.Pulsar.Invoke(Articulos, "AbrirPreciosRango")
         End Sub
 
-        Friend Function nre(x As (String, Integer, Integer)) As Boolean
+        Friend Function TieneClave(x As (String, Integer, Integer)) As Boolean
             ' Keys on the second tuple element. The string and third element play no part in the
             ' match.
             Return nqy.ContainsKey(x.Item2)
