@@ -5,7 +5,7 @@ Imports Npgsql
 Namespace TELTAREL
 
     ''' <summary>
-    ''' Fase 1A · Actualización automática del catálogo SAT de productos y servicios
+    ''' Actualización automática del catálogo SAT de productos y servicios
     ''' (c_ClaveProdServ) directamente desde el portal del SAT, sin intervención manual.
     ''' Descarga el archivo oficial (catCFDI_V_4 xls) de Anexo 20, lo parsea con
     ''' ExcelDataReader y reconstruye la tabla cat_sat_clave_prod_serv en BD.
