@@ -109,7 +109,7 @@ Public Class AlcanceMiddleware
             context.Response.StatusCode = 403
             context.Response.ContentType = "application/json; charset=utf-8"
             Await context.Response.WriteAsync(
-                System.Text.Json.JsonSerializer.Serialize(New cr(Of String)(motivo)))
+                System.Text.Json.JsonSerializer.Serialize(New CuerpoError(Of String)(motivo)))
             Return
         End If
         Await _siguiente(context)

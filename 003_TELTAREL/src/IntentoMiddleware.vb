@@ -157,12 +157,12 @@ Public Class IntentoMiddleware
                             reader.Close()
                             context.Response.StatusCode = 409
                             context.Response.Headers("X-TELTAREL-Intento-Reintentar") = "1"
-                            Await context.Response.WriteAsJsonAsync(New cr(Of String)("La operacion anterior no se completo; vuelve a intentarlo."))
+                            Await context.Response.WriteAsJsonAsync(New CuerpoError(Of String)("La operacion anterior no se completo; vuelve a intentarlo."))
                             Return
                         End If
                         If Not String.Equals(reader.GetString(4), Left(ruta, 200), StringComparison.OrdinalIgnoreCase) Then
                             context.Response.StatusCode = 422
-                            Await context.Response.WriteAsJsonAsync(New cr(Of String)("Ese identificador de operacion ya se uso para otra cosa."))
+                            Await context.Response.WriteAsJsonAsync(New CuerpoError(Of String)("Ese identificador de operacion ya se uso para otra cosa."))
                             Return
                         End If
                         ' Any other state is still running, so the loop waits and reads again.
@@ -183,7 +183,7 @@ Public Class IntentoMiddleware
             If DateTime.Now > limite Then
                 context.Response.StatusCode = 409
                 context.Response.Headers("X-TELTAREL-Intento-EnCurso") = "1"
-                Await context.Response.WriteAsJsonAsync(New cr(Of String)("La operacion sigue en proceso; espera un momento antes de repetirla."))
+                Await context.Response.WriteAsJsonAsync(New CuerpoError(Of String)("La operacion sigue en proceso; espera un momento antes de repetirla."))
                 Return
             End If
             Await Task.Delay(300)

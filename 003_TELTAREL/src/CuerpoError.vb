@@ -3,7 +3,7 @@ Namespace TELTAREL
 ''' Cuerpo de error que los middlewares escriben por su cuenta: {"Mensaje": ...}, el mismo campo
 ''' que el cliente lee de ErrorResponseDTO.
 ''' </summary>
-Public Class cr(Of T)
+Public Class CuerpoError(Of T)
     Public Property Mensaje As T
 
     Public Sub New(mensaje As T)
