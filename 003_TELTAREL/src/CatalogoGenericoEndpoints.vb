@@ -204,7 +204,7 @@ Public Module CatalogoGenericoEndpoints
         ' Un solo endpoint y un solo POST para todos los catalogos simples. "Alta"/"Edicion" ya no es un
         ' concepto del modelo: el cliente manda el Id (> 0 = editar, 0 = crear). Se valida VIEJO -> NUEVO:
         ' primero el gating amplio actual (el permiso de escritura de la tabla -> el mismo permMap del
-        ' cliente, que es tambien la forma en que se recibiran los catalogos simples del PIN, etapa 4),
+        ' cliente, que es tambien la forma en que se recibiran los catalogos simples),
         ' luego la autorizacion fina nueva. Las tablas ya migradas a su CRUD propio quedan FUERA de
         ' TablasCatalogoSimplePermitidas (su guardado vive en esos controladores, p.ej. UnidadMedidaController).
         app.MapPost("/api/catalogos/simple/guardar", Function(req As GuardarCatalogoSimpleRequestDTO) As IResult

@@ -2,7 +2,7 @@ Imports Microsoft.AspNetCore.Builder
 Imports Microsoft.AspNetCore.Http
 
 Namespace TELTAREL
-''' <summary>Codigo sugerido/auto-asignado por catalogo (issue 082). GET /api/codigos/siguiente?catalogo=...</summary>
+''' <summary>Codigo sugerido/auto-asignado por catalogo. GET /api/codigos/siguiente?catalogo=...</summary>
 Public Class CodigoSugeridoDTO
     Public Property Codigo As String
 End Class

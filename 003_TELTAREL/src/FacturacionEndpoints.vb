@@ -440,7 +440,7 @@ Public Module FacturacionEndpoints
         app.MapGet("/api/facturacion/panel", Function(sucursalId As Integer?, estado As String,
             desde As DateTime, hasta As DateTime, ticketsSinPedir As Boolean?,
             cajaId As Integer?, cobros As Boolean?)
-            ' Etapa 5: quien solo puede facturar capturados (sin el alcance
+            ' Quien solo puede facturar capturados (sin el alcance
             ' general de consulta) entra a su turno - documentos con la forma
             ' de pago alcanzable por la caja del turno; abre desde su forma de
             ' pago, su caja y su sucursal.

@@ -138,7 +138,7 @@ Public Module ImportacionesEndpoints
         ' Bitácora de importaciones: registra la ejecución de imp*/cr* con el
         ' XML de permisos vivo, el acta de arranque de ese momento y el historial
         ' de versiones de la app activas. Sirve para reconstruir las etapas de
-        ' implementación (ver Comentarios/PLAN-Declaraciones-Importaciones.md).
+        ' implementación.
         app.MapPost("/api/importaciones/ejecucion",
             Function(req As ActaArranquePos.RegistrarEjecucionImportacionDTO) As IResult
                 ' El aplicador flashea la base al implementador… y, para recuperar
@@ -175,8 +175,8 @@ Public Module ImportacionesEndpoints
         ' Crear una empresa (esquema + catálogos base vía --preparar-base, que
         ' no pisa y también sirve para preparar una existente). Solo el SuperAdmin.
         ' Root-safe: NO reinicia el servicio (systemctl restart truena el ciclo de
-        ' vida → el navegador no recupera la respuesta; ver PLAN Tandas TestLocal/
-        ' Diagnostico/Creacion). Se lanza el importador por proceso para que escriba
+        ' vida → el navegador no recupera la respuesta).
+        ' Se lanza el importador por proceso para que escriba
         ' al esquema y la empresa aparece sola en el selector de /api/sistema/empresas
         ' (catálogo que rearma el timer, ~1 min).
         app.MapPost("/api/implementacion/crear-empresa",
@@ -200,7 +200,7 @@ Public Module ImportacionesEndpoints
                     ' une una existente a través de este flujo). Una crear sin esquema
                     ' nuevo sería un swap de codigoBd que el servicio NO recarga; ese
                     ' caso futuro se implementaría con recargar solo la conexión, no
-                    ' con un restart (ver PLAN Tandas TestLocal).
+                    ' con un restart.
                     If SistemaBootstrap.ExisteEsquema(esquema) Then _
                         Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "El esquema '" & esquema & "' ya existe en esta base."})
 

@@ -2,7 +2,7 @@ Imports Microsoft.AspNetCore.Builder
 Imports Microsoft.AspNetCore.Http
 
 Namespace TELTAREL
-''' <summary>Sistema - cambio de contraseña propia (Tarea 6).</summary>
+''' <summary>Sistema - cambio de contraseña propia.</summary>
 Public Module MiPasswordEndpoints
 
     Public Sub Mapear(app As WebApplication)

@@ -142,7 +142,7 @@ namespace TELTAREL
                 }
             });
 
-            // === EMPLEADOS (fase 2) ===
+            // === EMPLEADOS ===
             app.MapGet("/api/nomina/empleados", (int? sucursalId, string filtroTexto, bool? incluirInactivos) =>
             {
                 var check = PermisosApi.Denegado("nomEmpleados", "nomPrenomina");
@@ -253,7 +253,7 @@ namespace TELTAREL
                 return Results.Ok();
             });
 
-            // === JEFES DE ÁREA por sucursal (fase 2) ===
+            // === JEFES DE ÁREA por sucursal ===
             app.MapGet("/api/nomina/jefes", (int? sucursalId) =>
             {
                 var check = PermisosApi.Denegado("nomCatalogos");
@@ -283,7 +283,7 @@ namespace TELTAREL
                 return Results.Ok();
             });
 
-            // === CONCEPTOS de nómina y variables del sistema (fase 3) ===
+            // === CONCEPTOS de nómina y variables del sistema ===
             app.MapGet("/api/nomina/conceptos", (bool? incluirInactivos) =>
             {
                 var check = PermisosApi.Denegado("nomConceptos", "nomPrenomina");
@@ -335,7 +335,7 @@ namespace TELTAREL
                 }
             });
 
-            // === REGLAS de nómina (fase 3) ===
+            // === REGLAS de nómina ===
             app.MapGet("/api/nomina/reglas", (bool? incluirInactivas) =>
             {
                 var check = PermisosApi.Denegado("nomConceptos");
@@ -375,7 +375,7 @@ namespace TELTAREL
             });
 
 
-            // === PRENÓMINA (fase 4): cálculo, captura de periodo y cierre ===
+            // === PRENÓMINA: cálculo, captura de periodo y cierre ===
             app.MapPost("/api/nomina/prenomina/calcular", (PrenominaRequestDTO dto) =>
             {
                 var check = PermisosApi.Denegado("nomPrenomina");
@@ -456,7 +456,7 @@ namespace TELTAREL
                 });
             });
 
-            // === MOVIMIENTOS OPERATIVOS de la prenómina (fase 5) ===
+            // === MOVIMIENTOS OPERATIVOS de la prenómina ===
             app.MapPost("/api/nomina/prenomina/captura", (PrenominaCapturaDTO dto) =>
             {
                 var check = PermisosApi.Denegado("nomPrenomina");
@@ -584,7 +584,7 @@ namespace TELTAREL
                 }
             });
 
-            // === PRÉSTAMOS a empleado (fase 5) ===
+            // === PRÉSTAMOS a empleado ===
             app.MapGet("/api/nomina/prestamos", (int? empleadoId, int? sucursalId, string estado) =>
             {
                 var check = PermisosApi.Denegado("nomPrestamos");
@@ -678,7 +678,7 @@ namespace TELTAREL
                 return Results.Ok();
             });
 
-            // === ADELANTOS a empleado (fase 5) ===
+            // === ADELANTOS a empleado ===
             app.MapGet("/api/nomina/adelantos", (int? empleadoId, int? sucursalId, string estado) =>
             {
                 var check = PermisosApi.Denegado("nomAdelantos");
@@ -737,7 +737,7 @@ namespace TELTAREL
                 }
             });
 
-            // === VACACIONES y PERMISOS (fase 5) ===
+            // === VACACIONES y PERMISOS ===
             app.MapGet("/api/nomina/vacaciones", (int? empleadoId, int? sucursalId, string estado) =>
             {
                 var check = PermisosApi.Denegado("nomVacacionesPermisos");
@@ -829,7 +829,7 @@ namespace TELTAREL
                 }
             });
 
-            // === REPORTES y consultas de nómina (fase 6) ===
+            // === REPORTES y consultas de nómina ===
             app.MapGet("/api/nomina/reportes/asistencia", (DateTime desde, DateTime hasta, int? empleadoId, int? sucursalId, bool? soloIncidencias) =>
             {
                 var check = PermisosApi.Denegado("nomReportes");
@@ -920,7 +920,7 @@ namespace TELTAREL
                 return Results.Ok(recibo);
             });
 
-            // === CFDI 4.0 / nómina (fase 7): emisores, sucursales, datos fiscales y timbrado ===
+            // === CFDI 4.0 / nómina: emisores, sucursales, datos fiscales y timbrado ===
             app.MapGet("/api/nomina/fiscal/emisores", () =>
             {
                 var check = PermisosApi.Denegado("nomFiscal");

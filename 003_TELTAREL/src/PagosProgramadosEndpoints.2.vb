@@ -2,7 +2,7 @@ Imports Microsoft.AspNetCore.Builder
 Imports Microsoft.AspNetCore.Http
 
 Namespace TELTAREL
-''' <summary>Sprint 7 Tarea 4 — Pagos Programados (Mayor) + Pagos del Día.</summary>
+''' <summary>Pagos Programados (Mayor) + Pagos del Día.</summary>
 Public Module PagosProgramadosEndpoints
 
     Public Sub Mapear(app As WebApplication)

@@ -29,7 +29,7 @@ Public Class RestaurarPlantillaTicketRequestDTO
 End Class
 
 ' ======================================================================
-' Tarea 4 — Simulador de plantillas
+' Simulador de plantillas
 ' ======================================================================
 Public Class DocumentoSimuladorDTO
     Public Property Id As Long

@@ -30,17 +30,17 @@ Public Class ImportarAbaRequestDTO
     Public Property CarpetaFotos As String = ""
     Public Property SoloFotos As Boolean = False
     Public Property SoloExistencias As Boolean = False
-    ''' <summary>Trilla 2 fase 1: si se inyecta la foto de existencias, aplica el
+    ''' <summary>Si se inyecta la foto de existencias, aplica el
     ''' cuadre real con kardex datado (registros de traspaso, día de la foto) de
     ''' los diferenciales contra inventario actual.</summary>
     Public Property AplicarCuadre As Boolean = False
-    ''' <summary>Trilla 2 fase 3: con el cuadre real y CeroConKardex, los artículos
+    ''' <summary>Con el cuadre real y CeroConKardex, los artículos
     ''' que la foto no reporta se entienden en existencia 0 y salen en diferencia,
     ''' medidos desde el último día sin movimiento.</summary>
     Public Property CeroAusentes As Boolean = True
-    ''' <summary>Trilla 2 fase 5: si se inyecta la foto de saldos de cartera, la
+    ''' <summary>Si se inyecta la foto de saldos de cartera, la
     ''' cuadra contra cuentas por cobrar/pagar reales; aplicar deja la cuenta
-    ''' puente (310/212) como contrapartida. Comparte CorridaId con la fase 1.</summary>
+    ''' puente (310/212) como contrapartida. Comparte CorridaId con el cuadre de existencias (AplicarCuadre).</summary>
     Public Property SoloSaldos As Boolean = False
 End Class
 
@@ -57,10 +57,10 @@ End Class
 Public Class CuadreExistenciasRequestDTO
     Public Property Filas As New List(Of CuadreExistenciasAbaPos.FilaFotoExistenciaDTO)
     Public Property Aplicar As Boolean
-    ''' <summary>Trilla 2 fase 3 sobre el stock completo: ceros operativos para
+    ''' <summary>Sobre el stock completo: ceros operativos para
     ''' los artículos no listados, con kardex y hasta el día de la foto.</summary>
     Public Property CeroAusentes As Boolean = True
-    ''' <summary>Reusa una CorridaId del bodegazo (fase 4) vigente: así el cuadre
+    ''' <summary>Reusa una CorridaId del bodegazo vigente: así el cuadre
     ''' de inventario (registros) y la compra-ventas (documentos) quedan ligados
     ''' por el mismo identificador y la reversa desovilla uno junto al otro.</summary>
     Public Property CorridaId As String = ""
