@@ -239,11 +239,10 @@ Public Module SoporteRemotoEndpoints
                         datos = Await lector.Leer(19)
                         reenviar = True
                     Case 2 ' SetEncodings
-                        Dim c = Await lector.Leer(3)
-                        Dim n = (CInt(c(1)) << 8) Or CInt(c(2))
-                        Dim body As IEnumerable(Of Byte) = c
-                        Dim b As Byte() = Await lector.Leer(4 * n)
-                        datos = body.Concat(b).ToArray
+                        Dim encabezado = Await lector.Leer(3)
+                        Dim cantidad = (CInt(encabezado(1)) << 8) Or CInt(encabezado(2))
+                        Dim codificaciones As Byte() = Await lector.Leer(4 * cantidad)
+                        datos = encabezado.Concat(codificaciones).ToArray
                         reenviar = True
                     Case 3 ' FramebufferUpdateRequest
                         datos = Await lector.Leer(9)
@@ -258,36 +257,33 @@ Public Module SoporteRemotoEndpoints
                         datos = Await lector.Leer(5)
                         reenviar = control
                     Case 6 ' Cliente Cortado
-                        Dim p7 = Await lector.Leer(7)
-                        Dim texto = CInt(LeerU32(p7.Skip(3).ToArray))
-                        If texto > 1000000 Then Exit Do ' mas de un millon: algo anduvo mal
-                        Dim body As IEnumerable(Of Byte) = p7
-                        Dim b As Byte() = Await lector.Leer(texto)
-                        datos = body.Concat(b).ToArray
+                        Dim encabezado = Await lector.Leer(7)
+                        Dim largo = CInt(LeerU32(encabezado.Skip(3).ToArray))
+                        If largo > 1000000 Then Exit Do ' mas de un millon: algo anduvo mal
+                        Dim texto As Byte() = Await lector.Leer(largo)
+                        datos = encabezado.Concat(texto).ToArray
                         reenviar = control
                     Case 248
                         Dim k = Await lector.Leer(1)
                         If k(0) <> 0 Then Exit Do
-                        Dim body As IEnumerable(Of Byte) = k
                         Dim b As Byte() = Await lector.Leer(10)
-                        datos = body.Concat(b).ToArray
+                        datos = k.Concat(b).ToArray
                         reenviar = control
                     Case 250
                         datos = Await lector.Leer(3)
                         reenviar = control
                     Case 251 ' SetDesktopSize
-                        Dim seguridadVacio = Await lector.Leer(7)
-                        Dim body As IEnumerable(Of Byte) = seguridadVacio
-                        Dim pad As Byte() = Await lector.Leer(16 * seguridadVacio(5))
-                        datos = body.Concat(pad).ToArray
+                        Dim encabezado = Await lector.Leer(7)
+                        Dim pantallas As Byte() = Await lector.Leer(16 * encabezado(5))
+                        datos = encabezado.Concat(pantallas).ToArray
                         reenviar = control
                     Case Else ' lo que venga: se manda asi como llego
                         If Not control Then Exit Do
                         Await vnc.WriteAsync(New Byte() {tipo}, ct)
                         While True
-                            Dim encodeda64 = Await lector.LeerLoQueHaya
-                            If encodeda64 Is Nothing Then Exit Do
-                            Await vnc.WriteAsync(encodeda64, ct)
+                            Dim bloque = Await lector.LeerLoQueHaya
+                            If bloque Is Nothing Then Exit Do
+                            Await vnc.WriteAsync(bloque, ct)
                         End While
                 End Select
                 If reenviar Then
@@ -334,17 +330,16 @@ Public Module SoporteRemotoEndpoints
 
         ' toma lo que haya en el buffer q llego, o bloquea hasta q llegue algo nuevo
         Public Async Function LeerLoQueHaya() As Task(Of Byte())
-            Dim huboNuevo As Boolean
+            Dim visorCerro As Boolean
             If _buf.Length - _pos = 0 Then
-                huboNuevo = Not Await Llenar()
+                visorCerro = Not Await Llenar()
             Else
-                huboNuevo = False
+                visorCerro = False
             End If
-            If huboNuevo = True Then
+            If visorCerro = True Then
                 Return Nothing
             End If
-            Dim lo_que_hay As Byte() = Await Leer(_buf.Length - _pos)
-            Return lo_que_hay
+            Return Await Leer(_buf.Length - _pos)
         End Function
     End Class
 
