@@ -21,18 +21,18 @@ Module Program
         If args.Contains("--generar-token", StringComparer.OrdinalIgnoreCase) Then
             ' An empty or missing value falls back to the "automatizacion" label. Only one token
             ' command runs per start, checked in this order: generate, revoke, list.
-            Dim et As String = ValorArg(args, "--generar-token")
-            If et = "" Then et = "automatizacion"
-            Dim bq As String = ApiTokenServidor.Generar(et)
-            Console.WriteLine("TOKEN (guardalo, no se vuelve a mostrar): " & bq)
-            Console.WriteLine("Etiqueta: " & et & "   Archivo: " & ApiTokenServidor.Archivo)
+            Dim etiqueta As String = ValorArg(args, "--generar-token")
+            If etiqueta = "" Then etiqueta = "automatizacion"
+            Dim token As String = ApiTokenServidor.Generar(etiqueta)
+            Console.WriteLine("TOKEN (guardalo, no se vuelve a mostrar): " & token)
+            Console.WriteLine("Etiqueta: " & etiqueta & "   Archivo: " & ApiTokenServidor.Archivo)
             Return
         End If
         If args.Contains("--revocar-token", StringComparer.OrdinalIgnoreCase) Then
-            ' With no value after the flag, rv is "" and the "not found" message is printed.
-            Dim rv As String = ValorArg(args, "--revocar-token")
-            Console.WriteLine(If(ApiTokenServidor.Revocar(rv), "Revocado: " & rv,
-                                 "No se encontro un token vigente con id " & rv))
+            ' With no value after the flag, tokenId is "" and the "not found" message is printed.
+            Dim tokenId As String = ValorArg(args, "--revocar-token")
+            Console.WriteLine(If(ApiTokenServidor.Revocar(tokenId), "Revocado: " & tokenId,
+                                 "No se encontro un token vigente con id " & tokenId))
             Return
         End If
         If args.Contains("--listar-tokens", StringComparer.OrdinalIgnoreCase) Then
