@@ -239,10 +239,10 @@ Public Class AlcanceMiddleware
                 cn.Open()
                 Using cmd As New NpgsqlCommand(sql, cn)
                     cmd.Parameters.AddWithValue("@id", id)
-                    Dim obj = cmd.ExecuteScalar()
+                    Dim sucursal = cmd.ExecuteScalar()
                     ' Both a missing row and a NULL column give Nothing.
-                    If obj Is Nothing OrElse IsDBNull(obj) Then Return Nothing
-                    Return Convert.ToInt32(obj)
+                    If sucursal Is Nothing OrElse IsDBNull(sucursal) Then Return Nothing
+                    Return Convert.ToInt32(sucursal)
                 End Using
             End Using
         Catch
@@ -262,10 +262,10 @@ Public Class AlcanceMiddleware
                 cn.Open()
                 Using cmd As New NpgsqlCommand(sql, cn)
                     cmd.Parameters.AddWithValue("@id", id)
-                    Dim obj = cmd.ExecuteScalar()
+                    Dim encontrado = cmd.ExecuteScalar()
                     ' A name that is found is wrapped in double quotes. Otherwise the bare id is
                     ' shown, for example 7.
-                    If obj IsNot Nothing AndAlso Not IsDBNull(obj) Then Return """" & obj.ToString() & """"
+                    If encontrado IsNot Nothing AndAlso Not IsDBNull(encontrado) Then Return """" & encontrado.ToString() & """"
                 End Using
             End Using
         Catch
