@@ -62,7 +62,7 @@ Public Module CobranzaOperacionesPos
 
     ''' <summary>
     ''' Registra el anticipo — el importe que llega antes de que haya ninguna
-    ''' factura — y lo deja disponible para aplicarse despues (Fase B).
+    ''' factura — y lo deja disponible para aplicarse despues.
     '''
     ''' El dinero del anticipo sale o entra de UN solo canal, o la caja del dia
     ''' o una cuenta de tesoreria (cheques de terceros, SPEI), y eso lo eliges al
@@ -779,7 +779,7 @@ Public Module CobranzaOperacionesPos
     End Function
 
     ' ──────────────────────────────────────────────────────────────
-    ' Fase C: cheque devuelto
+    ' Cheque devuelto
     ' ──────────────────────────────────────────────────────────────
 
     ''' <summary>

@@ -306,7 +306,7 @@ ORDER BY a.ruta_orden"
 
 #End Region
 
-#Region "SALDOS Y REPORTES - ETAPA 2"
+#Region "SALDOS Y REPORTES"
 
     ''' <summary>
     ''' Saldos por cuenta, acumulando los movimientos de sus cuentas hijas, solo para los

@@ -5,7 +5,7 @@ Imports Npgsql
 Partial Public Module ImportacionesServerPos
 
     ' =================================================================================
-    '  FASE 4 - CUADRE: REEMPLAZO COMPLETO CONTRA LA FOTO DE KEPLER
+    '  CUADRE: REEMPLAZO COMPLETO CONTRA LA FOTO DE KEPLER
     ' =================================================================================
 
     Private Function CuadrarContraFotoKepler(cnPg As NpgsqlConnection, cnMy As NpgsqlConnection, empresaId As Integer) As ResultadoImportacionDTO

@@ -1,7 +1,7 @@
 Imports Npgsql
 
 ''' <summary>
-''' PresentacionesPos — variantes de la MISMA mercancia (Fase 48).
+''' PresentacionesPos — variantes de la MISMA mercancia.
 '''
 ''' Una 'presentacion' NO es un articulo distinto: es el mismo producto
 ''' empacado distinto (bulto 25kg, pieza, saco). Este modulo provee las
@@ -127,7 +127,7 @@ LEFT JOIN LATERAL (SELECT
     ''' Factor real de un item, clasificado por UNIDAD BASE: si el articulo es
     ''' una presentacion (factor distinto de 1 y unidad base distinta de la del
     ''' producto base), el factor real es presentacion_factor; si no, 1.
-    ''' Usado uniformemente en ventas, cotizaciones, recepcion y cierre (Fase 48).
+    ''' Usado uniformemente en ventas, cotizaciones, recepcion y cierre.
     ''' </summary>
     Public Function FactorReal(ByVal cn As NpgsqlConnection, ByVal tx As NpgsqlTransaction, ByVal articuloId As Integer) As Decimal
         Using _com As New NpgsqlCommand("SELECT pu.pf_real FROM cat_articulos a " & SqlJoinsUnidades("a") & " WHERE a.id=@id", cn, tx)
@@ -181,7 +181,7 @@ WHERE a.id=@id", cn)
     End Function
 
     ''' <summary>Mercancia compartida (mismo producto base), existencia y peso
-    ''' equivalente de cada hermano, por almacen si se indica (Fase 48).</summary>
+    ''' equivalente de cada hermano, por almacen si se indica.</summary>
     Public Function ObtenerHermanos(ByVal articuloId As Integer, Optional ByVal almacenId As Integer? = Nothing) As DataTable
         Dim _dt As New DataTable
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion
@@ -217,7 +217,7 @@ ORDER BY h.presentacion_factor, h.codigo"
 
 #End Region
 
-#Region "Fase 48: presentaciones de venta (opciones para el screener del POS)"
+#Region "Presentaciones de venta (opciones para el screener del POS)"
 
     Public Class PresentacionesDeVentaDTO
         Public Property Aplica As Boolean

@@ -1,6 +1,6 @@
 Imports Npgsql
 
-'Reporteria POS Fase E, columna compras: solo lectura sobre lo escrito en Fases A-D.
+'Reporteria POS, columna compras: solo lectura sobre los documentos y pagos ya guardados.
 'Rastreo de cadena (ven_documentos / ven_documentos_detalle) + saldo/aplicaciones +
 'compras por proveedor + compras por articulo + antiguedad de saldos + pendientes de
 'compra (renglones). Filtro de empresa con el helper Sesion.FragmentoFiltroEmpresa.

@@ -1,11 +1,11 @@
 Imports Npgsql
 
 ''' <summary>
-''' Historial laboral del empleado (FASE 3): SALARIO (S.B.C., continuo por vigencia)
+''' Historial laboral del empleado: SALARIO (S.B.C., continuo por vigencia)
 ''' y ADSCRIPCIÓN (cuándo entró a qué puesto/sucursal/jefe). Mismo patrón
 ''' one-line-per-fact de Infonavit/FONACOT: cada cambio inserta una fila nueva y
 ''' cierra la anterior (vigencia_hasta). Servirá después para generar los movimientos
-''' IMSS (Fase 5) y jalar datos en la carta laboral (Fase 7).
+''' IMSS y jalar datos en la carta laboral.
 ''' </summary>
 Public Module RhHistorialLaboralPos
 

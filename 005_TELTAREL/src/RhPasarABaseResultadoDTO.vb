@@ -1,4 +1,4 @@
-' Fase 1+2 de PASAR_A_BASE: resultado del pase.
+' Resultado de PasarArchivosABase: los archivos pendientes que se pasaron a la base.
 Public Class RhPasarABaseResultadoDTO
     Public Property Pendientes As Integer
     Public Property Pasados As Integer

@@ -1,4 +1,4 @@
-'Reporteria POS Fase E: solo lectura, caminando ven_documentos.documento_referencia_id
+'Reporteria POS: solo lectura, caminando ven_documentos.documento_referencia_id
 'y las aplicaciones de pagos (cob_documentos_aplicaciones).
 Public Class SeguimientoCompraDTO
 	Public Property RaizDocumentoId As Long

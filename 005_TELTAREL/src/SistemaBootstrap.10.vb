@@ -18,7 +18,7 @@ Partial Public Module SistemaBootstrap
     End Sub
 
     '==========================================================================
-    '  FASE 7 - BANCOS Y TERMINALES (DATOS)
+    '  BANCOS Y TERMINALES (DATOS)
     '  Catálogo de bancos mexicanos y formas de pago que causan comisión
     '  de terminal.
     '==========================================================================
@@ -305,7 +305,7 @@ ORDER BY ruta_orden"
         Console.Write(sb.ToString)
     End Sub
     '==========================================================================
-    '  FASE 2 - INVENTARIO: estructura de almacenes, detalle de documentos
+    '  INVENTARIO: estructura de almacenes, detalle de documentos
     '  (factor de conversión, kits y promociones) y presentaciones.
     '--------------------------------------------------------------------------
 
@@ -453,7 +453,7 @@ WHERE a.id = dd.articulo_id
     End Function
 
     '==========================================================================
-    '  AplicarCxCCxPPos - Fase 3: estructura de CxC/CxP (anticipos, cobranza
+    '  AplicarCxCCxPPos: estructura de CxC/CxP (anticipos, cobranza
     '  y movimientos fiscales).
     '==========================================================================
     Public Sub AplicarCxCCxPPos()

@@ -289,7 +289,7 @@ Partial Public Module SistemaBootstrap
     ''' </summary>
     Private Sub AsegurarEstructuraFacturacionElectronica(cn As NpgsqlConnection)
 
-        ' Fase 9: las credenciales de Facturama ya no viven en tes_empresas;
+        ' Las credenciales de Facturama ya no viven en tes_empresas;
         ' se eliminan esas columnas.
         If ExisteTabla(cn, BaseDatos, "tes_empresas") Then
             ' Each DROP is guarded by its own check, so the step can run again once the columns
@@ -475,7 +475,7 @@ WHERE NOT EXISTS (SELECT 1 FROM sis_conexiones_importacion WHERE codigo='CHECADO
             Ejecutar(cn, "ALTER TABLE ven_documentos ADD COLUMN fecha_vencimiento DATE NULL")
         End If
 
-        ' Fase 7C-1B: Envio a domicilio
+        ' Envio a domicilio
         If ExisteTabla(cn, BaseDatos, "ven_documentos") AndAlso Not ExisteColumna(cn, BaseDatos, "ven_documentos", "envia_domicilio") Then
             Ejecutar(cn, "ALTER TABLE ven_documentos ADD COLUMN envia_domicilio boolean NOT NULL DEFAULT false")
         End If
@@ -483,17 +483,17 @@ WHERE NOT EXISTS (SELECT 1 FROM sis_conexiones_importacion WHERE codigo='CHECADO
             Ejecutar(cn, "ALTER TABLE ven_documentos ADD COLUMN direccion_entrega VARCHAR(255) NULL")
         End If
 
-        ' Fase 7C-1B2: Fecha de Envio. NULL = pendiente de envio.
+        ' Fecha de Envio. NULL = pendiente de envio.
         If ExisteTabla(cn, BaseDatos, "ven_documentos") AndAlso Not ExisteColumna(cn, BaseDatos, "ven_documentos", "fecha_envio") Then
             Ejecutar(cn, "ALTER TABLE ven_documentos ADD COLUMN fecha_envio DATE NULL")
         End If
 
-        ' Fase 7C-1B3: PesoTotal (DECIMAL(18,4)).
+        ' PesoTotal (DECIMAL(18,4)).
         If ExisteTabla(cn, BaseDatos, "ven_documentos") AndAlso Not ExisteColumna(cn, BaseDatos, "ven_documentos", "peso_total") Then
             ' NOT NULL DEFAULT sets existing documents to a weight of 0.
             Ejecutar(cn, "ALTER TABLE ven_documentos ADD COLUMN peso_total DECIMAL(18,4) NOT NULL DEFAULT 0.0000")
         End If
-        ' Fase 7C-1B4: Cantidad Referenciada (DECIMAL(18,6)) en el detalle.
+        ' Cantidad Referenciada (DECIMAL(18,6)) en el detalle.
         If ExisteTabla(cn, BaseDatos, "ven_documentos_detalle") AndAlso Not ExisteColumna(cn, BaseDatos, "ven_documentos_detalle", "cantidad_referenciada") Then
             ' Existing detail lines start with a referenced quantity of 0.
             Ejecutar(cn, "ALTER TABLE ven_documentos_detalle ADD COLUMN cantidad_referenciada DECIMAL(18,6) NOT NULL DEFAULT 0.000000")

@@ -338,7 +338,7 @@ Partial Public Module SistemaBootstrap
   CONSTRAINT fk_wha_canal_usuarios_canal FOREIGN KEY (canal_id) REFERENCES wha_canales(id) ON DELETE CASCADE
 );")
             Ejecutar(cn, "CREATE INDEX IF NOT EXISTS ix_wha_canal_usuarios_usuario ON wha_canal_usuarios (usuario_id)")
-            ' ---- bandeja inteligente de comprobantes (Fase B) -------------------------
+            ' ---- bandeja inteligente de comprobantes ----------------------------------
             ' Cada imagen/PDF que entra por WhatsApp queda aqui: se guarda el archivo ORIGINAL
             ' (jamas se modifica), se lee por OCR/IA en segundo plano y se propone la
             ' aplicacion de la cobranza con barras de seguridad. El estado describe en que

@@ -2,9 +2,9 @@ Imports Npgsql
 Imports Serilog
 
 ''' <summary>
-''' LOS CANALES DE WHATSAPP (Fase 1d).
+''' LOS CANALES DE WHATSAPP.
 '''
-''' Hasta la fase 1c, toda la empresa tenia UN solo numero de WhatsApp. Pero en la
+''' Sin canales, toda la empresa tenia UN solo numero de WhatsApp. Pero en la
 ''' vida real un negocio quiere varios numeros, y cada uno con su destino distinto:
 '''   - los recordatorios salen de un numero del area de COBRANZA;
 '''   - los comprobantes de pago cargados por el cliente llegan a un numero de
@@ -15,14 +15,14 @@ Imports Serilog
 ''' horario de trabajo, su limite de mensajes (el de Meta para numeros nuevos) y
 ''' los usuarios que atienden ahi. Como el numero de Meta y el identificador de
 ''' empresa no se hablan directo —que es justo el motivo de la cola de
-''' datos de la fase 1—, un canal nuevo le pertenece a una empresa y Meta nos manda
+''' datos—, un canal nuevo le pertenece a una empresa y Meta nos manda
 ''' el numero; este archivo es el que los enlaza.
 '''
 ''' Fuera del backend nunca se tocan wha_canales ni
 ''' wha_canal_usuarios: lo unico que usa el resto del sistema es la lista de canales
 ''' del usuario y el canal PREDETERMINADO de cada flujo, que son funciones estaticas
 ''' que reciben la conexion ya abierta, igual que ResolverSegmento y
-''' clientes_segmentos en la fase 1c.
+''' clientes_segmentos.
 ''' </summary>
 Public Module WhatsAppCanalesPos
 
@@ -56,7 +56,7 @@ Public Module WhatsAppCanalesPos
         Public Property Habilitado As Boolean = True
         ''' <summary>El phone_number_id que manda Meta: ES el identificador del canal.
         ''' Un canal NUEVO lo deja vacio hasta que se conecta su numero de WhatsApp
-        ''' Business; lo llena la fase 1b en el alta del numero. Se guarda igual que el
+        ''' Business; lo llena el alta del numero. Se guarda igual que el
         ''' resto de los ids de Meta, tal cual viene y sin mostrarlo en la pantalla.</summary>
         Public Property PhoneNumberId As String = ""
         ''' <summary>El WABA al que pertenece el numero.</summary>

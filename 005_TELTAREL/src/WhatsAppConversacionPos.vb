@@ -1,6 +1,6 @@
 Public Module WhatsAppConversacionPos
     ' =========================================================================
-    ' =       Conversación de WhatsApp — facturar por chat         FASE 2  =
+    ' =       Conversación de WhatsApp — facturar por chat                 =
     ' =========================================================================
     ' El hilo multi-mensaje que convierte los botones en algo vivo. El cliente
     ' entra por el mostrador; aquí escucha, pregunta y deja la factura hecha.

@@ -4,7 +4,7 @@ Imports Npgsql
 Public Module WhatsAppEventosPos
 
     ' ============================================================
-    '   WHATSAPP EVENTOS - fabrica de eventos y matriz (Fase 1)
+    '   WHATSAPP EVENTOS - fabrica de eventos y matriz
     '
     ' El mapa de donde, como y cuando cada proceso del sistema le
     ' habla al cliente por WhatsApp. Cada evento es el punto del

@@ -1,6 +1,6 @@
 Imports Npgsql
 
-''' <summary>Campo agrícola (cosechas Fase 12-3): ranchos → sectores y códigos de cultivo.
+''' <summary>Campo agrícola (cosechas): ranchos → sectores y códigos de cultivo.
 ''' Los sectores se generan solos al guardar el rancho; el código se sugiere con iniciales y se
 ''' puede sobrescribir (formato AgrOnline: 2 letras de rancho + 2 de producto + año + nº sector
 ''' + nº cultivo, p. ej. PAAL050101).</summary>
