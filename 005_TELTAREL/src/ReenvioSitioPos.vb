@@ -128,8 +128,8 @@ SELECT s.id, s.codigo::text, COALESCE(NULLIF(s.nombre,''), s.codigo::text)
         End Using
         ' Each site owns a block of 100,000,000 ids. For example, bloque_id 3 gives the range
         ' [300000000, 400000000). A missing local row gives 0 and the range [0, 100000000).
-        Dim idDuenoMinimo As Long = 100000000 * idDuenoLocal
-        Dim idDuenoMaximo As Long = idDuenoMinimo + 100000000
+        Dim idDuenoMinimo As Long = TamanoBloque * idDuenoLocal
+        Dim idDuenoMaximo As Long = idDuenoMinimo + TamanoBloque
         ' Insert guard: it rejects new rows whose id falls inside this server's own block, so only
         ' rows carrying ids from other blocks get in. A row with no id, a null id or an id that is
         ' not a number passes untouched.

@@ -63,9 +63,9 @@ Public Module SincronizacionHistoria
 
     Private Function Rango(ByVal bloqueId As Integer) As (Desde As Long, Hasta As Long)
         ' Block N covers N*100000000 up to, but not including, (N+1)*100000000. Block 3 is
-        ' 300000000 to 399999999. The Long literal keeps the product from overflowing Integer.
-        Dim d As Long = 100000000L * bloqueId
-        Return (d, d + 100000000L)
+        ' 300000000 to 399999999. TamanoBloque is a Long, which keeps the product from overflowing Integer.
+        Dim d As Long = TamanoBloque * bloqueId
+        Return (d, d + TamanoBloque)
     End Function
 
     Private Function Existe(ByVal cn As NpgsqlConnection, ByVal tx As NpgsqlTransaction, ByVal tabla As String, Optional ByVal columna As String = "id") As Boolean

@@ -55,7 +55,7 @@ Partial Public Module SincronizacionPos
     Public Const ModuloMultisitio As String = "MULTISITIO"
 
     ''' <summary>
-    ''' Tamano de bloque logico para empaquetar y reanudar (~100 MB).
+    ''' Ids de cada sitio: el de bloque_id N usa los ids de N*TamanoBloque a (N+1)*TamanoBloque.
     ''' </summary>
     Public Const TamanoBloque As Long = 100000000
 

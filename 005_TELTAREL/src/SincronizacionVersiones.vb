@@ -196,8 +196,8 @@ Public Module SincronizacionVersiones
         Dim secuencia As String = esquema & ".sync_version_seq"
         Dim bloqueId = local.BloqueId
         ' Desde aqui empieza el bloque de ids del sitio; el siguiente bloque es del siguiente sitio.
-        Dim paraEsteSitio As Long = 100000000L * bloqueId
-        Dim paraCentralNuevo As Long = paraEsteSitio + 100000000L
+        Dim paraEsteSitio As Long = TamanoBloque * bloqueId
+        Dim paraCentralNuevo As Long = paraEsteSitio + TamanoBloque
 
         ' Tablas que avisan al momento segun los grupos encendidos.
         Dim avisa = TablasQueAvisan(cn)
@@ -498,8 +498,8 @@ Public Module SincronizacionVersiones
         ' nothing is stored.
         If local.BloqueId <= 0 Then Return paquete
 
-        Dim inicio As Long = 100000000L * local.BloqueId
-        Dim fin As Long = inicio + 100000000L
+        Dim inicio As Long = TamanoBloque * local.BloqueId
+        Dim fin As Long = inicio + TamanoBloque
         Dim presupuesto As Long = PresupuestoBinarios
 
         ' Una sola toma cubre todas las tablas: todas se leen en el mismo instante.

@@ -148,8 +148,6 @@ Partial Public Module SistemaBootstrap
     ' solo entre los ids del bloque de esta instalacion, asi una secuencia que
     ' quedo fuera del bloque regresa a su rango propio.
     Friend Sub SincronizarSecuencias(cn As NpgsqlConnection)
-        ' El bloque de esta instalacion: los ids que nacen aqui.
-        Const tamano As Long = 100000000
         Dim desde As Long = 0
         Dim hasta As Long = Long.MaxValue
         ' If the query fails or no local site exists, desde stays 0 and hasta Long.MaxValue, so
@@ -161,8 +159,8 @@ Partial Public Module SistemaBootstrap
                     Dim bloque As Long = Convert.ToInt64(r)
                     ' Each installation owns a block of 100000000 ids; block 3 gives desde
                     ' 300000000 and hasta 400000000, with hasta exclusive.
-                    desde = tamano * bloque
-                    hasta = desde + tamano
+                    desde = TamanoBloque * bloque
+                    hasta = desde + TamanoBloque
                 End If
             End Using
         Catch
@@ -180,7 +178,7 @@ Partial Public Module SistemaBootstrap
                         AND last_value IS NOT NULL
                         AND last_value >= @tamano
                         AND (last_value < @desde OR last_value >= @hasta)", cn)
-                    cmd.Parameters.AddWithValue("@tamano", tamano)
+                    cmd.Parameters.AddWithValue("@tamano", TamanoBloque)
                     cmd.Parameters.AddWithValue("@desde", desde)
                     cmd.Parameters.AddWithValue("@hasta", hasta)
                     ' string_agg yields NULL when nothing matches, which converts to an empty

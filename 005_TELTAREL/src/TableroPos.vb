@@ -359,7 +359,6 @@ Public Class TableroPos
             If Not Convert.ToBoolean(p.ExecuteScalar()) Then Return resultado
         End Using
         ' 100 millones de folios por sitio: el bloque sale del id
-        Dim del As Long = 100000000
         Dim bloques As New Dictionary(Of Integer, VentaOrigenDTO)()
         Dim conPremisys = 0
         Using c As New NpgsqlCommand(
@@ -384,7 +383,7 @@ Public Class TableroPos
         If conPremisys = 0 Then Return resultado
 
         Using c As New NpgsqlCommand(
-            "SELECT (d.id / " & del & ")::int bloque, COALESCE(SUM(d.total),0), COUNT(*), MAX(d.fecha)
+            "SELECT (d.id / " & TamanoBloque & ")::int bloque, COALESCE(SUM(d.total),0), COUNT(*), MAX(d.fecha)
              FROM ven_documentos d
              INNER JOIN ven_tipos_documento td ON td.id = d.tipo_documento_id
              INNER JOIN sis_sucursales s ON s.id = d.sucursal_id
@@ -440,7 +439,7 @@ Public Class TableroPos
         ' conversion), para que presentaciones distintas sumen igual.
         Dim sel =
             "WITH r AS (
-              SELECT (d.id / " & 100000000 & ")::int bloque, a.codigo, COALESCE(NULLIF(a.nombre_corto,''), a.descripcion) articulo,
+              SELECT (d.id / " & TamanoBloque & ")::int bloque, a.codigo, COALESCE(NULLIF(a.nombre_corto,''), a.descripcion) articulo,
                      COALESCE(u.codigo,'') unidad,
                      SUM(dd.cantidad * COALESCE(NULLIF(dd.factor_conversion,0),1)) cantidad, SUM(dd.total_linea) importe
               FROM ven_documentos_detalle dd
@@ -520,7 +519,7 @@ Public Class TableroPos
 
         Dim filas = New Dictionary(Of String, VentaDiaDTO)()
         Dim sel =
-            "SELECT (d.id / " & 100000000 & ")::int bloque, d.fecha::date, COALESCE(SUM(d.total),0), COUNT(*)
+            "SELECT (d.id / " & TamanoBloque & ")::int bloque, d.fecha::date, COALESCE(SUM(d.total),0), COUNT(*)
              FROM ven_documentos d
              INNER JOIN ven_tipos_documento td ON td.id = d.tipo_documento_id
              INNER JOIN sis_sucursales s ON s.id = d.sucursal_id
@@ -576,14 +575,14 @@ Public Class TableroPos
                 Dim f = codigos.Where(Function(p) p.Value.Equals(origen, StringComparison.OrdinalIgnoreCase)).Select(Function(p) p.Key).DefaultIfEmpty(-1).First()
                 If f < 0 AndAlso origen.StartsWith("BLOQUE ") Then Integer.TryParse(origen.Substring(7), f)
                 If f < 0 Then Return lista
-                filtroSitio = " AND d.id >= " & (CLng(100000000) * f) & " AND d.id < " & (CLng(100000000) * (f + 1))
+                filtroSitio = " AND d.id >= " & (TamanoBloque * f) & " AND d.id < " & (TamanoBloque * (f + 1))
             End If
 
             ' El mismo universo que alimenta la linea de VentaPorDia: la
             ' misma fecha y el mismo bloque traducido.
             Using c As New NpgsqlCommand(
                 "SELECT d.id, " & FolioDocumento.FragmentoSql("d") & ", COALESCE(td.nombre, td.codigo), d.fecha, d.total, d.estatus,
-                        COALESCE(u.nombre, u.usuario::text, ''), (d.id / " & 100000000 & ")::int,
+                        COALESCE(u.nombre, u.usuario::text, ''), (d.id / " & TamanoBloque & ")::int,
                         COALESCE((SELECT string_agg(DISTINCT COALESCE(fp.nombre, 'Forma ' || p.forma_pago_id::text), ', ')
                                     FROM ven_documentos_pagos p LEFT JOIN cat_formas_pago fp ON fp.id = p.forma_pago_id
                                    WHERE p.documento_id = d.id AND p.importe > 0), 'Credito'),
