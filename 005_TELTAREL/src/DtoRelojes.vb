@@ -5,7 +5,7 @@ Public Class RelojDTO
     ''' <summary>
     ''' Defaults apply when a value is not set: port 4370 and machine number 1.
     ''' </summary>
-    Public Property Puerto As Integer = 4370
+    Public Property Puerto As Integer = BuscarRelojesRedPos.PuertoZk
     Public Property Serial As String
     Public Property SucursalId As Integer?
     Public Property MachineNumber As Integer = 1

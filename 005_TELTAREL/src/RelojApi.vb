@@ -5,7 +5,7 @@ Public Class SolicitudRelojDTO
     Public Property Accion As String = "sincronizar"
     Public Property RelojId As Integer
     Public Property Ip As String
-    Public Property Puerto As Integer = 4370
+    Public Property Puerto As Integer = BuscarRelojesRedPos.PuertoZk
     Public Property MachineNumber As Integer = 1
     Public Property Corte As DateTime
     ''' <summary>
