@@ -360,7 +360,7 @@ Public Class TableroPos
         End Using
         ' 100 millones de folios por sitio: el bloque sale del id
         Dim bloques As New Dictionary(Of Integer, VentaOrigenDTO)()
-        Dim conPremisys = 0
+        Dim sitiosRemotos = 0
         Using c As New NpgsqlCommand(
             "SELECT bloque_id, codigo, nombre, es_local, es_central, ultima_subida, ultima_conexion
              FROM sync_sitios WHERE activo ORDER BY es_local DESC, nombre", cn)
@@ -369,7 +369,7 @@ Public Class TableroPos
                     Dim bloque = dr.GetInt32(0)
                     If bloques.ContainsKey(bloque) Then Continue Do
                     Dim local = dr.GetBoolean(3)
-                    If Not local Then conPremisys += 1
+                    If Not local Then sitiosRemotos += 1
                     bloques(bloque) = New VentaOrigenDTO With {
                         .Codigo = dr.GetString(1),
                         .Nombre = dr.GetString(2),
@@ -380,7 +380,7 @@ Public Class TableroPos
             End Using
         End Using
         ' Sin sitios remotos no hay desglose
-        If conPremisys = 0 Then Return resultado
+        If sitiosRemotos = 0 Then Return resultado
 
         Using c As New NpgsqlCommand(
             "SELECT (d.id / " & TamanoBloque & ")::int bloque, COALESCE(SUM(d.total),0), COUNT(*), MAX(d.fecha)
