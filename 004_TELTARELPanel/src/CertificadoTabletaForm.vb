@@ -64,7 +64,7 @@ Public Class CertificadoTabletaForm
               "Android:" & vbCrLf &
               "  a) Escanea el QR y descarga el archivo .cer." & vbCrLf &
               "  b) Ajustes > Seguridad > Cifrado y credenciales > Instalar un certificado > Certificado de CA." & vbCrLf &
-              "Despues abre  https://<direccion>:" & 5446 & "/pos/  en la tableta: ya no debe avisar de sitio no seguro.",
+              "Despues abre  https://<direccion>:" & ServicioRp.PuertoHttpsMovil & "/pos/  en la tableta: ya no debe avisar de sitio no seguro.",
       .Left = 16, .Top = 356, .Width = 712, .Height = 150,
       .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}
     Controls.Add(ayuda)

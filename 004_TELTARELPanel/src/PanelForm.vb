@@ -1231,7 +1231,7 @@ Public Class PanelForm
                     "El puerto ya esta ocupado", MessageBoxButtons.YesNo, MessageBoxIcon.Warning,
                     MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
         If MessageBox.Show("Se va a registrar el servicio de Windows TELTARELAgricolaServer apuntando a:" & vbCrLf & vbCrLf & exe &
-            vbCrLf & vbCrLf & "Arranque automatico, reintentos si truena, y se abren los puertos " & puerto & " y " & 5446 &
+            vbCrLf & vbCrLf & "Arranque automatico, reintentos si truena, y se abren los puertos " & puerto & " y " & ServicioRp.PuertoHttpsMovil &
             " en el firewall (solo red privada). ¿Continuar?",
             "Instalar servicio", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
         ' Install and start run as one background action. If Instalar throws, Iniciar is not
@@ -1293,7 +1293,7 @@ Public Class PanelForm
         Dim puerto As Integer = ServicioRp.PuertoHttp()
         btnRepararFirewall.Enabled = False
         Try
-            Await ConAccion("Abriendo el puerto en el firewall...", Sub() ServicioRp.RepararFirewall(puerto, 5446))
+            Await ConAccion("Abriendo el puerto en el firewall...", Sub() ServicioRp.RepararFirewall(puerto, ServicioRp.PuertoHttpsMovil))
             Await RevisarFirewall(puerto, True)
             ' Success is judged by the forced recheck: a hidden warning means no profile is
             ' missing the rule.
