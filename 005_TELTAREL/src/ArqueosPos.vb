@@ -1,7 +1,7 @@
 Imports Npgsql
 
 ''' <summary>
-''' Arqueos físicos (REQ-087). Dos familias distintas que el día a día nunca
+''' Arqueos físicos. Dos familias distintas que el día a día nunca
 ''' mezcla:
 ''' • Arqueo de caja (cajero): el cajero CUENTA EL EFECTIVO físico que tiene en
 '''   su caja y lo compara contra lo que el sistema espera. Es CIEGO: el cajero

@@ -143,7 +143,7 @@ Partial Public Module SistemaBootstrap
 #Region "roles de proveedor"
 
     ''' <summary>
-    ''' Migra cat_proveedores al modelo de roles fiscales (anexo B, Plan/multiempresa-proveedores.md).
+    ''' Migra cat_proveedores al modelo de roles fiscales.
     ''' Columnas es_maquilador/es_transportista (el rol ES la columna; no hay tablas satelite). Idempotente.
     ''' Siembra: maq_maquiladores -> es_maquilador; log_embarques -> es_transportista.
     ''' NO se hace es_empleado (ya es columna, fiscal y universal, vive en tesoreria/fiscal.vb) y NO se
@@ -190,7 +190,7 @@ Partial Public Module SistemaBootstrap
     ' expediente de cliente/proveedor (RFC/razon/credito distintos por empresa). Por eso
     ' el codigo es unico por empresa, no global. La empresa en la que se da de alta el
     ' tercero se deriva automaticamente de la sucursal que operaba al crearlo; no es un
-    ' campo que el usuario llene (ver Plan/catalogos-multi-empresa.md).
+    ' campo que el usuario llene.
 
     Private Sub AsegurarEstructuraMultiEmpresaTerceros(cn As NpgsqlConnection)
         AsegurarEstructuraEmpresas(cn)
