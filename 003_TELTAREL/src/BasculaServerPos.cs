@@ -119,15 +119,7 @@ namespace TELTAREL
 
             if (File.Exists(RutaConfiguracion))
             {
-                try
-                {
-                    raiz = JsonNode.Parse(File.ReadAllText(RutaConfiguracion)) as JsonObject;
-                }
-                catch (Exception ex)
-                {
-                    _ = ex;
-                    throw;
-                }
+                raiz = JsonNode.Parse(File.ReadAllText(RutaConfiguracion)) as JsonObject;
             }
 
             // A non-object file is replaced by a fresh object, which drops whatever

@@ -100,8 +100,9 @@ static class Program
         if (!builder.Configuration.GetSection("Kestrel:Endpoints").Exists())
         {
             // The default address is applied only when the configuration declares no Kestrel
-            // endpoints at all.
-            builder.WebHost.UseUrls("http://0.0.0.0:5080");
+            // endpoints at all. It goes as a Kestrel listener: the HTTPS one below would set
+            // aside an address given by UseUrls.
+            builder.WebHost.ConfigureKestrel(opcionesKestrel => opcionesKestrel.ListenAnyIP(5080));
         }
 
         // HTTPS en el puerto HTTPS efectivo para la página móvil.
@@ -116,10 +117,6 @@ static class Program
                 // The port is read again inside the callback because the callback runs later, when
                 // Kestrel is configured.
                 int puertoHttps = CertificadoLan.PuertoHttpsEfectivo();
-                if (!builder.Configuration.GetSection("Kestrel:Endpoints").Exists())
-                {
-                    opcionesKestrel.Listen(System.Net.IPAddress.Any, 5080);
-                }
                 opcionesKestrel.ListenAnyIP(puertoHttps, escucha => escucha.UseHttps(certificadoLan));
             });
             Log.Information("Pagina movil por HTTPS en https://<ip>:{Puerto}/inventario/  (IPs: {Ips})",

@@ -101,8 +101,7 @@ Public Class MensajeriaServidorTests
     <Fact>
     Public Sub WhatsApp_UnMensajeFallidoNoVuelveAEntregadoConUnEstadoTardio()
         ConfigurarWhatsApp()
-        Dim c = JsonNode.Parse(IO.File.ReadAllText(IO.Path.Combine(s.Carpeta, "appsettings.Production.json")))("Conexion")
-        Using cn As New NpgsqlConnection($"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Database={c("BaseDatos")};Search Path={c("Esquema")}")
+        Using cn = s.Conectar()
             cn.Open()
             Using alta As New NpgsqlCommand("INSERT INTO wha_cola (empresa_id, evento_codigo, telefono, estado, wa_message_id) VALUES (1, 'PRUEBA', '525512345678', 'ENVIADO', 'wamid.tardio')", cn)
                 alta.ExecuteNonQuery()

@@ -18,6 +18,7 @@ Public Class ServidorEnMarcha
     Public ReadOnly Carpeta As String
     Public ReadOnly Url As String
     Private ReadOnly proceso As Process
+    Private ReadOnly conexion As JsonNode
     Private ReadOnly http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(120)}
 
     Public Sub New()
@@ -30,8 +31,8 @@ Public Class ServidorEnMarcha
         cfg("Conexion")("BaseDatos") = Base
         cfg("Kestrel")("Endpoints")("Http")("Url") = Url
         File.WriteAllText(ruta, cfg.ToJsonString())
-        Dim c = cfg("Conexion")
-        Using cn As New NpgsqlConnection($"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Database=postgres")
+        conexion = cfg("Conexion")
+        Using cn = Conectar("postgres")
             cn.Open()
             Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & Base & " WITH (FORCE)", cn)
                 cmd.ExecuteNonQuery()
@@ -48,6 +49,12 @@ Public Class ServidorEnMarcha
             End Try
         Loop While Date.Now < limite
     End Sub
+
+    ''' <summary>A connection to <paramref name="baseDatos"/> with the server's user and schema.</summary>
+    Public Function Conectar(Optional baseDatos As String = Base) As NpgsqlConnection
+        Dim c = conexion
+        Return New NpgsqlConnection($"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Database={baseDatos};Search Path={c("Esquema")}")
+    End Function
 
     Private Function Inicio(ParamArray args As String()) As ProcessStartInfo
         Dim psi As New ProcessStartInfo("dotnet") With {.WorkingDirectory = Carpeta, .UseShellExecute = False, .RedirectStandardOutput = True}
