@@ -116,7 +116,12 @@ Partial Public Class AdelantosEmpleadosForm
         capacidadDelEmpleado = 0
         capacidadOrigen = ""
         Dim e = ClienteApi.NominaEmpleado(id)
-        If e Is Nothing Then Exit Sub
+        If e Is Nothing Then
+            empleadoSeleccionadoId = 0
+            sucursalDelEmpleado = 0
+            lblEmpleado.Text = ""
+            Exit Sub
+        End If
         txtEmpleado.Text = e.NumeroEmpleado
         lblEmpleado.Text = (e.Nombre & " " & e.Apellido).Trim()
         ' An employee with no branch sends branch 0 when the advance is created.
@@ -264,12 +269,16 @@ Partial Public Class AdelantosEmpleadosForm
     End Sub
 
     ''' <summary>
-    ''' Order of checks: employee, then the pay warning, then eligibility, and only then the create
+    ''' Order of checks: employee, amount, then the pay warning, then eligibility, and only then the create
     ''' call. A failed eligibility lookup is reported but does not stop the grant.
     ''' </summary>
     Private Sub Otorgar(sender As Object, e As EventArgs)
         If empleadoSeleccionadoId <= 0 Then
             MessageBox.Show("Elige el empleado (F9 en el campo).", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        If ADecimal(txtCantidad.Text) <= 0 Then
+            MessageBox.Show("Escribe una cantidad mayor a cero.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
         ' Recordatorio con la capacidad de descuento del empleado: no se bloquea, la
