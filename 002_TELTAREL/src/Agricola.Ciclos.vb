@@ -42,6 +42,7 @@ Partial Public Class EstadisticasAgricolaForm
     ''' True while the last grid row is the synthetic TOTAL row.
     ''' </summary>
     Private hayTotal As Boolean
+    Private ReadOnly tipKpi As New ToolTip
 
     Public Sub New()
         Text = "Estadísticas agrícolas"
@@ -321,6 +322,10 @@ Partial Public Class EstadisticasAgricolaForm
     ' Cinco indicadores con los mismos datos de las pestañas; cada uno abre su reporte o su
     ' pestaña al picarlo. El ancho de cada botón lo reparte AjustarKpis.
     Private Sub PintarKpis()
+        tipKpi.RemoveAll()
+        For Each viejo In pnlKpis.Controls.Cast(Of Control)().ToList()
+            viejo.Dispose()
+        Next
         pnlKpis.Controls.Clear()
         Dim ha = sup.Sum(Function(x) x.Valor)
         Dim cod = sup.Sum(Function(x) x.Valor2)
@@ -333,7 +338,8 @@ Partial Public Class EstadisticasAgricolaForm
         Dim cajasAct = activos.Sum(Function(c) c.Cajas)
         ' A ranch enters the unit cost only with both boxes and cost, so cost with no harvest does
         ' not inflate the figure.
-        Dim activosR = costo.Ranchos.Where(Function(x) x.Cajas > 0 AndAlso x.Jornal + x.Destajo + x.Gasto > 0).ToList()
+        Dim rN = If(ranchoId Is Nothing, Nothing, ranchoNombre.ToUpperInvariant())
+        Dim activosR = costo.Ranchos.Where(Function(x) (rN Is Nothing OrElse x.Rancho = rN) AndAlso x.Cajas > 0 AndAlso x.Jornal + x.Destajo + x.Gasto > 0).ToList()
         Dim costoAct = activosR.Sum(Function(x) x.Jornal + x.Destajo + x.Gasto)
         Dim cajasCosto = activosR.Sum(Function(x) x.Cajas)
         Dim remiV = remi.Sum(Function(x) x.Valor)
@@ -421,8 +427,7 @@ Partial Public Class EstadisticasAgricolaForm
                 End Using
             End Sub
         AddHandler b.Click, Sub() alClic()
-        Dim tip As New ToolTip
-        tip.SetToolTip(b, Idioma.Etiqueta(titulo) & ": " & valor & vbCrLf & detalle & vbCrLf & Idioma.Etiqueta("Clic: ver el detalle"))
+        tipKpi.SetToolTip(b, Idioma.Etiqueta(titulo) & ": " & valor & vbCrLf & detalle & vbCrLf & Idioma.Etiqueta("Clic: ver el detalle"))
         pnlKpis.Controls.Add(b)
     End Sub
 
@@ -673,8 +678,8 @@ Partial Public Class EstadisticasAgricolaForm
     End Function
 
     ' Manda la tabla al grid con el formato de cada columna y, si hay más de un renglón, le suma
-    ' un renglón TOTAL con las columnas que se pueden sumar (no porcentajes, por hectárea ni
-    ' unitarios).
+    ' un renglón TOTAL con las columnas que se pueden sumar (no porcentajes, por hectárea,
+    ' unitarios ni promedios).
     Private Sub PonerTabla(t As DataTable, titulo As String)
         hayTotal = False
         ' A single row gets no TOTAL.
@@ -687,10 +692,10 @@ Partial Public Class EstadisticasAgricolaForm
                 Dim fmt As String = Nothing
                 If formatos.TryGetValue(c.ColumnName, fmt) AndAlso fmt <> "TEXTO" Then
                     Dim nombre = c.ColumnName.ToLowerInvariant()
-                    ' Totals skip any column whose lowercased name contains "%", "por ha" or
-                    ' "unitario", because ratios do not add. A new rate column needs one of these
-                    ' in its name, or it will be summed into TOTAL.
-                    If nombre.Contains("%") OrElse nombre.Contains("por ha") OrElse nombre.Contains("unitario") Then Continue For
+                    ' Totals skip any column whose lowercased name contains "%", "por ha",
+                    ' "unitario" or "promedio", because ratios do not add. A new rate column needs
+                    ' one of these in its name, or it will be summed into TOTAL.
+                    If nombre.Contains("%") OrElse nombre.Contains("por ha") OrElse nombre.Contains("unitario") OrElse nombre.Contains("promedio") Then Continue For
                     Dim suma As Decimal = 0
                     For Each dr As DataRow In t.Rows
                         If Not IsDBNull(dr(c)) Then suma += CDec(dr(c))
