@@ -286,6 +286,7 @@ Public Class AltaArticuloTactilForm
         Dim b = BotonOpcion(u("codigo").ToString, 74)
         Dim tip As New ToolTip()
         tip.SetToolTip(b, u("descripcion").ToString)  ' descripcion completa al pasar el cursor
+        AddHandler b.Disposed, Sub() tip.Dispose()
         AddHandler b.Click, Sub()
                                 unidadId = uid
                                 unidadFraccion = fraccion
