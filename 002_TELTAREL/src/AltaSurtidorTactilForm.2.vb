@@ -108,9 +108,9 @@ Public Class AltaSurtidorTactilForm
             Dim idSesion = ClienteApi.ObtenerSesionAbiertaDelUsuario(sucursalId, Sesion.UsuarioActualID)?.Id
             ' The pump is saved before the log entry so the entry carries the new id. If this call
             ' throws, nothing is logged, IdGuardado keeps its old value and the form stays open.
-            campoIdGuardado = ClienteApi.GuardarSurtidor(surtidor, idSesion)
+            If campoIdGuardado = 0 Then campoIdGuardado = ClienteApi.GuardarSurtidor(surtidor, idSesion)
             ' If only this call throws, the pump is already saved and IdGuardado holds its id, yet
-            ' the form stays open showing the error.
+            ' the form stays open showing the error; a retry then skips the save.
             ClienteApi.RegistrarBitacora("CREAR", "surtidores", campoIdGuardado.ToString(), nombre & " (alta rapida en caja)")
             ' OK tells the caller that IdGuardado holds the new id.
             DialogResult = DialogResult.OK

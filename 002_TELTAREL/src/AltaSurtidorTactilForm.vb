@@ -83,13 +83,15 @@ Partial Public Class AltaSurtidorTactilForm
         Try
             ' The second argument is the id of the user's open session at this branch, or Nothing
             ' when there is none.
-            campoIdGuardado = ClienteApi.GuardarSurtidor(New SurtidorDTO With {
-                .Nombre = nombre,
-                .SucursalId = sucursalId,
-                .AccesoTodasSucursales = True,
-                .Activo = True}, ClienteApi.ObtenerSesionAbiertaDelUsuario(sucursalId, Sesion.UsuarioActualID)?.Id)
+            If campoIdGuardado = 0 Then
+                campoIdGuardado = ClienteApi.GuardarSurtidor(New SurtidorDTO With {
+                    .Nombre = nombre,
+                    .SucursalId = sucursalId,
+                    .AccesoTodasSucursales = True,
+                    .Activo = True}, ClienteApi.ObtenerSesionAbiertaDelUsuario(sucursalId, Sesion.UsuarioActualID)?.Id)
+            End If
             ' Runs only after a successful save. If it throws, the Catch reports the error and the
-            ' form stays open, though campoIdGuardado already holds the new id.
+            ' form stays open, though campoIdGuardado already holds the new id, so a retry skips the save.
             ClienteApi.RegistrarBitacora("CREAR", "surtidores", campoIdGuardado.ToString,
                 nombre & " (alta rapida en caja)")
             DialogResult = DialogResult.OK
