@@ -234,8 +234,9 @@ Public Class ArqueosConsultaForm
         ' Cuentas/repositorios arqueables con su sucursal.
         Try
             repositorios = ClienteApi.ObtenerRepositoriosArqueables()
-        Catch
+        Catch ex As Exception
             repositorios = New List(Of RepositorioArqueableDTO)()
+            MessageBox.Show("No se pudo leer el catalogo de cuentas: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
         ' Unlike the branch combos, these items are strings, not ElementoCombo. ValorCombo would
         ' return 0 for them, so BuscarTesoreria works from the index instead.
