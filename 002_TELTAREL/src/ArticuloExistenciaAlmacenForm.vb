@@ -106,9 +106,9 @@ Public Class ArticuloExistenciaAlmacenForm
             ' would abort the constructor.
             Dim ex = Convert.ToDecimal(r("existencia"))
             total += ex
-            ' Only exact zero is left out, so negative stock counts as a warehouse with stock and
-            ' also lowers the total: 5, 0 and -2 give a total of 3 with 2 warehouses counted.
-            If ex <> 0D Then conExist += 1
+            ' Only positive stock counts as a warehouse with stock; negative stock still lowers
+            ' the total: 5, 0 and -2 give a total of 3 with 1 warehouse counted.
+            If ex > 0D Then conExist += 1
         Next
         lblTotal.Text = $"{t.Rows.Count} almacen(es) visibles, {conExist} con existencia. Total: {FormatoPos.Moneda(total)}"
 
