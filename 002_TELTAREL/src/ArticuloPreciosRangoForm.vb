@@ -9,6 +9,7 @@ Public Class ArticuloPreciosRangoForm
     ''' Nothing when the cost lookup failed. Piso then returns 0 and no price is flagged.
     ''' </summary>
     Private costos As VentaBajoCostoPos.CostosArticuloDTO
+    Private fuenteBajoCosto As Drawing.Font
 
     Public Sub New(articuloId As Integer, codigo As String, descripcion As String)
         Me.articuloId = articuloId
@@ -46,6 +47,7 @@ Public Class ArticuloPreciosRangoForm
 
         grid.SetBounds(25, 125, 675, 300)
         AddHandler grid.CellFormatting, AddressOf PintarBajoCosto
+        AddHandler Me.Disposed, Sub() fuenteBajoCosto?.Dispose()
         grid.AllowUserToAddRows = True
         grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         Me.Controls.Add(grid)
@@ -99,7 +101,8 @@ Public Class ArticuloPreciosRangoForm
         If Decimal.TryParse(e.Value.ToString(), precio) AndAlso precio > 0 AndAlso Piso() > 0 AndAlso precio < Piso() Then
             e.CellStyle.BackColor = Drawing.Color.MistyRose
             e.CellStyle.ForeColor = Drawing.Color.Firebrick
-            e.CellStyle.Font = New Drawing.Font(grid.Font, Drawing.FontStyle.Bold)
+            If fuenteBajoCosto Is Nothing Then fuenteBajoCosto = New Drawing.Font(grid.Font, Drawing.FontStyle.Bold)
+            e.CellStyle.Font = fuenteBajoCosto
         End If
     End Sub
 
@@ -138,6 +141,7 @@ Public Class ArticuloPreciosRangoForm
         Try
             For Each row As DataGridViewRow In grid.Rows
                 If Not row.IsNewRow Then
+                    If row.Cells("lista_precio_id").Value Is Nothing OrElse IsDBNull(row.Cells("lista_precio_id").Value) Then Throw New InvalidOperationException("Solo se pueden guardar precios de listas existentes; quita las filas nuevas.")
                     lineas.Add(New LineaPrecioRangoInfo With {
                         .ListaPrecioId = CInt(row.Cells("lista_precio_id").Value),
                         .LimiteInferior = LeerCelda(row, "limite_inferior"),
