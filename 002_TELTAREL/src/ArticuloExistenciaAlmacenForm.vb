@@ -156,7 +156,7 @@ Public Class ArticuloExistenciaAlmacenForm
                 consolidado += Convert.ToDecimal(r("equivale_en_peso"))
             End If
         Next
-        lblConsolidado.Text = $"Consolidado del producto ({t.Rows.Count} presentaciones): {FormatoPos.Moneda(consolidado)} en unidad de peso"
+        lblConsolidado.Text = $"Consolidado del producto ({t.Rows.Count} presentaciones): {FormatoPos.Cantidad(consolidado)} en unidad de peso"
     End Sub
 
     Private Shared Sub Encabezado(g As DataGridView, columna As String, texto As String)

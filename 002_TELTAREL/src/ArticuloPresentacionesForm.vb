@@ -181,7 +181,7 @@ Partial Public Class ArticuloPresentacionesForm
         For Each fila As DataRow In dt.Rows
             If Not IsDBNull(fila("equivale_en_peso")) Then sumaPeso += Convert.ToDecimal(fila("equivale_en_peso"))
         Next
-        lblConsolidado.Text = $"{dt.Rows.Count} presentaciones del mismo producto. Consolidado: {FormatoPos.Moneda(sumaPeso)} en unidad de peso."
+        lblConsolidado.Text = $"{dt.Rows.Count} presentaciones del mismo producto. Consolidado: {FormatoPos.Cantidad(sumaPeso)} en unidad de peso."
     End Sub
 
     Private Sub CargarUnidadBase()
