@@ -133,7 +133,7 @@ Public Class ArticulosSinVentaForm
         If datos Is Nothing Then Return
         ' Solo entran los que no tienen mercancía: el resto pide decidir.
         Dim ids = datos.Rows.Cast(Of DataRow)().Where(
-            Function(f) Not CBool(f("con_remanente"))).Select(
+            Function(f) f.IsNull("con_remanente") OrElse Not CBool(f("con_remanente"))).Select(
             Function(f) Convert.ToInt32(f("id"))).ToList()
         ' With no eligible rows, nothing is asked or sent.
         If ids.Count = 0 Then Return
