@@ -60,6 +60,8 @@ Public Class AsistenteImportacionAccessForm
     ''' imports only this preview.
     ''' </summary>
     Private previewActual As ImportacionesPos.PreviewCatalogoAccessDTO
+    ' Ruta del archivo que se analizo; preview e importacion leen de aqui.
+    Private rutaAnalizada As String
 
     ' "A todos elijo para todos" (Escala 1.2): con importar todo, las
     ' preguntas por decision ambigua se hacen SOLO al principio del
@@ -547,6 +549,14 @@ Public Class AsistenteImportacionAccessForm
             ' asi la barra de progreso, el bloqueo de botones y el reloj
             ' de espera siguen vivos mientras se analiza
             catalogosCargados = Await Task.Run(Function() ImportacionesPos.AnalizarCatalogosAccess(ruta, empresaId.Value))
+            rutaAnalizada = ruta
+            ' La fila y el preview del analisis anterior no valen para este: se
+            ' vuelve a elegir el catalogo.
+            previewActual = Nothing
+            gridCatalogos.DataSource = Nothing
+            lblAdvertencias.Text = ""
+            gridOrigen.DataSource = Nothing
+            gridDestino.DataSource = Nothing
             ' Estado real por catalogo (contra lo ya aplicado en el
             ' server) -- un catalogo ya importado no puede volver a tirar
             Await RefrescarEstadoCatalogos(empresaId.Value)
@@ -580,8 +590,20 @@ Public Class AsistenteImportacionAccessForm
         ' Setting Nothing first forces a rebind. The list is the same instance and List(Of T)
         ' raises no change notifications, so reassigning it alone would not show the new Estado
         ' texts or colors.
-        gridCatalogos.DataSource = Nothing
-        gridCatalogos.DataSource = catalogosCargados
+        Dim filaActual = If(gridCatalogos.CurrentRow IsNot Nothing, gridCatalogos.CurrentRow.Index, -1)
+        RemoveHandler gridCatalogos.SelectionChanged, AddressOf CatalogoSeleccionado
+        Try
+            gridCatalogos.DataSource = Nothing
+            gridCatalogos.DataSource = catalogosCargados
+            If filaActual >= 0 AndAlso filaActual < gridCatalogos.Rows.Count Then
+                gridCatalogos.CurrentCell = gridCatalogos.Rows(filaActual).Cells("codigo")
+            Else
+                gridCatalogos.CurrentCell = Nothing
+                gridCatalogos.ClearSelection()
+            End If
+        Finally
+            AddHandler gridCatalogos.SelectionChanged, AddressOf CatalogoSeleccionado
+        End Try
     End Function
 
     Private Async Sub CatalogoSeleccionado(sender As Object, e As EventArgs)
@@ -594,7 +616,7 @@ Public Class AsistenteImportacionAccessForm
         ' loading.
         If Not AplicarReglaBasura() Then Return
 
-        Dim ruta = txtRuta.Text.Trim()
+        Dim ruta = rutaAnalizada
         lblEstado.Text = "Cargando preview de " & cat.Nombre & "..."
         lblEstado.ForeColor = Color.Gray
         EstablecerOcupado(True)
@@ -732,7 +754,7 @@ Public Class AsistenteImportacionAccessForm
             MessageBox.Show("No hay ningun catalogo marcado (columna de check) para importar.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
-        Dim ruta = txtRuta.Text.Trim()
+        Dim ruta = rutaAnalizada
 
         _decisionesTomadas = False
         ' The maximum is one step per selected catalog. Each catalog advances the bar once, either
@@ -979,7 +1001,7 @@ Public Class AsistenteImportacionAccessForm
             Dim fusion = Await IntentarFusionarListasPrecioHuerfanas(empresaId)
             If fusion IsNot Nothing Then Return fusion
         End If
-        Dim ruta = txtRuta.Text.Trim()
+        Dim ruta = rutaAnalizada
         Dim codigo = preview.Codigo
         Return Await Task.Run(Function() ImportacionesPos.GenerarYAplicarCatalogoAccess(ruta, codigo, empresaId))
     End Function
