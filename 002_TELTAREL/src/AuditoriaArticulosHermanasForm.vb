@@ -138,7 +138,16 @@ Public Class AuditoriaArticulosHermanasForm
         Dim r = _resultado
         ' Filter buttons are rebuilt on every Pintar. Handlers are attached only to the new
         ' buttons, so clicks never fire twice.
+        Dim viejos = pnlEstados.Controls.Cast(Of Control)().ToArray()
         pnlEstados.Controls.Clear()
+        ' The old buttons and their fonts are released after the current click has finished.
+        BeginInvoke(Sub()
+                        For Each v In viejos
+                            Dim fuente = v.Font
+                            v.Dispose()
+                            fuente.Dispose()
+                        Next
+                    End Sub)
         ' An empty Tag means no filter. The count is every row, whatever the current filter.
         Dim bTodos As Button = New Button() With {.Text = "Todos (" & r.Filas.Count.ToString("N0") & ")", .Width = 130, .Height = 44, .Tag = ""}
         pnlEstados.Controls.Add(bTodos)
