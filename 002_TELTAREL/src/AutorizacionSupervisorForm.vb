@@ -229,23 +229,28 @@ Public Class AutorizacionSupervisorForm
                     ' The timer stops before consuming, so later ticks cannot try to consume the
                     ' same request again.
                     tmrPolling.Stop()
-                    Dim consumo = ClienteApi.ConsumirSolicitudAutorizacion(CLng(_solicitudId))
-                    ' Nothing, or a false Valor, means the request was already used.
-                    If consumo Is Nothing OrElse Not consumo.Valor Then
-                        ' Otra via logro consumir esta misma solicitud antes que esta pantalla.
-                        lblEsperando.Text = "La solicitud ya se habia usado. Intenta de nuevo."
+                    Try
+                        Dim consumo = ClienteApi.ConsumirSolicitudAutorizacion(CLng(_solicitudId))
+                        ' Nothing, or a false Valor, means the request was already used.
+                        If consumo Is Nothing OrElse Not consumo.Valor Then
+                            ' Otra via logro consumir esta misma solicitud antes que esta pantalla.
+                            lblEsperando.Text = "La solicitud ya se habia usado. Intenta de nuevo."
+                            RehabilitarFormularioSolicitud()
+                            Return
+                        End If
+                        ' The reference code comes from the consumption result, while the approver's
+                        ' data comes from the polled state.
+                        Ficha = consumo.Ficha
+                        ' A missing approver id leaves 0, the same as the property default.
+                        UsuarioAutorizoId = If(estado.UsuarioAutorizoId.HasValue, estado.UsuarioAutorizoId.Value, 0)
+                        UsuarioAutorizoNombre = estado.UsuarioAutorizoNombre
+                        Autorizado = True
+                        Me.DialogResult = DialogResult.OK
+                        Me.Close()
+                    Catch ex As Exception
+                        lblEsperando.Text = "No se pudo confirmar la solicitud: " & ex.Message
                         RehabilitarFormularioSolicitud()
-                        Return
-                    End If
-                    ' The reference code comes from the consumption result, while the approver's
-                    ' data comes from the polled state.
-                    Ficha = consumo.Ficha
-                    ' A missing approver id leaves 0, the same as the property default.
-                    UsuarioAutorizoId = If(estado.UsuarioAutorizoId.HasValue, estado.UsuarioAutorizoId.Value, 0)
-                    UsuarioAutorizoNombre = estado.UsuarioAutorizoNombre
-                    Autorizado = True
-                    Me.DialogResult = DialogResult.OK
-                    Me.Close()
+                    End Try
                 Case "RECHAZADA"
                     tmrPolling.Stop()
                     lblEsperando.Text = "La solicitud fue rechazada."
@@ -269,6 +274,8 @@ Public Class AutorizacionSupervisorForm
         txtMotivo.Visible = True
         txtMotivo.Text = lblContexto.Text
         btnSolicitar.Visible = True
+        lblEsperando.Visible = False
+        lblEstado.Text = lblEsperando.Text
     End Sub
 
     ''' <summary>
