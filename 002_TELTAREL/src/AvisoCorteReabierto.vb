@@ -20,17 +20,22 @@ Public Module AvisoCorteReabierto
 
         anfitrion = ventana
         AddHandler ventana.Shown, Sub() Revisar()
-        AddHandler reloj.Tick, Sub() Revisar()
+        AddHandler reloj.Tick, AddressOf AlTick
         reloj.Start()
 
         ' Al cerrarse la anfitriona se detiene el reloj, se cierra la franja y se
         ' liberan las referencias para un futuro login.
         AddHandler ventana.FormClosed, Sub()
                                            reloj.Stop()
+                                           RemoveHandler reloj.Tick, AddressOf AlTick
                                            If franja IsNot Nothing AndAlso Not franja.IsDisposed Then franja.Close()
                                            franja = Nothing
                                            anfitrion = Nothing
                                        End Sub
+    End Sub
+
+    Private Sub AlTick(sender As Object, e As EventArgs)
+        Revisar()
     End Sub
 
     Private Function Duena(ventana As Form) As Form
