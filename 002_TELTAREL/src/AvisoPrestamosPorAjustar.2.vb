@@ -94,8 +94,11 @@ Public Module AvisoPrestamosPorAjustar
                         ClienteApi.NominaCambiarDescuentoPrestamo(CInt(vista("id")), CDec(vista("monto_descuento")), If(Not IsDBNull(vista("periodo_id")), CType(CInt(vista("periodo_id")), Integer?), Nothing), Convert.ToString(vista("periodicidad")))
                         ' After a successful save the row leaves the table, and the dialog closes
                         ' once no rows remain.
-                        lista.Rows.Remove(vista.Row)
-                        If lista.Rows.Count = 0 Then f.Close()
+                        grid.BeginInvoke(New MethodInvoker(
+                            Sub()
+                                lista.Rows.Remove(vista.Row)
+                                If lista.Rows.Count = 0 Then f.Close()
+                            End Sub))
                     Catch ex As Exception
                         ' If the save fails, the cell goes back to its original amount so the grid
                         ' never shows an unsaved value.
