@@ -33,6 +33,7 @@ Public Module AvisoTraspasosCaja
     Private anfitrion As Form
     Private franja As Form
     Private boton As Button
+    Private ReadOnly alMover As EventHandler = Sub(s, e) Acomodar()
 
     '''El primer aviso de la última lectura — es lo que el botón va a abrir.
     Private primero As AvisoTraspasoDTO
@@ -89,8 +90,10 @@ Public Module AvisoTraspasosCaja
         AddHandler boton.Click, AddressOf Atender
         Dim a = Duena(ventana)
         franja.Owner = a
-        AddHandler a.Move, AddressOf Acomodar
-        AddHandler a.Resize, AddressOf Acomodar
+        RemoveHandler a.Move, alMover
+        RemoveHandler a.Resize, alMover
+        AddHandler a.Move, alMover
+        AddHandler a.Resize, alMover
     End Sub
 
     '''<summary>Centra la franja en la parte de arriba de la ventana dueña.</summary>
