@@ -56,7 +56,8 @@ Partial Public Class BancosForm
         Dim tabla = TryCast(grid.DataSource, DataTable) : If tabla Is Nothing Then Return
         ' Single quotes are doubled so they fit inside the RowFilter string literal; O'Brien
         ' becomes O''Brien.
-        Dim s As String = txtFiltro.Text.Trim().Replace("'", "''")
+        ' [ % * are bracketed so LIKE takes them literally.
+        Dim s As String = txtFiltro.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         ' An empty search clears the filter. ISNULL lets rows with no SAT key still match on name.
         tabla.DefaultView.RowFilter = If(s = "", "", String.Format("nombre LIKE '%{0}%' OR ISNULL(clave_sat,'') LIKE '%{1}%'", s, s))
     End Sub
@@ -84,7 +85,11 @@ Partial Public Class BancosForm
             Dim id As Integer = ClienteApi.GuardarBanco(If(String.IsNullOrWhiteSpace(txtId.Text), 0, CInt(txtId.Text)), txtClave.Text, txtNombre.Text, txtRazonSocial.Text, chkActivo.Checked)
             ' The returned id is written back so the next save updates this same bank instead of
             ' adding a duplicate.
-            txtId.Text = id.ToString() : campoIdGuardado = id : ClienteApi.RegistrarBitacora("GUARDAR", "cat_bancos", id.ToString(), txtNombre.Text) : Cargar()
+            txtId.Text = id.ToString() : campoIdGuardado = id : ClienteApi.RegistrarBitacora("GUARDAR", "cat_bancos", id.ToString(), txtNombre.Text)
+            Dim clave As String = txtClave.Text, nombre As String = txtNombre.Text, razon As String = txtRazonSocial.Text, activo As Boolean = chkActivo.Checked
+            Cargar()
+            ' Rebinding moves the grid selection, so the saved bank is put back in the fields.
+            txtId.Text = id.ToString() : txtClave.Text = clave : txtNombre.Text = nombre : txtRazonSocial.Text = razon : chkActivo.Checked = activo
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
