@@ -181,6 +181,8 @@ Public Class BasculaConfigForm
             lblEstadoConexion.Text = "Conectada -- toca ""Leer peso"""
             lblEstadoConexion.ForeColor = Color.DarkGreen
         Catch ex As Exception
+            RemoveHandler BasculaPos.PesoRecibido, AddressOf PesoRecibido
+            RemoveHandler BasculaPos.ErrorConexion, AddressOf ErrorDeConexion
             MessageBox.Show("No se pudo abrir el puerto: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         End Try
