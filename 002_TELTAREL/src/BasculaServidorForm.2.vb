@@ -11,6 +11,9 @@ Public Class BasculaServidorForm
     ' Texto del primer elemento del combo de puertos, ademas de los puertos reales del servidor.
     Private Const SinPuerto As String = "(ninguno)"
 
+    ' Indica si la lista de cajas ya se cargo del servidor.
+    Private cajasCargadas As Boolean
+
     Public Sub New()
         Me.Text = "Bascula del servidor"
         Me.Width = 620
@@ -130,6 +133,10 @@ Public Class BasculaServidorForm
 
             lblEstado.Text = If(String.IsNullOrWhiteSpace(e.Advertencia), "Lista.", e.Advertencia)
             lblEstado.ForeColor = If(String.IsNullOrWhiteSpace(e.Advertencia), Color.SeaGreen, Color.DarkOrange)
+            If Not cajasCargadas Then
+                lblEstado.Text = "No se pudo cargar la lista de cajas."
+                lblEstado.ForeColor = Color.DarkOrange
+            End If
             lblRuta.Text = "Se guarda en: " & e.RutaConfiguracion
         Catch ex As Exception
             lblEstado.Text = "No se pudo consultar el servidor: " & ex.Message
@@ -140,15 +147,17 @@ Public Class BasculaServidorForm
     ' Carga las cajas de la sucursal principal en la lista, conservando la primera opcion
     ' ("sin asignar") para poder guardar la configuracion sin elegir caja.
     Private Sub CargarCajas()
-        ' The list is only filled once. Later refreshes keep it, including any entries added by
-        ' SeleccionarCaja.
-        If cboCaja.Items.Count > 0 Then Return
+        ' The list is only filled once it has loaded. Later refreshes keep it, including any
+        ' entries added by SeleccionarCaja.
+        If cajasCargadas Then Return
+        cboCaja.Items.Clear()
         ' Id 0 means unassigned. GuardarYProbar reads no weight for ids of 0 or below.
         cboCaja.Items.Add(New ElementoCaja(0, "(sin asignar)"))
         Try
             For Each caja In ClienteApi.ObtenerCajasSucursal(Sesion.SucursalPrincipalID)
                 cboCaja.Items.Add(New ElementoCaja(caja.Id, caja.Codigo & " - " & caja.Descripcion))
             Next
+            cajasCargadas = True
         Catch ex As Exception
             ' La lista de cajas es secundaria; si falla, se sigue con la opcion "sin asignar".
         End Try
@@ -170,7 +179,7 @@ Public Class BasculaServidorForm
         If cajaId > 0 Then
             ' For example, id 7 adds "Caja #7 (de otra sucursal)". A later refresh finds this
             ' entry in the loop instead of adding it again.
-            cboCaja.Items.Add(New ElementoCaja(cajaId, "Caja #" & cajaId & " (de otra sucursal)"))
+            cboCaja.Items.Add(New ElementoCaja(cajaId, "Caja #" & cajaId & If(cajasCargadas, " (de otra sucursal)", "")))
             cboCaja.SelectedIndex = cboCaja.Items.Count - 1
         End If
     End Sub
