@@ -12,6 +12,8 @@ Public Class BasculaServidorForm
     ''' port, so both must use this exact text.
     ''' </summary>
     Private Const SinPuerto As String = "(ninguno)"
+    ' True once the branch's registers came from the server.
+    Private cajasCargadas As Boolean
 
     Public Sub New()
         Text = "Bascula del servidor"
@@ -112,6 +114,10 @@ Public Class BasculaServidorForm
             SeleccionarCaja(cfg.CajaId)
             lblEstado.Text = If(String.IsNullOrWhiteSpace(cfg.Advertencia), "Lista.", cfg.Advertencia)
             lblEstado.ForeColor = If(String.IsNullOrWhiteSpace(cfg.Advertencia), Color.SeaGreen, Color.DarkOrange)
+            If Not cajasCargadas Then
+                lblEstado.Text = "No se pudo cargar la lista de cajas."
+                lblEstado.ForeColor = Color.DarkOrange
+            End If
             lblRuta.Text = "Se guarda en: " & cfg.RutaConfiguracion
         Catch ex As Exception
             lblEstado.Text = "No se pudo consultar el servidor: " & ex.Message
@@ -120,16 +126,18 @@ Public Class BasculaServidorForm
     End Sub
 
     Private Sub CargarCajas()
-        ' Registers load only once per form. Reloads reuse the list, so synthetic entries added by
-        ' SeleccionarCaja persist.
-        If cboCaja.Items.Count > 0 Then Return
-        ' Id 0 means no register assigned. If the branch query fails, the empty Catch leaves only
-        ' this item.
+        ' Registers load only once per form, once the query has worked. Reloads then reuse the
+        ' list, so synthetic entries added by SeleccionarCaja persist.
+        If cajasCargadas Then Return
+        cboCaja.Items.Clear()
+        ' Id 0 means no register assigned. If the branch query fails, only this item stays, Cargar
+        ' says so, and the next reload queries again.
         cboCaja.Items.Add(New ElementoCaja(0, "(sin asignar)"))
         Try
             For Each caja In ClienteApi.ObtenerCajasSucursal(Sesion.SucursalPrincipalID)
                 cboCaja.Items.Add(New ElementoCaja(caja.Id, caja.Codigo & " - " & caja.Descripcion))
             Next
+            cajasCargadas = True
         Catch
         End Try
         cboCaja.SelectedIndex = 0
@@ -147,7 +155,7 @@ Public Class BasculaServidorForm
         ' silently reset it to 0. On later reloads the loop above finds it, so it is not added
         ' twice.
         If cajaId > 0 Then
-            cboCaja.Items.Add(New ElementoCaja(cajaId, "Caja #" & cajaId & " (de otra sucursal)"))
+            cboCaja.Items.Add(New ElementoCaja(cajaId, "Caja #" & cajaId & If(cajasCargadas, " (de otra sucursal)", "")))
             cboCaja.SelectedIndex = cboCaja.Items.Count - 1
         End If
     End Sub
