@@ -173,12 +173,17 @@ Public Class BonificacionForm
         Dim entidadId As Integer? = EntidadSeleccionada()
         If Not entidadId.HasValue Then Return
 
-        ' If loading fails, deuda, the grid and the chosen document keep their previous values.
+        ' If loading fails, deuda, the grid and the chosen document are cleared.
         Try
             deuda = If(esCliente,
                        ClienteApi.ObtenerDocumentosAbiertosCliente(entidadId.Value),
                        ClienteApi.ObtenerDocumentosAbiertosProveedor(entidadId.Value))
         Catch ex As Exception
+            deuda = New List(Of DocumentoAbiertoDTO)()
+            grid.DataSource = Nothing
+            documentoElegidoId = 0
+            txtFolio.Clear()
+            ActualizarResumen()
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         End Try
