@@ -11,6 +11,7 @@ Public Class BuscarArticuloForm
     Private ReadOnly incluirInactivos As Boolean
     Private ReadOnly paraCompra As Boolean
     Private ocultarSinExistencia As Boolean
+    Private mostrarTraspaso As Boolean
     Private ReadOnly chkSoloConExistencia As New CheckBox() With {.Text = "Solo con existencia"}
     Private ReadOnly btnSeleccionar As New Button
     Private ReadOnly btnPedirTraspaso As New Button With {.Text = "Pedir traspaso", .Width = 120, .Visible = False}
@@ -138,9 +139,10 @@ Public Class BuscarArticuloForm
 
         ' Shown only on the cash register grid, when the register grants transfers and the user
         ' has either permission.
-        btnPedirTraspaso.Visible = grid.Name = "rejillaPuntoVenta" AndAlso
+        mostrarTraspaso = grid.Name = "rejillaPuntoVenta" AndAlso
             TraspasosCajaForm.CajaConcede() AndAlso
             (Sesion.TienePermiso("traMsSolicitud") OrElse Sesion.TienePermiso("posVenta"))
+        btnPedirTraspaso.Visible = mostrarTraspaso
         Me.Controls.Add(btnPedirTraspaso)
         AddHandler btnPedirTraspaso.Click, AddressOf PedirTraspaso
 
@@ -175,9 +177,9 @@ Public Class BuscarArticuloForm
         btnPedirTraspaso.Height = btnSeleccionar.Height
         btnPedirTraspaso.Left = btnSeleccionar.Left - 10 - btnPedirTraspaso.Width
         ' The filter and checkbox must fit to the left of the leftmost visible button.
-        Dim limite = If(btnPedirTraspaso.Visible, btnPedirTraspaso.Left, btnSeleccionar.Left)
+        Dim limite = If(mostrarTraspaso, btnPedirTraspaso.Left, btnSeleccionar.Left)
         chkSoloConExistencia.AutoSize = True
-        Dim chkAncho = If(chkSoloConExistencia.Visible, chkSoloConExistencia.PreferredSize.Width + 10, 0)
+        Dim chkAncho = If(almacenId.HasValue, chkSoloConExistencia.PreferredSize.Width + 10, 0)
         ' For example, limit 594 and checkbox width 140 give 594 - 20 - 10 - 140 - 20 = 404. The
         ' result is clamped to 160..560.
         txtFiltro.Width = Math.Max(160, Math.Min(560, limite - margen - 10 - chkAncho - margen))
