@@ -70,6 +70,8 @@ Public Class BuscarClaveSatForm
                                               Buscar()
                                           End If
                                       End Sub
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         Dim btnSeleccionar As New Button() With {.Text = "Seleccionar", .Left = 605, .Top = 40, .Width = 90}
