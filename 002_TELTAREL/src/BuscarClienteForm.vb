@@ -51,6 +51,9 @@ Public Class BuscarClienteForm
                                           End If
                                       End Sub
 
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
+
         modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         chkSoloConSaldo.SetBounds(552, 44, 130, 22)
