@@ -67,6 +67,8 @@ Public Class BuscarDocumentoForm
         Controls.Add(grpFiltro)
 
         AgregarCampo(grpFiltro, "Texto", 16, 32, txtFiltro, 520, 24, 70, Nothing)
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True
