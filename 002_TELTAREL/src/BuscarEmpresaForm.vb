@@ -90,8 +90,8 @@ Public Class BuscarEmpresaForm
         End If
 
         ' Doubling quotes keeps the text inside the RowFilter string literal; for example O'Hara
-        ' becomes O''Hara.
-        Dim texto = txtFiltro.Text.Trim().Replace("'", "''")
+        ' becomes O''Hara. [ % * are bracketed so LIKE takes them literally.
+        Dim texto = txtFiltro.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         Dim vista As New DataView(dt)
         If texto <> "" Then
             ' nombre and codigo are used without a Contains check, so the catalogue must have both
