@@ -56,6 +56,8 @@ Public Partial Class BuscarProveedorForm
         txtFiltro.SetBounds(20, 42, 520, 26)
         Me.Controls.Add(txtFiltro)
 
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True

@@ -53,6 +53,8 @@ Public Class BuscarProveedorForm
         Me.Controls.Add(New Label With {.Text = "Buscar (codigo, nombre o RFC)", .Left = 20, .Top = 18, .Width = 340})
         txtFiltro.SetBounds(20, 42, 520, 26)
         Me.Controls.Add(txtFiltro)
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True
