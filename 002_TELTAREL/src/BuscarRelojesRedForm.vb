@@ -138,10 +138,12 @@ Public Class BuscarRelojesRedForm
     End Function
 
     Private Sub Usar()
-        ' Grid rows are matched to hallazgos by position, so the grid must keep the order the
-        ' table was built in.
-        If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.Index >= hallazgos.Count Then Exit Sub
-        Dim h = hallazgos(grid.CurrentRow.Index)
+        ' Grid rows are matched to hallazgos through their DataTable row, whose position keeps
+        ' the order the table was built in even when the grid is sorted.
+        Dim fila As DataRowView = If(grid.CurrentRow Is Nothing, Nothing, TryCast(grid.CurrentRow.DataBoundItem, DataRowView))
+        Dim indice As Integer = If(fila Is Nothing, -1, fila.Row.Table.Rows.IndexOf(fila.Row))
+        If indice < 0 OrElse indice >= hallazgos.Count Then Exit Sub
+        Dim h = hallazgos(indice)
 
         Try
             Select Case h.Estado
