@@ -36,6 +36,8 @@ Public Partial Class BuscarSucursalForm
         txtFiltro.SetBounds(20, 42, 460, 26)
         Me.Controls.Add(txtFiltro)
 
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True
@@ -70,8 +72,8 @@ Public Partial Class BuscarSucursalForm
         ' DataView.
         Dim data As DataTable = ClienteApi.ObtenerCatalogoGenerico("sis_sucursales", True)
         ' Single quotes are doubled so the RowFilter string literal stays closed. For example,
-        ' O'Neil becomes O''Neil.
-        Dim filter As String = txtFiltro.Text.Trim().Replace("'", "''")
+        ' O'Neil becomes O''Neil. [ % * are bracketed so LIKE takes them literally.
+        Dim filter As String = txtFiltro.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         Dim view As New DataView(data)
         ' An empty filter leaves the view unfiltered, so every branch is shown.
         If filter <> "" Then
