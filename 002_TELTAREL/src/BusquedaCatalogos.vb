@@ -25,6 +25,8 @@ Public Class BuscarSucursalForm
 
         txtFiltro.SetBounds(20, 42, 460, 26)
         Me.Controls.Add(txtFiltro)
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True
@@ -59,8 +61,8 @@ Public Class BuscarSucursalForm
         ' only narrows this copy.
         Dim dt As DataTable = ClienteApi.ObtenerCatalogoGenerico("sis_sucursales", True)
         ' Single quotes are doubled because the text goes inside a quoted RowFilter literal,
-        ' e.g. O'Hara becomes O''Hara.
-        Dim filtro As String = txtFiltro.Text.Trim().Replace("'", "''")
+        ' e.g. O'Hara becomes O''Hara, and [ % * are bracketed so LIKE takes them literally.
+        Dim filtro As String = txtFiltro.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         Dim dv As New DataView(dt)
         ' An empty filter shows every branch.
         If filtro <> "" Then
@@ -130,6 +132,8 @@ Public Class BuscarTipoDocumentoForm
 
         txtFiltro.SetBounds(20, 42, 360, 26)
         Me.Controls.Add(txtFiltro)
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, AddressOf TxtFiltroKeyDown
         modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
