@@ -50,6 +50,8 @@ Public Class BusquedaClienteForm
         txtBusqueda.SetBounds(100, 15, 350, 28)
         txtBusqueda.Font = New Drawing.Font("Segoe UI", 11)
         Controls.Add(txtBusqueda)
+        ' Enter is treated as input in the textbox so the form's AcceptButton does not take it.
+        AddHandler txtBusqueda.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtBusqueda.KeyDown, Sub(s, e)
                                             If e.KeyCode = Keys.Enter Then
                                                 e.SuppressKeyPress = True
