@@ -37,6 +37,8 @@ Public Class BuscarCuentaContableForm
 
         txtFiltro.SetBounds(20, 42, 380, 26)
         Me.Controls.Add(txtFiltro)
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, AddressOf TxtFiltroKeyDown
 
         modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)

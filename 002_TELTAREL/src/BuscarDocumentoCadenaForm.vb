@@ -52,6 +52,8 @@ Public Class BuscarDocumentoCadenaForm
 
         txtFiltro.SetBounds(20, 42, 480, 26)
         Me.Controls.Add(txtFiltro)
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, Sub(s As Object, e As KeyEventArgs)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True

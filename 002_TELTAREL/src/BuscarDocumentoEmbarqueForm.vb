@@ -33,6 +33,8 @@ Public Class BuscarDocumentoEmbarqueForm
 
         txtFiltro.SetBounds(20, 42, 480, 26)
         Me.Controls.Add(txtFiltro)
+        ' Enter is an input key of the filter box, so the accept button does not take it first.
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, AddressOf TxtFiltroKeyDown
 
         ' The search runs only on this button, on Enter in the filter box, or when the checkbox is

@@ -60,6 +60,7 @@ Public Class BuscarClienteForm
                                           End If
                                       End Sub
 
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         ModBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         chkSoloConSaldo.SetBounds(552, 44, 130, 22)
@@ -190,6 +191,7 @@ Public Class BuscarCuentaContableForm
         ' Enter in the filter re-runs the search rather than reaching the form's accept
         ' button.
         AddHandler txtFiltro.KeyDown, AddressOf TxtFiltroKeyDown
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         ModBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         Dim btnSeleccionar As New Button() With {
@@ -318,6 +320,7 @@ Public Class BuscarDocumentoCadenaForm
                                           End If
                                       End Sub
 
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         ModBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
 
         Dim btnSeleccionar As New Button() With {
@@ -417,6 +420,7 @@ Public Class BuscarDocumentoEmbarqueForm
         txtFiltro.SetBounds(20, 42, 480, 26)
         Me.Controls.Add(txtFiltro)
         AddHandler txtFiltro.KeyDown, AddressOf TxtFiltroKeyDown
+        AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
 
         Dim btnBuscar As New Button() With {
             .Text = "Buscar",
