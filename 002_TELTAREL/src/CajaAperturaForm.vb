@@ -304,7 +304,8 @@ Public Class CajaAperturaForm
     Private Sub Aceptar(sender As Object, e As EventArgs)
         Dim fondo As Decimal
         ' Zero is accepted as starting cash; only unparseable or negative values are rejected.
-        If Not Decimal.TryParse(txtFondoInicial.Text, fondo) OrElse fondo < 0 Then
+        If Not (Decimal.TryParse(txtFondoInicial.Text, NumberStyles.AllowDecimalPoint Or NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite, CultureInfo.InvariantCulture, fondo) _
+                OrElse Decimal.TryParse(txtFondoInicial.Text, fondo)) OrElse fondo < 0 Then
             MessageBox.Show("Captura un fondo inicial valido.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
