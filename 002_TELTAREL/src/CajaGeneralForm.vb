@@ -13,6 +13,7 @@ Public Class CajaGeneralForm
     Private ReadOnly grid As New DataGridView()
     ' DataTables de los que ya escuchamos cambios.
     Private ReadOnly conteoLigado As New HashSet(Of DataTable)
+    Private conteoHandler As ListChangedEventHandler
 
     Public Sub New()
         Text = "Caja general de la sucursal"
@@ -165,10 +166,15 @@ Public Class CajaGeneralForm
         ' handler. The set makes sure each table gets the handler only once, instead of one more
         ' per call.
         If dt IsNot Nothing AndAlso Not conteoLigado.Contains(dt) Then
+            For Each anterior As DataTable In conteoLigado
+                RemoveHandler anterior.DefaultView.ListChanged, conteoHandler
+            Next
+            conteoLigado.Clear()
             conteoLigado.Add(dt)
             ' The ListChanged handler recomputes the totals whenever the view's filter, sort or
             ' rows change, so the labels follow the grid without a new query.
-            AddHandler dt.DefaultView.ListChanged, Sub(s, e) ActualizarConteos(dt)
+            conteoHandler = Sub(s, e) ActualizarConteos(dt)
+            AddHandler dt.DefaultView.ListChanged, conteoHandler
         End If
 
         Dim entradas As Decimal = 0, salidas As Decimal = 0
