@@ -92,10 +92,10 @@ Public Class CandadosForm
                                                     Estado()
                                                 Catch ex As Exception
                                                     cargando = True
-                                                    ' Reverts to the server's last value instead of
-                                                    ' flipping the box, with cargando set so the revert
-                                                    ' does not save again.
-                                                    chkCruce.Checked = datos.CrucePideAutorizacion
+                                                    ' Reverts to the server's last value, or flips the
+                                                    ' box when none was read, with cargando set so the
+                                                    ' revert does not save again.
+                                                    chkCruce.Checked = If(datos Is Nothing, Not chkCruce.Checked, datos.CrucePideAutorizacion)
                                                     cargando = False
                                                     MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
                                                 End Try
@@ -261,10 +261,10 @@ Public Class CandadosForm
 
     Private Sub Estado()
         If datos Is Nothing Then Return
-        ' Counts three branch switches plus each register lock that is on, with any shift mode
+        ' Counts four branch switches plus each register lock that is on, with any shift mode
         ' other than LIBRE counting as on. For example, below-cost on plus two registers with the
         ' price lock on gives 3.
-        Dim prendidos = (If(datos.BloquearVentaBajoCosto, 1, 0)) + (If(datos.MorosoAutomatico, 1, 0)) + (If(datos.EfectivoSoloConRepositorio, 1, 0)) + datos.Cajas.Where(Function(c) c.ExigeAutorizacionCambioPrecio).Count + datos.Cajas.Where(Function(c) c.ExigeAutorizacionCancelarMovimiento).Count + datos.Cajas.Where(Function(c) c.EquipoTurno <> "LIBRE").Count
+        Dim prendidos = (If(datos.BloquearVentaBajoCosto, 1, 0)) + (If(datos.MorosoAutomatico, 1, 0)) + (If(datos.EfectivoSoloConRepositorio, 1, 0)) + (If(datos.CrucePideAutorizacion, 1, 0)) + datos.Cajas.Where(Function(c) c.ExigeAutorizacionCambioPrecio).Count + datos.Cajas.Where(Function(c) c.ExigeAutorizacionCancelarMovimiento).Count + datos.Cajas.Where(Function(c) c.EquipoTurno <> "LIBRE").Count
         lblEstado.Text = If(prendidos = 0, "No hay ningun candado prendido en esta sucursal: nada va a pedir clave.", "Candados prendidos en esta sucursal: " & prendidos & ".")
     End Sub
 
@@ -346,6 +346,6 @@ Public Class CandadosForm
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         ' The reload also refreshes datos, so the count from Estado includes the register change.
-        Cargar()
+        BeginInvoke(New MethodInvoker(AddressOf Cargar))
     End Sub
 End Class

@@ -314,9 +314,11 @@ Public Class CandadosForm
         Catch ex As Exception
             cargando = True
             ' Both the switch and the days are restored from the last saved state, because datos
-            ' is not replaced when the call throws.
-            chkMoroso.Checked = datos.MorosoAutomatico
-            numGracia.Value = Math.Max(0, Math.Min(365, datos.MorosoGraciaDias))
+            ' is not replaced when the call throws. With no state read yet they stay as they are.
+            If datos IsNot Nothing Then
+                chkMoroso.Checked = datos.MorosoAutomatico
+                numGracia.Value = Math.Max(0, Math.Min(365, datos.MorosoGraciaDias))
+            End If
             cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
@@ -330,7 +332,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, chkSoloRepo.Checked, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkSoloRepo.Checked = datos.EfectivoSoloConRepositorio : cargando = False
+            cargando = True : chkSoloRepo.Checked = If(datos Is Nothing, Not chkSoloRepo.Checked, datos.EfectivoSoloConRepositorio) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -343,7 +345,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, chkCruce.Checked, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkCruce.Checked = datos.CrucePideAutorizacion : cargando = False
+            cargando = True : chkCruce.Checked = If(datos Is Nothing, Not chkCruce.Checked, datos.CrucePideAutorizacion) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -356,7 +358,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, Nothing, chkNegativo.Checked, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkNegativo.Checked = datos.SaldoNegativoPermitido : cargando = False
+            cargando = True : chkNegativo.Checked = If(datos Is Nothing, Not chkNegativo.Checked, datos.SaldoNegativoPermitido) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -369,7 +371,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, chkFacturarValidado.Checked, Nothing, Nothing, Nothing, Nothing, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkFacturarValidado.Checked = datos.FacturarSoloClienteValidadoSat : cargando = False
+            cargando = True : chkFacturarValidado.Checked = If(datos Is Nothing, Not chkFacturarValidado.Checked, datos.FacturarSoloClienteValidadoSat) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -382,7 +384,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, chkConsultasTodas.Checked, Nothing, Nothing, Nothing, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkConsultasTodas.Checked = datos.ConsultasTodasLasCajas : cargando = False
+            cargando = True : chkConsultasTodas.Checked = If(datos Is Nothing, Not chkConsultasTodas.Checked, datos.ConsultasTodasLasCajas) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -395,7 +397,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, chkCredSiempre.Checked, Nothing, Nothing, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkCredSiempre.Checked = datos.CreditoSiemprePideClave : cargando = False
+            cargando = True : chkCredSiempre.Checked = If(datos Is Nothing, Not chkCredSiempre.Checked, datos.CreditoSiemprePideClave) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -408,7 +410,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, chkCredSinAuto.Checked, Nothing, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkCredSinAuto.Checked = datos.CreditoSinAutoautorizar : cargando = False
+            cargando = True : chkCredSinAuto.Checked = If(datos Is Nothing, Not chkCredSinAuto.Checked, datos.CreditoSinAutoautorizar) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -421,7 +423,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, chkDevVenta.Checked, Nothing)
             Estado()
         Catch ex As Exception
-            cargando = True : chkDevVenta.Checked = datos.DevolucionDeCajaVenta : cargando = False
+            cargando = True : chkDevVenta.Checked = If(datos Is Nothing, Not chkDevVenta.Checked, datos.DevolucionDeCajaVenta) : cargando = False
             MessageBox.Show("No se pudo cambiar la casilla: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -434,7 +436,7 @@ Public Class CandadosForm
             datos = ClienteApi.GuardarCandadoSucursal(sucursalId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, chkKioscoPrecio.Checked)
             Estado()
         Catch ex As Exception
-            cargando = True : chkKioscoPrecio.Checked = datos.KioscoPidePrecioCosto : cargando = False
+            cargando = True : chkKioscoPrecio.Checked = If(datos Is Nothing, Not chkKioscoPrecio.Checked, datos.KioscoPidePrecioCosto) : cargando = False
             MessageBox.Show("No se pudo cambiar el candado: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
