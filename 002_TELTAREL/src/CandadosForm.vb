@@ -268,13 +268,16 @@ Public Class CandadosForm
     ' Un aviso de cuantos candados estan prendidos en la sucursal.
     Private Sub Estado()
         If datos Is Nothing Then Return
-        ' Only three branch locks (below cost, debtor and repository only) count here, plus each
-        ' register's price change, cancel movement and any shift mode other than "LIBRE". For
-        ' example, with below cost and repository on and four registers where 2 require a key for
-        ' price, 1 for cancel and 3 are not LIBRE, the count is 1+0+1+2+1+3 = 8.
+        ' Five branch locks (below cost, debtor, repository only, route crossing and credit always
+        ' asking for a key) count here, plus each register's price change, cancel movement and any
+        ' shift mode other than "LIBRE". For example, with below cost and repository on and four
+        ' registers where 2 require a key for price, 1 for cancel and 3 are not LIBRE, the count
+        ' is 1+0+1+0+0+2+1+3 = 8.
         Dim n = (If(datos.BloquearVentaBajoCosto, 1, 0)) +
                 (If(datos.MorosoAutomatico, 1, 0)) +
                 (If(datos.EfectivoSoloConRepositorio, 1, 0)) +
+                (If(datos.CrucePideAutorizacion, 1, 0)) +
+                (If(datos.CreditoSiemprePideClave, 1, 0)) +
                 Enumerable.Count(datos.Cajas, Function(c) c.ExigeAutorizacionCambioPrecio) +
                 Enumerable.Count(datos.Cajas, Function(c) c.ExigeAutorizacionCancelarMovimiento) +
                 Enumerable.Count(datos.Cajas, Function(c) c.EquipoTurno <> "LIBRE")
@@ -467,7 +470,7 @@ Public Class CandadosForm
         End Try
         ' The grid is reloaded after a success and after a failure. On failure this undoes the
         ' edited cell. On success it refreshes datos and the count, since the result of this save
-        ' is not kept.
-        Cargar()
+        ' is not kept. The reload is queued so it runs after the grid finishes this event.
+        BeginInvoke(New MethodInvoker(AddressOf Cargar))
     End Sub
 End Class
