@@ -183,7 +183,11 @@ Public Class CapturaMarbeteForm
 
         ' A reconciled tag takes no more counts; focus goes back to the number for the next tag.
         If r("estatus").ToString = "RECONCILIADO" Then
+            marbeteActualId = 0
+            txtUbicacion.Enabled = False
+            txtUbicacion.Text = ""
             txtCantidad.Enabled = False
+            txtCantidad.Text = ""
             lblResultado.ForeColor = Color.SeaGreen
             lblResultado.Text = "Ya reconciliado: sigue con el siguiente."
             txtNumero.SelectAll()
