@@ -102,6 +102,7 @@ Public Class CartaPorteFichaForm
 
         cajas.Clear()
         panelDatos.SuspendLayout()
+        For Each viejo In panelDatos.Controls.Cast(Of Control).ToList() : viejo.Dispose() : Next
         panelDatos.Controls.Clear()
         panelDatos.RowStyles.Clear()
         panelDatos.RowCount = 0
@@ -162,7 +163,15 @@ Public Class CartaPorteFichaForm
         ' Pestañas: la principal lleva la configuración de la unidad y las
         ' entradas generales; los regímenes aduaneros solo aplican con transporte
         ' internacional, así que no llevan nada que capturar.
+        Dim viejas = tabs.TabPages.Cast(Of TabPage).ToList()
         tabs.TabPages.Clear()
+        ' Las grillas se reusan: se sacan de las pestañas viejas antes de liberarlas.
+        For Each g In {gUbic, gMerc, gRem}
+            g.Parent?.Controls.Remove(g)
+        Next
+        For Each p In viejas
+            p.Dispose()
+        Next
         ' This holds the titles of the tabs with something missing. Pestana compares exact titles,
         ' so the trail tab, whose title carries counts, is never marked.
         Dim conFalta = New HashSet(Of String)(faltan.Select(AddressOf PestanaDe))
@@ -179,6 +188,7 @@ Public Class CartaPorteFichaForm
         If pestana < tabs.TabCount Then tabs.SelectedIndex = pestana
 
         ' Barra de acciones según el estatus.
+        For Each viejo In barra.Controls.Cast(Of Control).ToList() : viejo.Dispose() : Next
         barra.Controls.Clear()
         If ed Then
             barra.Controls.Add(Btn("Guardar", Sub() Guardar(False)))
@@ -217,11 +227,11 @@ Public Class CartaPorteFichaForm
             ' the service directly.
             barra.Controls.Add(Btn(If(c.SustituidaPorId > 0, "Abrir la que la sustituye (" & c.SustituidaPorFolio & ")", "Sustituir (corregir y volver a timbrar)…"), Sub() Sustituir()))
         ElseIf c.SustituidaPorId > 0 Then
-            barra.Controls.Add(Btn("Abrir la que la sustituye (" & c.SustituidaPorFolio & ")", Sub() Mostrar(ClienteApi.CartaPorteDetalle(c.SustituidaPorId))))
+            barra.Controls.Add(Btn("Abrir la que la sustituye (" & c.SustituidaPorFolio & ")", Sub() AbrirOtra(c.SustituidaPorId)))
         End If
         ' En sentido inverso: la corregida enseña la original sustituida.
         If c.SustituyeId > 0 Then
-            barra.Controls.Add(Btn("Abrir la sustituida (" & c.SustituyeFolio & ")", Sub() Mostrar(ClienteApi.CartaPorteDetalle(c.SustituyeId))))
+            barra.Controls.Add(Btn("Abrir la sustituida (" & c.SustituyeFolio & ")", Sub() AbrirOtra(c.SustituyeId)))
         End If
         ' Cancelar ante el SAT, o revisar la cancelación cuando está pendiente.
         If c.CancelableSat AndAlso Sesion.TienePermiso("logCartaPorteTimbrar") Then
@@ -230,6 +240,14 @@ Public Class CartaPorteFichaForm
     End Sub
 
     ' ----- Sustitución de la carta porte -------------------------------------
+    Private Sub AbrirOtra(id As Long)
+        Try
+            Mostrar(ClienteApi.CartaPorteDetalle(id))
+        Catch ex As Exception
+            Aviso(ex)
+        End Try
+    End Sub
+
     Private Sub CancelarSat()
         Dim nueva = PedirCancelacionSat(Me, cp)
         If nueva IsNot Nothing Then Mostrar(nueva)
