@@ -21,6 +21,8 @@ Public Class CatalogoFoliosForm
         UiHelpers.AgregarCampo(filtros, "Buscar", 15, 30, txtFiltro, 460, 24, 95, lblBuscar)
         modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
         filtros.Controls.Add(New Label() With {.Text = "Busca por serie, clave o nombre del tipo, sucursal o caja.", .Left = 18, .Top = 66, .Width = 480, .ForeColor = Drawing.Color.Gray, .Font = New Drawing.Font(Font.FontFamily, 8)})
+        lblConteo.Left = 520 : lblConteo.Top = 66 : lblConteo.Width = 300
+        filtros.Controls.Add(lblConteo)
 
         btnImprimir.Left = filtros.Width - 140 : btnImprimir.Top = 28 : btnImprimir.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         filtros.Controls.Add(btnImprimir) : AddHandler btnImprimir.Click, AddressOf Imprimir
