@@ -216,7 +216,7 @@ Partial Public Class CatalogoProveedorPedidoForm
         ' too.
         For Each r As DataRow In dt.Rows
             If CBool(r("Pedir")) Then
-                Dim c = Convert.ToDecimal(r("Cantidad"))
+                Dim c = If(IsDBNull(r("Cantidad")), 0D, Convert.ToDecimal(r("Cantidad")))
                 ' Marked rows with a quantity of 0 or less are skipped.
                 If c > 0 Then Elegidas.Add((lineas(CInt(r("ArticuloId"))), c))
             End If
