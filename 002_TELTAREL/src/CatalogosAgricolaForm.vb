@@ -133,6 +133,8 @@ Public Class CatalogosAgricolaForm
     Private Sub Mostrar(ByVal r As CatalogosAgricolaPos.CatalogoAgricolaDTO)
         actual = r
         txtNombre.Text = r.Nombre
+        If Not String.IsNullOrEmpty(r.Compania) AndAlso Not cboCompania.Items.Contains(r.Compania) Then cboCompania.Items.Add(r.Compania)
+        If Not String.IsNullOrEmpty(r.Segmento) AndAlso Not cboSegmento.Items.Contains(r.Segmento) Then cboSegmento.Items.Add(r.Segmento)
         cboCompania.Text = r.Compania
         cboSegmento.Text = r.Segmento
         txtComentarios.Text = r.Comentarios
