@@ -146,6 +146,12 @@ Public Class CedulaFiscalClienteForm
     ''' to the new list.
     ''' </summary>
     Private Sub PintarListas(actual As Integer?)
+        For i As Integer = pnlListas.Controls.Count - 1 To 0 Step -1
+            Dim anterior As Control = pnlListas.Controls(i)
+            Dim fuente As Font = If(TypeOf anterior Is Button, anterior.Font, Nothing)
+            anterior.Dispose()
+            If fuente IsNot Nothing Then fuente.Dispose()
+        Next
         pnlListas.Controls.Clear()
         Try
             For Each lista As DataRow In ClienteApi.ObtenerCatalogoGenerico("cat_listas_precios", True) _
