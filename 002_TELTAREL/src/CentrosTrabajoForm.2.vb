@@ -114,7 +114,11 @@ Public Class CentrosTrabajoForm
         ' An empty hidden id means a new record, which is sent to the API as id 0.
         Dim nuevo As Boolean = String.IsNullOrWhiteSpace(txtId.Text)
         Dim id As Integer = If(nuevo, 0, CInt(txtId.Text))
-        Dim costo As Decimal = Decimal.Parse(If(String.IsNullOrWhiteSpace(txtCostoHora.Text), "0", txtCostoHora.Text))
+        Dim costo As Decimal
+        If Not Decimal.TryParse(If(String.IsNullOrWhiteSpace(txtCostoHora.Text), "0", txtCostoHora.Text), costo) Then
+            MessageBox.Show("Captura un costo por hora valido.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
         campoIdGuardado = ClienteApi.GuardarCentroTrabajo(id, txtCodigo.Text.Trim(), txtNombre.Text.Trim(), If(String.IsNullOrWhiteSpace(cboTipo.Text), "MAQUINA", cboTipo.Text), costo, txtDescripcion.Text.Trim(), chkActivo.Checked)
         ' Storing the returned id here makes the audit entry use the real id, and a second Guardar
         ' updates instead of creating a duplicate.
