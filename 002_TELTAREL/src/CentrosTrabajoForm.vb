@@ -120,9 +120,13 @@ Public Class CentrosTrabajoForm
         Dim esNuevo = String.IsNullOrWhiteSpace(txtId.Text)
         ' Id 0 tells GuardarCentroTrabajo to insert. It returns the record's id either way.
         Dim id = If(esNuevo, 0, CInt(txtId.Text))
-        ' A blank cost is saved as 0. Decimal.Parse uses the current culture, so "12.50" or
-        ' "12,50" parses only in a matching culture.
-        Dim costoHora = Decimal.Parse(If(String.IsNullOrWhiteSpace(txtCostoHora.Text), "0", txtCostoHora.Text))
+        ' A blank cost is saved as 0. Decimal.TryParse uses the current culture, so "12.50" or
+        ' "12,50" parses only in a matching culture; otherwise the save stops with a warning.
+        Dim costoHora As Decimal
+        If Not Decimal.TryParse(If(String.IsNullOrWhiteSpace(txtCostoHora.Text), "0", txtCostoHora.Text), costoHora) Then
+            MessageBox.Show("Captura un costo por hora valido.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
         campoIdGuardado = ClienteApi.GuardarCentroTrabajo(id, txtCodigo.Text.Trim(), txtNombre.Text.Trim(), _
                                                           If(String.IsNullOrWhiteSpace(cboTipo.Text), "MAQUINA", cboTipo.Text), _
                                                           costoHora, txtDescripcion.Text.Trim(), chkActivo.Checked)
