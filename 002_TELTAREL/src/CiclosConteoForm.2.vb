@@ -139,10 +139,9 @@ Public Class CiclosConteoForm
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then Return
         txtId.Text = grid.CurrentRow.Cells("id").Value.ToString()
         Try
-            ' The warehouse is assigned before the family, so a failed family conversion still
-            ' leaves the warehouse selected.
             cboAlmacen.SelectedValue = Convert.ToInt32(grid.CurrentRow.Cells("almacen_id").Value)
-            cboFamilia.SelectedValue = Convert.ToInt32(grid.CurrentRow.Cells("linea_id").Value)
+            ' A null linea_id selects "(todas)", the row with id 0.
+            cboFamilia.SelectedValue = If(IsDBNull(grid.CurrentRow.Cells("linea_id").Value), 0, Convert.ToInt32(grid.CurrentRow.Cells("linea_id").Value))
         Catch
         End Try
         Dim clasif As String = grid.CurrentRow.Cells("clasificacion").Value.ToString()

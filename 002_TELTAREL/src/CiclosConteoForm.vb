@@ -142,9 +142,8 @@ Partial Public Class CiclosConteoForm
         Me.txtId.Text = Me.grid.CurrentRow.Cells("id").Value.ToString()
         Try
             Me.cboAlmacen.SelectedValue = Convert.ToInt32(Me.grid.CurrentRow.Cells("almacen_id").Value)
-            ' When linea_id is null, Convert.ToInt32 throws and only the family assignment is
-            ' skipped. The warehouse set on the line before is kept.
-            Me.cboFamilia.SelectedValue = Convert.ToInt32(Me.grid.CurrentRow.Cells("linea_id").Value)
+            ' A null linea_id selects "(todas)", the row with id 0.
+            Me.cboFamilia.SelectedValue = If(IsDBNull(Me.grid.CurrentRow.Cells("linea_id").Value), 0, Convert.ToInt32(Me.grid.CurrentRow.Cells("linea_id").Value))
         Catch
             '  almacen o familia fuera de los filtros del combo
         End Try
