@@ -100,11 +100,12 @@ Partial Public Module ClienteApi
         ' The photo comes back as raw bytes, not JSON, so this call goes straight to HttpClient
         ' with an absolute URL built from _urlServidor instead of going through ObtenerJson. It
         ' blocks the calling thread until the response arrives.
-        Dim resp = _http.GetAsync($"{_urlServidor}/api/nomina/empleados/{id}/foto").GetAwaiter().GetResult()
-        ' Any non-success status, including a missing photo, returns Nothing instead of throwing.
-        ' Callers must treat Nothing as no photo and cannot tell it apart from a server error.
-        If Not resp.IsSuccessStatusCode Then Return Nothing
-        Return resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
+        Using resp = _http.GetAsync($"{_urlServidor}/api/nomina/empleados/{id}/foto").GetAwaiter().GetResult()
+            ' Any non-success status, including a missing photo, returns Nothing instead of throwing.
+            ' Callers must treat Nothing as no photo and cannot tell it apart from a server error.
+            If Not resp.IsSuccessStatusCode Then Return Nothing
+            Return resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
+        End Using
     End Function
 
     Public Sub NominaGuardarFotoEmpleado(id As Integer, foto As Byte())

@@ -63,11 +63,12 @@ Partial Public Module ClienteApi
         ' of through ObtenerJson. GetAwaiter().GetResult() blocks the calling thread until the
         ' response arrives, and it rethrows the original exception instead of wrapping it in an
         ' AggregateException.
-        Dim resp = _http.GetAsync(_urlServidor & $"/api/nomina/empleados/{id}/foto").GetAwaiter().GetResult()
-        ' Any non-success status, not only 404, returns Nothing, so a caller cannot tell "no
-        ' photo" from a server error. Network failures still throw.
-        If Not resp.IsSuccessStatusCode Then Return Nothing
-        Return resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
+        Using resp = _http.GetAsync(_urlServidor & $"/api/nomina/empleados/{id}/foto").GetAwaiter().GetResult()
+            ' Any non-success status, not only 404, returns Nothing, so a caller cannot tell "no
+            ' photo" from a server error. Network failures still throw.
+            If Not resp.IsSuccessStatusCode Then Return Nothing
+            Return resp.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
+        End Using
     End Function
 
     Public Sub NominaGuardarFotoEmpleado(id As Integer, foto As Byte())
