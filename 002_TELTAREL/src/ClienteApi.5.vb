@@ -44,9 +44,9 @@ Partial Public Module ClienteApi
     End Sub
 
     Public Function NominaConceptosUnicos(empleadoId As Integer, periodoId As Integer, inicio As Date, fin As Date) As List(Of ConceptoUnicoDisponibleDTO)
-        ' Dates formatted inside the interpolation use the current culture, unlike the explicit
-        ' invariant formatting in RhJornadas.
-        Return ObtenerJson(Of List(Of ConceptoUnicoDisponibleDTO))($"/api/nomina/prenomina/conceptos-unicos?empleadoId={empleadoId}&periodoId={periodoId}&inicio={inicio:yyyy-MM-dd}&fin={fin:yyyy-MM-dd}")
+        ' Dates are formatted with the invariant culture, like the explicit invariant formatting
+        ' in RhJornadas.
+        Return ObtenerJson(Of List(Of ConceptoUnicoDisponibleDTO))($"/api/nomina/prenomina/conceptos-unicos?empleadoId={empleadoId}&periodoId={periodoId}&inicio={inicio.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)}&fin={fin.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)}")
     End Function
 
     Public Sub NominaAgregarConceptoUnico(dto As ConceptoUnicoRequestDTO)
