@@ -331,6 +331,9 @@ Public Class CobroTerceroForm
             lista = If(esProveedor, ClienteApi.ObtenerDocumentosAbiertosProveedor(selector.Id),
                                     ClienteApi.ObtenerDocumentosAbiertosCliente(selector.Id))
         Catch ex As Exception
+            rejilla.Cargar(New List(Of DocumentoAbiertoDTO)(), Nothing)
+            lblDeuda.Text = ""
+            PintarBotones()
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         End Try
