@@ -229,11 +229,15 @@ Public Class CobroTerminalForm
         Refresh()
 
         Try
-            ' If this call throws, cobro keeps its last known state and the window still closes
-            ' below.
+            ' If this call throws, cobro keeps its last known state and the window stays open
+            ' while polling continues.
             cobro = ClienteApi.CancelarCobroTerminal(cobro.Id)
-        Catch
-            ' Si no se pudo cancelar, la ventana se cierra de todos modos.
+        Catch ex As Exception
+            ' Si no se pudo cancelar, la ventana sigue abierta y se sigue consultando.
+            lblEstado.Text = "No se pudo cancelar el cobro"
+            lblDetalle.Text = ex.Message
+            btnCancelar.Enabled = True
+            Exit Sub
         End Try
         btnCancelar.Enabled = True
 

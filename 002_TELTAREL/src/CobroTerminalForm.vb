@@ -253,11 +253,15 @@ Public Class CobroTerminalForm
         Refresh()
 
         Try
-            ' If this call throws, cobro keeps its last known value and the form still closes with
-            ' Cancel below.
+            ' If this call throws, cobro keeps its last known value and the window stays open
+            ' while polling continues.
             cobro = ClienteApi.CancelarCobroTerminal(cobro.Id)
         Catch ex As Exception
-            ' Cancelar aqui es de mejor esfuerzo.
+            ' Si no se pudo cancelar, la ventana sigue abierta y se sigue consultando.
+            lblEstado.Text = "No se pudo cancelar el cobro"
+            lblDetalle.Text = ex.Message
+            btnCancelar.Enabled = True
+            Exit Sub
         End Try
 
         btnCancelar.Enabled = True
