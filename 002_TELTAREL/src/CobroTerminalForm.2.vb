@@ -262,6 +262,8 @@ Public Class CobroTerminalForm
             ' CancelarCobro ends in a Close with cerrandoSolo set, or in the approved path, so the
             ' second closing passes.
             CancelarCobro(Nothing, EventArgs.Empty)
+            ' If that call already closed the form, this close goes ahead and keeps its result.
+            e.Cancel = Not cerrandoSolo
             Exit Sub
         End If
         reloj.Stop()

@@ -288,6 +288,8 @@ Public Class CobroTerminalForm
             ' Closing with the X becomes a cancel request. CancelarCobro sets cerrandoSolo before
             ' its own Close.
             CancelarCobro(Nothing, EventArgs.Empty)
+            ' If that call already closed the form, this close goes ahead and keeps its result.
+            e.Cancel = Not cerrandoSolo
             Exit Sub
         End If
         ' Polling stops on every path that actually closes.
