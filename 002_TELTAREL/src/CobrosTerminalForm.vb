@@ -108,7 +108,7 @@ Partial Public Class CobrosTerminalForm
         ' The prompt shows the amount and authorization so the clerk can check the right payment
         ' is selected.
         Dim detalle = "Amarrar el cobro " & CStr(transaccionId) & " por " & FormatoPos.MonedaConSigno(Convert.ToDecimal(fila("importe"))) &
-                      " (autorizacion " & CStr(fila("autorizacion")) & ") al documento " & CStr(documentoId) & "?"
+                      " (autorizacion " & Convert.ToString(fila("autorizacion")) & ") al documento " & CStr(documentoId) & "?"
         ' No is the default button, so pressing Enter on this prompt cancels. Only an explicit Yes
         ' links the payment.
         If MessageBox.Show(detalle, Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Exit Sub
