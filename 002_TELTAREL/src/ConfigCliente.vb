@@ -28,15 +28,21 @@ Public Module ConfigCliente
             If Not cambio Then Return _raiz
             _raiz = Nothing
         End If
+        Dim lecturaFallida As Boolean = False
         If IO.File.Exists(Ruta) Then
             Try
                 ' The timestamp is taken before reading, so a write during the read shows up as a
                 ' change next time.
                 _leidoEn = IO.File.GetLastWriteTimeUtc(Ruta)
                 _raiz = TryCast(JsonNode.Parse(IO.File.ReadAllText(Ruta)), JsonObject)
+            Catch ex As IO.IOException
+                lecturaFallida = True
             Catch
             End Try
         End If
+        ' A file that exists but cannot be read right now is left untouched and read again on the
+        ' next call.
+        If lecturaFallida Then Return New JsonObject
         ' A missing file, unparsable JSON or a non-object root all yield an empty object, which is
         ' written back over the file when possible.
         If _raiz Is Nothing Then
@@ -50,6 +56,8 @@ Public Module ConfigCliente
     End Function
 
     Private Sub Escribir()
+        ' Raiz could not read the file: what it holds is not overwritten.
+        If _raiz Is Nothing Then Throw New IO.IOException("No se pudo leer " & Ruta & ".")
         Dim carpeta = IO.Path.GetDirectoryName(Ruta)
         If Not String.IsNullOrEmpty(carpeta) AndAlso Not IO.Directory.Exists(carpeta) Then IO.Directory.CreateDirectory(carpeta)
         IO.File.WriteAllText(Ruta, _raiz.ToJsonString(New Text.Json.JsonSerializerOptions With {.WriteIndented = True}))
