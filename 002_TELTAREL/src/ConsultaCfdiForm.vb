@@ -488,7 +488,13 @@ Partial Public Class ConsultaCfdiForm
         ' TimbrarDocumento.
         Dim receptorId = "", uso = ""
         If ResumenTimbradoForm.Pedir(Me, id, receptorId, uso) Then
-            Dim r = ClienteApi.TimbrarDocumento(id, Sesion.UsuarioActualID, Nothing, receptorId, uso)
+            Dim r As FacturacionElectronicaPos.ResultadoTimbradoDTO
+            Try
+                r = ClienteApi.TimbrarDocumento(id, Sesion.UsuarioActualID, Nothing, receptorId, uso)
+            Catch ex As Exception
+                MessageBox.Show(Me, "No se pudo timbrar: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Return
+            End Try
             If r.Exitoso Then
                 ' Timbrada: se le ofrece mandarla por correo en el acto.
                 EnviarCfdiCorreoForm.OfrecerTrasTimbrar(Me, id, r.Uuid, Nothing, False)
