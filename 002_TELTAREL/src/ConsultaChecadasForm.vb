@@ -280,7 +280,7 @@ Public Class ConsultaChecadasForm
             For Each fila As DataGridViewRow In gridAperturas.Rows
                 ' Only a positive delay is highlighted. Zero or a negative value, meaning on time
                 ' or early, is left in the normal color.
-                If Convert.ToDecimal(If(fila.Cells("minutos_tarde").Value, 0)) > 0 Then
+                If Not Convert.IsDBNull(fila.Cells("minutos_tarde").Value) AndAlso Convert.ToDecimal(If(fila.Cells("minutos_tarde").Value, 0)) > 0 Then
                     fila.DefaultCellStyle.ForeColor = Color.DarkOrange
                 End If
             Next
