@@ -334,6 +334,7 @@ Public Class ConsultaComprasForm
         ConfigurarColumna(grid, "estatus", "Estatus", 90)
         ConfigurarColumna(grid, "observaciones", "Observaciones", 220)
         gridDetalle.DataSource = Nothing
+        CargarDetalle(grid, EventArgs.Empty)
 
         If grid.Rows.Count = 0 Then
             ' With a folio the message names it, so the user sees that the folio, and not only the
