@@ -399,7 +399,14 @@ Public Class ConsultaComprasForm
         ' With no rows CurrentRow is Nothing, and the detail is left as it was.
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then Return
         ' This runs on every selection change, so each move through the grid is a server call.
-        Dim dt = ClienteApi.ObtenerDetalleDocumentoInventario(Convert.ToInt64(grid.CurrentRow.Cells("id").Value))
+        Dim dt As Object
+        Try
+            dt = ClienteApi.ObtenerDetalleDocumentoInventario(Convert.ToInt64(grid.CurrentRow.Cells("id").Value))
+        Catch ex As Exception
+            gridDetalle.DataSource = Nothing
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End Try
         gridDetalle.DataSource = dt
         ConfigurarColumna(gridDetalle, "renglon", "#", 40)
         ConfigurarColumna(gridDetalle, "codigo_articulo", "Codigo", 110)

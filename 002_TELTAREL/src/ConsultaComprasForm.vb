@@ -350,7 +350,7 @@ Partial Public Class ConsultaComprasForm
         Next
         ConfigurarColumna(grid, "estatus", "Estatus", 90)
         ConfigurarColumna(grid, "observaciones", "Observaciones", 220)
-        gridDetalle.DataSource = Nothing
+        If grid.CurrentRow Is Nothing Then gridDetalle.DataSource = Nothing
         ' With a folio the message names it, because the other filters (dates, status, supplier)
         ' can still hide that document.
         If grid.Rows.Count = 0 Then
@@ -409,7 +409,14 @@ Partial Public Class ConsultaComprasForm
     Private Sub CargarDetalle(sender As Object, e As EventArgs)
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then Exit Sub
         Dim docId = Convert.ToInt64(grid.CurrentRow.Cells("id").Value)
-        Dim detalle = ClienteApi.ObtenerDetalleDocumentoInventario(docId)
+        Dim detalle As Object
+        Try
+            detalle = ClienteApi.ObtenerDetalleDocumentoInventario(docId)
+        Catch ex As Exception
+            gridDetalle.DataSource = Nothing
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End Try
         gridDetalle.DataSource = detalle
         ' encabezados en español y un orden mas natural para seguir renglon por renglon
         ConfigurarColumna(gridDetalle, "renglon", "#", 40)
