@@ -177,12 +177,12 @@ Public Class ConsultaEmbarquesForm
             ' exists.
             If grid.Columns.Contains(campoMoneda) Then grid.Columns(campoMoneda).DefaultCellStyle.Format = FormatoPos.FormatoGrid()
         Next
-        ' Tras una busqueda el detalle queda vacio hasta que se elige un embarque.
+        ' Tras una busqueda el detalle se limpia y se recarga con el embarque seleccionado.
         gridDetalle.DataSource = Nothing
         gridGastos.DataSource = Nothing
         gridCartaPorte.DataSource = Nothing
         gridDocsCfdi.DataSource = Nothing
-        ActualizarBotones()
+        CargarDetalle(Nothing, EventArgs.Empty)
     End Sub
 
     ''' <summary>
@@ -231,8 +231,8 @@ Public Class ConsultaEmbarquesForm
             If gridGastos.Columns.Contains("importe") Then gridGastos.Columns("importe").DefaultCellStyle.Format = FormatoPos.FormatoGrid()
         End If
 
-        ' Any error while loading the transport-tax status is swallowed and leaves that grid
-        ' empty. The stamping warning then counts zero missing items and stamps without asking.
+        ' Any error while loading the transport-tax status is shown and leaves that grid
+        ' empty. Stamping then asks before going ahead without the status.
         Try
             gridCartaPorte.DataSource = ClienteApi.ObtenerEstadoCartaPorteEmbarque(id)
             ConfigurarColumna(gridCartaPorte, "concepto", "Concepto", 200)
@@ -241,8 +241,9 @@ Public Class ConsultaEmbarquesForm
             ' Row colours are lost when the grid is rebound, so this must follow every binding of
             ' gridCartaPorte.
             PintarFaltantes()
-        Catch
+        Catch ex As Exception
             gridCartaPorte.DataSource = Nothing
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         gridDocsCfdi.DataSource = ClienteApi.ObtenerDocumentosCartaPorte(id)
@@ -430,12 +431,15 @@ Public Class ConsultaEmbarquesForm
         End If
         ' Si el embarque todavia tiene datos faltantes para el Carta Porte, vale la pena avisar.
         Dim faltantes = 0
-        ' An empty status grid (no shipment, or a failed load) gives zero missing items, so no
-        ' warning is shown.
+        ' An empty status grid (a failed load) cannot be checked, so the user is asked before
+        ' stamping.
         If gridCartaPorte.DataSource IsNot Nothing Then
             For Each fila As DataGridViewRow In gridCartaPorte.Rows
                 If fila.Cells("estado").Value?.ToString() = "FALTA" Then faltantes += 1
             Next
+        ElseIf MessageBox.Show(Me, "No se pudo verificar lo que le falta al embarque para Carta Porte." & vbCrLf & vbCrLf &
+                               "¿Intentar timbrar de todos modos?", Text, MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then
+            Return
         End If
         ' AndAlso short-circuits, so the confirmation only appears when at least one item is
         ' missing. Its default button is No.
