@@ -123,6 +123,9 @@ Public Class ConsultaMovimientosInventarioForm
         End If
         Dim estatus = If(cboEstatus.Text = "(todos)", Nothing, cboEstatus.Text)
         Dim tabla = ClienteApi.ObtenerDocumentosInventario(idAlmacen, dtpDesde.Value, dtpHasta.Value, estatus)
+        ' The detail is cleared so it never shows the lines of a movement from the previous result
+        ' set.
+        gridDetalle.DataSource = Nothing
         grid.DataSource = tabla
         ' Columns are generated when DataSource is bound, so headers and widths can only be set
         ' afterwards.
@@ -135,9 +138,6 @@ Public Class ConsultaMovimientosInventarioForm
         ConfigurarColumna(grid, "estatus", "Estatus", 90)
         ConfigurarColumna(grid, "observaciones", "Observaciones", 250)
         ConfigurarColumna(grid, "usuario", "Lo hizo", 120)
-        ' The detail is cleared so it never shows the lines of a movement from the previous result
-        ' set.
-        gridDetalle.DataSource = Nothing
     End Sub
 
     Private Sub CargarDetalle(sender As Object, e As EventArgs)
