@@ -116,6 +116,7 @@ Public Class ConsultaMovimientosInventarioForm
         End If
         Dim estatus = If(cboEstatus.Text = "(todos)", Nothing, cboEstatus.Text)
         Dim tabla = ClienteApi.ObtenerDocumentosInventario(almacenId, dtpDesde.Value, dtpHasta.Value, estatus)
+        gridDetalle.DataSource = Nothing
         grid.DataSource = tabla
         ConfigurarColumna(grid, "id", "ID", 60)
         ConfigurarColumna(grid, "tipo", "Tipo", 220)
@@ -126,7 +127,6 @@ Public Class ConsultaMovimientosInventarioForm
         ConfigurarColumna(grid, "estatus", "Estatus", 90)
         ConfigurarColumna(grid, "observaciones", "Observaciones", 250)
         ConfigurarColumna(grid, "usuario", "Lo hizo", 120)
-        gridDetalle.DataSource = Nothing
     End Sub
 
     Private Sub CargarDetalle(sender As Object, e As EventArgs)
