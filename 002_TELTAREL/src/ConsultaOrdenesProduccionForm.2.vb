@@ -89,9 +89,10 @@ Public Class ConsultaOrdenesProduccionForm
         ConfigurarColumna(grid, "estatus", "Estatus", 90)
         ConfigurarColumna(grid, "observaciones", "Observaciones", 200)
         gridDetalle.DataSource = Nothing
-        ' Binding a new result resets the selection, so Terminar is disabled until a row is
-        ' selected again.
+        ' Binding a new result resets the selection, so the detail and Terminar are set again
+        ' from the row now selected.
         btnTerminar.Enabled = False
+        CargarDetalle(grid, EventArgs.Empty)
     End Sub
 
     Private Sub CargarDetalle(sender As Object, e As EventArgs)

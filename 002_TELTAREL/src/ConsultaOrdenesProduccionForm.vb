@@ -86,6 +86,7 @@ Public Class ConsultaOrdenesProduccionForm
         ' row.
         gridDetalle.DataSource = Nothing
         btnTerminar.Enabled = False
+        CargarDetalle(grid, EventArgs.Empty)
     End Sub
 
     Private Sub CargarDetalle(sender As Object, e As EventArgs)
