@@ -133,9 +133,9 @@ Public Class ConsultaOrdenesTallerForm
         Configurar(grid, "observaciones", "Observaciones", 260)
         If grid.Columns.Contains("costo_servicio_externo") Then grid.Columns("costo_servicio_externo").DefaultCellStyle.Format = FormatoPos.FormatoGrid()
         If grid.Columns.Contains("kilometraje") Then grid.Columns("kilometraje").DefaultCellStyle.Format = FormatoPos.FormatoGrid()
-        ' Clearing the detail after the reload keeps it from showing parts of an order that may no
-        ' longer be selected.
-        gridDetalle.DataSource = Nothing
+        ' Reloading the detail after the reload keeps it matched to the order that is now selected,
+        ' and clears it when no row is selected.
+        CargarDetalle(grid, EventArgs.Empty)
         ActualizarBotones()
     End Sub
 
