@@ -114,8 +114,9 @@ Public Class ConsultaTraspasosForm
         ConfigurarColumna(grid, "usuario", "Usuario", 130)
         ConfigurarColumna(grid, "observaciones", "Observaciones", 260)
         ' Clears the chain grid after every search, because the chain shown may belong to a
-        ' request that is no longer in the result.
+        ' request that is no longer in the result, then reloads it for the current request, if any.
         gridCadena.DataSource = Nothing
+        CargarCadena(Nothing, EventArgs.Empty)
     End Sub
 
     ' Al cambiar de solicitud llenamos la cadena completa.
