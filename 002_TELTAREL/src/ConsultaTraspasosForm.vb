@@ -113,9 +113,10 @@ Partial Public Class ConsultaTraspasosForm
         ConfigurarColumna(grid, "surtido", "Surtido", 80)
         ConfigurarColumna(grid, "usuario", "Usuario", 130)
         ConfigurarColumna(grid, "observaciones", "Observaciones", 260)
-        ' After every search the chain grid is left empty, including any chain loaded by
-        ' SelectionChanged during the rebind above.
+        ' After every search the chain grid is cleared and then reloaded for the current row, if
+        ' any.
         gridCadena.DataSource = Nothing
+        CargarCadena(Nothing, EventArgs.Empty)
     End Sub
 
     Private Sub CargarCadena(sender As Object, e As EventArgs)
@@ -164,7 +165,7 @@ Partial Public Class ConsultaTraspasosForm
                                                Sesion.UsuarioActualID, txtMotivo.Text.Trim())
             MessageBox.Show("Solicitud cerrada.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             txtMotivo.Clear()
-            ' Refreshing the list shows the new status of the request and empties the chain grid.
+            ' Refreshing the list shows the new status of the request and reloads the chain grid.
             Buscar()
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
