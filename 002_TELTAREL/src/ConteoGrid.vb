@@ -308,10 +308,11 @@ Public Module ConteoGrid
         ' Each button takes the label's current right end, so the last one placed ends up
         ' leftmost. Reversing keeps Imprimir, Excel and PDF in that order from left to right.
         botones.Reverse()
-        ' Each button costs 86 px (80 wide plus a 6 px gap), and 150 px stay for the text. For
-        ' example, a 300 px label fits (300 - 150) \ 86 = 1 button, so only Imprimir is kept.
-        If lbl.Width < 86 * botones.Count + 150 Then
-            botones = botones.Skip(Math.Max(0, botones.Count - Math.Max(0, (lbl.Width - 150) \ 86))).ToList()
+        ' Each button costs 86 px (80 wide plus a 6 px gap), and 180 px, the label's minimum
+        ' width, stay for the text. For example, a 300 px label fits (300 - 180) \ 86 = 1 button,
+        ' so only Imprimir is kept.
+        If lbl.Width < 86 * botones.Count + 180 Then
+            botones = botones.Skip(Math.Max(0, botones.Count - Math.Max(0, (lbl.Width - 180) \ 86))).ToList()
         End If
         For Each acc In botones
             Dim btn As New Button() With {
