@@ -208,7 +208,10 @@ Partial Public Class ConvertirPresentacionForm
         Try
             Dim kilos = ClienteApi.ConvertirPresentacion(fuente.FuenteArticuloId, almacenId.Value, bultos, Sesion.UsuarioActualID, "Conversion manual")
             ' Runs only after the conversion succeeds, so the log holds only accepted conversions.
-            ClienteApi.RegistrarBitacora("CONVERSION_MANUAL", "cat_articulos", fuente.FuenteArticuloId.ToString(), "Bultos=" & bultos.ToString() & " -> Kilos=" & kilos.ToString("N2") & " almacen=" & almacenId.Value.ToString())
+            Try
+                ClienteApi.RegistrarBitacora("CONVERSION_MANUAL", "cat_articulos", fuente.FuenteArticuloId.ToString(), "Bultos=" & bultos.ToString() & " -> Kilos=" & kilos.ToString("N2") & " almacen=" & almacenId.Value.ToString())
+            Catch
+            End Try
             MessageBox.Show("Conversion realizada. Entraron " & kilos.ToString("N2") & " al inventario.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             txtBultos.Clear()
             ' Reloads so the stock column shows the reduced sack count.
