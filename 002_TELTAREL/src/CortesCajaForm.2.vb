@@ -151,9 +151,9 @@ Public Class CortesCajaForm
         lblTotales.Text = dt.Rows.Count & " cortes -- Diferencia acumulada: " &
             totalDif.ToString("N2") & "  (doble clic en un corte: ver su detalle)"
 
-        ' The movements grid is cleared after rebinding, so no stale detail from the previous
-        ' result set stays visible.
-        gridDetalle.DataSource = Nothing
+        ' The movements grid is reloaded after rebinding, so it shows the corte now selected and
+        ' no stale detail from the previous result set.
+        CargarDetalle(grid, EventArgs.Empty)
     End Sub
 
     Private Sub CargarDetalle(sender As Object, e As EventArgs)

@@ -152,7 +152,7 @@ Public Class CortesCajaForm
         Dim totalDiferencia As Decimal = tabla.AsEnumerable().Sum(Function(r) If(r.IsNull("diferencia"), 0D, r.Field(Of Decimal)("diferencia")))
         lblTotales.Text = tabla.Rows.Count & " cortes -- Diferencia acumulada: " & totalDiferencia.ToString("N2") & "  (doble clic en un corte: ver su detalle)"
 
-        gridDetalle.DataSource = Nothing
+        CargarDetalle(grid, EventArgs.Empty)
     End Sub
 
     Private Sub CargarDetalle(ByVal sender As Object, ByVal e As EventArgs)
