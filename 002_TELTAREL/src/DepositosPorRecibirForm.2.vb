@@ -6,6 +6,8 @@
 '' Rechazar exige motivo, que la otra empresa verá.
 Public Class DepositosPorRecibirForm
 
+    Private ReadOnly tips As New ToolTip()
+
     Public Sub New()
         Text = "Depósitos por recibir"
         Dim area = Screen.PrimaryScreen.WorkingArea
@@ -21,11 +23,19 @@ Public Class DepositosPorRecibirForm
         ' Loading waits until the form is first shown. After that, every receive or reject calls
         ' Cargar again to rebuild the list.
         AddHandler Shown, Sub() Cargar()
+        AddHandler Disposed, Sub() tips.Dispose()
     End Sub
 
     Private Sub Cargar()
         ' The rows are cleared before the query, so if the query fails the list stays empty and
         ' only the error shows in the summary.
+        tips.RemoveAll()
+        Do While lista.Controls.Count > 0
+            Dim vieja = lista.Controls(0)
+            Dim fuentes = vieja.Controls.Cast(Of Control)().Select(Function(c) c.Font).ToList()
+            vieja.Dispose()
+            fuentes.ForEach(Sub(f) f.Dispose())
+        Loop
         lista.Controls.Clear()
         Dim deps As List(Of DepositoHermanaDTO)
         Try
@@ -72,7 +82,7 @@ Public Class DepositosPorRecibirForm
                 .Font = New Font("Segoe UI Semibold", 12)}
             Dim btnRech As New Button() With {.Text = "✕", .Left = fila.Width - 64, .Top = 12,
                 .Width = 52, .Height = 52, .Font = New Font("Segoe UI", 14)}
-            Dim tip As New ToolTip()
+            Dim tip = tips
             tip.SetToolTip(btn, If(d.Medio = "TRANSFERENCIA", "La transferencia entra al banco ", "El efectivo entra a ") &
                 d.Repositorio & " y se abona a la cuenta por cobrar de " & d.Empresa & ", a lo más viejo; lo que sobre queda a su favor.")
             tip.SetToolTip(btnRech, "Rechazarlo (no mueve nada; la otra empresa verá el motivo)")
@@ -113,7 +123,8 @@ Public Class DepositosPorRecibirForm
                 Catch ex As Exception
                     MessageBox.Show(Me, "No se recibió: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End Try
-                Cargar()
+                ' Queued: Cargar disposes this button while its Click is still running.
+                BeginInvoke(New Action(AddressOf Cargar))
             End Sub
             AddHandler btnRech.Click, Sub()
                 Dim motivo = InputBoxSimple("¿Por qué se rechaza el depósito de " &
@@ -125,7 +136,7 @@ Public Class DepositosPorRecibirForm
                 Catch ex As Exception
                     MessageBox.Show(Me, "No se rechazó: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End Try
-                Cargar()
+                BeginInvoke(New Action(AddressOf Cargar))
             End Sub
             fila.Controls.AddRange(New Control() {lblTxt, btn, btnRech})
             lista.Controls.Add(fila)
@@ -142,7 +153,7 @@ Public Class DepositosPorRecibirForm
             .ClientSize = New Size(520, 170)}
             Dim lbl As New Label() With {.Text = pregunta, .Left = 16, .Top = 14, .Width = 488, .Height = 40}
             Dim txt As New TextBox() With {.Left = 16, .Top = 58, .Width = 488}
-            Dim btn As New Button() With {.Text = "Rechazar", .Left = 344, .Top = 104, .Width = 160,
+            Dim btn As New Button() With {.Text = "Aceptar", .Left = 344, .Top = 104, .Width = 160,
                 .Height = 44, .DialogResult = DialogResult.OK}
             dlg.Controls.AddRange(New Control() {lbl, txt, btn})
             dlg.AcceptButton = btn
