@@ -38,6 +38,7 @@ Public Class DiagnosticoImpuestosForm
         panel.Controls.Add(btnReactivar)
         btnRefrescar.SetBounds(1340, 28, btnRefrescar.Width, btnRefrescar.Height)
         AddHandler btnRefrescar.Click, AddressOf Cargar
+        AddHandler grid.DataBindingComplete, AddressOf ColorearFilas
         panel.Controls.Add(btnRefrescar)
         lblResumen.SetBounds(15, 62, 1120, 18)
         lblResumen.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
@@ -89,7 +90,7 @@ Public Class DiagnosticoImpuestosForm
         If chkSoloBloqueantes.Checked Then
             condiciones.Add("bloquea >= 1")
         End If
-        Dim texto = txtFiltro.Text.Trim().Replace("'", "''")
+        Dim texto = txtFiltro.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         If texto.Length > 0 Then
             condiciones.Add("(codigo LIKE '%" + texto + "%' OR descripcion LIKE '%" + texto + "%' OR linea LIKE '%" + texto + "%')")
         End If
@@ -112,11 +113,7 @@ Public Class DiagnosticoImpuestosForm
         If grid.Columns.Contains("problema") Then grid.Columns("problema").FillWeight = 110
         If grid.Columns.Contains("detalle") Then grid.Columns("detalle").FillWeight = 160
 
-        ' Los que impiden guardar se marcan en rojo; los que solo avisan en tierra.
-        For Each fila As DataGridViewRow In grid.Rows
-            Dim bloquea = Convert.ToInt32(fila.Cells("bloquea").Value) >= 1
-            fila.DefaultCellStyle.ForeColor = If(bloquea, Color.Firebrick, Color.SaddleBrown)
-        Next
+        ColorearFilas()
 
         ' Findings count rows, articles count distinct ids. An article with two blocking problems
         ' gives 2 findings and 1 article.
@@ -137,6 +134,14 @@ Public Class DiagnosticoImpuestosForm
         lblResumen.Text = If(datos.Rows.Count = 0,
             "Ningun articulo tiene los impuestos mal configurados.",
             articulos.ToString("N0") & " articulo(s) con impuestos invalidos (" & hallazgos.ToString("N0") & " hallazgo(s)), de los cuales " & invalidosActivos.ToString("N0") & " siguen ACTIVOS y se pueden vender mal. " & (datos.Rows.Count - hallazgos).ToString("N0") & " aviso(s). Mostrando " & grid.Rows.Count.ToString("N0") & ".")
+    End Sub
+
+    Private Sub ColorearFilas()
+        ' Los que impiden guardar se marcan en rojo; los que solo avisan en tierra.
+        For Each fila As DataGridViewRow In grid.Rows
+            Dim bloquea = Convert.ToInt32(fila.Cells("bloquea").Value) >= 1
+            fila.DefaultCellStyle.ForeColor = If(bloquea, Color.Firebrick, Color.SaddleBrown)
+        Next
     End Sub
 
     ''' <summary>Vuelve a activar SOLO lo que esta pantalla desactivo y ya
