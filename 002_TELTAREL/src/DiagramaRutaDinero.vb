@@ -110,7 +110,7 @@ Public Class DiagramaRutaDinero
     Private Shared Function Dec(f As DataRow, col As String) As Decimal
         Dim js = T(f, col)
         Dim v As Decimal
-        If Decimal.TryParse(js, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, v) Then Return v
+        If Decimal.TryParse(js, Globalization.NumberStyles.Any And Not Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, v) Then Return v
         Return If(Decimal.TryParse(js, v), v, 0)
     End Function
 
@@ -621,7 +621,7 @@ Public Class DiagramaRutaDinero
                     g.FillPath(c, cam) : g.FillPath(b, cam) : g.DrawPath(lapiz, cam)
                 End Using : End Using : End Using
                 Dim textoCol = If(n.Apagado, TemaVisual.TextoSuave, TemaVisual.TextoPrincipal)
-                Dim cen = New StringFormat With {.Trimming = StringTrimming.EllipsisCharacter, .FormatFlags = StringFormatFlags.NoWrap}
+                Using cen = New StringFormat With {.Trimming = StringTrimming.EllipsisCharacter, .FormatFlags = StringFormatFlags.NoWrap}
                 Using bi = New SolidBrush(bord)
                     g.DrawString(n.Icono, ic, bi, New RectangleF(r.X + 6, r.Y + 30, 48, 44))
                 End Using
@@ -639,6 +639,7 @@ Public Class DiagramaRutaDinero
                     Using bq = New SolidBrush(If(n.SinDueno, Danger, TemaVisual.TextoSuave))
                         g.DrawString(n.Quien, qu, bq, New RectangleF(tx, r.Bottom - 26, tw, 16), cen)
                     End Using
+                End Using
                 End Using
             Next
         End Using
