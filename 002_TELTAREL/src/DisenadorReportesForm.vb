@@ -335,7 +335,13 @@ Partial Public Class DisenadorReportesForm
                 Next
             End If
         Catch
-            ' sin la lista se queda el de fabrica
+            ' sin la lista se queda el de fabrica, mas las empresas que ya tienen reportes
+            For Each d In definiciones
+                If d.EmpresaId.HasValue AndAlso Not cboAmbito.Items.Cast(Of OpcionAmbito)().Any(
+                        Function(o) Nullable.Equals(o.EmpresaId, d.EmpresaId)) Then
+                    cboAmbito.Items.Add(New OpcionAmbito(d.EmpresaId, "Solo empresa " & d.EmpresaId.Value))
+                End If
+            Next
         End Try
         cboAmbito.SelectedIndex = 0
     End Sub
@@ -468,7 +474,7 @@ Partial Public Class DisenadorReportesForm
             dto.Parametros.Add(New ReportesPos.ReporteParametroDTO With {
                 .Nombre = ReportesPos.LimpiarNombreParametro(nombre),
                 .Etiqueta = Convert.ToString(row.Cells("etiqueta").Value),
-                .Tipo = If(Convert.ToString(row.Cells("tipo").Value), "TEXTO"),
+                .Tipo = TextoODefault(row.Cells("tipo").Value, "TEXTO"),
                 .Obligatorio = Convert.ToBoolean(If(row.Cells("obligatorio").Value, False)),
                 .ValorDefault = Convert.ToString(row.Cells("valorDefault").Value),
                 .Opciones = Convert.ToString(row.Cells("opciones").Value)})
@@ -484,8 +490,8 @@ Partial Public Class DisenadorReportesForm
             ' A Ver cell that was never set holds Nothing, and the column then counts as visible.
             dto.Columnas.Add(New ReportesPos.ReporteColumnaDTO With {
                 .Nombre = nombre.Trim(), .Etiqueta = Convert.ToString(row.Cells("etiqueta").Value),
-                .Formato = If(Convert.ToString(row.Cells("formato").Value), "AUTO"),
-                .Ancho = ancho, .Alineacion = If(Convert.ToString(row.Cells("alineacion").Value), "AUTO"),
+                .Formato = TextoODefault(row.Cells("formato").Value, "AUTO"),
+                .Ancho = ancho, .Alineacion = TextoODefault(row.Cells("alineacion").Value, "AUTO"),
                 .Visible = Convert.ToBoolean(If(row.Cells("visible").Value, True)),
                 .Totalizar = Convert.ToBoolean(If(row.Cells("totalizar").Value, False))})
         Next
@@ -495,6 +501,11 @@ Partial Public Class DisenadorReportesForm
         If String.IsNullOrWhiteSpace(dto.Grupo) Then dto.Grupo = "General"
         If String.IsNullOrWhiteSpace(dto.Sustantivo) Then dto.Sustantivo = "registros"
         Return dto
+    End Function
+
+    Private Function TextoODefault(valor As Object, porDefecto As String) As String
+        Dim s As String = Convert.ToString(valor)
+        Return If(String.IsNullOrEmpty(s), porDefecto, s)
     End Function
 
     'La consulta sin @empresa_id devuelve renglones de TODAS las empresas. A veces es a
@@ -545,9 +556,10 @@ Partial Public Class DisenadorReportesForm
 
             Using grid As New DataGridView()
                 grid.AutoGenerateColumns = True
+                ' The grid is never placed on a form, so it gets its own binding context. That
+                ' lets the binding generate its columns, which AplicarColumnasA then looks up by name.
+                grid.BindingContext = New BindingContext()
                 grid.DataSource = tabla
-                ' The grid is never placed on a form. Creating the control lets the binding
-                ' generate its columns, which AplicarColumnasA then looks up by name.
                 grid.CreateControl()
                 AplicarColumnasA(grid, dto)
                 modImpresionGrid.ImprimirGrid(grid, If(dto.Nombre, "Reporte"), "Vista previa del disenador", Nothing, Nothing)
