@@ -200,10 +200,10 @@ Partial Public Class DocumentoVentaForm
         ' Only a quantity edit reprices the line. The total is refreshed after any edit.
         If e.RowIndex >= 0 AndAlso grid.Columns(e.ColumnIndex).Name = "Cantidad" Then
             Dim dt = TryCast(grid.DataSource, DataTable)
-            ' The new-row placeholder has no DataRow behind it, so its index equals Rows.Count and
-            ' is skipped.
-            If dt IsNot Nothing AndAlso e.RowIndex < dt.Rows.Count Then
-                RecalcularPrecioPorCantidad(dt.Rows(e.RowIndex))
+            ' The new-row placeholder has no DataRow behind it, so it is skipped.
+            Dim drvEditada = TryCast(grid.Rows(e.RowIndex).DataBoundItem, DataRowView)
+            If dt IsNot Nothing AndAlso drvEditada IsNot Nothing AndAlso Not grid.Rows(e.RowIndex).IsNewRow Then
+                RecalcularPrecioPorCantidad(drvEditada.Row)
             End If
         End If
         ActualizarTotal()
@@ -412,7 +412,7 @@ Partial Public Class DocumentoVentaForm
         If eval Is Nothing OrElse Not eval.Aplica Then Return True
 
         Dim idxBajoCosto = Enumerable.Range(0, filas.Count).
-            Where(Function(i) eval.Renglones(i).BajoCosto).ToList()
+            Where(Function(i) i < eval.Renglones.Count AndAlso eval.Renglones(i).BajoCosto).ToList()
         If idxBajoCosto.Count = 0 Then Return True
 
         Dim contexto = AvisoBajoCosto.Contexto(idxBajoCosto.
