@@ -56,12 +56,15 @@ Partial Public Class DocumentoVentaForm : Inherits Form
     Private Sub GridKeyDown(sender As Object, e As KeyEventArgs)
         ' Other keys pass through to the grid untouched.
         If e.KeyCode <> Keys.F9 AndAlso e.KeyCode <> Keys.F6 Then Return
-        ' This grid row index is later used as the DataTable row index, which holds only while the
-        ' grid shows the table rows in table order.
+        ' The grid row index is mapped below to the DataTable row index, so a sorted grid still
+        ' reaches the row the user is on.
         Dim row As Integer = If(grid.CurrentCell IsNot Nothing, grid.CurrentCell.RowIndex,
                             (If(grid.CurrentRow IsNot Nothing, grid.CurrentRow.Index, -1)))
         ' The grid's new-row placeholder has no DataTable row behind it.
         If row < 0 OrElse grid.Rows(row).IsNewRow Then Return
+        Dim drvFila = TryCast(grid.Rows(row).DataBoundItem, DataRowView)
+        Dim dtFila = TryCast(grid.DataSource, DataTable)
+        If drvFila IsNot Nothing AndAlso dtFila IsNot Nothing Then row = dtFila.Rows.IndexOf(drvFila.Row)
         ' Marked handled so the grid does not also act on F6 or F9.
         e.Handled = True
         If e.KeyCode = Keys.F6 Then
@@ -262,18 +265,22 @@ Partial Public Class DocumentoVentaForm : Inherits Form
             ' La "99 – Por definir" no cuenta como forma real.
             If claveForma = "99" Then claveForma = ""
         End If
-        ' Catálogo de formas SAT clave -> nombre, leído una sola vez.
+        ' Catálogo de formas SAT clave -> nombre, leído hasta que la lectura sale bien.
+        Dim formasLeidas As Dictionary(Of String, String) = formasSat
+        Dim recargado As Boolean = False
         If formasSat Is Nothing Then
-            ' If the read fails, the dictionary stays empty and, since it is no longer Nothing, is
-            ' not read again for this form.
-            formasSat = New Dictionary(Of String, String)()
+            ' If the read fails, this paint uses an empty dictionary and formasSat stays Nothing,
+            ' so the next paint reads it again.
+            formasLeidas = New Dictionary(Of String, String)()
             Try
                 Dim dt = ClienteApi.ObtenerCatalogoGenerico("cat_sat_forma_pago", False)
                 If dt IsNot Nothing Then
                     For Each r As DataRow In dt.Rows
-                        formasSat(r("clave").ToString().Trim()) = r("descripcion").ToString().Trim()
+                        formasLeidas(r("clave").ToString().Trim()) = r("descripcion").ToString().Trim()
                     Next
                 End If
+                formasSat = formasLeidas
+                recargado = True
             Catch
             End Try
         End If
@@ -287,11 +294,12 @@ Partial Public Class DocumentoVentaForm : Inherits Form
                 cboMetodoSat.Items.AddRange({"PUE - Una exhibición", "PPD - Diferido"})
             End If
             ' El combo de la forma SAT se llena con las formas reales, sin la 99.
+            If recargado Then cboFormaSat.Items.Clear()
             If cboFormaSat.Items.Count = 0 Then
                 ' Index 0 is the placeholder: FormaSatElegida treats index 0 as no form and
                 ' PonerFormaSat searches from index 1.
                 cboFormaSat.Items.Add("(elige la forma)")
-                For Each par In formasSat.OrderBy(Function(x) x.Key)
+                For Each par In formasLeidas.OrderBy(Function(x) x.Key)
                     If par.Key = "99" Then Continue For
                     ' Every item must start with the key followed by a space, because
                     ' FormaSatElegida splits on the first space and PonerFormaSat matches the key
@@ -302,7 +310,7 @@ Partial Public Class DocumentoVentaForm : Inherits Form
             ' Si la forma real no esta en la lista, se suma al combo.
             If claveForma <> "" AndAlso Not cboFormaSat.Items.Cast(Of Object)().Any(Function(it) it.ToString().StartsWith(claveForma & " ")) Then
                 Dim nombreForma As String = Nothing
-                cboFormaSat.Items.Add(claveForma & " - " & If(formasSat.TryGetValue(claveForma, nombreForma), nombreForma, "Forma del cobro"))
+                cboFormaSat.Items.Add(claveForma & " - " & If(formasLeidas.TryGetValue(claveForma, nombreForma), nombreForma, "Forma del cobro"))
             End If
             ' Con forma real: PUE y su forma, y se olvida la elección a mano. Sin ella, PPD
             ' por defecto mientras el cajero no haya elegido a mano.

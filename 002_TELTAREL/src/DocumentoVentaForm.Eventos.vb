@@ -21,7 +21,9 @@ Partial Public Class DocumentoVentaForm
             MessageBox.Show("Selecciona el renglon al que le pones precio por utilidad.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
-        AbrirPrecioPorMargen(grid.CurrentRow.Index)
+        ' The grid row is mapped to its table row, so a sorted grid still prices the row shown.
+        Dim drv = TryCast(grid.CurrentRow.DataBoundItem, DataRowView)
+        AbrirPrecioPorMargen(If(drv Is Nothing, -1, drv.Row.Table.Rows.IndexOf(drv.Row)))
     End Sub
 
     Private Sub CeldaActualCambio()
