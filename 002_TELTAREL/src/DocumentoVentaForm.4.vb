@@ -422,6 +422,9 @@ Partial Public Class DocumentoVentaForm
     ''' <summary>Quita los renglones de promoción y devuelve a los renglones originales lo que
     ''' cada promoción había tomado.</summary>
     Private Sub DeshacerPromociones(dt As DataTable)
+        ' Rows emptied by a promotion come back first, so the taken quantity has a row to return to.
+        Dim devueltas = FilasVaciadas(dt).Select(Function(v) dt.Rows.Add(v)).ToList()
+        FilasVaciadas(dt).Clear()
         ' ToList takes a snapshot, because rows are removed inside the loop.
         For Each promo In dt.Rows.Cast(Of DataRow)().Where(Function(f) EsFilaDePromocion(f)).ToList()
             Dim tomado = If(IsDBNull(promo("PromocionTomado")), 0D, ConvertirDecimal(promo("PromocionTomado")))
@@ -436,7 +439,18 @@ Partial Public Class DocumentoVentaForm
             End If
             dt.Rows.Remove(promo)
         Next
+        ' A returned row whose quantity went to another row of the same article stays empty.
+        For Each f In devueltas.Where(Function(r) ConvertirDecimal(r("Cantidad")) <= 0D).ToList()
+            dt.Rows.Remove(f)
+        Next
     End Sub
+
+    ''' <summary>Valores de los renglones que una promoción dejó en cero y se quitaron.</summary>
+    Private Shared Function FilasVaciadas(dt As DataTable) As List(Of Object())
+        Const clave = "FilasVaciadasPorPromocion"
+        If Not dt.ExtendedProperties.Contains(clave) Then dt.ExtendedProperties(clave) = New List(Of Object())()
+        Return DirectCast(dt.ExtendedProperties(clave), List(Of Object()))
+    End Function
 
     ''' <summary>Resta de los renglones del artículo (que no sean de promoción) la cantidad
     ''' tomada; los que quedan en cero se quitan. False si no alcanza.</summary>
@@ -451,7 +465,10 @@ Partial Public Class DocumentoVentaForm
                 Dim tomar = Math.Min(pendiente, enCarrito)
                 f("Cantidad") = enCarrito - tomar
                 pendiente -= tomar
-                If ConvertirDecimal(f("Cantidad")) <= 0D Then dt.Rows.Remove(f)
+                If ConvertirDecimal(f("Cantidad")) <= 0D Then
+                    FilasVaciadas(dt).Add(f.ItemArray)
+                    dt.Rows.Remove(f)
+                End If
             End If
         Next
         Return pendiente <= 0D
