@@ -73,7 +73,7 @@ Partial Public Class DocumentoVentaForm
         Next
         PintarObsPartida()
         ' Avisa de las partidas cuyo precio de lista cambio desde el documento.
-        CargarPartidasCambiadas(origenId)
+        CargarPartidasCambiadas(origenId, conLeyenda)
         ' Recalculates after the rows are added, so pulled prices go through the same calculation
         ' as captured ones.
         ActualizarTotal()
@@ -236,8 +236,7 @@ Partial Public Class DocumentoVentaForm
 
     Private Sub EditarControlAuxiliar(sender As Object, e As EventArgs)
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then Return
-        Dim dt As DataTable = TryCast(grid.DataSource, DataTable)
-        Dim dr As DataRow = dt.Rows(grid.CurrentRow.Index)
+        Dim dr As DataRow = DirectCast(grid.CurrentRow.DataBoundItem, DataRowView).Row
         ' The breakdown can only be edited for articles that require auxiliary control.
         If Not ClienteApi.RequiereControlAuxiliar(CInt(dr("ArticuloId"))) Then
             MessageBox.Show("Este articulo no tiene control auxiliar (serie/lote/ubicacion/TMC) configurado.",
@@ -365,7 +364,7 @@ Partial Public Class DocumentoVentaForm
         Return If(partidasCambiadas.TryGetValue(CInt(fila("ArticuloId")), partida), partida, Nothing)
     End Function
 
-    Private Sub CargarPartidasCambiadas(documentoOrigenId As Long)
+    Private Sub CargarPartidasCambiadas(documentoOrigenId As Long, Optional conLeyenda As Boolean = True)
         ' The map is cleared before the call. If the call fails, no pulled row is flagged as
         ' changed, but the lines stay loaded.
         partidasCambiadas.Clear()
@@ -383,6 +382,8 @@ Partial Public Class DocumentoVentaForm
             ' If the same article appears more than once, the last change wins.
             partidasCambiadas(cambio.ArticuloId) = cambio
         Next
+        ' Sin leyenda, las partidas quedan marcadas y no se muestra el aviso.
+        If Not conLeyenda Then Return
         MessageBox.Show("Se respeta el precio del documento. Cambio el precio de lista de " &
                         CStr(cambios.Count) & " partida(s):" & Environment.NewLine &
                         String.Join(Environment.NewLine, cambios.Select(
