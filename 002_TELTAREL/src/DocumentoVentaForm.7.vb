@@ -111,8 +111,8 @@ Partial Public Class DocumentoVentaForm
             ' unchanged.
             cboMetodoModal.SelectedIndex = cboMetodoSat.SelectedIndex
             cboMetodoModal.Enabled = cboMetodoSat.Enabled
-            ' When both SAT boxes on the form are disabled, stamping is blocked until a method
-            ' past the first entry is picked here.
+            ' When both SAT boxes on the form are disabled, stamping is blocked only while no
+            ' method is chosen; a real payment form leaves PUE (the first entry) fixed and stamps.
             Dim satSinNada As Boolean = Not cboMetodoSat.Enabled AndAlso Not cboFormaSat.Enabled
             dlg.Controls.AddRange({cboMetodoModal, cboFormaModal})
             y += 30
@@ -242,7 +242,7 @@ Partial Public Class DocumentoVentaForm
             ' the modal.
             Dim marcandoSat As Boolean = False
             Dim pintarSatModal = Sub()
-                                     btnOk.Enabled = Not (satSinNada AndAlso cboMetodoModal.SelectedIndex <= 0)
+                                     btnOk.Enabled = Not (satSinNada AndAlso cboMetodoModal.SelectedIndex < 0)
                                      Dim porMetodo = (cboMetodoModal.SelectedItem IsNot Nothing AndAlso
                                                  cboMetodoModal.SelectedItem.ToString().StartsWith("PU"))
                                      cboFormaModal.Enabled = Not porMetodo AndAlso Not satSinNada
