@@ -213,7 +213,8 @@ Partial Public Class DocumentoVentaForm
     ' cantidad en unidad base; si la partida va en la unidad alterna, el
     ' precio se convierte con el factor.
     Private Sub RecalcularPrecioPorCantidad(fila As DataRow)
-        If fila.IsNull("ArticuloId") Then Return
+        ' A pulled row keeps the price of its source document.
+        If fila.IsNull("ArticuloId") OrElse EsFilaJalada(fila) Then Return
         Dim articuloId = CInt(fila("ArticuloId"))
         Dim cantidad = ConvertirDecimal(fila("Cantidad"))
         ' A zero or negative quantity leaves the current price untouched.

@@ -181,9 +181,15 @@ Partial Public Class DocumentoVentaForm
                             MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
-        ' Maps the grid row to the table row by index. This holds only while the grid shows the
-        ' table rows in their own order: no sorting, no filtering, no deleted rows between them.
-        Dim fila = TryCast(grid.DataSource, DataTable).Rows(grid.CurrentRow.Index)
+        ' The row is read from the grid row's bound item, so it matches whatever the grid order.
+        Dim fila = DirectCast(grid.CurrentRow.DataBoundItem, DataRowView).Row
+        ' Un renglon de paquete queda bloqueado, igual que al editar la celda.
+        If EsFilaDeKit(fila) Then
+            MessageBox.Show("Este renglon viene de un paquete y su precio ya trae repartido el descuento del paquete." & Environment.NewLine & Environment.NewLine &
+                            "Para cambiarlo, quita el paquete y vuelve a agregarlo con la cantidad que necesites.",
+                            Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
         ' Compared at 4 decimals, so typing the same price again changes nothing and skips the
         ' recompute.
         If Math.Round(ConvertirDecimal(fila("Precio")), 4) = Math.Round(precioNuevo, 4) Then Return
@@ -453,9 +459,11 @@ Partial Public Class DocumentoVentaForm
     End Function
 
     ''' <summary>Resta de los renglones del artículo (que no sean de promoción) la cantidad
-    ''' tomada; los que quedan en cero se quitan. False si no alcanza.</summary>
+    ''' tomada; los que quedan en cero se quitan. False, sin tocar nada, si no alcanza.</summary>
     Private Shared Function RestarDelCarrito(dt As DataTable, articuloId As Integer, cantidad As Decimal) As Boolean
         Dim pendiente = cantidad
+        If dt.Rows.Cast(Of DataRow)().Where(Function(f) Not EsFilaDePromocion(f) AndAlso Not IsDBNull(f("ArticuloId")) AndAlso
+                                            CInt(f("ArticuloId")) = articuloId).Sum(Function(f) ConvertirDecimal(f("Cantidad"))) < cantidad Then Return False
         ' Snapshot, since emptied rows are removed while looping. Taking 5 from rows of 3 and 4
         ' removes the first, leaves 2 in the second, and returns True.
         For Each f In dt.Rows.Cast(Of DataRow)().ToList()

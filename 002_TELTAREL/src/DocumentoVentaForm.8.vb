@@ -175,7 +175,9 @@ Partial Public Class DocumentoVentaForm
         btnPrecioMargen.Visible = Sesion.TienePermiso("posVerCosto") AndAlso
                                   Sesion.TienePermiso("posPrecioMargen")
         ' -1 is passed when there is no row, and AbrirPrecioPorMargen then does nothing.
-        AddHandler btnPrecioMargen.Click, Sub() AbrirPrecioPorMargen(If(grid.CurrentRow IsNot Nothing, grid.CurrentRow.Index, -1))
+        ' The grid row is mapped to its table row, so a sorted grid still prices the row shown.
+        AddHandler btnPrecioMargen.Click, Sub() AbrirPrecioPorMargen(If(TypeOf grid.CurrentRow?.DataBoundItem Is DataRowView,
+            DirectCast(grid.DataSource, DataTable).Rows.IndexOf(DirectCast(grid.CurrentRow.DataBoundItem, DataRowView).Row), -1))
         Controls.Add(btnPrecioMargen)
 
         grid.SetBounds(20, 373, 990, 300)
@@ -349,10 +351,10 @@ Partial Public Class DocumentoVentaForm
         If e.RowIndex >= 0 AndAlso grid.Columns(e.ColumnIndex).Name = "Cantidad" Then
             ' Al cambiar la cantidad el precio de lista se vuelve a leer con la escala
             ' que corresponde a la nueva cantidad.
-            Dim dtCant = TryCast(grid.DataSource, DataTable)
-            If dtCant IsNot Nothing AndAlso e.RowIndex < dtCant.Rows.Count Then
+            Dim rvCant = TryCast(grid.Rows(e.RowIndex).DataBoundItem, DataRowView)
+            If rvCant IsNot Nothing Then
                 ' Only the Cantidad column reprices; every other edit just recalculates totals.
-                RecalcularPrecioPorCantidad(dtCant.Rows(e.RowIndex))
+                RecalcularPrecioPorCantidad(rvCant.Row)
             End If
         End If
         ActualizarTotal()
@@ -364,7 +366,8 @@ Partial Public Class DocumentoVentaForm
     ''' escalado a la unidad capturada.
     ''' </summary>
     Private Sub RecalcularPrecioPorCantidad(fila As DataRow)
-        If fila.IsNull("ArticuloId") Then Return
+        ' A pulled row keeps the price of its source document.
+        If fila.IsNull("ArticuloId") OrElse EsFilaJalada(fila) Then Return
         Dim articuloId = CInt(fila("ArticuloId"))
         Dim cantidad = ConvertirDecimal(fila("Cantidad"))
         ' A zero or negative quantity keeps the current price; Guardar rejects such quantities
@@ -616,6 +619,9 @@ Partial Public Class DocumentoVentaForm
                 ' The key is marked handled only on a real row, so F6 and F9 pass through
                 ' otherwise.
                 e.Handled = True
+                ' The grid row is mapped to its table row, so a sorted grid still reaches the row shown.
+                Dim drvTecla = TryCast(grid.Rows(rowIndex).DataBoundItem, DataRowView)
+                If drvTecla IsNot Nothing Then rowIndex = drvTecla.Row.Table.Rows.IndexOf(drvTecla.Row)
                 If e.KeyCode = Keys.F6 Then
                     ' F6: precio por utilidad del renglon.
                     AbrirPrecioPorMargen(rowIndex)
@@ -1059,9 +1065,15 @@ Partial Public Class DocumentoVentaForm
                             Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
-        ' CurrentRow.Index is used directly as the DataTable index, which matches only while grid
-        ' order and table order are the same.
-        Dim fila = DirectCast(grid.DataSource, DataTable).Rows(grid.CurrentRow.Index)
+        ' The row is read from the grid row's bound item, so it matches whatever the grid order.
+        Dim fila = DirectCast(grid.CurrentRow.DataBoundItem, DataRowView).Row
+        ' Un renglon de kit queda bloqueado, igual que al editar la celda.
+        If EsFilaDeKit(fila) Then
+            MessageBox.Show("Este renglon viene de un paquete y su precio ya trae repartido el descuento del paquete." & Environment.NewLine & Environment.NewLine &
+                            "Para cambiarlo, quita el paquete y vuelve a agregarlo con la cantidad que necesites.",
+                            Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
         ' Prices are compared at 4 decimals, so entering the same price again triggers no
         ' recalculation.
         If Math.Round(ConvertirDecimal(fila("Precio")), 4) = Math.Round(precioNuevo, 4) Then Return
@@ -1311,7 +1323,23 @@ Partial Public Class DocumentoVentaForm
                 Dim pago = dt.Rows.Cast(Of DataRow)().FirstOrDefault(
                     Function(f) Not EsFilaDePromocion(f) AndAlso Not IsDBNull(f("ArticuloId")) AndAlso
                                 CInt(f("ArticuloId")) = CInt(fpTomo("ArticuloId")))
-                If pago IsNot Nothing Then pago("Cantidad") = ConvertirDecimal(pago("Cantidad")) + tomado
+                If pago IsNot Nothing Then
+                    pago("Cantidad") = ConvertirDecimal(pago("Cantidad")) + tomado
+                Else
+                    ' Sin renglon de pago, las unidades tomadas vuelven como renglon propio.
+                    Dim nuevo = dt.NewRow()
+                    nuevo.ItemArray = fpTomo.ItemArray
+                    Dim precioHoy = ClienteApi.ObtenerPrecioVenta(CInt(fpTomo("ArticuloId")), Sesion.SucursalPrincipalID, ObtenerListaPrecioActual(), tomado)
+                    Dim artPago = ClienteApi.ObtenerInfoParaRenglonVenta(CInt(fpTomo("ArticuloId")))
+                    If artPago IsNot Nothing Then nuevo("Descripcion") = artPago.Descripcion
+                    nuevo("Cantidad") = tomado
+                    nuevo("Precio") = precioHoy
+                    nuevo("PrecioLista") = precioHoy
+                    nuevo("PromocionId") = DBNull.Value
+                    nuevo("PromocionTomado") = DBNull.Value
+                    nuevo("PromocionDescuento") = DBNull.Value
+                    dt.Rows.Add(nuevo)
+                End If
             End If
             dt.Rows.Remove(fpTomo)
         Next
@@ -1323,6 +1351,8 @@ Partial Public Class DocumentoVentaForm
     ''' </summary>
     Private Shared Function RestarDelCarrito(dt As DataTable, articuloId As Integer, cantidad As Decimal) As Boolean
         Dim porTomar = cantidad
+        Dim disponible = dt.Rows.Cast(Of DataRow)().Where(Function(f) Not EsFilaDePromocion(f) AndAlso Not IsDBNull(f("ArticuloId")) AndAlso CInt(f("ArticuloId")) = articuloId).Sum(Function(f) ConvertirDecimal(f("Cantidad")))
+        If disponible < cantidad Then Return False
         ' ToList again allows removal while iterating. Example: taking 5 from rows holding 3 and 4
         ' removes the first row and leaves 2 in the second.
         For Each fila In dt.Rows.Cast(Of DataRow)().ToList()
@@ -1419,7 +1449,7 @@ Partial Public Class DocumentoVentaForm
 
     Private Sub EditarControlAuxiliar(sender As Object, e As EventArgs)
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then Return
-        Dim fila = DirectCast(grid.DataSource, DataTable).Rows(grid.CurrentRow.Index)
+        Dim fila = DirectCast(grid.CurrentRow.DataBoundItem, DataRowView).Row
         If Not ClienteApi.RequiereControlAuxiliar(CInt(fila("ArticuloId"))) Then
             MessageBox.Show("Este articulo no tiene control auxiliar (serie/lote/ubicacion/TMC) configurado.",
                             Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
