@@ -231,10 +231,10 @@ Public Class EmbarqueForm
     Private Sub AgregarUbicacion(tipo As String)
         Using f As New UbicacionEmbarqueForm(tipo)
             If f.ShowDialog(Me) <> DialogResult.OK Then Return
-            ' Orden numbers origins and destinations separately, by their position within their
-            ' own type when added. For example, a second DESTINO after one ORIGEN and one DESTINO
+            ' Orden numbers origins and destinations separately, one above the highest Orden
+            ' already used within their own type. For example, a second DESTINO after one ORIGEN and one DESTINO
             ' gets 2. Removing a location does not renumber the others.
-            f.Resultado.Orden = ubicaciones.Where(Function(u) u.TipoUbicacion = tipo).Count + 1
+            f.Resultado.Orden = ubicaciones.Where(Function(u) u.TipoUbicacion = tipo).Select(Function(u) CInt(u.Orden)).DefaultIfEmpty(0).Max() + 1
             ' ubicaciones is what Guardar sends to the backend. The grid row below only displays
             ' it.
             ubicaciones.Add(f.Resultado)
@@ -247,12 +247,13 @@ Public Class EmbarqueForm
 
     Private Sub QuitarUbicacion(sender As Object, e As EventArgs)
         If gridUbicaciones.CurrentRow Is Nothing OrElse gridUbicaciones.CurrentRow.IsNewRow Then Return
-        Dim idx As Integer = gridUbicaciones.CurrentRow.Index
-        ' Grid rows and the ubicaciones list are added in the same order, so a row index is also
+        Dim dtUbicaciones = DirectCast(gridUbicaciones.DataSource, DataTable)
+        Dim idx As Integer = dtUbicaciones.Rows.IndexOf(DirectCast(gridUbicaciones.CurrentRow.DataBoundItem, DataRowView).Row)
+        ' Table rows and the ubicaciones list are added in the same order, so a table row index is also
         ' the list index. The bound check keeps the list untouched if the two ever differ in
         ' length.
         If idx >= 0 AndAlso idx < ubicaciones.Count Then ubicaciones.RemoveAt(idx)
-        gridUbicaciones.Rows.RemoveAt(idx)
+        dtUbicaciones.Rows.RemoveAt(idx)
     End Sub
 
     Private Shared Sub AgregarBotonAltaRapida(contenedor As Control, combo As ComboBox, crearFormulario As Func(Of Form), textoAyuda As String, recargar As Action, permiso As String)
