@@ -56,7 +56,12 @@ Public Class EmpresaHermanaForm
             y += 56
         Next
 
-        CancelButton = New Button With {.DialogResult = DialogResult.Cancel}
+        Dim cancelar As New Button With {
+            .Text = "Cancelar", .DialogResult = DialogResult.Cancel,
+            .Left = 16, .Top = y, .Width = 430, .Height = 32
+        }
+        Controls.Add(cancelar)
+        CancelButton = cancelar
         TemaVisual.AplicarTema(Me)
     End Sub
 
