@@ -234,6 +234,7 @@ Public MustInherit Class EscritorioTouchBase
             ' pudo consultar y se reintentará solo.
             If IsDisposed Then Return
             avisoDeposito.Visible = True
+            avisoEsInformativo = False
             avisoDeposito.BackColor = Color.FromArgb(192, 57, 43)
             avisoDeposito.Text = "No se pudo revisar si tienes depósitos por recibir   —   tocar para reintentar"
         Finally
@@ -341,7 +342,12 @@ Public MustInherit Class EscritorioTouchBase
             If s.Mosaicos.Controls.Count = 0 Then Continue For
             Dim tarjeta As New FlowLayoutPanel With {.FlowDirection = FlowDirection.TopDown, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowOnly,
                 .WrapContents = False, .BackColor = TemaVisual.Superficie, .Margin = New Padding(6), .Padding = New Padding(10, 8, 10, 8)}
-            AddHandler tarjeta.Paint, Sub(o, e) e.Graphics.DrawRectangle(New Pen(TemaVisual.Borde), 0, 0, tarjeta.Width - 1, tarjeta.Height - 1)
+            AddHandler tarjeta.Paint,
+                Sub(o, e)
+                    Using p As New Pen(TemaVisual.Borde)
+                        e.Graphics.DrawRectangle(p, 0, 0, tarjeta.Width - 1, tarjeta.Height - 1)
+                    End Using
+                End Sub
             tarjeta.Controls.Add(New Label With {.Text = s.Titulo.ToUpperInvariant(), .AutoSize = True, .ForeColor = s.Color,
                 .Font = New Font("Segoe UI Semibold", 10), .Margin = New Padding(5, 0, 0, 4), .BackColor = Color.Transparent})
             ' A tile is 176 wide plus a margin of 5 on each side, which is 186 per column. With
