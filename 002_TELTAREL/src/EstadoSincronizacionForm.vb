@@ -142,11 +142,11 @@ Public Class EstadoSincronizacionForm
 
     Private Shared Function Descripcion(t As TimeSpan) As String
         If t.TotalMinutes < 1 Then Return "menos de un minuto"
-        If t.TotalHours < 1 Then Return CInt(t.TotalMinutes) & " min"
+        If t.TotalHours < 1 Then Return CInt(Math.Floor(t.TotalMinutes)) & " min"
         ' Example: 2 h 10 min gives "2 h 10 min". Minutes come from the Minutes component, not the
         ' total.
-        If t.TotalDays < 1 Then Return CInt(t.TotalHours) & " h " & t.Minutes & " min"
-        Return CInt(t.TotalDays) & " dias"
+        If t.TotalDays < 1 Then Return CInt(Math.Floor(t.TotalHours)) & " h " & t.Minutes & " min"
+        Return CInt(Math.Floor(t.TotalDays)) & " dias"
     End Function
 
     Private Sub SincronizarAhora()
@@ -156,16 +156,18 @@ Public Class EstadoSincronizacionForm
         btnAhora.Enabled = False
         Try
             Dim resultado = ClienteApi.SincronizarAhora()
+            ' Re-enabled before the refresh so Cargar decides the final state of the button.
+            btnAhora.Enabled = True
             ' Refreshes the summary before the modal message, so the new state is already on
             ' screen behind it.
             Cargar()
             MessageBox.Show(If(resultado.Ok, "Ciclo terminado. ", "No se pudo: ") & resultado.Mensaje, Text,
                 MessageBoxButtons.OK, If(resultado.Ok, MessageBoxIcon.Information, MessageBoxIcon.Warning))
         Catch ex As Exception
+            btnAhora.Enabled = True
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Finally
             ' Runs on every outcome, including after an exception from the call.
-            btnAhora.Enabled = True
             Cursor = Cursors.Default
         End Try
     End Sub
