@@ -74,6 +74,8 @@ Public Class FamiliasGastoForm
 
     Private Sub Cargar()
         Dim dt = ClienteApi.ObtenerFamiliasGasto(True)
+        ' Binding and hiding columns move the current row; the handler stays off so the fields are kept.
+        RemoveHandler grid.SelectionChanged, AddressOf GridSeleccion
         grid.DataSource = dt
 
         ' The id column is hidden but still read by GridSeleccion.
@@ -88,6 +90,8 @@ Public Class FamiliasGastoForm
         ConfigurarColumna("empleado_obligatorio", "Lo exige", 80)
         ConfigurarColumna("activo", "Activa", 70)
         ConfigurarColumna("conceptos", "Conceptos activos", 120)
+        grid.ClearSelection()
+        AddHandler grid.SelectionChanged, AddressOf GridSeleccion
 
         ContarSinFamilia()
     End Sub
