@@ -10,8 +10,8 @@ Public NotInheritable Class FiltroSucursal
     ''' Sirve para saber si tiene sentido mostrar el filtro de sucursal o cuantas hay.
     ''' </summary>
     Public Shared Function Visibles() As List(Of KeyValuePair(Of Integer, String))
-        ' The first result is kept for the rest of the process, even an empty or partial one left
-        ' by a failed load, so later access changes are not seen.
+        ' The first successful result is kept for the rest of the process, so later access changes
+        ' are not seen. A failed load is not kept and is tried again on the next call.
         If _visibles IsNot Nothing Then Return _visibles
         Dim lista As New List(Of KeyValuePair(Of Integer, String))
         Try
@@ -22,6 +22,7 @@ Public NotInheritable Class FiltroSucursal
                 End If
             Next
         Catch
+            Return lista
         End Try
         _visibles = lista
         Return _visibles
@@ -105,8 +106,8 @@ Public NotInheritable Class FiltroSucursal
                 codigos.Add("'" & Convert.ToString(c.Codigo).Replace("'", "''") & "'")
             Next
         Catch
-            ' If loading fails, the empty string leaves the query unfiltered.
-            Return ""
+            ' If loading fails, no register codes are used, so only rows without a register pass.
+            codigos.Clear()
         End Try
         ' Rows whose register is null or empty always pass. With codes A1 and B2 the result is
         ' (ISNULL(col, '') = '' OR col IN ('A1','B2')). The column name goes in as given.
