@@ -114,9 +114,9 @@ Public Module FiltrosColumna
             For Each f In estado.Filtros
                 f.Valores.Clear()
                 If tabla.Columns.Contains(f.Columna) Then
-                    ' Options come from every row of the DataTable. DBNull and blank values are
+                    ' Options come from the rows visible in the DefaultView. DBNull and blank values are
                     ' dropped, and the rest are trimmed, deduplicated ignoring case, and sorted.
-                    f.Valores.AddRange(tabla.Rows.Cast(Of DataRow)().Select(Function(r) If(IsDBNull(r(f.Columna)), "", Convert.ToString(r(f.Columna)).Trim())).Where(Function(v) v <> "").Distinct(StringComparer.OrdinalIgnoreCase).OrderBy(Function(v) v))
+                    f.Valores.AddRange(tabla.DefaultView.Cast(Of DataRowView)().Select(Function(r) If(IsDBNull(r(f.Columna)), "", Convert.ToString(r(f.Columna)).Trim())).Where(Function(v) v <> "").Distinct(StringComparer.OrdinalIgnoreCase).OrderBy(Function(v) v))
                 End If
                 ' Case-insensitive check, so "abc" stays selected if the options hold "ABC".
                 If f.Caja.Text <> Todos AndAlso Not f.Valores.Contains(f.Caja.Text, StringComparer.OrdinalIgnoreCase) Then f.Caja.Text = Todos
