@@ -3,6 +3,7 @@
 Public Class FoliosForm
 
     Private ReadOnly idInicial As Integer?
+    Private folioCargado As Long
 
     Public Sub New(Optional serieFolioId As Integer? = Nothing)
         idInicial = serieFolioId
@@ -142,6 +143,7 @@ Public Class FoliosForm
         cboCaja.SelectedValue = If(caja Is Nothing OrElse IsDBNull(caja), DBNull.Value, caja)
         txtSerie.Text = Convert.ToString(r("serie"))
         txtFolio.Text = Convert.ToString(r("ultimo_folio"))
+        folioCargado = Convert.ToInt64(r("ultimo_folio"))
         ' The active flag comes back as display text, and only "Si" counts as active.
         chkActivo.Checked = Convert.ToString(r("activo")) = "Si"
         Text = "Serie de folio - " & Convert.ToString(r("serie"))
@@ -193,7 +195,7 @@ Public Class FoliosForm
         Dim cajaNula = cajaValor Is Nothing OrElse IsDBNull(cajaValor)
         Dim esNueva = String.IsNullOrWhiteSpace(txtId.Text)
         Dim enMemoria = ClienteApi.BuscarSerieFolioExistente(sucursalId, tipoId, serie)
-        Dim folioActual = enMemoria.UltimoFolio
+        Dim folioActual = If(esNueva, CLng(enMemoria.UltimoFolio), folioCargado)
 
         ' The lookup keys only on branch, document type and series, not on till. Any match
         ' other than the open record blocks the save, and for a new series any match at all
