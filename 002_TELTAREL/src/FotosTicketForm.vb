@@ -73,7 +73,9 @@ Partial Public Class FotosTicketForm
                             ' Copying into a new Bitmap frees the image from the stream; an image
                             ' read from a stream needs that stream open, and this one is disposed
                             ' right after.
-                            pic.Image = New Bitmap(Drawing.Image.FromStream(ms))
+                            Using img = Drawing.Image.FromStream(ms)
+                                pic.Image = New Bitmap(img)
+                            End Using
                         End Using
                     End If
                 Catch ex As Exception
