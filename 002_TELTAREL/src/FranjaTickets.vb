@@ -34,6 +34,8 @@ Public Class FranjaTickets
 
     Private ReadOnly ayuda As New ToolTip()
     Private _anchoPintado As Integer = -1
+    ' Fuente comun de los botones de la franja; se rehace solo si cambia TamanoFuente.
+    Private _fuente As Font
 
     Private _TextoGuardar As String = "Guardar ticket"
     Public Property TextoGuardar As String
@@ -586,7 +588,7 @@ Public Class FranjaTickets
             .Cursor = Cursors.Hand,
             .BackColor = If(f.EnPantalla, ColorEnPantalla, Color.White),
             .ForeColor = Color.FromArgb(179, 38, 30),
-            .Font = New Font("Segoe UI", TamanoFuente, FontStyle.Bold)
+            .Font = Fuente()
         }
         b.FlatAppearance.BorderColor = If(f.EnPantalla, Color.FromArgb(46, 157, 91), ColorBorde)
         ayuda.SetToolTip(b, If(_enMemoria, "Descartar este ticket", "Descartar este ticket (pide el motivo: queda en la bitacora)"))
@@ -625,7 +627,7 @@ Public Class FranjaTickets
         b.BackColor = fondo
         b.ForeColor = colorTexto
         b.FlatAppearance.BorderColor = ColorBorde
-        b.Font = New Font("Segoe UI", TamanoFuente, FontStyle.Bold)
+        b.Font = Fuente()
         b.AutoSize = False
         b.MinimumSize = Size.Empty
         ' Width is the text width plus 22, with a minimum of 80. A 150 px text gives 172; a 40 px
@@ -634,6 +636,21 @@ Public Class FranjaTickets
         b.Margin = margen
         b.Padding = New Padding(0)
         b.Cursor = Cursors.Hand
+    End Sub
+
+    Private Function Fuente() As Font
+        If _fuente Is Nothing OrElse _fuente.Size <> TamanoFuente Then
+            _fuente = New Font("Segoe UI", TamanoFuente, FontStyle.Bold)
+        End If
+        Return _fuente
+    End Function
+
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        MyBase.Dispose(disposing)
+        If disposing AndAlso _fuente IsNot Nothing Then
+            _fuente.Dispose()
+            _fuente = Nothing
+        End If
     End Sub
 
 End Class
