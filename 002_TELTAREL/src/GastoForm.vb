@@ -105,13 +105,14 @@ Public Class GastoForm
                                      If e.Index < 0 Then Return
                                      e.DrawBackground()
                                      Using brocha As New SolidBrush(e.ForeColor)
-                                         Dim formato As New StringFormat() With {
+                                         Using formato As New StringFormat() With {
                                              .LineAlignment = StringAlignment.Center,
                                              .Trimming = StringTrimming.EllipsisCharacter,
                                              .FormatFlags = StringFormatFlags.NoWrap}
                                          e.Graphics.DrawString(cbo.GetItemText(cbo.Items(e.Index)), cbo.Font, brocha,
                                              New RectangleF(e.Bounds.X + 2, e.Bounds.Y, e.Bounds.Width - 4, e.Bounds.Height),
                                              formato)
+                                         End Using
                                      End Using
                                      e.DrawFocusRectangle()
                                  End Sub
