@@ -93,16 +93,19 @@ Public Class GastosCicloAgricolaForm
         Finally
             cargando = False
         End Try
-        ' This runs after cargando is cleared, so setting CurrentCell fires GridSeleccion and
-        ' refetches the reselected cycle's detail.
+        ' The reselected row, or the first row when nothing was open, becomes current quietly;
+        ' GridSeleccion is then called once to refetch the current cycle's detail.
         If seleccion > 0 Then
             For Each r As DataGridViewRow In grid.Rows
                 If CInt(r.Cells("id").Value) = seleccion Then
+                    cargando = True
                     grid.CurrentCell = r.Cells("codigo")
+                    cargando = False
                     Exit For
                 End If
             Next
         End If
+        GridSeleccion(grid, EventArgs.Empty)
     End Sub
 
     Private Sub Encabezado(ByVal nombre As String, ByVal texto As String, ByVal ancho As Integer)
