@@ -195,11 +195,12 @@ Partial Public Class GestorDevolucionesCompraForm
 		ConfigurarColumna(gridCompras, "estatus", "Estatus", 90)
 		ConfigurarColumna(gridCompras, "saldo", "Saldo", 90)
 
-		' Limpiar renglones y deshabilitar registro hasta el seleccionar.
+		' Limpiar renglones y recargar los de la fila actual, si la hay.
 		gridRenglones.DataSource = Nothing
 		lblCompra.Text = ""
 		documentoSeleccionadoId = Nothing
 		btnRegistrar.Enabled = False
+		CompraSeleccionada(gridCompras, EventArgs.Empty)
 
 		If dt.Rows.Count = 0 Then
 			MessageBox.Show("No se encontro ninguna compra con ese criterio.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)

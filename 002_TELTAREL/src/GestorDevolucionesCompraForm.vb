@@ -164,12 +164,13 @@ Partial Public Class GestorDevolucionesCompraForm
         ConfigurarColumna(gridCompras, "total", "Total", 100)
         ConfigurarColumna(gridCompras, "estatus", "Estatus", 90)
         ConfigurarColumna(gridCompras, "saldo", "Saldo", 90)
-        ' Any detail from an earlier purchase is dropped and the selection cleared, so registering
-        ' and cancelling stay blocked until a purchase is picked.
+        ' Any detail from an earlier purchase is dropped, and the lines of the row that binding
+        ' made current are loaded, since clicking that row again raises no selection change.
         gridRenglones.DataSource = Nothing
         lblCompra.Text = ""
         documentoSeleccionadoId = Nothing
         btnRegistrar.Enabled = False
+        CompraSeleccionada(gridCompras, EventArgs.Empty)
         If dt.Rows.Count = 0 Then
             MessageBox.Show("No se encontro ninguna compra con ese criterio.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
