@@ -70,8 +70,9 @@ Public Class GraficaAgricola
         ' The list is kept by reference. Later changes to it show on the next paint.
         elementos = lista
         nombresSeries = nombres
-        ' The zones still describe the old data until the next paint, so the highlight is dropped
-        ' here.
+        ' The zones described the old data, so they and the highlight are dropped here until the
+        ' next paint.
+        areas.Clear()
         encima = -1
         Invalidate()
     End Sub
@@ -90,8 +91,9 @@ Public Class GraficaAgricola
         apilar = apiladas
         formato = fmt
         nombresSeries = ss.Select(Function(s) s.Item1).ToArray()
-        ' The zones still describe the old data until the next paint, so the highlight is dropped
-        ' here.
+        ' The zones described the old data, so they and the highlight are dropped here until the
+        ' next paint.
+        areas.Clear()
         encima = -1
         Invalidate()
     End Sub
@@ -370,6 +372,11 @@ Public Class GraficaAgricola
         If e.Button <> MouseButtons.Left Then Exit Sub
         Dim i = Indice(e.Location)
         If i >= 0 Then RaiseEvent ElementoClic(i)
+    End Sub
+
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing Then globo.Dispose()
+        MyBase.Dispose(disposing)
     End Sub
 
 End Class
