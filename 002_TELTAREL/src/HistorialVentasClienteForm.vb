@@ -220,8 +220,9 @@ Public Class HistorialVentasClienteForm
             Renombrar(gridPartidas, "importe", "Importe", 120)
             lblDetalle.Text = TextoDelDocumento()
         Catch ex As Exception
-            ' If the read fails, the DataSource is not replaced, so the grid keeps whatever it
-            ' showed before while the caption reports the error.
+            ' If the read fails, the grid is cleared so it shows no items from another document,
+            ' while the caption reports the error.
+            gridPartidas.DataSource = Nothing
             lblDetalle.Text = "No se pudieron leer las partidas: " & ex.Message
         End Try
     End Sub
