@@ -10,6 +10,7 @@ Public Module Idioma
         Public Original As String
         Public Mostrado As String
         Public FuenteOriginal As Font
+        Public FuenteCreada As Font
         Public LimitesOriginales As Rectangle?
     End Class
 
@@ -133,8 +134,12 @@ Public Module Idioma
                          Dim m As String = Modo
                          ' A flag is lit unless the other language is shown alone, so in "ambos"
                          ' both are lit.
+                         Dim viejas() As Image = {btnEs.Image, btnEn.Image}
                          btnEs.Image = DibujarBandera(True, m <> "en")
                          btnEn.Image = DibujarBandera(False, m <> "es")
+                         For Each vieja As Image In viejas
+                             If vieja IsNot Nothing Then vieja.Dispose()
+                         Next
                          btnEs.ToolTipText = "Español" & If(m = "ambos",
                                  " (con inglés). Clic: solo español",
                                  If(m = "es", " solo. Clic: español e inglés",
@@ -160,19 +165,26 @@ Public Module Idioma
         Using g As Graphics = Graphics.FromImage(bmp)
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             If mexico Then
-                g.FillRectangle(New SolidBrush(Color.FromArgb(0, 104, 71)), 0, 0, 8, 16)
-                g.FillRectangle(Brushes.White, 8, 0, 8, 16)
-                g.FillRectangle(New SolidBrush(Color.FromArgb(206, 17, 38)), 16, 0, 8, 16)
-                g.FillEllipse(New SolidBrush(Color.FromArgb(140, 90, 40)), 10, 6, 4, 4)
+                Using verde As New SolidBrush(Color.FromArgb(0, 104, 71)),
+                        rojo As New SolidBrush(Color.FromArgb(206, 17, 38)),
+                        cafe As New SolidBrush(Color.FromArgb(140, 90, 40))
+                    g.FillRectangle(verde, 0, 0, 8, 16)
+                    g.FillRectangle(Brushes.White, 8, 0, 8, 16)
+                    g.FillRectangle(rojo, 16, 0, 8, 16)
+                    g.FillEllipse(cafe, 10, 6, 4, 4)
+                End Using
             Else
-                For i As Integer = 0 To 6
-                    ' Each of the 7 stripes is 16/7 ≈ 2.29 px tall, drawn 0.5 px taller so no gaps
-                    ' show between them. Stripe 3 spans 6.86 to 9.64.
-                    g.FillRectangle(
-                            If(i Mod 2 = 0, New SolidBrush(Color.FromArgb(178, 34, 52)), Brushes.White),
-                            0, CSng(i * 16 / 7), 24, CSng(16 / 7 + 0.5))
-                Next
-                g.FillRectangle(New SolidBrush(Color.FromArgb(60, 59, 110)), 0, 0, 11, 9)
+                Using rojo As New SolidBrush(Color.FromArgb(178, 34, 52)),
+                        azul As New SolidBrush(Color.FromArgb(60, 59, 110))
+                    For i As Integer = 0 To 6
+                        ' Each of the 7 stripes is 16/7 ≈ 2.29 px tall, drawn 0.5 px taller so no gaps
+                        ' show between them. Stripe 3 spans 6.86 to 9.64.
+                        g.FillRectangle(
+                                If(i Mod 2 = 0, rojo, Brushes.White),
+                                0, CSng(i * 16 / 7), 24, CSng(16 / 7 + 0.5))
+                    Next
+                    g.FillRectangle(azul, 0, 0, 11, 9)
+                End Using
                 For fila As Integer = 0 To 2
                     For col As Integer = 0 To 3
                         g.FillRectangle(Brushes.White, 1 + col * 2.6F, 1.2F + fila * 2.6F, 1, 1)
@@ -181,12 +193,15 @@ Public Module Idioma
             End If
             ' DrawRectangle covers width + 1 pixels, so 23x15 keeps the outline inside the 24x16
             ' bitmap.
-            g.DrawRectangle(New Pen(Color.FromArgb(120, 120, 120)), 0, 0, 23, 15)
+            Using borde As New Pen(Color.FromArgb(120, 120, 120))
+                g.DrawRectangle(borde, 0, 0, 23, 15)
+            End Using
             If Not prendida Then
                 ' The unlit flag is covered with white at alpha 185 of 255 (about 73%), so it
                 ' looks faded but stays visible.
-                g.FillRectangle(New SolidBrush(Color.FromArgb(185, 245, 245, 245)),
-                        0, 0, 24, 16)
+                Using velo As New SolidBrush(Color.FromArgb(185, 245, 245, 245))
+                    g.FillRectangle(velo, 0, 0, 24, 16)
+                End Using
             End If
         End Using
         Return bmp
@@ -386,6 +401,10 @@ Public Module Idioma
         If r.FuenteOriginal IsNot Nothing AndAlso c.Font IsNot r.FuenteOriginal Then
             c.Font = r.FuenteOriginal
         End If
+        If r.FuenteCreada IsNot Nothing AndAlso c.Font IsNot r.FuenteCreada Then
+            r.FuenteCreada.Dispose()
+            r.FuenteCreada = Nothing
+        End If
         ' Solo se acomodan rotulos (Label y botones, no casillas ni radios)
         ' de tamano fijo, en modo ambos y con texto bilingue.
         If Modo <> "ambos" OrElse Not texto.Contains(" / ") OrElse c.AutoSize OrElse
@@ -435,8 +454,10 @@ Public Module Idioma
         If TextRenderer.MeasureText(texto, fMenor, New Size(Integer.MaxValue, 0),
                 TextFormatFlags.SingleLine).Width + If(TypeOf c Is ButtonBase, 14, 4) <= rb.Width Then
             c.Font = fMenor
+            r.FuenteCreada = fMenor
             Return texto
         End If
+        fMenor.Dispose()
 
         Dim trozos() As String = texto.Split(New String() {" / "}, 2, StringSplitOptions.None)
         ' texto holds " / " (checked above), so trozos(1) always exists. With a limit of 2, any
@@ -467,10 +488,15 @@ Public Module Idioma
         While fNueva.SizeInPoints > 7.5F AndAlso
                 TextRenderer.MeasureText(en2, fNueva, New Size(rbN.Width - If(TypeOf c Is ButtonBase, 14, 4), 0),
                 TextFormatFlags.WordBreak).Height > rbN.Height - If(TypeOf c Is ButtonBase, 10, 0)
+            Dim fPrevia As Font = fNueva
             fNueva = New Font(b.FontFamily, fNueva.SizeInPoints - 0.5F, b.Style)
+            If fPrevia IsNot b Then fPrevia.Dispose()
         End While
         ' Reference comparison: the font is set only when the loop created a new one.
-        If fNueva IsNot b Then c.Font = fNueva
+        If fNueva IsNot b Then
+            c.Font = fNueva
+            r.FuenteCreada = fNueva
+        End If
         Return en2
     End Function
 
@@ -556,7 +582,8 @@ Public Module Idioma
         ' The key is the column Name, else DataPropertyName, else the index. Keys match
         ' case-insensitively, so a rebuilt column with the same key reuses its stored original.
         Dim nom As String = If(Not String.IsNullOrEmpty(col.Name),
-                col.Name, If(col.DataPropertyName, col.Index.ToString()))
+                col.Name, If(Not String.IsNullOrEmpty(col.DataPropertyName),
+                col.DataPropertyName, col.Index.ToString()))
         Dim r As Recuerdo = Nothing
         If Not d.TryGetValue(nom, r) Then
             r = New Recuerdo With {.Original = actual, .Mostrado = actual}
