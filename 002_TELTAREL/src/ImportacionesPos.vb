@@ -226,8 +226,9 @@ Public Module ImportacionesPos
             Using proceso = Process.Start(psi)
                 ' Both streams are read to the end before WaitForExit, and ExitCode is read only
                 ' after the wait, when it is valid.
+                Dim tareaErrores = proceso.StandardError.ReadToEndAsync()
                 Dim salida = proceso.StandardOutput.ReadToEnd()
-                Dim errores = proceso.StandardError.ReadToEnd()
+                Dim errores = tareaErrores.Result
                 proceso.WaitForExit()
 
                 ' Every run that starts logs its exit code and duration, formatted to one decimal,
@@ -295,6 +296,7 @@ Public Module ImportacionesPos
 
     ''' <summary>Genera el .sql real del silo en una carpeta temporal y se lo manda al server -- el .sql nunca se guarda en el repo.</summary>
     Public Function GenerarYAplicarCatalogoAccess(archivo As String, codigo As String, empresaId As Integer) As ImportacionesServerPos.ResultadoImportacionDTO
+        Dim temp As String = Nothing
         Try
             ' Guided imports use the same dependency map as the fixed routines, so one applied log
             ' gates both paths.
@@ -307,7 +309,7 @@ Public Module ImportacionesPos
 
             ' A new GUID folder per run ("N" format, 32 hex digits without hyphens) keeps
             ' concurrent runs from overwriting each other's .sql.
-            Dim temp = IO.Path.Combine(IO.Path.GetTempPath(), "teltarel_import_aba_" & Guid.NewGuid().ToString("N"))
+            temp = IO.Path.Combine(IO.Path.GetTempPath(), "teltarel_import_aba_" & Guid.NewGuid().ToString("N"))
             IO.Directory.CreateDirectory(temp)
             Dim archivoSql = IO.Path.Combine(temp, "import_aba_" & codigo & ".sql")
 
@@ -325,6 +327,11 @@ Public Module ImportacionesPos
             Return ClienteApi.AplicarSqlImportacion(IO.File.ReadAllText(archivoSql, System.Text.Encoding.UTF8), "IMPORTAR_ACCESS_WIZARD", codigo, empresaId)
         Catch ex As Exception
             Return New ImportacionesServerPos.ResultadoImportacionDTO With {.Exitoso = False, .Mensaje = "Error: " & ex.Message}
+        Finally
+            Try
+                If temp IsNot Nothing AndAlso IO.Directory.Exists(temp) Then IO.Directory.Delete(temp, True)
+            Catch
+            End Try
         End Try
     End Function
 
