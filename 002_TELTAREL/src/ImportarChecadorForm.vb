@@ -192,8 +192,11 @@ Public Class ImportarChecadorForm
             analisis = ClienteApi.AnalizarChecador()
         Catch ex As Exception
             MessageBox.Show("No fue posible analizar: " & ex.Message, "Importar desde Checador", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            ' The Finally still restores the cursor. The previous analysis, grid and buttons are
-            ' left as they were.
+            ' The Finally still restores the cursor. The previous analysis and grid are left as
+            ' they were, but the connection may already be saved, so simulation and real import
+            ' wait for a new analysis.
+            btnSimular.Enabled = False
+            btnImportar.Enabled = False
             Return
         Finally
             Me.Cursor = Cursors.Default
@@ -202,6 +205,8 @@ Public Class ImportarChecadorForm
         If analisis Is Nothing OrElse Not analisis.Exitoso Then
             lblResumen.Text = If(analisis?.Mensaje, "El analisis no devolvio nada.")
             lblResumen.ForeColor = Color.Firebrick
+            btnSimular.Enabled = False
+            btnImportar.Enabled = False
             grid.Rows.Clear()
             lblConteo.Text = ""
             Return
