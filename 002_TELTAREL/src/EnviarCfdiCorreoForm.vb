@@ -224,10 +224,9 @@ Public Class EnviarCfdiCorreoForm
                 MessageBox.Show(owner, "Este CFDI no tiene PDF.", "PDF", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End If
-            ' The file name is fixed per document, so opening it again overwrites the same temp
-            ' file. If a viewer still has it locked, the write fails and the error goes to the
-            ' catch below.
-            Dim ruta = Path.Combine(Path.GetTempPath(), "CFDI-" & documentoId & ".pdf")
+            ' The file name carries the document and a unique suffix, so opening it again writes
+            ' a new temp file even while a viewer still has the earlier one locked.
+            Dim ruta = Path.Combine(Path.GetTempPath(), "CFDI-" & documentoId & "-" & Guid.NewGuid().ToString("N") & ".pdf")
             File.WriteAllBytes(ruta, pdf)
             ' UseShellExecute must be True here so the file opens in its associated viewer; on
             ' .NET 8 it defaults to False.

@@ -106,9 +106,9 @@ Public Module ImpresionFacturaCfdi
                                     "Factura", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return
                 End If
-                ' The file name depends only on the document, so printing the same document again
-                ' overwrites the earlier temp file.
-                Dim archivo = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "CFDI-" & documentoId & ".pdf")
+                ' The file name carries the document and a unique suffix, so printing the same
+                ' document again writes a new temp file.
+                Dim archivo = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "CFDI-" & documentoId & "-" & System.Guid.NewGuid().ToString("N") & ".pdf")
                 System.IO.File.WriteAllBytes(archivo, pdf)
                 ' UseShellExecute opens the file with the PDF viewer associated in Windows. On
                 ' .NET 8 it defaults to False, which would try to run the PDF as a program.
