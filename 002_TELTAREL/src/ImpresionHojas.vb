@@ -158,6 +158,7 @@ Public Module ImpresionHojas
                         imagenes.Add(ms.ToArray())
                     End Using
                 End Using
+                pi.Image.Dispose()
             Next
             ' With no pages nothing is sent, and UltimoResultado keeps its previous value.
             If imagenes.Count = 0 Then Return
