@@ -137,7 +137,7 @@ Public Class InicioTurnoCajaForm
     Private Sub PesoRecibido(peso As Decimal, estable As Boolean)
         ' Readings arrive through Invoke, so they must be marshalled to the UI thread; Invoke on a
         ' disposed form would throw.
-        If Me.IsDisposed Then Return
+        If Me.IsDisposed OrElse Not Me.IsHandleCreated Then Return
         Me.Invoke(New Action(Sub()
                                  ' N3 always shows three decimals, e.g. 1.5 shows as "1.500 kg"
                                  ' with the current culture's separators.
@@ -148,7 +148,7 @@ Public Class InicioTurnoCajaForm
     End Sub
 
     Private Sub ErrorDeConexion(mensaje As String)
-        If Me.IsDisposed Then Return
+        If Me.IsDisposed OrElse Not Me.IsHandleCreated Then Return
         Me.Invoke(New Action(Sub()
                                  lblEstadoBascula.Text = "Error: " & mensaje & ". Puedes continuar sin bascula."
                                  lblEstadoBascula.ForeColor = Color.Firebrick
