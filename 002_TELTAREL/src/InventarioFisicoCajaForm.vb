@@ -250,9 +250,9 @@ Public Class InventarioFisicoCajaForm
                 Globalization.CultureInfo.InvariantCulture, valor) OrElse valor < 0 Then Return
             p.Contado = valor
         End If
-        ' Partida raises no change notifications, so the whole list is reset to refresh the
+        ' Partida raises no change notifications, so the edited row is reset to refresh the
         ' Contado and Dif. cells.
-        partidas.ResetBindings()
+        partidas.ResetItem(partidas.IndexOf(p))
         ActualizarPie()
     End Sub
 
