@@ -264,11 +264,12 @@ Public Class InventarioFisicoForm
         ConfigurarColumna(grid, "por_recontar", "Por recontar", 100)
         ConfigurarColumna(grid, "listos", "Listos", 80)
 
-        ' El detalle se recarga al seleccionar; aqui solo se limpia.
+        ' Se limpia el detalle y se vuelve a cargar para el renglon actual, si lo hay.
         gridMarbetes.DataSource = Nothing
         gridRecuento.DataSource = Nothing
         gridDiscrepancias.DataSource = Nothing
         gridProductividad.DataSource = Nothing
+        CargarDetalle(Nothing, EventArgs.Empty)
     End Sub
 
     ''' <summary>
