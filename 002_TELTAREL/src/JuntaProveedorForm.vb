@@ -1197,7 +1197,8 @@ Public Class JuntaProveedorForm
         If grupoId <= 0 OrElse MessageBox.Show(Me, "¿Borrar el grupo? Los proveedores siguen existiendo; solo se quita la agrupación.",
                                                Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
         Try
-            ClienteApi.ApiPost(Of JsonDocument)(RutaApi & "/grupos/" & CStr(grupoId) & "/eliminar", Nothing)
+            Using ClienteApi.ApiPost(Of JsonDocument)(RutaApi & "/grupos/" & CStr(grupoId) & "/eliminar", Nothing)
+            End Using
             grupoId = 0
             RecargarLista()
         Catch ex As Exception
@@ -1262,6 +1263,7 @@ Public Class JuntaProveedorForm
             Dim flujo As New FlowLayoutPanel() With {.WrapContents = True,
                                                      .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
             Dim ayuda As New ToolTip()
+            AddHandler flujo.Disposed, Sub() ayuda.Dispose()
             For Each ind In lista
                 Dim caja As New Panel() With {.Width = 236, .Height = 86, .BackColor = TemaVisual.Superficie,
                                               .BorderStyle = BorderStyle.FixedSingle,
