@@ -116,8 +116,8 @@ Public Class LotesAgricolaForm
                 c.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
             End If
         Next
-        AddHandler gridPesadas.CellEndEdit, Sub() RecalcularNeto()
-        AddHandler gridPesadas.RowsRemoved, Sub() RecalcularNeto()
+        AddHandler gridPesadas.CellEndEdit, Sub() RecalcularNeto(If(actual Is Nothing, 0D, actual.PesoNeto))
+        AddHandler gridPesadas.RowsRemoved, Sub() RecalcularNeto(If(actual Is Nothing, 0D, actual.PesoNeto))
         ' Stops the grid throwing on text that won't convert to Decimal. Num then reads such cells
         ' as 0.
         AddHandler gridPesadas.DataError, Sub(s, e) e.ThrowException = False
