@@ -254,6 +254,11 @@ Public Class ManoObraAgricolaForm
             Mostrar(ClienteApi.ApiGet(Of DiaManoObraDTO)(
                 "/api/agricola/manoobra/" & RutaTipo & "/" & fecha.ToString("yyyy-MM-dd")))
         Catch ex As Exception
+            If actual IsNot Nothing Then
+                cargando = True
+                dtpFecha.Value = actual.Fecha
+                cargando = False
+            End If
             MessageBox.Show(Me, ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
