@@ -17,6 +17,7 @@ Public Class RhDocumentosPorVencerForm
     Private ReadOnly btnActualizar As New Button() With {.Text = "Actualizar", .Width = 120}
     Private ReadOnly grid As New DataGridView()
     Private ReadOnly lblConteo As New Label() With {.AutoSize = False, .Width = 1000, .Font = New Font("Segoe UI Semibold", 10, FontStyle.Bold)}
+    Private fuenteAlerta As Font
 
     Public Sub New()
         Me.Text = "Documentos vencidos, por vencer y faltantes"
@@ -125,12 +126,16 @@ Public Class RhDocumentosPorVencerForm
     End Sub
 
     Private Sub Pintar()
+        If fuenteAlerta Is Nothing OrElse fuenteAlerta.Size <> grid.Font.Size OrElse fuenteAlerta.Name <> grid.Font.Name Then
+            If fuenteAlerta IsNot Nothing Then fuenteAlerta.Dispose()
+            fuenteAlerta = New Font(grid.Font, FontStyle.Bold)
+        End If
         For Each fila As DataGridViewRow In grid.Rows
             ' Null and DBNull both become "" here, so those rows are painted as "por vencer".
             Dim situacion As String = Convert.ToString(If(fila.Cells("situacion").Value, ""))
             If situacion = "FALTA" OrElse situacion = "VENCIDO" Then
                 fila.DefaultCellStyle.ForeColor = Color.Firebrick
-                fila.DefaultCellStyle.Font = New Font(grid.Font, FontStyle.Bold)
+                fila.DefaultCellStyle.Font = fuenteAlerta
             Else
                 fila.DefaultCellStyle.ForeColor = Color.DarkOrange
             End If
@@ -235,8 +240,8 @@ Public Class RhDocumentoTiposForm
             ' placeholder row.
             lblConteo.Text = "Mostrando: " & grid.Rows.Count & If(chkVerInactivos.Checked, " (activos e inactivos)", " activos")
             ' Binding selects the first row and fills the fields through FilaSeleccionada. Limpiar
-            ' then resets them, so every load, including after a save, leaves the form in new-type
-            ' mode.
+            ' then clears the selection and resets them, so every load, including after a save,
+            ' leaves the form in new-type mode.
             Limpiar()
         Catch ex As Exception
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -274,6 +279,7 @@ Public Class RhDocumentoTiposForm
     End Sub
 
     Private Sub Limpiar()
+        grid.ClearSelection()
         idSeleccionado = 0
         txtClave.Clear()
         txtNombre.Clear()
