@@ -277,10 +277,11 @@ Namespace Offline
                     Return Resp(404, "")
                 End If
                 Dim espejo As String = OfflineStore.LeerEspejo(ruta)
-                ' Falls back to any mirrored price route that begins with the same article and
-                ' branch parameters, whatever follows them.
+                ' Falls back to the mirrored price route with the same article and branch
+                ' parameters, alone or followed by further parameters.
                 If espejo Is Nothing AndAlso camino = "/api/precios/caja" AndAlso q("articuloId") IsNot Nothing AndAlso q("sucursalId") IsNot Nothing Then
-                    espejo = OfflineStore.LeerEspejoComo("/api/precios/caja?articuloId=" & q("articuloId") & "&sucursalId=" & q("sucursalId") & "%")
+                    Dim basePrecio As String = "/api/precios/caja?articuloId=" & q("articuloId") & "&sucursalId=" & q("sucursalId")
+                    espejo = If(OfflineStore.LeerEspejo(basePrecio), OfflineStore.LeerEspejoComo(basePrecio & "&%"))
                 End If
                 If espejo IsNot Nothing Then
                     Return Resp(200, espejo)
