@@ -216,12 +216,14 @@ Partial Public NotInheritable Class ContingenciaCliente
         '  A credito no se paga en caja: en el ticket se marca como fiado y el
         '  cambio sale solo de lo que si se pago.
         Dim recibido As Decimal = 0D
+        Dim fiado As Decimal = 0D
         ' When Credito() gives nothing, the list is empty and every payment counts as paid at the
         ' till.
         Dim lineasC = Credito()?.FormasCredito, listaC As List(Of Integer) = If(lineasC, New List(Of Integer))
         For Each p In pagos
             If listaC.Contains(p.FormaPagoId) Then
                 col("A CREDITO", peso(p.Importe))
+                fiado += p.Importe
             Else
                 col("Pago", peso(p.Importe))
                 ' Recibido is used when it is above zero (the cash handed over); otherwise Importe
@@ -229,11 +231,11 @@ Partial Public NotInheritable Class ContingenciaCliente
                 recibido += If(p.Recibido > 0, p.Recibido, p.Importe)
             End If
         Next
-        ' Change is printed only when the amount received exceeds the total by more than half a
-        ' cent. For a total of 95.00 and 100.00 received, CAMBIO is $5.00.
-        If recibido > total + 0.005D Then
+        ' Change is printed only when the amount received exceeds the part of the total not on
+        ' credit by more than half a cent. For a total of 95.00 and 100.00 received, CAMBIO is $5.00.
+        If recibido > total - fiado + 0.005D Then
             col("Recibido", peso(recibido))
-            col("CAMBIO", peso(recibido - total))
+            col("CAMBIO", peso(recibido - (total - fiado)))
         End If
         t.AppendLine()
         c2("El ticket fiscal se entrega al")

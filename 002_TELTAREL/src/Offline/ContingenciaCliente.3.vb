@@ -55,11 +55,13 @@ Partial Public NotInheritable Class ContingenciaCliente
         t.AppendLine(guiones)
         fila("TOTAL", monto(totalVenta))
         Dim recibido As Decimal = 0D
+        Dim fiado As Decimal = 0D
         Dim formasCredito = Credito()?.FormasCredito
         If formasCredito Is Nothing Then formasCredito = New List(Of Integer)()
         For Each pago In pagos
             If formasCredito.Contains(pago.FormaPagoId) Then
                 fila("A CREDITO", monto(pago.Importe))
+                fiado += pago.Importe
             Else
                 fila("Pago", monto(pago.Importe))
                 ' A cash line with no amount received counts its full amount. Credit payments
@@ -67,11 +69,11 @@ Partial Public NotInheritable Class ContingenciaCliente
                 recibido += If(pago.Recibido > 0D, pago.Recibido, pago.Importe)
             End If
         Next
-        ' Change is shown only when overpaid by more than half a cent. With a total of 100.00,
-        ' 100.004 received shows nothing.
-        If recibido > totalVenta + 0.005D Then
+        ' Change is shown only when the part not on credit is overpaid by more than half a cent.
+        ' With a total of 100.00 and nothing on credit, 100.004 received shows nothing.
+        If recibido > totalVenta - fiado + 0.005D Then
             fila("Recibido", monto(recibido))
-            fila("CAMBIO", monto(recibido - totalVenta))
+            fila("CAMBIO", monto(recibido - (totalVenta - fiado)))
         End If
         t.AppendLine()
         centrado("El ticket fiscal se entrega al")
