@@ -13,6 +13,7 @@ Namespace Offline
                 urlServidor As String, empresa As String, usuario As String,
                 password As String, ByRef mensaje As String) As String
             mensaje = Nothing
+            Dim fallo As String = Nothing
             Dim candidatas As New List(Of String)
             If Not String.IsNullOrEmpty(empresa) Then candidatas.Add(empresa)
             ' If reading the last access fails, the chosen company stays the only candidate.
@@ -84,10 +85,12 @@ Namespace Offline
                     Return System.Convert.ToString(rows(0)(1))
                 Catch ex As Exception
                     Nota("ingreso sin servidor: " & ex.Message)
+                    fallo = ex.Message
                 End Try
             Next
             ' The mensaje is still Nothing only when no schema had this user or every attempt
-            ' threw.
+            ' threw; a thrown error is reported instead of the never-logged-in text.
+            If mensaje Is Nothing AndAlso fallo IsNot Nothing Then mensaje = "No se puede entrar sin servidor: error al leer los datos locales (" & fallo & ")."
             If mensaje Is Nothing Then mensaje = "No se puede entrar sin servidor: este usuario no ha entrado antes en esta terminal."
             Return Nothing
         End Function

@@ -12,6 +12,7 @@ Partial Public NotInheritable Class ContingenciaCliente
     ''' y el mensaje de por qué. Se prueba la empresa dada y la del último acceso.</summary>
     Public Shared Function LoginLocal(urlServidor As String, empresa As String, usuario As String, password As String, ByRef mensaje As String) As String
         mensaje = Nothing
+        Dim fallo As String = Nothing
         Dim empresas As New List(Of String)
         If Not String.IsNullOrEmpty(empresa) Then empresas.Add(empresa)
         Try
@@ -68,10 +69,13 @@ Partial Public NotInheritable Class ContingenciaCliente
                 End If
                 Return Convert.ToString(f(0)(1))
             Catch ex As Exception
-                ' Any error here skips to the next company.
+                ' Any error here skips to the next company; the last one is reported if none lets
+                ' the user in.
                 Nota("ingreso sin servidor: " & ex.Message)
+                fallo = ex.Message
             End Try
         Next
+        If mensaje Is Nothing AndAlso fallo IsNot Nothing Then mensaje = "No se puede entrar sin servidor: error al leer los datos locales (" & fallo & ")."
         If mensaje Is Nothing Then mensaje = "No se puede entrar sin servidor: este usuario no ha entrado antes en esta terminal."
         Return Nothing
     End Function
