@@ -37,14 +37,17 @@ Partial Public NotInheritable Class ContingenciaCliente
         chequear(hecha(Function() _llave IsNot Nothing, 120),
                  "la caja " & cajaId & " quedo preparada para trabajar sin servidor")
         ' Everything after needs the key, so the run stops here with a nonzero count.
-        If _llave Is Nothing Then Return fallas + 1
+        If _llave Is Nothing Then Return Math.Max(fallas, 1)
 
         Dim seqA As Long
         Dim seqM As Long
         Dim seqR As Long
 
         ' La prueba toma el cerrojo de la entrega mientras arma la cola.
-        hecha(Function() Threading.Interlocked.CompareExchange(_entregando, 1, 0) = 0, 30)
+        If Not hecha(Function() Threading.Interlocked.CompareExchange(_entregando, 1, 0) = 0, 30) Then
+            chequear(False, "la prueba tomo el cerrojo de la entrega")
+            Return fallas
+        End If
         Try
             ' While forced offline, the posts below go to the local queue instead of the server.
             ModoOffline.Forzar(True)
