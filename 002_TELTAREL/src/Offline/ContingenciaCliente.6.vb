@@ -77,7 +77,7 @@ Partial Public NotInheritable Class ContingenciaCliente
         If precio Is Nothing Then Return fallas
 
         ' espera a que ninguna otra entrega tenga tomada la caja y la toma
-        Esperar.Invoke(Function() Threading.Interlocked.CompareExchange(_entregando, 1, 0) = 0, 30)
+        If Not Esperar.Invoke(Function() Threading.Interlocked.CompareExchange(_entregando, 1, 0) = 0, 30) Then fallas += 1 : Return fallas
         Dim urlTicketDeServidor = ""
         Dim seqLocal As Long
         ' The Finally always turns forced offline mode off and writes _entregando back to 0. That
@@ -243,8 +243,8 @@ Partial Public NotInheritable Class ContingenciaCliente
         Anotar(diferencias.Count = 0, "el ticket sin servidor es IGUAL al del servidor, renglon por renglon (" &
                renglonesLocales.Count & " renglones; distintos: " & diferencias.Count & ")")
         ' Only the first 25 differences are written, while the count above includes all of them.
-        For Each d In diferencias.Take(25) : escribir(d) : Next
-        escribir("    documento " & documentoId & " turno local " & seqLocal)
+        For Each d In diferencias.Take(25) : escribir?.Invoke(d) : Next
+        escribir?.Invoke("    documento " & documentoId & " turno local " & seqLocal)
         Return fallas
     End Function
 
