@@ -143,9 +143,16 @@ Namespace Offline
                     _huellas(ruta) = huella
                 End SyncLock
                 ' The queue was created with a capacity of 500, so TryAdd returns at once without
-                ' waiting; when the queue is full the reply is not stored, though its fingerprint
-                ' is already recorded above.
-                _cola.TryAdd((ruta, contenido))
+                ' waiting; when the queue is full the reply is not stored and its fingerprint is
+                ' taken back, so the same reply is queued again next time.
+                If Not _cola.TryAdd((ruta, contenido)) Then
+                    SyncLock _huellas
+                        Dim actual As Integer
+                        If _huellas.TryGetValue(ruta, actual) AndAlso actual = huella Then
+                            _huellas.Remove(ruta)
+                        End If
+                    End SyncLock
+                End If
             Catch ex As Exception
             End Try
         End Sub

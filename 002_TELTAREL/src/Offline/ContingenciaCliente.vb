@@ -212,7 +212,14 @@ Namespace Offline
                     End If
                     _huellas(ruta) = huella
                 End SyncLock
-                _cola.TryAdd((ruta, contenido))
+                If Not _cola.TryAdd((ruta, contenido)) Then
+                    SyncLock _huellas
+                        Dim actual As Integer
+                        If _huellas.TryGetValue(ruta, actual) AndAlso actual = huella Then
+                            _huellas.Remove(ruta)
+                        End If
+                    End SyncLock
+                End If
             Catch
             End Try
         End Sub
@@ -345,10 +352,11 @@ Namespace Offline
                     Return Resp(404, "")
                 End If
                 Dim espejo As String = OfflineStore.LeerEspejo(ruta)
-                ' Fallback for price lookups: the trailing '%' turns the route into a pattern. A
-                ' mirrored price whose route continues after the branch id can then still answer.
+                ' Fallback for price lookups: the mirrored price route with the same article and
+                ' branch, alone or followed by more parameters (the trailing '&%' is a pattern).
                 If espejo Is Nothing AndAlso camino = "/api/precios/caja" AndAlso q("articuloId") IsNot Nothing AndAlso q("sucursalId") IsNot Nothing Then
-                    espejo = OfflineStore.LeerEspejoComo("/api/precios/caja?articuloId=" & q("articuloId") & "&sucursalId=" & q("sucursalId") & "%")
+                    Dim basePrecio As String = "/api/precios/caja?articuloId=" & q("articuloId") & "&sucursalId=" & q("sucursalId")
+                    espejo = If(OfflineStore.LeerEspejo(basePrecio), OfflineStore.LeerEspejoComo(basePrecio & "&%"))
                 End If
                 If espejo IsNot Nothing Then
                     Return Resp(200, espejo)
