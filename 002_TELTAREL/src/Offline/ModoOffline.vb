@@ -23,6 +23,7 @@ Public NotInheritable Class ModoOffline
     Private Shared _fallas As Integer
     Private Shared _enLatido As Integer
     Private Shared _reloj As Threading.Timer
+    Private Shared ReadOnly _cerrojo As New Object()
 
     Public Shared Event Cambio(activo As Boolean)
 
@@ -89,6 +90,7 @@ Public NotInheritable Class ModoOffline
         _reloj = Nothing
         If r IsNot Nothing Then r.Dispose()
         _fallas = 0
+        _caidoDesde = Nothing
         ' Stopping clears the mode without raising Cambio or logging the return.
         Volatile.Write(_activo, False)
     End Sub
@@ -99,11 +101,13 @@ Public NotInheritable Class ModoOffline
     ''' si fuera lo de siempre.
     ''' </summary>
     Public Shared Sub EntrarPorFalla()
-        If Not Habilitada OrElse Activo Then Return
-        ' Setting the counter to the heartbeat's threshold keeps both paths in the same state. The
-        ' next live probe resets it.
-        _fallas = 2
-        Volatile.Write(_activo, True)
+        SyncLock _cerrojo
+            If Not Habilitada OrElse Activo Then Return
+            ' Setting the counter to the heartbeat's threshold keeps both paths in the same state. The
+            ' next live probe resets it.
+            _fallas = 2
+            Volatile.Write(_activo, True)
+        End SyncLock
         Avisar(True)
     End Sub
 
@@ -133,13 +137,15 @@ Public NotInheritable Class ModoOffline
                 _fallas = 0
                 If Activo Then Apagar(True)
             Else
-                _fallas += 1
-                ' Two misses in a row are needed. With the default 5000 ms period, contingency
-                ' starts about 10 s after the server stops answering.
-                If _fallas >= 2 AndAlso Not Activo Then
-                    Volatile.Write(_activo, True)
-                    Avisar(True)
-                End If
+                Dim entra As Boolean
+                SyncLock _cerrojo
+                    _fallas += 1
+                    ' Two misses in a row are needed. With the default 5000 ms period, contingency
+                    ' starts about 10 s after the server stops answering.
+                    entra = _fallas >= 2 AndAlso Not Activo
+                    If entra Then Volatile.Write(_activo, True)
+                End SyncLock
+                If entra Then Avisar(True)
             End If
         Finally
             Volatile.Write(_enLatido, 0)
