@@ -65,10 +65,15 @@ Partial Public Class OrdenesSitioForm
     End Sub
 
     Private Function Actual() As OrdenDocumentoFilaDTO
-        ' Grid rows map to filas by position, since the table rows are added in list order; any
-        ' index outside filas returns Nothing.
-        If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.Index < 0 OrElse grid.CurrentRow.Index >= filas.Count Then Return Nothing
-        Return filas(grid.CurrentRow.Index)
+        ' Table rows map to filas by position, since they are added in list order; the bound
+        ' table row is used so a sorted grid still maps correctly. Any index outside filas
+        ' returns Nothing.
+        If grid.CurrentRow Is Nothing Then Return Nothing
+        Dim vista = TryCast(grid.CurrentRow.DataBoundItem, DataRowView)
+        If vista Is Nothing Then Return Nothing
+        Dim i = vista.Row.Table.Rows.IndexOf(vista.Row)
+        If i < 0 OrElse i >= filas.Count Then Return Nothing
+        Return filas(i)
     End Function
 
     Private Sub Cargar()
