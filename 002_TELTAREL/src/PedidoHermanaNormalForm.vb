@@ -180,7 +180,8 @@ Public Class PedidoHermanaNormalForm
         Dim unidades As UnidadesArticuloInfo = Nothing
         Try
             unidades = ClienteApi.ObtenerUnidadesDeArticulo(id)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudieron leer las unidades del articulo: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
         cboUnidad.Items.Clear()
         If unidades IsNot Nothing Then
