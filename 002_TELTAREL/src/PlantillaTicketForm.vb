@@ -341,8 +341,15 @@ Public Class PlantillaTicketForm
             Return
         End Try
         ' The list is reloaded so the grid, the preview and the modified flags show what the
-        ' server stored.
+        ' server stored. The saved format is then selected again by id.
+        Dim idGuardado = idActual
         Cargar()
+        For Each fila As DataGridViewRow In grid.Rows
+            If Convert.ToInt32(fila.Cells("id").Value) = idGuardado Then
+                grid.CurrentCell = fila.Cells("nombre")
+                Exit For
+            End If
+        Next
     End Sub
 
     Private Sub VolverAFabrica(sender As Object, e As EventArgs)
