@@ -57,6 +57,9 @@ Public Class PolizasForm
     Private Sub Buscar()
         ' .Date drops the time of day the picker may carry, so only calendar dates are sent.
         Dim headers = ClienteApi.ObtenerPolizas(dtpDesde.Value.Date, dtpHasta.Value.Date)
+        ' The old detail is cleared first; binding the headers can fire SelectionChanged and load
+        ' the detail of the selected row, which must stay.
+        gridDetalle.DataSource = Nothing
         gridEncabezados.DataSource = headers
         ' Binding a new source regenerates the columns, so headers and widths are set again after
         ' every search.
@@ -67,9 +70,6 @@ Public Class PolizasForm
         ConfigurarColumna(gridEncabezados, "origen_modulo", "Modulo", 90)
         ConfigurarColumna(gridEncabezados, "origen_tipo", "Origen", 120)
         ConfigurarColumna(gridEncabezados, "estatus", "Estatus", 100)
-        ' Binding the headers can already fire SelectionChanged and load a detail; that detail is
-        ' dropped here.
-        gridDetalle.DataSource = Nothing
     End Sub
 
     Private Sub CargarDetalle(sender As Object, e As EventArgs)
