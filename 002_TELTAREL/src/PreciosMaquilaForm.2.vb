@@ -243,6 +243,11 @@ Public Class PreciosMaquilaForm
                                 Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return False
             End If
+            If IsDBNull(r("Precio")) Then
+                MessageBox.Show("Falta el precio de: " & r("Producto").ToString,
+                                Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return False
+            End If
             renglones.Add(New PrecioMaquilaDTO With {
                 .ArticuloId = CInt(r("ArticuloId")),
                 .Presentacion = pres,
