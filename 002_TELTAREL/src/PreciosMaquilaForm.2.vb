@@ -111,6 +111,9 @@ Public Class PreciosMaquilaForm
     Private Sub CargarLista()
         cargando = True
         Try
+            ' Prices are read before the table is replaced, so a failed call keeps grid and table
+            ' in step.
+            Dim precios = If(MaquiladorId() > 0, ListarPreciosMaquila(MaquiladorId(), False), Nothing)
             tabla = New DataTable
             tabla.Columns.Add("Id", GetType(Integer))
             tabla.Columns.Add("ArticuloId", GetType(Integer))
@@ -120,10 +123,10 @@ Public Class PreciosMaquilaForm
             tabla.Columns.Add("Precio", GetType(Decimal))
             tabla.Columns.Add("Observaciones", GetType(String))
             tabla.Columns.Add("Activo", GetType(Boolean))
-            If MaquiladorId() > 0 Then
+            If precios IsNot Nothing Then
                 ' Todos los renglones para poder editarlos; si se quiere
                 ' desactivar uno, se edita sin ocultarlo del alcance.
-                For Each r In ListarPreciosMaquila(MaquiladorId(), False)
+                For Each r In precios
                     tabla.Rows.Add(r.Id, r.ArticuloId, r.Codigo, r.Articulo,
                                    r.Presentacion, r.Precio, r.Observaciones, r.Activo)
                 Next

@@ -136,6 +136,9 @@ Public Class PreciosMaquilaForm
     Private Sub CargarLista()
         cargando = True
         Try
+            ' Prices are read before the table is replaced, so a failed call keeps grid and table
+            ' in step.
+            Dim precios = If(MaquiladorId() > 0, ClienteApi.ListarPreciosMaquila(MaquiladorId(), False), Nothing)
             tabla = New DataTable()
             tabla.Columns.Add("Id", GetType(Integer))
             tabla.Columns.Add("ArticuloId", GetType(Integer))
@@ -145,8 +148,8 @@ Public Class PreciosMaquilaForm
             tabla.Columns.Add("Precio", GetType(Decimal))
             tabla.Columns.Add("Observaciones", GetType(String))
             tabla.Columns.Add("Activo", GetType(Boolean))
-            If MaquiladorId() > 0 Then
-                For Each p In ClienteApi.ListarPreciosMaquila(MaquiladorId(), False)
+            If precios IsNot Nothing Then
+                For Each p In precios
                     tabla.Rows.Add(p.Id, p.ArticuloId, p.Codigo, p.Articulo, p.Presentacion,
                                    p.Precio, p.Observaciones, p.Activo)
                 Next
@@ -269,6 +272,11 @@ Public Class PreciosMaquilaForm
             If Not vistas.Add(clave) Then
                 MessageBox.Show("Hay un producto repetido con la misma presentacion: " &
                                 r("Producto").ToString(), Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return False
+            End If
+            If IsDBNull(r("Precio")) Then
+                MessageBox.Show("Falta el precio de: " & r("Producto").ToString(), Text,
+                                MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return False
             End If
             lista.Add(New PrecioMaquilaDTO With {
