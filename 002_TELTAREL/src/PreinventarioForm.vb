@@ -167,10 +167,11 @@ Public Class PreinventarioForm
         Col(grid, "articulos", "Articulos", 90)
         Col(grid, "inventario_generado_id", "Genero el conteo", 130)
         Col(grid, "observaciones", "Observaciones", 380)
-        ' The detail grids are emptied after every rebind. They refill through CargarDetalle on
-        ' the next selection, tab change or checkbox change.
+        ' The detail grids are emptied after every rebind and refilled at once for the row that
+        ' ends up current. They also refill on the next selection, tab change or checkbox change.
         gridRenglones.DataSource = Nothing
         gridDiagnostico.DataSource = Nothing
+        CargarDetalle(Nothing, EventArgs.Empty)
     End Sub
 
     ''' <summary>
