@@ -9,6 +9,8 @@ Partial Public Class PrincipalForm
     ' Aviso de WhatsApp: icono con globo en la bandeja del sistema
     ' y boton con contador
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
     Private Sub RevisarWhatsApp(ByVal sender As Object, ByVal e As EventArgs)
         ' Revisa el backlog de conversaciones con mensaje del cliente sin
         ' respuesta y actualiza el aviso
@@ -33,7 +35,20 @@ Partial Public Class PrincipalForm
             ' Failures while building the tray icon or showing the balloon are swallowed. By then
             ' the button already shows the new count.
             Try
-                avisoWhatsApp.Icon = System.Drawing.Icon.FromHandle(CType(IconosPos.IconoWhatsApp(32, cantidad), Bitmap).GetHicon())
+                Dim iconoPrevio As System.Drawing.Icon = avisoWhatsApp.Icon
+                Using bmp As Bitmap = CType(IconosPos.IconoWhatsApp(32, cantidad), Bitmap)
+                    Dim hIcon As IntPtr = bmp.GetHicon()
+                    Try
+                        avisoWhatsApp.Icon = CType(System.Drawing.Icon.FromHandle(hIcon).Clone(), System.Drawing.Icon)
+                    Finally
+                        ' Without user32 (Mono) this throws; the icon is still set and shown.
+                        Try
+                            DestroyIcon(hIcon)
+                        Catch
+                        End Try
+                    End Try
+                End Using
+                If iconoPrevio IsNot Nothing Then iconoPrevio.Dispose()
                 avisoWhatsApp.Visible = True
                 avisoWhatsApp.BalloonTipTitle = "WhatsApp"
                 avisoWhatsApp.BalloonTipText = If(cantidad = 1,
