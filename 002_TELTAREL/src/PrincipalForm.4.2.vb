@@ -349,8 +349,9 @@ Partial Public Class PrincipalForm
         ' This screen opens modally with this window as its owner, so the main window stays
         ' blocked until the migrations screen closes. Unlike most screens here, it is not opened
         ' through SesionUI with a permission key.
-        Dim formularioMigraciones = New MigracionesForm()
-        formularioMigraciones.ShowDialog(Me)
+        Using formularioMigraciones = New MigracionesForm()
+            formularioMigraciones.ShowDialog(Me)
+        End Using
     End Sub
 
     Private Sub CargarCOATERAToolStripMenuItem_Click(sender As Object, e As EventArgs)
