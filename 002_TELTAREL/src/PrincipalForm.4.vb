@@ -331,8 +331,9 @@ Partial Public Class PrincipalForm
     ''' until it closes, and the main window takes no input meanwhile.
     ''' </summary>
     Private Sub AplicarMigracionesUI()
-        Dim frm As New MigracionesForm()
-        frm.ShowDialog(Me)
+        Using frm As New MigracionesForm()
+            frm.ShowDialog(Me)
+        End Using
     End Sub
     Private Sub CapturarAccesoEjecutarCargarCatalogoBasicoContableClick(sender As Object, e As EventArgs)
         EjecutarCargarCatalogoContableBasicoRapido()
