@@ -41,6 +41,7 @@ Public Class ProduccionTactilForm
     ' Peso por unidad del producto: les da pista a los kilos esperados.
     Private kgProducto As Decimal?
     Private pintando As Boolean
+    Private ReadOnly fuenteProducto As New Font("Segoe UI", 11, FontStyle.Bold)
 
     Public Sub New(Optional ByVal tactil As Boolean = False)
         Me.tactil = tactil
@@ -53,7 +54,7 @@ Public Class ProduccionTactilForm
         Construir()
         CargarAlmacenes()
         ' The products depend on the current origin, so warehouses must load first. Changing the
-        ' origin later only re-explodes and does not reload these buttons.
+        ' origin later reloads these buttons and re-explodes.
         CargarProductos()
         TemaVisual.AplicarTema(Me)
         If tactil Then
@@ -91,7 +92,7 @@ Public Class ProduccionTactilForm
 
         Controls.Add(New Label() With {.Text = "Insumos de", .Left = txtCantidad.Right + 16, .Top = y + If(tactil, 8, 3), .Width = 90})
         cboOrigen.SetBounds(txtCantidad.Right + 110, y, If(tactil, 220, 200), alto)
-        AddHandler cboOrigen.SelectedIndexChanged, Sub() Explotar()
+        AddHandler cboOrigen.SelectedIndexChanged, Sub() CambioOrigen()
         Controls.Add(cboOrigen)
         y += If(tactil, 52, 32)
 
@@ -224,8 +225,24 @@ Public Class ProduccionTactilForm
         Return CInt(cboOrigen.SelectedValue)
     End Function
 
+    Private Sub CambioOrigen()
+        If OrigenActual().HasValue Then
+            CargarProductos()
+            kgProducto = Nothing
+            If productoId.HasValue Then
+                Try
+                    kgProducto = ClienteApi.ObtenerInsumoInfo(productoId.Value, OrigenActual().Value).KgPorUnidad
+                Catch
+                End Try
+            End If
+        End If
+        Explotar()
+    End Sub
+
     Private Sub CargarProductos()
-        flowProductos.Controls.Clear()
+        Do While flowProductos.Controls.Count > 0
+            flowProductos.Controls(0).Dispose()
+        Loop
         Dim prods = ClienteApi.ObtenerProducibles(OrigenActual())
         If prods.Rows.Count = 0 Then
             flowProductos.Controls.Add(New Label() With {
@@ -243,7 +260,7 @@ Public Class ProduccionTactilForm
                 .Width = If(tactil, 220, 180), .Height = If(tactil, 64, 48),
                 .Tag = Convert.ToInt32(f("id")),
                 .Margin = New Padding(4)}
-            If tactil Then btn.Font = New Font("Segoe UI", 11, FontStyle.Bold)
+            If tactil Then btn.Font = fuenteProducto
             AddHandler btn.Click, Sub()
                                       productoId = articuloId
                                       productoTexto = codigoTexto
