@@ -72,8 +72,8 @@ Public Class PromocionesForm
     Private ReadOnly btnAgregarPremio As New Button() With {.Text = "Agregar premio"}
     Private ReadOnly btnQuitarPremio As New Button() With {.Text = "Quitar"}
     ''' <summary>
-    ''' Only AplicarArticuloPremio sets this. Nothing means "the same article that triggered the
-    ''' promotion".
+    ''' Only AplicarArticuloPremio sets this; emptying the article box clears it. Nothing means
+    ''' "the same article that triggered the promotion".
     ''' </summary>
     Private premioArticuloId As Integer?
 
@@ -333,7 +333,8 @@ Public Class PromocionesForm
             cboSucursal.DataSource = dtSuc
             cboSucursal.DisplayMember = "nombre"
             cboSucursal.ValueMember = "id"
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudo cargar el catalogo de sucursales: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         Try
             Dim dtLista As DataTable = ClienteApi.ObtenerCatalogoGenerico("cat_listas_precios", True)
@@ -344,7 +345,8 @@ Public Class PromocionesForm
             cboLista.DataSource = dtLista
             cboLista.DisplayMember = "nombre"
             cboLista.ValueMember = "id"
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudo cargar el catalogo de listas de precios: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         ' The start date defaults to today. LimpiarCabecera restores the same default.
         dtpDesde.Value = DateTime.Today
@@ -391,6 +393,7 @@ Public Class PromocionesForm
     Private Sub Cargar()
         Try
             Dim dt As DataTable = ClienteApi.ObtenerPromociones(Sesion.EmpresaActivaId, False)
+            Dim idPrevio As Integer = promocionSeleccionadaId
             grid.DataSource = dt
 
             ' Contains guards each name, so a column missing from the result is skipped
@@ -414,6 +417,15 @@ Public Class PromocionesForm
             ' Hidden after the header loop: the id is still needed in the data for selection,
             ' but not on screen.
             If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
+            If idPrevio <> 0 Then
+                For Each row As DataGridViewRow In grid.Rows
+                    Dim dvFila As DataRowView = TryCast(row.DataBoundItem, DataRowView)
+                    If dvFila IsNot Nothing AndAlso Convert.ToInt32(dvFila("id")) = idPrevio Then
+                        grid.CurrentCell = row.Cells("codigo")
+                        Exit For
+                    End If
+                Next
+            End If
 
             PintarRiesgo()
         Catch ex As Exception
@@ -603,6 +615,8 @@ Public Class PromocionesForm
         For Each chk As CheckBox In chkDias
             chk.Checked = True
         Next
+        cboSucursal.SelectedValue = 0
+        cboLista.SelectedValue = 0
         txtPrioridad.Text = "100"
         txtMaxTicket.Text = "0"
         txtTopeUsos.Text = "0"
@@ -765,6 +779,7 @@ Public Class PromocionesForm
         ' A premium taken from what the customer already carries has to be the triggering
         ' article itself. That is why it must have no ArticuloId, and a chosen article is
         ' refused here.
+        If txtPremioArticulo.Text.Trim() = "" Then premioArticuloId = Nothing
         If chkSaleDeLoLlevado.Checked AndAlso premioArticuloId.HasValue Then
             MessageBox.Show("Un premio que sale de lo que el cliente ya lleva no puede ser otro articulo." & Environment.NewLine & Environment.NewLine &
                             "Deja el articulo vacio (es el mismo que disparo la promocion), o desmarca la casilla si de verdad quieres regalar mercancia adicional.",
