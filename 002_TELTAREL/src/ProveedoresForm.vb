@@ -188,7 +188,7 @@ Partial Public Class ProveedoresForm
         txtCurp.Text = row("curp").ToString() : cboNacionalidad.Text = row("nacionalidad").ToString()
         txtNumRegIdTrib.Text = row("numero_registro_id_trib").ToString()
         txtRazonSocial.Text = row("razon_social").ToString() : txtCpFiscal.Text = row("cp_fiscal").ToString()
-        ' A null id leaves the combo with whatever selection it already had.
+        ' A null id leaves the combo with no selection.
         SetCombo(cboGrupo, row("grupo_proveedor_id"))
         SetCombo(cboZona, row("zona_id"))
         SetCombo(cboMoneda, row("moneda_id"))
@@ -287,6 +287,17 @@ Partial Public Class ProveedoresForm
             MessageBox.Show("Captura el nombre.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
+        Dim numDec As Decimal, numEnt As Integer
+        For Each t In {txtLimite, txtDesc1, txtDesc2, txtDesc3}
+            If Not String.IsNullOrWhiteSpace(t.Text) AndAlso Not Decimal.TryParse(t.Text, numDec) Then
+                MessageBox.Show("Captura un valor numerico en credito y descuentos.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return
+            End If
+        Next
+        If Not String.IsNullOrWhiteSpace(txtPlazo.Text) AndAlso Not Integer.TryParse(txtPlazo.Text, numEnt) Then
+            MessageBox.Show("Captura un plazo numerico.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
         ' Captured before saving, because txtId is overwritten with the returned id right after.
         Dim esNuevo = String.IsNullOrWhiteSpace(txtId.Text)
         Dim res = ClienteApi.GuardarProveedor(ConstruirDto())
@@ -320,11 +331,11 @@ Partial Public Class ProveedoresForm
     End Sub
 
     Private Function ConstruirDto() As ProveedorGuardarDTO
-        ' EmpresaId is always the session's active company, not the value held in txtEmpresaId for
-        ' the loaded record.
+        ' EmpresaId is the value held in txtEmpresaId for the loaded record, or the session's active
+        ' company when it is empty.
         Return New ProveedorGuardarDTO With {
             .Id = If(String.IsNullOrWhiteSpace(txtId.Text), 0, CInt(txtId.Text)),
-            .EmpresaId = Sesion.EmpresaActivaId,
+            .EmpresaId = If(String.IsNullOrWhiteSpace(txtEmpresaId.Text), Sesion.EmpresaActivaId, CInt(txtEmpresaId.Text)),
             .Codigo = txtCodigo.Text.Trim(),
             .Nombre = txtNombre.Text.Trim(),
             .Rfc = ValorTexto(txtRfc.Text),
@@ -380,8 +391,9 @@ Partial Public Class ProveedoresForm
     End Function
 
     Private Shared Sub SetCombo(cbo As ComboBox, valor As Object)
-        ' A null or DBNull value keeps the current selection rather than clearing it.
-        If valor Is Nothing OrElse IsDBNull(valor) Then Return
+        ' A null or DBNull value clears the current selection. A bound combo takes -1 only on the
+        ' second set; the first one just moves it to the first row.
+        If valor Is Nothing OrElse IsDBNull(valor) Then cbo.SelectedIndex = -1 : cbo.SelectedIndex = -1 : Return
         cbo.SelectedValue = valor
     End Sub
 
