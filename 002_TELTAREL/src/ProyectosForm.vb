@@ -121,7 +121,8 @@ Public Class ProyectosForm
             cboSucursal.DisplayMember = "nombre"
             cboSucursal.ValueMember = "id"
             cboSucursal.DataSource = t
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudieron leer las sucursales: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         ' This runs even if the branches could not be read, which leaves the combo empty.
         Limpiar()
@@ -253,16 +254,25 @@ Public Class ProyectosForm
                                            .Notas = txtNotas.Text.Trim(),
                                            .Estado = If(chkCerrado.Checked, "CERRADO", "ABIERTO")}
 
+        Dim idGuardado As Integer
         Try
             ' The id that comes back makes a newly created project the one being edited, so the
             ' next save updates it.
-            editandoId = ClienteApi.GuardarProyecto(dto)
+            idGuardado = ClienteApi.GuardarProyecto(dto)
+            editandoId = idGuardado
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         End Try
 
         Cargar()
+        For Each fila As DataGridViewRow In grid.Rows
+            If Convert.ToInt32(fila.Cells("id").Value) = idGuardado Then
+                grid.CurrentCell = fila.Cells("Proyecto")
+                Exit For
+            End If
+        Next
+        editandoId = idGuardado
         btnGuardar.Text = "Guardar cambios"
     End Sub
 
