@@ -491,9 +491,9 @@ Partial Public Module QaRecorrido
                         If cierre.Visible Then cierre.Close()
                     End Using
                     temporizador.Stop()
-                    ' The count covers every .png in the --imagenes folder, not only the ones
-                    ' taken in this test. Three or more passes.
-                    Dim fotos = System.IO.Directory.GetFiles(carpetaImagenes, "*.png").Length
+                    ' The count covers only the windows photographed in this test. Three or
+                    ' more passes.
+                    Dim fotos = fotosTomadas
                     Escribir($"  {If(fotos >= 3, "OK   ", "FALLA")} se fotografiaron {fotos} pantallas")
                     If fotos < 3 Then errores += 1
                 End If
