@@ -80,6 +80,10 @@ Partial Public Module QaRecorrido
         ' The timer is stopped before returning early so Vigilar does not keep firing.
         If cajaLlego Is Nothing Then
             grand.Stop()
+            Try
+                If Not estado.Caja.IsDisposed Then estado.Caja.Close()
+            Catch
+            End Try
             Return estado.Fallas
         End If
         conocidas.Add(cajaLlego)
@@ -278,7 +282,7 @@ Partial Public Module QaRecorrido
                         Function(x) TypeOf x Is MovimientoInventarioForm OrElse TypeOf x Is InventariosCajaForm) Then Exit For
                 Next
                 espera.Invoke(1500)
-                estado.Marcar.Invoke(estado.Caja, "merma-fin")
+                estado.Marcar.Invoke(estado.Caja, "sobrantes-fin")
                 estado.Verificar.Invoke(estado.Atendidas.Any(Function(h) h.StartsWith("MovimientoInventarioForm", StringComparison.Ordinal) AndAlso Not h.EndsWith("art", StringComparison.Ordinal)), "el ajuste sobrantes se capturo y se guardo")
 
             Case "credito"

@@ -712,6 +712,10 @@ Partial Public Module QaRecorrido
         ' recorded.
         If cajaVenta Is Nothing Then
             e.Stop()
+            Try
+                If Not Caja.IsDisposed Then Caja.Close()
+            Catch
+            End Try
             Return nFallas
         End If
         ' Added so the sale screen is not mistaken for a window the process still has to
