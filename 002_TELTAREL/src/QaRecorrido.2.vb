@@ -982,7 +982,7 @@ Partial Public Module QaRecorrido
                         Cast(Of Form).Any(Function(x) TypeOf x Is MovimientoInventarioForm OrElse TypeOf x Is InventariosCajaForm) Then Exit For
                 Next
                 dormir(1500)
-                marcar(Caja, "merma-fin")
+                marcar(Caja, "sobrantes-fin")
                 nCaja(claves.Any(Function(h) h.StartsWith("MovimientoInventarioForm", StringComparison.Ordinal) AndAlso
                     Not h.EndsWith("art", StringComparison.Ordinal)),
                           "el ajuste sobrantes se capturo y se guardo")
