@@ -122,8 +122,9 @@ Partial Public Module QaRecorrido
                 espia.Start()
             End Sub
         espia.Start()
+        Dim corregir As CorregirCostosCompraForm = Nothing
         Try
-            Dim corregir As New CorregirCostosCompraForm(compra)
+            corregir = New CorregirCostosCompraForm(compra)
             ' Listed so the timer never treats the test's own windows as dialogs.
             conocidas.Add(corregir)
             corregir.StartPosition = FormStartPosition.CenterScreen
@@ -214,7 +215,9 @@ Partial Public Module QaRecorrido
             guardarFoto(anticipoBuscador, "paso-09-anticipos")
             anticipoBuscador.Close()
         Finally
-            ' Stopped here so an early return or exception does not leave the timer firing.
+            ' Closed while the timer still answers its question; then the timer is stopped so an
+            ' early return or exception does not leave it firing.
+            If corregir IsNot Nothing AndAlso Not corregir.IsDisposed Then corregir.Close()
             espia.Stop()
         End Try
         Return saldo
