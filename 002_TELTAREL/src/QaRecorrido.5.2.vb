@@ -151,6 +151,8 @@ Partial Public Module QaRecorrido
         ' precio y el que se agrega después lo hereda.
         If leerRenglones.Invoke().Count = 0 Then
             Escribir("   *** No hay renglones: el articulo no se pudo agregar (¿existencia?).")
+            sinDialogos.Invoke()
+            vigilante.Stop()
             Return fallos + 1
         End If
         Dim primerRenglon = leerRenglones.Invoke()(0)
