@@ -534,7 +534,9 @@ Partial Public Module QaRecorrido
                     Dim hoja = e.Graphics
                     hoja.PageUnit = GraphicsUnit.Pixel
                     hoja.Clear(Color.White)
-                    hoja.DrawString("QA impresion en servidor - pagina " & hojas, New Font("Consolas", 20, FontStyle.Bold), Brushes.Black, 60, 60)
+                    Using letra As New Font("Consolas", 20, FontStyle.Bold)
+                        hoja.DrawString("QA impresion en servidor - pagina " & hojas, letra, Brushes.Black, 60, 60)
+                    End Using
                     ' HasMorePages is true only after page 1, so exactly two pages are printed.
                     e.HasMorePages = hojas = 1
                 End Sub

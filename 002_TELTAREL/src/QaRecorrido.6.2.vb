@@ -108,7 +108,9 @@ Partial Public Module QaRecorrido
 
     Private Sub ImprimirPaginaPrueba(s As Object, ev As PrintPageEventArgs)
         pagina += 1
-        ev.Graphics.DrawString("QA hojas por servidor - pagina " & pagina, New Font("Segoe UI", 20.0F), Brushes.Black, 60.0F, 60.0F)
+        Using fuente As New Font("Segoe UI", 20.0F)
+            ev.Graphics.DrawString("QA hojas por servidor - pagina " & pagina, fuente, Brushes.Black, 60.0F, 60.0F)
+        End Using
         ' Prints exactly two pages, as long as pagina is reset to 0 before each print job.
         ev.HasMorePages = pagina < 2
     End Sub
