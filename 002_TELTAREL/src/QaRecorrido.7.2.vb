@@ -101,12 +101,13 @@ Partial Public Module QaRecorrido
                                 End If
                             End If
                             If pasos = 10 AndAlso TELTAREL.QaRecorrido.escenario = "credito" AndAlso TELTAREL.QaRecorrido.hechos.Add(etiqueta & "cred") Then
-                                ' Takes the first form of payment flagged es_credito. If there is
-                                ' none, the credit snapshot is skipped.
+                                ' Takes the first form of payment flagged es_credito and records the
+                                ' sale on it. If there is none, the credit snapshot is skipped.
                                 Dim creditoFila = CType(TELTAREL.QaRecorrido.CampoQa(Of DataGridViewComboBoxColumn)(ventana, "colForma").DataSource, DataTable).Rows.Cast(Of DataRow)().FirstOrDefault(Function(r) Convert.ToBoolean(r("es_credito")))
                                 If creditoFila IsNot Nothing Then
                                     Dim idCredito = Convert.ToInt32(creditoFila("id"))
                                     CType(ventana, Form).BeginInvoke(Sub()
+                                                                         TELTAREL.QaRecorrido.invocar.Invoke(ventana, "GrabarCredito", New Object() {idCredito})
                                                                          TELTAREL.QaRecorrido.capturar.Invoke(ventana, "credito-forma")
                                                                      End Sub)
                                 End If
@@ -246,9 +247,10 @@ Partial Public Module QaRecorrido
                             If pasos = 30 AndAlso TELTAREL.QaRecorrido.hechos.Add(etiqueta & "toque") Then
                                 Dim col = TELTAREL.QaRecorrido.CampoQa(Of DataGridView)(ventana, "grid")
                                 Dim rejilla = ventana.GetType().GetField("rejilla", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ventana)
-                                ' Counts rows of the private "rejilla" list whose public Selec
-                                ' field is true. It is evaluated again after each click.
-                                Dim renglonesSeleccionados = Function() DirectCast(rejilla, System.Collections.IEnumerable).Cast(Of Object)().Count(Function(s) CBool(s.GetType().GetField("Selec").GetValue(s)))
+                                ' Sums the grid Saldo of rows whose entry in the private "rejilla"
+                                ' list has its public Selec field true. It is evaluated again after
+                                ' each click.
+                                Dim renglonesSeleccionados = Function() DirectCast(rejilla, System.Collections.IEnumerable).Cast(Of Object)().Select(Function(s, i) If(CBool(s.GetType().GetField("Selec").GetValue(s)), CDec(col.Rows(i).Cells("Saldo").Value), 0D)).Sum()
                                 ' The test needs a second row. With fewer than two documents it
                                 ' only logs and moves on.
                                 If col.Rows.Count < 2 Then
