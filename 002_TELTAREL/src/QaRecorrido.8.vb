@@ -165,6 +165,8 @@ Partial Public Module QaRecorrido
             ' Checked before indexing the first row, which would throw on an empty list.
             If renglones().Count = 0 Then
                 Escribir("   *** No hay renglones: el articulo no se pudo agregar (¿existencia?).")
+                vigilante.Stop()
+                Try : shell.Close() : Catch : End Try
                 Return falla + 1
             End If
             Dim primero = renglones()(0)
