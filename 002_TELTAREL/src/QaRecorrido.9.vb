@@ -179,6 +179,7 @@ Partial Public Module QaRecorrido
                              Escribir($"  {If(aviso IsNot Nothing, "OK   ", "FALLA")} aviso: {If(aviso, "(no hay)")}")
                              If renglones = 0 OrElse aviso Is Nothing Then fallas += 1
                              GuardarPantalla(f, foto)
+                             f.Close()
                          End Sub
 
         ' LA CAJA: el corte que reabrio el supervisor lleva a la cajera a cerrarlo de nuevo.
