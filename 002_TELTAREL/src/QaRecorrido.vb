@@ -572,11 +572,12 @@ Partial Public Module QaRecorrido
                                 Escribir("  FALLA el visor no tiene boton Imprimir")
                                 evaluaciones += 1
                             Else
+                                Dim inicioPapel As DateTime = DateTime.Now
                                 imprimir.PerformClick()
                                 Bombear(1500)
-                                ' This counts every papel-*.png in the folder, including any left
-                                ' there before this print.
-                                Dim papeles As Integer = System.IO.Directory.GetFiles(modImpresionGrid.QaPapelCarpeta, "papel-*.png").Length
+                                ' This counts only the papel-*.png files in the folder written
+                                ' since this print started.
+                                Dim papeles As Integer = System.IO.Directory.GetFiles(modImpresionGrid.QaPapelCarpeta, "papel-*.png").Count(Function(f) System.IO.File.GetLastWriteTime(f) >= inicioPapel)
                                 Escribir($"  {If(papeles > 0, "OK   ", "FALLA")} papel: {papeles} hojas en {modImpresionGrid.QaPapelCarpeta}")
                                 If papeles = 0 Then evaluaciones += 1
                             End If
@@ -842,6 +843,7 @@ Partial Public Module QaRecorrido
                                              If validar IsNot Nothing Then validar.PerformClick()
                                          End Sub))
             Application.Run(ficha)
+            escritor.Dispose()
             Return 0
         End If
 
@@ -1016,7 +1018,7 @@ Partial Public Module QaRecorrido
                     Dim elegido As String = Convert.ToString(historial.Rows(0).Cells("papel").Value)
                     ' The ticket button must be visible exactly when the selected row's papel is
                     ' not DOCUMENTO.
-                    Dim eligeBien = reimprimir IsNot Nothing AndAlso reimprimir.Enabled AndAlso reimprimirTicket.Visible = (elegido <> "DOCUMENTO")
+                    Dim eligeBien = reimprimir IsNot Nothing AndAlso reimprimir.Enabled AndAlso reimprimirTicket IsNot Nothing AndAlso reimprimirTicket.Visible = (elegido <> "DOCUMENTO")
                     Escribir($"  {If(eligeBien, "OK   ", "FALLA")} con el renglon {historial.Rows(0).Cells("folio").Value} ({elegido}) Imprimir carta prendido, ticket visible={reimprimirTicket?.Visible}")
                     If Not eligeBien Then evaluaciones += 1
                     GuardarPantalla(kilometro, "historial-reimprimir")
