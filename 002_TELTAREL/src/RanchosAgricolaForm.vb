@@ -188,8 +188,8 @@ Public Class RanchosAgricolaForm
             .Id = If(actual Is Nothing, 0, actual.Id),
             .Nombre = txtNombre.Text.Trim(),
             .Codigo = txtCodigo.Text.Trim(),
-            .Superficie = numSuperficie.Value,
-            .Sectores = CInt(numSectores.Value),
+            .Superficie = If(actual IsNot Nothing AndAlso actual.Superficie > numSuperficie.Maximum AndAlso numSuperficie.Value = numSuperficie.Maximum, actual.Superficie, numSuperficie.Value),
+            .Sectores = If(actual IsNot Nothing AndAlso actual.Sectores > numSectores.Maximum AndAlso numSectores.Value = numSectores.Maximum, actual.Sectores, CInt(numSectores.Value)),
             .Encargado = txtEncargado.Text,
             .Comentarios = txtComentarios.Text,
             .Activo = chkActivo.Checked}
