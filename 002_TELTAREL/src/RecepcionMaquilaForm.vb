@@ -14,7 +14,9 @@ Public Class RecepcionMaquilaForm
 
     Private maquiladorActual As MaquiladorInfoDTO
     Private productoId As Integer = 0
+    Private codigoProductoCargado As String = ""
     Private insumoSeleccionadoId As Integer = 0
+    Private codigoInsumoCargado As String = ""
     Private recalculando As Boolean = False
 
     ''' <summary>
@@ -237,13 +239,14 @@ Public Class RecepcionMaquilaForm
 
     Private Sub ResolverCodigoProducto()
         Dim codigo As String = txtCodigoProducto.Text.Trim()
-        ' A loaded product (productoId > 0) is not looked up again on leaving the box.
-        ' LimpiarProducto resets it.
-        If codigo = "" OrElse productoId > 0 Then Return
+        ' A loaded product (productoId > 0) is not looked up again on leaving the box unless its
+        ' code was changed. LimpiarProducto resets it.
+        If codigo = "" OrElse (productoId > 0 AndAlso codigo = codigoProductoCargado) Then Return
         Dim id As Integer? = ClienteApi.BuscarArticuloExacto(codigo, False)
         If id.HasValue Then
             CargarProductoPorId(id.Value)
         Else
+            productoId = 0
             lblProducto.Text = "No hay un articulo con ese codigo exacto. Usa la lupa o F9."
         End If
     End Sub
@@ -257,6 +260,7 @@ Public Class RecepcionMaquilaForm
         End If
         productoId = articuloId
         txtCodigoProducto.Text = art.Codigo
+        codigoProductoCargado = txtCodigoProducto.Text.Trim()
         lblProducto.Text = art.Descripcion
         PrecioDeLista()
         txtCantidadRecibida.Focus()
@@ -274,13 +278,14 @@ Public Class RecepcionMaquilaForm
 
     Private Sub ResolverCodigoInsumo()
         Dim codigo As String = txtCodigoInsumo.Text.Trim()
-        ' Same rule as the product code: a loaded insumo is not looked up again until
-        ' AgregarInsumo or LimpiarProducto resets the id.
-        If codigo = "" OrElse insumoSeleccionadoId > 0 Then Return
+        ' Same rule as the product code: a loaded insumo is not looked up again unless its code
+        ' was changed. AgregarInsumo and LimpiarProducto reset the id.
+        If codigo = "" OrElse (insumoSeleccionadoId > 0 AndAlso codigo = codigoInsumoCargado) Then Return
         Dim id As Integer? = ClienteApi.BuscarArticuloExacto(codigo, False)
         If id.HasValue Then
             CargarInsumoPorId(id.Value)
         Else
+            insumoSeleccionadoId = 0
             lblInsumo.Text = "No hay un articulo con ese codigo exacto. Usa la lupa o F9."
         End If
     End Sub
@@ -294,6 +299,7 @@ Public Class RecepcionMaquilaForm
         End If
         insumoSeleccionadoId = articuloId
         txtCodigoInsumo.Text = art.Codigo
+        codigoInsumoCargado = txtCodigoInsumo.Text.Trim()
         lblInsumo.Text = art.Descripcion
         txtCantidadInsumo.Focus()
     End Sub
@@ -459,6 +465,7 @@ Public Class RecepcionMaquilaForm
             Next
             Recalcular()
         End If
+        f.Dispose()
     End Sub
 
     Private Sub AgregarInsumo()
@@ -534,6 +541,7 @@ Public Class RecepcionMaquilaForm
         If dt IsNot Nothing Then
             For Each row As DataRow In dt.Rows
                 If row.RowState <> DataRowState.Deleted Then
+                    If row(ColumnaDeclarado) Is DBNull.Value Then row(ColumnaDeclarado) = 0D
                     Dim declarado As Decimal = Convert.ToDecimal(row(ColumnaDeclarado))
                     Dim costo As Decimal = Convert.ToDecimal(row("Costo"))
                     totalMateriales += declarado * costo
