@@ -127,7 +127,8 @@ Public Class RecepcionPorListaForm
     End Sub
 
     Private Sub KilosCambio(indice As Integer)
-        Dim fila = tabla.Rows(indice)
+        Dim fila = CType(grid.Rows(indice).DataBoundItem, DataRowView).Row
+        indice = tabla.Rows.IndexOf(fila)
         ' A cleared cell comes back as DBNull; it is reset to 0 with the flag raised so the write
         ' does not re-enter this method.
         If IsDBNull(fila("Kilos")) Then
@@ -221,6 +222,14 @@ Public Class RecepcionPorListaForm
             Try
                 Dim resultado = ClienteApi.RegistrarRecepcionMaquila(maquiladorId, CInt(fila("ArticuloId")), CDec(fila("Kilos")), almacenId.Value, CDec(fila("Precio")), consumo, Sesion.UsuarioActualID, txtObservaciones.Text.Trim(), Nothing, Nothing, fila("Presentacion").ToString())
                 registradas.Add(resultado.RecepcionId)
+                ' A registered row is cleared so pressing the button again does not send it twice.
+                cargando = True
+                fila("Kilos") = 0D
+                fila("Valor") = 0D
+                fila("Maquila") = 0D
+                fila("CostoTotal") = 0D
+                cargando = False
+                consumos.Remove(indice)
             Catch ex As Exception
                 fallo = fila("Producto").ToString() & ": " & ex.Message
                 ' Stops at the first failure; receipts already registered stay and are not undone.
@@ -240,6 +249,7 @@ Public Class RecepcionPorListaForm
         ' After a failure the form stays open so the user sees how many of the rows were
         ' registered.
         If fallo <> "" Then
+            Resumir()
             MessageBox.Show("Se registraron " & registradas.Count & " de " & capturados.Count & ". Fallo " & fallo & vbCrLf & vbCrLf & "Lo ya registrado no se repite: abre la pantalla de nuevo para capturar lo que falta.", Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         Else
             Close()
