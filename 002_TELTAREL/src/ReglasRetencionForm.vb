@@ -199,7 +199,7 @@ Partial Public Class ReglasRetencionForm
         ' Tries the current culture first and the invariant culture only if that fails. Text
         ' neither can read yields 0, with no error shown.
         Dim n As Decimal
-        If Not Decimal.TryParse(t.Text.Trim(), Globalization.NumberStyles.Any, Globalization.CultureInfo.CurrentCulture, n) Then
+        If Not Decimal.TryParse(t.Text.Trim(), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, n) Then
             Decimal.TryParse(t.Text.Trim(), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, n)
         End If
         Return n
