@@ -19,7 +19,7 @@ Public Class ReporteAntiguedadSaldosClienteForm
         StartPosition = FormStartPosition.CenterScreen
         Construir()
         CargarProveedores()
-        Consultar(Nothing, EventArgs.Empty)
+        AddHandler Shown, AddressOf Consultar
         ' Applied last, so every control created above exists when the theme runs.
         TemaVisual.AplicarTema(Me)
     End Sub
