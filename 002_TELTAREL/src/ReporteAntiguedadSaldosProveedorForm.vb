@@ -20,7 +20,7 @@ Public Class ReporteAntiguedadSaldosProveedorForm
         ' is loaded before the first query reads the combo.
         Construir()
         CargarProveedores()
-        Consultar(Nothing, EventArgs.Empty)
+        AddHandler Shown, AddressOf Consultar
         ' The theme runs after all controls have been added.
         TemaVisual.AplicarTema(Me)
     End Sub
