@@ -10,6 +10,7 @@ Public Class ReporteComisionesTerminalForm
     Private ReadOnly grpFiltros As New GroupBox
     Private ReadOnly grid As New DataGridView
     Private ReadOnly lblResumen As New Label With {.Font = New Font("Segoe UI", 10, FontStyle.Bold), .AutoSize = False}
+    Private fuenteNegrita As Font
 
     Public Sub New()
         Text = "Comisiones de terminal"
@@ -120,7 +121,7 @@ Public Class ReporteComisionesTerminalForm
         tFp.Rows.Add(DBNull.Value, "(todas)")
         For Each r As DataRow In fpa.Rows
             ' Payment methods with code "EFE" are left out of this filter.
-            If CStr(If(r("codigo"), "")) = "EFE" Then Continue For
+            If Convert.ToString(r("codigo")) = "EFE" Then Continue For
             tFp.Rows.Add(Convert.ToInt32(r("id")), CStr(r("nombre")))
         Next
         cboFormaPago.DisplayMember = "nombre" : cboFormaPago.ValueMember = "id"
@@ -205,13 +206,17 @@ Public Class ReporteComisionesTerminalForm
         Next
 
         ' Desglose (nivel 1) oscurecido. La cabecera de cada cobro va en negrita.
+        If fuenteNegrita Is Nothing OrElse fuenteNegrita.Name <> grid.Font.Name OrElse fuenteNegrita.Size <> grid.Font.Size Then
+            fuenteNegrita?.Dispose()
+            fuenteNegrita = New Font(grid.Font, FontStyle.Bold)
+        End If
         For Each row As DataGridViewRow In grid.Rows
             ' Level-1 rows are the breakdown. Every other level is drawn as a payment header.
             If Convert.ToInt32(row.Cells("nivel").Value) = 1 Then
                 row.DefaultCellStyle.ForeColor = Color.DimGray
                 row.DefaultCellStyle.BackColor = Color.FromArgb(248, 248, 248)
             Else
-                row.DefaultCellStyle.Font = New Font(grid.Font, FontStyle.Bold)
+                row.DefaultCellStyle.Font = fuenteNegrita
             End If
         Next
 
