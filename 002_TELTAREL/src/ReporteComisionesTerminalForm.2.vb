@@ -21,9 +21,9 @@ Public Class ReporteComisionesTerminalForm
 
         Construir()
         CargarSucursales()
-        ' The first query runs on open with the default filters: the first of the current
-        ' month through today, mode 0, and every other filter set to "(todas)".
-        Consultar(Nothing, EventArgs.Empty)
+        ' The first query runs when the window is first shown, with the default filters: the
+        ' first of the current month through today, mode 0, and every other filter set to "(todas)".
+        AddHandler Shown, AddressOf Consultar
         TemaVisual.AplicarTema(Me)
     End Sub
 

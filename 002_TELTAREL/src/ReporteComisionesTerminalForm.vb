@@ -17,6 +17,7 @@ Public Class ReporteComisionesTerminalForm
     Private ReadOnly grpFiltros As New GroupBox
     Private ReadOnly grid As New DataGridView
     Private ReadOnly lblResumen As New Label With {.Font = New Font("Segoe UI", 10, FontStyle.Bold), .AutoSize = False}
+    Private fuenteNegrita As Font
 
     Public Sub New()
         Text = "Comisiones de terminal"
@@ -26,9 +27,10 @@ Public Class ReporteComisionesTerminalForm
         StartPosition = FormStartPosition.CenterScreen
         Construir()
         CargarSucursales()
-        ' Runs one query at startup with the default filters, so the window opens populated. It
+        ' Runs one query when the window is first shown, with the default filters. It
         ' must follow Construir and CargarSucursales, because it reads the combos those fill.
-        Consultar(Nothing, EventArgs.Empty)
+        AddHandler Shown, Sub() Consultar(Nothing, EventArgs.Empty)
+        AddHandler Disposed, Sub() If fuenteNegrita IsNot Nothing Then fuenteNegrita.Dispose()
         TemaVisual.AplicarTema(Me)
     End Sub
 
@@ -134,7 +136,7 @@ Public Class ReporteComisionesTerminalForm
         dtFpC.Columns.Add("nombre", GetType(String))
         dtFpC.Rows.Add(DBNull.Value, "(todas)")
         For Each p As DataRow In dtFp.Rows
-            If CStr(If(p("codigo"), "")) <> "EFE" Then
+            If Convert.ToString(p("codigo")) <> "EFE" Then
                 dtFpC.Rows.Add(Convert.ToInt32(p("id")), CStr(p("nombre")))
             End If
         Next
@@ -240,7 +242,8 @@ Public Class ReporteComisionesTerminalForm
                 fila.DefaultCellStyle.ForeColor = Color.DimGray
                 fila.DefaultCellStyle.BackColor = Color.FromArgb(248, 248, 248)
             Else
-                fila.DefaultCellStyle.Font = New Font(grid.Font, FontStyle.Bold)
+                If fuenteNegrita Is Nothing Then fuenteNegrita = New Font(grid.Font, FontStyle.Bold)
+                fila.DefaultCellStyle.Font = fuenteNegrita
             End If
         Next
         ' Resumen: totales de cobros (nivel 0).
