@@ -31,6 +31,23 @@ Public Class ClienteTesoreriaTests
         End Using
     End Sub
 
+    ' Banks, with the screen open: the list that a save reloads leaves the saved bank in the fields, so the next save
+    ' updates it and not the bank on the list's first row.
+    <Fact>
+    Public Sub Bancos_ElSegundoGuardadoNoCaeEnElPrimerBancoDeLaLista()
+        Dim banco = Nombre("ZZZ Banco")
+        TELTAREL.ClienteApi.GuardarBanco(0, "", Nombre("AAA Banco"), "", True)
+        Using f As New TELTAREL.BancosForm()
+            f.Show()
+            Llamar(f, "Limpiar")
+            Campo(Of TextBox)(f, "txtNombre").Text = banco
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Campo(Of TextBox)(f, "txtRazonSocial").Text = "Razon de prueba"
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+        End Using
+        Assert.Equal("Razon de prueba", Convert.ToString(servidor.Consultar("SELECT razon_social FROM cat_bancos WHERE nombre = '" & banco & "'")))
+    End Sub
+
     ' A till's bank terminals (TerminalesCajaForm): a terminal of CAJA1 on a bank account, with the integrated acquirer and its
     ' serial, is saved and listed; picked in the grid and deleted (the form asks first), it leaves the list and the table.
     <Fact>
