@@ -37,6 +37,16 @@ Public Class ClienteSistemaTests
         Assert.Equal(1L, CLng(servidor.Consultar("SELECT COUNT(*) FROM sis_sucursales WHERE nombre = '" & nombre & "'")))
     End Sub
 
+    ' Branch search: brackets in the filter text are looked for as themselves, not read as a pattern.
+    <Fact>
+    Public Sub BuscarSucursal_LosCorchetesSeBuscanComoTexto()
+        ' The session reads its branches at login: the text goes in the address of the main branch it already sees.
+        servidor.Consultar("UPDATE sis_sucursales SET domicilio = 'Bodega [2]' WHERE id = 1")
+        Using f As New TELTAREL.BuscarSucursalForm("Bodega [2]")
+            Assert.Equal(1, CType(Campo(Of DataGridView)(f, "grid").DataSource, System.Data.DataView).Count)
+        End Using
+    End Sub
+
     ' Logs and reports: the screens load their tables from the server on opening.
     <Fact>
     Public Sub BitacorasYFolios_AbrenConSusTablas()
