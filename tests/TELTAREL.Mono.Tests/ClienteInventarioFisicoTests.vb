@@ -92,6 +92,26 @@ Public Class ClienteInventarioFisicoTests
         Assert.Equal(6D, Existencia(id, 1))
     End Sub
 
+    ' Count cycles: a cycle without family, picked in the screen right after one with a family and saved, stays without family.
+    <Fact>
+    Public Sub CicloConteo_SinFamiliaElegidoTrasUnoConFamiliaSeGuardaSinFamilia()
+        Dim linea = CInt(servidor.Consultar($"INSERT INTO cat_lineas_articulo (codigo, descripcion, empresa_id) VALUES ('C{Guid.NewGuid().ToString("N").Substring(0, 6)}', 'Linea del ciclo', 1) RETURNING id"))
+        Dim conFamilia = TELTAREL.ClienteApi.GuardarCicloConteo(0, 1, linea, "", 1, 1, True)
+        Dim sinFamilia = TELTAREL.ClienteApi.GuardarCicloConteo(0, 1, Nothing, "NORMAL", 1, 1, True)
+        Using f As New TELTAREL.CiclosConteoForm()
+            f.Show()
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            Dim Elegir = Sub(ciclo As Integer)
+                             grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id").Value) = ciclo).Cells("almacen")
+                             Llamar(f, "GridSeleccion", grid, EventArgs.Empty)
+                         End Sub
+            Elegir(conFamilia)
+            Elegir(sinFamilia)
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+        End Using
+        Assert.Equal(0, CInt(servidor.Consultar($"SELECT COALESCE(linea_id, 0) FROM inv_ciclos_conteo WHERE id = {sinFamilia}")))
+    End Sub
+
     ' Maquila material: 20 of the input sent to the maquilador from the general warehouse in the send screen (saving with no
     ' line is refused by its message), 5 returned in the return screen, and a receipt that declares 12 consumed against the
     ' recipe's 11 shows its 9.09% deviation in the yield report.
