@@ -244,4 +244,26 @@ Public Class ClienteComprasTests
         Assert.Equal("10 6.5", CStr(servidor.Consultar("SELECT d.cantidad::float8 || ' ' || d.costo_unitario::float8 FROM ven_documentos_detalle d JOIN ven_documentos c ON c.id=d.documento_id WHERE c.proveedor_id=" & proveedorId)))
         Assert.Equal(10D, CDec(servidor.Consultar("SELECT SUM(e.existencia) FROM cat_existencias_articulo e JOIN cat_articulos a ON a.id=e.articulo_id WHERE a.codigo='AC-T5'")))
     End Sub
+
+    ' The purchases query, searched by a purchase's folio, shows that purchase's lines under it (the cancel
+    ' prompt reads them for its stock note) without the user picking the row again.
+    <Fact>
+    Public Sub ConsultaCompras_BuscadaPorFolioMuestraSusRenglones()
+        Dim proveedorId = Proveedor("PC-T6")
+        Articulo("AC-T6", "3")
+        Dim compra = TELTAREL.ClienteApi.RegistrarCompra(New TELTAREL.RegistrarCompraRequestDTO With {
+            .TipoDocumentoCodigo = "CE0104", .ProveedorId = proveedorId, .SucursalId = 1, .AlmacenId = 1,
+            .UsuarioId = TELTAREL.Sesion.UsuarioActualID, .IntentoId = Guid.NewGuid().ToString("N"),
+            .Lineas = New List(Of TELTAREL.LineaCompraDTO) From {New TELTAREL.LineaCompraDTO With {
+                .ArticuloId = CInt(servidor.Consultar("SELECT id FROM cat_articulos WHERE codigo='AC-T6'")), .Cantidad = 4D, .CostoUnitario = 3D}}})
+        Using d As New Dialogos(), f As New TELTAREL.ConsultaComprasForm("CE0104")
+            f.Show()
+            Bombear()
+            Campo(Of TextBox)(f, "txtFolio").Text = CStr(servidor.Consultar("SELECT folio FROM ven_documentos WHERE id=" & compra))
+            f.GetType().GetMethod("Buscar", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, Nothing)
+            Bombear()
+            Dim detalle = Campo(Of DataGridView)(f, "gridDetalle")
+            Assert.Equal("AC-T6", CStr(detalle.Rows.Cast(Of DataGridViewRow)().Single().Cells("codigo_articulo").Value))
+        End Using
+    End Sub
 End Class
