@@ -20,7 +20,10 @@ End Class
 Public Class ClienteFiscalTests
     Implements IClassFixture(Of ServidorDelCliente)
 
+    Private ReadOnly servidor As ServidorDelCliente
+
     Public Sub New(s As ServidorDelCliente)
+        servidor = s
     End Sub
 
     Private Shared Function Campo(Of T)(forma As Form, nombre As String) As T
@@ -94,6 +97,19 @@ Public Class ClienteFiscalTests
             Dim combo = TELTAREL.ClienteApi.ObtenerProveedoresParaCombo()
             Assert.Equal(antes + 1, combo.Rows.Count)
             Assert.Contains(combo.Rows.Cast(Of System.Data.DataRow)(), Function(f As System.Data.DataRow) CInt(f("id")) = id AndAlso f("nombre").ToString().Contains("FLETES DEL NORTE"))
+        End Using
+    End Sub
+
+    ' Tax diagnosis: an article without its tax object is listed, and searching its description with a percent
+    ' sign ("16%") finds it.
+    <Fact>
+    Public Sub DiagnosticoImpuestos_BuscarConPorcientoEncuentraElArticulo()
+        servidor.Consultar("INSERT INTO cat_articulos (codigo, descripcion, linea_id, tipo_producto, unidad_base_id, impuesto_id, activo, empresa_id, costo_promedio, costo_ultimo) VALUES ('DI-T1', 'Jarabe al 16% DI-T1', 1, 'PRODUCTO', 2, 1, true, 1, 1, 1)")
+        Using forma As New TELTAREL.DiagnosticoImpuestosForm()
+            forma.Show()
+            Application.DoEvents()
+            Campo(Of TextBox)(forma, "txtFiltro").Text = "16% DI-T1"
+            Assert.Equal({"DI-T1"}, Campo(Of DataGridView)(forma, "grid").Rows.Cast(Of DataGridViewRow)().Select(Function(f) CStr(f.Cells("codigo").Value)).Distinct())
         End Using
     End Sub
 End Class
