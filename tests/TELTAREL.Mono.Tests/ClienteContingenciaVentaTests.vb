@@ -55,4 +55,18 @@ Public Class ClienteContingenciaVentaTests
         Assert.Equal(2D, CDec(servidor.Consultar("SELECT sum(cantidad) FROM ven_documentos_detalle WHERE articulo_id = " & articulo)))
         Assert.Equal(1L, CLng(servidor.Consultar("SELECT count(*) FROM ven_caja_sesiones WHERE caja_id = " & caja & " AND usuario_apertura_id = " & cajero & " AND estatus = 'ABIERTA'")))
     End Sub
+
+    ' A price mirrored while online answers only for its own branch: branch 1 never gets branch 10's price,
+    ' and a lookup that adds the shift still finds its branch's price.
+    <Fact>
+    Public Sub PrecioSinServidor_EsDeSuSucursal()
+        TELTAREL.Offline.ContingenciaCliente.Iniciar(servidor.Url, "", TELTAREL.ConfigCliente.TerminalId())
+        ' The mirror stays on disk between runs, so each run uses an article of its own.
+        Dim ruta = "/api/precios/caja?articuloId=" & (Date.Now.Ticks Mod 1000000000L) & "&sucursalId=1"
+        Dim precio = Function(r As String) If(TELTAREL.Offline.ContingenciaCliente.RespuestaLocal(r)?.Content.ReadAsStringAsync().Result, "")
+        TELTAREL.Offline.OfflineStore.GuardarEspejo(ruta & "0", "{""sucursal"":10}")
+        Assert.DoesNotContain("""sucursal"":10", precio(ruta))
+        TELTAREL.Offline.OfflineStore.GuardarEspejo(ruta, "{""sucursal"":1}")
+        Assert.Equal("{""sucursal"":1}", precio(ruta & "&cajaSesionId=5"))
+    End Sub
 End Class
