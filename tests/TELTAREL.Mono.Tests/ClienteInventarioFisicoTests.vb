@@ -157,4 +157,40 @@ Public Class ClienteInventarioFisicoTests
             Assert.StartsWith("1 recepcion(es), 1 insumo(s)", Campo(Of Label)(f, "lblTotal").Text)
         End Using
     End Sub
+
+    ' Maquila receipt: a product loaded by its code and then another code typed over it is received as the new product.
+    <Fact>
+    Public Sub RecepcionMaquila_OtroCodigoSobreElProductoCargadoCambiaElProducto()
+        Dim cod = "T-MQC" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim primero = Articulo(cod), segundo = Articulo(cod & "-B")
+        Using dialogos As New Dialogos(), f As New TELTAREL.RecepcionMaquilaForm()
+            f.Show()
+            Llamar(f, "CargarProductoPorId", primero)
+            Campo(Of TextBox)(f, "txtCodigoProducto").Text = cod & "-B"
+            Llamar(f, "ResolverCodigoProducto")
+            Assert.Equal(segundo, Campo(Of Integer)(f, "productoId"))
+        End Using
+    End Sub
+
+    ' Receipt by list with the grid sorted the other way: the kilos typed on the first shown row price that row.
+    <Fact>
+    Public Sub RecepcionPorLista_ConLaRejillaOrdenadaLosKilosCuentanEnSuRenglon()
+        Dim cod = "T-MQL" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim a = Articulo(cod & "-A"), b = Articulo(cod & "-B")
+        Dim proveedor = CInt(servidor.Consultar($"INSERT INTO cat_proveedores (codigo, nombre, activo) VALUES ('{cod}', 'Maquiladora {cod}', true) RETURNING id"))
+        Dim almacen = CInt(servidor.Consultar($"INSERT INTO cat_almacenes (codigo, nombre, sucursal_id, activo, tipo) VALUES ('{cod}', 'Maquila {cod}', 1, true, 'MAQUILA') RETURNING id"))
+        Dim maquilador = TELTAREL.ClienteApi.GuardarMaquilador(0, proveedor, almacen, 1, 0D, Nothing, False, Nothing, 0D, "", True)
+        TELTAREL.ClienteApi.GuardarPreciosMaquila(maquilador, New List(Of TELTAREL.PrecioMaquilaDTO) From {
+            New TELTAREL.PrecioMaquilaDTO With {.ArticuloId = a, .Precio = 3D}, New TELTAREL.PrecioMaquilaDTO With {.ArticuloId = b, .Precio = 5D}})
+        Using dialogos As New Dialogos(), f As New TELTAREL.RecepcionPorListaForm(maquilador)
+            f.Show()
+            Dim tabla = Campo(Of System.Data.DataTable)(f, "tabla")
+            tabla.DefaultView.Sort = "Producto DESC"
+            Dim fila = CType(Campo(Of DataGridView)(f, "grid").Rows(0).DataBoundItem, System.Data.DataRowView).Row
+            fila("Kilos") = 10D
+            Llamar(f, "KilosCambio", 0)
+            Assert.Equal(b, CInt(fila("ArticuloId")))
+            Assert.Equal(50D, CDec(fila("Maquila")))
+        End Using
+    End Sub
 End Class
