@@ -101,6 +101,20 @@ Public Class ClienteCortesTests
         End Using
         Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM ven_promociones WHERE codigo = '{codigo}'")))
     End Sub
+    ' Promotions: a saved promotion that is not the list's first stays the selected one after the reload,
+    ' so its conditions and premiums go to it.
+    <Fact>
+    Public Sub Promociones_LaGuardadaSigueSeleccionada()
+        Dim codigo = "Z" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        servidor.Consultar($"INSERT INTO ven_promociones (empresa_id, codigo, nombre, prioridad, activo) VALUES ({TELTAREL.Sesion.EmpresaActivaId}, 'A{codigo}', 'Primera', 0, false) RETURNING id")
+        Using f As New TELTAREL.PromocionesForm()
+            f.Show()
+            Campo(Of TextBox)(f, "txtCodigo").Text = codigo
+            Campo(Of TextBox)(f, "txtNombre").Text = "Promocion " & codigo
+            Llamar(f, "GuardarCabecera", Nothing, EventArgs.Empty)
+            Assert.Equal(CInt(servidor.Consultar($"SELECT id FROM ven_promociones WHERE codigo = '{codigo}'")), Campo(Of Integer)(f, "promocionSeleccionadaId"))
+        End Using
+    End Sub
 End Class
 
 ' 002: the till jobs (surprise count, returns, collections) as the factory till supervisor, who opens
