@@ -266,4 +266,22 @@ Public Class ClienteComprasTests
             Assert.Equal("AC-T6", CStr(detalle.Rows.Cast(Of DataGridViewRow)().Single().Cells("codigo_articulo").Value))
         End Using
     End Sub
+
+    ' Suppliers: one without a group, loaded after one with a group, is saved still without a group.
+    <Fact>
+    Public Sub Proveedor_SinGrupoNoTomaElDelAnterior()
+        Dim grupo = CInt(servidor.Consultar("INSERT INTO cat_grupos_proveedores (codigo, descripcion, activo, empresa_id) VALUES ('GP-T7', 'Grupo GP-T7', true, 1) RETURNING id"))
+        Dim conGrupo = Proveedor("PC-T7")
+        Dim sinGrupo = Proveedor("PC-T8")
+        servidor.Consultar($"UPDATE cat_proveedores SET grupo_proveedor_id = CASE id WHEN {conGrupo} THEN {grupo} END WHERE id IN ({conGrupo}, {sinGrupo})")
+        Using f As New TELTAREL.ProveedoresForm()
+            f.Show()
+            Bombear()
+            Dim cargar = f.GetType().GetMethod("CargarProveedor", BindingFlags.Instance Or BindingFlags.NonPublic)
+            cargar.Invoke(f, {conGrupo})
+            cargar.Invoke(f, {sinGrupo})
+            Pulsar(f, "Guardar")
+        End Using
+        Assert.IsType(Of DBNull)(servidor.Consultar($"SELECT grupo_proveedor_id FROM cat_proveedores WHERE id = {sinGrupo}"))
+    End Sub
 End Class
