@@ -3,7 +3,8 @@ Imports System.Windows.Forms
 
 ' 002: quotes, orders and delivery notes (DocumentoVentaForm) on the built server: an order for a
 ' customer with two articles is saved; without articles the screen refuses with its message; a quotation
-' pulled into a delivery note after a price change brings the screen's warning.
+' pulled into a delivery note after a price change brings the screen's warning; a price typed with the grid
+' sorted goes to the chosen row.
 Public Class ClienteDocumentoVentaTests
     Inherits ClienteContraServidor
 
@@ -88,6 +89,32 @@ Public Class ClienteDocumentoVentaTests
             End Using
             Assert.Contains(avisos, Function(a) a.Contains("Cambio el precio de lista de 1 partida(s)") AndAlso a.Contains("P" & sufijo))
             Assert.Equal(1, Campo(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+        End Using
+    End Sub
+
+    ''' <summary>With the grid sorted by code (B above A), a price typed in the search box goes to the row the
+    ''' cashier chose, not to the table row at the same position.</summary>
+    <Fact>
+    Public Sub Pedido_ConElGridOrdenadoElPrecioVaAlRenglonElegido()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Using f As New TELTAREL.DocumentoVentaForm("VN0102")
+            f.Show()
+            Application.DoEvents()
+            Dim txt = Campo(Of TextBox)(f, "txtBuscarArticulo")
+            For Each c In {"A", "B"}
+                ArticuloConPrecio(c & sufijo, 50D)
+                txt.Text = c & sufijo
+                Llamar(f, "AgregarPorCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+            Next
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            grid.Sort(grid.Columns("Codigo"), System.ComponentModel.ListSortDirection.Descending)
+            grid.CurrentCell = grid.Rows(0).Cells("Codigo")
+            Dim precios = Function() DirectCast(grid.DataSource, DataTable).Rows.Cast(Of DataRow)().ToDictionary(Function(r) CStr(r("Codigo")), Function(r) CDec(r("Precio")))
+            Dim precioA = precios()("A" & sufijo)
+            txt.Text = "57"
+            Llamar(f, "AgregarPorCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+            Assert.Equal(57D, precios()("B" & sufijo))
+            Assert.Equal(precioA, precios()("A" & sufijo))
         End Using
     End Sub
 End Class
