@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 ' 002: quotes, orders and delivery notes (DocumentoVentaForm) on the built server: an order for a
 ' customer with two articles is saved; without articles the screen refuses with its message; a quotation
 ' pulled into a delivery note after a price change brings the screen's warning; a price typed with the grid
-' sorted goes to the chosen row.
+' sorted goes to the chosen row; a promotion reapplied on a second save keeps the unit it took.
 Public Class ClienteDocumentoVentaTests
     Inherits ClienteContraServidor
 
@@ -115,6 +115,30 @@ Public Class ClienteDocumentoVentaTests
             Llamar(f, "AgregarPorCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
             Assert.Equal(57D, precios()("B" & sufijo))
             Assert.Equal(precioA, precios()("A" & sufijo))
+        End Using
+    End Sub
+
+    ''' <summary>A promotion that gives away the one unit carried (1 free of 1) empties the article's row; each
+    ''' save attempt undoes and reapplies the promotions, and the unit stays in the document.</summary>
+    <Fact>
+    Public Sub Pedido_AlReaplicarLaPromocionNoSePierdeLoTomado()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        Dim id = ArticuloConPrecio("R" & sufijo, 50D)
+        Dim promo = CInt(servidor.Consultar($"INSERT INTO ven_promociones (empresa_id, codigo, nombre, base_condicion) VALUES (1, 'P{sufijo}', 'Regalo {sufijo}', 'CANTIDAD') RETURNING id"))
+        servidor.Consultar($"INSERT INTO ven_promociones_condicion (promocion_id, alcance, articulo_id, cantidad_minima) VALUES ({promo}, 'ARTICULO', {id}, 1)")
+        servidor.Consultar($"INSERT INTO ven_promociones_premio (promocion_id, tipo_premio, articulo_id, cantidad, sale_de_lo_llevado) VALUES ({promo}, 'GRATIS', {id}, 1, true)")
+        Using f As New TELTAREL.DocumentoVentaForm("VN0102")
+            f.Show()
+            Application.DoEvents()
+            Dim txt = Campo(Of TextBox)(f, "txtBuscarArticulo")
+            txt.Text = "R" & sufijo
+            Llamar(f, "AgregarPorCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+            For intento = 1 To 2
+                Llamar(f, "AplicarPromociones")
+            Next
+            Dim filas = DirectCast(Campo(Of DataGridView)(f, "grid").DataSource, DataTable).Rows.Cast(Of DataRow)().ToList()
+            Assert.Equal(1D, filas.Sum(Function(r) CDec(r("Cantidad"))))
+            Assert.Equal(promo, CInt(filas.Single()("PromocionId")))
         End Using
     End Sub
 End Class
