@@ -254,17 +254,16 @@ Public Class ProyectosForm
                                            .Notas = txtNotas.Text.Trim(),
                                            .Estado = If(chkCerrado.Checked, "CERRADO", "ABIERTO")}
 
-        Dim idGuardado As Integer
         Try
             ' The id that comes back makes a newly created project the one being edited, so the
             ' next save updates it.
-            idGuardado = ClienteApi.GuardarProyecto(dto)
-            editandoId = idGuardado
+            editandoId = ClienteApi.GuardarProyecto(dto)
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         End Try
 
+        Dim idGuardado = editandoId
         Cargar()
         For Each fila As DataGridViewRow In grid.Rows
             If Convert.ToInt32(fila.Cells("id").Value) = idGuardado Then
