@@ -28,9 +28,7 @@ Public NotInheritable Class AvisoSinServidor
     ''' <summary>Cablea el renglon de estado del formulario: se repinta cuando cambia el modo offline, cuando cambia la cola y al cargar el formulario. El clic abre las rechazadas.</summary>
     Public Shared Sub Vincular(ByVal formulario As System.Windows.Forms.Form, ByVal lbl As System.Windows.Forms.ToolStripStatusLabel)
         Dim repintar As System.Action = Sub() AvisoSinServidor.Pintar(formulario, lbl)
-        Dim enganche As New Enganche(repintar)
-        enganche.Conectar()
-        AddHandler formulario.Disposed, Sub() enganche.Desconectar()
+        Enganchar(formulario, repintar)
         ' Load triggers the first paint once the form exists, because the label starts hidden.
         AddHandler formulario.Load, Sub() repintar()
         AddHandler lbl.Click, Sub() AvisoSinServidor.AbrirRechazadas(formulario)
@@ -92,9 +90,7 @@ Public NotInheritable Class AvisoSinServidor
                            If alCambiar IsNot Nothing Then alCambiar(visible)
                        End If
                    End Sub
-        Dim enganche As New Enganche(repintar)
-        enganche.Conectar()
-        AddHandler formulario.Disposed, Sub() enganche.Desconectar()
+        Enganchar(formulario, repintar)
         franja.Cursor = Cursors.Hand
         AddHandler franja.Click, Sub() AvisoSinServidor.AbrirRechazadas(formulario)
         ' The banner is painted once at creation so it reflects the current state before any event
@@ -135,32 +131,17 @@ Public NotInheritable Class AvisoSinServidor
         End If
     End Sub
 
-    ''' <summary>Suscribe un repintado a los eventos compartidos y permite quitarlo despues.</summary>
-    Private NotInheritable Class Enganche
-        Private ReadOnly _repintar As System.Action
-
-        Public Sub New(ByVal repintar As System.Action)
-            _repintar = repintar
-        End Sub
-
-        Public Sub AlCambiarModo(ByVal activo As Boolean)
-            _repintar.Invoke()
-        End Sub
-
-        Public Sub AlCambiarCola()
-            _repintar.Invoke()
-        End Sub
-
-        Public Sub Conectar()
-            AddHandler ModoOffline.Cambio, AddressOf AlCambiarModo
-            AddHandler ContingenciaCliente.ColaCambio, AddressOf AlCambiarCola
-        End Sub
-
-        Public Sub Desconectar()
-            RemoveHandler ModoOffline.Cambio, AddressOf AlCambiarModo
-            RemoveHandler ContingenciaCliente.ColaCambio, AddressOf AlCambiarCola
-        End Sub
-    End Class
+    ''' <summary>Suscribe el repintado a los eventos compartidos y lo quita cuando el formulario se destruye.</summary>
+    Private Shared Sub Enganchar(ByVal formulario As System.Windows.Forms.Form, ByVal repintar As System.Action)
+        Dim alCambiarModo As ModoOffline.CambioEventHandler = Sub(activo As Boolean) repintar()
+        Dim alCambiarCola As ContingenciaCliente.ColaCambioEventHandler = Sub() repintar()
+        AddHandler ModoOffline.Cambio, alCambiarModo
+        AddHandler ContingenciaCliente.ColaCambio, alCambiarCola
+        AddHandler formulario.Disposed, Sub()
+                                            RemoveHandler ModoOffline.Cambio, alCambiarModo
+                                            RemoveHandler ContingenciaCliente.ColaCambio, alCambiarCola
+                                        End Sub
+    End Sub
 
 End Class
 End Namespace
