@@ -48,7 +48,17 @@ Public Class DispositivosTests
         If Not api.Listo Then Return
         Dim ajustes = Path.Combine(AppContext.BaseDirectory, "Servidor", "appsettings.Production.json")
         Dim antes = File.ReadAllText(ajustes)
-        Using ocupado As New FileStream(ajustes, FileMode.Open, FileAccess.Read, FileShare.None)
+        ' The server rereads the file a moment after each save (and other classes copy it): wait for the lock.
+        Dim ocupado As FileStream = Nothing
+        For intento = 1 To 100
+            Try
+                ocupado = New FileStream(ajustes, FileMode.Open, FileAccess.Read, FileShare.None)
+                Exit For
+            Catch ex As IOException When intento < 100
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Using ocupado
             api.Pedir("POST", "/api/bascula/configurar", "{""Puerto"":""127.0.0.1:1"",""CajaId"":7}", esperado:=HttpStatusCode.BadRequest)
         End Using
         Assert.Equal(antes, File.ReadAllText(ajustes))
