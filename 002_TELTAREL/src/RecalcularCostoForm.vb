@@ -124,9 +124,9 @@ Public Class RecalcularCostoForm
 
     Private Sub Pintar()
         ' Single quotes are doubled so the text stays inside the RowFilter string literal, and
-        ' brackets, asterisks and percent signs are wrapped in brackets so LIKE treats them as
-        ' literal characters. The null check covers a call made before the search box is assigned.
-        Dim texto = String.Concat(If(txtBuscar?.Text, "").Trim().Replace("'", "''").Select(Function(c) If("[]*%".IndexOf(c) >= 0, "[" & c & "]", c.ToString())))
+        ' [ % * are bracketed so LIKE takes them literally. The null check covers a call made
+        ' before the search box is assigned.
+        Dim texto = If(txtBuscar?.Text, "").Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         Dim vista = _historial.DefaultView
         ' The filter is only set when the "motivo" column exists. After a failed load the table
         ' has no columns, and filtering on an unknown column throws.
