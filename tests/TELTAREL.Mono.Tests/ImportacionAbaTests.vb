@@ -24,31 +24,38 @@ Public Class ServidorDelPanel
             Directory.CreateDirectory(Path.GetDirectoryName(destino))
             File.Copy(f, destino)
         Next
-        Puerto = PuertoLibre()
         Dim ruta = Path.Combine(carpeta, "appsettings.Production.json")
         Dim cfg = JsonNode.Parse(File.ReadAllText(ruta))
         cfg("Conexion")("BaseDatos") = Base
-        cfg("Kestrel")("Endpoints")("Http")("Url") = "http://127.0.0.1:" & Puerto
-        File.WriteAllText(ruta, cfg.ToJsonString())
         Dim c = cfg("Conexion")
         cadena = $"Host={c("Host")};Port={c("Puerto")};Username={c("Usuario")};Password={c("Password")};Pooling=false;Search Path={c("Esquema")},global,public;Database="
         Consultar("postgres", "DROP DATABASE IF EXISTS " & Base & " WITH (FORCE)")
         Environment.SetEnvironmentVariable("TELTAREL_DATOS", Path.Combine(carpeta, "datos"))
-        Dim psi As New ProcessStartInfo("sh", "-c ""exec dotnet TELTAREL.Server.dll > servidor.log 2>&1""") With {.WorkingDirectory = carpeta, .UseShellExecute = False}
-        psi.EnvironmentVariables("TELTAREL_PUERTO_HTTPS") = PuertoLibre().ToString()
-        proceso = Process.Start(psi)
-        Dim limite = Date.Now.AddMinutes(3)
-        Using cliente As New WebClient()
-            Do
-                Threading.Thread.Sleep(1000)
-                If proceso.HasExited Then Throw New InvalidOperationException("El servidor termino al arrancar: " & File.ReadAllText(Path.Combine(carpeta, "servidor.log")))
-                Try
-                    cliente.DownloadString($"http://127.0.0.1:{Puerto}/api/sistema/salud")
-                    Exit Do
-                Catch
-                End Try
-            Loop While Date.Now < limite
-        End Using
+        Dim log = Path.Combine(carpeta, "servidor.log")
+        ' A port found free here may be taken by another socket before the server binds it (the schema takes
+        ' seconds): then the server starts again on two others.
+        For intento = 1 To 3
+            Puerto = PuertoLibre()
+            cfg("Kestrel")("Endpoints")("Http")("Url") = "http://127.0.0.1:" & Puerto
+            File.WriteAllText(ruta, cfg.ToJsonString())
+            Dim psi As New ProcessStartInfo("sh", "-c ""exec dotnet TELTAREL.Server.dll > servidor.log 2>&1""") With {.WorkingDirectory = carpeta, .UseShellExecute = False}
+            psi.EnvironmentVariables("TELTAREL_PUERTO_HTTPS") = PuertoLibre().ToString()
+            proceso = Process.Start(psi)
+            Dim limite = Date.Now.AddMinutes(3)
+            Using cliente As New WebClient()
+                Do
+                    Threading.Thread.Sleep(1000)
+                    If proceso.HasExited Then Exit Do
+                    Try
+                        cliente.DownloadString($"http://127.0.0.1:{Puerto}/api/sistema/salud")
+                        Exit Do
+                    Catch
+                    End Try
+                Loop While Date.Now < limite
+            End Using
+            If Not proceso.HasExited Then Exit For
+            If intento = 3 OrElse Not File.ReadAllText(log).Contains("address already in use") Then Throw New InvalidOperationException("El servidor termino al arrancar: " & File.ReadAllText(log))
+        Next
     End Sub
 
     Private Shared Function PuertoLibre() As Integer
