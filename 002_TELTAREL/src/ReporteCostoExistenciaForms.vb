@@ -9,6 +9,7 @@ Public Class ReporteExistenciaCostoAlmacenForm
     Inherits Form
 
     Private ReadOnly cboAlmacen As New ComboBox()
+    Private subtituloConsulta As String = ""
     Private ReadOnly grid As New DataGridView()
     Private ReadOnly lblTotal As New Label() With {.Font = New Drawing.Font("Segoe UI", 10, Drawing.FontStyle.Bold)}
 
@@ -33,9 +34,9 @@ Public Class ReporteExistenciaCostoAlmacenForm
         Me.Controls.Add(btnConsultar)
 
         Dim btnImprimir As New Button() With {.Text = "Imprimir...", .Left = 480, .Top = 16, .Width = 110}
-        ' The subtitle is read at click time, so it follows the current combo selection rather
-        ' than the last query that ran.
-        AddHandler btnImprimir.Click, Sub() modImpresionGrid.ImprimirGrid(grid, "Existencia a costo promedio por almacen", SubtituloActual(), Nothing, Nothing)
+        ' The subtitle is the one captured by the last query that ran, so it matches the grid
+        ' rather than the current combo selection.
+        AddHandler btnImprimir.Click, Sub() modImpresionGrid.ImprimirGrid(grid, "Existencia a costo promedio por almacen", subtituloConsulta, Nothing, Nothing)
         Me.Controls.Add(btnImprimir)
 
         grid.SetBounds(20, 56, 840, 460)
@@ -84,6 +85,7 @@ Public Class ReporteExistenciaCostoAlmacenForm
         End If
         Dim tabla = ClienteApi.ObtenerExistenciaCostoPorAlmacen(idAlmacen)
         grid.DataSource = tabla
+        subtituloConsulta = SubtituloActual()
         ConfigurarColumna("almacen", "Almacen", 160)
         ConfigurarColumna("codigo", "Codigo", 100)
         ConfigurarColumna("descripcion", "Descripcion", 240)
@@ -119,6 +121,7 @@ Public Class ReporteExistenciaCostoSucursalForm
     Inherits Form
 
     Private ReadOnly cboSucursal As New ComboBox()
+    Private subtituloConsulta As String = ""
     Private ReadOnly grid As New DataGridView()
     Private ReadOnly lblTotal As New Label() With {.Font = New Drawing.Font("Segoe UI", 10, Drawing.FontStyle.Bold)}
 
@@ -145,7 +148,7 @@ Public Class ReporteExistenciaCostoSucursalForm
         Me.Controls.Add(btnConsultar)
 
         Dim btnImprimir As New Button() With {.Text = "Imprimir...", .Left = 480, .Top = 16, .Width = 110}
-        AddHandler btnImprimir.Click, Sub() modImpresionGrid.ImprimirGrid(grid, "Existencia a costo promedio por sucursal", SubtituloActual(), Nothing, Nothing)
+        AddHandler btnImprimir.Click, Sub() modImpresionGrid.ImprimirGrid(grid, "Existencia a costo promedio por sucursal", subtituloConsulta, Nothing, Nothing)
         Me.Controls.Add(btnImprimir)
 
         grid.SetBounds(20, 56, 840, 460)
@@ -189,6 +192,7 @@ Public Class ReporteExistenciaCostoSucursalForm
         End If
         Dim tabla = ClienteApi.ObtenerExistenciaCostoPorSucursal(idSucursal)
         grid.DataSource = tabla
+        subtituloConsulta = SubtituloActual()
         ConfigurarColumna("sucursal", "Sucursal", 140)
         ConfigurarColumna("almacen", "Almacen", 140)
         ConfigurarColumna("codigo", "Codigo", 100)
