@@ -232,6 +232,8 @@ Partial Public Class RepositoriosFinancierosForm
         If dt.Rows.Count = 0 Then Return
         Dim fila As DataRow = dt.Rows(0)
         txtId.Text = id.ToString()
+        ' The combos are rebuilt with this id so "Entrega a" lists every other repository.
+        CargarCombos()
         selEmpresa.Fijar(CInt(fila("empresa_id")))
         cboSucursal.SelectedValue = If(IsDBNull(fila("sucursal_id")), DBNull.Value, fila("sucursal_id"))
         cboTipo.Text = fila("tipo").ToString()
@@ -301,6 +303,8 @@ Partial Public Class RepositoriosFinancierosForm
         cboTipo.Text = "CAJA_EFECTIVO_SUCURSAL"
         cboSucursal.SelectedValue = DBNull.Value : cboCuentaContable.SelectedValue = DBNull.Value
         cboResponsable.SelectedValue = DBNull.Value : cboEntregaA.SelectedValue = DBNull.Value : selAcreedor.Fijar(0, False)
+        ' The base currency sorts first in the combo.
+        If cboMoneda.Items.Count > 0 Then cboMoneda.SelectedIndex = 0
         txtSaldoActual.Text = "0.00"
         chkActivo.Checked = True
         chkSoloResponsable.Checked = True
@@ -351,6 +355,6 @@ Partial Public Class RepositoriosFinancierosForm
         Dim eliminado As Boolean = ClienteApi.EliminarOBaja("tes_repositorios_financieros", CInt(txtId.Text), "")
         ClienteApi.RegistrarBitacora(If(eliminado, "ELIMINAR", "DESACTIVAR"), "repositorios_financieros", txtId.Text, txtCodigo.Text & " - " & txtNombre.Text)
         If Not eliminado Then MessageBox.Show("El repositorio tiene movimientos relacionados, se desactivo en vez de eliminarse.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
-        Limpiar() : Cargar()
+        txtId.Clear() : CargarCombos() : Limpiar() : Cargar()
     End Sub
 End Class

@@ -401,6 +401,8 @@ Public Class RepositoriosFinancierosForm
         cboResponsable.SelectedValue = DBNull.Value
         cboEntregaA.SelectedValue = DBNull.Value
         selAcreedor.Fijar(0, False)
+        ' The base currency sorts first in the combo.
+        If cboMoneda.Items.Count > 0 Then cboMoneda.SelectedIndex = 0
         txtSaldoActual.Text = "0.00"
         chkActivo.Checked = True
         chkSoloResponsable.Checked = True
