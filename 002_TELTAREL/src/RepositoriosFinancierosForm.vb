@@ -309,6 +309,7 @@ Public Class RepositoriosFinancierosForm
         If t.Rows.Count = 0 Then Return
         Dim r As DataRow = t.Rows(0)
         txtId.Text = id.ToString()
+        CargarCombos()
         selEmpresa.Fijar(CInt(r("empresa_id")))
         ' A null sucursal selects the DBNull placeholder row ("banco corporativo").
         cboSucursal.SelectedValue = If(IsDBNull(r("sucursal_id")), DBNull.Value, r("sucursal_id"))
@@ -454,6 +455,7 @@ Public Class RepositoriosFinancierosForm
         ' Only a new record takes the returned id. The log entry below and any later Guardar then
         ' use it, and the next save is an update.
         If esAlta Then txtId.Text = campoIdGuardado.ToString()
+        If esAlta Then ClienteApi.GuardarAccesoRepositorio(campoIdGuardado, Nothing, Nothing, Nothing, Nothing, chkRecibeValidacion.Checked, chkFaltanteNomina.Checked)
         ClienteApi.RegistrarBitacora(If(esAlta, "CREAR", "ACTUALIZAR"), "repositorios_financieros", txtId.Text, txtCodigo.Text & " - " & txtNombre.Text)
         ' Rebuild the combos after the id is known, so "Entrega a" leaves out this repository and
         ' new names appear.
