@@ -98,7 +98,12 @@ Public Class RetomarBorradorForm
         Dim id = IdSeleccionado()
         If id <= 0 Then Return
         ' El borrador completo (con sus renglones) se baja en el momento de abrirlo.
-        Seleccionado = ClienteApi.ListarBorradores(tipo).FirstOrDefault(Function(b) b.Id = id)
+        Try
+            Seleccionado = ClienteApi.ListarBorradores(tipo).FirstOrDefault(Function(b) b.Id = id)
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, "No se pudo retomar", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         If Seleccionado Is Nothing Then Return
         DialogResult = DialogResult.OK
         Close()
