@@ -168,6 +168,27 @@ Public Class RhCreditosForm
         End Try
     End Sub
 
+    Private Sub RecargarConservando()
+        Dim id As Integer = creditoId
+        Dim encontrado As Boolean = False
+        RemoveHandler grid.SelectionChanged, AddressOf SeleccionarCredito
+        Try
+            Cargar()
+            Dim col As DataGridViewColumn = grid.Columns.GetFirstColumn(DataGridViewElementStates.Visible)
+            For Each r As DataGridViewRow In grid.Rows
+                Dim drv As DataRowView = TryCast(r.DataBoundItem, DataRowView)
+                If col IsNot Nothing AndAlso drv IsNot Nothing AndAlso Convert.ToInt32(drv("id")) = id Then
+                    grid.CurrentCell = r.Cells(col.Index)
+                    encontrado = True
+                    Exit For
+                End If
+            Next
+        Finally
+            AddHandler grid.SelectionChanged, AddressOf SeleccionarCredito
+        End Try
+        If encontrado Then SeleccionarCredito(grid, EventArgs.Empty)
+    End Sub
+
     Private Sub SeleccionarCredito(sender As Object, e As EventArgs)
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.DataBoundItem Is Nothing Then
             Return
@@ -183,6 +204,14 @@ Public Class RhCreditosForm
         txtEmpleado.Text = ""
         cboTipo.Text = row("tipo").ToString
         txtNumero.Text = row("numero_credito").ToString
+        ' The list sends both dates as dd/MM/yyyy text.
+        If Not IsDBNull(row("inicio")) Then dtpInicio.Value = Date.ParseExact(row("inicio").ToString, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+        If IsDBNull(row("fin")) Then
+            dtpFin.Checked = False
+        Else
+            dtpFin.Value = Date.ParseExact(row("fin").ToString, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+            dtpFin.Checked = True
+        End If
         ' Setting the text raises SelectedIndexChanged, which also refreshes the help label for
         ' the loaded discount type.
         cboTipoDescuento.Text = row("tipo_descuento").ToString
@@ -252,7 +281,7 @@ Public Class RhCreditosForm
             ' Keeping the returned id makes the next Guardar send the same Id instead of 0 for the
             ' credit just saved.
             creditoId = ClienteApi.RhCreditoGuardar(dto)
-            Cargar()
+            RecargarConservando()
             MessageBox.Show("Credito guardado.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -263,6 +292,11 @@ Public Class RhCreditosForm
         ' creditoId 0 means nothing is selected or the credit hasn't been saved.
         If creditoId <= 0 Then
             MessageBox.Show("Elige el credito en la lista.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+
+        If saldoActual <= 0D Then
+            MessageBox.Show("El credito no tiene saldo por retener.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
 
@@ -294,7 +328,7 @@ Public Class RhCreditosForm
                 MessageBox.Show("Retencion registrada. Saldo: " & FormatoPos.Moneda(nuevoSaldo), Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 ' Reload the list first so the Saldo column matches, then the history of the same
                 ' credit.
-                Cargar()
+                RecargarConservando()
                 CargarMovimientos()
             Catch ex As Exception
                 MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
