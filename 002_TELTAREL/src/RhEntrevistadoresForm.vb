@@ -41,6 +41,7 @@ Public Class RhEntrevistadoresForm
         grid.SetBounds(15, 168, 735, 340) : grid.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         PrepararGrid(grid) : Me.Controls.Add(grid)
         AddHandler grid.SelectionChanged, AddressOf PintarSeleccion
+        AddHandler grid.CellClick, Sub(s, ev) If ev.RowIndex >= 0 Then PintarSeleccion(s, ev)
 
         ' Limpiar runs after Cargar so the form opens with an Id of 0 and empty fields, whatever
         ' row the grid selects.
