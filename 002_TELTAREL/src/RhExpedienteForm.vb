@@ -198,6 +198,7 @@ Public Class RhExpedienteForm : Inherits Form
             Resumir(dt)
             LimpiarCaptura()
         Catch ex As Exception
+            grid.DataSource = Nothing : LimpiarCaptura()
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
         ' Las minutas se recargan siempre con el mismo empleado; si falla, la
@@ -295,6 +296,7 @@ Public Class RhExpedienteForm : Inherits Form
         If resultado.FueraDeTamano.Count > 0 Then
             texto &= Environment.NewLine & Environment.NewLine & "FUERA DE TAMAÑO (hay que escanearlos más ligeros):" & Environment.NewLine &
                      String.Join(Environment.NewLine, resultado.FueraDeTamano.Take(15))
+            If resultado.FueraDeTamano.Count > 15 Then texto &= Environment.NewLine & "... y " & (resultado.FueraDeTamano.Count - 15) & " más."
         End If
         MessageBox.Show(texto, "Pasar el expediente a la base", MessageBoxButtons.OK, MessageBoxIcon.Information)
         ' Refresca el expediente para que las filas que ya dicen "Base" lo reflejen.
