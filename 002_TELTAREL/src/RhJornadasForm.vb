@@ -22,6 +22,9 @@ Public Class RhJornadasForm
     ''' </summary>
     Private jornadaSeleccionada As Integer = 0
 
+    ' Bold font shared by every FALTA row; created once and released when the form is disposed.
+    Private fuenteFalta As Font
+
     Public Sub New()
         Text = "Jornadas (checadas a dias con estado)"
         Width = 1000 : Height = 900
@@ -57,6 +60,7 @@ Public Class RhJornadasForm
         grid.MultiSelect = False : grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         AddHandler grid.SelectionChanged, AddressOf AlElegirJornada
+        AddHandler Me.Disposed, Sub() If fuenteFalta IsNot Nothing Then fuenteFalta.Dispose()
         gbJ.Controls.Add(grid)
 
         Dim gbR As New GroupBox With {.Text = "Resumen del periodo", .Left = 570, .Top = 130, .Width = 395, .Height = 260,
@@ -217,7 +221,8 @@ Public Class RhJornadasForm
             Select Case Convert.ToString(If(r.Cells("estado").Value, ""))
                 Case "FALTA"
                     r.DefaultCellStyle.ForeColor = Color.Firebrick
-                    r.DefaultCellStyle.Font = New Font(grid.Font, FontStyle.Bold)
+                    If fuenteFalta Is Nothing Then fuenteFalta = New Font(grid.Font, FontStyle.Bold)
+                    r.DefaultCellStyle.Font = fuenteFalta
                 Case "INCOMPLETA", "RETARDO" : r.DefaultCellStyle.ForeColor = Color.DarkOrange
                 Case "DESCANSO_LABORADO" : r.DefaultCellStyle.ForeColor = Color.MediumBlue
                 Case "DESCANSO" : r.DefaultCellStyle.ForeColor = Color.DimGray
