@@ -123,7 +123,7 @@ Public Class ConceptosGastoForm
     Private Sub Filtrar()
         If conceptos Is Nothing Then Return
         Dim vista As New DataView(conceptos)
-        Dim t = txtBuscar.Text.Trim().Replace("'", "''")
+        Dim t = txtBuscar.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         If t <> "" Then vista.RowFilter = $"nombre LIKE '%{t}%' OR familia LIKE '%{t}%' OR codigo LIKE '%{t}%'"
         RemoveHandler grid.SelectionChanged, AddressOf MostrarSeleccionado
         grid.DataSource = vista

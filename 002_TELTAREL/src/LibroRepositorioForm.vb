@@ -116,7 +116,7 @@ Public Class LibroRepositorioForm
         If libro Is Nothing Then Return
         Dim filtros As New List(Of String)
         If cboTipo.SelectedIndex > 0 Then filtros.Add($"(movimiento = '{cboTipo.Text}' OR tipo_movimiento = 'SALDO_ANTERIOR')")
-        Dim t = txtTexto.Text.Trim().Replace("'", "''")
+        Dim t = txtTexto.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         If t <> "" Then filtros.Add($"(concepto LIKE '%{t}%' OR repositorio_contraparte LIKE '%{t}%' OR usuario LIKE '%{t}%')")
         grid.DataSource = New DataView(libro) With {.RowFilter = String.Join(" AND ", filtros)}
         For Each c As DataGridViewColumn In grid.Columns : If c.ValueType Is GetType(Decimal) Then c.DefaultCellStyle.Format = "N2"
