@@ -49,6 +49,7 @@ Public Class RhRequisitosPuestoForm
         grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         AddHandler grid.CellContentClick, AddressOf CasillaClic
+        AddHandler grid.DataBindingComplete, Sub(s, ev) MarcarFilas()
         gbDocs.Controls.Add(grid)
 
         CargarPuestos()
@@ -118,6 +119,11 @@ Public Class RhRequisitosPuestoForm
         }
         grid.Columns.Add(casilla)
 
+        MarcarFilas()
+    End Sub
+
+    Private Sub MarcarFilas()
+        If Not grid.Columns.Contains("marca") Then Return
         For Each fila As DataGridViewRow In grid.Rows
             If fila.DataBoundItem Is Nothing Then Continue For
             Dim fv = CType(fila.DataBoundItem, DataRowView)
