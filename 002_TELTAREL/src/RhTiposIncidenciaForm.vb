@@ -133,7 +133,13 @@ Public Class RhTiposIncidenciaForm
         Dim id As Integer = CInt(grid.CurrentRow.DataBoundItem.GetType().GetProperty("Id").GetValue(grid.CurrentRow.DataBoundItem))
         ' Fetches the unfiltered list again to get every field of the selected type. If the type
         ' no longer exists, the form is left unchanged.
-        Dim item = ClienteApi.RhIncidenciaTipos("", False).FirstOrDefault(Function(t) t.Id = id)
+        Dim item As RhIncidenciaTipoDTO = Nothing
+        Try
+            item = ClienteApi.RhIncidenciaTipos("", False).FirstOrDefault(Function(t) t.Id = id)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         If item Is Nothing Then Return
         idSeleccionado = item.Id
         txtClave.Text = item.Clave
