@@ -320,6 +320,22 @@ Partial Public Class RhTurnosForm
         End Try
     End Sub
 
+    ' The handler is called directly to refresh the assignment list. After the rebind the
+    ' employee grid's current row is moved back to the employee just edited, and the
+    ' handler re-reads it.
+    Private Sub RecargarEmpleados()
+        Dim previo = empleadoSeleccionado
+        CargarEmpleados()
+        For Each filaEmp As DataGridViewRow In gridEmpleados.Rows
+            If filaEmp.DataBoundItem IsNot Nothing AndAlso
+               Convert.ToInt32(CType(filaEmp.DataBoundItem, DataRowView)("id")) = previo Then
+                gridEmpleados.CurrentCell = filaEmp.Cells("empleado")
+                Exit For
+            End If
+        Next
+        AlElegirEmpleado(Nothing, EventArgs.Empty)
+    End Sub
+
     Private Sub Asignar(remitente As Object, e As EventArgs)
         If empleadoSeleccionado = 0 OrElse cboTurnoAsignar.SelectedValue Is Nothing Then
             MessageBox.Show("Elige el empleado y el turno.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -329,10 +345,7 @@ Partial Public Class RhTurnosForm
             ' Only the date part is sent, so the time the picker happens to hold never shifts the
             ' start day.
             ClienteApi.RhAsignarTurno(empleadoSeleccionado, CInt(cboTurnoAsignar.SelectedValue), dtpDesde.Value.Date)
-            ' The handler is called directly to refresh the assignment list. It re-reads the
-            ' employee grid's current row after the rebind and does not reuse the previous
-            ' empleadoSeleccionado.
-            CargarEmpleados() : AlElegirEmpleado(Nothing, EventArgs.Empty)
+            RecargarEmpleados()
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
@@ -349,7 +362,7 @@ Partial Public Class RhTurnosForm
                 MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
         Try
             ClienteApi.RhQuitarAsignacionTurno(Convert.ToInt32(fila("id")))
-            CargarEmpleados() : AlElegirEmpleado(Nothing, EventArgs.Empty)
+            RecargarEmpleados()
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
