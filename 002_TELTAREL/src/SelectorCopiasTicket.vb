@@ -73,7 +73,9 @@ Public Class SelectorCopiasTicket : Inherits FlowLayoutPanel
             botones(i).BackColor = If(marcado, Color.FromArgb(39, 174, 96), SystemColors.Control)
             botones(i).ForeColor = If(marcado, Color.White, SystemColors.ControlText)
             ' A new Font is built from the control's current font on each repaint.
+            Dim anterior As Font = botones(i).Font
             botones(i).Font = New Font(Me.Font, If(marcado, FontStyle.Bold, FontStyle.Regular))
+            If anterior IsNot Me.Font Then anterior.Dispose()
             botones(i).FlatAppearance.BorderColor =
                         If((i + 1) = porDefecto, Color.FromArgb(39, 174, 96), SystemColors.ControlDark)
             botones(i).FlatAppearance.BorderSize = If((i + 1) = porDefecto, 2, 1)
