@@ -235,8 +235,8 @@ Partial Public Class SucursalesForm
         txtId.Text = id.ToString()
         ' IdGuardado exposes this id to the IFormAltaRapida caller.
         campoIdGuardado = id
-        ' el banco por default solo se asigna al editar una sucursal existente
-        If Not esNueva Then
+        ' el banco por default se asigna al guardar; en una sucursal nueva solo si se eligio uno
+        If Not esNueva OrElse Convert.ToInt32(If(cboBanco.SelectedValue, 0)) <> 0 Then
             ' SelectedValue can be Nothing with no item selected; it counts as 0, meaning no bank.
             Dim bancoId As Integer = Convert.ToInt32(If(cboBanco.SelectedValue, 0))
             ' Choosing the "(sin banco)" row sends Nothing, which clears the branch's bank rather
