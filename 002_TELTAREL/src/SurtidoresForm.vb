@@ -139,7 +139,7 @@ Public Class SurtidoresForm
         editando = s.Id
         txtNombre.Text = s.Nombre
         txtCodigo.Text = s.Codigo
-        If s.SucursalId.HasValue Then cboSucursal.SelectedValue = s.SucursalId.Value
+        If s.SucursalId.HasValue Then cboSucursal.SelectedValue = s.SucursalId.Value Else cboSucursal.SelectedIndex = -1
         chkTodasSucursales.Checked = s.AccesoTodasSucursales
         chkActivo.Checked = s.Activo
         ' The button label shows the action a click will take, which is the opposite of the
