@@ -62,11 +62,11 @@ Public Class TerminalesCajaForm
         ' GridSeleccion maps a null forma_pago_id back to this row.
         opciones.Rows.Add(0, "(todas las formas)")
         For Each fila As DataRow In formas.Rows
-            If CStr(If(fila("codigo"), "")) = "EFE" Then Continue For
+            If fila("codigo").ToString() = "EFE" Then Continue For
             ' Each filter is skipped when the catalog lacks that column. A missing "activo"
             ' value counts as active.
-            If formas.Columns.Contains("es_credito") AndAlso Convert.ToBoolean(If(fila("es_credito"), False)) Then Continue For
-            If formas.Columns.Contains("activo") AndAlso Not Convert.ToBoolean(If(fila("activo"), True)) Then Continue For
+            If formas.Columns.Contains("es_credito") AndAlso Not IsDBNull(fila("es_credito")) AndAlso Convert.ToBoolean(fila("es_credito")) Then Continue For
+            If formas.Columns.Contains("activo") AndAlso Not IsDBNull(fila("activo")) AndAlso Not Convert.ToBoolean(fila("activo")) Then Continue For
             opciones.Rows.Add(Convert.ToInt32(fila("id")), CStr(fila("nombre")))
         Next
         cboFormaPago.DisplayMember = "nombre"
@@ -81,7 +81,7 @@ Public Class TerminalesCajaForm
         ' warning.
         Dim soloBanco As DataTable = repos.Clone()
         For Each fila As DataRow In repos.Rows
-            If String.Equals(CStr(If(fila("tipo"), "")), "BANCO", StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(fila("tipo").ToString(), "BANCO", StringComparison.OrdinalIgnoreCase) Then
                 soloBanco.ImportRow(fila)
             End If
         Next
@@ -168,17 +168,17 @@ Public Class TerminalesCajaForm
         txtComisionPct.Text = If(esOverride, Convert.ToDecimal(fila("comision_efectiva")).ToString("N4"), "")
         txtComisionFija.Text = If(esOverride, Convert.ToDecimal(fila("comision_fija")).ToString("N2"), "")
         txtComisionIva.Text = If(esOverride, Convert.ToDecimal(fila("comision_iva_tasa")).ToString("N2"), "")
-        chkActivo.Checked = Convert.ToBoolean(fila("activo"))
+        chkActivo.Checked = Not IsDBNull(fila("activo")) AndAlso Convert.ToBoolean(fila("activo"))
         chkDefault.Checked = (fila.Row.Table.Columns.Contains("es_default") AndAlso
-                              Convert.ToBoolean(If(fila("es_default"), False)))
+                              Not IsDBNull(fila("es_default")) AndAlso Convert.ToBoolean(fila("es_default")))
         Dim proveedor As String = If(fila.Row.Table.Columns.Contains("proveedor"),
-                                     CStr(If(fila("proveedor"), "MANUAL")), "MANUAL")
+                                     If(IsDBNull(fila("proveedor")), "MANUAL", CStr(fila("proveedor"))), "MANUAL")
         ' A provider that is not in the list, for example when the acquirers failed to load,
-        ' leaves no selection. The form falls back to MANUAL, which Guardar would then store.
+        ' leaves no selection. It is then added to the list, so Guardar keeps storing it.
         cboProveedor.SelectedItem = proveedor
-        If cboProveedor.SelectedIndex < 0 Then cboProveedor.SelectedIndex = 0
+        If cboProveedor.SelectedIndex < 0 Then cboProveedor.SelectedIndex = cboProveedor.Items.Add(proveedor)
         txtSerial.Text = If(fila.Row.Table.Columns.Contains("serial_pos"),
-                            CStr(If(fila("serial_pos"), "")), "")
+                            If(IsDBNull(fila("serial_pos")), "", CStr(fila("serial_pos"))), "")
     End Sub
 
     Private Sub Guardar(sender As Object, e As EventArgs)
@@ -198,6 +198,7 @@ Public Class TerminalesCajaForm
                 Convert.ToInt32(cboRepositorio.SelectedValue),
                 txtAfiliacion.Text, comisionPct, LeerDecimalOpcional(txtComisionFija, "cuota fija"),
                 LeerDecimalOpcional(txtComisionIva, "IVA de la comision"), chkActivo.Checked, chkDefault.Checked)
+            terminalId = id
             ' This uses the id returned by GuardarTerminal, because a new terminal has no id
             ' until then. If this call fails, the terminal row is already saved and the grid
             ' is not reloaded.
