@@ -11,6 +11,7 @@ Public Class TicketsUtilidadForm
     Private ReadOnly filtro As String
     Private tickets As DataTable
     Private ticketPedido As Long
+    Private ReadOnly negritas As New Dictionary(Of Font, Font)
 
     Public Sub New(dias As Integer, forma As String, fecha As Date?)
         Dim efecto = If(dias = 1, "hoy", $"ultimos {dias} dias")
@@ -78,6 +79,12 @@ Public Class TicketsUtilidadForm
         ' Loading waits until the form is visible, so "Cargando…" shows and the warning box has an
         ' owner window.
         AddHandler Shown, Sub() Cargar(dias, forma, fecha)
+        AddHandler Disposed, Sub()
+                                 For Each f In negritas.Values
+                                     f.Dispose()
+                                 Next
+                                 negritas.Clear()
+                             End Sub
         ConteoGrid.NoAplica(Me)
         AplicarTema(Me)
     End Sub
@@ -111,7 +118,12 @@ Public Class TicketsUtilidadForm
         ' TOTAL row, are not Decimal and are never painted.
         If (col <> "Utilidad" AndAlso col <> "% utilidad") OrElse Not TypeOf e.Value Is Decimal OrElse CDec(e.Value) >= 0 Then Return
         e.CellStyle.ForeColor = Color.Firebrick
-        e.CellStyle.Font = New Font(g.Font, FontStyle.Bold)
+        Dim negrita As Font = Nothing
+        If Not negritas.TryGetValue(g.Font, negrita) Then
+            negrita = New Font(g.Font, FontStyle.Bold)
+            negritas(g.Font) = negrita
+        End If
+        e.CellStyle.Font = negrita
     End Sub
 
     Private Sub Cargar(dias As Integer, forma As String, fecha As Date?)
