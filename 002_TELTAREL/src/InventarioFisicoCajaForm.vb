@@ -205,7 +205,9 @@ Public Class InventarioFisicoCajaForm
             Next
             ' This button is never shown. It only lets Escape close with Cancel, which leaves
             ' elegida as Nothing and the caller adds nothing.
-            selector.CancelButton = New Button() With {.DialogResult = DialogResult.Cancel}
+            Dim botonCancelar As New Button() With {.DialogResult = DialogResult.Cancel, .Left = -200, .Top = -200, .TabStop = False}
+            selector.Controls.Add(botonCancelar)
+            selector.CancelButton = botonCancelar
             TemaVisual.AplicarTema(selector)
             selector.ShowDialog(Me)
         End Using

@@ -99,7 +99,9 @@ Public Class InventariosCajaForm
         Next
         ' Height is 16 plus 92 per button, so two options give 200.
         ClientSize = New Size(ClientSize.Width, y)
-        CancelButton = New Button With {.DialogResult = DialogResult.Cancel}
+        Dim btnCancelar As New Button With {.DialogResult = DialogResult.Cancel, .Left = -200, .Top = -200, .TabStop = False}
+        Controls.Add(btnCancelar)
+        CancelButton = btnCancelar
     End Sub
 
     Public Property Eleccion As String = ""

@@ -254,7 +254,9 @@ Public Class TraspasosCajaForm
         Next
         ' The height is recomputed from the laid-out cards, replacing the provisional 100.
         Me.ClientSize = New Size(Me.ClientSize.Width, y)
-        Me.CancelButton = New Button With {.DialogResult = DialogResult.Cancel}
+        Dim btnCancelar As New Button With {.DialogResult = DialogResult.Cancel, .Left = -200, .Top = -200, .TabStop = False}
+        Me.Controls.Add(btnCancelar)
+        Me.CancelButton = btnCancelar
         TemaVisual.AplicarTema(Me)
     End Sub
 
