@@ -334,7 +334,7 @@ Public Class TurnosConfigForm
             Dim eraNueva = f.Id = 0
             f.Id = ClienteApi.TurnosGuardarServicio(f)
             Aviso("Guardado.")
-            If eraNueva Then Recargar()
+            If eraNueva Then BeginInvoke(New MethodInvoker(AddressOf Recargar))
         Catch ex As Exception
             Falla(ex)
         End Try
@@ -351,7 +351,7 @@ Public Class TurnosConfigForm
             Dim eraNuevo = p.Id = 0
             p.Id = ClienteApi.TurnosGuardarPuesto(p)
             Aviso("Guardado.")
-            If eraNuevo Then Recargar()
+            If eraNuevo Then BeginInvoke(New MethodInvoker(AddressOf Recargar))
         Catch ex As Exception
             Falla(ex)
         End Try
@@ -379,7 +379,7 @@ Public Class TurnosConfigForm
             Dim eraNuevo = b.Id = 0
             b.Id = ClienteApi.TurnosGuardarBoton(dto)
             Aviso("Guardado.")
-            If eraNuevo Then Recargar()
+            If eraNuevo Then BeginInvoke(New MethodInvoker(AddressOf Recargar))
         Catch ex As Exception
             Falla(ex)
         End Try
