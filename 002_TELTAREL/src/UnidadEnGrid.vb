@@ -83,9 +83,9 @@ Public Module UnidadEnGrid
 
         ' Si el form trae su propio selector, lo usa.
         If abrirSelector IsNot Nothing Then
-            ' A custom selector receives only the row index; cost conversion and alCambiar are
-            ' skipped here.
-            abrirSelector.Invoke(rowIndex)
+            ' A custom selector receives only the row's index in the table; cost conversion and
+            ' alCambiar are skipped here.
+            abrirSelector.Invoke(row.Table.Rows.IndexOf(row))
             Exit Sub
         End If
 
@@ -276,11 +276,13 @@ Public Module UnidadEnGrid
     End Function
 
     Private Function FilaDe(grid As DataGridView, rowIndex As Integer) As DataRow
-        ' The row index is used directly as the DataTable position. Any other DataSource returns
-        ' Nothing, and the helper then does nothing.
+        ' The row index is resolved through the grid row's bound item, so sorting is respected. Any
+        ' other DataSource returns Nothing, and the helper then does nothing.
         Dim dt = TryCast(grid.DataSource, DataTable)
-        If dt Is Nothing OrElse rowIndex < 0 OrElse rowIndex >= dt.Rows.Count Then Return Nothing
-        Return dt.Rows(rowIndex)
+        If dt Is Nothing OrElse rowIndex < 0 OrElse rowIndex >= grid.Rows.Count Then Return Nothing
+        Dim drv = TryCast(grid.Rows(rowIndex).DataBoundItem, DataRowView)
+        If drv Is Nothing Then Return Nothing
+        Return drv.Row
     End Function
 
     Private Function Texto(fila As DataRow, columna As String) As String
