@@ -185,7 +185,9 @@ Public Class GrabadoresVideoForm
         If c Is Nothing Then Return
         ConElegido(Sub(id)
                        Using ms As New MemoryStream(ClienteApi.FotoCanalGrabador(id, c.Canal.Canal))
-                           foto.Image = New Bitmap(Image.FromStream(ms))
+                           Using decodificada = Image.FromStream(ms)
+                               foto.Image = New Bitmap(decodificada)
+                           End Using
                        End Using
                    End Sub)
     End Sub

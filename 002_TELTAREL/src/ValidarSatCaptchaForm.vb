@@ -176,7 +176,9 @@ Public Class ValidarSatCaptchaForm
         ' is disposed only after the new one is in place.
         Dim anterior = pic.Image
         Using ms As New System.IO.MemoryStream(Convert.FromBase64String(base64))
-            pic.Image = New Drawing.Bitmap(Drawing.Image.FromStream(ms))
+            Using decodificada = Drawing.Image.FromStream(ms)
+                pic.Image = New Drawing.Bitmap(decodificada)
+            End Using
         End Using
         anterior?.Dispose()
     End Sub
