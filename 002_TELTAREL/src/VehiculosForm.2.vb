@@ -176,6 +176,6 @@ Public Class VehiculosForm
         Return If(cbo.SelectedValue Is Nothing OrElse TypeOf cbo.SelectedValue Is DataRowView, CObj(DBNull.Value), cbo.SelectedValue)
     End Function
     Private Shared Sub SetCombo(cbo As ComboBox, valor As Object)
-        If valor IsNot Nothing AndAlso Not IsDBNull(valor) Then cbo.SelectedValue = valor
+        If valor IsNot Nothing AndAlso Not IsDBNull(valor) Then cbo.SelectedValue = valor Else cbo.SelectedIndex = -1
     End Sub
 End Class
