@@ -271,6 +271,14 @@ Public Class VehiculosForm
             Return
         End If
 
+        Dim anioTmp As Integer, kmTmp As Decimal, pesoTmp As Decimal
+        If (Not String.IsNullOrWhiteSpace(txtAnio.Text) AndAlso Not Integer.TryParse(txtAnio.Text, anioTmp)) OrElse
+           (Not String.IsNullOrWhiteSpace(txtKilometraje.Text) AndAlso Not Decimal.TryParse(txtKilometraje.Text, kmTmp)) OrElse
+           (Not String.IsNullOrWhiteSpace(txtPesoBrutoVehicular.Text) AndAlso Not Decimal.TryParse(txtPesoBrutoVehicular.Text, pesoTmp)) Then
+            MessageBox.Show("Anio, kilometraje y peso bruto deben ser numericos.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
+
         ' An empty hidden id means insert, and 0 is sent as the id. Once the returned id is
         ' written back, a second save updates the same row instead of inserting again.
         Dim nuevo = String.IsNullOrWhiteSpace(txtId.Text)
@@ -354,6 +362,8 @@ Public Class VehiculosForm
     Private Shared Sub SetCombo(cbo As ComboBox, valor As Object)
         If valor IsNot Nothing AndAlso Not IsDBNull(valor) Then
             cbo.SelectedValue = valor
+        Else
+            cbo.SelectedIndex = -1
         End If
     End Sub
 
