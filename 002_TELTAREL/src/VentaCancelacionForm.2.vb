@@ -75,8 +75,8 @@ Public Class VentaCancelacionForm
         grid.DataSource = dt
         If grid.Columns.Contains("id") Then grid.Columns("id").Visible = False
         If grid.Columns.Contains("tipo") Then grid.Columns("tipo").HeaderText = "Tipo"
-        ' Disabled after every search. Only GridSeleccion turns it back on.
-        btnCancelar.Enabled = False
+        ' Re-evaluated after every search from the row that the binding left selected.
+        GridSeleccion(grid, EventArgs.Empty)
 
         If dt.Rows.Count = 0 Then
             MessageBox.Show("No se encontro ningun documento con ese folio.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
