@@ -13,7 +13,7 @@ Partial Public Class VentaForm
             cboCliente.SelectedValue = busq.SelectedClienteId
             ' The combo may not take the id from the dialog; the warning depends on the combo's
             ' selected id differing from the one picked.
-            If ObtenerClienteSeleccionado() <> busq.SelectedClienteId Then
+            If Not Nullable.Equals(ObtenerClienteSeleccionado(), CType(busq.SelectedClienteId, Integer?)) Then
                 Dim motivo = ""
                 Try
                     Dim info = ClienteApi.ObtenerClienteInfoParaDocumento(busq.SelectedClienteId, Sesion.SucursalPrincipalID)
@@ -178,6 +178,7 @@ Partial Public Class VentaForm
             If busq.ShowDialog(Me) <> DialogResult.OK Then Return
             Try
                 cboSurtidor.SelectedValue = busq.SelectedSurtidorId
+                If ObtenerSurtidorSeleccionado().GetValueOrDefault() <> busq.SelectedSurtidorId Then Throw New InvalidOperationException()
             Catch
                 ' Covers a deliverer created inside the search dialog, which the current list does
                 ' not hold yet.
