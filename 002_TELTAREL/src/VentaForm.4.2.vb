@@ -335,9 +335,11 @@ Partial Public Class VentaForm
         If actualizandoGrid OrElse e.RowIndex < 0 Then Return
         Dim nombreColumna = grid.Columns(e.ColumnIndex).Name
         If nombreColumna <> "cantidad" AndAlso nombreColumna <> "precio_unitario" Then Return
-        ' The grid row index is used directly as a DataTable row index, so this relies on the grid
-        ' showing the table's rows in table order.
-        AplicarCambioCantidadOPrecio(detalle.Rows(e.RowIndex), nombreColumna)
+        ' The DataRow is taken from the grid row's bound item, so sorting or deleted rows do not
+        ' shift which row is updated.
+        Dim filaVista = TryCast(grid.Rows(e.RowIndex).DataBoundItem, DataRowView)
+        If filaVista Is Nothing Then Return
+        AplicarCambioCantidadOPrecio(filaVista.Row, nombreColumna)
     End Sub
 
 #End Region

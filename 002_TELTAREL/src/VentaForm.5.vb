@@ -358,7 +358,9 @@ Partial Public Class VentaForm
         Dim nombreColumna As String = grid.Columns(e.ColumnIndex).Name
         If nombreColumna <> "cantidad" AndAlso nombreColumna <> "precio_unitario" Then Return
 
-        AplicarCambioCantidadOPrecio(detalle.Rows(e.RowIndex), nombreColumna)
+        Dim filaVista = TryCast(grid.Rows(e.RowIndex).DataBoundItem, DataRowView)
+        If filaVista Is Nothing Then Return
+        AplicarCambioCantidadOPrecio(filaVista.Row, nombreColumna)
     End Sub
 
 #End Region
