@@ -355,13 +355,20 @@ Partial Public Class VentaForm
                 If medida.Height <= hueco.Height AndAlso medida.Width <= hueco.Width Then
                     ' The font is copied because the Using block disposes fuente on exit, and the
                     ' label must not keep a disposed font.
-                    lblArticuloSeleccionado.Font = New Font(fuente, FontStyle.Bold)
+                    AsignarFuenteArticulo(New Font(fuente, FontStyle.Bold))
                     Exit Sub
                 End If
             End Using
         Next
         ' If not even 14 points fits, 14 is used and the text may be cut off.
-        lblArticuloSeleccionado.Font = New Font("Segoe UI", 14, FontStyle.Bold)
+        AsignarFuenteArticulo(New Font("Segoe UI", 14, FontStyle.Bold))
+    End Sub
+
+    Private Sub AsignarFuenteArticulo(nueva As Font)
+        Dim anterior As Font = lblArticuloSeleccionado.Font
+        lblArticuloSeleccionado.Font = nueva
+        If anterior IsNot Nothing AndAlso anterior IsNot nueva AndAlso anterior IsNot Control.DefaultFont AndAlso
+            anterior IsNot lblArticuloSeleccionado.Parent?.Font Then anterior.Dispose()
     End Sub
 
     Private Sub AbrirBusquedaTactil()

@@ -199,6 +199,7 @@ Partial Public Class VentaForm
             If busqueda.ShowDialog(Me) <> DialogResult.OK Then Return
             Try
                 cboSurtidor.SelectedValue = busqueda.SelectedSurtidorId
+                If ObtenerSurtidorSeleccionado().GetValueOrDefault() <> busqueda.SelectedSurtidorId Then Throw New InvalidOperationException()
             Catch
                 ' Surtidor creado sobre la marcha; el combo se recarga y se elige.
                 CargarSurtidores()
@@ -368,13 +369,20 @@ Partial Public Class VentaForm
                 Dim medido = TextRenderer.MeasureText(texto, fuente, disponible, TextFormatFlags.WordBreak)
                 If medido.Height <= disponible.Height AndAlso medido.Width <= disponible.Width Then
                     ' A new Font is made because fuente is disposed when the Using block ends.
-                    lblArticuloSeleccionado.Font = New Font(fuente, FontStyle.Bold)
+                    AsignarFuenteArticulo(New Font(fuente, FontStyle.Bold))
                     Exit Sub
                 End If
             End Using
         Next
         ' If nothing fits, 14 points is used even though the text may overflow.
-        lblArticuloSeleccionado.Font = New Font("Segoe UI", 14, FontStyle.Bold)
+        AsignarFuenteArticulo(New Font("Segoe UI", 14, FontStyle.Bold))
+    End Sub
+
+    Private Sub AsignarFuenteArticulo(nueva As Font)
+        Dim anterior As Font = lblArticuloSeleccionado.Font
+        lblArticuloSeleccionado.Font = nueva
+        If anterior IsNot Nothing AndAlso anterior IsNot nueva AndAlso anterior IsNot Control.DefaultFont AndAlso
+            anterior IsNot lblArticuloSeleccionado.Parent?.Font Then anterior.Dispose()
     End Sub
 
     Private Sub AbrirBusquedaTactil()
