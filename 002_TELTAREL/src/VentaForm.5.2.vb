@@ -29,6 +29,7 @@ Partial Public Class VentaForm
         Try
             CargarProductos()
         Catch ex As Exception
+            MessageBox.Show(Me, "No se pudieron cargar los productos: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
         txtCantidad.Focus()
@@ -241,6 +242,7 @@ Partial Public Class VentaForm
         ' The client is set before the warehouse check. Without a warehouse the method returns
         ' with the sale cleared and no rows loaded.
         If Not FijarCliente(ticket.ClienteId) Then
+            cboCliente.SelectedIndex = 0
             ticket.Avisos.Add("El cliente del ticket ya no esta disponible: la venta queda a Publico en general.")
         End If
         Dim almacen = ObtenerAlmacenSeleccionado()
@@ -306,6 +308,7 @@ Partial Public Class VentaForm
         Get
             ' Invariant culture with four decimals, so 12.5 and 25 print as "12.5000/25.0000".
             Return String.Join(" ; ", detalle.Rows.Cast(Of DataRow) _
+                .Where(Function(f) f.RowState <> DataRowState.Deleted) _
                 .Select(Function(f) Convert.ToDecimal(f("precio_unitario")).ToString("0.0000", Globalization.CultureInfo.InvariantCulture) &
                                     "/" & Convert.ToDecimal(f("total_linea")).ToString("0.0000", Globalization.CultureInfo.InvariantCulture)))
         End Get
