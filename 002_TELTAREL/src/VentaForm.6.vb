@@ -276,6 +276,7 @@ Partial Public Class VentaForm
         LimpiarVentaSinCobrar()
         If Not FijarCliente(ticket.ClienteId) Then
             ' El cliente vuelve a Publico general y se avisa.
+            cboCliente.SelectedIndex = 0
             ticket.Avisos.Add("El cliente del ticket ya no esta disponible: la venta queda a Publico en general.")
         End If
 
