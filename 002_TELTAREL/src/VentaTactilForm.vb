@@ -84,6 +84,8 @@ Public Class VentaTactilForm
     Private modoTicketsCaja As String = "SERVIDOR"
     ' Ficha de autorización de bajo costo con la que se vende este carrito.
     Private fichaBajoCosto As String = Nothing
+    ' True cuando la ultima llamada a FijarCantidad aplico la cantidad al renglon.
+    Private cantidadAplicada As Boolean
 
 #Region "Pantalla"
 
@@ -507,12 +509,14 @@ Public Class VentaTactilForm
         If mdi IsNot Nothing Then
             Dim llevarABordes As Action =
                 Sub()
-                    ' The handler stays attached to the MDI client after this form closes, so it
-                    ' must not touch a disposed form.
+                    ' The handler is detached from the MDI client when this form closes; until
+                    ' then it must not touch a disposed form.
                     If IsDisposed Then Return
                     Me.Bounds = New Rectangle(Point.Empty, mdi.ClientSize)
                 End Sub
-            AddHandler mdi.SizeChanged, Sub() llevarABordes()
+            Dim alCambiarMdi As EventHandler = Sub() llevarABordes()
+            AddHandler mdi.SizeChanged, alCambiarMdi
+            AddHandler FormClosed, Sub() RemoveHandler mdi.SizeChanged, alCambiarMdi
             llevarABordes()
         End If
         ' Las acciones angostas miden 64; el resto reparte lo que queda del ancho.
@@ -930,6 +934,7 @@ Public Class VentaTactilForm
     ''' pedir el precio para la nueva cantidad.
     ''' </summary>
     Private Sub FijarCantidad(indice As Integer, nueva As Decimal)
+        cantidadAplicada = False
         If indice < 0 OrElse indice >= carrito.Count Then Return
         With carrito(indice)
             ' Any edit drops the saved-price comparison and the server notice that came with a
@@ -970,6 +975,7 @@ Public Class VentaTactilForm
         ' combined quantity.
         renglon.Precio = ClienteApi.ObtenerPrecioParaCantidadEnUnidad(renglon.ArticuloId, Sesion.SucursalPrincipalID, listaPrecioId, nueva, renglon.UnidadId, clienteId)
         RepreciarHermanos(renglon)
+        cantidadAplicada = True
         RecalcularYRepintar()
     End Sub
 
@@ -1479,10 +1485,21 @@ Public Class VentaTactilForm
         ' An index of -1, or one no longer in the cart, adds a new row instead.
         If indice >= 0 AndAlso indice < carrito.Count Then
             ' Edición o cambio de presentación de un renglón ya en el carrito.
+            Dim editado = carrito(indice)
+            Dim unidadAnterior = editado.UnidadId
+            Dim codigoAnterior = editado.UnidadCodigo
+            Dim listaBaseAnterior = editado.PrecioListaBase
             carrito(indice).UnidadId = unidadId
             carrito(indice).UnidadCodigo = unidadCodigo
             carrito(indice).PrecioListaBase = ClienteApi.ObtenerPrecioParaCantidadEnUnidad(carrito(indice).ArticuloId, Sesion.SucursalPrincipalID, listaPrecioId, 1, unidadId, clienteId)
             FijarCantidad(indice, cantidad)
+            If Not cantidadAplicada Then
+                ' Sin existencia para la nueva cantidad: el renglon vuelve a su presentacion.
+                editado.UnidadId = unidadAnterior
+                editado.UnidadCodigo = codigoAnterior
+                editado.PrecioListaBase = listaBaseAnterior
+                RepintarCarrito()
+            End If
         Else
             Dim info = ClienteApi.ObtenerInfoParaRenglonVenta(numArticuloId)
             If info IsNot Nothing Then AgregarAlCarrito(numArticuloId, info, unidadId, unidadCodigo, cantidad)
