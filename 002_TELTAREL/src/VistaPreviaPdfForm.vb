@@ -121,12 +121,12 @@ Partial Public Class VistaPreviaPdfForm
 
     Private Sub PintarPagina(sender As Object, e As PrintPageEventArgs)
         Dim pag = paginas(indiceImpresion)
-        Dim area As RectangleF = e.PageBounds
-        ' Fits the whole page on the sheet, which ignores margins. For example, a 1700x2200 page
-        ' on an 850x1100 sheet uses a factor of 0.5.
+        Dim area As RectangleF = e.Graphics.VisibleClipBounds
+        ' Fits the whole page in the printable area, which ignores the document margins. For
+        ' example, a 1700x2200 page on an 850x1100 area uses a factor of 0.5.
         Dim factor As Single = Math.Min(area.Width / pag.Width, area.Height / pag.Height)
         Dim w = pag.Width * factor, h = pag.Height * factor
-        e.Graphics.DrawImage(pag, (area.Width - w) / 2, (area.Height - h) / 2, w, h)
+        e.Graphics.DrawImage(pag, area.X + (area.Width - w) / 2, area.Y + (area.Height - h) / 2, w, h)
         indiceImpresion += 1
         e.HasMorePages = indiceImpresion < paginas.Count
     End Sub
