@@ -204,6 +204,9 @@ Public Class WhatsAppConsentimientoForm
         ' it stay saved, and Cargar is skipped, leaving the grid as it was.
         Try
             For Each consentimiento In seleccionados
+                Dim estadoAnterior = consentimiento.Estado
+                Dim origenAnterior = consentimiento.Origen
+                Dim textoAnterior = consentimiento.Texto
                 consentimiento.Estado = estado
                 ' PANTALLA records that the change came from this screen rather than some other
                 ' source.
@@ -211,7 +214,14 @@ Public Class WhatsAppConsentimientoForm
                 ' A BAJA gets a fixed note instead of the consent wording, so each saved record
                 ' holds text that matches its state.
                 consentimiento.Texto = If(estado = "ACEPTADO", TextoConsentimiento, "Baja registrada desde la pantalla de consentimiento.")
-                ClienteApi.GuardarConsentimientoWhatsApp(consentimiento)
+                Try
+                    ClienteApi.GuardarConsentimientoWhatsApp(consentimiento)
+                Catch
+                    consentimiento.Estado = estadoAnterior
+                    consentimiento.Origen = origenAnterior
+                    consentimiento.Texto = textoAnterior
+                    Throw
+                End Try
             Next
             Cargar()
             ' This is reached only when every save succeeded, so the full selection count is
