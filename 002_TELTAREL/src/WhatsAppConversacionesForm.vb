@@ -15,6 +15,7 @@ Partial Public Class WhatsAppConversacionesForm
     Private conversaciones As List(Of WhatsAppPanelPos.ConversacionDTO) = New List(Of WhatsAppPanelPos.ConversacionDTO)()
     Private detalle As WhatsAppPanelPos.DetalleConversacionDTO
     Private comprobanteMostrado As Long
+    Private fuenteNegrita As System.Drawing.Font
 
     Public Sub New()
         Text = "TELTAREL - Conversaciones de WhatsApp"
@@ -109,11 +110,11 @@ Partial Public Class WhatsAppConversacionesForm
         Controls.Add(split)
         ' Splitter distances are set on Shown, once the form has its real size. A distance outside
         ' the panel limits throws, and swallowing it leaves the default split so the form still
-        ' opens. For example, a 1000-wide abajoIz gives 550.
+        ' opens. For example, a 1000-high abajoIz gives 550.
         AddHandler Shown, Sub()
                               Try
                                   split.SplitterDistance = 520
-                                  abajoIz.SplitterDistance = CInt(abajoIz.Width * 0.55)
+                                  abajoIz.SplitterDistance = CInt(abajoIz.Height * 0.55)
                               Catch
                               End Try
                           End Sub
@@ -123,6 +124,11 @@ Partial Public Class WhatsAppConversacionesForm
         CargarCanales()
         CargarLista()
         CambiosEnVivo.SoloF5(Me, AddressOf CargarLista)
+        AddHandler Disposed, Sub()
+                                 If fuenteNegrita IsNot Nothing Then
+                                     fuenteNegrita.Dispose()
+                                 End If
+                             End Sub
     End Sub
 
     Private Function Columna(nombre As String, titulo As String, ancho As Integer) As DataGridViewTextBoxColumn
@@ -170,7 +176,10 @@ Partial Public Class WhatsAppConversacionesForm
             ' identifique.
             If conv.RequiereAtencion Then
                 gridConv.Rows(idx).DefaultCellStyle.BackColor = System.Drawing.Color.FromArgb(255, 249, 219)
-                gridConv.Rows(idx).DefaultCellStyle.Font = New System.Drawing.Font(gridConv.Font, FontStyle.Bold)
+                If fuenteNegrita Is Nothing Then
+                    fuenteNegrita = New System.Drawing.Font(gridConv.Font, FontStyle.Bold)
+                End If
+                gridConv.Rows(idx).DefaultCellStyle.Font = fuenteNegrita
             End If
             If conv.ClienteId = 0 Then
                 gridConv.Rows(idx).Cells("cliente").Style.ForeColor = System.Drawing.Color.Firebrick
