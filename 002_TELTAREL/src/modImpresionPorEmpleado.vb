@@ -99,6 +99,7 @@ Public Module modImpresionPorEmpleado
                                       numeroPagina += 1
 
                                       Dim y As Single = modEncabezadoImpreso.Dibujar(ev.Graphics, ev.MarginBounds, titulo, subtitulo, numeroPagina, 0)
+                                      Dim yInicioPagina As Single = y
                                       Dim izquierda As Single
                                       Dim derecha As Single
 
@@ -123,7 +124,7 @@ Public Module modImpresionPorEmpleado
 
                                               ' The current block stays at this index, so the next
                                               ' page starts with it.
-                                              If y + alto > ev.MarginBounds.Bottom Then
+                                              If y + alto > ev.MarginBounds.Bottom AndAlso y > yInicioPagina Then
                                                   ev.HasMorePages = True
                                                   Return
                                               End If
