@@ -13,6 +13,9 @@ Namespace TELTAREL
 
         Public Const Permiso As String = "sisApiTokens"
 
+        ''' <summary>Serializa la emision para que la llave mas nueva sea la recien emitida.</summary>
+        Private ReadOnly _candadoEmitir As New Object()
+
         Private Function SoloPersonaConPermiso() As IResult
             If Sesion.EsIntegracion Then
                 Return Results.Json(
@@ -50,6 +53,7 @@ Namespace TELTAREL
                                                                Dim etiqueta As String = If(req?.Etiqueta, "").Trim()
                                                                If etiqueta = "" Then Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "Ponle un nombre a la llave (para quien es o para que sirve): sin eso, el dia que haya cinco nadie sabra cual revocar."})
                                                                Try
+                                                                   SyncLock _candadoEmitir
                                                                    Dim token As String = ApiTokenServidor.Generar(etiqueta)
                                                                    Dim id As String = ApiTokenServidor.Listar().
                                                                    Where(Function(t) Not t.RevocadoEn.HasValue).
@@ -60,6 +64,7 @@ Namespace TELTAREL
                                                                    Catch
                                                                    End Try
                                                                    Return Results.Ok(New ApiTokenGeneradoDTO With {.Id = If(id, ""), .Token = token})
+                                                                   End SyncLock
                                                                Catch ex As Exception
                                                                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                                End Try

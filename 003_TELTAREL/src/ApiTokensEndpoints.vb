@@ -12,6 +12,9 @@ Namespace TELTAREL
 
         Public Const Permiso As String = "sisApiTokens"
 
+        ''' <summary>Serializa la emision para que la llave mas nueva sea la recien emitida.</summary>
+        Private ReadOnly _candadoEmitir As New Object()
+
         ''' <summary>Rechaza a las integraciones; lo demas lo decide PermisosApi con el permiso del modulo.</summary>
         Private Function SoloPersonaConPermiso() As IResult
             ' Integrations are rejected before the permission check, so holding the permission
@@ -63,6 +66,7 @@ Namespace TELTAREL
                     If etiqueta = "" Then Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "Ponle un nombre a la llave (para quien es o para que sirve): sin eso, el dia que haya cinco nadie sabra cual revocar."})
 
                     Try
+                        SyncLock _candadoEmitir
                         Dim token = ApiTokenServidor.Generar(etiqueta)
                         ' Generar returns only the token, so the new key's id is taken as the
                         ' newest unrevoked one. If none is found, the response carries an empty
@@ -75,6 +79,7 @@ Namespace TELTAREL
                         Try : Bitacora.RegistrarBitacora("GENERAR_API_TOKEN", "api_token", nueva, "Llave de automatizacion: " & etiqueta) : Catch : End Try
 
                         Return Results.Ok(New ApiTokenGeneradoDTO With {.Id = If(nueva, ""), .Token = token})
+                        End SyncLock
                     Catch ex As Exception
                         Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                     End Try
