@@ -35,7 +35,8 @@ Public Module BorradoresEndpoints
             Function(req As BorradorAccionRequestDTO) As IResult
                 If Sesion.UsuarioActualID = 0 Then Return Results.Unauthorized()
                 Try
-                    Return Results.Ok(New ResultadoSimpleDTO With {.Exito = BorradoresDocumentoPos.Descartar(req.Id), .Mensaje = "Borrador descartado."})
+                    Dim descartado As Boolean = BorradoresDocumentoPos.Descartar(req.Id)
+                    Return Results.Ok(New ResultadoSimpleDTO With {.Exito = descartado, .Mensaje = If(descartado, "Borrador descartado.", "No se pudo descartar el borrador.")})
                 Catch ex As Exception
                     Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                 End Try
