@@ -113,6 +113,7 @@ Public Module BusquedaEndpoints
                                                                               " WHERE " & If(incluirInactivos.GetValueOrDefault(), "1=1", "c.activo=true") &
                                                                               If(empresaId.HasValue AndAlso empresaId.Value > 0, " AND c.empresa_id=@empresa", "") &
                                                                               whereCliente &
+                                                                              If(limitarSucursalId.HasValue AndAlso limitarSucursalId.Value > 0, " AND (c.sucursal_id IS NULL OR c.sucursal_id=@sucursal)", "") &
                                                                               If(soloConSaldo.GetValueOrDefault(), " AND EXISTS (SELECT 1 FROM ven_documentos d INNER JOIN ven_tipos_documento t ON t.id=d.tipo_documento_id WHERE d.cliente_id=c.id AND t.afecta_cxc_cxp=true AND t.naturaleza='CARGO' AND d.estatus='ABIERTO' AND d.saldo>0)", "") &
                                                                               " AND " & condTexto &
                                                                               " ORDER BY " & If(soloConSaldo.GetValueOrDefault(), "saldo DESC, c.nombre", "c.nombre") &
@@ -124,6 +125,9 @@ Public Module BusquedaEndpoints
                                                          ' both.
                                                          If empresaId.HasValue AndAlso empresaId.Value > 0 Then
                                                              daCli.SelectCommand.Parameters.AddWithValue("@empresa", empresaId.Value)
+                                                         End If
+                                                         If limitarSucursalId.HasValue AndAlso limitarSucursalId.Value > 0 Then
+                                                             daCli.SelectCommand.Parameters.AddWithValue("@sucursal", limitarSucursalId.Value)
                                                          End If
                                                          Dim dtCli As New DataTable()
                                                          daCli.Fill(dtCli)
