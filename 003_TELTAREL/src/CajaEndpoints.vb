@@ -75,6 +75,7 @@ Public Module CajaEndpoints
         'Turno para cobrar una DEVOLUCION A PROVEEDOR.
         app.MapGet("/api/caja/sesion-abierta-devolucion",
             Function(sucursalId As Integer, usuarioId As Integer) As IResult
+                usuarioId = UsuarioQuePuedeConsultar(usuarioId)
                 Return Results.Ok(CajaPos.ObtenerSesionAbiertaParaDevolucion(sucursalId, usuarioId))
             End Function)
 
@@ -570,6 +571,8 @@ Public Module CajaEndpoints
         'Sesion abierta del usuario en cualquier sucursal y equipo.
         app.MapGet("/api/caja/sesion-abierta-cualquier-lado",
             Function(usuarioId As Integer) As IResult
+                ' The cash supervisor of the branch checks each cashier before opening a till for them.
+                If Not CajaPos.EsSupervisorCaja(Sesion.UsuarioActualID, Sesion.SucursalPrincipalID) Then usuarioId = UsuarioQuePuedeConsultar(usuarioId)
                 Return Results.Ok(CajaPos.ObtenerSesionAbiertaDeUsuarioEnCualquierLado(usuarioId))
             End Function)
 
