@@ -73,6 +73,7 @@ Public Module CatalogoGenericoEndpoints
                                                        If Not TablasPermitidas.Contains(tabla) Then
                                                            Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "Tabla no permitida: " & tabla})
                                                        End If
+                                                       tabla = tabla.ToLowerInvariant()
 
                                                        Try
                                                            Using con = Conexion.ObtenerConexion()
@@ -234,7 +235,7 @@ Public Module CatalogoGenericoEndpoints
                                                                   ' Id 0 creates a row and a positive Id edits one;
                                                                   ' the returned id goes back to the client either
                                                                   ' way.
-                                                                  Dim id = CatalogosPos.GuardarCatalogoSimple(con, req.Tabla, req.Id, req.Campos, req.Activo)
+                                                                  Dim id = CatalogosPos.GuardarCatalogoSimple(con, req.Tabla.ToLowerInvariant(), req.Id, req.Campos, req.Activo)
                                                                   Return Results.Ok(New GuardarCatalogoSimpleResponseDTO With {.Id = id})
                                                               End Using
                                                           Catch ex As Exception
