@@ -61,7 +61,8 @@ Public Module CertificadoLan
                 ' en ese caso se vuelve a emitir ya firmado por la raiz.
                 Dim vigente = existente.NotAfter > DateTime.Now.AddDays(30)
                 Dim firmadoPorRaiz = String.Equals(existente.Issuer, raiz.Subject, StringComparison.Ordinal) AndAlso
-                    Not String.Equals(existente.Subject, existente.Issuer, StringComparison.Ordinal)
+                    Not String.Equals(existente.Subject, existente.Issuer, StringComparison.Ordinal) AndAlso
+                    FirmadoPor(existente, raiz)
                 If vigente AndAlso firmadoPorRaiz AndAlso CubreDirecciones(existente) Then
                     Return existente
                 End If
@@ -136,6 +137,17 @@ Public Module CertificadoLan
     Public Function RaizPublica(rutaCarpeta As String) As Byte()
         Using raiz = ObtenerOCrearRaiz(rutaCarpeta)
             Return raiz.Export(X509ContentType.Cert)
+        End Using
+    End Function
+
+    Private Function FirmadoPor(cert As X509Certificate2, raiz As X509Certificate2) As Boolean
+        Using cadena As New X509Chain()
+            cadena.ChainPolicy.RevocationMode = X509RevocationMode.NoCheck
+            cadena.ChainPolicy.VerificationFlags = X509VerificationFlags.AllowUnknownCertificateAuthority
+            cadena.ChainPolicy.ExtraStore.Add(raiz)
+            Return cadena.Build(cert) AndAlso cadena.ChainElements.Count > 1 AndAlso
+                String.Equals(cadena.ChainElements(cadena.ChainElements.Count - 1).Certificate.Thumbprint,
+                    raiz.Thumbprint, StringComparison.OrdinalIgnoreCase)
         End Using
     End Function
 
