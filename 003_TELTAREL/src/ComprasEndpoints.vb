@@ -262,6 +262,8 @@ Public Module ComprasEndpoints
 
         app.MapGet("/api/compras/reportes/por-articulo",
             Function(desde As Date, hasta As Date, filtro As String) As IResult
+                Dim bloqueo As IResult = PermisosApi.Denegado("cxpRepPorArticulo")
+                If bloqueo IsNot Nothing Then Return bloqueo
                 Return Results.Ok(DataTableJson.AJson(ReportesComprasPos.ObtenerComprasPorArticulo(desde, hasta, filtro)))
             End Function)
 
