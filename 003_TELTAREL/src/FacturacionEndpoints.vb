@@ -36,7 +36,7 @@ Public Module FacturacionEndpoints
             If denegado IsNot Nothing Then Return denegado
             ' Rejects a body whose UsuarioId is not the session user; otherwise a caller could
             ' stamp on another user's behalf.
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            Dim against = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
             If against IsNot Nothing Then Return against
             Try
                 ' El usuario puede cambiar el uso de CFDI, la forma y el metodo
