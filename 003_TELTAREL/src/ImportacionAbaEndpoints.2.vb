@@ -425,10 +425,14 @@ Public Module ImportacionAbaEndpoints
             '
             ' Si el archivo que se manda ya es la copia que dejo una
             ' importacion anterior y se pidio solo existencias, saldos o
-            ' fotos, se trabaja esa sin ir por la red de nuevo.
-            If (req.SoloFotos OrElse req.SoloExistencias OrElse req.SoloSaldos) AndAlso
+            ' fotos, se trabaja esa sin ir por la red de nuevo. Si es la copia
+            ' de aba-copia, tambien en la importacion completa.
+            If ((req.SoloFotos OrElse req.SoloExistencias OrElse req.SoloSaldos) AndAlso
                IO.Path.GetFullPath(t.Archivo).StartsWith(IO.Path.GetFullPath(CarpetaTrabajo),
-                                                         StringComparison.OrdinalIgnoreCase) Then
+                                                         StringComparison.OrdinalIgnoreCase)) OrElse
+               IO.Path.GetFullPath(t.Archivo).StartsWith(
+                   IO.Path.GetFullPath(System.IO.Path.Combine(CarpetaTrabajo, "aba-copia")) & IO.Path.DirectorySeparatorChar,
+                   StringComparison.OrdinalIgnoreCase) Then
                 archivoLocal = t.Archivo
                 Escribir(t, "Se usa la copia del .mdb que dejo la importacion anterior: " & archivoLocal)
             Else

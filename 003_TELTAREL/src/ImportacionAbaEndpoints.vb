@@ -425,11 +425,14 @@ Public Module ImportacionAbaEndpoints
 
             ' Un .mdb en red es lento. Se copia una sola vez al disco del
             ' servidor y se trabaja sobre esa copia.
-            If (req.SoloFotos OrElse req.SoloExistencias OrElse req.SoloSaldos) AndAlso
+            If ((req.SoloFotos OrElse req.SoloExistencias OrElse req.SoloSaldos) AndAlso
                Path.GetFullPath(t.Archivo).StartsWith(Path.GetFullPath(CarpetaTrabajo),
+                                                      StringComparison.OrdinalIgnoreCase)) OrElse
+               Path.GetFullPath(t.Archivo).StartsWith(Path.GetFullPath(Path.Combine(CarpetaTrabajo, "aba-copia")) & Path.DirectorySeparatorChar,
                                                       StringComparison.OrdinalIgnoreCase) Then
                 ' Ya es la copia que dejo la corrida anterior en esta misma
-                ' carpeta: no se vuelve a copiar.
+                ' carpeta (en aba-copia, tambien en la importacion completa):
+                ' no se vuelve a copiar.
                 copia = t.Archivo
                 Escribir(t, "Se usa la copia del .mdb que dejo la importacion anterior: " & copia)
             Else
