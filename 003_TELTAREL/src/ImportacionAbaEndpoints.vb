@@ -438,8 +438,8 @@ Public Module ImportacionAbaEndpoints
             Else
                 ' Removing the whole folder leaves exactly one .mdb in aba-copia. The fotos,
                 ' existencias and saldos endpoints take the first *.mdb they find there, so a
-                ' leftover file could be picked instead of this copy. A delete failure is ignored;
-                ' FileMode.Create below still overwrites a file of the same name.
+                ' leftover file could be picked instead of this copy. A leftover .mdb with another
+                ' name stops the run; FileMode.Create below still overwrites a file of the same name.
                 SyncLock _candado
                     t.Paso = "Copiando el archivo al servidor"
                 End SyncLock
@@ -450,6 +450,11 @@ Public Module ImportacionAbaEndpoints
                 End Try
                 Directory.CreateDirectory(carpetaCopia)
                 copia = Path.Combine(carpetaCopia, Path.GetFileName(t.Archivo))
+                For Each viejo In Directory.GetFiles(carpetaCopia, "*.mdb")
+                    If Not String.Equals(Path.GetFileName(viejo), Path.GetFileName(copia), StringComparison.OrdinalIgnoreCase) Then
+                        File.Delete(viejo)
+                    End If
+                Next
                 Dim sw = Stopwatch.StartNew()
                 Dim bytes As Long
                 ' Sharing ReadWrite and Delete lets the .mdb be opened while another program still
