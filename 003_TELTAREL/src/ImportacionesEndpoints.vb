@@ -206,7 +206,10 @@ Public Module ImportacionesEndpoints
 
                     ' Siembra los catálogos base sin importar nada: el proceso corre
                     ' la misma rutina que el flag CRBS01 y sale. No reinicia.
-                    Dim ejecutable As String = Process.GetCurrentProcess().MainModule.FileName
+                    Dim ejecutable As String
+                    Using actual As Process = Process.GetCurrentProcess()
+                        ejecutable = actual.MainModule.FileName
+                    End Using
                     ' The child is a fresh run of this same executable, started from the app's
                     ' base directory so it sees the same files as the service. The schema is
                     ' created by that child, not by this request.
@@ -236,7 +239,8 @@ Public Module ImportacionesEndpoints
                     ' The child is not awaited, so a 200 here only means the process started. Any
                     ' failure inside --preparar-base never reaches this response or the catch
                     ' block below.
-                    Process.Start(psi)
+                    Using hijo As Process = Process.Start(psi)
+                    End Using
 
                     ' Logged with id 0 because the new company only exists once the child
                     ' finishes. This entry is written even if the child later fails.
