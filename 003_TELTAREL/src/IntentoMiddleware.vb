@@ -66,17 +66,27 @@ Public Class IntentoMiddleware
             End Try
             context.Response.Body = salida
             ' Errors while storing or releasing are discarded so the handler's own result or
-            ' exception still reaches the client.
+            ' exception still reaches the client. A failed release is tried once more; a failed
+            ' store keeps the key, so a handler that already ran does not run again.
+            Dim liberar As Boolean = True
             Try
                 ' Bodies over 5 MB (5,242,880 bytes) are not stored; the key is released and a
                 ' repeat runs the handler again.
                 If exito AndAlso buffer.Length <= MaxCuerpo Then
+                    liberar = False
                     Await Terminar(llave, context.Response.StatusCode, context.Response.ContentType, buffer.ToArray())
                 Else
                     Await Soltar(llave)
                 End If
+                liberar = False
             Catch
             End Try
+            If liberar Then
+                Try
+                    Await Soltar(llave)
+                Catch
+                End Try
+            End If
             ' The handler's exception is rethrown with its original stack trace, and the buffered
             ' partial body is not sent.
             If errorHandler IsNot Nothing Then ExceptionDispatchInfo.Capture(errorHandler).Throw()
