@@ -38,6 +38,7 @@ Public Module MetasPagoEndpoints
             Function(req As GuardarMetaPagoRequestDTO) As IResult
                 Dim d = PermisosApi.Denegado({PermisoMetas})
                 If d IsNot Nothing Then Return d
+                If req Is Nothing Then Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "Falta la meta."})
                 ' The user id in the body must match the session before the goal is saved.
                 Dim dU = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
                 If dU IsNot Nothing Then Return dU
