@@ -26,7 +26,7 @@ Public Module PermisosApi
         ' Without a cash session, permisoCaja alone grants nothing: only the account permissions
         ' in permisos are checked.
         If cajaSesionId Is Nothing Then Return Denegado(permisos)
-        If Sesion.TienePermiso(permisoCaja) Then Return Nothing
+        If Sesion.TienePermiso(permisoCaja) OrElse permisos.Any(Function(p) Sesion.TienePermiso(p)) Then Return Nothing
         If Sesion.TienePermiso("posVenta") AndAlso CajaTieneAsignada(sucursalId, cajaSesionId.Value, operacion) Then Return Nothing
         ' The message lists the account permissions and then permisoCaja. For permisos ("a","b")
         ' and permisoCaja "c" it reads "a o b o c".
