@@ -294,6 +294,7 @@ Public Module PlantillasTicketEndpoints
                 End Using
             End Using
         Catch
+            Throw
         End Try
         Return 0
     End Function

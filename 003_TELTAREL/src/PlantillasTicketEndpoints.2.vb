@@ -337,8 +337,8 @@ Public Module PlantillasTicketEndpoints
     ' El documento real mas reciente del modulo, para simular el formato sin que el
     ' usuario tenga que escoger uno: siempre hay todo lo que necesita el ticket.
     Private Function PrimerDocumentoDeFormato(codigo As String) As Long
-        ' Any error or an empty result returns 0, which the caller shows as a message that there
-        ' is no document, not as an error.
+        ' An empty result returns 0, which the caller shows as a message that there is no
+        ' document; an error reaches the caller.
         Try
             Using cn = Conexion.ObtenerConexion()
                 cn.Open()
@@ -355,6 +355,7 @@ Public Module PlantillasTicketEndpoints
                 End Using
             End Using
         Catch
+            Throw
         End Try
         Return 0
     End Function
