@@ -109,7 +109,9 @@ Public Module SoporteRemotoEndpoints
         Sesion.Actual = New ContextoSesion With {.EsquemaEmpresa = bo.Esquema, .UsuarioActualID = bo.UsuarioId, .NombreUsuarioActual = bo.Usuario}
         Dim protocoloPedido = If(ctx.WebSockets.WebSocketRequestedProtocols.Contains("binary"), "binary", Nothing)
         Using ws = Await ctx.WebSockets.AcceptWebSocketAsync(protocoloPedido)
-            Dim ipCliente = If(ctx.Connection.RemoteIpAddress?.MapToIPv4().ToString(), "")
+            Dim ipRemota = ctx.Connection.RemoteIpAddress
+            If ipRemota IsNot Nothing AndAlso ipRemota.IsIPv4MappedToIPv6 Then ipRemota = ipRemota.MapToIPv4()
+            Dim ipCliente = If(ipRemota?.ToString(), "")
             Dim inicio = DateTime.Now
             Using vnc As New TcpClient
                 Dim vs As NetworkStream = Nothing
@@ -118,10 +120,10 @@ Public Module SoporteRemotoEndpoints
                 Try
                     Using cts As New Threading.CancellationTokenSource(TimeSpan.FromSeconds(6))
                         Await vnc.ConnectAsync(bo.Host, bo.Puerto, cts.Token)
+                        vnc.NoDelay = True
+                        vs = vnc.GetStream
+                        Await AutenticarContraVnc(vs, bo.Clave).WaitAsync(cts.Token)
                     End Using
-                    vnc.NoDelay = True
-                    vs = vnc.GetStream
-                    Await AutenticarContraVnc(vs, bo.Clave)
                     Await OfrecerAlVisor(ws)
                 Catch ex As Exception
                     error1 = "No se pudo abrir la pantalla de " & bo.Equipo & " (" & bo.Host & ":" & bo.Puerto & "): " & If(TypeOf ex Is OperationCanceledException, "no contesto en 6 segundos", ex.Message)
