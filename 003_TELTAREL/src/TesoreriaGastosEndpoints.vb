@@ -641,8 +641,12 @@ Public Module TesoreriaGastosEndpoints
         app.MapPost("/api/contabilidad/cuenta/eliminar", Function(req As EliminarCuentaContableRequestDTO) As IResult
                                                              Dim dn As IResult = PermisosApi.Denegado("posCuentasContables")
                                                              If dn Is Nothing Then
-                                                                 ContabilidadPos.EliminarCuentaContable(req.Id)
-                                                                 Return Results.Ok()
+                                                                 Try
+                                                                     ContabilidadPos.EliminarCuentaContable(req.Id)
+                                                                     Return Results.Ok()
+                                                                 Catch ex As Exception
+                                                                     Return Results.BadRequest(New ErrorResponseDTO() With {.Mensaje = ex.Message})
+                                                                 End Try
                                                              Else
                                                                  Return dn
                                                              End If
