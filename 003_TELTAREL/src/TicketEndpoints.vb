@@ -257,6 +257,8 @@ Public Module TicketEndpoints
 
         '==================== Ticket de un corte de caja ====================
         app.MapGet("/api/tickets/corte/{cajaSesionId}", Function(cajaSesionId As Long) As IResult
+                                                            Dim denegado = PermisosApi.Denegado("posCaja", "posCortesCaja")
+                                                            If denegado IsNot Nothing Then Return denegado
                                                             Dim texto = TicketServerPos.ConstruirTextoCorte(cajaSesionId)
                                                             Return Results.Ok(New TextoTicketResponseDTO With {.Texto = texto})
                                                         End Function)
@@ -482,6 +484,8 @@ Public Module TicketEndpoints
 
         '==================== Ticket de un arqueo de caja ====================
         app.MapGet("/api/tickets/arqueo-caja/{arqueoId}", Function(arqueoId As Long) As IResult
+                                                              Dim denegado = PermisosApi.Denegado("posArqueoCaja")
+                                                              If denegado IsNot Nothing Then Return denegado
                                                               Dim texto = TicketServerPos.ConstruirTextoArqueoCaja(arqueoId)
                                                               Return Results.Ok(New TextoTicketResponseDTO With {.Texto = texto})
                                                           End Function)
