@@ -150,6 +150,13 @@ Public Module TraspasosEndpoints
         app.MapGet(
             "/api/traspasos/solicitudes",
             Function(rama As String, estatus As String, desde As DateTime, hasta As DateTime) As IResult
+                Dim denegado = PermisosApi.DenegadoSalvoTurno(
+                    "TRASPASOS",
+                    PermisosApi.PermisoTraspaso(rama, "Solicitud"),
+                    PermisosApi.PermisoTraspaso(rama, "Surtir"),
+                    "traMsConsulta", "traEaConsulta")
+                If denegado IsNot Nothing Then Return denegado
+
                 Return Results.Ok(DataTableJson.AJson(
                     TraspasosPos.ObtenerSolicitudes(rama, estatus, desde, hasta)))
             End Function)
@@ -268,6 +275,14 @@ Public Module TraspasosEndpoints
         app.MapGet(
             "/api/traspasos/{documentoId}/lineas-pendientes-surtido",
             Function(documentoId As Long, almacenId As Integer?) As IResult
+                Dim rama = TraspasosPos.ObtenerRamaDocumento(documentoId)
+                Dim denegado = PermisosApi.DenegadoSalvoTurno(
+                    "TRASPASOS",
+                    PermisosApi.PermisoTraspaso(rama, "Surtir"),
+                    PermisosApi.PermisoTraspaso(rama, "Recepcion"),
+                    PermisosApi.PermisoTraspaso(rama, "Devolucion"))
+                If denegado IsNot Nothing Then Return denegado
+
                 Return Results.Ok(DataTableJson.AJson(
                     TraspasosPos.ObtenerLineasPendientesSurtido(documentoId, almacenId)))
             End Function)
