@@ -91,6 +91,7 @@ Public Class ActualizacionesForm
             lblEstado.Text = "Hay una version nueva. Al instalar, el servicio se reinicia: las cajas conectadas pierden el servidor un minuto."
             lblEstado.ForeColor = Drawing.Color.DarkOrange
             btnInstalar.Text = "Instalar la " & info.VersionPublicada
+            btnInstalar.Enabled = True
             btnInstalar.Visible = True
         Else
             lblEstado.Text = If(String.IsNullOrEmpty(info.Mensaje), "Este servidor esta al dia.", info.Mensaje)
