@@ -13,6 +13,11 @@ Public Class CertificadoTabletaForm
   ''' </summary>
   Private ReadOnly puertoHttp As Integer = ServicioRp.PuertoHttp()
 
+  ''' <summary>
+  ''' Stream behind the QR currently shown; it is released together with its image.
+  ''' </summary>
+  Private flujoQr As IO.MemoryStream
+
   Public Sub New()
     Text = "Instalar el certificado en una tableta"
     Width = 760
@@ -84,7 +89,7 @@ Public Class CertificadoTabletaForm
     Dim url = UrlRaiz()
     lblUrl.Text = If(url = "", "No hay direcciones de red en esta maquina.", url)
     If url = "" Then
-      imagenQr.Image = Nothing
+      CambiarImagen(Nothing, Nothing)
       Exit Sub
     End If
     Using gen As New QRCodeGenerator()
@@ -92,9 +97,19 @@ Public Class CertificadoTabletaForm
       Using datos = gen.CreateQrCode(url, QRCodeGenerator.ECCLevel.M)
         Dim png = New PngByteQRCode(datos).GetGraphic(8)
         ' The stream stays open, because GDI+ needs it for as long as the Image lives.
-        imagenQr.Image = Image.FromStream(New IO.MemoryStream(png))
+        Dim flujo As New IO.MemoryStream(png)
+        CambiarImagen(Image.FromStream(flujo), flujo)
       End Using
     End Using
+  End Sub
+
+  Private Sub CambiarImagen(nueva As Image, flujo As IO.MemoryStream)
+    Dim vieja = imagenQr.Image
+    Dim viejoFlujo = flujoQr
+    imagenQr.Image = nueva
+    flujoQr = flujo
+    If vieja IsNot Nothing Then vieja.Dispose()
+    If viejoFlujo IsNot Nothing Then viejoFlujo.Dispose()
   End Sub
 
   Private Async Sub LeerHuella(sender As Object, e As EventArgs)
