@@ -567,18 +567,24 @@ Public Class CopiaDeployForm
     ''' </summary>
     Private Function ConfirmarReemplazo(deploy As String, que As String) As Boolean
         Dim copia = CopiasDeploy.NombreCopia(deploy)
-        Dim estado = CopiasDeploy.EstadoCopia(copia)
-        If Not estado.Existe Then Return True
-        ' No is the default button, so pressing Enter does not delete the copy.
-        Return MessageBox.Show($"Se va a traer {que} a la base local {copia}." & Environment.NewLine & Environment.NewLine &
-                               $"La copia que hay ahora ({estado.Descripcion}) se BORRA y se reemplaza: " &
-                               "lo que hayas cambiado en ella se pierde." &
-                               If(CopiasDeploy.ServicioUsa(copia),
-                                  Environment.NewLine & "El servidor de esta maquina trabaja sobre esa copia y se desconecta mientras tanto.",
-                                  "") & Environment.NewLine & Environment.NewLine &
-                               "El deploy solo se lee. ¿Reemplazar la copia?",
-                               Text, MessageBoxButtons.YesNo, MessageBoxIcon.Warning,
-                               MessageBoxDefaultButton.Button2) = DialogResult.Yes
+        Try
+            Dim estado = CopiasDeploy.EstadoCopia(copia)
+            If Not estado.Existe Then Return True
+            ' No is the default button, so pressing Enter does not delete the copy.
+            Return MessageBox.Show($"Se va a traer {que} a la base local {copia}." & Environment.NewLine & Environment.NewLine &
+                                   $"La copia que hay ahora ({estado.Descripcion}) se BORRA y se reemplaza: " &
+                                   "lo que hayas cambiado en ella se pierde." &
+                                   If(CopiasDeploy.ServicioUsa(copia),
+                                      Environment.NewLine & "El servidor de esta maquina trabaja sobre esa copia y se desconecta mientras tanto.",
+                                      "") & Environment.NewLine & Environment.NewLine &
+                                   "El deploy solo se lee. ¿Reemplazar la copia?",
+                                   Text, MessageBoxButtons.YesNo, MessageBoxIcon.Warning,
+                                   MessageBoxDefaultButton.Button2) = DialogResult.Yes
+        Catch ex As Exception
+            lblEstado.ForeColor = Color.Firebrick
+            lblEstado.Text = "No se pudo revisar el PostgreSQL de esta maquina: " & ex.GetBaseException().Message
+            Return False
+        End Try
     End Function
 
     Private Async Function Correr(titulo As String, trabajo As Func(Of Action(Of String), String), deployDestino As String) As Task
