@@ -618,6 +618,7 @@ Public NotInheritable Class CopiasDeploy
         ' tablas SIN DATOS: la estructura, sin las sesiones del origen
         Dim args As String = $"-h {Q(origen.Host)} -p {Puerto(origen)} -U {Q(origen.Usuario)} " &
             $"-d {Q(origen.BaseDatos)} " &
+            If(esq = "", "", $"-n {Q(esq)} -n global ") &
             String.Concat(TablasSinDatos.Select(Function(t) $"--exclude-table-data={Q("*." & t)} ")) &
             $"-Fc -Z 6 --no-owner --no-acl --encoding=UTF8 -f {Q(destino)}"
         ' The arguments above use "*.table" with --exclude-table-data. That keeps the structure of
@@ -630,7 +631,8 @@ Public NotInheritable Class CopiasDeploy
             Then Throw New InvalidOperationException("pg_dump no pudo leer el deploy: " & Recortar(pg.Salida))
         Dim et As New Etiqueta With {
             .Deploy = deploy, .Host = origen.Host, .BaseDatos = origen.BaseDatos,
-            .Alcance = AlcanceCompleta, .Esquema = esq, .Esquemas = empresas.Select(Function(x) x.Esquema).ToList()}
+            .Alcance = If(esq = "", AlcanceCompleta, AlcanceEmpresa), .Esquema = esq,
+            .Esquemas = If(esq = "", empresas.Select(Function(x) x.Esquema).ToList(), New List(Of String) From {esq})}
         et.Fecha = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         et.Maquina = Environment.MachineName
         et.Usuario = Environment.UserDomainName & "\" & Environment.UserName
@@ -1502,7 +1504,7 @@ Public NotInheritable Class CopiasDeploy
         Public Property Alcance As String = AlcanceEmpresa
         ' --- empresa: el esquema de la empresa (mas global). ---
         Public Property Esquema As String = ""
-        ' --- todos los esquemas de empresa inscritos en el origen. ---
+        ' --- los esquemas de empresa que trae el volcado. ---
         Public Property Esquemas As New List(Of String)
         ''' <summary>
         ''' The format is invariant "yyyy-MM-dd HH:mm:ss", which FechaTexto expects.

@@ -377,7 +377,7 @@ Public Class PanelCopiasTests
         servidor.Consultar("INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'COPIA1', 'Martillo', true)")
         Dim r = Consola("--copia", "exportar", archivo)
         Assert.Equal(0, r.Codigo)
-        Assert.Contains(": la instalacion completa de la base " & servidor.Base, r.Salida)
+        Assert.Contains($": la empresa {ServicioRp.LeerConexion().Esquema} (+ global) de la base " & servidor.Base, r.Salida)
         Assert.True(File.Exists(archivo))
         ' A server that is not a development machine takes the copy as its working database.
         servidor.Consultar("DELETE FROM cat_articulos WHERE codigo = 'COPIA1'")
