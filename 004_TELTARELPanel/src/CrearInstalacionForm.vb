@@ -9,6 +9,9 @@ Partial Public Class CrearInstalacionForm
     'Si ya toco el valor sugerido no se vuelve a pisar desde abajo.
     Private baseTocada, esquemaTocado, sugiriendo As Boolean
 
+    'Mientras se crea la instalacion o la empresa, la ventana no se deja cerrar.
+    Private creando As Boolean
+
     ''' <summary>
     ''' Stays empty unless creation succeeds; then it holds the message the build returned, which is
     ''' also shown to the operator.
@@ -75,6 +78,9 @@ Partial Public Class CrearInstalacionForm
         Controls.Add(lblEstado)
         ' The extra 90 leaves room for the 40-high status label and the window frame.
         Height = y + 90
+        AddHandler FormClosing, Sub(s, ev)
+                                    If creando AndAlso ev.CloseReason = CloseReason.UserClosing Then ev.Cancel = True
+                                End Sub
     End Sub
 
     ''' <summary>
@@ -137,6 +143,7 @@ Partial Public Class CrearInstalacionForm
 
         ' Blocks a second run while the first is in progress. It is re-enabled only on failure.
         btnCrear.Enabled = False
+        creando = True
         barra.Visible = True
         lblEstado.ForeColor = Color.Black
 
@@ -155,6 +162,7 @@ Partial Public Class CrearInstalacionForm
                                                Return Implementacion.CrearEmpresa(empresa, reportar)
                                            End If
                                        End Function)
+            creando = False
             ' Await resumes on the UI thread, so these control updates and the dialog run there.
             lblEstado.ForeColor = Color.DarkGreen
             lblEstado.Text = "Listo."
@@ -168,6 +176,7 @@ Partial Public Class CrearInstalacionForm
             btnCrear.Enabled = True
         Finally
             ' Runs on success and on failure.
+            creando = False
             barra.Visible = False
         End Try
     End Sub
