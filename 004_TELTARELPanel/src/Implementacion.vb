@@ -324,16 +324,21 @@ Public Module Implementacion
         ' "--preparar-base" builds the schema found in the saved configuration.
         d.Esquema = esquema
         ServicioRp.GuardarConexion(d)
+        Dim fallo As Boolean = True
         Try
             PrepararBase(avance)
             If Not ExisteEsquema(d, d.BaseDatos, esquema) Then
                 Throw New InvalidOperationException($"La base se construyo pero no aparece el esquema '{esquema}'.")
             End If
             despues?.Invoke()
+            fallo = False
         Finally
             d.Esquema = activo
             ServicioRp.GuardarConexion(d)
-            ArrancarServicio(d.BaseDatos, avance)
+            Try
+                ArrancarServicio(d.BaseDatos, avance)
+            Catch ex As Exception When fallo
+            End Try
         End Try
     End Sub
 
