@@ -112,6 +112,12 @@ Partial Public Class ImportarAccessForm
         End Using
     End Sub
 
+    Private Sub Bloquear(ocupado As Boolean)
+        For Each b In Controls.OfType(Of Button)()
+            b.Enabled = Not ocupado
+        Next
+    End Sub
+
     Private Sub Escribir(linea As String)
         ' ImportacionAba calls these callbacks from the Task.Run thread. BeginInvoke posts the
         ' update to the UI thread without waiting, so the background work is never held up by the
@@ -275,7 +281,7 @@ Partial Public Class ImportarAccessForm
             MessageBox.Show("Revisa la regla de basura (la misma de la importacion): pesos >= 0 y meses >= 1.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
         End If
         Dim emp = DirectCast(cboEmpresa.SelectedItem, Empresa)
-        btnImportar.Enabled = False : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
+        Bloquear(True) : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
         txtReporte.Clear()
         Try
             Dim empresaId = Await Task.Run(Function() Implementacion.EmpresaIdDelEsquema(_conexion, _conexion.BaseDatos, emp.Esquema))
@@ -316,9 +322,9 @@ Partial Public Class ImportarAccessForm
             Escribir("SE DETUVO: " & ex.GetBaseException().Message)
             Estado("Se detuvo con error.")
         Finally
-            ' This also runs after every Return inside the Try, so the import button and the bar
+            ' This also runs after every Return inside the Try, so the buttons and the bar
             ' are always restored.
-            btnImportar.Enabled = True : barra.Visible = False
+            Bloquear(False) : barra.Visible = False
         End Try
     End Sub
 
@@ -335,7 +341,7 @@ Partial Public Class ImportarAccessForm
             MessageBox.Show("Revisa la regla de basura (la misma de la importacion): pesos >= 0 y meses >= 1.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
         End If
         Dim emp = DirectCast(cboEmpresa.SelectedItem, Empresa)
-        btnImportar.Enabled = False : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
+        Bloquear(True) : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
         txtReporte.Clear()
         Try
             Dim empresaId = Await Task.Run(Function() Implementacion.EmpresaIdDelEsquema(_conexion, _conexion.BaseDatos, emp.Esquema))
@@ -369,7 +375,7 @@ Partial Public Class ImportarAccessForm
             Escribir("SE DETUVO: " & ex.GetBaseException().Message)
             Estado("Se detuvo con error.")
         Finally
-            btnImportar.Enabled = True : barra.Visible = False
+            Bloquear(False) : barra.Visible = False
         End Try
     End Sub
 
@@ -390,7 +396,7 @@ Partial Public Class ImportarAccessForm
             End Using
         End If
         Dim emp = DirectCast(cboEmpresa.SelectedItem, Empresa)
-        btnImportar.Enabled = False : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
+        Bloquear(True) : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
         txtReporte.Clear()
         Try
             Dim empresaId = Await Task.Run(Function() Implementacion.EmpresaIdDelEsquema(_conexion, _conexion.BaseDatos, emp.Esquema))
@@ -409,7 +415,7 @@ Partial Public Class ImportarAccessForm
             Escribir("SE DETUVO: " & ex.GetBaseException().Message)
             Estado("Se detuvo con error.")
         Finally
-            btnImportar.Enabled = True : barra.Visible = False
+            Bloquear(False) : barra.Visible = False
         End Try
     End Sub
 
@@ -425,7 +431,7 @@ Partial Public Class ImportarAccessForm
         End If
         Dim emp = DirectCast(cboEmpresa.SelectedItem, Empresa)
 
-        btnImportar.Enabled = False : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
+        Bloquear(True) : barra.Visible = True : barra.Style = ProgressBarStyle.Marquee
         txtReporte.Clear()
         Try
             ' Cancellations inside Correr are plain Returns, not exceptions. The Catch only
@@ -436,7 +442,7 @@ Partial Public Class ImportarAccessForm
             Escribir("") : Escribir("SE DETUVO: " & ex.GetBaseException().Message)
             Estado("Se detuvo con error. El reporte dice en que paso.")
         Finally
-            btnImportar.Enabled = True : barra.Visible = False
+            Bloquear(False) : barra.Visible = False
         End Try
     End Sub
 
