@@ -735,15 +735,18 @@ Public Class ImportarKeplerForm
             Dim r = marcadas(i)
             hoy.Restart()
 
-            ' Dependencies are checked only against codes that failed earlier in this same
-            ' loop, so a dependency listed after its dependent in the marked list cannot block
-            ' it. A skipped routine is added to the failures too, so everything that depends
-            ' on it is skipped in turn.
+            ' Dependencies are checked against codes neither imported nor marked, as the summary
+            ' warned, and against codes that failed earlier in this same loop, so a dependency
+            ' listed after its dependent in the marked list cannot block it. A skipped routine is
+            ' added to the failures too, so everything that depends on it is skipped in turn.
             Dim faltan = (If(r.Dependencias, Array.Empty(Of String)())).
                 Where(Function(d) errores.Contains(d)).ToList()
-            If faltan.Count > 0 Then
+            Dim sinOrigen = FaltantesDe(r)
+            If faltan.Count > 0 OrElse sinOrigen.Count > 0 Then
                 errores.Add(r.Codigo)
-                Escribir($"{r.Nombre}: NO SE APLICO -- depende de {String.Join(", ", faltan.Select(AddressOf NombreDe))}, que fallo.")
+                Escribir(If(faltan.Count > 0,
+                            $"{r.Nombre}: NO SE APLICO -- depende de {String.Join(", ", faltan.Select(AddressOf NombreDe))}, que fallo.",
+                            $"{r.Nombre}: NO SE APLICO -- le falta {String.Join(", ", sinOrigen.Select(AddressOf NombreDe))}, que ni esta importado ni va marcado."))
                 barra.Value += 1
                 Continue For
             End If
