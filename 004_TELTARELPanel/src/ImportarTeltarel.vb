@@ -601,7 +601,7 @@ Public NotInheritable Class ImportarTeltarel
                     For Each ident In tr.Identidades
                         Dim idIdentidad As Integer = 0, hashAqui As String = Nothing
                         Using cm As New Npgsql.NpgsqlCommand(
-                            "SELECT id, password_hash FROM global.sis_identidades WHERE usuario = @u::citext", cn)
+                            "SELECT id, COALESCE(password_hash, '') FROM global.sis_identidades WHERE usuario = @u::citext", cn)
                             cm.Parameters.AddWithValue("@u", ident.Usuario)
                             Using rd = cm.ExecuteReader()
                                 If rd.Read() Then idIdentidad = rd.GetInt32(0) : hashAqui = rd.GetString(1)
@@ -731,7 +731,7 @@ Public NotInheritable Class ImportarTeltarel
         Using cm As New Npgsql.NpgsqlCommand(
             "SELECT DISTINCT conrelid::regclass::text FROM pg_constraint " &
             "WHERE contype = 'f' AND connamespace = @e::regnamespace " &
-            "AND confrelid::regclass::text LIKE 'global.%'", cn)
+            "AND (SELECT relnamespace FROM pg_class WHERE oid = confrelid) = 'global'::regnamespace", cn)
             cm.Parameters.AddWithValue("@e", esquema)
             Using rd = cm.ExecuteReader()
                 While rd.Read() : lista.Add(rd.GetString(0)) : End While
