@@ -243,8 +243,12 @@ Partial Public Class ImportarTeltarelForm
         Dim soloCompleta = (_instalacionLocal = "" OrElse Not btnEmpresa.Visible)
         btnCompleta.BackColor = If(btnCompleta.Enabled, If(soloCompleta, Fuerte, Suave), Color.Silver)
         btnEmpresa.BackColor = If(btnEmpresa.Enabled, If(soloCompleta, Suave, Fuerte), Color.Silver)
+        Dim fuenteCompleta = btnCompleta.Font
+        Dim fuenteEmpresa = btnEmpresa.Font
         btnCompleta.Font = New Font(Font, If(soloCompleta, FontStyle.Bold, FontStyle.Regular))
         btnEmpresa.Font = New Font(Font, If(soloCompleta, FontStyle.Regular, FontStyle.Bold))
+        If fuenteCompleta IsNot Font Then fuenteCompleta.Dispose()
+        If fuenteEmpresa IsNot Font Then fuenteEmpresa.Dispose()
     End Sub
 
     ''' <summary>
@@ -520,16 +524,20 @@ Partial Public Class ImportarTeltarelForm
             lblEmpresa.ForeColor = Color.DimGray
             lblEmpresa.Text = $"{_origen.Deploy} es la misma base que usa este servidor: sus empresas ya estan aqui."
         Else
+            Dim origen = _origen
             Try
                 Dim esquema = opcion.Empresa.Esquema
-                ' The schema is copied to a local before the background call. _origen is still
-                ' read inside the lambda, on the background thread.
-                _estadoEmpresa = Await Task.Run(Function() ImportarTeltarel.EstadoEmpresaLocal(esquema, _origen.Deploy))
+                ' The schema and the origin are copied to locals before the background call, and
+                ' the result is dropped if the origin or the chosen company changed meanwhile.
+                Dim estado = Await Task.Run(Function() ImportarTeltarel.EstadoEmpresaLocal(esquema, origen.Deploy))
+                If _origen IsNot origen OrElse cboEmpresa.SelectedItem IsNot opcion Then Exit Function
+                _estadoEmpresa = estado
                 lblEmpresa.ForeColor = If(Not _estadoEmpresa.Existe, SystemColors.ControlText,
                                           If(_estadoEmpresa.Reemplazable, Color.DarkOrange, Color.Firebrick))
                 lblEmpresa.Text = _estadoEmpresa.Descripcion & Environment.NewLine &
                                   $"Esta instalacion es {servicio.BaseDatos}. Llega sin claves externas; el servidor se detiene unos segundos mientras la inscribe."
             Catch ex As Exception
+                If _origen IsNot origen OrElse cboEmpresa.SelectedItem IsNot opcion Then Exit Function
                 lblEmpresa.ForeColor = Color.Firebrick
                 lblEmpresa.Text = "No se pudo revisar el PostgreSQL de esta maquina: " & ex.GetBaseException().Message
             End Try
