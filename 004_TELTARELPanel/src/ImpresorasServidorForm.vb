@@ -35,7 +35,8 @@ Public Class ImpresorasServidorForm
         Controls.AddRange({btnProbar, btnProbarHoja, btnGuardar, btnCerrar})
         AddHandler btnProbar.Click, Sub() Probar(hojas:=False)
         AddHandler btnProbarHoja.Click, Sub() Probar(hojas:=True)
-        ' The label changes only on success. A failure has already shown its own message box.
+        ' The label says Guardado only on success. A failure has already said why, in a message box
+        ' or in the label.
         AddHandler btnGuardar.Click, Sub() If GuardarAhora() Then lblEstado.Text = "Guardado."
         AddHandler btnCerrar.Click, Sub() Close()
         AcceptButton = btnGuardar : CancelButton = btnCerrar
@@ -67,6 +68,8 @@ Public Class ImpresorasServidorForm
     End Function
 
     Private Function GuardarAhora() As Boolean
+        ' Until Cargar fills the combos there is nothing chosen to save.
+        If cboTickets.Items.Count = 0 Then lblEstado.Text = "Cargando impresoras, espera un momento." : Return False
         Try
             ' Both combos are saved together on every call, never just one.
             api.Postear(Of Object)("/api/tickets/impresora-servidor", New With {.Elegida = Valor(cboTickets), .ElegidaHojas = Valor(cboHojas)})
