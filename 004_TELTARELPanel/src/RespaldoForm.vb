@@ -414,7 +414,7 @@ Partial Public Class RespaldoForm
     '  completo en este mismo equipo.
     ' ===================================================================
 
-    Private Sub RespaldarAhora(sender As Object, e As EventArgs)
+    Private Async Sub RespaldarAhora(sender As Object, e As EventArgs)
         If MessageBox.Show(
             "Se genera un respaldo completo ahora mismo (todas las empresas y las otras bases configuradas), " &
             "y se sube si el servicio esta contratado." & vbCrLf &
@@ -432,8 +432,8 @@ Partial Public Class RespaldoForm
                 Dim contenido As New Net.Http.StringContent("{}", System.Text.Encoding.UTF8, "application/json")
                 ' The request goes only to the local loopback address, on the port passed to the
                 ' constructor.
-                Dim resp = http.PostAsync($"http://127.0.0.1:{puertoApi}/api/admin/respaldo-nube/ejecutar-local", contenido).GetAwaiter().GetResult()
-                Dim texto As String = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+                Dim resp = Await http.PostAsync($"http://127.0.0.1:{puertoApi}/api/admin/respaldo-nube/ejecutar-local", contenido)
+                Dim texto As String = Await resp.Content.ReadAsStringAsync()
                 If Not resp.IsSuccessStatusCode Then
                     MessageBox.Show("El servidor no acepto la peticion (HTTP " & CInt(resp.StatusCode) & ")." & vbCrLf &
                                     "¿Esta corriendo el servicio, y es una version que ya trae esta funcion?",
@@ -453,8 +453,9 @@ Partial Public Class RespaldoForm
                     End Using
                 End If
             End Using
-            ' Reloading after the request shows the new log rows and the latest backup time.
-            Cargar()
+            ' Reloading after the request shows the new log rows and the latest backup time, unless
+            ' the window was closed while the backup ran.
+            If Not IsDisposed Then Cargar()
         Catch ex As Exception
             MessageBox.Show("No se pudo pedir el respaldo al servidor: " & ex.Message,
                             Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
