@@ -28,6 +28,9 @@ Public Module ServicioRp
     ' asi que actualizar o borrar una copia del servidor no borra la eleccion.
     Public ReadOnly RutaEleccionExe As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "TELTAREL-Agricola", "ruta-servidor.txt")
 
+    ' Los appsettings se leen como los lee el servidor: con comentarios y comas de sobra.
+    Private ReadOnly OpcionesJson As New JsonDocumentOptions With {.CommentHandling = JsonCommentHandling.Skip, .AllowTrailingCommas = True}
+
     ' ============================== ESTADO ==============================
 
     ''' <summary>Dice si el servicio del servidor esta instalado.</summary>
@@ -117,7 +120,7 @@ Public Module ServicioRp
         End If
 
         ' Si ya existia, el que lo llama se encarga de desinstalarlo antes.
-        Ejecutar("sc.exe", $"create {NombreServicio} binPath= ""{rutaExe}"" start= auto DisplayName= ""{NombreVisible}""")
+        Ejecutar("sc.exe", $"create {NombreServicio} binPath= ""\""{rutaExe}\"""" start= auto DisplayName= ""{NombreVisible}""")
         Ejecutar("sc.exe", $"description {NombreServicio} ""Servidor central de TELTAREL (API HTTP, punto de venta). Ver docs/22-despliegue-produccion.md.""")
 
         ' Reinicio automatico en cada cuelgue: primer reinicio a los 5 s, el segundo
@@ -282,7 +285,7 @@ Public Module ServicioRp
     Private Function LeerUrlKestrel(ruta As String) As String
         Try
             If Not File.Exists(ruta) Then Return ""
-            Dim json = JsonNode.Parse(File.ReadAllText(ruta))
+            Dim json = JsonNode.Parse(File.ReadAllText(ruta), Nothing, OpcionesJson)
             ' A missing level anywhere on the path gives "". A Url that is not a JSON string makes
             ' GetValue throw, which the catch also turns into "".
             Return If(json?("Kestrel")?("Endpoints")?("Http")?("Url")?.GetValue(Of String)(), "")
@@ -297,12 +300,10 @@ Public Module ServicioRp
         Dim ruta = RutaAppSettings(True)
         Dim root As JsonObject = Nothing
         If File.Exists(ruta) Then
-            Try
-                ' If the file cannot be parsed or is not a JSON object, the save starts from an
-                ' empty object and the old contents are overwritten.
-                root = TryCast(JsonNode.Parse(File.ReadAllText(ruta)), JsonObject)
-            Catch
-            End Try
+            ' If the file cannot be parsed, the save stops and the file is left as it is. If it is
+            ' not a JSON object, the save starts from an empty object and the old contents are
+            ' overwritten.
+            root = TryCast(JsonNode.Parse(File.ReadAllText(ruta), Nothing, OpcionesJson), JsonObject)
         End If
         If root Is Nothing Then root = New JsonObject()
 
@@ -363,7 +364,7 @@ Public Module ServicioRp
         Dim ruta = RutaAppSettings(True)
         If Not File.Exists(ruta) Then Return d
         Try
-            Dim root = TryCast(JsonNode.Parse(File.ReadAllText(ruta)), JsonObject)
+            Dim root = TryCast(JsonNode.Parse(File.ReadAllText(ruta), Nothing, OpcionesJson), JsonObject)
             If root Is Nothing Then Return d
             Dim cn = TryCast(root("Conexion"), JsonObject)
             If cn Is Nothing Then Return d
@@ -393,10 +394,7 @@ Public Module ServicioRp
         Dim ruta = RutaAppSettings(True)
         Dim root As JsonObject = Nothing
         If File.Exists(ruta) Then
-            Try
-                root = TryCast(JsonNode.Parse(File.ReadAllText(ruta)), JsonObject)
-            Catch
-            End Try
+            root = TryCast(JsonNode.Parse(File.ReadAllText(ruta), Nothing, OpcionesJson), JsonObject)
         End If
         If root Is Nothing Then root = New JsonObject()
 
