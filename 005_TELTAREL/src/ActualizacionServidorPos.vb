@@ -215,7 +215,7 @@ Public Module ActualizacionServidorPos
             ' schtasks requires a start time for /SC ONCE; the task is started right away by /Run
             ' below. /F replaces a task left by an earlier call.
             Dim crear As New ProcessStartInfo("schtasks.exe",
-                "/Create /F /TN """ & nombre & """ /SC ONCE /ST 23:59 /RU SYSTEM /RL HIGHEST " &
+                "/Create /F /TN """ & nombre & """ /SC ONCE /ST " & DateTime.Now.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture) & " /RU SYSTEM /RL HIGHEST " &
                 "/TR ""powershell.exe -NoProfile -Command Restart-Service TELTARELServer -Force""") With {
                 .UseShellExecute = False, .CreateNoWindow = True,
                 .RedirectStandardOutput = True, .RedirectStandardError = True
