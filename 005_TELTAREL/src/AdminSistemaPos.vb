@@ -216,10 +216,11 @@ Public Module AdminSistemaPos
 
     Private Sub ActualizarNombreBDEnArchivo(nombre As String)
         Try
-            ' A failure to save is ignored, which leaves the configuration with the previous
-            ' database name.
+            ' A failure to save is passed on to the caller, so the creation is not reported as
+            ' done while the configuration still names the previous database.
             Conexion.GuardarConexionEnConfigPropia(Conexion.Server, Conexion.Puerto, Conexion.Usuario, Conexion.Password, nombre)
         Catch
+            Throw
         End Try
     End Sub
 
@@ -357,7 +358,8 @@ Public Module AdminSistemaPos
                     End Using
                 End Using
             End Using
-        Catch
+        Catch ex As Exception
+            Throw New InvalidOperationException("No se pudo leer la identidad de la empresa. Se cancelo la inicializacion del sistema.", ex)
         End Try
         Return Nothing
     End Function
@@ -720,6 +722,13 @@ Public Module AdminSistemaPos
         If Not Regex.IsMatch(destino, "^[A-Za-z_][A-Za-z0-9_]{0,62}$") Then
             Throw New Exception("Nombre de base de datos no valido para restaurar: '" & destino & "'.")
         End If
+        If EsFormatoCustom(rutaArchivo) Then
+            If RutaHerramientaPg("pg_restore.exe") Is Nothing Then
+                Throw New Exception("El respaldo esta en formato custom de pg_dump y no se encontro pg_restore.exe (viene con el cliente de PostgreSQL, junto a pg_dump.exe).")
+            End If
+        ElseIf RutaHerramientaPg("psql.exe") Is Nothing Then
+            Throw New Exception("No se encontro psql.exe. La restauracion la hace el cliente de PostgreSQL, que se instala junto con el motor: verifica que exista C:\Program Files\PostgreSQL\<version>\bin\psql.exe en el SERVIDOR.")
+        End If
         AsegurarBaseDestino(destino)
         PrepararRestauracion(rutaArchivo, destino)
         Dim psql As String
@@ -736,7 +745,7 @@ Public Module AdminSistemaPos
             Dim errores As Integer = Regex.Matches(If(resultado.Item2, ""), "^pg_restore: error:", RegexOptions.Multiline).Count
             If errores = 0 AndAlso resultado.Item1 <> 0 Then errores = 1
             ' Successes are the archive's table-of-contents entries minus the errors.
-            Return (ContarObjetosDelDump(rutaArchivo) - errores, errores)
+            Return (Math.Max(0, ContarObjetosDelDump(rutaArchivo) - errores), errores)
         Else
             psql = RutaHerramientaPg("psql.exe")
             If psql Is Nothing Then
