@@ -25,6 +25,9 @@ Public Module AdmsReceptorPos
     ' primer contacto y dejan de contar.
     Public Const MaxSinVincular As Integer = 20
 
+    ' Largo maximo admitido para el pin de un renglon de asistencia.
+    Private Const MaxLargoPin As Integer = 20
+
     ' Tamano maximo admitido para el cuerpo de una POST. Un reloj real manda
     ' cientos de renglones; megabytes de texto son abuso, no asistencia.
     Public Const MaxCuerpoBytes As Integer = 4 * 1024 * 1024
@@ -123,9 +126,9 @@ Public Module AdmsReceptorPos
                 Next
             End Using
         Catch
-            ' On any failure the SN resolves to "". That value is still cached below, so for 2
-            ' minutes it runs on the current schema.
-            esquema = ""
+            ' On any failure the error is raised to the caller and nothing is cached, so the SN is
+            ' resolved again on its next call.
+            Throw
         End Try
         ' A negative result ("") is cached too, so an unknown SN is not searched again until it
         ' expires or OlvidarEsquemas runs.
@@ -256,7 +259,7 @@ Public Module AdmsReceptorPos
             Dim d = linea.Trim().Split(ControlChars.Tab)
             If d.Length < 2 Then Continue For
             Dim pin = d(0).Trim()
-            If pin = "" OrElse pin.Length > MaxSinVincular Then Continue For
+            If pin = "" OrElse pin.Length > MaxLargoPin Then Continue For
             Dim fh As Date
             ' The exact format is tried first, with a lenient invariant-culture parse as fallback.
             ' A line that fails both is dropped.
