@@ -278,7 +278,7 @@ Public Module AnticipoFiscalPos
                         cmd.Parameters.AddWithValue("@mon", monedaId)
                         cmd.Parameters.AddWithValue("@ref", facturaId)
                         ' Example: with 1,000.00 applied and 137.93 in slot taxes, the header gets
-                        ' -1,000.00 subtotal, -137.93 tax and -1,000.00 total.
+                        ' -862.07 subtotal, -137.93 tax and -1,000.00 total.
                         cmd.Parameters.AddWithValue("@sub", -subtotal)
                         cmd.Parameters.AddWithValue("@imp", -impuestoTotal)
                         cmd.Parameters.AddWithValue("@tot", -total)
