@@ -509,7 +509,7 @@ Public Module ArchivoCfdiPos
         Dim r As New List(Of ConceptoGuardadoDTO)
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
-            Using cmd As New NpgsqlCommand("SELECT COALESCE(c.clave_prod_serv,''), COALESCE(c.no_identificacion,''), c.descripcion,
+            Using cmd As New NpgsqlCommand("SELECT COALESCE(c.clave_prod_serv,''), COALESCE(c.no_identificacion,''), COALESCE(c.descripcion,''),
                         c.cantidad, COALESCE(c.clave_unidad,''), COALESCE(c.unidad,''),
                         c.valor_unitario, c.importe, c.descuento, COALESCE(c.objeto_impuesto,''), c.tasa_iva
                  FROM fis_cfdi_conceptos c
