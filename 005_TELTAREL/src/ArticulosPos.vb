@@ -212,8 +212,8 @@ Sesion.FragmentoFiltroEmpresa("a.empresa_id", permitirNulo:=False) & vbLf &
         Dim columnaPrecioMin As String = "pm.precio_min"
         Using cn = ObtenerConexion()
             cn.Open()
-            ' precios_piv takes each list's price from its range with the lowest limite_inferior,
-            ' skipping branch-specific ranges. It numbers the lists by their rank among the
+            ' precios_piv takes each active list's price from its active range with the lowest
+            ' limite_inferior, skipping branch-specific ranges. It numbers the lists by their rank among the
             ' company's active lists, ordered by orden and then id. Only ranks 1 to 5 become
             ' pr1..pr5. Example: active lists with (orden, id) of (1, 6), (2, 8) and (2, 7) get
             ' ranks 1, 3 and 2.
@@ -231,7 +231,7 @@ Sesion.FragmentoFiltroEmpresa("a.empresa_id", permitirNulo:=False) & vbLf &
               AND (l2.orden < lp.orden OR (l2.orden = lp.orden AND l2.id <= lp.id))) pos
     FROM cat_articulo_precios_rango r
     JOIN cat_listas_precios lp ON lp.id = r.lista_precio_id
-    WHERE r.sucursal_id IS NULL
+    WHERE r.sucursal_id IS NULL AND r.activo AND lp.activo
     ORDER BY r.articulo_id, r.lista_precio_id, r.limite_inferior
   ) d
   GROUP BY articulo_id
@@ -744,13 +744,24 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
                 ImpuestosPos.FactorDe(cn, Nothing, {dto.ImpuestoId, dto.Impuesto2Id, dto.Impuesto3Id, dto.Impuesto4Id, dto.Impuesto5Id})
             Dim precios() As Decimal = {dto.Precio1, dto.Precio2, dto.Precio3, dto.Precio4, dto.Precio5}.
                 Select(Function(p) factor.BaseUnitaria(p)).ToArray()
-            ' The upper bound is -1 on update, so the loop runs only for inserts. It writes list
-            ' ids 1 to 5 literally, not the company's lists by rank.
-            For lp As Integer = 0 To If(esAlta, precios.Length - 1, -1)
+            ' The upper bound is -1 on update, so the loop runs only for inserts. It writes the
+            ' company's active lists by rank (orden, then id), up to five.
+            Dim listasEmpresa As New List(Of Integer)
+            If esAlta Then
+                Using cmdL As New NpgsqlCommand("SELECT id FROM cat_listas_precios WHERE empresa_id=@e AND activo ORDER BY orden, id", cn, tx)
+                    cmdL.Parameters.AddWithValue("@e", dto.EmpresaId)
+                    Using rdL = cmdL.ExecuteReader()
+                        While rdL.Read()
+                            listasEmpresa.Add(rdL.GetInt32(0))
+                        End While
+                    End Using
+                End Using
+            End If
+            For lp As Integer = 0 To If(esAlta, Math.Min(precios.Length, listasEmpresa.Count) - 1, -1)
                 Using cmdP As New NpgsqlCommand(
             "INSERT INTO cat_articulo_precios(articulo_id,lista_precio_id,moneda_id,precio,activo) VALUES(@a, @l, @m, @p, @activo) ON CONFLICT (articulo_id,lista_precio_id) DO UPDATE SET moneda_id=@m,precio=@p,activo=@activo", cn)
                     cmdP.Parameters.AddWithValue("@a", articuloId)
-                    cmdP.Parameters.AddWithValue("@l", lp + 1)
+                    cmdP.Parameters.AddWithValue("@l", listasEmpresa(lp))
                     cmdP.Parameters.AddWithValue("@m", If(dto.MonedaVentaId, DBNull.Value))
                     cmdP.Parameters.AddWithValue("@p", precios(lp))
                     cmdP.Parameters.AddWithValue("@activo", dto.Activo)
