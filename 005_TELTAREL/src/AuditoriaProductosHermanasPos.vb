@@ -335,7 +335,7 @@ Public Module AuditoriaProductosHermanasPos
                 ' Articles that are not proposed still get a hint when their best match reaches
                 ' 0.75.
                 If hay AndAlso t.Sim >= 0.75D Then
-                    Dim hermanos As Integer = If(haceCuantos.ContainsKey(t.Art.Id), haceCuantos(t.Art.Id) - 1, 0)
+                    Dim hermanos As Integer = If(haceCuantos.ContainsKey(t.Art.Id), haceCuantos(t.Art.Id) - If(t.Sim >= 0.99D, 1, 0), 0)
                     nota = $"; se parece a {t.Art.Codigo} {t.Art.Descripcion} ({t.Art.UnidadBase})" &
                            If(hermanos > 0, $", igual que otros {hermanos} de aqui", "")
                 End If
