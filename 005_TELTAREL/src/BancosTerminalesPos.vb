@@ -195,15 +195,16 @@ ON CONFLICT (repositorio_id,forma_pago_id) DO UPDATE SET comision_porcentaje=EXC
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
             ' Here the catch-all terminals are listed first, the reverse of the order used when
-            ' resolving a payment. The effective values shown fall back field by field to the
-            ' account, then to the house default.
+            ' resolving a payment. The effective values shown follow AplicarComision: a terminal
+            ' with its own percentage uses its own fixed fee and VAT rate (0 and the house VAT when
+            ' empty); otherwise the account's rate applies, then the house default.
             Using da As New Npgsql.NpgsqlDataAdapter(
                 "SELECT t.id, t.forma_pago_id, COALESCE(fp.nombre,'(todas las formas)') forma_pago,
        t.repositorio_id, r.nombre repositorio, COALESCE(b.nombre,'') banco, COALESCE(t.afiliacion,'') afiliacion,
        COALESCE(t.comision_porcentaje, COALESCE(c.comision_porcentaje, @pct)) comision_efectiva,
        CASE WHEN t.comision_porcentaje IS NULL THEN 'de la cuenta' ELSE 'propia de la terminal' END origen_comision,
-       COALESCE(t.comision_fija, COALESCE(c.comision_fija, 0)) comision_fija,
-       COALESCE(t.comision_iva_tasa, COALESCE(c.comision_iva_tasa, @iva)) comision_iva_tasa,
+       CASE WHEN t.comision_porcentaje IS NOT NULL THEN COALESCE(t.comision_fija, 0) ELSE COALESCE(c.comision_fija, 0) END comision_fija,
+       CASE WHEN t.comision_porcentaje IS NOT NULL THEN COALESCE(t.comision_iva_tasa, @iva) ELSE COALESCE(c.comision_iva_tasa, @iva) END comision_iva_tasa,
        COALESCE(t.proveedor,'MANUAL') proveedor, COALESCE(t.serial_pos,'') serial_pos,
        t.es_default, t.activo
 FROM cat_terminales_bancarias t
