@@ -35,7 +35,7 @@ Public Module Bitacora
                     ' 'Otros'.
                     cmd.Parameters.AddWithValue("@e", If(String.IsNullOrWhiteSpace(entidad), "(sin entidad)", entidad))
                     cmd.Parameters.AddWithValue("@id", If(entidadId Is Nothing, DirectCast(DBNull.Value, Object), entidadId))
-                    cmd.Parameters.AddWithValue("@d", detalle)
+                    cmd.Parameters.AddWithValue("@d", If(detalle Is Nothing, DirectCast(DBNull.Value, Object), detalle))
                     cmd.ExecuteNonQuery()
                 End Using
             End Using
