@@ -38,6 +38,8 @@ Public Module BuscarRelojesRedPos
                     Dim prefijo = addr.PrefixLength
                     ' Si dijera /8 o similar: ni tan ancho, /24 como tope.
                     If prefijo < 24 Then prefijo = 24
+                    ' Y /30 como minimo, que es lo mas chico que acepta ExpandirRedes.
+                    If prefijo > 30 Then prefijo = 30
 
                     Dim mascara As UInt32 = UInt32.MaxValue << (32 - prefijo)
                     Dim red = DeNumero(ANumero(addr.Address) And mascara)
