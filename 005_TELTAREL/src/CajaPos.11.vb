@@ -25,8 +25,8 @@ Public Module CajaPos
 
     ''' <summary>Caja abierta de la sucursal y su responsable. Sin caja abierta nadie vende.</summary>
     Public Function CajaDeSucursal(sucursalId As Integer, Optional cn As NpgsqlConnection = Nothing, Optional tx As NpgsqlTransaction = Nothing) As Caja?
+        Dim abrirAqui As Boolean = (cn Is Nothing)
         Try
-            Dim abrirAqui As Boolean = (cn Is Nothing)
             If abrirAqui Then cn = Conexion.ObtenerConexion() : cn.Open()
             Dim sql As String = "SELECT a.id, COALESCE(a.folio,''), a.sucursal_id, a.usuario_id," &
                 "       COALESCE(u.usuario::text, u.nombre, u.username, '')" & vbLf &
@@ -43,6 +43,9 @@ Public Module CajaPos
             End Using
             If abrirAqui Then cn.Close()
         Catch
+            Throw
+        Finally
+            If abrirAqui AndAlso cn IsNot Nothing Then cn.Close()
         End Try
         Return Nothing
     End Function
