@@ -208,10 +208,10 @@ Partial Public Module CajaPos
         ' A reopened session is taken only if its register is enabled. When it has no CajaId, it
         ' passes only when there is no register filter at all.
         If reab IsNot Nothing AndAlso (habilitadas Is Nothing OrElse (reab.CajaId.HasValue AndAlso habilitadas.Contains(reab.CajaId.Value))) Then Return reab
-        ' The first open session of the branch that passes the register filter is returned, so the
-        ' order from ObtenerSesionesAbiertas decides which one wins. An empty set always yields
-        ' Nothing.
-        Return ObtenerSesionesAbiertas(sucursalId).FirstOrDefault(Function(s) habilitadas Is Nothing OrElse (s.CajaId.HasValue AndAlso habilitadas.Contains(s.CajaId.Value)))
+        ' The first open session of the branch opened by this user that passes the register filter
+        ' is returned, so the order from ObtenerSesionesAbiertas decides which one wins. An empty
+        ' set always yields Nothing.
+        Return ObtenerSesionesAbiertas(sucursalId).FirstOrDefault(Function(s) s.UsuarioAperturaId = usuarioId AndAlso (habilitadas Is Nothing OrElse (s.CajaId.HasValue AndAlso habilitadas.Contains(s.CajaId.Value))))
     End Function
 
     Public Function SucursalPermiteCobranzaCaja(sucursalId As Integer) As Boolean
