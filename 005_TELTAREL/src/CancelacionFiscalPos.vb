@@ -813,12 +813,14 @@ SELECT 'CARTA_PORTE', cp.id, 'Carta porte', COALESCE(cp.serie,'') || COALESCE(cp
         Dim usuario As String = ""
         Dim contrasena As String = ""
         Dim sandbox As Boolean = True
+        Dim estadoInterno As String
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
             AsegurarEnEsquema(cn)
+            Dim transaccion As NpgsqlTransaction = cn.BeginTransaction()
             ' With no nom_fiscal_config row, the LEFT JOIN yields empty credentials and sandbox
             ' TRUE, which sends this to the fallback below.
-            Using comando As New NpgsqlCommand("SELECT COALESCE(t.facturama_id,''), COALESCE(t.uuid,''), COALESCE(c.facturama_usuario,''), COALESCE(c.facturama_password,''), COALESCE(c.facturama_sandbox,TRUE) FROM nom_fiscal_timbres t LEFT JOIN nom_fiscal_config c ON c.id=t.config_id WHERE t.id=@id FOR UPDATE OF t", cn)
+            Using comando As New NpgsqlCommand("SELECT COALESCE(t.facturama_id,''), COALESCE(t.uuid,''), COALESCE(c.facturama_usuario,''), COALESCE(c.facturama_password,''), COALESCE(c.facturama_sandbox,TRUE), COALESCE(t.estado,'') FROM nom_fiscal_timbres t LEFT JOIN nom_fiscal_config c ON c.id=t.config_id WHERE t.id=@id FOR UPDATE OF t", cn)
                 comando.Parameters.AddWithValue("@id", timbreId)
                 Using lector = comando.ExecuteReader()
                     If Not lector.Read() Then Throw New InvalidOperationException("No existe el recibo de nomina " & timbreId & ".")
@@ -827,6 +829,7 @@ SELECT 'CARTA_PORTE', cp.id, 'Carta porte', COALESCE(cp.serie,'') || COALESCE(cp
                     usuario = lector.GetString(2)
                     contrasena = lector.GetString(3)
                     sandbox = lector.GetBoolean(4)
+                    If lector.GetString(5) = "CANCELADO" Then Throw New InvalidOperationException("Este recibo ya esta cancelado ante el SAT.")
                 End Using
             End Using
             ' The fallback replaces both user and password, even when only one was missing. The
@@ -843,42 +846,38 @@ SELECT 'CARTA_PORTE', cp.id, 'Carta porte', COALESCE(cp.serie,'') || COALESCE(cp
                     End Using
                 End Using
             End If
-        End Using
-        If facturamaId = "" Then Throw New InvalidOperationException("Este recibo no tiene el identificador interno de Facturama: no se puede cancelar desde aqui.")
-        If usuario = "" OrElse contrasena = "" Then Throw New InvalidOperationException("No hay credenciales del PAC (Sistema > Configuracion de empresa > Facturacion electronica, o el emisor de nomina).")
+            If facturamaId = "" Then Throw New InvalidOperationException("Este recibo no tiene el identificador interno de Facturama: no se puede cancelar desde aqui.")
+            If usuario = "" OrElse contrasena = "" Then Throw New InvalidOperationException("No hay credenciales del PAC (Sistema > Configuracion de empresa > Facturacion electronica, o el emisor de nomina).")
 
-        Dim estatusFacturama As String
-        Using cliente As New HttpClient()
-            cliente.BaseAddress = New Uri(FacturacionElectronicaPos.ObtenerBaseUrl(If(sandbox, "SANDBOX", "PRODUCCION")))
-            cliente.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(usuario & ":" & contrasena)))
-            ' The Facturama id is escaped, while the motive is one of the four validated codes.
-            ' uuidReplacement is added only for motive 01.
-            Dim pedido As String = "/api-lite/cfdis/" & Uri.EscapeDataString(facturamaId) & "?motive=" & motivo
-            If uuidSustitucion <> "" Then pedido &= "&uuidReplacement=" & Uri.EscapeDataString(uuidSustitucion)
-            Dim msg = New HttpRequestMessage(HttpMethod.Delete, pedido)
-            Dim respuesta As HttpResponseMessage = cliente.SendAsync(msg).GetAwaiter().GetResult()
-            Dim contenido As String = respuesta.Content.ReadAsStringAsync().GetAwaiter().GetResult()
-            ' On a non-success status, the response body goes to the bitacora and the method
-            ' throws before the database is updated. The receipt keeps its previous estado.
-            If Not respuesta.IsSuccessStatusCode Then
-                Bitacora.RegistrarBitacora("CANCELAR_CFDI_FALLO", "nom_fiscal_timbres", timbreId, "UUID " & uuidTimbre & " motivo " & motivo & ": " & contenido)
-                Throw New InvalidOperationException("Facturama rechazo la cancelacion (" & CInt(respuesta.StatusCode) & "): " & contenido)
-            End If
-            ' JsonDocument.Parse throws on a success body that is not JSON. In that case Facturama
-            ' may have cancelled, but nom_fiscal_timbres is left unchanged.
-            Using respuestaJson As JsonDocument = JsonDocument.Parse(contenido)
-                Dim st As JsonElement
-                ' When the response has no Status, the value is "" and the receipt is stored as
-                ' CANCELADO. Only "active" (exact case) aborts, and only "pending" (any case)
-                ' leaves it pending.
-                estatusFacturama = If(respuestaJson.RootElement.TryGetProperty("Status", st), st.GetString(), "")
+            Dim estatusFacturama As String
+            Using cliente As New HttpClient()
+                cliente.BaseAddress = New Uri(FacturacionElectronicaPos.ObtenerBaseUrl(If(sandbox, "SANDBOX", "PRODUCCION")))
+                cliente.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(usuario & ":" & contrasena)))
+                ' The Facturama id is escaped, while the motive is one of the four validated codes.
+                ' uuidReplacement is added only for motive 01.
+                Dim pedido As String = "/api-lite/cfdis/" & Uri.EscapeDataString(facturamaId) & "?motive=" & motivo
+                If uuidSustitucion <> "" Then pedido &= "&uuidReplacement=" & Uri.EscapeDataString(uuidSustitucion)
+                Dim msg = New HttpRequestMessage(HttpMethod.Delete, pedido)
+                Dim respuesta As HttpResponseMessage = cliente.SendAsync(msg).GetAwaiter().GetResult()
+                Dim contenido As String = respuesta.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+                ' On a non-success status, the response body goes to the bitacora and the method
+                ' throws before the database is updated. The receipt keeps its previous estado.
+                If Not respuesta.IsSuccessStatusCode Then
+                    Bitacora.RegistrarBitacora("CANCELAR_CFDI_FALLO", "nom_fiscal_timbres", timbreId, "UUID " & uuidTimbre & " motivo " & motivo & ": " & contenido)
+                    Throw New InvalidOperationException("Facturama rechazo la cancelacion (" & CInt(respuesta.StatusCode) & "): " & contenido)
+                End If
+                ' JsonDocument.Parse throws on a success body that is not JSON. In that case Facturama
+                ' may have cancelled, but nom_fiscal_timbres is left unchanged.
+                Using respuestaJson As JsonDocument = JsonDocument.Parse(contenido)
+                    Dim st As JsonElement
+                    ' When the response has no Status, the value is "" and the receipt is stored as
+                    ' CANCELADO. Only "active" (exact case) aborts, and only "pending" (any case)
+                    ' leaves it pending.
+                    estatusFacturama = If(respuestaJson.RootElement.TryGetProperty("Status", st), st.GetString(), "")
+                End Using
             End Using
-        End Using
-        If estatusFacturama = "active" Then Throw New InvalidOperationException("Facturama no pudo cancelar el CFDI (sigue vigente).")
-        Dim estadoInterno As String = If(String.Equals(estatusFacturama, "pending", StringComparison.OrdinalIgnoreCase), "CANCELACION_PENDIENTE", "CANCELADO")
-        Using cn = Conexion.ObtenerConexion()
-            cn.Open()
-            AsegurarEnEsquema(cn)
+            If estatusFacturama = "active" Then Throw New InvalidOperationException("Facturama no pudo cancelar el CFDI (sigue vigente).")
+            estadoInterno = If(String.Equals(estatusFacturama, "pending", StringComparison.OrdinalIgnoreCase), "CANCELACION_PENDIENTE", "CANCELADO")
             ' error_detalle keeps the motive and replacement as text, alongside the
             ' fis_cancelaciones row.
             Using comando As New NpgsqlCommand("UPDATE nom_fiscal_timbres SET estado=@e, error_detalle=@m, updated_at=CURRENT_TIMESTAMP WHERE id=@id", cn)
@@ -888,6 +887,7 @@ SELECT 'CARTA_PORTE', cp.id, 'Carta porte', COALESCE(cp.serie,'') || COALESCE(cp
                 comando.Parameters.AddWithValue("@id", timbreId)
                 comando.ExecuteNonQuery()
             End Using
+            transaccion.Commit()
         End Using
         Bitacora.RegistrarBitacora("CANCELAR_CFDI", "nom_fiscal_timbres", timbreId, "Recibo UUID " & uuidTimbre & " motivo " & motivo & " -> " & estadoInterno & " (usuario " & usuarioId & ")")
         Return estadoInterno
