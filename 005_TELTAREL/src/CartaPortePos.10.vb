@@ -227,7 +227,7 @@ Partial Public NotInheritable Class CartaPortePos
             End If
             conceptoI("Taxes") = taxesArr
         Else
-            conceptoI("TaxObject") = "01"
+            conceptoI("TaxObject") = objIvaI
         End If
 
         ' Empty payment form, payment method and CFDI use default to 99, PPD and G03.
