@@ -160,7 +160,7 @@ Partial Public NotInheritable Class CartaPortePos
         If u Is Nothing Then Throw New ArgumentException("Falta el domicilio.")
         u.Rfc = (If(u.Rfc, "")).Trim().ToUpperInvariant()
         u.CodigoPostal = CartaPorteTexto.KDigitos(u.CodigoPostal)
-        If u.Rfc.Length < 12 Then Throw New ArgumentException("El RFC debe tener 12 o 13 caracteres.")
+        If u.Rfc.Length <> 12 AndAlso u.Rfc.Length <> 13 Then Throw New ArgumentException("El RFC debe tener 12 o 13 caracteres.")
         If u.CodigoPostal.Length <> 5 Then Throw New ArgumentException("El codigo postal es de 5 digitos.")
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
