@@ -225,7 +225,8 @@ Partial Public NotInheritable Class CartaPortePos
                 Next
                 ' un desfase de peso entre las remisiones y la carta solo se avisa;
                 ' lo capturado manda.
-                Dim suma = foto.Sum(Function(f) f.Item7)
+                Dim suma = CartaPorteOrigen.Actual.FotoRemisiones(dto.Remisiones.Select(Function(k) k.Split("-"c)).
+                    Where(Function(p) p.Length = 2).Select(Function(p) (p(0), p(1))).ToList()).Sum(Function(f) f.Item7)
                 ' Only Item7 of the snapshot is summed against the goods weight, with a 0.5 kg
                 ' tolerance. For example, 1000.4 against 1000 gives no warning, but 1001 does. A
                 ' draft weight of 0 never warns.
