@@ -20,9 +20,12 @@ Partial Public NotInheritable Class CartaPortePos
             "SELECT COALESCE(dom_calle,'') calle, COALESCE(dom_numero_exterior,'') num, COALESCE(dom_colonia,'') col, " &
             "COALESCE(dom_codigo_postal,'') cp, COALESCE(dom_pais,'MEX') pais " &
             "FROM log_choferes WHERE id=@i", "@i", cp.ChoferId)
-        ' If the driver row is missing, the method returns without clearing ChoferDomicilio and
-        ' without a warning, so any earlier address stays on the DTO.
-        If dt.Rows.Count = 0 Then Return
+        ' If the driver row is missing, ChoferDomicilio is cleared and a warning is added.
+        If dt.Rows.Count = 0 Then
+            cp.ChoferDomicilio = Nothing
+            cp.Avisos.Add("Chofer " & cp.ChoferNombre & ": no se encontro su ficha; la carta sale sin el domicilio del operador (Logistica > Choferes).")
+            Return
+        End If
 
         Dim r = dt.Rows(0)
         Dim cpx = CartaPorteTexto.KDigitos(Txt(r, "cp"))
