@@ -36,12 +36,13 @@ Public Module CatalogoCPPos
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
 
-            Using cmdLimpiar As New NpgsqlCommand("TRUNCATE TABLE cat_catalogo_cp", cn)
-                cmdLimpiar.ExecuteNonQuery()
-            End Using
-
             Using tx As NpgsqlTransaction = cn.BeginTransaction()
                 Try
+                    Using cmdLimpiar As New NpgsqlCommand("TRUNCATE TABLE cat_catalogo_cp", cn)
+                        cmdLimpiar.Transaction = tx
+                        cmdLimpiar.ExecuteNonQuery()
+                    End Using
+
                     ' In .NET 8, code page 1252 is available only after
                     ' CodePagesEncodingProvider has been registered; otherwise GetEncoding
                     ' throws.
