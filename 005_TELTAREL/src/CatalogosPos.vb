@@ -161,7 +161,11 @@ Public Module CatalogosPos
                     Case "false", "f", "0", "no", "n" : Return False
                     Case Else : Return v    ' si no se reconoce, PG lo rechaza con mensaje entendible
                 End Select
-            Case Else : Return v            ' text/varchar/date el mismo string; PG lo parsea
+            Case "date"
+                Dim fecha As Date
+                ' Text that does not parse as a date is sent as the raw string, so PostgreSQL rejects it.
+                Return If(Date.TryParse(v, fecha), CType(fecha.Date, Object), v)
+            Case Else : Return v            ' text/varchar el mismo string; PG lo parsea
         End Select
     End Function
 
