@@ -50,7 +50,7 @@ Public Module CompatibilidadPg
     ' ------------------------------------------------------------------------
 
     Private ReadOnly _tablaDeInsert As New Regex(
-        "INSERT\s+INTO\s+""?(?<tabla>\w+)""?", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+        "INSERT\s+INTO\s+(?<tabla>(?:""[^""]+""|\w+)(?:\.(?:""[^""]+""|\w+))?)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     ''' <summary>
     ''' Devuelve el id recien generado por el INSERT del <paramref name="cmd"/>:
