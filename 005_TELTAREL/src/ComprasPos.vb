@@ -180,7 +180,7 @@ Public Module ComprasPos
         ' The INNER JOIN on the base unit means an article without a base unit, or a missing
         ' article, returns 0, "" and factor 1. With no alternate unit the alternate comes back as
         ' 0 and "".
-        Using cmd As New NpgsqlCommand("SELECT ub.id, ub.codigo, COALESCE(ua.id,0), COALESCE(ua.codigo,''), a.factor_conversion FROM cat_articulos a INNER JOIN cat_unidades_medida ub ON ub.id=a.unidad_base_id LEFT JOIN cat_unidades_medida ua ON ua.id=a.unidad_alterna_id WHERE a.id=@a", cn)
+        Using cmd As New NpgsqlCommand("SELECT ub.id, ub.codigo, COALESCE(ua.id,0), COALESCE(ua.codigo,''), COALESCE(a.factor_conversion,1) FROM cat_articulos a INNER JOIN cat_unidades_medida ub ON ub.id=a.unidad_base_id LEFT JOIN cat_unidades_medida ua ON ua.id=a.unidad_alterna_id WHERE a.id=@a", cn)
             cmd.Parameters.AddWithValue("@a", articuloId)
             Using rd = cmd.ExecuteReader()
                 If rd.Read Then

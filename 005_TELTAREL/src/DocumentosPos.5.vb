@@ -377,7 +377,7 @@ SELECT @tipo, sucursal_id, almacen_id, @folio, @serie, @usr, @caja, moneda_id, i
         Dim factorConversion As Decimal = 1D
         ' The INNER JOIN on the base unit means an article without one reads like a missing
         ' article.
-        Using cmd As New NpgsqlCommand("SELECT ub.id, ub.codigo, COALESCE(ua.id,0), COALESCE(ua.codigo,''), a.factor_conversion FROM cat_articulos a INNER JOIN cat_unidades_medida ub ON ub.id=a.unidad_base_id LEFT JOIN cat_unidades_medida ua ON ua.id=a.unidad_alterna_id WHERE a.id=@a", cn)
+        Using cmd As New NpgsqlCommand("SELECT ub.id, ub.codigo, COALESCE(ua.id,0), COALESCE(ua.codigo,''), COALESCE(a.factor_conversion,1) FROM cat_articulos a INNER JOIN cat_unidades_medida ub ON ub.id=a.unidad_base_id LEFT JOIN cat_unidades_medida ua ON ua.id=a.unidad_alterna_id WHERE a.id=@a", cn)
             cmd.Parameters.AddWithValue("@a", articuloId)
             Using rd = cmd.ExecuteReader()
                 If rd.Read() Then
