@@ -859,8 +859,10 @@ Public Module ComprobantePagoPos
         msj.Append(vbLf).Append("¿Esta bien?")
         texto = msj.ToString
 
-        Using cmd As New NpgsqlCommand("UPDATE wha_comprobantes SET estado=@e, cliente_id=@c, motivo_revision='' WHERE id=@id", cn)
+        Using cmd As New NpgsqlCommand("UPDATE wha_comprobantes SET estado=@e, cliente_id=@c, motivo_revision='', " &
+                                       "campos=COALESCE(campos,'{}'::jsonb) || jsonb_build_object('mensaje', @msg::text) WHERE id=@id", cn)
             cmd.Parameters.AddWithValue("@e", EstadoPropuesto)
+            cmd.Parameters.AddWithValue("@msg", If(mensaje, ""))
             cmd.Parameters.AddWithValue("@c", clienteId)
             cmd.Parameters.AddWithValue("@id", id)
             cmd.ExecuteNonQuery()
@@ -890,9 +892,12 @@ Public Module ComprobantePagoPos
                 Dim referencia As String = ""
                 Dim bancoLeido As String = ""
                 Dim estado As String = ""
+                Dim mensajeGuardado As String = ""
+                Dim textoOcr As String = ""
 
                 Using cmd As New NpgsqlCommand(
-                    "SELECT cliente_id, repositorio_id, importe_leido, COALESCE(referencia_leida,''), COALESCE(banco_leido,''), estado " &
+                    "SELECT cliente_id, repositorio_id, importe_leido, COALESCE(referencia_leida,''), COALESCE(banco_leido,''), estado, " &
+                    "COALESCE(campos->>'mensaje',''), COALESCE(texto_ocr,'') " &
                     "FROM wha_comprobantes WHERE id=@id AND empresa_id=@e", cn)
                     cmd.Parameters.AddWithValue("@id", comprobanteId)
                     cmd.Parameters.AddWithValue("@e", empresaId)
@@ -907,6 +912,8 @@ Public Module ComprobantePagoPos
                         referencia = dr.GetString(3)
                         bancoLeido = dr.GetString(4)
                         estado = dr.GetString(5)
+                        mensajeGuardado = dr.GetString(6)
+                        textoOcr = dr.GetString(7)
                     End Using
                 End Using
 
@@ -915,6 +922,24 @@ Public Module ComprobantePagoPos
                     Return SaldoDelCliente(cn, clienteId)
                 End If
 
+                If estado <> EstadoPropuesto Then
+                    aviso = "Ya lo esta revisando una persona del equipo."
+                    Return -1
+                End If
+
+                ' Se toma el comprobante antes de escribir nada: otra
+                ' confirmacion del mismo ya no lo encuentra propuesto.
+                Using cmd As New NpgsqlCommand("UPDATE wha_comprobantes SET estado=@e WHERE id=@id AND empresa_id=@emp AND estado=@p", cn)
+                    cmd.Parameters.AddWithValue("@e", EstadoAplicado)
+                    cmd.Parameters.AddWithValue("@id", comprobanteId)
+                    cmd.Parameters.AddWithValue("@emp", empresaId)
+                    cmd.Parameters.AddWithValue("@p", EstadoPropuesto)
+                    If cmd.ExecuteNonQuery() = 0 Then
+                        aviso = ""
+                        Return SaldoDelCliente(cn, clienteId)
+                    End If
+                End Using
+
                 ' --- Rehacer el reparto -------------------------------
                 ' Entre la propuesta y la confirmacion pudieron cerrarse o
                 ' abrirse documentos. Mejor repartirlo ya aqui que confiar
@@ -922,7 +947,7 @@ Public Module ComprobantePagoPos
                 Dim motivo As String = ""
                 Dim sobra As Decimal = 0
                 Dim detalle As List(Of String) = Nothing
-                Dim cobros = Repartir(clienteId, importe, "", "", motivo, sobra, detalle)
+                Dim cobros = Repartir(clienteId, importe, mensajeGuardado, textoOcr, motivo, sobra, detalle)
                 If motivo <> "" Then
                     Actualizar(cn, comprobanteId, EstadoPorRevisar, motivo, clienteId)
                     aviso = "Ya lo esta revisando una persona del equipo."
@@ -1001,7 +1026,9 @@ Public Module ComprobantePagoPos
                 Using cmd As New NpgsqlCommand("SELECT telefono FROM wha_comprobantes WHERE id=@id AND empresa_id=@e", cn)
                     cmd.Parameters.AddWithValue("@id", comprobanteId)
                     cmd.Parameters.AddWithValue("@e", empresaId)
-                    telefono = Convert.ToString(If(cmd.ExecuteScalar(), ""))
+                    Dim fila = cmd.ExecuteScalar()
+                    If fila Is Nothing Then Return EstadoPorRevisar
+                    telefono = Convert.ToString(fila)
                 End Using
 
                 Using cmd As New NpgsqlCommand(
@@ -1083,7 +1110,7 @@ Public Module ComprobantePagoPos
             Using cn = Conexion.ObtenerConexion()
                 cn.Open()
                 Using cmd As New NpgsqlCommand("UPDATE wha_comprobantes SET estado=@nuevo, motivo_revision=@m " &
-                    "WHERE estado=@viejo AND created_at < CURRENT_TIMESTAMP - make_interval(hours => @h)", cn)
+                    "WHERE estado=@viejo AND GREATEST(created_at, COALESCE(revisado_at, created_at)) < CURRENT_TIMESTAMP - make_interval(hours => @h)", cn)
                     cmd.Parameters.AddWithValue("@nuevo", EstadoPorRevisar)
                     cmd.Parameters.AddWithValue("@m", "El cliente no confirmo la propuesta.")
                     cmd.Parameters.AddWithValue("@viejo", EstadoPropuesto)
@@ -1381,7 +1408,12 @@ Public Module ComprobantePagoPos
         Try
             Using cn = Conexion.ObtenerConexion()
                 cn.Open()
-                Actualizar(cn, id, EstadoPorRevisar, motivo, 0)
+                Using cmd As New NpgsqlCommand("UPDATE wha_comprobantes SET estado=@e, motivo_revision=@m WHERE id=@id", cn)
+                    cmd.Parameters.AddWithValue("@e", EstadoPorRevisar)
+                    cmd.Parameters.AddWithValue("@m", Recortar(motivo, 200))
+                    cmd.Parameters.AddWithValue("@id", id)
+                    cmd.ExecuteNonQuery()
+                End Using
             End Using
         Catch
         End Try
