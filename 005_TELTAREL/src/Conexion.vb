@@ -154,8 +154,9 @@ Public Module Conexion
         Dim raiz As JsonObject = Nothing
         If File.Exists(RutaConfigPropia) Then
             Try
-                raiz = TryCast(JsonNode.Parse(File.ReadAllText(RutaConfigPropia)), JsonObject)
+                raiz = TryCast(JsonNode.Parse(File.ReadAllText(RutaConfigPropia), Nothing, New JsonDocumentOptions With {.CommentHandling = JsonCommentHandling.Skip, .AllowTrailingCommas = True}), JsonObject)
             Catch
+                Throw
             End Try
         End If
         If raiz Is Nothing Then raiz = New JsonObject()
@@ -187,8 +188,8 @@ Public Module Conexion
         End If
 
         raiz("Conexion") = conx
-        ' The whole file is rewritten. If the existing file was unreadable or not an object,
-        ' only the "Conexion" block remains.
+        ' The whole file is rewritten. If the existing file cannot be read, nothing is written.
+        ' If it was not an object, only the "Conexion" block remains.
         File.WriteAllText(RutaConfigPropia, raiz.ToJsonString(New JsonSerializerOptions With {.WriteIndented = True}))
     End Sub
 
