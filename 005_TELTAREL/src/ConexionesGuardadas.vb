@@ -123,6 +123,15 @@ Public Module ConexionesGuardadas
         Return New ListaConexiones()
     End Function
 
+    ''' <summary>Como Cargar, pero un fallo de lectura o de formato llega al llamador.</summary>
+    Private Function LeerArchivo() As ListaConexiones
+        If File.Exists(RutaArchivo) Then
+            Dim cfg As ListaConexiones = Deserializar(File.ReadAllText(RutaArchivo))
+            If cfg IsNot Nothing Then Return cfg
+        End If
+        Return New ListaConexiones()
+    End Function
+
     ''' <summary>Interpreta el JSON del archivo de conexiones. Claves fijas en español.</summary>
     Public Function Deserializar(texto As String) As ListaConexiones
         If String.IsNullOrWhiteSpace(texto) Then Return Nothing
@@ -227,7 +236,7 @@ Public Module ConexionesGuardadas
     ''' <summary>Inserta o actualiza una ficha y la deja como activa. Devuelve el nombre final.</summary>
     Public Function GuardarConexion(d As ConexionGuardada, Optional nombreAnterior As String = "") As String
         If d Is Nothing Then Return ""
-        Dim cfg As ListaConexiones = Cargar()
+        Dim cfg As ListaConexiones = LeerArchivo()
 
         ' The lookup uses the old name before d.Nombre can be replaced by a suggested one. With no
         ' nombreAnterior, saving under an existing name updates that entry instead of adding a
@@ -303,7 +312,13 @@ Public Module ConexionesGuardadas
     ''' Sólo actúa si el archivo está vacío — una vez poblado, no toca nada más.
     ''' </summary>
     Public Function SembrarSiFalta(d As ConexionGuardada) As ListaConexiones
-        Dim cfg As ListaConexiones = Cargar()
+        Dim cfg As ListaConexiones
+        Try
+            cfg = LeerArchivo()
+        Catch
+            ' An unreadable file is left untouched; nothing is seeded.
+            Return New ListaConexiones()
+        End Try
         ' The seed is added only to a list with no entries, so a populated file is never changed
         ' here.
         If cfg.Conexiones.Count > 0 Then Return cfg
