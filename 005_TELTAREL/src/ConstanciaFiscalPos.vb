@@ -194,7 +194,6 @@ Public Module ConstanciaFiscalPos
                 ' Variante de la etiqueta sin acentos.
                 d.NombreCompleto = ExtraerEntre(texto, "Denominacion/Razon Social:", "Fecha inicio de operaciones:")
             End If
-            If d.NombreCompleto = "" Then d.Advertencias.Add("No se pudo leer la Denominacion/Razon Social -- captura el nombre a mano (persona moral detectada por RFC de 12 caracteres).")
             ' ─── RECORTE: la Razón Social se acaba donde empiezan otras etiquetas ───
             ' Régimen Capital y Nombre Comercial pueden quedar entre la Razón Social y
             ' "Fecha inicio de operaciones:"; se corta en la primera que aparezca.
@@ -203,8 +202,9 @@ Public Module ConstanciaFiscalPos
             ' result.
             For Each t In terminadoresRazon
                 Dim idx = d.NombreCompleto.IndexOf(t, StringComparison.OrdinalIgnoreCase)
-                If idx > 0 Then d.NombreCompleto = d.NombreCompleto.Substring(0, idx).Trim()
+                If idx >= 0 Then d.NombreCompleto = d.NombreCompleto.Substring(0, idx).Trim()
             Next
+            If d.NombreCompleto = "" Then d.Advertencias.Add("No se pudo leer la Denominacion/Razon Social -- captura el nombre a mano (persona moral detectada por RFC de 12 caracteres).")
         End If
         If d.Rfc = "" Then d.Advertencias.Add("No se pudo leer el RFC -- verifica que el PDF sea una Constancia/Cedula del SAT real.")
 
