@@ -528,7 +528,11 @@ Public Module CorreccionCostoCompraPos
                         ' A line is rewritten when its price changed or when its share of the
                         ' charges moved by more than 0.00005. Lines with charges outside the cost
                         ' never qualify through the share.
-                        If precioFinal(l.DetalleId) <> l.Precio OrElse (d.OtrosEnCosto AndAlso Math.Abs(partesNuevas(i) - l.ParteOtros) > 0.00005D) Then porRecalcular.Add(i)
+                        If precioFinal(l.DetalleId) <> l.Precio OrElse (d.OtrosEnCosto AndAlso Math.Abs(partesNuevas(i) - l.ParteOtros) > 0.00005D) Then
+                            Dim bloqueoParte = BloqueoDelRenglon(l)
+                            If bloqueoParte <> "" Then Throw New InvalidOperationException(l.Codigo & ": " & bloqueoParte)
+                            porRecalcular.Add(i)
+                        End If
                     Next
                     ' When the charges are not part of the cost, changing only freight or other
                     ' charges rewrites no line. It still changes the header, so cambioOtros alone
