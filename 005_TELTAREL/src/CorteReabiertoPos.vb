@@ -448,7 +448,7 @@ SELECT s.id, s.sucursal_id, COALESCE(su.nombre,''), COALESCE(c.descripcion,''), 
                     TelegramPos.EncolarEn(cn, empresaId, "TES_CORTE_CAJA",
                         "<b>Corte reabierto y cerrado de nuevo</b>" & vbLf &
                         "Caja: " & TelegramPos.Escapar(CajaPos.NombreDeCaja(cn, caja)) & vbLf &
-                        "Lo reabrio: " & TelegramPos.Escapar(CajaPos.NombreDeUsuario(cn, usuarioId)) & vbLf & vbLf &
+                        "Lo reabrio: " & TelegramPos.Escapar(CajaPos.NombreDeUsuario(cn, antes.ReabiertoPorId)) & vbLf & vbLf &
                         "Esperado: " & Moneda(res.EsperadoAnterior) & " -> " & Moneda(res.EsperadoNuevo) & vbLf &
                         "Contado: " & Moneda(res.ContadoAnterior) & " -> " & Moneda(contado) & vbLf &
                         "<b>Diferencia: " & MonedaConSigno(res.DiferenciaNueva) & "</b>" & vbLf &
