@@ -607,12 +607,23 @@ Public Module CxCPos
                     ' Si el cobro tiene renglones ligados a un repositorio, el dinero se revierte
                     ' completo al final y no en cada desaplicacion.
                     Dim cobroConCuentas As Boolean = CobroConCuentasPorRenglon(cn, tx, documentoCobroId)
+                    ' Un cobro que mezcla efectivo y otras formas tambien revierte su dinero completo al final.
+                    Dim mixtoEfectivo As Decimal = 0D, mixtoNoEfectivo As Decimal = 0D
+                    If Not cobroConCuentas AndAlso Not CobroFueraDelSistema(cn, tx, documentoCobroId) Then
+                        Using cmd As New NpgsqlCommand("SELECT COALESCE(SUM(CASE WHEN fp.codigo='EFE' THEN dp.importe ELSE 0 END),0), COALESCE(SUM(CASE WHEN fp.codigo<>'EFE' THEN dp.importe ELSE 0 END),0) FROM ven_documentos_pagos dp INNER JOIN cat_formas_pago fp ON fp.id=dp.forma_pago_id WHERE dp.documento_id=@cobro", cn, tx)
+                            cmd.Parameters.AddWithValue("@cobro", documentoCobroId)
+                            Using dr = cmd.ExecuteReader
+                                dr.Read() : mixtoEfectivo = dr.GetDecimal(0) : mixtoNoEfectivo = dr.GetDecimal(1)
+                            End Using
+                        End Using
+                    End If
+                    Dim cobroMixto As Boolean = mixtoEfectivo > 0 AndAlso mixtoNoEfectivo > 0
                     ' Deshace cada aplicación y regresa el saldo a la venta.
                     Dim totalAplicado As Decimal = 0D
                     For Each idVenta In ventasAplicadas
                         ' Each desaplicacion also lowers the cobro's total by its importe. After
                         ' the loop, the cobro's total has dropped by totalAplicado.
-                        totalAplicado += DesaplicarAplicacionEnTransaccion(cn, tx, documentoCobroId, idVenta, usuarioId, "Cancelacion del cobro " & idUI & ": " & motivo, cobroConCuentas)
+                        totalAplicado += DesaplicarAplicacionEnTransaccion(cn, tx, documentoCobroId, idVenta, usuarioId, "Cancelacion del cobro " & idUI & ": " & motivo, cobroConCuentas OrElse cobroMixto)
                     Next
                     ' Contrapartida DS0101 del cobro cancelado, por el total desaplicado en negativo.
                     Dim tipoDS = MotorDocumentosPos.ObtenerTipoDocumento(cn, "DS0101", tx)
@@ -645,6 +656,26 @@ Public Module CxCPos
                         End If
                         ' Los movimientos de banco de los renglones de pago se revierten contra la contrapartida.
                         BancosTerminalesPos.ReversarEfectoBanco(cn, tx, documentoCobroId, nCancelacion, "Cancelacion del cobro " & idUI, usuarioId)
+                    End If
+                    If cobroMixto Then
+                        ' El efectivo se regresa de la caja por donde entro.
+                        RegresarEfectivoDelCobro(cn, tx, documentoCobroId, mixtoEfectivo, usuarioId, "Cancelacion del cobro " & idUI)
+                        ' El resto sale del repositorio donde entro el cobro: su movimiento se
+                        ' graba despues del del efectivo, que sin turno tambien es COBRO_CXC.
+                        Dim idRepositorio As Integer = 0
+                        Using cmd As New NpgsqlCommand("SELECT repositorio_id FROM tes_movimientos_tesoreria WHERE documento_id=@cobro AND tipo_movimiento='COBRO_CXC' ORDER BY id DESC LIMIT 1", cn, tx)
+                            cmd.Parameters.AddWithValue("@cobro", documentoCobroId)
+                            Dim repCobro = cmd.ExecuteScalar()
+                            If repCobro IsNot Nothing AndAlso Not IsDBNull(repCobro) Then idRepositorio = Convert.ToInt32(repCobro)
+                        End Using
+                        If idRepositorio = 0 Then Throw New InvalidOperationException("No se encontro el movimiento de tesoreria de este cobro.")
+                        Using cmd As New NpgsqlCommand("UPDATE tes_repositorios_financieros SET saldo_actual = saldo_actual - @imp WHERE id=@id", cn, tx)
+                            cmd.Parameters.AddWithValue("@imp", mixtoNoEfectivo) : cmd.Parameters.AddWithValue("@id", idRepositorio) : cmd.ExecuteNonQuery()
+                        End Using
+                        Using cmd As New NpgsqlCommand("INSERT INTO tes_movimientos_tesoreria (tipo_movimiento, naturaleza, repositorio_id, importe, documento_id, concepto, usuario_id) VALUES ('REVERSO_COBRO_CXC', 'EGRESO', @rep, @imp, @doc, @con, @usr)", cn, tx)
+                            cmd.Parameters.AddWithValue("@rep", idRepositorio) : cmd.Parameters.AddWithValue("@imp", mixtoNoEfectivo) : cmd.Parameters.AddWithValue("@doc", documentoCobroId) : cmd.Parameters.AddWithValue("@con", "Cancelacion del cobro " & idUI)
+                            cmd.Parameters.AddWithValue("@usr", usuarioId) : cmd.ExecuteNonQuery()
+                        End Using
                     End If
                     ' CANCELA
                     Using cmd As New NpgsqlCommand("UPDATE ven_documentos SET estatus='CANCELADO' WHERE id=@id AND estatus<>'CANCELADO'", cn)
@@ -862,7 +893,7 @@ Public Module CxCPos
         Dim repositorioRetiroId As Integer = 0
         If sesionCobro Is Nothing Then
             ' Only the first COBRO_CXC movement of the cobro is used.
-            Using cmd As New NpgsqlCommand("SELECT repositorio_id FROM tes_movimientos_tesoreria WHERE documento_id=@cobro AND tipo_movimiento='COBRO_CXC' LIMIT 1", cn)
+            Using cmd As New NpgsqlCommand("SELECT repositorio_id FROM tes_movimientos_tesoreria WHERE documento_id=@cobro AND tipo_movimiento='COBRO_CXC' ORDER BY id LIMIT 1", cn)
                 cmd.Transaction = tx : cmd.Parameters.AddWithValue("@cobro", documentoCobroId)
                 Dim repCobro = cmd.ExecuteScalar()
                 If repCobro IsNot Nothing AndAlso Not IsDBNull(repCobro) Then repositorioRetiroId = Convert.ToInt32(repCobro)
