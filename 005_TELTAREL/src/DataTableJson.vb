@@ -107,6 +107,7 @@ Public Module DataTableJson
         If tipoDestino Is GetType(Byte()) Then Return elemento.GetBytesFromBase64()
 
         ' Por defecto, retornar como string
-        Return elemento.GetString()
+        If elemento.ValueKind = JsonValueKind.String Then Return elemento.GetString()
+        Return elemento.GetRawText()
     End Function
 End Module
