@@ -88,8 +88,7 @@ Public Module DescargaSatPos
     ''' Nothing password is treated as empty and sent as UTF-8 bytes.
     ''' </summary>
     Public Function AbrirFirma(f As FirmaDTO) As X509Certificate2
-        Dim csd = New X509Certificate2(f.Cer)
-        Dim llave = RSA.Create()
+        Using csd = New X509Certificate2(f.Cer), llave = RSA.Create()
         Try
             ' The last argument receives the bytes read and is ignored.
             Net48Compat.ImportEncryptedPkcs8PrivateKey(llave, Encoding.UTF8.GetBytes(If(f.Contrasena, "")), f.Key)
@@ -101,6 +100,7 @@ Public Module DescargaSatPos
             "revisa tambien que el archivo sea el .key de la FIEL y no el del CSD.", ex)
         End Try
         Return csd.CopyWithPrivateKey(llave)
+        End Using
     End Function
 
     ' Busca en ASN.1 el valor del atributo 2.5.4.45 dentro de la parte Subject
