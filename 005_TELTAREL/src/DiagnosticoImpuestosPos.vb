@@ -354,6 +354,7 @@ WHERE x.aid = a.id
   AND NOT (x.i1_id IS NOT NULL AND (x.i1_tipo <> 'IVA' OR x.i1_activo=false OR x.i1_emp <> a.empresa_id))
   AND NOT (x.i2_id IS NOT NULL AND (x.i2_tipo <> 'IEPS' OR x.i2_activo=false OR x.i2_emp <> a.empresa_id))
   AND COALESCE(x.i1_tasa, 0) >= 0 AND COALESCE(x.i2_tasa, 0) >= 0
+  AND NOT EXISTS (SELECT 1 FROM cat_impuestos i3 WHERE i3.id IN (a.impuesto3_id, a.impuesto4_id, a.impuesto5_id) AND i3.tasa < 0)
   AND ((" & FragmentoNoRequierePrecio("a") & ") OR EXISTS (
         SELECT 1 FROM cat_articulo_precios_rango r
         WHERE r.articulo_id = a.id AND r.activo=true AND r.sucursal_id IS NULL AND r.precio > 0))" &
@@ -442,6 +443,7 @@ WHERE a.activo = false AND a.desactivado_por_impuestos = true
   AND NOT (i1.id IS NOT NULL AND (i1.tipo <> 'IVA' OR i1.activo = false OR i1.empresa_id <> a.empresa_id))
   AND NOT (i2.id IS NOT NULL AND (i2.tipo <> 'IEPS' OR i2.activo = false OR i2.empresa_id <> a.empresa_id))
   AND COALESCE(i1.tasa, 0) >= 0 AND COALESCE(i2.tasa, 0) >= 0
+  AND NOT EXISTS (SELECT 1 FROM cat_impuestos i3 WHERE i3.id IN (a.impuesto3_id, a.impuesto4_id, a.impuesto5_id) AND i3.tasa < 0)
   AND ((" & FragmentoNoRequierePrecio("a") & ") OR EXISTS (
         SELECT 1 FROM cat_articulo_precios_rango r
         WHERE r.articulo_id = a.id AND r.activo = true AND r.sucursal_id IS NULL AND r.precio > 0))", cn)
