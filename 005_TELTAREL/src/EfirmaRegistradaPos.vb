@@ -161,6 +161,9 @@ Public Module EfirmaRegistradaPos
             End Using
         End Using
 
+        ' Read again so RutaKey and the key state come from the row as stored.
+        Dim guardada = Obtener(empresaId)
+        If guardada IsNot Nothing Then Return guardada
         efirma.RutaKey = If(rutaKey, "")
         efirma.FechaRegistro = Date.Now
         Return efirma
