@@ -109,6 +109,8 @@ Partial Public Class Empresas
             sucursal.Regimen_Fiscal_clave = If(Not String.IsNullOrEmpty(sucursal.Regimen_Fiscal_tabla), sucursal.Regimen_Fiscal_tabla, regimenEtiqueta)
             Dim id As Integer = SucursalPos.InsertarAEsucursales(sucursal, certificados)
             respuesta.Exito = True
+            respuesta.Id = id
+            respuesta.Mensaje = "Sucursal guardada correctamente."
         Catch ex As Exception
             respuesta.Mensaje = ex.Message
         End Try
