@@ -43,6 +43,9 @@ Public Module ErroresClientePos
     Private Function AtendidosHasta(cn As NpgsqlConnection) As DateTime?
         ' to_regclass lets this read work before Atender has ever created the table. It then
         ' returns Nothing, which means nothing has been reviewed yet.
+        Using chk As New NpgsqlCommand("SELECT to_regclass('sis_avisos_atendidos') IS NOT NULL", cn)
+            If Not Convert.ToBoolean(chk.ExecuteScalar()) Then Return Nothing
+        End Using
         Using cmd As New NpgsqlCommand("SELECT CASE WHEN to_regclass('sis_avisos_atendidos') IS NULL THEN NULL ELSE (SELECT hasta FROM sis_avisos_atendidos WHERE clave=@c) END", cn)
             cmd.Parameters.AddWithValue("@c", ClaveAtendidos)
             Dim v = cmd.ExecuteScalar()
