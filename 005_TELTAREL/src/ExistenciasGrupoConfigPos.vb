@@ -93,8 +93,9 @@ Public Module ExistenciasGrupoConfigPos
         ' The rows are copied to a list first, so removing from dt.Rows does not break the loop.
         For Each r As DataRow In dt.Rows.Cast(Of DataRow)().ToList()
             Dim tipo = TipoDe(r, miSucursal)
-            ' The own branch row is always kept, whatever the scope or the saved visibility.
-            If tipo Is Nothing Then Continue For
+            ' The own branch row and the status rows (empty sucursal) are always kept, whatever
+            ' the scope or the saved visibility.
+            If tipo Is Nothing OrElse CStr(r("sucursal")) = "" Then Continue For
             If tipo = "SUCURSAL" AndAlso alcance = AlcanceHermanas Then
                 dt.Rows.Remove(r)
             ElseIf tipo = "HERMANA" AndAlso alcance = AlcanceSucursales Then
