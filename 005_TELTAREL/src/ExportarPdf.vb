@@ -246,6 +246,7 @@ Public Module ExportarPdf
             ' With no rows, the page still shows the column headers above this notice.
             If t.Filas.Count = 0 Then
                 g.DrawString("Sin registros", fb, XBrushes.Gray, New XRect(margen, y + 4, util, altoFila), XStringFormats.TopLeft)
+                y += altoFila + 4
             End If
             For Each f In t.Filas
                 ' 16 pt above the bottom margin stays free for the footer. In portrait, a row must
