@@ -285,7 +285,7 @@ Partial Public Module FacturacionElectronicaPos
                         ' Logging runs in its own Try so a log failure cannot discard a stamp that
                         ' already succeeded.
                         Try
-                            Bitacora.RegistrarBitacora("CFDI_PDF_FALLO", "ven_documentos", facturamaId,
+                            Bitacora.RegistrarBitacora("CFDI_PDF_FALLO", "ven_documentos", CInt(documentoId),
                                                        "No se pudo dibujar el PDF del CFDI: " & ex.Message)
                         Catch
                         End Try
