@@ -67,6 +67,7 @@ Partial Public Module FacturacionElectronicaPos
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
             Using tx = cn.BeginTransaction()
+                Dim resultado As ResultadoTimbradoDTO = Nothing
                 Try
                     ' 1) Leer el cobro y validar que tenga qué complementar, y
                     ' traer tambien empresa/cliente/fecha/serie/folio para el JSON.
@@ -325,8 +326,9 @@ Partial Public Module FacturacionElectronicaPos
 
                     Dim jsonComplemento = ConstruirJsonComplementoPago(emisor, clienteNombre, clienteRfc, clienteRegimenFiscal, clienteCpFiscal, formaPagoSat, fechaCobro, sumaMontos, relatedDocuments, folioCobro, serieCobro)
                     ' Stamping happens before the UPDATE and commit. A failure after a successful
-                    ' stamp rolls back the UPDATE even though the stamp was already issued.
-                    Dim resultado = EnviarAFacturama(cn, emisor, jsonComplemento, 0L)
+                    ' stamp rolls back the UPDATE, and the issued stamp is then saved through
+                    ' RescatarTimbre.
+                    resultado = EnviarAFacturama(cn, emisor, jsonComplemento, 0L)
                     If resultado.Exitoso Then
                         ' No UUID guard is needed here: the row is locked since the first SELECT
                         ' and was checked to have no UUID.
@@ -342,7 +344,10 @@ Partial Public Module FacturacionElectronicaPos
                         ' Recorded as type "P" with the sum of applied amounts as its total.
                         IntegridadModulosPos.RegistrarMovimientoFiscal(cn, tx, documentoCobroId, "TIMBRADO", resultado.Uuid, resultado.FacturamaId, "P", "TIMBRADO", sumaMontos, Nothing, Nothing, resultado.Xml, usuarioId)
                         tx.Commit()
-                        Bitacora.RegistrarBitacora("TIMBRAR_COMPLEMENTO_PAGO", "ven_documentos", documentoCobroId, "UUID " & resultado.Uuid & " (" & aplicaciones.Count & " factura(s))")
+                        Try
+                            Bitacora.RegistrarBitacora("TIMBRAR_COMPLEMENTO_PAGO", "ven_documentos", documentoCobroId, "UUID " & resultado.Uuid & " (" & aplicaciones.Count & " factura(s))")
+                        Catch
+                        End Try
                     Else
                         ' An unsuccessful stamp leaves nothing written; resultado carries the
                         ' error back to the caller.
@@ -351,6 +356,7 @@ Partial Public Module FacturacionElectronicaPos
                     Return resultado
                 Catch ex As Exception
                     tx.Rollback()
+                    If resultado IsNot Nothing AndAlso resultado.Exitoso AndAlso RescatarTimbre(documentoCobroId, resultado, usuarioId) Then Return resultado
                     Return New ResultadoTimbradoDTO() With {.Exitoso = False, .MensajeError = ex.Message}
                 End Try
             End Using
