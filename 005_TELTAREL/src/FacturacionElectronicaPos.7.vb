@@ -110,7 +110,7 @@ VALUES (@f,@t,@d,@c,@n,@ds,@i1,@i2,@i3,@i4,@i5,@tl)", cn, tx)
                     Using cn2 = Conexion.ObtenerConexion()
                         cn2.Open()
                         Using tx2 = cn2.BeginTransaction()
-                            Using c2 As New NpgsqlCommand("DELETE FROM ven_factura_ticket_partes WHERE factura_id=@id", cn2, tx2)
+                            Using c2 As New NpgsqlCommand("DELETE FROM ven_factura_ticket_partes WHERE factura_id=@id AND EXISTS (SELECT 1 FROM ven_documentos WHERE id=@id AND cfdi_uuid IS NULL)", cn2, tx2)
                                 c2.Parameters.AddWithValue("@id", documentosTimbrados(j))
                                 c2.ExecuteNonQuery()
                             End Using
@@ -265,7 +265,7 @@ VALUES (@tipo, @suc, @cli, @folio, @serie, @usr, @mon, @sub, @desc, @imp, @tot, 
             Using cn2 = Conexion.ObtenerConexion()
                 cn2.Open()
                 Using tx3 = cn2.BeginTransaction()
-                    Using c2 As New NpgsqlCommand("DELETE FROM ven_documentos_global_detalle WHERE documento_global_id=@id", cn2, tx3)
+                    Using c2 As New NpgsqlCommand("DELETE FROM ven_documentos_global_detalle WHERE documento_global_id=@id AND EXISTS (SELECT 1 FROM ven_documentos WHERE id=@id AND cfdi_uuid IS NULL)", cn2, tx3)
                         c2.Parameters.AddWithValue("@id", idFactura)
                         c2.ExecuteNonQuery()
                     End Using
@@ -299,7 +299,7 @@ VALUES (@tipo, @suc, @cli, @folio, @serie, @usr, @mon, @sub, @desc, @imp, @tot, 
                     Dim sucursalId As Integer? = Nothing, monedaId As Integer? = Nothing
                     Dim subtotal As Decimal, descuento As Decimal, impuesto As Decimal, total As Decimal
                     For Each tid In ticketIds
-                        Using cmd As New NpgsqlCommand("SELECT d.sucursal_id, d.subtotal, d.descuento_total, d.impuesto_total, d.total, d.cfdi_uuid, td.naturaleza, td.genero, d.cliente_id, d.moneda_id
+                        Using cmd As New NpgsqlCommand("SELECT d.sucursal_id, d.subtotal, d.descuento_total, d.impuesto_total, d.total, d.cfdi_uuid, td.naturaleza, td.genero, d.cliente_id, d.moneda_id, d.estatus, COALESCE(d.saldo,0)
 FROM ven_documentos d INNER JOIN ven_tipos_documento td ON td.id = d.tipo_documento_id WHERE d.id=@id FOR UPDATE", cn)
                             cmd.Transaction = tx
                             cmd.Parameters.AddWithValue("@id", tid)
@@ -308,6 +308,7 @@ FROM ven_documentos d INNER JOIN ven_tipos_documento td ON td.id = d.tipo_docume
                                 ' A null or whitespace-only UUID counts as not stamped.
                                 If Not String.IsNullOrWhiteSpace(If(rd.IsDBNull(5), Nothing, rd.GetString(5))) Then Throw New InvalidOperationException("El documento " & tid & " ya esta timbrado individualmente, no puede entrar a una factura global.")
                                 If rd.GetString(6) <> "CARGO" OrElse rd.GetString(7) <> "VENTA" Then Throw New InvalidOperationException("El documento " & tid & " no es un ticket/factura de venta valido para agrupar.")
+                                If rd.GetString(10) <> "LIQUIDADO" OrElse rd.GetDecimal(11) > 0.005D Then Throw New InvalidOperationException("El documento " & tid & " no esta liquidado: no puede entrar a una factura global.")
                                 ' Only walk-in documents with no cliente_id may enter a global
                                 ' invoice. Tickets with a client go through FacturarTicketsJuntos.
                                 If Not rd.IsDBNull(8) Then Throw New InvalidOperationException("El documento " & tid & " tiene un cliente especifico capturado -- facturalo individual, no puede entrar a una factura global (esa es solo para 'Publico en general').")
