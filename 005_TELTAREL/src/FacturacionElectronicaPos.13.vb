@@ -373,7 +373,7 @@ Partial Public Module FacturacionElectronicaPos
                     End If
                     facturamaUsuario = If(r.IsDBNull(0), "", r.GetString(0))
                     facturamaApiKey = If(r.IsDBNull(1), "", r.GetString(1))
-                    facturamaModo = r.GetString(2)
+                    facturamaModo = If(r.IsDBNull(2), "", r.GetString(2))
                 End Using
             End Using
 

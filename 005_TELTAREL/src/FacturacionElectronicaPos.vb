@@ -79,7 +79,7 @@ Partial Public Module FacturacionElectronicaPos
                 If Not dr.Read() Then Throw New InvalidOperationException("No hay configuracion de sistema (sis_empresa_configuracion) -- ejecuta Actualizar estructura BD.")
                 emisor.FacturamaUsuario = If(dr.IsDBNull(0), "", dr.GetString(0))
                 emisor.FacturamaApiKey = If(dr.IsDBNull(1), "", dr.GetString(1))
-                emisor.FacturamaModo = dr.GetString(2)
+                emisor.FacturamaModo = If(dr.IsDBNull(2), "", dr.GetString(2))
             End Using
         End Using
         ' Credentials are checked after the reader is closed. Blank values count as missing.
