@@ -264,11 +264,13 @@ Public Module FichasAutorizacionPos
                 operacion & ": autorizado por el token de servidor (sin ficha de supervisor).")
             Return Sesion.UsuarioActualID
         End If
-        ' Cajero de una caja kiosco con su turno abierto: se autoautoriza y queda
+        ' Cajero de una caja kiosco con su turno abierto: si la operacion no es sobre otra
+        ' caja y su kiosco no pide clave para ella, se autoautoriza y queda
         ' atado a su caja (autoautorizado).
         If String.IsNullOrWhiteSpace(ficha) Then
             Dim cajaKiosco = CajaKioscoAbiertaDeUsuario(cn, tx, usuarioSolicitoId)
-            If cajaKiosco.HasValue Then
+            If cajaKiosco.HasValue AndAlso operacion <> OperacionCierreCajaAjena AndAlso operacion <> OperacionCajaOtroEquipo AndAlso
+                Not CandadosPos.KioscoPideClave(cn, tx, cajaKiosco, operacion) Then
                 RegistrarAutoautorizado(cn, tx, usuarioSolicitoId, operacion, entidad, entidadId, cajaKiosco)
                 Return usuarioSolicitoId
             End If
