@@ -76,7 +76,7 @@ Public Module GastosCicloAgricolaPos
             Using cmdG As New NpgsqlCommand(
                 "SELECT k.nombre, COALESCE(g.presupuesto, 0), COALESCE(g.acumulado, 0), g.fecha" & vbLf &
                 "FROM (SELECT nombre, id AS orden FROM agr_conceptos_gasto WHERE empresa_id = @e AND activo" & vbLf &
-                "      UNION SELECT DISTINCT g2.concepto, 100000 FROM agr_gastos_ciclo g2 WHERE g2.ciclo_id = @id" & vbLf &
+                "      UNION SELECT DISTINCT upper(g2.concepto), 100000 FROM agr_gastos_ciclo g2 WHERE g2.ciclo_id = @id" & vbLf &
                 "        AND NOT EXISTS (SELECT 1 FROM agr_conceptos_gasto k2 WHERE k2.empresa_id = @e AND k2.activo AND upper(k2.nombre) = upper(g2.concepto))) k" & vbLf &
                 "LEFT JOIN LATERAL (SELECT sum(presupuesto) AS presupuesto, sum(acumulado) AS acumulado, max(fecha) AS fecha FROM agr_gastos_ciclo g" & vbLf &
                 "                   WHERE g.ciclo_id = @id AND upper(g.concepto) = upper(k.nombre)) g ON TRUE" & vbLf &
@@ -137,14 +137,14 @@ Public Module GastosCicloAgricolaPos
                     Dim afectados As Integer
                     ' The lowest id keeps the amounts and the rest go to 0, so the concept total
                     ' equals what was captured. Rows 10, 14 and 22 at 500, 300 and 200, saved as
-                    ' 1200, end as 1200, 0 and 0. In SET, g.presupuesto and g.acumulado are the
-                    ' old values, so the date moves only on a real change. usuario is written on
+                    ' 1200, end as 1200, 0 and 0. k.sp and k.sa are the old concept totals, so
+                    ' the date moves only on a real change. usuario is written on
                     ' every matched row.
                     Using cmdU As New NpgsqlCommand(
-                        "WITH k AS (SELECT id, row_number() OVER (ORDER BY id) AS n FROM agr_gastos_ciclo" & vbLf &
+                        "WITH k AS (SELECT id, row_number() OVER (ORDER BY id) AS n, sum(presupuesto) OVER () AS sp, sum(acumulado) OVER () AS sa FROM agr_gastos_ciclo" & vbLf &
                         "                                                     WHERE empresa_id = @e AND ciclo_id = @c AND upper(concepto) = @k)" & vbLf &
                         "UPDATE agr_gastos_ciclo g SET presupuesto = CASE WHEN k.n = 1 THEN @p ELSE 0 END, acumulado = CASE WHEN k.n = 1 THEN @a ELSE 0 END," & vbLf &
-                        "       fecha = CASE WHEN k.n = 1 AND (g.presupuesto <> @p OR g.acumulado <> @a) THEN current_date ELSE g.fecha END, usuario = @u" & vbLf &
+                        "       fecha = CASE WHEN k.n = 1 AND (k.sp <> @p OR k.sa <> @a) THEN current_date ELSE g.fecha END, usuario = @u" & vbLf &
                         "FROM k WHERE g.id = k.id", con, tx)
                         cmdU.Parameters.AddWithValue("@e", Sesion.EmpresaActivaId)
                         cmdU.Parameters.AddWithValue("@c", req.CicloId)
