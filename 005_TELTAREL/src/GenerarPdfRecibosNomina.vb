@@ -270,8 +270,8 @@ Public Module GenerarPdfRecibosNomina
     Private Function AltoEncabezado(ByVal ctx As Contexto) As Double
         ' Without the header only the period line row is reserved.
         If Not ctx.Encabezado Then Return ctx.Fila + 6
-        ' Fixed at 26 pt whatever the font size.
-        Return 10 + 16
+        ' At least 26 pt, and tall enough for the company line drawn below the title.
+        Return Math.Max(10 + 16, ctx.Fila + 3 + ctx.Fila)
     End Function
 
     Private Sub Celda(ByVal gfx As XGraphics, ByVal x As Double, ByVal y As Double, ByVal w As Double, ByVal h As Double,
