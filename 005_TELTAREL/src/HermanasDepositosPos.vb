@@ -178,7 +178,7 @@ Public Module HermanasDepositosPos
                         "FOR UPDATE OF b SKIP LOCKED", cn, ctx)
                         cmd.Parameters.AddWithValue("@id", bid)
                         Using r = cmd.ExecuteReader()
-                            If Not r.Read() Then ctx.Rollback() : Continue For
+                            If Not r.Read() Then r.Close() : ctx.Rollback() : Continue For
                             medio = r.GetString(0)
                             repId = If(r.IsDBNull(1), CType(Nothing, Integer?), CType(r.GetInt32(1), Integer?))
                             empresa = r.GetString(2) : folio = r.GetString(3) : total = r.GetDecimal(4)
