@@ -92,10 +92,10 @@ Public Module HistorialVentasPos
             cn.Open()
             ' DISTINCT ON keeps, per customer, the first row of the ORDER BY: the latest fecha,
             ' with ties broken by the higher document id. All sales with no customer form one
-            ' group, shown as 'Publico en general'. LIMIT applies after DISTINCT ON, so tope caps
-            ' the number of customers, chosen in cliente_id order rather than by recency.
+            ' group, shown as 'Publico en general'. The outer query orders those rows by recency,
+            ' so tope keeps the customers with the most recent sales.
             Dim sql As String =
-                "SELECT DISTINCT ON (d.cliente_id) " &
+                "SELECT x.* FROM (SELECT DISTINCT ON (d.cliente_id) " &
                 "       d.id AS documento_id, " &
                 "       COALESCE(c.nombre,'Publico en general') AS cliente, " &
                 "       d.fecha, " &
@@ -113,7 +113,8 @@ Public Module HistorialVentasPos
                 "  AND s.empresa_id = @empresa " &
                 "  AND td.genero IN (" & GenerosDeVenta & ") " &
                 "  AND d.estatus <> 'CANCELADO' " &
-                "ORDER BY d.cliente_id, d.fecha DESC, d.id DESC LIMIT @tope"
+                "ORDER BY d.cliente_id, d.fecha DESC, d.id DESC) x " &
+                "ORDER BY x.fecha DESC, x.documento_id DESC LIMIT @tope"
             Using cmd As New NpgsqlCommand(sql, cn)
                 cmd.Parameters.AddWithValue("@articulo", articuloId)
                 cmd.Parameters.AddWithValue("@empresa", Sesion.EmpresaActivaId)
