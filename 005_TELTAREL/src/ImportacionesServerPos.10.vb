@@ -237,23 +237,25 @@ Partial Public Module ImportacionesServerPos
             End If
             Using conn As NpgsqlConnection = Conexion.ObtenerConexion()
                 conn.Open()
+                Dim tr As NpgsqlTransaction = conn.BeginTransaction()
                 Dim movidos As Integer = 0
                 Dim msg As String
                 ' Table names come only from this fixed array. movidos adds up the affected rows
                 ' of all four tables. For example, 10 prices, 2 ranges, 0 sucursal prices and 3
                 ' clientes give 15.
                 For Each tabla In New String() {"cat_articulo_precios", "cat_articulo_precios_rango", "cat_articulo_precios_sucursal", "cat_clientes"}
-                    Using cmd As New NpgsqlCommand("UPDATE " & tabla & " SET lista_precio_id=@destino WHERE lista_precio_id=@origen", conn)
+                    Using cmd As New NpgsqlCommand("UPDATE " & tabla & " SET lista_precio_id=@destino WHERE lista_precio_id=@origen", conn, tr)
                         cmd.Parameters.AddWithValue("@destino", idOficial)
                         cmd.Parameters.AddWithValue("@origen", idHuerfana)
                         movidos += cmd.ExecuteNonQuery()
                     End Using
                 Next
                 ' The orphan list is deactivated, not deleted, so its row stays.
-                Using cmd As New NpgsqlCommand("UPDATE cat_listas_precios SET activo=false WHERE id=@id", conn)
+                Using cmd As New NpgsqlCommand("UPDATE cat_listas_precios SET activo=false WHERE id=@id", conn, tr)
                     cmd.Parameters.AddWithValue("@id", idHuerfana)
                     cmd.ExecuteNonQuery()
                 End Using
+                tr.Commit()
                 msg = movidos & " referencia(s) movida(s) de la lista id=" & idHuerfana & " al slot oficial id=" & idOficial & ". Lista huerfana desactivada."
                 Bitacora.RegistrarBitacora("FUSIONAR_LISTA_PRECIO", CStr(idHuerfana), empresaId, msg)
                 Return New ResultadoImportacionDTO With {.Exitoso = True, .Mensaje = msg, .FilasProcesadas = movidos}
