@@ -113,6 +113,7 @@ Partial Public Module ImportacionesServerPos
             End Using
         Catch ex As Exception
             ' Preview best-effort: la columna de destino sigue mostrando lo activo.
+            dt = New DataTable()
             dt.Columns.Add("error", GetType(String))
             ' On failure the table carries the message as a row instead of throwing. The caller
             ' still gets a DataTable and can build the target side.
@@ -146,6 +147,7 @@ Partial Public Module ImportacionesServerPos
                 da.Fill(dt)
             End Using
         Catch ex As Exception
+            dt = New DataTable()
             dt.Columns.Add("error", GetType(String))
             dt.Rows.Add(ex.Message)
         End Try
