@@ -15,8 +15,8 @@ Partial Public Module ImportacionesServerPos
     ''' ventas sembradas.</summary>
     Private Function SembrarVentaParaReorden(cnPg As NpgsqlConnection, cnMy As NpgsqlConnection, empresaId As Integer) As String
         Try
-            ' An error reading the equivalence is returned as empty and reported here as not
-            ' declared.
+            ' An error reading the equivalence propagates and is reported by the catch below;
+            ' only a missing row is reported here as not declared.
             Dim sucKepler As String = ClaveKeplerEmpresa(cnMy, empresaId)
             If sucKepler = "" Then Return " Venta para el punto de reorden: la empresa no declara su sucursal de Kepler; no se sembro."
             Dim diasHistoria As Integer = PuntoReordenPos.ObtenerConfiguracion(cnMy).DiasHistoria
@@ -146,7 +146,7 @@ Partial Public Module ImportacionesServerPos
                 Return Convert.ToString(obj).Trim()
             End Using
         Catch
-            Return ""
+            Throw
         End Try
     End Function
 
