@@ -27,6 +27,7 @@ Partial Public Module ImportacionesServerPos
         ' The flag stays on for the whole replay and is turned off before the ledgers of both
         ' families are rebuilt once at the end.
         LedgerCobranzaPos.ModoReconstruccionMasiva = True
+        Try
         Dim familias As Dictionary(Of String, FamiliaDinero) = ClasificarFamiliasDinero(cnPg, suc)
         Dim repoEfectivo As Integer = AsegurarRepositorioReconstruccion(cnMy, empresaId, sucursalId, "REC-EFE", "Efectivo (reconstruccion Kepler)", "CAJA_EFECTIVO_SUCURSAL")
         Dim repoBanco As Integer = AsegurarRepositorioReconstruccion(cnMy, empresaId, sucursalId, "REC-BAN", "Banco (reconstruccion Kepler)", "BANCO")
@@ -42,7 +43,8 @@ Partial Public Module ImportacionesServerPos
         End Using
 
         Dim docPorClave As New Dictionary(Of String, Long)(StringComparer.OrdinalIgnoreCase)
-        Using cmdDoc As New NpgsqlCommand("SELECT observaciones, id FROM ven_documentos WHERE observaciones LIKE 'Reconstruido de Kepler %'", cnMy)
+        Using cmdDoc As New NpgsqlCommand("SELECT d.observaciones, d.id FROM ven_documentos d JOIN sis_sucursales s ON s.id = d.sucursal_id WHERE s.empresa_id=@e AND d.observaciones LIKE 'Reconstruido de Kepler %'", cnMy)
+            cmdDoc.Parameters.AddWithValue("@e", empresaId)
             Using drDoc = cmdDoc.ExecuteReader(System.Data.CommandBehavior.Default)
                 Do While drDoc.Read()
                     ' The text after the prefix is the document key that applications refer to. If
@@ -257,6 +259,14 @@ Partial Public Module ImportacionesServerPos
         ' The result is reported as successful even when events failed. The row count includes
         ' customer advances, collections and payments only.
         Return New ResultadoImportacionDTO() With {.Exitoso = True, .Mensaje = mensaje, .FilasProcesadas = anticiposCli + cobros + pagos}
+        Catch
+            If LedgerCobranzaPos.ModoReconstruccionMasiva Then
+                LedgerCobranzaPos.ModoReconstruccionMasiva = False
+                LedgerCobranzaPos.ReconstruirTodo(FamiliaCobranza.Cliente)
+                LedgerCobranzaPos.ReconstruirTodo(FamiliaCobranza.Proveedor)
+            End If
+            Throw
+        End Try
     End Function
 
     ''' <summary>
