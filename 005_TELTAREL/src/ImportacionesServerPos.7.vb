@@ -188,9 +188,11 @@ Partial Public Module ImportacionesServerPos
                     ' Warehouses with inventory movements keep their code.
                     Using cm1 = New NpgsqlCommand("
                         UPDATE cat_almacenes SET codigo=@c::citext, nombre=@n
-                         WHERE sucursal_id=@id
-                           AND (codigo='ALMACEN1' OR codigo='' OR codigo ~ '^ALM[0-9]+$')
-                           AND NOT EXISTS (SELECT 1 FROM inv_movimientos_inventario m WHERE m.almacen_id = cat_almacenes.id)", cnMy)
+                         WHERE id = (SELECT a.id FROM cat_almacenes a
+                                      WHERE a.sucursal_id=@id
+                                        AND (a.codigo='ALMACEN1' OR a.codigo='' OR a.codigo ~ '^ALM[0-9]+$')
+                                        AND NOT EXISTS (SELECT 1 FROM inv_movimientos_inventario m WHERE m.almacen_id = a.id)
+                                      ORDER BY a.id LIMIT 1)", cnMy)
                         cm1.Parameters.AddWithValue("@c", sk.Id & "-1")
                         cm1.Parameters.AddWithValue("@n", "Almacen " & sk.Nombre)
                         cm1.Parameters.AddWithValue("@id", suc1.Value)
@@ -342,10 +344,12 @@ Partial Public Module ImportacionesServerPos
                         If nPol <> polAct AndAlso polAct >= 0 Then
                             ' A False return is counted in nDesc and reported as an unbalanced
                             ' entry that was not imported.
-                            If GrabarPolizaImportada(cnMy, fecha, tipo, concepto, tabla, polAct, renglones) Then
-                                nGrab += 1
-                            Else
-                                nDesc += 1
+                            If renglones.Count > 0 Then
+                                If GrabarPolizaImportada(cnMy, fecha, tipo, concepto, tabla, polAct, renglones) Then
+                                    nGrab += 1
+                                Else
+                                    nDesc += 1
+                                End If
                             End If
                             renglones.Clear()
                             concepto = ""
