@@ -142,6 +142,7 @@ Partial Public Module ImportacionesServerPos
         ' Si el padre natural del codigo no existe (p.ej. 390-00-01 con padre 390-00 inexistente), se sube al
         ' ancestro existente inmediato, no solo un nivel, para no dejarlo como raiz.
         Dim codigosExistentes As New HashSet(Of String)(cuentas.Select(Function(x) x.Codigo), StringComparer.OrdinalIgnoreCase)
+        codigosConHijos.IntersectWith(codigosExistentes)
         Dim colgadasDeFaltante As Integer = 0
         Dim n As Integer = 0
         ' This loop depends on the length-then-code sort. The parent_id subselect only finds a
@@ -258,10 +259,12 @@ Partial Public Module ImportacionesServerPos
                     ' The count runs on a cloned connection because the outer reader still holds
                     ' cnPg open. Npgsql does not run a second command on a connection while a
                     ' reader is active.
-                    Using c2 As New NpgsqlCommand("SELECT COUNT(*) FROM k95." & t, cnPg.CloneWith(cnPg.ConnectionString))
+                    Using cn2 = cnPg.CloneWith(cnPg.ConnectionString)
+                    Using c2 As New NpgsqlCommand("SELECT COUNT(*) FROM k95." & t, cn2)
                         c2.Connection.Open()
                         Dim n = Convert.ToInt32(c2.ExecuteScalar()) : c2.Connection.Close()
                         If n > 0 Then Return t
+                    End Using
                     End Using
                 End While
             End Using
