@@ -259,7 +259,9 @@ Partial Public Module ImpresionTicketPos
             ' AlturaLinea scales the font size after the width fit, so line height and glyph width
             ' grow together.
             If directiva.AlturaLinea <> 1.0F Then
-                fuentePaginar = New Font(fuentePaginar.FontFamily, fuentePaginar.Size * directiva.AlturaLinea, fuentePaginar.Style)
+                Dim fuenteAjustada As Font = fuentePaginar
+                fuentePaginar = New Font(fuenteAjustada.FontFamily, fuenteAjustada.Size * directiva.AlturaLinea, fuenteAjustada.Style)
+                If fuenteAjustada IsNot fuenteTicket Then fuenteAjustada.Dispose()
             End If
 
             altoLinea = fuentePaginar.GetHeight(g)
@@ -407,6 +409,12 @@ Partial Public Module ImpresionTicketPos
                         Continue Do
                     End If
 
+                    ' Sin logo, la línea [[LOGO]] no se imprime
+                    If imagenLogo Is Nothing AndAlso lineas(indiceLinea) = "[[LOGO]]" Then
+                        indiceLinea += 1
+                        Continue Do
+                    End If
+
                     ' Línea grande: doble de tamaño y en negritas
                     If lineas(indiceLinea).StartsWith("[[G]]", StringComparison.Ordinal) Then
 
@@ -507,14 +515,19 @@ Partial Public Module ImpresionTicketPos
             End Sub
 
         ' Comienza el proceso de impresión
-        If controlador Is Nothing Then
-            doc.Print()
-            ' Se corta el rollo
-            EnviarCorteCrudo(nombreImpresora, cortar)
-        Else
-            doc.PrintController = controlador
-            doc.Print()
-        End If
+        Try
+            If controlador Is Nothing Then
+                doc.Print()
+                ' Se corta el rollo
+                EnviarCorteCrudo(nombreImpresora, cortar)
+            Else
+                doc.PrintController = controlador
+                doc.Print()
+            End If
+        Finally
+            If fuentePaginar IsNot fuenteTicket Then fuentePaginar.Dispose()
+            fuenteTicket.Dispose()
+        End Try
 
     End Sub
 
@@ -602,9 +615,9 @@ Partial Public Module ImpresionTicketPos
                 ' An empty matrix draws nothing.
                 If lado = 0 Then Return
 
-                ' The module size is rounded up, so the drawn side can exceed ladoDeseado.
-                ' Example: 25 modules at ceil(110/25) = 5 gives 125.
-                Dim modulo As Int32 = Math.Max(1, CInt(Math.Ceiling(ladoDeseado / lado)))
+                ' The module size is ladoDeseado / lado, so the drawn side is ladoDeseado.
+                ' Example: 25 modules at 110/25 = 4.4 each give 110.
+                Dim modulo As Single = CSng(ladoDeseado / lado)
 
                 For fila As Int32 = 0 To lado - 1
                     For columna As Int32 = 0 To lado - 1
