@@ -437,7 +437,11 @@ Public Module ImpresionTicketRedPos
             Dim pos As Integer = cuerpoParaImprimir.IndexOf(marcadorLogoPlantilla, StringComparison.Ordinal)
             tramoAntesLogo = cuerpoParaImprimir.Substring(0, pos)
             Dim tramoDespues As String = cuerpoParaImprimir.Substring(pos + marcadorLogoPlantilla.Length).TrimStart(ChrW(13), ChrW(10))
-            If tramoAntesLogo <> "" Then bytes.AddRange(BytesDeTexto(tramoAntesLogo))
+            If tramoAntesLogo <> "" Then
+                If directivas.Item3 Then bytes.AddRange(New Byte() {27, 69, 1})   ' negrita global ON
+                AgregarTramoConMarcadores(bytes, tramoAntesLogo)
+                If directivas.Item3 Then bytes.AddRange(New Byte() {27, 69, 0})   ' cierra negrita global
+            End If
             ' The marker is removed from the text even when no logo is given.
             If ponerLogo Then bytes.AddRange(LogoEscPos(logo, anchoPuntos))
             cuerpoParaImprimir = tramoDespues
@@ -519,6 +523,38 @@ Public Module ImpresionTicketRedPos
 
         Return bytes.ToArray()
     End Function
+
+    ' Emits a piece of the body honouring the [[G]]/[[M]]/[[A]] line markers;
+    ' plain text keeps its own line breaks as written.
+    Private Sub AgregarTramoConMarcadores(ByVal bytes As List(Of Byte), ByVal tramo As String)
+        Dim lineas As String() = tramo.Replace(vbCrLf, vbLf).Split(CChar(vbLf))
+        Dim sb As New StringBuilder()
+        For i As Integer = 0 To lineas.Length - 1
+            Dim linea As String = lineas(i)
+            Dim tamano As Integer = -1
+            Dim marca As String = ""
+            If linea.StartsWith("[[G]]", StringComparison.Ordinal) Then
+                tamano = 17 : marca = "[[G]]"
+            ElseIf linea.StartsWith("[[M]]", StringComparison.Ordinal) Then
+                tamano = 1 : marca = "[[M]]"
+            ElseIf linea.StartsWith("[[A]]", StringComparison.Ordinal) Then
+                tamano = 1 : marca = "[[A]]"
+            End If
+            If tamano >= 0 Then
+                If sb.Length > 0 Then
+                    bytes.AddRange(BytesDeTexto(sb.ToString()))
+                    sb.Clear()
+                End If
+                bytes.AddRange(New Byte() {29, 33, CByte(tamano)})
+                bytes.AddRange(BytesDeTexto(linea.Substring(marca.Length) & vbLf))
+                bytes.AddRange(New Byte() {29, 33, 0})
+            Else
+                sb.Append(linea)
+                If i < lineas.Length - 1 Then sb.Append(vbLf)
+            End If
+        Next
+        If sb.Length > 0 Then bytes.AddRange(BytesDeTexto(sb.ToString()))
+    End Sub
 
     ''' <summary>
     ''' Input must not be null; callers pass If(v, "") or a trimmed value. Each character maps to
