@@ -7,7 +7,7 @@ Imports Npgsql
 
 ''' <summary>
 ''' Linea id 0 is not a real line. It stands for the "(sin linea)" row here, and AsignarIvaPorLinea
-''' maps it to linea_id IS NULL.
+''' maps it to articles with no active line.
 ''' </summary>
 Public Module ImpuestosPorLineaPos
 
@@ -86,8 +86,8 @@ ORDER BY sin_iva DESC, articulos DESC", cn)
             ' articulo, asi que basta verificar que sea del catalogo SAT.
             PrecioNetoPos.ExigirImpuestosSat(cn, Nothing, New Integer?() {impuestoId}, "Un articulo")
 
-            ' A 0 in the list selects articles with linea_id NULL. It is never sent inside the IN
-            ' list.
+            ' A 0 in the list selects articles with linea_id NULL or with an inactive line, the same
+            ' group as the "(sin linea)" summary row. It is never sent inside the IN list.
             Dim incluyeSinLinea As Boolean = lineaIds.Contains(0)
             Dim reales As List(Of Integer) = lineaIds.Where(Function(i) i <> 0).ToList()
 
@@ -98,7 +98,7 @@ ORDER BY sin_iva DESC, articulos DESC", cn)
                 condiciones.Add("linea_id IN (" & String.Join(",", reales) & ")")
             End If
             If incluyeSinLinea Then
-                condiciones.Add("linea_id IS NULL")
+                condiciones.Add("NOT EXISTS (SELECT 1 FROM cat_lineas_articulo l WHERE l.id = cat_articulos.linea_id AND l.activo = true)")
             End If
 
             ' The log keeps the ids as requested, including 0 when "(sin linea)" was chosen.
