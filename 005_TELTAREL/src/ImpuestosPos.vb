@@ -268,7 +268,7 @@ Public Module ImpuestosPos
         ' mas los otros impuestos y las cuotas.
         For i = 0 To MaxCasillasImpuesto - 1
             Dim f = filas(i)
-            If f Is Nothing OrElse f.EsIva OrElse f.TipoFactor = FactorExento Then Continue For
+            If f Is Nothing OrElse f.EsIva OrElse f.TipoFactor = FactorExento OrElse String.Equals(f.Tipo, "RETENCION", StringComparison.OrdinalIgnoreCase) Then Continue For
             casillas(i).Importe = Math.Round(If(f.TipoFactor = FactorCuota,
                 f.Valor * cantidad, baseLinea * f.Valor), DecimalesNeto)
         Next
@@ -308,7 +308,7 @@ Public Module ImpuestosPos
         For i = 0 To MaxCasillasImpuesto - 1
             ' An id with no catalog row leaves its slot Nothing, and that slot is treated as
             ' having no tax.
-            If impuestoIds(i).HasValue AndAlso cache.ContainsKey(impuestoIds(i).Value) Then filas(i) = cache(impuestoIds(i).Value)
+            If impuestoIds(i).HasValue AndAlso cache.ContainsKey(impuestoIds(i).Value) AndAlso Array.IndexOf(impuestoIds, impuestoIds(i)) = i Then filas(i) = cache(impuestoIds(i).Value)
         Next
         Return filas
     End Function
