@@ -623,6 +623,7 @@ SELECT a.id, a.nombre, a.codigo FROM cat_almacenes a
                     Dim folio = DocumentosPos.ObtenerSiguienteFolioPorAlmacen(cn, tx, sucursalId, tipoId, almacenId)
                     Dim monedaId As Integer = CajaPos.ObtenerMonedaPredeterminadaId(cn, tx)
                     Dim total As Decimal = lineas.Sum(Function(l) l.Cantidad * l.CostoUnitario)
+                    Dim subtotalDoc As Decimal = 0D, totalDoc As Decimal = 0D
 
                     Dim docId As Long
                     Using cmd As New NpgsqlCommand("INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, almacen_id, folio, serie, usuario_id, moneda_id, subtotal, total, saldo, estatus, observaciones, orden_remota_uid, intento_id) VALUES (@tipo, @suc, @alm, @folio, @serie, @usr, @mon, @tot, @tot, 0, 'LIQUIDADO', @obs, @orden, @intento)", cn)
@@ -689,6 +690,8 @@ SELECT a.id, a.nombre, a.codigo FROM cat_almacenes a
                             totalLinea = netoLinea
                         End If
 
+                        subtotalDoc += netoLinea
+                        totalDoc += totalLinea
                         Dim factorUnidad As Decimal = ObtenerFactorConversionParaUnidad(cn, tx, l.ArticuloId, l.UnidadId)
                         Using cmd As New NpgsqlCommand("INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, almacen_id, cantidad, unidad_id, factor_conversion, cantidad_equivalente_real, precio_unitario, importe_neto, total_linea, costo_unitario, impuesto_id, impuesto_importe, impuesto_tasa, impuesto2_id, impuesto2_importe, impuesto2_tasa, impuesto3_id, impuesto3_importe, impuesto3_tasa, impuesto4_id, impuesto4_importe, impuesto4_tasa, impuesto5_id, impuesto5_importe, impuesto5_tasa)
 VALUES (@doc,@ren,@art,@cod,@desc,@alm,@cant,@uni,@fac,@cbase,@precio,@neto,@total,@costo,@iid,@iimp,@itasa,@i2id,@i2imp,@i2tasa,@i3id,@i3imp,@i3tasa,@i4id,@i4imp,@i4tasa,@i5id,@i5imp,@i5tasa)", cn)
@@ -726,14 +729,21 @@ VALUES (@doc,@ren,@art,@cod,@desc,@alm,@cant,@uni,@fac,@cbase,@precio,@neto,@tot
                                              False, Nothing)
                         Else
                             ' Un articulo con receta se produce antes de dar la salida.
-                            ProduccionPos.AsegurarExistenciaProduciendo(cn, tx, l.ArticuloId, almacenId, l.Cantidad, usuarioId, docId)
                             Dim factorSalida As Decimal = ObtenerFactorConversionParaUnidad(cn, tx, l.ArticuloId, l.UnidadId)
+                            ProduccionPos.AsegurarExistenciaProduciendo(cn, tx, l.ArticuloId, almacenId, l.Cantidad * factorSalida, usuarioId, docId)
                             RegistrarSalida(cn, tx, l.ArticuloId, almacenId, l.Cantidad * factorSalida, tipoDocumentoCodigo,
                                             docId, Nothing, l.Descripcion, usuarioId, l.UnidadId, l.Cantidad,
                                             False, Nothing, False)
                         End If
                     Next
 
+                    Using cmd As New NpgsqlCommand("UPDATE ven_documentos SET subtotal=@sub, total=@tot WHERE id=@id", cn)
+                        cmd.Transaction = tx
+                        cmd.Parameters.AddWithValue("@sub", subtotalDoc)
+                        cmd.Parameters.AddWithValue("@tot", totalDoc)
+                        cmd.Parameters.AddWithValue("@id", docId)
+                        cmd.ExecuteNonQuery()
+                    End Using
                     tx.Commit()
                     Bitacora.RegistrarBitacora("MOVIMIENTO_INVENTARIO", "documentos", CObj(docId), tipoDocumentoCodigo & " " & lineas.Count & " renglones")
                     Return docId
@@ -778,8 +788,24 @@ VALUES (@doc,@ren,@art,@cod,@desc,@alm,@cant,@uni,@fac,@cbase,@precio,@neto,@tot
                             RegistrarSalida(cn, tx, c.Articulo, c.Almacen, c.Existencia, "AJUSTE_LIMPIEZA_RESIDUO",
                                             Nothing, Nothing, concepto, usuarioId, Nothing, Nothing, False, Nothing, False)
                         Else
-                            RegistrarEntrada(cn, tx, c.Articulo, c.Almacen, Math.Abs(c.Existencia), 0D,
+                            Dim costoPromRes As Decimal = 0D
+                            Dim costoUltRes As Object = DBNull.Value
+                            Using cmdC As New NpgsqlCommand("SELECT costo_promedio, costo_ultimo FROM cat_articulos WHERE id=@a", cn, tx)
+                                cmdC.Parameters.AddWithValue("@a", c.Articulo)
+                                Using dr = cmdC.ExecuteReader()
+                                    If dr.Read() Then
+                                        costoPromRes = If(dr.IsDBNull(0), 0D, dr.GetDecimal(0))
+                                        costoUltRes = dr.GetValue(1)
+                                    End If
+                                End Using
+                            End Using
+                            RegistrarEntrada(cn, tx, c.Articulo, c.Almacen, Math.Abs(c.Existencia), costoPromRes,
                                              "AJUSTE_LIMPIEZA_RESIDUO", Nothing, Nothing, concepto, usuarioId, Nothing, Nothing, False, Nothing)
+                            Using cmdU As New NpgsqlCommand("UPDATE cat_articulos SET costo_ultimo=@ult WHERE id=@a", cn, tx)
+                                cmdU.Parameters.AddWithValue("@ult", costoUltRes)
+                                cmdU.Parameters.AddWithValue("@a", c.Articulo)
+                                cmdU.ExecuteNonQuery()
+                            End Using
                         End If
                         tx.Commit()
                         ajustados += 1
