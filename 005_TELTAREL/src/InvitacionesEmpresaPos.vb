@@ -72,9 +72,9 @@ Public Module InvitacionesEmpresaPos
                       1,
                       precioSuscripcionPromoEnDolares2,
                       multiplicadorArticulo2,
-                      plazoValido)
+                      infoBeta.plazoValido)
 
-        dto2.Notas = "Su suscripcion tiene una promocion de DEMO por " & mesesSubAcceso2 & " meses a un precio simbolico por tu acceso de $" & promoDescEnDolares2 & " USD con el " & descuentoInsumoDolares * 100 & "% de descuento"
+        dto2.Notas = "Su suscripcion tiene una promocion de DEMO por " & mesesSubAcceso2 & " meses a un precio simbolico por tu acceso de $" & precioSuscripcionPromoEnDolares2 & " USD con el " & promoDescEnDolares2 * 100 & "% de descuento"
 
         EmpresaPorVencerPos.AgregarPendiente(dto2)
         InvitacionesEmpresaPos.EliminarRegistro(offsetMeses)
@@ -150,6 +150,7 @@ Public Module InvitacionesEmpresaPos
             precioSuscripcionDolares = Convert.ToDouble(reader.GetValue(6))
             descuentoPctSuscripcion = Convert.ToDouble(reader.GetValue(8))
             descuentoPctInsumo = Convert.ToDouble(reader.GetValue(9))
+            Exit While
 
         End While
 
