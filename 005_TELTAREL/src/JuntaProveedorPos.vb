@@ -465,7 +465,7 @@ Public Module JuntaProveedorPos
 
         Dim tBan = New Tabla("banda", GetType(String), "aplicado", GetType(Decimal), "aplicaciones", GetType(Integer))
         For Each g In apl.GroupBy(Function(a) Banda(a.Dias)).OrderBy(Function(x) x.Key)
-            tBan.Fila(g.Key.Substring(2), g.Sum(Function(a) a.Aplicado), g.Count)
+            tBan.Fila(If(g.Key.Length > 2, g.Key.Substring(2), g.Key), g.Sum(Function(a) a.Aplicado), g.Count)
         Next
         out.Bandas = tBan.Json
 
