@@ -281,11 +281,11 @@ WHERE o.fecha >= @desde AND o.fecha < (@hasta + INTERVAL '1 DAY')"
                 "    SELECT d2.articulo_id, d2.posicion_vehiculo, MAX(d2.fecha_instalacion) mx " &
                 "    FROM log_ordenes_taller_detalle d2 " &
                 "    INNER JOIN log_ordenes_taller o2 ON o2.id=d2.orden_id " &
-                "    WHERE o2.vehiculo_id=@veh AND d2.es_vida_util=true " &
+                "    WHERE o2.vehiculo_id=@veh AND d2.es_vida_util=true AND o2.estatus<>'CANCELADA' " &
                 "    GROUP BY d2.articulo_id, d2.posicion_vehiculo " &
                 ") latest ON latest.articulo_id=d.articulo_id AND COALESCE(latest.posicion_vehiculo,'')=COALESCE(d.posicion_vehiculo,'') " &
                 "    AND latest.mx=d.fecha_instalacion " &
-                "WHERE o.vehiculo_id=@veh AND d.es_vida_util=true", conn)
+                "WHERE o.vehiculo_id=@veh AND d.es_vida_util=true AND o.estatus<>'CANCELADA'", conn)
                 cmd.Parameters.AddWithValue("@veh", vehiculoId)
                 Using dr = cmd.ExecuteReader()
                     While dr.Read()
