@@ -128,7 +128,7 @@ INNER JOIN ven_tipos_documento td ON td.id=d.tipo_documento_id
 LEFT JOIN cat_clientes c ON c.id=d.cliente_id
 WHERE d.estatus<>'CANCELADO'
   AND NOT EXISTS (SELECT 1 FROM log_embarques_documentos ed INNER JOIN log_embarques e ON e.id=ed.embarque_id WHERE ed.documento_id=d.id AND e.estatus<>'CANCELADO')
-  AND (sin_acentos(d.folio::text) ILIKE sin_acentos(@f) OR COALESCE(c.nombre,'') LIKE @f)" & If(soloEnvioDomicilio, " AND d.envia_domicilio=true", "") & "
+  AND (sin_acentos(d.folio::text) ILIKE sin_acentos(@f) OR COALESCE(c.nombre,'') ILIKE @f)" & If(soloEnvioDomicilio, " AND d.envia_domicilio=true", "") & "
 ORDER BY d.fecha DESC
 LIMIT 200"
             Using da As New NpgsqlDataAdapter(sql, cn)
