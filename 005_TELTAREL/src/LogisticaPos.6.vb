@@ -119,14 +119,14 @@ Partial Public Module LogisticaPos
                         ' passed. An existing category keeps its impuesto_id and activo.
                         Using cin As New NpgsqlCommand(
                             "INSERT INTO cat_lineas_articulo (empresa_id, codigo, descripcion, impuesto_id, almacen_default_id, activo, ambitos) VALUES (@e, @c, @d, @imp, @alm, false, 'TALLER')
-ON CONFLICT (empresa_id,codigo) DO UPDATE SET descripcion=EXCLUDED.descripcion, almacen_default_id=COALESCE(EXCLUDED.almacen_default_id, cat_lineas_articulo.almacen_default_id)", cn)
+ON CONFLICT (empresa_id,codigo) DO UPDATE SET descripcion=EXCLUDED.descripcion, almacen_default_id=COALESCE(EXCLUDED.almacen_default_id, cat_lineas_articulo.almacen_default_id) RETURNING (xmax = 0)", cn)
                             cin.Transaction = tx
                             cin.Parameters.AddWithValue("@e", empresaId)
                             cin.Parameters.AddWithValue("@c", c.Codigo)
                             cin.Parameters.AddWithValue("@d", c.Nombre)
                             cin.Parameters.AddWithValue("@imp", If(impId.HasValue, CObj(impId.Value), DBNull.Value))
                             cin.Parameters.AddWithValue("@alm", If(almacenRefaccionesId.HasValue, CObj(almacenRefaccionesId.Value), DBNull.Value))
-                            If cin.ExecuteNonQuery() = 1 Then nLineas += 1
+                            If CBool(cin.ExecuteScalar()) Then nLineas += 1
                         End Using
                         ' Re-reads the id after the upsert, so this works whether the row was
                         ' inserted or updated. The citext cast matches the code without regard to
@@ -168,7 +168,7 @@ ON CONFLICT (empresa_id,codigo) DO UPDATE SET descripcion=EXCLUDED.descripcion, 
 (empresa_id, codigo, descripcion, linea_id, unidad_base_id, tipo_producto, clave_prod_serv_sat, clave_unidad_sat, peso, impuesto_id, objeto_impuesto, activo)
 VALUES (@e, @cod, @desc, @lin, @uni, 'REFACCION', @sat, @satu, @peso, @imp, '02', false)
 ON CONFLICT (empresa_id,codigo) DO UPDATE SET descripcion=EXCLUDED.descripcion, linea_id=EXCLUDED.linea_id, tipo_producto='REFACCION',
-  clave_prod_serv_sat=EXCLUDED.clave_prod_serv_sat, clave_unidad_sat=EXCLUDED.clave_unidad_sat, peso=EXCLUDED.peso", cn)
+  clave_prod_serv_sat=EXCLUDED.clave_prod_serv_sat, clave_unidad_sat=EXCLUDED.clave_unidad_sat, peso=EXCLUDED.peso RETURNING (xmax = 0)", cn)
                             ' New articles go in inactive. On conflict, impuesto_id,
                             ' unidad_base_id, objeto_impuesto and activo are left as stored, so a
                             ' re-run never changes those on an existing article.
@@ -184,7 +184,7 @@ ON CONFLICT (empresa_id,codigo) DO UPDATE SET descripcion=EXCLUDED.descripcion, 
                             ' litre of 15W-40 oil.
                             ca.Parameters.AddWithValue("@peso", r.Peso)
                             ca.Parameters.AddWithValue("@imp", If(impId.HasValue, CObj(impId.Value), DBNull.Value))
-                            If ca.ExecuteNonQuery() = 1 Then nArts += 1 Else nAct += 1
+                            If CBool(ca.ExecuteScalar()) Then nArts += 1 Else nAct += 1
                         End Using
                     Next
                     tx.Commit()
