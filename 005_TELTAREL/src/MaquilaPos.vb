@@ -157,12 +157,18 @@ Public Module MaquilaPos
             End Using
 
             Dim esAlta As Boolean = (id = 0)
+            Dim proveedorAnterior As Integer = 0
             Dim sql As String
             If esAlta Then
                 sql = "INSERT INTO maq_maquiladores (proveedor_id, almacen_id, sucursal_id, costo_maquila_default, " &
                       "unidad_cobro_id, aplica_iva, impuesto_id, tolerancia_variacion_pct, observaciones, activo) " &
                       "VALUES (@prov,@alm,@suc,@costo,@uni,@iva,@imp,@tol,@obs,@act)"
             Else
+                Using ant As New NpgsqlCommand("SELECT proveedor_id FROM maq_maquiladores WHERE id=@id", cn)
+                    ant.Parameters.AddWithValue("@id", id)
+                    Dim v = ant.ExecuteScalar()
+                    If v IsNot Nothing AndAlso Not IsDBNull(v) Then proveedorAnterior = Convert.ToInt32(v)
+                End Using
                 sql = "UPDATE maq_maquiladores SET proveedor_id=@prov, almacen_id=@alm, sucursal_id=@suc, " &
                       "costo_maquila_default=@costo, unidad_cobro_id=@uni, aplica_iva=@iva, impuesto_id=@imp, " &
                       "tolerancia_variacion_pct=@tol, observaciones=@obs, activo=@act WHERE id=@id"
@@ -190,6 +196,7 @@ Public Module MaquilaPos
                 ' The supplier flag mirrors activo, so deactivating the maquilador also clears
                 ' es_maquilador on its supplier.
                 MarcarProveedorComoMaquilador(cn, proveedorId, activo)
+                If proveedorAnterior > 0 AndAlso proveedorAnterior <> proveedorId Then MarcarProveedorComoMaquilador(cn, proveedorAnterior, False)
                 Return maquiladorId
             End Using
         End Using
