@@ -249,6 +249,10 @@ Public Module MetasPagoPos
                         cmd.Parameters.AddWithValue("@id", req.Id)
                         Dim o = cmd.ExecuteScalar()
                         If o Is Nothing OrElse Convert.ToString(o) <> OrigenProveedor Then Throw New InvalidOperationException("Esa meta de pago no existe.")
+                        cmd.CommandText = "SELECT sucursal_id FROM fin_pagos_programados WHERE id=@id"
+                        If Not Sesion.AccesoTodasSucursales AndAlso Not Sesion.SucursalesPermitidas.Contains(Convert.ToInt32(cmd.ExecuteScalar())) Then
+                            Throw New InvalidOperationException("Esa sucursal no la tienes asignada.")
+                        End If
                     End Using
                 End If
                 Dim ligadasAntes As New Dictionary(Of Long, Decimal)
