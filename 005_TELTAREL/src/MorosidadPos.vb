@@ -53,14 +53,14 @@ Public Module MorosidadPos
     ''' </summary>
     Public Function Vencidos(cn As NpgsqlConnection, tx As NpgsqlTransaction,
                               clienteId As Integer, gracia As Integer) As MorosidadResumenDTO
-        ' With no forgiveness date, Date.MinValue makes the "> @p" filter admit every due date.
+        ' With no forgiveness date, Date.MinValue makes the ">= @p" filter admit every due date.
         Dim perdonHasta As Date = Perdon(cn, tx, clienteId).GetValueOrDefault(Date.MinValue)
         Using cmd As New NpgsqlCommand(
             "SELECT COUNT(*), COALESCE(SUM(d.saldo),0), MIN(d.fecha_vencimiento) " &
             "  FROM ven_documentos d INNER JOIN ven_tipos_documento t ON t.id = d.tipo_documento_id " &
             " WHERE t.afecta_cxc_cxp = TRUE AND t.naturaleza = 'CARGO' AND d.cliente_id = @c AND d.estatus = 'ABIERTO' " &
             "   AND d.saldo > 0.005 AND d.fecha_vencimiento IS NOT NULL " &
-            "   AND d.fecha_vencimiento::date + @g < CURRENT_DATE AND d.fecha_vencimiento::date > @p", cn, tx)
+            "   AND d.fecha_vencimiento::date + @g < CURRENT_DATE AND d.fecha_vencimiento::date >= @p", cn, tx)
             cmd.Parameters.AddWithValue("@c", clienteId)
             cmd.Parameters.AddWithValue("@g", gracia)
             cmd.Parameters.Add(New NpgsqlParameter("@p", NpgsqlDbType.Date) With {.Value = perdonHasta})
@@ -129,7 +129,7 @@ Public Module MorosidadPos
             Using cmd As New NpgsqlCommand(
                 "SELECT 1 FROM ven_documentos WHERE id=@d" &
                 " AND fecha_vencimiento IS NOT NULL " &
-                "   AND fecha_vencimiento::date + @g < CURRENT_DATE AND fecha_vencimiento::date > @p", cn, tx)
+                "   AND fecha_vencimiento::date + @g < CURRENT_DATE AND fecha_vencimiento::date >= @p", cn, tx)
                 cmd.Parameters.AddWithValue("@d", ap.Item1)
                 cmd.Parameters.AddWithValue("@g", cfg.GraciaDias)
                 cmd.Parameters.Add(New NpgsqlParameter("@p", NpgsqlDbType.Date) With {.Value = perdonHasta})
@@ -218,6 +218,7 @@ Public Module MorosidadPos
         ' This only reads. It returns the text and never writes the block, so the caller decides
         ' what to do with it.
         If Not cfg.Automatico Then Return ""
+        If EnlacesEmpresaPos.EsClienteDeEmpresaDelGrupo(cn, tx, clienteId) Then Return ""
         Dim venc = Vencidos(cn, tx, clienteId, cfg.GraciaDias)
         Return If(venc.DocumentosVencidos > 0, "El cliente trae " & TextoVencidos(venc) & ".", "")
     End Function
