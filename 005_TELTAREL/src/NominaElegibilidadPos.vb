@@ -45,7 +45,7 @@ Public Module NominaElegibilidadPos
             End Using
         End Using
         Bitacora.RegistrarBitacora("CONFIG_ELEGIBILIDAD_PRESTAMO", "sis_empresa_configuracion",
-                                   1, "Dias de elegibilidad para prestamos y adelantos: " & Math.Max(0, dias) & ".")
+                                   1, "Dias de elegibilidad para prestamos y adelantos: " & Math.Max(0, Math.Min(3650, dias)) & ".")
     End Sub
 
     ''' <summary>Evalua si el empleado califica: en CADA semana cerrada reciente
