@@ -145,6 +145,26 @@ Public Class ClienteRecursosHumanosTests
         Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM nom_prestamos WHERE id = {prestamo} AND estado = 'LIQUIDADO' AND saldo_pendiente = 0")))
     End Sub
 
+    ' A credit chosen in the list and saved again keeps its start and end dates (a retired one, so the other
+    ' tests' lists of current credits don't show it).
+    <Fact>
+    Public Sub Credito_ElegidoYGuardadoConservaSusFechas()
+        Dim s = Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim empleado = TELTAREL.ClienteApi.NominaGuardarEmpleado(New TELTAREL.EmpleadoNominaDTO With {
+            .Nombre = "Luz", .Apellido = s, .Checa = False, .SucursalId = 1, .Sueldo = 2100D, .FechaIngreso = Date.Today.AddYears(-1)})
+        Dim id = TELTAREL.ClienteApi.RhCreditoGuardar(New TELTAREL.RhCreditoDTO With {.EmpleadoId = empleado, .Tipo = "FONACOT", .NumeroCredito = "FON" & s,
+            .TipoDescuento = "CUOTA_FIJA", .ValorDescuento = 100D, .SaldoInicial = 1000D, .FechaInicio = New Date(2025, 3, 15), .FechaFin = New Date(2027, 3, 15), .Activo = False})
+        Using f As New TELTAREL.RhCreditosForm(), d As New Dialogos()
+            f.Show()
+            Application.DoEvents()
+            Campo(Of CheckBox)(f, "chkSoloActivos").Checked = False
+            Elegir(Campo(Of DataGridView)(f, "grid"), id)
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Assert.Equal("Credito guardado.", d.Ultimo())
+        End Using
+        Assert.Equal(1L, CLng(servidor.Consultar($"SELECT COUNT(*) FROM rh_creditos WHERE id = {id} AND fecha_inicio = '2025-03-15' AND fecha_fin = '2027-03-15'")))
+    End Sub
+
     <Fact>
     Public Sub Credito_InfonavitSeCapturaConSuTipoDeDescuento()
         Dim s = Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
