@@ -118,6 +118,24 @@ Public Class ClienteMovimientosTesoreriaTests
         Assert.Equal(300D, Saldo(caja))
     End Sub
 
+    ' A repository that delivers to another keeps that link when it is saved after the other one was saved.
+    <Fact>
+    Public Sub Repositorio_GuardadoTrasSuDestinoConservaAQuienEntrega()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim destino = NuevoRepositorio("Destino prueba " & sufijo, "EFECTIVO")
+        Dim origen = NuevoRepositorio("Origen prueba " & sufijo, "EFECTIVO")
+        servidor.Consultar($"UPDATE tes_repositorios_financieros SET entrega_a_repositorio_id = {destino} WHERE id = {origen}")
+        Using f As New TELTAREL.RepositoriosFinancierosForm()
+            f.Show() : Application.DoEvents()
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            For Each id In {destino, origen}
+                grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id").Value) = id).Cells("nombre")
+                Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+            Next
+        End Using
+        Assert.Equal(destino, CInt(servidor.Consultar("SELECT entrega_a_repositorio_id FROM tes_repositorios_financieros WHERE id = " & origen)))
+    End Sub
+
     ' An expense paid from the user's own cash, with a concept typed in its catalogue, lowers its balance;
     ' an expense without a concept is refused by the screen.
     <Fact>
