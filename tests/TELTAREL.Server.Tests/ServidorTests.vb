@@ -211,6 +211,11 @@ Public Class ServidorTests
     End Sub
 
     <Fact>
+    Public Sub TicketDeArqueo_ElCajeroSinPermisoDeArqueoNoLoLee()
+        Assert.Equal(403, s.Enviar(HttpMethod.Get, "/api/tickets/arqueo-caja/1", Nothing, s.Sesion("caja", "caja")).Codigo)
+    End Sub
+
+    <Fact>
     Public Sub Tokens_SeGeneranListanYRevocan()
         Dim generado = s.Correr("--generar-token", "pruebas")
         Assert.Contains("TOKEN (guardalo", generado)
