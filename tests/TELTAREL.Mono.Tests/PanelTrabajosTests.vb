@@ -144,6 +144,14 @@ Public Class PanelTrabajosTests
             Assert.Equal(HttpStatusCode.OK, Entrar("TeltaRel2026"))
         End Using
     End Sub
+    ' A settings file with a comment, as the server reads it, keeps its connection when the panel saves the port.
+    <Fact>
+    Public Sub GuardarPuerto_ConservaLaConexionDeUnAppsettingsConComentario()
+        Dim ruta = Path.Combine(servidor.Carpeta, "appsettings.Production.json")
+        File.WriteAllText(ruta, "// produccion" & vbLf & File.ReadAllText(ruta))
+        ServicioRp.GuardarPuertoHttp(servidor.Puerto)
+        Assert.Equal(servidor.Base, ServicioRp.LeerConexion().BaseDatos)
+    End Sub
     ' The databases window lists the server's databases with their company.
     <Fact>
     Public Sub BasesDatos_ListaLaBaseConSuEmpresa()
