@@ -39,6 +39,22 @@ Public Class CajaTesoreriaTests
     End Sub
 
     <Fact>
+    Public Sub Cobranza_NoTomaElTurnoAbiertoDeOtroCajero()
+        If Not Dispositivos.Preparar() Then Return
+        Dim sucursal, otra, turno As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim marca = Guid.NewGuid().ToString("N").Substring(0, 8)
+            sucursal = CInt(Dispositivos.Escalar(cn, "INSERT INTO sis_sucursales (nombre, codigo, empresa_id) VALUES ('S" & marca & "', 'S" & marca & "', 1) RETURNING id"))
+            otra = CInt(Dispositivos.Escalar(cn, "INSERT INTO sis_usuarios (nombre, usuario, activo) VALUES ('Otra', 'o" & marca & "', true) RETURNING id"))
+            turno = CInt(Dispositivos.Escalar(cn, "INSERT INTO ven_caja_sesiones (sucursal_id, usuario_apertura_id, estatus, fondo_inicial, fecha_apertura) VALUES (" & sucursal & ", " & otra & ", 'ABIERTA', 0, now()) RETURNING id"))
+        End Using
+        ' El turno de la otra cajera no es el del cajero, aunque sea el unico abierto de la sucursal.
+        Assert.Null(CajaPos.ObtenerSesionAbiertaParaCobranza(sucursal, Dispositivos.UsuarioId))
+        Assert.Equal(CLng(turno), CajaPos.ObtenerSesionAbiertaParaCobranza(sucursal, otra).Id)
+    End Sub
+
+    <Fact>
     Public Sub Corte_ElTicketListaLoContadoDelBilleteMayorAlMenor()
         If Not Dispositivos.Preparar() Then Return
         Dim turno As Long
