@@ -60,6 +60,19 @@ Public Class InventarioComprasTests
         Assert.Equal(3D, Convert.ToDecimal(Base.Escalar("SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=" & otro & " AND almacen_id=" & almacenId)))
     End Sub
 
+    ''' <summary>A negative residue of 0.001 kg is cleaned by an entry at the article's average cost, which stays 20.</summary>
+    <Fact>
+    Public Sub LimpiezaResiduo_ElNegativoConservaElCostoPromedio()
+        If Not Base.Preparar() Then Return
+        Dim kg = CInt(Base.Escalar("INSERT INTO cat_unidades_medida (codigo, descripcion) VALUES ('KG', 'Kilogramo') RETURNING id"))
+        Dim alm = CInt(Base.Escalar("INSERT INTO cat_almacenes (nombre, activo, sucursal_id) VALUES ('Bodega', true, 1) RETURNING id"))
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, costo_ultimo, unidad_base_id) VALUES ('H1', 'Harina', true, 20, 22, " & kg & ") RETURNING id"))
+        Base.Escalar("INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia, apartado) VALUES (" & art & "," & alm & ",-0.001,0)")
+        Assert.Equal(1, InventarioPos.LimpiarResiduosInsignificantes(0.01D, 1).Ajustados)
+        Assert.Equal(0D, Convert.ToDecimal(Base.Escalar("SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=" & art)))
+        Assert.Equal(20D, Convert.ToDecimal(Base.Escalar("SELECT costo_promedio FROM cat_articulos WHERE id=" & art)))
+    End Sub
+
     ''' <summary>
     ''' A purchase of 8 pieces for 1160 on credit: returning 2 takes them out of stock and 290 off
     ''' what is owed; returning more than is left is refused; cancelling the return puts both back.
