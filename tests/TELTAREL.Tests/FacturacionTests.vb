@@ -48,6 +48,15 @@ Public Class FacturacionTests
     End Sub
 
     <Fact>
+    Public Sub FacturaGlobal_NoTomaUnTicketCancelado()
+        If Not EntornoCfdi.Preparar() Then Return
+        Dim cancelado = EntornoCfdi.Ticket(Nothing, 40D)
+        EntornoCfdi.Valor("UPDATE ven_documentos SET estatus='CANCELADO' WHERE id=" & cancelado)
+        Assert.ThrowsAny(Of Exception)(Sub() EntornoCfdi.Api("POST", "/api/facturacion/factura-global", New With {.TicketIds = {cancelado}, .UsuarioId = EntornoCfdi.AdminId}))
+        Assert.Equal("0", EntornoCfdi.Valor("SELECT count(*) FROM ven_documentos_global_detalle WHERE documento_id=" & cancelado))
+    End Sub
+
+    <Fact>
     Public Sub ComplementoDePago_DeUnaFacturaTimbradaSeTimbra()
         If Not EntornoCfdi.Preparar() Then Return
         Dim factura = EntornoCfdi.Facturada(200D)
