@@ -57,6 +57,18 @@ Public Class ClienteCancelacionesTests
         Assert.Equal(100D, Existencia(v.Articulos(1)))
     End Sub
 
+    ' A folio found: the row the search leaves selected can be cancelled without clicking it again.
+    <Fact>
+    Public Sub Cancelacion_LaBusquedaDejaListoElBotonDelRenglonElegido()
+        Dim v = Venta("EFE")
+        Using f As New TELTAREL.VentaCancelacionForm()
+            f.Show()
+            ClienteCortesTests.Campo(Of TextBox)(f, "txtFolio").Text = CStr(servidor.Consultar($"SELECT folio FROM ven_documentos WHERE id = {v.Id}"))
+            ClienteCortesTests.Llamar(f, "Buscar", Nothing, EventArgs.Empty)
+            Assert.True(ClienteCortesTests.Campo(Of Button)(f, "btnCancelar").Enabled)
+        End Using
+    End Sub
+
     ' A ticket paid by card: returning it in cash is refused with the server's reason; "Al mismo medio"
     ' registers the return on the card for the line's amount.
     <Fact>
