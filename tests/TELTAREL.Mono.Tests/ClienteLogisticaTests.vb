@@ -10,6 +10,23 @@ Public Class ClienteLogisticaTests
         Assert.NotNull(TELTAREL.Sesion.Actual)
     End Sub
 
+    ' Fleet: a unit without a branch, shown after one with a branch, is saved still without one.
+    <Fact>
+    Public Sub Flota_UnidadSinSucursalNoTomaLaDeLaAnterior()
+        Dim placa = "S" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
+        Dim conSucursal = CInt(servidor.Consultar($"INSERT INTO log_vehiculos (placa, sucursal_id) VALUES ('{placa}1', 1) RETURNING id"))
+        Dim sinSucursal = CInt(servidor.Consultar($"INSERT INTO log_vehiculos (placa) VALUES ('{placa}2') RETURNING id"))
+        Using f As New TELTAREL.VehiculosForm()
+            f.Show()
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            For Each id In {conSucursal, sinSucursal}
+                grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells("id").Value) = id).Cells("placa")
+            Next
+            Llamar(f, "Guardar", Nothing, EventArgs.Empty)
+        End Using
+        Assert.True(IsDBNull(servidor.Consultar($"SELECT sucursal_id FROM log_vehiculos WHERE id = {sinSucursal}")))
+    End Sub
+
     ' Fleet: a unit and a driver typed in their catalogues are saved; a check-in of that unit with
     ' that driver opens on the server with its checklist lines.
     <Fact>
