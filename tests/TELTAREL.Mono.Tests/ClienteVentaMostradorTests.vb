@@ -85,6 +85,30 @@ Public Class ClienteVentaMostradorTests
         End Try
     End Sub
 
+    ' With the grid sorted by article, a quantity typed in its first row reprices that row.
+    <Fact>
+    Public Sub Mostrador_CantidadEnLaGrillaOrdenadaRecalculaSuRenglon()
+        TurnoAbiertoEnCaja1()
+        Dim sufijo = Guid.NewGuid().ToString("N").Substring(0, 5).ToUpperInvariant()
+        ArticuloConPrecio("A" & sufijo, 116D)
+        ArticuloConPrecio("B" & sufijo, 58D)
+        Using f As New TELTAREL.VentaForm()
+            f.Show()
+            Application.DoEvents()
+            For Each codigo In {"A" & sufijo, "B" & sufijo}
+                Dim txt = Campo(Of TextBox)(f, "txtCodigo")
+                txt.Text = codigo
+                Llamar(f, "TxtCodigoKeyDown", txt, New KeyEventArgs(Keys.Enter))
+            Next
+            Dim b = Campo(Of DataTable)(f, "detalle").Rows(1)
+            Dim unidad = CDec(b("total_linea"))
+            Dim grid = Campo(Of DataGridView)(f, "grid")
+            grid.Sort(grid.Columns("descripcion"), System.ComponentModel.ListSortDirection.Descending)
+            grid.Rows(0).Cells("cantidad").Value = 3D
+            Assert.Equal(3D * unidad, CDec(b("total_linea")))
+        End Using
+    End Sub
+
     ' An order to fill is loaded into the ticket from "Pedidos" and charged: its lines end filled.
     <Fact>
     Public Sub Mostrador_PedidoPorSurtirSeCargaYSeCobra()
