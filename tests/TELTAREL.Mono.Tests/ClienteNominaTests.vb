@@ -113,6 +113,27 @@ Public Class ClienteNominaTests
         End Using
     End Sub
 
+    ' The per-employee report: an employee whose concepts are taller than a sheet prints on one page,
+    ' and the document ends.
+    <Fact>
+    Public Sub Reporte_PorEmpleadoMasAltoQueLaHojaTermina()
+        Dim bloque As New TELTAREL.modImpresionPorEmpleado.BloqueEmpleado With {.Encabezado = "Empleado"}
+        For i = 1 To 100
+            bloque.Conceptos.Add(New TELTAREL.modImpresionPorEmpleado.ConceptoImpreso With {.Concepto = "Bono " & i, .Importe = 1D})
+        Next
+        Dim doc = TELTAREL.modImpresionPorEmpleado.CrearDocumento(New List(Of TELTAREL.modImpresionPorEmpleado.BloqueEmpleado) From {bloque}, "Reporte", "")
+        Dim paginas = 0
+        Dim pagina As System.Drawing.Printing.PrintPageEventArgs
+        Using hoja As New System.Drawing.Bitmap(850, 1100), g = System.Drawing.Graphics.FromImage(hoja)
+            Do
+                pagina = New System.Drawing.Printing.PrintPageEventArgs(g, New System.Drawing.Rectangle(40, 40, 770, 1020), New System.Drawing.Rectangle(0, 0, 850, 1100), Nothing)
+                Llamar(doc, "OnPrintPage", pagina)
+                paginas += 1
+            Loop While pagina.HasMorePages AndAlso paginas < 5
+        End Using
+        Assert.Equal(1, paginas)
+    End Sub
+
     <Fact>
     Public Sub Taller_SinUnidadNoSeRegistra_ConUnidadYServicioExternoSi()
         Dim placa = "T" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant()
