@@ -202,7 +202,7 @@ Partial Public Class RhMinutasForm
         Dim vista As New DataView(minutasCargadas)
         ' Doubling apostrophes keeps a quote in the search text from ending the RowFilter string
         ' literal early.
-        Dim buscar As String = EscaparComodines(txtBuscar.Text.Trim()).Replace("'", "''")
+        Dim buscar As String = txtBuscar.Text.Trim().Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]").Replace("'", "''")
         Dim filtros As New List(Of String)
         If buscar <> "" Then
             ' The same term is tested against four columns. The group is in parentheses so that
@@ -234,18 +234,6 @@ Partial Public Class RhMinutasForm
         lblConteo.Text = "Mostrando: " & CStr(vista.Count) & "    De un total de: " & CStr(minutasCargadas.Rows.Count) & "    Sin firmar: " & CStr(sinFirmar)
         lblConteo.ForeColor = If(sinFirmar > 0, Color.Firebrick, Color.ForestGreen)
     End Sub
-
-    Private Function EscaparComodines(texto As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each c As Char In texto
-            If c = "["c OrElse c = "]"c OrElse c = "*"c OrElse c = "%"c Then
-                sb.Append("["c).Append(c).Append("]"c)
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
 
     Private Sub AjustarColumnas()
         Dim fijas As New Dictionary(Of String, String) From {

@@ -453,47 +453,8 @@ Public Module ImpresionTicketRedPos
         ' Bold covers only the body text, not the logo, barcode or QR code.
         If directivas.Item3 Then bytes.AddRange(New Byte() {27, 69, 1})   ' negrita global ON
 
-        Dim sb As New StringBuilder()
-
-        ' CRLF is normalized first. Markers must be at the very start of a line and are
-        ' case-sensitive.
-        Dim lineas As String() = cuerpoParaImprimir.Replace(vbCrLf, vbLf).Split(CChar(vbLf))
-        For Each linea In lineas
-            If linea.StartsWith("[[G]]", StringComparison.Ordinal) Then
-                ' Buffered plain lines are sent before the size change, so they print at normal
-                ' size and in order.
-                If sb.Length > 0 Then
-                    bytes.AddRange(BytesDeTexto(sb.ToString()))
-                    sb.Clear()
-                End If
-                bytes.AddRange(New Byte() {29, 33, 17})  ' GS ! 17 -> ancho x2, alto x2
-                bytes.AddRange(BytesDeTexto(linea.Substring("[[G]]".Length) & vbLf))
-                bytes.AddRange(New Byte() {29, 33, 0})   ' GS ! 0 -> vuelve a normal
-            ElseIf linea.StartsWith("[[M]]", StringComparison.Ordinal) Then
-                If sb.Length > 0 Then
-                    bytes.AddRange(BytesDeTexto(sb.ToString()))
-                    sb.Clear()
-                End If
-                bytes.AddRange(New Byte() {29, 33, 1})   ' GS ! 1 -> alto x2
-                bytes.AddRange(BytesDeTexto(linea.Substring("[[M]]".Length) & vbLf))
-                bytes.AddRange(New Byte() {29, 33, 0})   ' GS ! 0 -> vuelve a normal
-            ElseIf linea.StartsWith("[[A]]", StringComparison.Ordinal) Then
-                If sb.Length > 0 Then
-                    bytes.AddRange(BytesDeTexto(sb.ToString()))
-                    sb.Clear()
-                End If
-                bytes.AddRange(New Byte() {29, 33, 1})   ' GS ! 1 -> alto x2
-                bytes.AddRange(BytesDeTexto(linea.Substring("[[A]]".Length) & vbLf))
-                bytes.AddRange(New Byte() {29, 33, 0})   ' GS ! 0 -> vuelve a normal
-            Else
-                sb.Append(linea).Append(vbLf)
-            End If
-        Next
-
-        If sb.Length > 0 Then
-            ' Trailing LFs are trimmed because the CRLF sent next ends the last line.
-            bytes.AddRange(BytesDeTexto(sb.ToString().TrimEnd(CChar(vbLf))))
-        End If
+        ' Trailing LFs are trimmed because the CRLF sent next ends the last line.
+        AgregarTramoConMarcadores(bytes, cuerpoParaImprimir.Replace(vbCrLf, vbLf).TrimEnd(CChar(vbLf)))
 
         If directivas.Item3 Then bytes.AddRange(New Byte() {27, 69, 0})   ' cierra negrita global
 
@@ -524,8 +485,11 @@ Public Module ImpresionTicketRedPos
         Return bytes.ToArray()
     End Function
 
-    ' Emits a piece of the body honouring the [[G]]/[[M]]/[[A]] line markers;
-    ' plain text keeps its own line breaks as written.
+    ' Emits a piece of the body honouring the [[G]]/[[M]]/[[A]] line markers; plain text keeps
+    ' its own line breaks as written. CRLF is normalized first. Markers must be at the very start
+    ' of a line and are case-sensitive; buffered plain lines are sent before a size change, so
+    ' they print at normal size and in order. [[G]] is GS ! 17 (width and height x2), [[M]] and
+    ' [[A]] GS ! 1 (height x2), and GS ! 0 goes back to normal.
     Private Sub AgregarTramoConMarcadores(ByVal bytes As List(Of Byte), ByVal tramo As String)
         Dim lineas As String() = tramo.Replace(vbCrLf, vbLf).Split(CChar(vbLf))
         Dim sb As New StringBuilder()
