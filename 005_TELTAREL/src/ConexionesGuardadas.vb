@@ -114,10 +114,7 @@ Public Module ConexionesGuardadas
     Public Function Cargar() As ListaConexiones
         Try
             ' Any read or parse failure gives an empty list, the same result as a missing file.
-            If File.Exists(RutaArchivo) Then
-                Dim cfg As ListaConexiones = Deserializar(File.ReadAllText(RutaArchivo))
-                If cfg IsNot Nothing Then Return cfg
-            End If
+            Return LeerArchivo()
         Catch
         End Try
         Return New ListaConexiones()
