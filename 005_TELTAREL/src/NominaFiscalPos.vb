@@ -1,5 +1,6 @@
 Imports System.Net.Http
 Imports System.Net.Http.Headers
+Imports System.Linq
 Imports System.Text
 Imports Npgsql
 Imports NpgsqlTypes
@@ -187,14 +188,20 @@ Public Module NominaFiscalPos
                     '-- Se reparte entre gravado y exento segun la regla vigente
                     Dim gravado As Decimal
                     Dim exento As Decimal
+                    ' Earlier lines of this payroll with the same SAT key share the same tope, so
+                    ' the exemption is figured on their combined amount and this line keeps the rest.
+                    Dim importePrevio As Decimal = resultado.Percepciones.Where(Function(p) p.Codigo = mapeo.CodigoSat).Sum(Function(p) p.Importe)
+                    Dim exentoPrevio As Decimal = resultado.Percepciones.Where(Function(p) p.Codigo = mapeo.CodigoSat).Sum(Function(p) p.ImporteExento)
                     ' AplicarExencion adds its own error message. Continue For leaves this line
                     ' out, and the check after the loop stops the calculation.
-                    If Not AplicarExencion(cn, mapeo, linea.Nombre, linea.Importe,
+                    If Not AplicarExencion(cn, mapeo, linea.Nombre, importePrevio + linea.Importe,
                                            empleadoId, resultado.FechaPago,
                                            resultado.DiasPeriodo,
                                            gravado, exento, resultado.Errores) Then
                         Continue For
                     End If
+                    exento = Math.Max(0D, Math.Min(linea.Importe, exento - exentoPrevio))
+                    gravado = linea.Importe - exento
 
                     '-- La clave 019 (horas extra) solo puede ir al SAT si trae el
                     '-- desglose real de cuantas horas y de que tipo: el complemento
@@ -1308,7 +1315,7 @@ Public Module NominaFiscalPos
                     "INSERT INTO nom_fiscal_exencion_consumo (timbre_id, empleado_id, ejercicio, " &
                     "clave_sat, monto_exento, fecha_pago) " &
                     "VALUES (@t,@e,@ej,@c,@m,@f) ON CONFLICT (timbre_id, clave_sat) " &
-                    "DO UPDATE SET monto_exento=EXCLUDED.monto_exento", cn)
+                    "DO UPDATE SET monto_exento=nom_fiscal_exencion_consumo.monto_exento + EXCLUDED.monto_exento", cn)
                     cmd.Parameters.AddWithValue("@t", timbreId)
                     cmd.Parameters.AddWithValue("@e", empleadoId)
                     ' The ejercicio is the pay date's year, the same filter
@@ -1769,6 +1776,7 @@ Public Module NominaFiscalPos
             "COALESCE(f.codigo_postal,'') AS codigo_postal, " &
             "COALESCE(f.entidad_federativa,'') AS entidad_federativa, " &
             "(SELECT sbc FROM nom_fiscal_sbc_historico h WHERE h.empleado_id = e.id AND h.activo " &
+            " AND h.vigente_desde <= CURRENT_DATE " &
             " ORDER BY h.vigente_desde DESC LIMIT 1) AS sbc_vigente " &
             "FROM nom_empleados e " &
             "LEFT JOIN nom_fiscal_empleados f ON f.empleado_id = e.id AND f.activo " &
@@ -1832,8 +1840,8 @@ Public Module NominaFiscalPos
         Return NominaPos.ConsultarTabla(
             "SELECT DISTINCT d.concepto_id, d.concepto, d.tipo, d.origen " &
             "FROM nom_prenomina_detalle_conceptos d " &
-            "LEFT JOIN nom_fiscal_conceptos_mapeo m ON (m.concepto_id = d.concepto_id AND d.concepto_id > 0) " &
-            "   OR (d.concepto_id = 0 AND m.origen_especial = d.origen AND m.concepto_especial = d.concepto) " &
+            "LEFT JOIN nom_fiscal_conceptos_mapeo m ON ((m.concepto_id = d.concepto_id AND d.concepto_id > 0) " &
+            "   OR (d.concepto_id = 0 AND m.origen_especial = d.origen AND m.concepto_especial = d.concepto)) AND m.activo " &
             "WHERE d.importe <> 0 AND UPPER(COALESCE(d.tipo,'')) <> 'INFO' AND m.id IS NULL  " &
             " AND NOT (d.origen = 'PRESTAMO' AND d.concepto_id > 0 AND EXISTS (" &
             "SELECT 1 FROM nom_fiscal_conceptos_mapeo x " &
