@@ -471,11 +471,23 @@ Partial Public Module NominaPrenominaPos
         ' Weekly pay always uses 6 days, whatever the actual days worked.
         If tipoPago.Equals("SEMANAL", StringComparison.OrdinalIgnoreCase) Then Return sueldo / 6D
 
-        ' The divisor is the scheduled days (worked, absences and unpaid). It falls back to 30
-        ' when all are zero.
+        ' The divisor is the scheduled days (worked, absences and unpaid). When pay is prorated it
+        ' is every working day of the whole period. It falls back to 30 when all are zero.
         Dim diasDivisor As Integer = asistencia.DiasTrabajados + asistencia.Faltas + asistencia.SinGoceSueldo
+        If PagoProrrateado(empleado, asistencia, inicio, fin) Then diasDivisor = ContarDiasPeriodoCompleto(ValorEntero(empleado("dia_descanso"), 0), inicio, fin)
         If diasDivisor <= 0 Then diasDivisor = 30
         Return sueldo / diasDivisor
+    End Function
+
+    ' Días laborales de todo el periodo, incluidos los días futuros.
+    Private Function ContarDiasPeriodoCompleto(diaDescanso As Integer, inicio As Date, fin As Date) As Integer
+        Dim contador As Integer = 0
+        Dim d As Date = inicio
+        While d <= fin
+            If CInt(d.DayOfWeek) <> diaDescanso Then contador += 1
+            d = d.AddDays(1)
+        End While
+        Return contador
     End Function
 
     Private Function CalcularPagoHorasExtras(sueldo As Decimal, tipoPago As String, empleado As DataRow, asistencia As AsistenciaPeriodoDTO, inicio As Date, fin As Date) As Decimal
