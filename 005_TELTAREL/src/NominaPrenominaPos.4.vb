@@ -128,6 +128,7 @@ Partial Public Module NominaPrenominaPos
             " total_bonos=EXCLUDED.total_bonos, total_deducciones=EXCLUDED.total_deducciones, total_neto=EXCLUDED.total_neto," &
             " usuario_id=EXCLUDED.usuario_id, usuario=EXCLUDED.usuario, cerrado_usuario_id=EXCLUDED.cerrado_usuario_id," &
             " cerrado_usuario=EXCLUDED.cerrado_usuario, cerrado_at=EXCLUDED.cerrado_at" &
+            " WHERE UPPER(COALESCE(nom_prenominas.estado,'')) <> 'CERRADA'" &
             " RETURNING id"
         Using cmd As New NpgsqlCommand(sql, cn, tx)
             cmd.Parameters.AddWithValue("@per", periodoId)
@@ -143,8 +144,12 @@ Partial Public Module NominaPrenominaPos
             ' A user id of zero or less is stored as NULL, and so is an empty user name.
             cmd.Parameters.AddWithValue("@uid", If(usuarioId > 0, CObj(usuarioId), DBNull.Value))
             cmd.Parameters.AddWithValue("@usr", If(Not String.IsNullOrEmpty(usuarioNombre), CObj(usuarioNombre), DBNull.Value))
-            ' RETURNING id yields the id whether the row was inserted or updated.
-            Dim id As Integer = Convert.ToInt32(cmd.ExecuteScalar())
+            ' RETURNING id yields the id whether the row was inserted or updated, and no row when it was already closed.
+            Dim idObj = cmd.ExecuteScalar()
+            If idObj Is Nothing OrElse Convert.IsDBNull(idObj) Then
+                Throw New InvalidOperationException("Esta prenomina ya esta cerrada. No se puede modificar.")
+            End If
+            Dim id As Integer = Convert.ToInt32(idObj)
 
             If cerrar Then
                 Dim concepto As String = "Nomina " & inicio.ToString(FormatoPos.FormatoFecha) & " - " & fin.ToString(FormatoPos.FormatoFecha) & " (" & calculo.Empleados.Count & " empleados)"
@@ -294,10 +299,10 @@ Partial Public Module NominaPrenominaPos
             cn.Open()
             Using tx = cn.BeginTransaction()
                 Dim sucursalId As Integer, fin As Date, inicio As Date, empleados As Integer
-                Dim estado As String, neto As Decimal, pagado As Decimal, porPagar As Decimal
+                Dim estado As String, neto As Decimal, pagado As Decimal, porPagar As Decimal, quedoPorPagar As Boolean
                 ' FOR UPDATE serializes this with other abonos, closes and ValidarPagoDesdeCaja on
                 ' the same row, so the sum of pagos read below stays valid until commit.
-                Using cmd As New NpgsqlCommand("SELECT estado, total_neto, sucursal_id, fecha_inicio, fecha_fin, empleados FROM nom_prenominas WHERE id=@p FOR UPDATE", cn, tx)
+                Using cmd As New NpgsqlCommand("SELECT estado, total_neto, sucursal_id, fecha_inicio, fecha_fin, empleados, COALESCE(cerrada_por_pagar,false) FROM nom_prenominas WHERE id=@p FOR UPDATE", cn, tx)
                     cmd.Parameters.AddWithValue("@p", prenominaId)
                     Using dr = cmd.ExecuteReader
                         If Not dr.Read Then Throw New InvalidOperationException("La prenomina no existe.")
@@ -307,10 +312,14 @@ Partial Public Module NominaPrenominaPos
                         inicio = dr.GetDateTime(3)
                         fin = dr.GetDateTime(4)
                         empleados = dr.GetInt32(5)
+                        quedoPorPagar = dr.GetBoolean(6)
                     End Using
                 End Using
                 If Not estado.Equals("CERRADA", StringComparison.OrdinalIgnoreCase) Then
                     Throw New InvalidOperationException("Solo se paga una nomina cerrada.")
+                End If
+                If Not quedoPorPagar Then
+                    Throw New InvalidOperationException("Esa nomina no quedo por pagar al cerrarse (se pago al cerrar): no se registran abonos.")
                 End If
                 Using cmd As New NpgsqlCommand("SELECT COALESCE(SUM(importe),0) FROM nom_prenomina_pagos WHERE prenomina_id=@p AND NOT cancelado", cn, tx)
                     cmd.Parameters.AddWithValue("@p", prenominaId)
