@@ -34,7 +34,7 @@ Public Module NominaReportesPos
                 Dim empId = CInt(r("id"))
                 ' dia_descanso uses .NET DayOfWeek numbering, which is also PostgreSQL's
                 ' EXTRACT(DOW): Sunday is 0 and Saturday is 6.
-                Dim descanso = Convert.ToInt32(r("dia_descanso"))
+                Dim descanso = If(IsDBNull(r("dia_descanso")), 0, Convert.ToInt32(r("dia_descanso")))
                 Dim entrada = CType(r("hora_entrada_efectiva"), TimeSpan)
                 Dim retardo = Convert.ToInt32(r("tiempo_retardo"))
                 ' A negative entry window is clamped to 0, so limiteEntrada is never earlier than
@@ -128,7 +128,7 @@ Public Module NominaReportesPos
                   "FROM nom_empleados e " &
                   "LEFT JOIN sis_sucursales s ON s.id = e.sucursal_id " &
                   "LEFT JOIN nom_sucursal_config c ON c.sucursal_id = e.sucursal_id " &
-                  "WHERE e.activo " & If(empleadoId > 0, "AND e.id=@e ", "") &
+                  "WHERE e.activo AND COALESCE(e.checa, TRUE) " & If(empleadoId > 0, "AND e.id=@e ", "") &
                   If(sucursalId > 0, "AND e.sucursal_id=@s ", "") & Sesion.FragmentoFiltroSucursales("e.sucursal_id") &
                   " ORDER BY s.nombre, e.nombre, e.apellido"
         Using cmd As New Npgsql.NpgsqlCommand(sql, cn)
@@ -521,7 +521,7 @@ Public Module NominaReportesPos
             Using cmd As New Npgsql.NpgsqlCommand(
                 "SELECT r.id, r.nombre AS reloj, COALESCE(s.nombre,'') AS sucursal, r.ip, r.activo, " &
                 "COUNT(c.id) AS checadas, COUNT(DISTINCT c.empleado_id) AS empleados, " &
-                "COUNT(*) FILTER (WHERE c.empleado_id IS NULL) AS sin_resolver, " &
+                "COUNT(c.id) FILTER (WHERE c.empleado_id IS NULL) AS sin_resolver, " &
                 "MIN(c.fecha_hora) AS primera, MAX(c.fecha_hora) AS ultima, r.ultima_descarga " &
                 "FROM chk_relojes r " &
                 "LEFT JOIN sis_sucursales s ON s.id = r.sucursal_id " &
