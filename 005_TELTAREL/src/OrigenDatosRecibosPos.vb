@@ -595,7 +595,7 @@ WHERE r.id=@id" & Sesion.FragmentoFiltroSucursales("r.sucursal_id"), cn)
             ' Una recepcion de sucursal o de maquilador distintos no va en el mismo recibo.
             If suc <> sucursalId OrElse nPres <> nProductos Then Return Nothing
             ' Las cuentas por pagar de cada recepcion se juntan en el mismo campo.
-            If Not primera AndAlso docCxp <> "" AndAlso Not d("documento_cxp").Contains(docCxp) Then
+            If Not primera AndAlso docCxp <> "" AndAlso Array.IndexOf(d("documento_cxp").Split(New String() {", "}, StringSplitOptions.None), docCxp) < 0 Then
                 d("documento_cxp") = If(d("documento_cxp") = "", docCxp, d("documento_cxp") & ", " & docCxp)
             End If
             ' The printed date is the latest recepcion date, starting from Date.MinValue.
