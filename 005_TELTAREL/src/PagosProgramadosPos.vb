@@ -92,7 +92,7 @@ Public Module PagosProgramadosPos
             ' Nothing.
             If p.Id > 0 Then
                 sqlG = "UPDATE fin_pagos_programados SET sucursal_id=@s, concepto=@c, origen=@o, monto_aproximado=@m, frecuencia=@f, dia_semana=@ds, dia_mes=@dm,
-                        fecha_unica=@fu, concepto_gasto_id=@g, junta_en_caja=@j, activo=@a, usuario_id=@u, updated_at=now() WHERE id=@id AND origen <> 'PROVEEDOR' RETURNING id"
+                        fecha_unica=@fu, concepto_gasto_id=@g, junta_en_caja=@j, activo=@a, usuario_id=@u, updated_at=now() WHERE id=@id AND origen <> 'PROVEEDOR'" & FiltroSucursales("sucursal_id") & " RETURNING id"
             Else
                 sqlG = "INSERT INTO fin_pagos_programados (sucursal_id, concepto, origen, monto_aproximado, frecuencia, dia_semana, dia_mes, fecha_unica, concepto_gasto_id,
                         junta_en_caja, activo, usuario_id) VALUES (@s,@c,@o,@m,@f,@ds,@dm,@fu,@g,@j,@a,@u) RETURNING id"
@@ -283,6 +283,7 @@ Public Module PagosProgramadosPos
                         ' This uses a 5% tolerance. With Monto 1000, an applied amount of 950
                         ' or more marks the row APLICADO and overrides whatever mark it had.
                         If aplicado >= pd.Monto * 0.95D Then pd.Estado = "APLICADO"
+                        aplicado = Math.Max(0D, aplicado - pd.Monto)
                     Next
                 End If
             Next
@@ -352,10 +353,10 @@ Public Module PagosProgramadosPos
     Public Function EfectivoDeLaSucursal(cn As NpgsqlConnection, tx As NpgsqlTransaction, sucursalId As Integer) As Decimal
         ' For each open session, the cash is INGRESO minus every other movement, minus the
         ' opening float. For example, 3000 in, 800 out and a float of 500 gives 1700. Closed
-        ' sessions and BANCO repositories are not counted.
+        ' sessions, BANCO repositories, cancelled movements and their reversals are not counted.
         Using cmd As New NpgsqlCommand("SELECT COALESCE((SELECT SUM(x.efectivo - COALESCE(s.fondo_inicial,0)) FROM ven_caja_sesiones s
                                             JOIN LATERAL (SELECT COALESCE(SUM(CASE WHEN m.naturaleza='INGRESO' THEN m.importe ELSE -m.importe END),0) efectivo
-                                                            FROM ven_caja_movimientos m WHERE m.caja_sesion_id = s.id) x ON TRUE
+                                                            FROM ven_caja_movimientos m WHERE m.caja_sesion_id = s.id AND m.estatus <> 'CANCELADO' AND m.movimiento_cancelado_id IS NULL) x ON TRUE
                                            WHERE s.sucursal_id=@s AND s.fecha_cierre IS NULL),0)
                                       + COALESCE((SELECT SUM(r.saldo_actual) FROM tes_repositorios_financieros r
                                            WHERE r.sucursal_id=@s AND r.activo AND r.tipo <> 'BANCO'),0)", cn, tx)
