@@ -46,72 +46,75 @@ Public Module PerfilesPos
 
         Using conn = Conexion.ObtenerConexion()
             conn.Open()
-            ' An id of 0 means the profile does not exist yet and is inserted.
-            Dim esNuevo = (id = 0)
-            Dim sql = If(esNuevo,
-                "INSERT INTO sis_perfiles(codigo,descripcion,pantalla_inicio,es_administrador,activo) VALUES(@c,@d,@p,@a,@act)",
-                "UPDATE sis_perfiles SET codigo=@c::citext,descripcion=@d,pantalla_inicio=@p,es_administrador=@a,activo=@act WHERE id=@id")
-            Dim perfilId = id
-            Using cmd As New NpgsqlCommand(sql, conn)
-                cmd.Parameters.AddWithValue("@id", id)
-                cmd.Parameters.AddWithValue("@c", codigo.Trim())
-                cmd.Parameters.AddWithValue("@d", descripcion.Trim())
-                cmd.Parameters.AddWithValue("@p", pantallaInicio)
-                cmd.Parameters.AddWithValue("@a", esAdministrador)
-                cmd.Parameters.AddWithValue("@act", activo)
-                Try
-                    cmd.ExecuteNonQuery()
-                Catch ex As PostgresException When ex.SqlState = "23505"
-                    Return (0, True)
-                End Try
-                ' The new id must be read here because every permission row below is keyed by it.
-                If esNuevo Then perfilId = CInt(CompatibilidadPg.LastInsertedId(cmd))
-            End Using
+            Using tx = conn.BeginTransaction()
+                ' An id of 0 means the profile does not exist yet and is inserted.
+                Dim esNuevo = (id = 0)
+                Dim sql = If(esNuevo,
+                    "INSERT INTO sis_perfiles(codigo,descripcion,pantalla_inicio,es_administrador,activo) VALUES(@c,@d,@p,@a,@act)",
+                    "UPDATE sis_perfiles SET codigo=@c::citext,descripcion=@d,pantalla_inicio=@p,es_administrador=@a,activo=@act WHERE id=@id")
+                Dim perfilId = id
+                Using cmd As New NpgsqlCommand(sql, conn)
+                    cmd.Parameters.AddWithValue("@id", id)
+                    cmd.Parameters.AddWithValue("@c", codigo.Trim())
+                    cmd.Parameters.AddWithValue("@d", descripcion.Trim())
+                    cmd.Parameters.AddWithValue("@p", pantallaInicio)
+                    cmd.Parameters.AddWithValue("@a", esAdministrador)
+                    cmd.Parameters.AddWithValue("@act", activo)
+                    Try
+                        cmd.ExecuteNonQuery()
+                    Catch ex As PostgresException When ex.SqlState = "23505"
+                        Return (0, True)
+                    End Try
+                    ' The new id must be read here because every permission row below is keyed by it.
+                    If esNuevo Then perfilId = CInt(CompatibilidadPg.LastInsertedId(cmd))
+                End Using
 
-            ' Estado anterior por formulario
-            Dim anteriores As New Dictionary(Of Integer, Boolean)
-            If Not esNuevo Then
-                Using cmd As New NpgsqlCommand("SELECT formulario_id, puede_abrir FROM sis_perfil_permisos WHERE perfil_id=@p", conn)
-                    cmd.Parameters.AddWithValue("@p", perfilId)
-                    Using dr = cmd.ExecuteReader()
-                        While dr.Read()
-                            anteriores(dr.GetInt32(0)) = dr.GetBoolean(1)
-                        End While
+                ' Estado anterior por formulario
+                Dim anteriores As New Dictionary(Of Integer, Boolean)
+                If Not esNuevo Then
+                    Using cmd As New NpgsqlCommand("SELECT formulario_id, puede_abrir FROM sis_perfil_permisos WHERE perfil_id=@p", conn)
+                        cmd.Parameters.AddWithValue("@p", perfilId)
+                        Using dr = cmd.ExecuteReader()
+                            While dr.Read()
+                                anteriores(dr.GetInt32(0)) = dr.GetBoolean(1)
+                            End While
+                        End Using
                     End Using
-                End Using
-            End If
+                End If
 
-            ' A screen with no previous row counts as denied, so only switching a real grant on or
-            ' off counts as a change. For a new profile this value is ignored below.
-            Dim algunCambio = permisos.Any(Function(p) (anteriores.ContainsKey(p.FormularioId) AndAlso anteriores(p.FormularioId)) <> p.Permiso)
+                ' A screen with no previous row counts as denied, so only switching a real grant on or
+                ' off counts as a change. For a new profile this value is ignored below.
+                Dim algunCambio = permisos.Any(Function(p) (anteriores.ContainsKey(p.FormularioId) AndAlso anteriores(p.FormularioId)) <> p.Permiso)
 
-            For Each p In permisos
-                Using cmd As New NpgsqlCommand("INSERT INTO sis_perfil_permisos(perfil_id,formulario_id,puede_abrir) VALUES(@p, @f, @a) ON CONFLICT (perfil_id,formulario_id) DO UPDATE SET puede_abrir=@a", conn)
-                    cmd.Parameters.AddWithValue("@p", perfilId)
-                    cmd.Parameters.AddWithValue("@f", p.FormularioId)
-                    cmd.Parameters.AddWithValue("@a", p.Permiso)
-                    cmd.ExecuteNonQuery()
-                End Using
-            Next
+                For Each p In permisos
+                    Using cmd As New NpgsqlCommand("INSERT INTO sis_perfil_permisos(perfil_id,formulario_id,puede_abrir) VALUES(@p, @f, @a) ON CONFLICT (perfil_id,formulario_id) DO UPDATE SET puede_abrir=@a", conn)
+                        cmd.Parameters.AddWithValue("@p", perfilId)
+                        cmd.Parameters.AddWithValue("@f", p.FormularioId)
+                        cmd.Parameters.AddWithValue("@a", p.Permiso)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                Next
 
-            ' Perfil nuevo -> siempre tiene el set por defecto
-            If esNuevo Then
-                ' This runs after the caller's list, so the default query tools end up granted
-                ' even if that list denied them.
-                Using cmd As New NpgsqlCommand("INSERT INTO sis_perfil_permisos(perfil_id,formulario_id,puede_abrir) SELECT @p, f.id, true FROM sis_formularios f WHERE f.nombre_formulario = ANY(@n::citext[]) ON CONFLICT (perfil_id,formulario_id) DO UPDATE SET puede_abrir=true", conn)
-                    cmd.Parameters.AddWithValue("@p", perfilId)
-                    cmd.Parameters.AddWithValue("@n", PerfilesDeFabrica.HerramientasDeConsulta)
-                    cmd.ExecuteNonQuery()
-                End Using
-            End If
-            ' Solo quitar es_sistema si el grant es de verdad un cambio
-            If algunCambio AndAlso Not esNuevo Then
-                Using cmd As New NpgsqlCommand("UPDATE sis_perfiles SET es_sistema=false WHERE id=@id AND es_sistema=true", conn)
-                    cmd.Parameters.AddWithValue("@id", perfilId)
-                    cmd.ExecuteNonQuery()
-                End Using
-            End If
-            Return (perfilId, False)
+                ' Perfil nuevo -> siempre tiene el set por defecto
+                If esNuevo Then
+                    ' This runs after the caller's list, so the default query tools end up granted
+                    ' even if that list denied them.
+                    Using cmd As New NpgsqlCommand("INSERT INTO sis_perfil_permisos(perfil_id,formulario_id,puede_abrir) SELECT @p, f.id, true FROM sis_formularios f WHERE f.nombre_formulario = ANY(@n::citext[]) ON CONFLICT (perfil_id,formulario_id) DO UPDATE SET puede_abrir=true", conn)
+                        cmd.Parameters.AddWithValue("@p", perfilId)
+                        cmd.Parameters.AddWithValue("@n", PerfilesDeFabrica.HerramientasDeConsulta)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                End If
+                ' Solo quitar es_sistema si el grant es de verdad un cambio
+                If algunCambio AndAlso Not esNuevo Then
+                    Using cmd As New NpgsqlCommand("UPDATE sis_perfiles SET es_sistema=false WHERE id=@id AND es_sistema=true", conn)
+                        cmd.Parameters.AddWithValue("@id", perfilId)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                End If
+                tx.Commit()
+                Return (perfilId, False)
+            End Using
         End Using
     End Function
 
