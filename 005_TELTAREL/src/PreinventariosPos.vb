@@ -262,9 +262,12 @@ Public Module PreinventariosPos
         Dim almacenId As Integer, sucursalId As Integer, estatus As String
         Using conn = Conexion.ObtenerConexion()
             conn.Open()
+            ' The walk's row stays locked until it is marked APLICADO, so a second generate or a
+            ' cancel waits and then sees the final status.
+            Dim tx = conn.BeginTransaction()
             Using cmdPre As New NpgsqlCommand(
                 "SELECT almacen_id, COALESCE(sucursal_id,0), estatus " &
-                "FROM inv_preinventarios WHERE id=@id", conn)
+                "FROM inv_preinventarios WHERE id=@id FOR UPDATE", conn, tx)
                 cmdPre.Parameters.AddWithValue("@id", preinventarioId)
                 Using rd = cmdPre.ExecuteReader()
                     If Not rd.Read() Then Throw New InvalidOperationException("Preinventario no encontrado.")
@@ -275,7 +278,6 @@ Public Module PreinventariosPos
             ' it first.
             If estatus = "APLICADO" Then Throw New InvalidOperationException("Ese preinventario ya genero un conteo.")
             If estatus = "CANCELADO" Then Throw New InvalidOperationException("Ese preinventario esta cancelado.")
-        End Using
 
         ' Articulos a contar = los del diagnostico.
         Dim det = ObtenerDiagnostico(preinventarioId, soloDiferencias)
@@ -298,9 +300,21 @@ Public Module PreinventariosPos
                 If(soloDiferencias, " (solo lo que difirio)", " (todo lo levantado)"),
             "ARTICULO", 2, Nothing, Nothing, politica, idsArticulo, bloqueaMovimientos)
 
+            ' The walk becomes APLICADO and is tied to the count before the locations are copied,
+            ' so a failed copy leaves only marbetes without locations.
+            Using cmd As New NpgsqlCommand(
+                "UPDATE inv_preinventarios SET estatus='APLICADO', " &
+                "inventario_generado_id=@inv, fecha_cierre=COALESCE(fecha_cierre,NOW()) " &
+                "WHERE id=@id AND estatus IN ('ABIERTO','CERRADO')", conn, tx)
+                cmd.Parameters.AddWithValue("@inv", invId)
+                cmd.Parameters.AddWithValue("@id", preinventarioId)
+                If cmd.ExecuteNonQuery() = 0 Then
+                    Throw New InvalidOperationException("Ese preinventario ya no se puede aplicar.")
+                End If
+            End Using
+            tx.Commit()
+
         ' Copiar la ubicacion del preinventario (donde lo encontraron) a cada marbete.
-        Using conn = Conexion.ObtenerConexion()
-            conn.Open()
             ' Rows with blank or null locations are skipped, so marbetes of articles with no
             ' location keep whatever the count created. The joined text is cut to 60 characters.
             ' Example: "A1, B2".
@@ -316,20 +330,10 @@ Public Module PreinventariosPos
                 cmd.Parameters.AddWithValue("@inv", invId)
                 cmd.ExecuteNonQuery()
             End Using
-            ' These steps use separate connections and no shared transaction, so the walk becomes
-            ' APLICADO only after the count exists and the locations are copied.
-            Using cmd As New NpgsqlCommand(
-                "UPDATE inv_preinventarios SET estatus='APLICADO', " &
-                "inventario_generado_id=@inv, fecha_cierre=COALESCE(fecha_cierre,NOW()) " &
-                "WHERE id=@id", conn)
-                cmd.Parameters.AddWithValue("@inv", invId)
-                cmd.Parameters.AddWithValue("@id", preinventarioId)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
         Bitacora.RegistrarBitacora("GENERAR_CONTEO_DESDE_PREINVENTARIO", "preinventarios", preinventarioId,
             "Inventario fisico #" & invId & " con " & idsArticulo.Count & " articulo(s)")
         Return invId
+        End Using
     End Function
 
 End Module
