@@ -91,9 +91,9 @@ LEFT JOIN LATERAL (SELECT
     ''' 'Saco x5', o vacio si no hay).</summary>
     Public ReadOnly Property SqlUnidadSecundaria As String
         Get
-            ' Unit code and factor text are joined with no separator: 'Cja' and 8.000 give 'Cja8'.
+            ' Unit code and factor text are joined with ' x': 'Cja' and 8.000 give 'Cja x8'.
             ' A NULL unit code makes the whole branch NULL rather than ''.
-            Return "(CASE WHEN pu.es_presentacion THEN pu_ub.codigo || " & TextoFactor("pu.pf") & " WHEN pu.tiene_alterna THEN pu_ua.codigo || " & TextoFactor("pu.fc") & " ELSE '' END)"
+            Return "(CASE WHEN pu.es_presentacion THEN pu_ub.codigo || ' x' || " & TextoFactor("pu.pf") & " WHEN pu.tiene_alterna THEN pu_ua.codigo || ' x' || " & TextoFactor("pu.fc") & " ELSE '' END)"
         End Get
     End Property
 
