@@ -719,7 +719,7 @@ Public Module ProduccionPos
                         Dim costoUnitario As Decimal
                         ' costo_promedio is frozen in the row at creation. TerminarOrden costs the
                         ' order with it, not with the cost at finishing time.
-                        Using cmd As New NpgsqlCommand("SELECT costo_promedio FROM cat_articulos WHERE id=@a", cn)
+                        Using cmd As New NpgsqlCommand("SELECT COALESCE(costo_promedio,0) FROM cat_articulos WHERE id=@a", cn)
                             cmd.Transaction = tx
                             cmd.Parameters.AddWithValue("@a", d.InsumoArticuloId)
                             costoUnitario = Convert.ToDecimal(cmd.ExecuteScalar())
@@ -1024,7 +1024,7 @@ Public Module ProduccionPos
         ' The recipe quantities for the produced amount are the starting point, already in each
         ' insumo's base unit.
         For Each f As FaltanteDTO In ExplotarMateriales(articuloId, cantidad, almacenMpId)
-            cantidades(f.InsumoArticuloId) = f.CantidadRequerida
+            cantidades(f.InsumoArticuloId) = If(cantidades.ContainsKey(f.InsumoArticuloId), cantidades(f.InsumoArticuloId), 0D) + f.CantidadRequerida
             kgPorInsumo(f.InsumoArticuloId) = f.KgPorUnidad
             descripciones(f.InsumoArticuloId) = f.DescripcionInsumo
         Next
