@@ -580,12 +580,18 @@ ORDER BY prioridad, id", cn)
                 ' For a quantity condition it takes minimum times applications. For example, a
                 ' minimum of 2 applied 2 times removes 4 units, taken from the matched
                 ' articles in the order they appear.
-                Dim aLiquidar As Decimal = If(promo.Cabeza.BaseCondicion = "IMPORTE", 0D, c.CantidadMinima * vueltas)
+                Dim esImporte As Boolean = promo.Cabeza.BaseCondicion = "IMPORTE"
+                Dim aLiquidar As Decimal = If(esImporte, c.ImporteMinimo * vueltas, c.CantidadMinima * vueltas)
                 For Each a In matches(i)
                     If aLiquidar <= 0D Then Exit For
-                    Dim toma = Math.Min(aLiquidar, a.Disponible)
+                    Dim toma As Decimal
+                    If esImporte Then
+                        toma = If(a.Precio > 0D, Math.Min(a.Disponible, aLiquidar / a.Precio), 0D)
+                    Else
+                        toma = Math.Min(aLiquidar, a.Disponible)
+                    End If
                     a.Disponible -= toma
-                    aLiquidar -= toma
+                    aLiquidar -= If(esImporte, toma * a.Precio, toma)
                 Next
             Next
         End If
@@ -619,7 +625,6 @@ ORDER BY prioridad, id", cn)
                 cantidad = Math.Min(cantidad, objetivo.EnCarrito)
                 If cantidad <= 0D Then Continue For
                 tomadoDelCarrito = cantidad
-                objetivo.EnCarrito -= cantidad
             End If
             Dim dato = DatosArticuloPremio(cn, premioId)
             If dato Is Nothing Then Continue For
@@ -631,6 +636,7 @@ ORDER BY prioridad, id", cn)
             Catch
                 Continue For
             End Try
+            If tomadoDelCarrito > 0D Then objetivo.EnCarrito -= tomadoDelCarrito
             ' All amounts are rounded to 4 decimals. The selling engine receives the discount
             ' as an amount, not as a rate.
             Dim bruto As Decimal = Math.Round(cantidad * precio, 4)
