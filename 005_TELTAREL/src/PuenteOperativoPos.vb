@@ -225,7 +225,10 @@ Public Module PuenteOperativoPos
             r.Motivo = "El usuario de la caja no esta ligado a un empleado (Sistema > Usuarios): el faltante queda registrado en el corte, sin descuento."
             Return r
         End If
+        ' ObtenerPolitica calla sus errores: el punto de guardado deja la transacción usable
+        If tx IsNot Nothing Then tx.Save("politica_caja")
         Dim p = ObtenerPolitica(cn)
+        If tx IsNot Nothing Then tx.Rollback("politica_caja")
         Dim minimo = Math.Max(0D, p.FaltanteMinimoDescuento)
         ' Worked example: with a minimum of 50 and a shortage of 120, "solo excedente" leaves 70
         ' to discount, and without it all 120 is discounted. A negative minimum counts as zero, so
@@ -411,7 +414,9 @@ Public Module PuenteOperativoPos
         If String.IsNullOrWhiteSpace(nombre) Then
             Throw New InvalidOperationException("El empleado no existe o esta dado de baja.")
         End If
+        If tx IsNot Nothing Then tx.Save("politica_caja")
         Dim p = ObtenerPolitica(cn)
+        If tx IsNot Nothing Then tx.Rollback("politica_caja")
         ' Example: 1000 over 3 discounts gives 333.33 per discount.
         Dim porPeriodo = Math.Round(importe / descuentos, 2)
         ' Origin CAJA always leaves the loan pending review in payroll.
@@ -820,6 +825,7 @@ Public Module PuenteOperativoPos
         End Using
         For Each prestamoId In porCancelar
             CancelarSinDescuentos(cn, tx, prestamoId, motivo)
+            ReactivarJuntados(cn, tx, prestamoId)
         Next
         Return porCancelar.Count
     End Function
@@ -857,6 +863,24 @@ Public Module PuenteOperativoPos
             "VALUES (@p, CURRENT_DATE, 'CANCELACION', 0, 0, 'CANC-' || @p, @obs)", cn, tx)
             cmd.Parameters.AddWithValue("@p", prestamoId)
             cmd.Parameters.AddWithValue("@obs", Left(motivo, 255))
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>Los faltantes de otros cortes que un préstamo cancelado había juntado vuelven a
+    ''' quedar activos, con su monto completo.</summary>
+    Private Sub ReactivarJuntados(cn As NpgsqlConnection, tx As NpgsqlTransaction, prestamoId As Integer)
+        Using cmd As New NpgsqlCommand(
+            "WITH juntados AS (SELECT DISTINCT m.prestamo_id FROM nom_prestamos_movimientos m " &
+            "JOIN nom_prestamos x ON x.id=m.prestamo_id WHERE m.tipo='CANCELACION' AND x.estado='CANCELADO' " &
+            "AND m.observaciones LIKE 'Juntado en el prestamo #' || @p || ' (%'), " &
+            "act AS (UPDATE nom_prestamos SET estado='ACTIVO', saldo_pendiente=monto_total, " &
+            "updated_at=CURRENT_TIMESTAMP WHERE id IN (SELECT prestamo_id FROM juntados) RETURNING id, monto_total) " &
+            "INSERT INTO nom_prestamos_movimientos " &
+            "(prestamo_id, fecha_movimiento, tipo, importe, saldo_despues, referencia, observaciones) " &
+            "SELECT id, CURRENT_DATE, 'REACTIVACION', monto_total, monto_total, 'REACTIVA-' || id, " &
+            "'Se cancelo el prestamo #' || @p || ' que lo juntaba' FROM act", cn, tx)
+            cmd.Parameters.AddWithValue("@p", prestamoId)
             cmd.ExecuteNonQuery()
         End Using
     End Sub
@@ -1000,10 +1024,13 @@ SELECT s.id, s.fecha_cierre, COALESCE(c.codigo || ' - ' || c.descripcion, 'Sesio
                 For Each previoId In previos
                     CancelarSinDescuentos(cn, tx, previoId,
                         "Reasignado: " & If(String.IsNullOrWhiteSpace(req.Motivo), "sin motivo", req.Motivo))
+                    ReactivarJuntados(cn, tx, previoId)
                 Next
                 ' periodos y concepto: los pedidos, o los que sugiere la política
                 ' (sin periodos pedidos, arriba del umbral van los de la política; si no, 1)
+                tx.Save("politica_caja")
                 Dim p = ObtenerPolitica(cn)
+                tx.Rollback("politica_caja")
                 Dim periodos As Integer
                 ' Without requested periods: above the threshold the policy periods are used (at
                 ' least 1), otherwise 1. Example: threshold 500, 4 periods, shortage 800 gives 4;
@@ -1057,6 +1084,7 @@ SELECT s.id, s.fecha_cierre, COALESCE(c.codigo || ' - ' || c.descripcion, 'Sesio
                 End If
                 For Each prestamoId In previos
                     CancelarSinDescuentos(cn, tx, prestamoId, "Sin descuento: " & motivo.Trim())
+                    ReactivarJuntados(cn, tx, prestamoId)
                 Next
                 tx.Commit()
             End Using
@@ -1294,11 +1322,11 @@ SELECT e.id, COALESCE(e.numero_empleado::text,''), TRIM(e.nombre || ' ' || e.ape
             Return r
         End If
         If p.BonoLoTumbaElFaltante Then
-            ' Only s.diferencia is checked here, not diferencia_auditada. Any session with a
+            ' The audited difference wins when present. Any session with a
             ' negative difference in the range, inclusive, voids the whole bonus.
             Using cmd As New NpgsqlCommand(
                 "SELECT COUNT(*) FROM ven_caja_sesiones s JOIN sis_usuarios u ON u.id = s.usuario_apertura_id " &
-                "WHERE u.empleado_id=@e AND s.fecha_cierre::date BETWEEN @d AND @h AND COALESCE(s.diferencia,0) < 0", cn)
+                "WHERE u.empleado_id=@e AND s.fecha_cierre::date BETWEEN @d AND @h AND COALESCE(s.diferencia_auditada, s.diferencia, 0) < 0", cn)
                 cmd.Parameters.AddWithValue("@e", empleadoId)
                 cmd.Parameters.AddWithValue("@d", desde)
                 cmd.Parameters.AddWithValue("@h", hasta)
