@@ -82,20 +82,26 @@ Public Module PuntoReordenPos
         ' Any read error, or no row with id 1, falls through to the defaults below with
         ' CalculadoEn Nothing. Vencido then turns true, so RefrescarSiVencido will try a run.
         Try
-            Using cmd = New NpgsqlCommand(
-                "SELECT COALESCE(reorden_dias_cobertura," & DiasCoberturaDefault & "), COALESCE(reorden_dias_historia," & DiasHistoriaDefault & "), COALESCE(reorden_auto_hora,19), reorden_calculado_en FROM sis_empresa_configuracion WHERE id=1", cn)
-                Using r = cmd.ExecuteReader()
-                    If r.Read() Then
-                        Return New ReordenConfiguracionDTO With {
-                            .DiasCobertura = r.GetInt32(0),
-                            .DiasHistoria = r.GetInt32(1),
-                            .AutoHora = r.GetInt32(2),
-                            .CalculadoEn = If(r.IsDBNull(3), CType(Nothing, DateTime?), r.GetDateTime(3))}
-                    End If
-                End Using
-            End Using
+            Return LeerConfiguracion(cn)
         Catch
         End Try
+        Return New ReordenConfiguracionDTO With {.DiasCobertura = DiasCoberturaDefault, .DiasHistoria = DiasHistoriaDefault}
+    End Function
+
+    ''' <summary>Lee la configuracion; un error de lectura se propaga, sin renglon da los default.</summary>
+    Private Function LeerConfiguracion(cn As NpgsqlConnection) As ReordenConfiguracionDTO
+        Using cmd = New NpgsqlCommand(
+            "SELECT COALESCE(reorden_dias_cobertura," & DiasCoberturaDefault & "), COALESCE(reorden_dias_historia," & DiasHistoriaDefault & "), COALESCE(reorden_auto_hora,19), reorden_calculado_en FROM sis_empresa_configuracion WHERE id=1", cn)
+            Using r = cmd.ExecuteReader()
+                If r.Read() Then
+                    Return New ReordenConfiguracionDTO With {
+                        .DiasCobertura = r.GetInt32(0),
+                        .DiasHistoria = r.GetInt32(1),
+                        .AutoHora = r.GetInt32(2),
+                        .CalculadoEn = If(r.IsDBNull(3), CType(Nothing, DateTime?), r.GetDateTime(3))}
+                End If
+            End Using
+        End Using
         Return New ReordenConfiguracionDTO With {.DiasCobertura = DiasCoberturaDefault, .DiasHistoria = DiasHistoriaDefault}
     End Function
 
@@ -150,7 +156,7 @@ Public Module PuntoReordenPos
 
             ' Read back after the writes so the run uses the stored values, including those not
             ' passed in.
-            Dim conf = ObtenerConfiguracion(cn)
+            Dim conf = LeerConfiguracion(cn)
             Dim res As New ReordenResultadoDTO With {.DiasCobertura = conf.DiasCobertura, .DiasHistoria = conf.DiasHistoria}
 
             ' Uno por tienda: la venta de la tienda en la ventana configurable, y el punto de
