@@ -653,6 +653,7 @@ Public Module RecalculoCostoPos
                 antesyDespues.Add(("ven_documentos_detalle", v.Id, "costo_unitario", v.Antes, v.Despues))
             Next
             If nuevoPromedioCat <> costoCat Then antesyDespues.Add(("cat_articulos", CType(articuloId, Long), "costo_promedio", costoCat, nuevoPromedioCat))
+            If nuevoUltimoCat <> costoUltimoCat Then antesyDespues.Add(("cat_articulos", CType(articuloId, Long), "costo_ultimo", costoUltimoCat, nuevoUltimoCat))
             If antesyDespues.Count > 0 Then
                 Using cmd As New NpgsqlCommand("INSERT INTO inv_recalculos_costo_cambios (recalculo_id, articulo_id, tabla, fila_id, campo, antes, despues) " &
                                                "SELECT @r, @a, v.t, v.f, v.c, v.an, v.de FROM unnest(@t, @f, @c, @an, @de) AS v(t, f, c, an, de)", cn, tx)
