@@ -535,8 +535,11 @@ END $f$")
                                 Case "CONFIRMADO"
                                     ' CONFIRMADO with no reply yet keeps waiting, because the
                                     ' reply is stored separately by GuardarRespuestas.
-                                    If Not dr.IsDBNull(1) Then _
+                                    If Not dr.IsDBNull(1) Then
+                                        If dr.GetString(1) = "" Then _
+                                            Return Mensaje(502, "El servidor " & sitio.Nombre & " no devolvio respuesta.")
                                         Return JsonSerializer.Deserialize(Of RespuestaReenviadaDTO)(dr.GetString(1))
+                                    End If
                                 Case "ERROR"
                                     Return Mensaje(502, "El servidor " & sitio.Nombre & " no pudo ejecutarla: " & dr.GetString(2))
                             End Select
