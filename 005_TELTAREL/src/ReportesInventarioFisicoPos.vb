@@ -135,8 +135,8 @@ CASE WHEN ct.id IS NULL THEN '' WHEN ct.es_temporal=true THEN 'Eventual' ELSE 'D
 COUNT(DISTINCT c.marbete_id) marbetes,
 COUNT(*) capturas,
 COUNT(DISTINCT m.inventario_fisico_id) inventarios,
-COUNT(*) FILTER (WHERE m.estatus='DISCREPANCIA') acabaron_en_discrepancia,
-ROUND(100.0 * COUNT(*) FILTER (WHERE m.estatus='DISCREPANCIA') / NULLIF(COUNT(DISTINCT c.marbete_id),0), 1) pct_discrepancia,
+COUNT(DISTINCT c.marbete_id) FILTER (WHERE m.estatus='DISCREPANCIA') acabaron_en_discrepancia,
+ROUND(100.0 * COUNT(DISTINCT c.marbete_id) FILTER (WHERE m.estatus='DISCREPANCIA') / NULLIF(COUNT(DISTINCT c.marbete_id),0), 1) pct_discrepancia,
 MIN(c.fecha) primero, MAX(c.fecha) ultimo
 FROM inv_marbetes_conteos c
 INNER JOIN inv_inventarios_fisicos_marbetes m ON m.id=c.marbete_id
