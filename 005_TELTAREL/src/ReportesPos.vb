@@ -543,7 +543,7 @@ Public Module ReportesPos
     ''' </summary>
     Private Sub SembrarUno(contenido As String, version As Integer)
         Dim dto As ReporteDTO = Importar(contenido, Nothing)
-        EstamparHuella(dto.Id, CalcularHuella(dto))
+        EstamparHuella(dto.Id, CalcularHuella(Obtener(dto.Id)))
     End Sub
 
     ''' <summary>Vuelve el reporte al contenido de fabrica de la carpeta y baja la marca
@@ -552,6 +552,7 @@ Public Module ReportesPos
         ' Obtener throws for an unknown id before the folder is checked.
         Dim local As ReporteDTO = Obtener(id)
         If Not Directory.Exists(carpeta) Then Return False
+        Dim sembrando As Boolean = False
         For Each archivo In Directory.GetFiles(carpeta, "*.json")
             Try
                 Dim contenido As String = File.ReadAllText(archivo, Encoding.UTF8)
@@ -560,9 +561,10 @@ Public Module ReportesPos
                 ' The first file whose code matches, ignoring case, is used. Directory.GetFiles
                 ' does not guarantee an order.
                 If Not String.Equals(TextoDe(doc, "codigo"), local.Codigo, StringComparison.OrdinalIgnoreCase) Then Continue For
+                sembrando = True
                 SembrarUno(contenido, Math.Max(1, EnteroDe(doc, "version")))
                 Return True
-            Catch
+            Catch When Not sembrando
             End Try
         Next
         Return False
