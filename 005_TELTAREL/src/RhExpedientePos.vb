@@ -476,8 +476,8 @@ UPDATE rh_empleado_documentos SET archivo_blob=@blob, archivo_nombre=@nom, archi
                         upd.ExecuteNonQuery()
                     End Using
                     r.Pasados += 1
-                Catch
-                    r.NoEncontrados.Add(ruta)
+                Catch ex As Exception
+                    r.NoEncontrados.Add(ruta & "  (" & ex.Message & ")")
                 End Try
             Next
         End Using
