@@ -60,9 +60,13 @@ Public Module RhHistorialLaboralPos
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
             Using tx As NpgsqlTransaction = cn.BeginTransaction()
-                ' Candado sobre el salario vigente para dos altas concurrentes del
-                ' mismo empleado (provisionar) serialicen limpio, en vez de insertar
-                ' vigencias duplicadas.
+                ' Candado sobre el empleado y su salario vigente para que dos altas
+                ' concurrentes del mismo empleado (provisionar) serialicen limpio, en
+                ' vez de insertar vigencias duplicadas.
+                Using cmdEmp As New NpgsqlCommand("SELECT id FROM nom_empleados WHERE id=@e FOR UPDATE", cn, tx)
+                    cmdEmp.Parameters.AddWithValue("@e", s.EmpleadoId)
+                    cmdEmp.ExecuteNonQuery()
+                End Using
                 Using cmdLock As New NpgsqlCommand(
                     "SELECT vigencia_desde FROM rh_salarios WHERE empleado_id=@e AND vigencia_hasta IS NULL ORDER BY vigencia_desde DESC LIMIT 1 FOR UPDATE", cn, tx)
                     cmdLock.Parameters.AddWithValue("@e", s.EmpleadoId)
@@ -122,8 +126,12 @@ VALUES (@e, @sd, @sdi, @f, @d, @m, @u) RETURNING id", cn, tx)
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
             Using tx As NpgsqlTransaction = cn.BeginTransaction()
-                ' Candado: dos adscripciones concurrentes del mismo empleado
-                ' (provisionar) se serializan en vez de duplicar vigencias.
+                ' Candado sobre el empleado: dos adscripciones concurrentes del mismo
+                ' empleado (provisionar) se serializan en vez de duplicar vigencias.
+                Using cmdEmp As New NpgsqlCommand("SELECT id FROM nom_empleados WHERE id=@e FOR UPDATE", cn, tx)
+                    cmdEmp.Parameters.AddWithValue("@e", a.EmpleadoId)
+                    cmdEmp.ExecuteNonQuery()
+                End Using
                 Using cmdLock As New NpgsqlCommand(
                     "SELECT vigencia_desde FROM rh_adscripciones WHERE empleado_id=@e AND vigencia_hasta IS NULL ORDER BY vigencia_desde DESC LIMIT 1 FOR UPDATE", cn, tx)
                     cmdLock.Parameters.AddWithValue("@e", a.EmpleadoId)
