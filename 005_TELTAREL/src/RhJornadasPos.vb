@@ -119,6 +119,13 @@ LIMIT 1", cn)
             ' end also falls in the next day's window.
             ini = fecha
             fin = fecha.AddDays(1)
+            ' When the day before was a night shift crossing midnight, its window keeps its punches
+            ' and the rest day starts where that window ends.
+            Dim previo = ObtenerHorario(cn, tx, empleadoId, fecha.AddDays(-1))
+            If previo.HasValue AndAlso Not previo.Value.EsDescanso AndAlso previo.Value.CruzaMedianoche AndAlso previo.Value.Salida.HasValue Then
+                Dim finPrevio = fecha.AddDays(-1).Add(previo.Value.Salida.Value).AddDays(1).AddHours(6)
+                If finPrevio > ini Then ini = finPrevio
+            End If
         Else
             ' For a 09:00–18:00 shift the window runs from 05:00 to midnight. For 22:00–06:00
             ' crossing midnight it runs from 18:00 to 12:00 the next day.
