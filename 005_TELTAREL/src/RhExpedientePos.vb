@@ -309,7 +309,7 @@ RETURNING id", cn)
         ' archivo.ContenidoBase64.
         If datos IsNot Nothing OrElse incluirArchivoSiempre Then
             cmd.Parameters.AddWithValue("@blob", If(datos Is Nothing, CType(DBNull.Value, Object), datos))
-            cmd.Parameters.AddWithValue("@nom", If(datos Is Nothing, CType(DBNull.Value, Object), archivo.Nombre))
+            cmd.Parameters.AddWithValue("@nom", If(datos Is Nothing OrElse archivo.Nombre Is Nothing, CType(DBNull.Value, Object), archivo.Nombre))
             cmd.Parameters.AddWithValue("@bytes", If(datos IsNot Nothing, CType(datos.Length, Object), DBNull.Value))
             cmd.Parameters.AddWithValue("@hash", If(datos Is Nothing, CType(DBNull.Value, Object), HashDe(datos)))
         End If

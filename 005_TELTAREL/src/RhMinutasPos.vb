@@ -184,7 +184,7 @@ UPDATE rh_minutas SET archivo_blob=@b, archivo_nombre=@n, archivo_bytes=@bytes,
        hash_sha256=@h, updated_at=CURRENT_TIMESTAMP
 WHERE id=@id AND activo", cn)
                 cmd.Parameters.AddWithValue("@b", datos)
-                cmd.Parameters.AddWithValue("@n", archivo.Nombre)
+                cmd.Parameters.AddWithValue("@n", If(archivo.Nombre IsNot Nothing, CObj(archivo.Nombre), DBNull.Value))
                 cmd.Parameters.AddWithValue("@bytes", datos.Length)
                 ' The hash is taken from the same decoded bytes that are stored, so it can later
                 ' be checked against archivo_blob.
