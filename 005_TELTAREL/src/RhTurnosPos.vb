@@ -266,8 +266,11 @@ WHERE empleado_id = @e
                     borra.ExecuteNonQuery()
                 End Using
                 Dim nuevo As Integer
+                ' If an assignment is already scheduled after desde, the new one ends the day
+                ' before it starts.
                 Using ins As New NpgsqlCommand("
-INSERT INTO rh_empleado_turnos (empleado_id, turno_id, vigencia_desde) VALUES (@e,@t,@desde) RETURNING id", cn)
+INSERT INTO rh_empleado_turnos (empleado_id, turno_id, vigencia_desde, vigencia_hasta) VALUES (@e,@t,@desde,
+    (SELECT MIN(vigencia_desde) - 1 FROM rh_empleado_turnos WHERE empleado_id = @e AND vigencia_desde > @desde)) RETURNING id", cn)
                     ins.Transaction = tx
                     ins.Parameters.AddWithValue("@e", empleadoId)
                     ins.Parameters.AddWithValue("@t", turnoId)
