@@ -211,11 +211,11 @@ Public Module Sesion
     Public Function ComoOtraEmpresa(esquema As String,
                                     empresaId As Integer,
                                     usuarioId As Integer) As IDisposable
-        ' Works on the per-task slot directly, not through Actual. The copy lets the caller's
-        ' original context come back untouched when the returned object is disposed. If no context
-        ' existed yet, disposing sets the slot back to Nothing, and the next read of Actual
-        ' creates a fresh empty context.
-        Dim prev = _ctx.Value
+        ' Reads the active slot (process-wide or per-task) directly, not through Actual. The copy
+        ' lets the caller's original context come back untouched when the returned object is
+        ' disposed. If no context existed yet, disposing sets the slot back to Nothing, and the
+        ' next read of Actual creates a fresh empty context.
+        Dim prev = If(UnaSesionPorProceso, _delProceso, _ctx.Value)
         Dim nuevo As ContextoSesion
         If prev IsNot Nothing Then
             nuevo = prev.Copia()
@@ -226,11 +226,11 @@ Public Module Sesion
         nuevo.EmpresaActivaId = empresaId
         ' A usuarioId of 0 or less keeps the user from the copied context.
         If usuarioId > 0 Then nuevo.UsuarioActualID = usuarioId
-        _ctx.Value = nuevo
+        Actual = nuevo
         ' Dispose it in the same async flow, normally with Using. An AsyncLocal value set inside
         ' an awaited child task does not flow back to the caller, so restoring it from another
         ' flow has no effect here.
-        Return New RestaurarContexto(Sub() _ctx.Value = prev)
+        Return New RestaurarContexto(Sub() Actual = prev)
     End Function
 
     Private NotInheritable Class RestaurarContexto
@@ -273,6 +273,8 @@ Public Module Sesion
         ctx.AlmacenesDeEmpresaActiva.Clear()
         ctx.AccesoTodasSucursales = False
         ctx.SucursalPrincipalID = 0
+        ctx.SucursalPrincipalNombre = ""
+        ctx.EmpresaActivaNombre = ""
         ' Company 1 is the fallback when the user has no principal branch, the branch row is
         ' missing, its empresa_id is null, or the lookup fails.
         ctx.EmpresaActivaId = 1
@@ -575,7 +577,7 @@ Public Module Sesion
                         If Convert.ToBoolean(dr(1)) Then Return True
                         ' If the user row is missing, it falls through to the explicit assignment
                         ' count.
-                        If Convert.ToBoolean(dr(0)) Then Return True
+                        If Not dr.IsDBNull(0) AndAlso Convert.ToBoolean(dr(0)) Then Return True
                     End If
                 End Using
             End Using
