@@ -280,7 +280,7 @@ Public Module SincronizacionAgente
             Catch ex As Exception When ex.Message.Contains("NO existe en esta central")
                 bajados = Bajar(local, central, token)
                 yaSubio = True
-                subidos = Subir(local, central, token)
+                subidos += Subir(local, central, token)
                 subidos += SubirLoDemas(local, central, token)
             End Try
 
@@ -802,11 +802,13 @@ Public Module SincronizacionAgente
                 Try
                     Dim paquete = JsonSerializer.Deserialize(Of PaqueteSyncDTO)(p.Payload, _opciones)
                     ' Any other kind is read as a data package, and aplicados grows by the rows
-                    ' applied, not by one. A failure here is dropped silently: the id goes into
-                    ' neither ids nor porError, so the central hears nothing about it.
+                    ' applied, not by one. A failure here goes into porError and the log, like
+                    ' the other kinds.
                     aplicados += SincronizacionPos.AplicarPush(p.Tipo, paquete)
                     ids.Add(p.Id)
-                Catch
+                Catch ex As Exception
+                    porError(p.Id) = ex.Message
+                    SincronizacionPos.RegistrarBitacoraSync(local.Id, "PUSH_DATOS", "ERROR", 0, p.UidDoc & ": " & ex.Message)
                 End Try
             End If
         Next
@@ -1079,11 +1081,17 @@ Public Module SincronizacionAgente
     Public Sub ConfigurarCentral(codigoCentral As String, nombre As String, url As String, token As String)
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
+            Dim codigo As String = If(String.IsNullOrWhiteSpace(codigoCentral), "CENTRAL", codigoCentral.Trim().ToUpperInvariant())
+            Using cmdV As New NpgsqlCommand("UPDATE sync_sitios SET es_central=FALSE
+                 WHERE es_central = TRUE AND es_local = FALSE AND codigo <> @c::citext", cn)
+                cmdV.Parameters.AddWithValue("@c", codigo)
+                cmdV.ExecuteNonQuery()
+            End Using
             Using cmd As New NpgsqlCommand("INSERT INTO sync_sitios (codigo,nombre,es_central,es_local,bloque_id,url_central,token)
                  VALUES (@c::citext,@n,TRUE,FALSE,0,@u,@t)
                  ON CONFLICT (codigo) DO UPDATE SET nombre=EXCLUDED.nombre, es_central=TRUE,
                     url_central=EXCLUDED.url_central, token=EXCLUDED.token", cn)
-                cmd.Parameters.AddWithValue("@c", If(codigoCentral, "CENTRAL").Trim().ToUpperInvariant())
+                cmd.Parameters.AddWithValue("@c", codigo)
                 cmd.Parameters.AddWithValue("@n", If(nombre, "Central"))
                 cmd.Parameters.AddWithValue("@u", If(url, ""))
                 cmd.Parameters.AddWithValue("@t", If(token, ""))
