@@ -294,10 +294,11 @@ Public Module SincronizacionRealineacion
         ' Llave por COALESCE: "COALESCE(col, valor)".
         m = System.Text.RegularExpressions.Regex.Match(p, "^COALESCE\(""?([A-Za-z_][A-Za-z0-9_]*)""?,\s*(.+)\)$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         If Not m.Success Then Return (Nothing, Nothing)
-        ' A trailing cast is removed, then parentheses and quotes. Example: "('N'::character
+        ' A trailing cast is removed outside and inside the parentheses, then quotes. Example: "('N'::character
         ' varying)" becomes "N". A default that is not a literal gives no key.
         Dim val = System.Text.RegularExpressions.Regex.Replace(m.Groups(2).Value.Trim(), "::[A-Za-z _\[\]]+$", "")
         If val.StartsWith("(") AndAlso val.EndsWith(")") Then val = val.Substring(1, val.Length - 2)
+        val = System.Text.RegularExpressions.Regex.Replace(val.Trim(), "::[A-Za-z _\[\]]+$", "")
         If val.StartsWith("'") AndAlso val.EndsWith("'") AndAlso val.Length >= 2 Then
             val = val.Substring(1, val.Length - 2).Replace("''", "'")
         ElseIf Not System.Text.RegularExpressions.Regex.IsMatch(val, "^-?[0-9]+(\.[0-9]+)?$") Then
