@@ -179,7 +179,7 @@ WHERE s.repositorio_banco_id IS NULL
             Ejecutar(cn, "ALTER TABLE ven_caja_movimientos ADD COLUMN usuario_autorizo_id INT NULL, ADD CONSTRAINT fk_caja_movimientos_autorizo FOREIGN KEY (usuario_autorizo_id) REFERENCES sis_usuarios(id) ON DELETE SET NULL ON UPDATE CASCADE")
         End If
         If Bitacora.ExisteTabla(cn, BaseDatos, "ven_caja_movimientos") AndAlso Not ExisteIndice(cn, BaseDatos, "ven_caja_movimientos", "ix_caja_movimientos_fecha") Then
-            Ejecutar(cn, "ALTER TABLE ven_caja_movimientos ADD INDEX ix_caja_movimientos_fecha (fecha)")
+            Ejecutar(cn, "CREATE INDEX ix_caja_movimientos_fecha ON ven_caja_movimientos (fecha)")
         End If
         If Bitacora.ExisteTabla(cn, BaseDatos, "cat_cajas") _
            AndAlso Not Bitacora.ExisteColumna(cn, BaseDatos, "cat_cajas", "acepta_gastos") Then
@@ -191,7 +191,7 @@ WHERE s.repositorio_banco_id IS NULL
         End If
         If Bitacora.ExisteTabla(cn, BaseDatos, "cat_cajas") _
            AndAlso Not Bitacora.ExisteColumna(cn, BaseDatos, "cat_cajas", "recordatorio_retiro_activo") Then
-            Ejecutar(cn, "ALTER TABLE cat_cajas ADD COLUMN recordatorio_retiro_activo boolean NOT NULL DEFAULT false, ADD COLUMN recordatorio_retiro_monto DECIMAL(14,2) NOT NULL DEFAULT 0, ADD COLUMN recordatorio_retiro_restrictivo TINYINT(1) NOT NULL DEFAULT 0")
+            Ejecutar(cn, "ALTER TABLE cat_cajas ADD COLUMN recordatorio_retiro_activo boolean NOT NULL DEFAULT false, ADD COLUMN recordatorio_retiro_monto DECIMAL(14,2) NOT NULL DEFAULT 0, ADD COLUMN recordatorio_retiro_restrictivo boolean NOT NULL DEFAULT false")
         End If
         If Bitacora.ExisteTabla(cn, BaseDatos, "ven_tipos_documento") Then
             If Bitacora.ExisteColumna(cn, BaseDatos, "ven_tipos_documento", "modulo_codigo") Then
@@ -261,9 +261,13 @@ WHERE s.repositorio_banco_id IS NULL
             cn.Open()
             sb.AppendLine("Base: " & Conexion.BaseDatos)
             For Each t In {"tes_empresas", "tes_cuentas_contables", "tes_polizas", "tes_polizas_detalle", "tes_repositorios_financieros", "tes_movimientos_tesoreria"}
+                If Not Bitacora.ExisteTabla(cn, BaseDatos, t) Then
+                    sb.AppendLine(t & ": no existe")
+                    Continue For
+                End If
                 Using c = New NpgsqlCommand("SELECT COUNT(*) FROM " & t, cn)
                     ' COUNT(*) is bigint; Convert.ToInt32 throws OverflowException above
-                    ' Int32.MaxValue. A missing table makes the whole report fail.
+                    ' Int32.MaxValue. A missing table is reported as missing.
                     sb.AppendLine(t & ": " & Convert.ToInt32(c.ExecuteScalar).ToString)
                 End Using
             Next
@@ -406,7 +410,7 @@ WHERE a.id = dd.articulo_id
         End If
         If Bitacora.ExisteTabla(cn, BaseDatos, "cat_articulos") AndAlso Not Bitacora.ExisteColumna(cn, BaseDatos, "cat_articulos", "agrupador_id") Then
             Ejecutar(cn, "ALTER TABLE cat_articulos ADD COLUMN agrupador_id INT NULL")
-            Ejecutar(cn, "ALTER TABLE cat_articulos ADD KEY ix_articulos_agrupador (agrupador_id)")
+            Ejecutar(cn, "CREATE INDEX IF NOT EXISTS ix_articulos_agrupador ON cat_articulos (agrupador_id)")
         End If
         If Bitacora.ExisteTabla(cn, BaseDatos, "cat_existencias_articulo") AndAlso Not Bitacora.ExisteColumna(cn, BaseDatos, "cat_existencias_articulo", "factor_real_promedio") Then
             Ejecutar(cn, "ALTER TABLE cat_existencias_articulo ADD COLUMN factor_real_promedio DECIMAL(18,6) NULL")
@@ -416,7 +420,7 @@ WHERE a.id = dd.articulo_id
         End If
         If Bitacora.ExisteTabla(cn, BaseDatos, "ven_documentos") AndAlso Not Bitacora.ExisteColumna(cn, BaseDatos, "ven_documentos", "conversion_venta_origen_id") Then
             Ejecutar(cn, "ALTER TABLE ven_documentos ADD COLUMN conversion_venta_origen_id BIGINT NULL")
-            Ejecutar(cn, "ALTER TABLE ven_documentos ADD KEY ix_documentos_conversion_origen (conversion_venta_origen_id)")
+            Ejecutar(cn, "CREATE INDEX IF NOT EXISTS ix_documentos_conversion_origen ON ven_documentos (conversion_venta_origen_id)")
         End If
     End Sub
 
@@ -471,7 +475,7 @@ WHERE a.id = dd.articulo_id
 
     Private Sub AsegurarEstructuraCxCCxP(cn As NpgsqlConnection)
         If Bitacora.ExisteTabla(cn, BaseDatos, "cxp_documentos_aplicaciones") AndAlso Not ExisteIndice(cn, BaseDatos, "cxp_documentos_aplicaciones", "ix_documentos_aplicaciones_fecha") Then
-            Ejecutar(cn, "ALTER TABLE cxp_documentos_aplicaciones ADD INDEX ix_documentos_aplicaciones_fecha (fecha)")
+            Ejecutar(cn, "CREATE INDEX ix_documentos_aplicaciones_fecha ON cxp_documentos_aplicaciones (fecha)")
         End If
 
         AsegurarModeloAnticipoFiscal(cn)

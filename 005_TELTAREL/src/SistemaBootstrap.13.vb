@@ -327,7 +327,7 @@ WHERE presentacion_origen='UNIDAD_ALTERNA' AND presentacion_factor IS NOT DISTIN
         If Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "cat_articulos") AndAlso Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_articulos", "clasificacion_inventario") Then
             ' NORMAL es el valor de antes y sigue siendo el default.
             Ejecutar(cn, "ALTER TABLE cat_articulos ADD COLUMN clasificacion_inventario VARCHAR(20) NOT NULL DEFAULT 'NORMAL'")
-            Ejecutar(cn, "ALTER TABLE cat_articulos ADD INDEX ix_clasificacion_inventario (clasificacion_inventario)")
+            Ejecutar(cn, "CREATE INDEX IF NOT EXISTS ix_clasificacion_inventario ON cat_articulos (clasificacion_inventario)")
         End If
 
     End Sub
