@@ -35,12 +35,15 @@ SELECT ap.id, ap.documento_pago_id, ap.documento_cargo_id, ap.importe_aplicado, 
 FROM cxp_documentos_aplicaciones ap
 INNER JOIN ven_documentos pago ON pago.id = ap.documento_pago_id
 WHERE pago.cliente_id IS NOT NULL
-ON CONFLICT (id) DO UPDATE SET importe_aplicado = EXCLUDED.importe_aplicado")
+ON CONFLICT (id) DO UPDATE SET importe_aplicado = EXCLUDED.importe_aplicado
+WHERE cxc_documentos_aplicaciones.documento_pago_id = EXCLUDED.documento_pago_id
+  AND cxc_documentos_aplicaciones.documento_cargo_id = EXCLUDED.documento_cargo_id")
         ' This must stay after the copy above. Only applications whose payment document has a
         ' cliente_id are removed, and that is the same filter the copy uses.
         Ejecutar(cn, "DELETE FROM cxp_documentos_aplicaciones ap
 USING ven_documentos pago
-WHERE pago.id = ap.documento_pago_id AND pago.cliente_id IS NOT NULL")
+WHERE pago.id = ap.documento_pago_id AND pago.cliente_id IS NOT NULL
+  AND EXISTS (SELECT 1 FROM cxc_documentos_aplicaciones c WHERE c.id = ap.id AND c.documento_pago_id = ap.documento_pago_id AND c.documento_cargo_id = ap.documento_cargo_id)")
         ' The view tags each row with its family. After the move above, a migrated application
         ' sits in only one of the two tables, so UNION ALL does not list it twice.
         Ejecutar(cn, "CREATE OR REPLACE VIEW cob_documentos_aplicaciones AS
@@ -239,9 +242,9 @@ WHERE l.empresa_id=a.empresa_id AND l.codigo='GENERAL' AND a.linea_id IS NULL")
             EscribirLogImportacion("AsegurarFamiliaPorDefecto: quedan " & _SinLinea & " articulo(s) sin familia, no se aplico NOT NULL")
             Return
         End If
-        ' This runs only while linea_id reports nullable. The key on linea_id is dropped and then
-        ' re-added under the name fk_articulos_linea.
-        If ColumnaEsNullable(cn, "cat_articulos", "linea_id") Then
+        ' This runs only while linea_id reports nullable and fk_articulos_linea is missing. The key
+        ' on linea_id is dropped and then re-added under the name fk_articulos_linea.
+        If ColumnaEsNullable(cn, "cat_articulos", "linea_id") AndAlso Not Escalar(cn, "SELECT EXISTS (SELECT 1 FROM pg_constraint WHERE conname='fk_articulos_linea' AND conrelid=to_regclass('cat_articulos'))") Then
             QuitarLlaveForanea(cn, "cat_articulos", "linea_id")
             Ejecutar(cn, "ALTER TABLE cat_articulos ADD CONSTRAINT fk_articulos_linea FOREIGN KEY (linea_id) REFERENCES cat_lineas_articulo(id)")
         End If
