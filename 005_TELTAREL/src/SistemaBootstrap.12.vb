@@ -50,7 +50,7 @@ WHERE NOT EXISTS (SELECT 1 FROM cat_tipos_producto t WHERE t.empresa_id=e.id AND
         ' Un linea del catalogo puede tener varios usos (multi-uso). Se conserva el dato anterior de visible_pos.
         If Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "cat_lineas_articulo") Then
             If Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_lineas_articulo", "ambitos") Then
-                Ejecutar(cn, "ALTER TABLE cat_lineas_articulo ADD COLUMN ambitos SET('VENTA','TALLER','PRODUCCION','FISCAL') NOT NULL DEFAULT 'VENTA'")
+                Ejecutar(cn, "ALTER TABLE cat_lineas_articulo ADD COLUMN ambitos text NOT NULL DEFAULT 'VENTA'")
                 ' The backfill from visible_pos happens only in the pass that adds ambitos. A
                 ' value of 1 maps to VENTA, 0 maps to TALLER, and any other value keeps the
                 ' default VENTA.
@@ -182,16 +182,19 @@ ON CONFLICT (codigo) DO UPDATE SET es_sistema=true, es_final=EXCLUDED.es_final, 
         ' log_ordenes_taller_documentos. ON CONFLICT hace idempotente la migracion y solo llena
         ' documentos aun no relacionados. Las columnas viejas solo se dejan de actualizar; no se borran.
         '-------------------------------------------------------------------------------
-        Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "log_ordenes_taller")
+        If Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "log_ordenes_taller") AndAlso Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "log_ordenes_taller_documentos") Then
         If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_pedido_id") Then
             Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
 SELECT id, documento_pedido_id, 'PEDIDO', 'Backfill 2026-07-26' FROM log_ordenes_taller WHERE documento_pedido_id IS NOT NULL ON CONFLICT DO NOTHING")
         End If
+        If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_salida_id") Then
         Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
 SELECT id, documento_salida_id, 'SALIDA_REFACCIONES', 'Backfill 2026-07-26' FROM log_ordenes_taller WHERE documento_salida_id IS NOT NULL ON CONFLICT DO NOTHING")
+        End If
         If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_cxp_id") Then
             Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
 SELECT id, documento_cxp_id, 'CXP_SERVICIO_EXTERNO', 'Backfill 2026-07-26' FROM log_ordenes_taller WHERE documento_cxp_id IS NOT NULL ON CONFLICT DO NOTHING")
+        End If
         End If
     End Sub
 
@@ -225,7 +228,7 @@ SELECT id, documento_cxp_id, 'CXP_SERVICIO_EXTERNO', 'Backfill 2026-07-26' FROM 
 "vende_a_credito, exige_autorizacion_cambio_precio, grupo, modulo, modo_rapido, " &
 "recordatorio_retiro_activo, recordatorio_retiro_monto) " &
 "SELECT s.id, (SELECT a.id FROM cat_almacenes a WHERE a.sucursal_id=s.id AND a.activo=true ORDER BY a.id LIMIT 1), " &
-"@cod, @desc, (SELECT MIN(id) FROM sis_monedas), @efec, 0, true, @dev, @dev, @dev, @dev, false, @basc, true, @cred, false, @grp, @modu, @basc, @retiro > 0, @retiro " &
+"@cod, @desc, (SELECT MIN(id) FROM sis_monedas), @efec, 0, true, @dev, @dev, @dev, @dev, false, @basc, @dev, @cred, false, @grp, @modu, @basc, @retiro > 0, @retiro " &
 "FROM sis_sucursales s WHERE s.activo=true " &
 "  AND EXISTS (SELECT 1 FROM cat_almacenes a WHERE a.sucursal_id=s.id AND a.activo=true) " &
 "  AND NOT EXISTS (SELECT 1 FROM cat_cajas c WHERE c.sucursal_id=s.id AND c.codigo=@cod)"
