@@ -124,14 +124,16 @@ Partial Public Module SistemaBootstrap
 
             'Crear o re-sellar el rol. Create role no admite if not exists, por eso
             'la comprobacion; el password va como literal con el apostrofe duplicado.
-            Ejecutar(cn, "DO $$" & vbLf &
+            Using cmdRol = New NpgsqlCommand("DO $$" & vbLf &
                 "BEGIN" & vbLf &
                 "  IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = " & CitarLiteral(rol) & ") THEN" & vbLf &
                 "    CREATE ROLE " & rol & " LOGIN PASSWORD " & CitarLiteral(password) & " NOSUPERUSER NOCREATEDB NOCREATEROLE NOINHERIT;" & vbLf &
                 "  ELSE" & vbLf &
                 "    ALTER ROLE " & rol & " LOGIN PASSWORD " & CitarLiteral(password) & " NOSUPERUSER NOCREATEDB NOCREATEROLE NOINHERIT;" & vbLf &
                 "  END IF;" & vbLf &
-                "END $$;")
+                "END $$;", cn)
+                cmdRol.ExecuteNonQuery()
+            End Using
 
             'Conectar a la base y leer sus tablas, nada mas. Tablas existentes y las
             'futuras.
