@@ -296,6 +296,8 @@ FROM (
     Ejecutar(cn, "ALTER TABLE cat_lineas_articulo ADD COLUMN IF NOT EXISTS orden integer NOT NULL DEFAULT 0")
 
     ' Grupos de cajas: cada grupo abre en su pantalla (mostrador, tactil, web...).
+    Dim grupoNuevo As Boolean =
+        Not Escalar(cn, "SELECT EXISTS(SELECT 1 FROM information_schema.columns WHERE table_schema=current_schema() AND table_name='cat_cajas' AND column_name='grupo')")
     Ejecutar(cn, "ALTER TABLE cat_cajas ADD COLUMN IF NOT EXISTS grupo varchar(20) NOT NULL DEFAULT 'MOSTRADOR'")
     ' Impresora de tickets de la caja y modo rapido propio: ligada a la caja, no
     ' a quien opere en ella.
@@ -393,13 +395,13 @@ FROM (
 
     ' Puente de grupos: a las cajas existentes se les asigna su grupo por sus banderas
     ' (la caja nueva debe capturar el grupo al crearla).
-    Ejecutar(cn, "UPDATE cat_cajas SET grupo='WEB' WHERE grupo='MOSTRADOR' AND (codigo::text ILIKE 'CAJATAB%' OR descripcion ILIKE '%tableta%' OR descripcion ILIKE '%movil%')")
+    If grupoNuevo Then Ejecutar(cn, "UPDATE cat_cajas SET grupo='WEB' WHERE grupo='MOSTRADOR' AND (codigo::text ILIKE 'CAJATAB%' OR descripcion ILIKE '%tableta%' OR descripcion ILIKE '%movil%')")
     ' Each rule only touches cajas still in MOSTRADOR, so the first rule that matches wins. The
-    ' order is WEB, then REMISIONES, then TESORERIA, then TACTIL. Because MOSTRADOR is the column
-    ' default, these rules also run at every later startup. A caja saved as MOSTRADOR that meets
-    ' one of the conditions is moved on the next startup.
-    Ejecutar(cn, "UPDATE cat_cajas SET grupo='REMISIONES' WHERE grupo='MOSTRADOR' AND acepta_remisiones=true")
-    Ejecutar(cn, "UPDATE cat_cajas SET grupo='TESORERIA' WHERE grupo='MOSTRADOR' AND cobra=false AND vende_a_credito=false")
+    ' order is WEB, then REMISIONES, then TESORERIA, then TACTIL. The first three rules run only
+    ' on the startup that creates the grupo column, so a grupo chosen later is kept on every
+    ' following startup.
+    If grupoNuevo Then Ejecutar(cn, "UPDATE cat_cajas SET grupo='REMISIONES' WHERE grupo='MOSTRADOR' AND acepta_remisiones=true")
+    If grupoNuevo Then Ejecutar(cn, "UPDATE cat_cajas SET grupo='TESORERIA' WHERE grupo='MOSTRADOR' AND cobra=false AND vende_a_credito=false")
     ' This copy has to run before pantalla_tactil is dropped just below. Once the column is gone,
     ' the check is false and the branch is skipped on every later startup.
     If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_cajas", "pantalla_tactil") Then
