@@ -138,7 +138,6 @@ WHERE u.usuario IN ('almacen','inventarios','caja','cajatab','supervisor','geren
                Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "cat_articulos") Then
                 AsegurarEstructuraPreciosPos(cn)
             End If
-            AsegurarEstructuraPreciosPos(cn)
             AsegurarEstructuraArticulosExtendida(cn)
             AsegurarEstructuraFiscalClientes(cn)
             AsegurarEstructuraFiscalProveedores(cn)
