@@ -156,9 +156,10 @@ Partial Public Module SistemaBootstrap
         If Not Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "cat_proveedores") Then Exit Sub
 
         ' --- columnas de rol ---
-        If Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_proveedores", "es_maquilador") Then
+        Dim agregoMaq As Boolean = Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_proveedores", "es_maquilador")
+        If agregoMaq Then
             Ejecutar(cn, "ALTER TABLE cat_proveedores ADD COLUMN es_maquilador boolean NOT NULL DEFAULT false")
-            Ejecutar(cn, "ALTER TABLE cat_proveedores ADD INDEX ix_proveedores_maquilador (es_maquilador)")
+            Ejecutar(cn, "CREATE INDEX IF NOT EXISTS ix_proveedores_maquilador ON cat_proveedores (es_maquilador)")
         End If
         ' The flag is read before the column is added, so it is true only on the run that creates
         ' es_transportista. The shipment backfill below is gated on it rather than on
@@ -167,14 +168,13 @@ Partial Public Module SistemaBootstrap
         Dim agregoTransp As Boolean = Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_proveedores", "es_transportista")
         If agregoTransp Then
             Ejecutar(cn, "ALTER TABLE cat_proveedores ADD COLUMN es_transportista boolean NOT NULL DEFAULT false")
-            Ejecutar(cn, "ALTER TABLE cat_proveedores ADD INDEX ix_proveedores_transportista (es_transportista)")
+            Ejecutar(cn, "CREATE INDEX IF NOT EXISTS ix_proveedores_transportista ON cat_proveedores (es_transportista)")
         End If
 
         ' --- sembrar roles preexistentes (idempotente; el 2o run no encuentra nada que actualizar) ---
-        If Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "maq_maquiladores") Then
-            ' This runs on every call, not only when the column is created. It only ever sets the
-            ' flag to true: a supplier with an active maq_maquiladores row is marked again even if
-            ' the flag was cleared since, and nothing is ever unmarked.
+        If agregoMaq AndAlso Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "maq_maquiladores") Then
+            ' This runs only on the call that creates es_maquilador, so a supplier whose flag was
+            ' cleared by hand later is not marked again. It only ever sets the flag to true.
             Ejecutar(cn, "UPDATE cat_proveedores p SET es_maquilador=true WHERE p.es_maquilador=false AND EXISTS (SELECT 1 FROM maq_maquiladores m WHERE m.proveedor_id=p.id AND m.activo=true)")
         End If
         If agregoTransp AndAlso Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "log_embarques") AndAlso Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_embarques", "proveedor_id") Then
