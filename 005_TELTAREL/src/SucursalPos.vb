@@ -65,7 +65,7 @@ Public Module SucursalPos
     Public Function InsertarAEsucursales(cls As SucursalDTO, certificados As CertificadosFiscalesDTO) As Integer
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
-            If cls.Activo Then
+            If cls.Activo AndAlso cls.Id > 0 Then
                 Using cmdDes As New NpgsqlCommand("UPDATE sis_sucursales SET activo=false WHERE id<>@id AND empresa_id=@emp AND activo = true", cn)
                     cmdDes.Parameters.AddWithValue("@id", cls.Id)
                     cmdDes.Parameters.AddWithValue("@emp", cls.EmpresaId)
