@@ -45,8 +45,8 @@ Partial Public Class Sucursales
     Public Shared Function SiguienteCodigoSucursal() As String
         Dim resp As New OperacionRespuestaDTO
         Try
-            resp.Exito = True
             resp.Data = New With {.codigo = EmpresasPos.SiguienteCodigoSucursal()}
+            resp.Exito = True
         Catch ex As Exception
             resp.Mensaje = ex.Message
         End Try
@@ -74,6 +74,7 @@ Partial Public Class Sucursales
 
         Try
             AlmacenesPos.ActualizarAAlmacen(id)
+            respuesta.Exito = True
 
             Return (New System.Web.Script.Serialization.JavaScriptSerializer).Serialize(respuesta)
         Catch ex As Exception
