@@ -108,9 +108,12 @@ Public Module TablasFiscalesPos
                                                   Globalization.DateTimeStyles.None, desde) Then Continue For
                         Dim cont As JsonElement
                         If Not it.TryGetProperty("contenido", cont) Then Continue For
-                        Dim c = If(cont.ValueKind = JsonValueKind.String,
-                                   JsonDocument.Parse(cont.GetString()).RootElement, cont)
-                        If Insertar(cn, tabla, desde, c) Then r.Agregadas += 1
+                        Dim docC As JsonDocument = If(cont.ValueKind = JsonValueKind.String,
+                                   JsonDocument.Parse(cont.GetString()), Nothing)
+                        Using docC
+                            Dim c = If(docC IsNot Nothing, docC.RootElement, cont)
+                            If Insertar(cn, tabla, desde, c) Then r.Agregadas += 1
+                        End Using
                     Next
                 End Using
             End Using
@@ -221,17 +224,20 @@ Public Module TablasFiscalesPos
 
     Private Function InsertarIsr(cn As NpgsqlConnection, periodicidad As String, desde As Date, c As JsonElement) As Boolean
         If Existe(cn, "SELECT 1 FROM nom_fiscal_isr_tablas WHERE vigente_desde=@d AND periodicidad=@p LIMIT 1", desde, periodicidad) Then Return False
-        For Each f In Filas(c, "filas").EnumerateArray()
-            Using cmd = New NpgsqlCommand("INSERT INTO nom_fiscal_isr_tablas (periodicidad, vigente_desde, limite_inferior, limite_superior, cuota_fija, porcentaje_excedente, activo) VALUES (@p,@d,@a,@b,@c,@e,TRUE)", cn)
-                cmd.Parameters.AddWithValue("@p", periodicidad)
-                cmd.Parameters.AddWithValue("@d", desde.Date)
-                cmd.Parameters.AddWithValue("@a", Decimales(f, "limite_inferior"))
-                cmd.Parameters.AddWithValue("@b", Decimales(f, "limite_superior"))
-                cmd.Parameters.AddWithValue("@c", Decimales(f, "cuota_fija"))
-                cmd.Parameters.AddWithValue("@e", Decimales(f, "porcentaje_excedente"))
-                cmd.ExecuteNonQuery()
-            End Using
-        Next
+        Using tx = cn.BeginTransaction()
+            For Each f In Filas(c, "filas").EnumerateArray()
+                Using cmd = New NpgsqlCommand("INSERT INTO nom_fiscal_isr_tablas (periodicidad, vigente_desde, limite_inferior, limite_superior, cuota_fija, porcentaje_excedente, activo) VALUES (@p,@d,@a,@b,@c,@e,TRUE)", cn, tx)
+                    cmd.Parameters.AddWithValue("@p", periodicidad)
+                    cmd.Parameters.AddWithValue("@d", desde.Date)
+                    cmd.Parameters.AddWithValue("@a", Decimales(f, "limite_inferior"))
+                    cmd.Parameters.AddWithValue("@b", Decimales(f, "limite_superior"))
+                    cmd.Parameters.AddWithValue("@c", Decimales(f, "cuota_fija"))
+                    cmd.Parameters.AddWithValue("@e", Decimales(f, "porcentaje_excedente"))
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+            tx.Commit()
+        End Using
         Return True
     End Function
 
