@@ -233,7 +233,8 @@ Public Class TableroPos
             If Sesion.TienePermiso(PermisoSincronizacion) Then
                 Try
                     r.Replica = Replica(cn)
-                Catch
+                Catch ex As Exception
+                    r.Pendientes.Add(New PendienteTableroDTO With {.Texto = "No se pudo leer el estado de la replica: " & ex.Message, .Nivel = "danger"})
                 End Try
             End If
 
