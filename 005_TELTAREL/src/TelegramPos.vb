@@ -264,11 +264,9 @@ Public Module TelegramPos
                         tokens(p.Item2) = LeerConfig(cn, p.Item2).Token
                     End If
                     Dim token As String = tokens(p.Item2)
-                    ' Skipped without touching intentos, so the row is picked up again on every
-                    ' later pass.
-                    If token = "" Then Continue For
-
-                    Dim err As String = Mandar(token, p.Item3, p.Item4)
+                    ' Without a token the row counts as a failed attempt, so it leaves the queue
+                    ' after the retry limit like any other failure.
+                    Dim err As String = If(token = "", "No hay token del bot configurado.", Mandar(token, p.Item3, p.Item4))
 
                     Using cmd As New NpgsqlCommand(
                         "UPDATE tel_cola SET estado = CASE WHEN @err = '' THEN 'ENVIADO' ELSE 'PENDIENTE' END,
