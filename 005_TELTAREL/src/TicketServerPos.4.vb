@@ -55,7 +55,7 @@ Partial Public Module TicketServerPos
             Dim cajaUsuario As String = ""
             Dim cajaEmpleado As String = ""
             Using cmd As New NpgsqlCommand(
-                "SELECT s.nombre, COALESCE(CONCAT(c.codigo,' - ',c.descripcion),'--'), ua.nombre, COALESCE(uc.nombre,''), cs.fecha_apertura, cs.fecha_cierre, " &
+                "SELECT s.nombre, CASE WHEN c.id IS NULL THEN '--' ELSE CONCAT(c.codigo,' - ',c.descripcion) END, ua.nombre, COALESCE(uc.nombre,''), cs.fecha_apertura, cs.fecha_cierre, " &
                 "cs.fondo_inicial, COALESCE(cs.efectivo_esperado,0), COALESCE(cs.efectivo_contado,0), COALESCE(cs.diferencia,0), COALESCE(cs.observaciones_cierre,''), " &
                 "COALESCE(cs.cierre_automatico,false), COALESCE(cs.apertura_automatica,false), " &
                 "cs.efectivo_auditado, COALESCE(cs.diferencia_auditada,0), COALESCE(uaud.nombre,''), cs.fecha_auditoria, ua.usuario::text, COALESCE(e.numero_empleado::text,'')" & vbCrLf &
