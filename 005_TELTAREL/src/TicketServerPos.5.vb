@@ -8,7 +8,7 @@ Partial Public Module TicketServerPos
     ''' prestamo o gasto de caja (el egreso que deja un recibo para firmas).
     ''' </summary>
     Public Function ConstruirTextoMovimientoCaja(movimientoId As Long) As String
-        Using cn = Conexion.ObtenerConexion(), cm As New NpgsqlCommand("SELECT s.nombre, COALESCE(CONCAT(c.codigo,' - ',c.descripcion),'--'), m.naturaleza, m.importe, COALESCE(m.concepto,''), m.fecha, uc.nombre, COALESCE(us.nombre,''),
+        Using cn = Conexion.ObtenerConexion(), cm As New NpgsqlCommand("SELECT s.nombre, CASE WHEN c.id IS NULL THEN '--' ELSE CONCAT(c.codigo,' - ',c.descripcion) END, m.naturaleza, m.importe, COALESCE(m.concepto,''), m.fecha, uc.nombre, COALESCE(us.nombre,''),
        m.tipo_movimiento, m.movimiento_cancelado_id, (SELECT o.fecha FROM ven_caja_movimientos o WHERE o.id = m.movimiento_cancelado_id), COALESCE(m.recibe_nombre,''),
        m.concepto_gasto_id IS NOT NULL, COALESCE(cg.nombre,''), COALESCE(fg.nombre,'')
 FROM ven_caja_movimientos m
@@ -241,7 +241,7 @@ WHERE p.caja_movimiento_id = @id ORDER BY p.id DESC LIMIT 1", cn)
     Public Function ConstruirTextoArqueoCaja(arqueoId As Long) As String
         ' Two different users appear here. u is whoever did the count ("Conto"), while ut is
         ' whoever opened the register session ("Cajero del turno").
-        Using cn = Conexion.ObtenerConexion(), cm As New NpgsqlCommand("SELECT s.nombre, COALESCE(CONCAT(c.codigo,' - ',c.descripcion),'--'), u.nombre, COALESCE(ua.nombre,''),
+        Using cn = Conexion.ObtenerConexion(), cm As New NpgsqlCommand("SELECT s.nombre, CASE WHEN c.id IS NULL THEN '--' ELSE CONCAT(c.codigo,' - ',c.descripcion) END, u.nombre, COALESCE(ua.nombre,''),
 ut.nombre, a.fecha, a.efectivo_esperado, a.efectivo_contado, a.diferencia, COALESCE(a.observaciones,'')
 FROM ven_caja_arqueos a
 INNER JOIN sis_sucursales s ON s.id = a.sucursal_id
