@@ -9,7 +9,7 @@ Public Module UsuariosPos
         Using cn As NpgsqlConnection = Conexion.ObtenerConexion()
             cn.Open()
             Using cmd As New NpgsqlCommand(
-                "SELECT 1 FROM sis_usuarios where activo is true and puesto_id in (select id from cat_puestos where lower(unaccent(nombre)) = lower(unaccent(@p)) limit 1)", cn)
+                "SELECT 1 FROM sis_usuarios where activo is true and puesto_id in (select id from cat_puestos where lower(unaccent(nombre)) = lower(unaccent(@p))) limit 1", cn)
                 cmd.Parameters.AddWithValue("@p", puesto)
                 Return cmd.ExecuteScalar() IsNot Nothing
             End Using
