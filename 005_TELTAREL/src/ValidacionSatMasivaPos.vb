@@ -124,7 +124,7 @@ Public Module ValidacionSatMasivaPos
                 ' Sin el nombre y el CP en la línea no se puede identificar a qué
                 ' cliente corresponde: se actualizan todos los que compartan el RFC.
                 Dim ids As New List(Of Integer)
-                Using cmd As New NpgsqlCommand("SELECT a.id, COALESCE(NULLIF(TRIM(a.razon_social),''), a.nombre), CASE WHEN TRIM(COALESCE(a.cp_fiscal,'')) <> '' THEN TRIM(a.cp_fiscal) ELSE TRIM(COALESCE(a.codigo_postal,'')) END FROM cat_clientes a WHERE a.activo AND UPPER(TRIM(COALESCE(a.rfc::text,''))) = @rfc" & Sesion.FragmentoFiltroEmpresa("a.empresa_id", False), cn)
+                Using cmd As New NpgsqlCommand("SELECT a.id, COALESCE(NULLIF(TRIM(a.razon_social),''), a.nombre), CASE WHEN TRIM(COALESCE(a.cp_fiscal,'')) ~ '^[0-9]{5}$' THEN TRIM(a.cp_fiscal) WHEN TRIM(COALESCE(a.codigo_postal,'')) ~ '^[0-9]{5}$' THEN TRIM(a.codigo_postal) ELSE '' END FROM cat_clientes a WHERE a.activo AND UPPER(TRIM(COALESCE(a.rfc::text,''))) = @rfc" & Sesion.FragmentoFiltroEmpresa("a.empresa_id", False), cn)
                     cmd.Parameters.AddWithValue("@rfc", d.Rfc)
                     Using dr = cmd.ExecuteReader()
                         While dr.Read()
