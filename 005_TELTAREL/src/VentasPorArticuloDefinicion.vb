@@ -58,6 +58,13 @@ Public Module VentasPorArticuloDefinicion
         Return If(v Is Nothing OrElse IsDBNull(v), 0D, Convert.ToDecimal(v))
     End Function
 
+    Private Function CostoNeto(r As DataRowView, cantidad As String, costoUnitario As String) As Decimal
+        ' A grouped table no longer carries costo_neto, so its cost is rebuilt from the per-unit
+        ' cost and the quantity.
+        If r.DataView.Table.Columns.Contains("costo_neto") Then Return Dec(r, "costo_neto")
+        Return Dec(r, costoUnitario) * Dec(r, cantidad)
+    End Function
+
     Private Function Txt(r As DataRowView, columna As String) As String
         If Not r.DataView.Table.Columns.Contains(columna) Then Return ""
         Dim v = r(columna)
@@ -306,10 +313,10 @@ Public Module VentasPorArticuloDefinicion
             ' Blank and "(varias)" units are left out of the per-unit totals but still count in
             ' the money totals below.
             If u1 <> "" AndAlso u1 <> "(varias)" Then _
-               acum(reales, u1, Dec(r, "cantidad_real"), Dec(r, "total_linea"), Dec(r, "costo_neto"))
+               acum(reales, u1, Dec(r, "cantidad_real"), Dec(r, "total_linea"), CostoNeto(r, "cantidad_real", "costo_real"))
             Dim u2 As String = Txt(r, "unidad_secundaria")
             If u2 <> "" AndAlso u2 <> "(varias)" Then _
-               acum(secs, u2, Dec(r, "cantidad_secundaria"), Dec(r, "total_linea"), Dec(r, "costo_neto"))
+               acum(secs, u2, Dec(r, "cantidad_secundaria"), Dec(r, "total_linea"), CostoNeto(r, "cantidad_secundaria", "costo_secundaria"))
             t.Importe += Dec(r, "total_linea") : t.ImporteBase += Dec(r, "importe_base") : t.Costo += Dec(r, "costo_total") : t.Utilidad += Dec(r, "utilidad")
         Next
         ' Units whose quantities cancel to 0 are dropped, and the rest are listed by quantity,
