@@ -1317,8 +1317,8 @@ Public Module VideoPos
             ' as it sits in the RTSP URL, and raw, so it never reaches the message shown to
             ' the user.
             Dim motivo As String = If(String.IsNullOrWhiteSpace(detalle), "el grabador no tiene video de ese momento.",
-                Linq.Enumerable.Last(detalle.Replace(Uri.EscapeDataString(ac.Clave),
-                "***").Replace(ac.Clave, "***").Trim().Split(New String() {vbLf}, StringSplitOptions.None)))
+                Linq.Enumerable.Last(If(String.IsNullOrEmpty(ac.Clave), detalle, detalle.Replace(Uri.EscapeDataString(ac.Clave),
+                "***").Replace(ac.Clave, "***")).Trim().Split(New String() {vbLf}, StringSplitOptions.None)))
             Throw New InvalidOperationException("No se pudo sacar la grabacion del canal " & canal & ": " & motivo)
         Finally
             candado.Release()
