@@ -32,7 +32,7 @@ Public Module WhatsAppConversacionPos
 
     Private ReadOnly RxRfc As New System.Text.RegularExpressions.Regex("^[A-ZÑ&]{3,4}[0-9]{6}[A-Z0-9]{3}$", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Compiled)
     ' Folio con letras opcionales: "12635", "T12635", "T-12635", "T 12635".
-    Private ReadOnly RxFolio As New System.Text.RegularExpressions.Regex("([A-Z]{0,4})[\s\-]?0*([0-9]{1,10})", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Compiled)
+    Private ReadOnly RxFolio As New System.Text.RegularExpressions.Regex("\b([A-Z]{0,4})[\s\-]?0*([0-9]{1,10})", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Compiled)
     Private ReadOnly RxCp As New System.Text.RegularExpressions.Regex("^[0-9]{5}$", System.Text.RegularExpressions.RegexOptions.Compiled)
 
     ''' <summary>
@@ -213,6 +213,10 @@ Public Module WhatsAppConversacionPos
 
     Private Sub PasoFolio(ByVal cn As Npgsql.NpgsqlConnection, ByVal empresaId As Integer, ByVal telefono As String,
                           ByVal entrada As String, ByVal datos As System.Text.Json.Nodes.JsonObject)
+        If entrada.Trim("*"c).Equals("asesor", StringComparison.OrdinalIgnoreCase) Then
+            PasoInicial(cn, empresaId, telefono, "OPC_ASESOR", datos)
+            Return
+        End If
         Dim doc = BuscarTicket(cn, empresaId, entrada)
         If doc Is Nothing Then
             WhatsAppPos.ResponderTexto(cn, empresaId, telefono, _
@@ -558,8 +562,9 @@ Public Module WhatsAppConversacionPos
             Return
         End If
 
-        Dim clienteId As Integer = CInt(ValorLong(datos, "cliente_id"))
-        If clienteId = 0 Then clienteId = CrearOActualizarCliente(cn, empresaId, datos, telefono)
+        Dim clienteId As Integer = 0
+        If ValorTexto(datos, "rfc") <> "" Then clienteId = CrearOActualizarCliente(cn, empresaId, datos, telefono)
+        If clienteId = 0 Then clienteId = CInt(ValorLong(datos, "cliente_id"))
         If clienteId = 0 Then
             LimpiarEstado(cn, empresaId, telefono)
             WhatsAppPos.ResponderTexto(cn, empresaId, telefono, "No pude registrar tus datos fiscales. Pasa por caja o escribe *asesor* y te ayudamos.")
