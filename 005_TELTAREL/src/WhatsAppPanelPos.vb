@@ -93,7 +93,8 @@ Public Module WhatsAppPanelPos
                                    AND k.estado IN ('POR_REVISAR','POR_LEER','PROPUESTO'))
                          FROM wha_conversaciones c
                          LEFT JOIN wha_canales k ON k.id = c.canal_id
-                         LEFT JOIN cat_clientes cli ON cli.empresa_id = c.empresa_id AND cli.activo = true AND (
+                         LEFT JOIN LATERAL (SELECT cli.id, cli.nombre FROM cat_clientes cli
+                              WHERE cli.empresa_id = c.empresa_id AND cli.activo = true AND (
                               cli.id = (SELECT w.destinatario_id FROM wha_consentimiento w
                                   WHERE w.empresa_id = c.empresa_id AND w.telefono = c.telefono
                                     AND w.destinatario_tipo = 'CLIENTE' AND w.destinatario_id > 0 LIMIT 1)
@@ -101,6 +102,10 @@ Public Module WhatsAppPanelPos
                                CASE WHEN LENGTH(c.telefono) = 12 AND c.telefono LIKE '52%' THEN SUBSTRING(c.telefono FROM 3) ELSE c.telefono END
                             OR regexp_replace(COALESCE(cli.telefono2,''), '[^0-9]', '', 'g') =
                                CASE WHEN LENGTH(c.telefono) = 12 AND c.telefono LIKE '52%' THEN SUBSTRING(c.telefono FROM 3) ELSE c.telefono END)
+                              ORDER BY CASE WHEN cli.id = (SELECT w.destinatario_id FROM wha_consentimiento w
+                                  WHERE w.empresa_id = c.empresa_id AND w.telefono = c.telefono
+                                    AND w.destinatario_tipo = 'CLIENTE' AND w.destinatario_id > 0 LIMIT 1) THEN 0 ELSE 1 END, cli.id
+                              LIMIT 1) cli ON true
                          WHERE c.empresa_id = @e
                            AND COALESCE(c.updated_at, c.created_at) >= CURRENT_TIMESTAMP - (@d || ' days')::interval "
             If soloPendientes Then sql &= "   AND c.requiere_atencion = true "
