@@ -1351,7 +1351,7 @@ Public Module WhatsAppPos
                                            "AND NOT EXISTS (SELECT 1 FROM wha_consentimiento c WHERE c.empresa_id=@e AND c.destinatario_tipo=@tp AND c.destinatario_id=t.id) " &
                                            "ORDER BY t.nombre LIMIT @n", cn)
                 cmd.Parameters.AddWithValue("@e", empresaId)
-                cmd.Parameters.AddWithValue("@tp", tabla.Replace("cat_", "").TrimEnd("s"c).ToUpperInvariant())
+                cmd.Parameters.AddWithValue("@tp", If(tabla = "cat_proveedores", "PROVEEDOR", "CLIENTE"))
                 cmd.Parameters.AddWithValue("@n", tope)
                 Using dr As NpgsqlDataReader = cmd.ExecuteReader()
                     While dr.Read()
