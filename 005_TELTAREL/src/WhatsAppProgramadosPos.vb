@@ -156,7 +156,7 @@ Public Module WhatsAppProgramadosPos
             Dim vars = New Dictionary(Of String, String) From {
                 {"cliente", p.Item2}, {"empresa", empresa}, {"importe", FormatoPos.Moneda(p.Item4)},
                 {"documentos", p.Item5.ToString()}, {"fecha", p.Item6.ToString(FormatoPos.FormatoFecha)},
-                {"dias", CInt((Date.Today - p.Item6.Date).TotalDays).ToString()}}
+                {"dias", Math.Abs(CInt((Date.Today - p.Item6.Date).TotalDays)).ToString()}}
             ' A message counts only when EncolarEn returns a positive value.
             If WhatsAppPos.EncolarEn(cn, empresaId, evento, "CLIENTE", p.Item1, p.Item3, vars, 0L, "", "") > 0 Then encolados += 1
         Next
