@@ -93,7 +93,7 @@ Public Module CultivoAgricolaPos
             cmd.Parameters.AddWithValue("@id", id)
             r.Comentarios = Convert.ToString(cmd.ExecuteScalar())
         End Using
-        ' disponible del rancho = su superficie - lo sembrado en sus sectores.
+        ' disponible del rancho = su superficie - lo sembrado en sus sectores y en el propio rancho.
         Using cmd As New NpgsqlCommand("SELECT s.id, s.nombre, s.codigo, s.superficie_ha, s.superficie_ha - " & String.Format(SqlSembradoSector, "s.id") & "," & vbCrLf &
             "  (SELECT count(*) FROM agr_ciclos_cultivo c WHERE c.unidad_productiva_id = s.id)::int" & vbCrLf &
             "FROM agr_unidades_productivas s WHERE s.padre_id = @id ORDER BY NULLIF(regexp_replace(s.nombre, '\D', '', 'g'), '')::int NULLS LAST, s.nombre", cn, tx)
@@ -107,11 +107,16 @@ Public Module CultivoAgricolaPos
             End Using
         End Using
         r.Sectores = r.ListaSectores.Count
-        ' This subtracts only what is planted in sectors: the sum of each sector's Superficie
+        Dim sembradoPropio As Decimal
+        Using cmd As New NpgsqlCommand("SELECT " & String.Format(SqlSembradoSector, "@id"), cn, tx)
+            cmd.Parameters.AddWithValue("@id", id)
+            sembradoPropio = CDec(cmd.ExecuteScalar())
+        End Using
+        ' This subtracts what is planted in sectors: the sum of each sector's Superficie
         ' minus its Disponible. Example: a 10 ha rancho has two 5 ha sectors, and 2 ha is planted
-        ' in one of them, so 8 is available. Cycles attached to the rancho itself are not
-        ' subtracted here. ListarRanchos does subtract them.
-        r.Disponible = r.Superficie - r.ListaSectores.Sum(Function(s) s.Superficie - s.Disponible)
+        ' in one of them, so 8 is available. Cycles attached to the rancho itself are also
+        ' subtracted here, as ListarRanchos does.
+        r.Disponible = r.Superficie - r.ListaSectores.Sum(Function(s) s.Superficie - s.Disponible) - sembradoPropio
         Return r
     End Function
 
@@ -214,7 +219,7 @@ Public Module CultivoAgricolaPos
                 ' The rancho is reread inside the transaction so Disponible reflects the new
                 ' sector split before it is stored.
                 Dim actualizado = ObtenerRancho(cn, tx, ranchoId)
-                ' se guarda el disponible calculado a partir de lo sembrado en los sectores.
+                ' se guarda el disponible calculado a partir de lo sembrado en los sectores y en el propio rancho.
                 Using cmd As New NpgsqlCommand("UPDATE agr_unidades_productivas SET superficie_disponible_ha = @d WHERE id = @id", cn, tx)
                     cmd.Parameters.AddWithValue("@d", actualizado.Disponible)
                     cmd.Parameters.AddWithValue("@id", ranchoId)
@@ -468,6 +473,11 @@ Public Module CultivoAgricolaPos
             cn.Open()
             Using tx = cn.BeginTransaction()
                 Dim unidad = c.RanchoId.Value
+                Using cmd As New NpgsqlCommand("SELECT count(*) FROM agr_unidades_productivas WHERE id = @r AND empresa_id = @empresa AND padre_id IS NULL", cn, tx)
+                    cmd.Parameters.AddWithValue("@r", unidad)
+                    cmd.Parameters.AddWithValue("@empresa", Sesion.EmpresaActivaId)
+                    If CLng(cmd.ExecuteScalar()) = 0 Then Throw New ArgumentException("No existe el rancho elegido.")
+                End Using
                 ' Without a sector, the cycle is attached to the rancho itself.
                 If c.SectorId IsNot Nothing AndAlso c.SectorId > 0 Then
                     Using cmd As New NpgsqlCommand("SELECT padre_id FROM agr_unidades_productivas WHERE id = @s", cn, tx)
