@@ -77,6 +77,20 @@ Public Class NominaRhTests
     End Sub
 
     <Fact>
+    Public Sub Prenomina_IngresoAMediaQuincenaCobraSoloSusDias()
+        Usar()
+        Dim periodo = CInt(Lista("INSERT INTO nom_periodos (descripcion, dias) VALUES ('Quincenal', 15) RETURNING id")(0))
+        Lista("INSERT INTO sis_sucursales (id, nombre) VALUES (8, 'Sur') ON CONFLICT DO NOTHING RETURNING id")
+        ' Hired on Monday 10 June 2024, resting on Sundays: 6 of the 13 working days of 1-15 June.
+        Dim nuevo = Empleado("Ivan", "Luna", "301", #2024-06-10#, 8)
+        Lista($"UPDATE nom_empleados SET sueldo=1300, tipo_pago='QUINCENAL', periodo_id={periodo}, checa=FALSE, dia_descanso=0 WHERE id={nuevo} RETURNING id")
+        Dim calc = NominaPrenominaPos.Calcular(periodo, 8, #2024-06-01#, #2024-06-15#)
+        Assert.True(String.IsNullOrEmpty(calc.Bloqueo), calc.Bloqueo)
+        Dim ivan = calc.Empleados.Single(Function(x) x.EmpleadoId = nuevo)
+        Assert.Equal((6, 600D), (ivan.DiasTrabajados, ivan.SueldoBase))
+    End Sub
+
+    <Fact>
     Public Sub VacacionesDeLey_PeriodosPorAnioConsumoPepsYPrescripcion()
         Usar()
         Dim emp = Empleado("Ana", "Ruiz", "101", #2017-03-01#)
