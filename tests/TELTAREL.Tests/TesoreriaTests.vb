@@ -84,6 +84,22 @@ Public Class TesoreriaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EfectivoDeLaSucursal_NoCuentaLoCancelado()
+        Using cn = BaseDePrueba.Abrir()
+            Dim p = Preparar(cn)
+            Dim suc = BaseDePrueba.Escalar(cn, "INSERT INTO sis_sucursales (nombre, empresa_id) VALUES ('Norte', 1) RETURNING id")
+            Dim turno = BaseDePrueba.Escalar(cn, "INSERT INTO ven_caja_sesiones (sucursal_id, usuario_apertura_id, estatus, fondo_inicial, fecha_apertura) VALUES (" & suc & ", " & p.Ana & ", 'ABIERTA', 500, now()) RETURNING id")
+            Dim mov = "INSERT INTO ven_caja_movimientos (caja_sesion_id, tipo_movimiento, naturaleza, importe, estatus, movimiento_cancelado_id, concepto, usuario_id, fecha) VALUES (" & turno & ", "
+            BaseDePrueba.Ejecutar(cn, mov & "'FONDO_INICIAL', 'INGRESO', 500, 'VIGENTE', NULL, 'Fondo', " & p.Ana & ", now())")
+            ' A cash sale whose cash never came in (corrected cut), and a withdrawal cancelled with its reversal.
+            BaseDePrueba.Ejecutar(cn, mov & "'VENTA_EFECTIVO', 'INGRESO', 1000, 'CANCELADO', NULL, 'Venta', " & p.Ana & ", now())")
+            Dim retiro = BaseDePrueba.Escalar(cn, mov & "'RETIRO', 'EGRESO', 200, 'CANCELADO', NULL, 'Retiro', " & p.Ana & ", now()) RETURNING id")
+            BaseDePrueba.Ejecutar(cn, mov & "'CANCELA_RETIRO', 'INGRESO', 200, 'VIGENTE', " & retiro & ", 'Cancela retiro', " & p.Ana & ", now())")
+            Assert.Equal(0D, PagosProgramadosPos.EfectivoDeLaSucursal(cn, Nothing, CInt(suc)))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Los modulos del programa (Conexion) abren sus conexiones contra la base de prueba.</summary>
