@@ -132,6 +132,21 @@ Public Class NominaRhTests
     End Sub
 
     <Fact>
+    Public Sub Jornadas_LaSalidaDelTurnoNocturnoNoVuelveLaboradoElDescansoSiguiente()
+        Usar()
+        Dim emp = Empleado("Rosa", "Luna", "41", #2024-01-01#)
+        Dim turno = CInt(Lista("INSERT INTO rh_turnos (clave, nombre, activo) VALUES ('NOC', 'Nocturno', TRUE) RETURNING id")(0))
+        ' Monday 22:00 to 06:00 of Tuesday, and Tuesday is the rest day.
+        Lista($"INSERT INTO rh_turno_detalle (turno_id, dia_semana, hora_entrada, hora_salida, cruza_medianoche) VALUES ({turno}, 1, '22:00', '06:00', TRUE) RETURNING id")
+        Lista($"INSERT INTO rh_turno_detalle (turno_id, dia_semana, es_descanso) VALUES ({turno}, 2, TRUE) RETURNING id")
+        RhTurnosPos.AsignarTurno(emp, turno, #2024-06-03#)
+        Lista($"INSERT INTO chk_checadas (empleado_id, fecha_hora) VALUES ({emp}, '2024-06-03 21:58'), ({emp}, '2024-06-04 06:02') RETURNING id")
+        RhJornadasPos.Procesar(0, #2024-06-03#, #2024-06-04#)
+        ' The exit punch belongs to Monday's shift; Tuesday stays a rest day not worked.
+        Assert.Equal("OK,DESCANSO", String.Join(",", Lista($"SELECT estado FROM rh_jornadas WHERE empleado_id={emp} ORDER BY fecha")))
+    End Sub
+
+    <Fact>
     Public Sub Embarque_ConCartaPorteExigeUnidadOperadorYUbicacionesCompletas()
         Usar()
         Dim veh = CInt(Lista("INSERT INTO log_vehiculos (placa, aplica_carta_porte, activo, sucursal_id) VALUES ('ABC123', TRUE, TRUE, 1) RETURNING id")(0))
