@@ -59,4 +59,47 @@ Public Class EsquemaTests
         Assert.True(fallas.Count = 0, String.Join(vbLf, fallas))
     End Sub
 
+    <Fact>
+    Public Sub Reinicio_MueveLaAplicacionDeClienteSinPisarOtraDelMismoId()
+        Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
+        If String.IsNullOrWhiteSpace(pg) Then Return
+        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = "teltarel_hboot_aplic"}
+        Using cn As New NpgsqlConnection(pg)
+            cn.Open()
+            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & b.Database & " WITH (FORCE)", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Conexion.CargarConfiguracionConexion()
+        Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
+        Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
+        Conexion.ConfigurarComoServidor()
+        SistemaBootstrap.AsegurarBase()
+        AdminSistemaPos.AplicarModulosLicenciados()
+
+        ' A receivable application 900 of other documents, and a payable application that also got
+        ' id 900 from its own sequence while its payment is a customer's.
+        Dim sql = "INSERT INTO cxc_documentos_aplicaciones (id, documento_pago_id, documento_cargo_id, importe_aplicado) VALUES (900, 1, 2, 50);" &
+            "WITH c AS (INSERT INTO cat_clientes (empresa_id, codigo, nombre) VALUES (1, 'C900', 'Cliente') RETURNING id), " &
+            "p AS (INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, usuario_id, moneda_id, tipo_cambio, fecha, total, saldo, estatus, cliente_id) " &
+            "SELECT t.id, 1, 900, 1, 1, 1, now(), 70, 0, 'LIQUIDADO', c.id FROM ven_tipos_documento t, c WHERE t.codigo='DE0101' RETURNING id) " &
+            "INSERT INTO cxp_documentos_aplicaciones (id, documento_pago_id, documento_cargo_id, importe_aplicado) SELECT 900, p.id, 3, 70 FROM p"
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+
+        ' The CxC/CxP step of the next start.
+        SistemaBootstrap.AplicarCxCCxPPos()
+
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("SELECT string_agg(documento_cargo_id || ':' || importe_aplicado::numeric(18,2), ',' ORDER BY documento_cargo_id) FROM cob_documentos_aplicaciones", cn)
+                Assert.Equal("2:50.00,3:70.00", Convert.ToString(cmd.ExecuteScalar()))
+            End Using
+        End Using
+    End Sub
+
 End Class
