@@ -172,6 +172,20 @@ Public Class InventarioComprasTests
         Assert.Equal(prov, CInt(Base.Escalar("SELECT proveedor_principal_id FROM cat_articulos WHERE id=" & art)))
     End Sub
 
+    ''' <summary>An order whose recipe uses an insumo with no average cost yet is created, that row costed at 0.</summary>
+    <Fact>
+    Public Sub OrdenProduccion_InsumoSinCostoPromedioSeCreaConCosto0()
+        If Not Base.Preparar() Then Return
+        Dim kg = CInt(Base.Escalar("INSERT INTO cat_unidades_medida (codigo, descripcion) VALUES ('Kg', 'Kilogramo') RETURNING id"))
+        Dim alm = CInt(Base.Escalar("INSERT INTO cat_almacenes (nombre, activo, sucursal_id) VALUES ('Bodega', true, 1) RETURNING id"))
+        Dim pan = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, tipo_producto, unidad_base_id) VALUES ('P1', 'Pan', true, 'FABRICACION', " & kg & ") RETURNING id"))
+        Dim harina = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, unidad_base_id) VALUES ('H1', 'Harina', true, NULL, " & kg & ") RETURNING id"))
+        Dim receta = CInt(Base.Escalar("INSERT INTO pro_recetas (articulo_id, cantidad_rendimiento, unidad_id) VALUES (" & pan & ", 1, " & kg & ") RETURNING id"))
+        Base.Escalar("INSERT INTO pro_recetas_detalle (receta_id, renglon, insumo_articulo_id, cantidad, unidad_id) VALUES (" & receta & ", 1, " & harina & ", 2, " & kg & ")")
+        Dim orden = ProduccionPos.CrearOrden(pan, 3D, 1, alm, alm, 1, "")
+        Assert.Equal(0D, Convert.ToDecimal(Base.Escalar("SELECT costo_unitario FROM pro_ordenes_produccion_detalle WHERE orden_id=" & orden)))
+    End Sub
+
     ''' <summary>A database of its own, built from database/pg/esquema_postgres.sql.</summary>
     Private NotInheritable Class Base
         Private Shared _cadena As String
