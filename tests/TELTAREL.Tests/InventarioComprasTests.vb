@@ -186,6 +186,22 @@ Public Class InventarioComprasTests
         Assert.Equal(0D, Convert.ToDecimal(Base.Escalar("SELECT costo_unitario FROM pro_ordenes_produccion_detalle WHERE orden_id=" & orden)))
     End Sub
 
+    ''' <summary>Two non-cumulative promotions on 100 of value each: a cart worth 120 earns only the first.</summary>
+    <Fact>
+    Public Sub Promociones_NoAcumulablePorImporteConsumeLoQueUsa()
+        If Not Base.Preparar() Then Return
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo) VALUES ('J1', 'Jabon', true) RETURNING id"))
+        Base.Escalar("INSERT INTO cat_articulo_precios (articulo_id, lista_precio_id, precio) VALUES (" & art & ", 1, 30)")
+        For Each codigo In {"PA", "PB"}
+            Dim promo = CInt(Base.Escalar("INSERT INTO ven_promociones (empresa_id, codigo, nombre, base_condicion, acumulable) VALUES (1, '" & codigo & "', '" & codigo & "', 'IMPORTE', false) RETURNING id"))
+            Base.Escalar("INSERT INTO ven_promociones_condicion (promocion_id, renglon, alcance, articulo_id, importe_minimo) VALUES (" & promo & ", 1, 'ARTICULO', " & art & ", 100)")
+            Base.Escalar("INSERT INTO ven_promociones_premio (promocion_id, renglon, tipo_premio, articulo_id, cantidad, valor) VALUES (" & promo & ", 1, 'PORCENTAJE', " & art & ", 1, 10)")
+        Next
+        Dim premios = PromocionesPos.Evaluar(1, New ContextoPromocionDTO With {.SucursalId = 1, .ListaPrecioId = 1},
+                                             New List(Of LineaCarritoPromoDTO) From {New LineaCarritoPromoDTO With {.ArticuloId = art, .Cantidad = 4D, .PrecioUnitario = 30D}})
+        Assert.Equal({"PA"}, premios.Select(Function(p) p.PromocionCodigo).ToArray())
+    End Sub
+
     ''' <summary>A database of its own, built from database/pg/esquema_postgres.sql.</summary>
     Private NotInheritable Class Base
         Private Shared _cadena As String
