@@ -60,6 +60,22 @@ Public Class InventarioComprasTests
         Assert.Equal(3D, Convert.ToDecimal(Base.Escalar("SELECT existencia FROM cat_existencias_articulo WHERE articulo_id=" & otro & " AND almacen_id=" & almacenId)))
     End Sub
 
+    ''' <summary>A tag counted 8 and then 9 against 10 on the books ends in discrepancy: the counter's
+    ''' report shows that one tag once, 1 of 1 tags, 100%.</summary>
+    <Fact>
+    Public Sub DesempenoContadores_UnMarbeteRecontadoCuentaUnaVez()
+        If Not Base.Preparar() Then Return
+        Dim almacenId = CInt(Base.Escalar("INSERT INTO cat_almacenes (nombre, activo, sucursal_id) VALUES ('Bodega', true, 1) RETURNING id"))
+        Dim art = CInt(Base.Escalar("INSERT INTO cat_articulos (codigo, descripcion, activo, costo_promedio, empresa_id) VALUES ('A1', 'Tornillo', true, 5, 1) RETURNING id"))
+        Base.Escalar("INSERT INTO cat_existencias_articulo (articulo_id, almacen_id, existencia, apartado) VALUES (" & art & "," & almacenId & ",10,0)")
+        Dim inv = InventarioFisicoPos.IniciarInventarioFisico(almacenId, 1, 1, "prueba", "TOTAL", 2, Nothing, Nothing, InventarioFisicoPos.PoliticaConteosCoinciden, Nothing, True)
+        Dim m = CLng(InventarioFisicoPos.ObtenerMarbetePorCodigo(inv, "A1").Rows(0)("id"))
+        InventarioFisicoPos.RegistrarConteo(m, 8D, 1, Nothing, "", "", False, False)
+        Assert.Equal("DISCREPANCIA", InventarioFisicoPos.RegistrarConteo(m, 9D, 1, Nothing, "", "", False, False))
+        Dim fila = ReportesInventarioFisicoPos.ObtenerDesempenoContadores(Date.Today.AddDays(-1), Date.Today.AddDays(1)).Rows(0)
+        Assert.Equal({1D, 100D}, {Convert.ToDecimal(fila("acabaron_en_discrepancia")), Convert.ToDecimal(fila("pct_discrepancia"))})
+    End Sub
+
     ''' <summary>A negative residue of 0.001 kg is cleaned by an entry at the article's average cost, which stays 20.</summary>
     <Fact>
     Public Sub LimpiezaResiduo_ElNegativoConservaElCostoPromedio()
