@@ -102,4 +102,28 @@ Public Class EsquemaTests
         End Using
     End Sub
 
+    ''' <summary>The shipped factory reports (database/reportes, whose columns carry no format), seeded by
+    ''' the server's bootstrap on an empty database, read as not modified here.</summary>
+    <Fact>
+    Public Sub ReportesDeFabrica_RecienSembradosNoSeVenModificados()
+        Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
+        If String.IsNullOrWhiteSpace(pg) Then Return
+        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = "teltarel_hrep_test"}
+        Using cn As New NpgsqlConnection(pg)
+            cn.Open()
+            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & b.Database & " WITH (FORCE)", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Conexion.CargarConfiguracionConexion()
+        Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
+        Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
+        Conexion.ConfigurarComoServidor()
+        SistemaBootstrap.AsegurarBase()
+
+        Dim deFabrica = ReportesPos.ObtenerTodas().Where(Function(r) r.EmpresaId Is Nothing).ToList()
+        Assert.NotEmpty(deFabrica)
+        Assert.Empty(deFabrica.Where(Function(r) r.ModificadoLocalmente).Select(Function(r) r.Codigo))
+    End Sub
+
 End Class
