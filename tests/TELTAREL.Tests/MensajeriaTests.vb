@@ -43,6 +43,31 @@ Public Class MensajeriaTests
         Assert.Equal("Hola Ana", texto("text")("body").ToString())
     End Sub
 
+    <Fact>
+    Public Sub Telegram_UnaEmpresaSinTokenNoDetieneLaColaDeLasDemas()
+        If Not EntornoMensajeria.Preparar() Then Return
+        Environment.SetEnvironmentVariable("TELTAREL_TELEGRAM_URL", Environment.GetEnvironmentVariable("TELTAREL_GRAPH_URL"))
+        Dim conToken As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            TelegramPos.GuardarConfig(cn, 1, True, "4242:CLAVE", "bot4242")
+            Dim sinToken = TelegramPos.CrearDestino(cn, 2, "Otra empresa")
+            conToken = TelegramPos.CrearDestino(cn, 1, "Gerencia")
+            Using cmd As New NpgsqlCommand("UPDATE tel_destinos SET chat_id = '9911' WHERE id IN (@a, @b);
+                INSERT INTO tel_cola (empresa_id, destino_id, texto) VALUES (2, @a, 'aviso'), (1, @b, 'corte de caja')", cn)
+                cmd.Parameters.AddWithValue("@a", sinToken)
+                cmd.Parameters.AddWithValue("@b", conToken)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+
+        ' One row per pass: the row of the company without a bot comes first in the queue.
+        For i As Integer = 1 To 6
+            TelegramPos.DrenarCola(1)
+        Next
+        Assert.Equal("ENVIADO", CStr(EntornoMensajeria.Escalar("SELECT estado FROM tel_cola WHERE destino_id = " & conToken)))
+    End Sub
+
 
     <Fact>
     Public Sub Correo_UnCfdiTimbradoSeMandaPorElServidorYLlegaAlSmtpConSuZipYSuPdf()
