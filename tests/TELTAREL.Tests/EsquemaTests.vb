@@ -11,19 +11,7 @@ Public Class EsquemaTests
 
     <Fact>
     Public Sub AsegurarBase_EnBaseVacia_DejaConsultableCadaArea()
-        Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
-        If String.IsNullOrWhiteSpace(pg) Then Return
-        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = "teltarel_hboot_test"}
-        Using cn As New NpgsqlConnection(pg)
-            cn.Open()
-            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & b.Database & " WITH (FORCE)", cn)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-        Conexion.CargarConfiguracionConexion()
-        Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
-        Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
-        Conexion.ConfigurarComoServidor()
+        If Not PrepararBaseVacia("teltarel_hboot_test") Then Return
 
         ' The server's start, as Program runs it: a fresh install, then a restart on it.
         For arranque = 1 To 2
@@ -61,19 +49,7 @@ Public Class EsquemaTests
 
     <Fact>
     Public Sub Reinicio_MueveLaAplicacionDeClienteSinPisarOtraDelMismoId()
-        Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
-        If String.IsNullOrWhiteSpace(pg) Then Return
-        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = "teltarel_hboot_aplic"}
-        Using cn As New NpgsqlConnection(pg)
-            cn.Open()
-            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & b.Database & " WITH (FORCE)", cn)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-        Conexion.CargarConfiguracionConexion()
-        Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
-        Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
-        Conexion.ConfigurarComoServidor()
+        If Not PrepararBaseVacia("teltarel_hboot_aplic") Then Return
         SistemaBootstrap.AsegurarBase()
         AdminSistemaPos.AplicarModulosLicenciados()
 
@@ -106,9 +82,20 @@ Public Class EsquemaTests
     ''' the server's bootstrap on an empty database, read as not modified here.</summary>
     <Fact>
     Public Sub ReportesDeFabrica_RecienSembradosNoSeVenModificados()
+        If Not PrepararBaseVacia("teltarel_hrep_test") Then Return
+        SistemaBootstrap.AsegurarBase()
+
+        Dim deFabrica = ReportesPos.ObtenerTodas().Where(Function(r) r.EmpresaId Is Nothing).ToList()
+        Assert.NotEmpty(deFabrica)
+        Assert.Empty(deFabrica.Where(Function(r) r.ModificadoLocalmente).Select(Function(r) r.Codigo))
+    End Sub
+
+    ''' <summary>Drops the named database and points Conexion at it as the server does; False without
+    ''' TELTAREL_TEST_PG.</summary>
+    Private Shared Function PrepararBaseVacia(baseDatos As String) As Boolean
         Dim pg = Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")
-        If String.IsNullOrWhiteSpace(pg) Then Return
-        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = "teltarel_hrep_test"}
+        If String.IsNullOrWhiteSpace(pg) Then Return False
+        Dim b As New NpgsqlConnectionStringBuilder(pg) With {.Database = baseDatos}
         Using cn As New NpgsqlConnection(pg)
             cn.Open()
             Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & b.Database & " WITH (FORCE)", cn)
@@ -119,11 +106,7 @@ Public Class EsquemaTests
         Conexion.Server = b.Host : Conexion.Puerto = b.Port.ToString() : Conexion.Usuario = b.Username
         Conexion.Password = b.Password : Conexion.BaseDatos = b.Database : Conexion.EsquemaEmpresa = "emp01"
         Conexion.ConfigurarComoServidor()
-        SistemaBootstrap.AsegurarBase()
-
-        Dim deFabrica = ReportesPos.ObtenerTodas().Where(Function(r) r.EmpresaId Is Nothing).ToList()
-        Assert.NotEmpty(deFabrica)
-        Assert.Empty(deFabrica.Where(Function(r) r.ModificadoLocalmente).Select(Function(r) r.Codigo))
-    End Sub
+        Return True
+    End Function
 
 End Class
