@@ -279,26 +279,26 @@ Public Module PreinventariosPos
             If estatus = "APLICADO" Then Throw New InvalidOperationException("Ese preinventario ya genero un conteo.")
             If estatus = "CANCELADO" Then Throw New InvalidOperationException("Ese preinventario esta cancelado.")
 
-        ' Articulos a contar = los del diagnostico.
-        Dim det = ObtenerDiagnostico(preinventarioId, soloDiferencias)
-        ' With soloDiferencias, an empty result means everything matched, not a missing walk.
-        If det.Rows.Count = 0 Then
-            Throw New InvalidOperationException(If(soloDiferencias,
-                "El preinventario no encontro ninguna diferencia: no hay nada " &
-                "que mandar a contar. (Que todo cuadre en el recorrido es una buena noticia, no un error.)",
-                "El preinventario no tiene renglones."))
-        End If
-        ' Distinct keeps one id per article even if the diagnostic repeats an article.
-        Dim idsArticulo As List(Of Integer) = det.AsEnumerable() _
-            .Select(Function(f) Convert.ToInt32(f("articulo_id"))) _
-            .Distinct().ToList()
+            ' Articulos a contar = los del diagnostico.
+            Dim det = ObtenerDiagnostico(preinventarioId, soloDiferencias)
+            ' With soloDiferencias, an empty result means everything matched, not a missing walk.
+            If det.Rows.Count = 0 Then
+                Throw New InvalidOperationException(If(soloDiferencias,
+                    "El preinventario no encontro ninguna diferencia: no hay nada " &
+                    "que mandar a contar. (Que todo cuadre en el recorrido es una buena noticia, no un error.)",
+                    "El preinventario no tiene renglones."))
+            End If
+            ' Distinct keeps one id per article even if the diagnostic repeats an article.
+            Dim idsArticulo As List(Of Integer) = det.AsEnumerable() _
+                .Select(Function(f) Convert.ToInt32(f("articulo_id"))) _
+                .Distinct().ToList()
 
-        ' Un id por articulo, aun si el articulo se capturo en varios renglones.
-        Dim invId = InventarioFisicoPos.IniciarInventarioFisico(
-            almacenId, sucursalId, usuarioId,
-            "Generado del preinventario #" & preinventarioId &
-                If(soloDiferencias, " (solo lo que difirio)", " (todo lo levantado)"),
-            "ARTICULO", 2, Nothing, Nothing, politica, idsArticulo, bloqueaMovimientos)
+            ' Un id por articulo, aun si el articulo se capturo en varios renglones.
+            Dim invId = InventarioFisicoPos.IniciarInventarioFisico(
+                almacenId, sucursalId, usuarioId,
+                "Generado del preinventario #" & preinventarioId &
+                    If(soloDiferencias, " (solo lo que difirio)", " (todo lo levantado)"),
+                "ARTICULO", 2, Nothing, Nothing, politica, idsArticulo, bloqueaMovimientos)
 
             ' The walk becomes APLICADO and is tied to the count before the locations are copied,
             ' so a failed copy leaves only marbetes without locations.
@@ -314,7 +314,7 @@ Public Module PreinventariosPos
             End Using
             tx.Commit()
 
-        ' Copiar la ubicacion del preinventario (donde lo encontraron) a cada marbete.
+            ' Copiar la ubicacion del preinventario (donde lo encontraron) a cada marbete.
             ' Rows with blank or null locations are skipped, so marbetes of articles with no
             ' location keep whatever the count created. The joined text is cut to 60 characters.
             ' Example: "A1, B2".
@@ -330,9 +330,9 @@ Public Module PreinventariosPos
                 cmd.Parameters.AddWithValue("@inv", invId)
                 cmd.ExecuteNonQuery()
             End Using
-        Bitacora.RegistrarBitacora("GENERAR_CONTEO_DESDE_PREINVENTARIO", "preinventarios", preinventarioId,
-            "Inventario fisico #" & invId & " con " & idsArticulo.Count & " articulo(s)")
-        Return invId
+            Bitacora.RegistrarBitacora("GENERAR_CONTEO_DESDE_PREINVENTARIO", "preinventarios", preinventarioId,
+                "Inventario fisico #" & invId & " con " & idsArticulo.Count & " articulo(s)")
+            Return invId
         End Using
     End Function
 

@@ -183,18 +183,18 @@ ON CONFLICT (codigo) DO UPDATE SET es_sistema=true, es_final=EXCLUDED.es_final, 
         ' documentos aun no relacionados. Las columnas viejas solo se dejan de actualizar; no se borran.
         '-------------------------------------------------------------------------------
         If Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "log_ordenes_taller") AndAlso Bitacora.ExisteTabla(cn, Conexion.BaseDatos, "log_ordenes_taller_documentos") Then
-        If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_pedido_id") Then
-            Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
+            If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_pedido_id") Then
+                Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
 SELECT id, documento_pedido_id, 'PEDIDO', 'Backfill 2026-07-26' FROM log_ordenes_taller WHERE documento_pedido_id IS NOT NULL ON CONFLICT DO NOTHING")
-        End If
-        If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_salida_id") Then
-        Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
+            End If
+            If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_salida_id") Then
+                Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
 SELECT id, documento_salida_id, 'SALIDA_REFACCIONES', 'Backfill 2026-07-26' FROM log_ordenes_taller WHERE documento_salida_id IS NOT NULL ON CONFLICT DO NOTHING")
-        End If
-        If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_cxp_id") Then
-            Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
+            End If
+            If Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "log_ordenes_taller", "documento_cxp_id") Then
+                Ejecutar(cn, "INSERT INTO log_ordenes_taller_documentos (orden_id, documento_id, rol, observaciones)
 SELECT id, documento_cxp_id, 'CXP_SERVICIO_EXTERNO', 'Backfill 2026-07-26' FROM log_ordenes_taller WHERE documento_cxp_id IS NOT NULL ON CONFLICT DO NOTHING")
-        End If
+            End If
         End If
     End Sub
 

@@ -296,8 +296,7 @@ FROM (
     Ejecutar(cn, "ALTER TABLE cat_lineas_articulo ADD COLUMN IF NOT EXISTS orden integer NOT NULL DEFAULT 0")
 
     ' Grupos de cajas: cada grupo abre en su pantalla (mostrador, tactil, web...).
-    Dim grupoNuevo As Boolean =
-        Not Escalar(cn, "SELECT EXISTS(SELECT 1 FROM information_schema.columns WHERE table_schema=current_schema() AND table_name='cat_cajas' AND column_name='grupo')")
+    Dim grupoNuevo As Boolean = Not Bitacora.ExisteColumna(cn, Conexion.BaseDatos, "cat_cajas", "grupo")
     Ejecutar(cn, "ALTER TABLE cat_cajas ADD COLUMN IF NOT EXISTS grupo varchar(20) NOT NULL DEFAULT 'MOSTRADOR'")
     ' Impresora de tickets de la caja y modo rapido propio: ligada a la caja, no
     ' a quien opere en ella.

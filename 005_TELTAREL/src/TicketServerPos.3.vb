@@ -96,7 +96,7 @@ Partial Module TicketServerPos
                 Dim apertura As DateTime, cierre As DateTime?, diferencia As Decimal
                 Dim cajaDeTurno As Integer? = Nothing
                 Using cmd As New NpgsqlCommand(
-                    "SELECT cs.sucursal_id, s.nombre, COALESCE(CASE WHEN c.id IS NOT NULL THEN CONCAT(c.codigo,' - ',c.descripcion) END,'--'), " &
+                    "SELECT cs.sucursal_id, s.nombre, CASE WHEN c.id IS NULL THEN '--' ELSE CONCAT(c.codigo,' - ',c.descripcion) END, " &
                     "ua.nombre, cs.fecha_apertura, cs.fecha_cierre, COALESCE(cs.diferencia_auditada, cs.diferencia, 0), cs.caja_id " &
                     "FROM ven_caja_sesiones cs INNER JOIN sis_sucursales s ON s.id = cs.sucursal_id " &
                     "INNER JOIN sis_usuarios ua ON ua.id = cs.usuario_apertura_id " &
@@ -363,7 +363,7 @@ WHERE d.id=@id", cn)
                 ' Cargos logicos nombrados para renderizar plantillas .txt configurables.
                 Dim cargos As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 Using cmd As New NpgsqlCommand(
-                    "SELECT s.nombre, COALESCE(CASE WHEN c.id IS NOT NULL THEN CONCAT(c.codigo,' - ',c.descripcion) END,'--'), ua.nombre, ua.usuario::text, cs.fecha_apertura, cs.fondo_inicial, COALESCE(cs.apertura_automatica,false)
+                    "SELECT s.nombre, CASE WHEN c.id IS NULL THEN '--' ELSE CONCAT(c.codigo,' - ',c.descripcion) END, ua.nombre, ua.usuario::text, cs.fecha_apertura, cs.fondo_inicial, COALESCE(cs.apertura_automatica,false)
 FROM ven_caja_sesiones cs
 INNER JOIN sis_sucursales s ON s.id = cs.sucursal_id
 INNER JOIN sis_usuarios ua ON ua.id = cs.usuario_apertura_id
