@@ -1,6 +1,5 @@
 Imports System.Net.Http
 Imports System.Net.Http.Headers
-Imports System.Linq
 Imports System.Text
 Imports Npgsql
 Imports NpgsqlTypes
@@ -190,8 +189,9 @@ Public Module NominaFiscalPos
                     Dim exento As Decimal
                     ' Earlier lines of this payroll with the same SAT key share the same tope, so
                     ' the exemption is figured on their combined amount and this line keeps the rest.
-                    Dim importePrevio As Decimal = resultado.Percepciones.Where(Function(p) p.Codigo = mapeo.CodigoSat).Sum(Function(p) p.Importe)
-                    Dim exentoPrevio As Decimal = resultado.Percepciones.Where(Function(p) p.Codigo = mapeo.CodigoSat).Sum(Function(p) p.ImporteExento)
+                    Dim previas = resultado.Percepciones.Where(Function(p) p.Codigo = mapeo.CodigoSat).ToList()
+                    Dim importePrevio As Decimal = previas.Sum(Function(p) p.Importe)
+                    Dim exentoPrevio As Decimal = previas.Sum(Function(p) p.ImporteExento)
                     ' AplicarExencion adds its own error message. Continue For leaves this line
                     ' out, and the check after the loop stops the calculation.
                     If Not AplicarExencion(cn, mapeo, linea.Nombre, importePrevio + linea.Importe,
