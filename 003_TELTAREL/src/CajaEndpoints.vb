@@ -111,7 +111,7 @@ Public Module CajaEndpoints
         'Si hay cajon a disposicion de la caja: alimenta el boton de cajon del punto de venta.
         app.MapGet("/api/caja/{cajaId}/cajon-disponible",
             Function(cajaId As Integer) As IResult
-                Return Results.Ok(New BooleanResponseDTO With {.Valor = ImpresionTicketServerPos.CajonDisponible(CType(cajaId, Integer?))})
+                Return Results.Ok(New BooleanResponseDTO With {.Valor = ImpresionTicketServerPos.CajonDisponible(cajaId)})
             End Function)
 
         'Abre el cajon de la caja. Si falla, llega el error.

@@ -27,15 +27,14 @@ Public Module ProduccionEndpoints
                                                      ' from the request body.
                                                      Dim usuarioId = Sesion.UsuarioActualID
                                                      Dim recetaId = GuardarReceta(req.ArticuloId, req.CantidadRendimiento, req.UnidadId, req.Lineas, req.CentrosTrabajo, req.Notas, usuarioId)
-                                                     ' Every Return is cast to IResult so the refusal and
-                                                     ' the Ok or BadRequest results share one type. That
-                                                     ' lets the lambda's return type be inferred.
-                                                     Return CType(Results.Ok(New IdResponseDTO With {.Id = recetaId}), IResult)
+                                                     ' The refusal and the Ok or BadRequest results are all
+                                                     ' IResult, so the lambda's return type is IResult.
+                                                     Return Results.Ok(New IdResponseDTO With {.Id = recetaId})
                                                  Catch ex As Exception
                                                      ' Any exception becomes a 400 whose body carries the
                                                      ' exception message, so that text reaches the
                                                      ' client.
-                                                     Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                     Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                  End Try
                                              End Function)
 
@@ -46,9 +45,9 @@ Public Module ProduccionEndpoints
                                                                      Try
                                                                          ' Whatever BorrarReceta returns is sent unchanged as
                                                                          ' the response body.
-                                                                         Return CType(Results.Ok(ProduccionPos.BorrarReceta(articuloId, Sesion.UsuarioActualID)), IResult)
+                                                                         Return Results.Ok(ProduccionPos.BorrarReceta(articuloId, Sesion.UsuarioActualID))
                                                                      Catch ex As Exception
-                                                                         Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                                         Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                                      End Try
                                                                  End Function)
 
@@ -70,14 +69,14 @@ Public Module ProduccionEndpoints
                                                                                dt = dr.Table.Clone()
                                                                                dt.ImportRow(dr)
                                                                            End If
-                                                                           Return CType(Results.Ok(DataTableJson.AJson(dt)), IResult)
+                                                                           Return Results.Ok(DataTableJson.AJson(dt))
                                                                        End Function)
 
         ' GET /api/produccion/receta/{recetaId}/lineas — Líneas de una receta
         app.MapGet("/api/produccion/receta/{recetaId}/lineas", Function(recetaId As Integer)
                                                                     Dim rechazo = PermisosApi.Denegado({"proRecetas"})
                                                                     If rechazo IsNot Nothing Then Return rechazo
-                                                                    Return CType(Results.Ok(DataTableJson.AJson(ObtenerLineasReceta(recetaId))), IResult)
+                                                                    Return Results.Ok(DataTableJson.AJson(ObtenerLineasReceta(recetaId)))
                                                                 End Function)
 
         ' ──── UNIDADES DE PRODUCCIÓN ────
@@ -86,7 +85,7 @@ Public Module ProduccionEndpoints
         app.MapGet("/api/produccion/unidades-insumo/{articuloId}", Function(articuloId As Integer)
                                                                         Dim rechazo = PermisosApi.Denegado({"proRecetas"})
                                                                         If rechazo IsNot Nothing Then Return rechazo
-                                                                        Return CType(Results.Ok(DataTableJson.AJson(ObtenerUnidadesDeInsumo(articuloId))), IResult)
+                                                                        Return Results.Ok(DataTableJson.AJson(ObtenerUnidadesDeInsumo(articuloId)))
                                                                     End Function)
 
         ' POST /api/produccion/articulo-fabricado/{articuloId} — Marca el artículo como fabricado
@@ -96,9 +95,9 @@ Public Module ProduccionEndpoints
                                                                             Try
                                                                                 ' The Boolean result is wrapped so the client
                                                                                 ' receives an object, not a bare value.
-                                                                                Return CType(Results.Ok(New BooleanResponseDTO With {.Valor = ProduccionPos.MarcarArticuloFabricado(articuloId)}), IResult)
+                                                                                Return Results.Ok(New BooleanResponseDTO With {.Valor = ProduccionPos.MarcarArticuloFabricado(articuloId)})
                                                                             Catch ex As Exception
-                                                                                Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                                                Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                                             End Try
                                                                         End Function)
 
@@ -108,7 +107,7 @@ Public Module ProduccionEndpoints
         app.MapGet("/api/produccion/centros-trabajo", Function()
                                                            Dim rechazo = PermisosApi.Denegado({"proCentrosTrabajo"})
                                                            If rechazo IsNot Nothing Then Return rechazo
-                                                           Return CType(Results.Ok(DataTableJson.AJson(ObtenerCentrosTrabajo())), IResult)
+                                                           Return Results.Ok(DataTableJson.AJson(ObtenerCentrosTrabajo()))
                                                        End Function)
 
         ' POST /api/produccion/centro-trabajo/guardar — Crear o actualizar centro de trabajo
@@ -119,9 +118,9 @@ Public Module ProduccionEndpoints
                                                                        ' The same call serves create and update, and the
                                                                        ' resulting id is returned in both cases.
                                                                        Dim id = GuardarCentroTrabajo(req.Id, req.Codigo, req.Nombre, req.Tipo, req.CostoHora, req.Descripcion, req.Activo)
-                                                                       Return CType(Results.Ok(New IdResponseDTO With {.Id = id}), IResult)
+                                                                       Return Results.Ok(New IdResponseDTO With {.Id = id})
                                                                    Catch ex As Exception
-                                                                       Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                                       Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                                    End Try
                                                                End Function)
 
@@ -129,7 +128,7 @@ Public Module ProduccionEndpoints
         app.MapGet("/api/produccion/receta/{recetaId}/centros-trabajo", Function(recetaId As Integer)
                                                                             Dim rechazo = PermisosApi.Denegado({"proRecetas"})
                                                                             If rechazo IsNot Nothing Then Return rechazo
-                                                                            Return CType(Results.Ok(DataTableJson.AJson(ObtenerCentrosTrabajoReceta(recetaId))), IResult)
+                                                                            Return Results.Ok(DataTableJson.AJson(ObtenerCentrosTrabajoReceta(recetaId)))
                                                                          End Function)
 
         ' ──── PRODUCCIÓN DIRECTA ────
@@ -142,9 +141,9 @@ Public Module ProduccionEndpoints
                                                                     ' The shortfall result is serialized directly,
                                                                     ' without DataTableJson, unlike the GET listings.
                                                                     Dim faltantes = ExplotarMateriales(req.ArticuloId, req.CantidadPlaneada, req.AlmacenMateriaPrimaId)
-                                                                    Return CType(Results.Ok(faltantes), IResult)
+                                                                    Return Results.Ok(faltantes)
                                                                 Catch ex As Exception
-                                                                    Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                                    Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                                 End Try
                                                             End Function)
 
@@ -152,7 +151,7 @@ Public Module ProduccionEndpoints
         app.MapGet("/api/produccion/producibles", Function(almacenId As Integer?)
                                                        Dim rechazo = PermisosApi.Denegado({"proProducirTactil", "proOrdenAlta"})
                                                        If rechazo IsNot Nothing Then Return rechazo
-                                                       Return CType(Results.Ok(DataTableJson.AJson(ObtenerProducibles(almacenId))), IResult)
+                                                       Return Results.Ok(DataTableJson.AJson(ObtenerProducibles(almacenId)))
                                                    End Function)
 
         ' GET /api/produccion/insumo — Información de un insumo en un almacén
@@ -160,9 +159,9 @@ Public Module ProduccionEndpoints
                                                    Dim rechazo = PermisosApi.Denegado({"proProducirTactil", "proOrdenAlta"})
                                                    If rechazo IsNot Nothing Then Return rechazo
                                                    Try
-                                                       Return CType(Results.Ok(ObtenerInsumoInfo(articuloId, almacenId)), IResult)
+                                                       Return Results.Ok(ObtenerInsumoInfo(articuloId, almacenId))
                                                    Catch ex As Exception
-                                                       Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                       Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                    End Try
                                                End Function)
 
@@ -177,9 +176,9 @@ Public Module ProduccionEndpoints
                                                           ' exactly as received. The user still comes from
                                                           ' Sesion.
                                                           Dim res = ProduccionPos.ProducirDirecto(req.ArticuloId, req.Cantidad, req.SucursalId, req.AlmacenMateriaPrimaId, req.AlmacenProductoTerminadoId, Sesion.UsuarioActualID, req.Consumos, req.Observaciones, req.MermaKg)
-                                                          Return CType(Results.Ok(res), IResult)
+                                                          Return Results.Ok(res)
                                                       Catch ex As Exception
-                                                          Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                          Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                       End Try
                                                   End Function)
 
@@ -194,9 +193,9 @@ Public Module ProduccionEndpoints
                                                       ' The new order's id is returned so the client can
                                                       ' finish or cancel it later.
                                                       Dim ordenId = ProduccionPos.CrearOrden(req.ArticuloId, req.CantidadPlaneada, req.SucursalId, req.AlmacenMateriaPrimaId, req.AlmacenProductoTerminadoId, usuarioId, req.Observaciones)
-                                                      Return CType(Results.Ok(New IdResponseDTO With {.Id = ordenId}), IResult)
+                                                      Return Results.Ok(New IdResponseDTO With {.Id = ordenId})
                                                   Catch ex As Exception
-                                                      Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                      Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                   End Try
                                               End Function)
 
@@ -213,9 +212,9 @@ Public Module ProduccionEndpoints
                                                                ProduccionPos.TerminarOrden(req.OrdenId, usuarioId, Nothing, False)
                                                                ' On success the response is a 200 with an empty
                                                                ' body.
-                                                               Return CType(Results.Ok(), IResult)
+                                                               Return Results.Ok()
                                                            Catch ex As Exception
-                                                               Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                               Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                            End Try
                                                        End Function)
 
@@ -227,9 +226,9 @@ Public Module ProduccionEndpoints
                                                                Dim usuarioId = Sesion.UsuarioActualID
                                                                ' Motivo is forwarded exactly as received.
                                                                ProduccionPos.CancelarOrden(req.OrdenId, usuarioId, req.Motivo)
-                                                               Return CType(Results.Ok(), IResult)
+                                                               Return Results.Ok()
                                                            Catch ex As Exception
-                                                               Return CType(Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message}), IResult)
+                                                               Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
                                                            End Try
                                                        End Function)
 
@@ -238,14 +237,14 @@ Public Module ProduccionEndpoints
                                                    Dim rechazo = PermisosApi.Denegado({"proOrdenConsulta"})
                                                    If rechazo IsNot Nothing Then Return rechazo
                                                    Dim dt = ObtenerOrdenes(sucursalId, estatus, desde, hasta)
-                                                   Return CType(Results.Ok(DataTableJson.AJson(dt)), IResult)
+                                                   Return Results.Ok(DataTableJson.AJson(dt))
                                                End Function)
 
         ' GET /api/produccion/orden/{ordenId}/detalle — Detalle de una orden
         app.MapGet("/api/produccion/orden/{ordenId}/detalle", Function(ordenId As Integer)
                                                                    Dim rechazo = PermisosApi.Denegado({"proOrdenConsulta"})
                                                                    If rechazo IsNot Nothing Then Return rechazo
-                                                                   Return CType(Results.Ok(DataTableJson.AJson(ObtenerDetalleOrden(ordenId))), IResult)
+                                                                   Return Results.Ok(DataTableJson.AJson(ObtenerDetalleOrden(ordenId)))
                                                                End Function)
 
     End Sub

@@ -502,7 +502,7 @@ Public Module TesoreriaGastosEndpoints
                                                            Dim dn As IResult = permisoPolizas()
                                                            If dn Is Nothing Then
                                                                Try
-                                                                   Return Results.Ok(CType(ContabilidadPos.ObtenerCuadreBalanza(desde, hasta), Dictionary(Of String, Object)))
+                                                                   Return Results.Ok(ContabilidadPos.ObtenerCuadreBalanza(desde, hasta))
                                                                Catch ex As Exception
                                                                    Return Results.BadRequest(New ErrorResponseDTO() With {.Mensaje = ex.Message})
                                                                End Try
@@ -528,7 +528,7 @@ Public Module TesoreriaGastosEndpoints
                                                                    Dim dn As IResult = permisoPolizas()
                                                                    If dn Is Nothing Then
                                                                        Try
-                                                                           Return Results.Ok(CType(ContabilidadPos.ObtenerCuadreBalance(If(fecha, Date.Today)), Dictionary(Of String, Object)))
+                                                                           Return Results.Ok(ContabilidadPos.ObtenerCuadreBalance(If(fecha, Date.Today)))
                                                                        Catch ex As Exception
                                                                            Return Results.BadRequest(New ErrorResponseDTO() With {.Mensaje = ex.Message})
                                                                        End Try
