@@ -220,7 +220,7 @@ Public Module BancosTerminalesEndpoints
         app.MapPost("/api/conciliacion/{id}/deshacer",
                     Function(id As Integer, usuarioId As Integer?) As IResult
                         Dim d = PermisosApi.Denegado("tesConciliacion") : If d IsNot Nothing Then Return d
-                        Dim nd = PermisosApi.UsuarioNoCoincide(usuarioId.GetValueOrDefault()) : If nd IsNot Nothing Then Return nd
+                        Dim noCoincide = PermisosApi.UsuarioNoCoincide(usuarioId.GetValueOrDefault()) : If noCoincide IsNot Nothing Then Return noCoincide
                         Try
                             ConciliacionBancariaPos.Deshacer(id, usuarioId.Value)
                             Return Results.Ok(New BooleanResponseDTO With {.Valor = True})

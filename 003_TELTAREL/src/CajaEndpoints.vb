@@ -384,8 +384,8 @@ Public Module CajaEndpoints
                 Dim denegado As IResult = PermisosApi.DenegadoSalvoCaja(0, cajaSesionId, "MOVIMIENTOS",
                                                                         "posCajaMovimiento", "posCajaMovimiento")
                 If denegado IsNot Nothing Then Return denegado
-                Dim csa = CajaPos.ObtenerAcreedorDeSesion(cajaSesionId)
-                Return Results.Ok(If(csa.HasValue, New With {.proveedorId = csa.Value.Item1, .nombre = csa.Value.Item2}, New With {.proveedorId = 0, .nombre = ""}))
+                Dim acreedor = CajaPos.ObtenerAcreedorDeSesion(cajaSesionId)
+                Return Results.Ok(If(acreedor.HasValue, New With {.proveedorId = acreedor.Value.Item1, .nombre = acreedor.Value.Item2}, New With {.proveedorId = 0, .nombre = ""}))
             End Function)
 
         'Retiro al acreedor.

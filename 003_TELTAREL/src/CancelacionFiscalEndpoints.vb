@@ -65,8 +65,8 @@ Public Module CancelacionFiscalEndpoints
                 If req Is Nothing Then Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "Falta la solicitud."})
                 Dim f = PermisosApi.Denegado(PermisoDe(req.Tipo))
                 If f IsNot Nothing Then Return f
-                Dim ru = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-                If ru IsNot Nothing Then Return ru
+                Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+                If noCoincide IsNot Nothing Then Return noCoincide
                 Try
                     ' Only VENTA needs a supervisor authorization. The type is trimmed and
                     ' compared ignoring case, as in PermisoDe.

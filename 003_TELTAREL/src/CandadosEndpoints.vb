@@ -43,8 +43,8 @@ Public Module CandadosEndpoints
                 ' A non-Nothing result ends the request unchanged, before anything is saved. It
                 ' runs after the permission check, so a caller without permission gets the
                 ' permission denial.
-                Dim nt = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-                If nt IsNot Nothing Then Return nt
+                Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+                If noCoincide IsNot Nothing Then Return noCoincide
                 Try
                     ' Arguments are positional, so their order must match GuardarSucursal's
                     ' parameter list exactly.
@@ -62,8 +62,8 @@ Public Module CandadosEndpoints
                 If Not Sesion.TienePermiso("posCandados") AndAlso Not Sesion.TienePermiso("posCajas") Then
                     Return PermisosApi.Denegado("posCandados")
                 End If
-                Dim nt = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-                If nt IsNot Nothing Then Return nt
+                Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+                If noCoincide IsNot Nothing Then Return noCoincide
                 Try
                     ' Arguments are positional; UsuarioId comes fourth here, not first, matching
                     ' GuardarCaja.

@@ -36,8 +36,8 @@ Public Module FacturacionEndpoints
             If denegado IsNot Nothing Then Return denegado
             ' Rejects a body whose UsuarioId is not the session user; otherwise a caller could
             ' stamp on another user's behalf.
-            Dim against = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' El usuario puede cambiar el uso de CFDI, la forma y el metodo
                 ' de pago de la factura antes de timbrarla: se guardan de un solo
@@ -72,8 +72,8 @@ Public Module FacturacionEndpoints
             ' user against the session.
             Dim denegado = PermisosApi.DenegadoFacturarDesdeCaja(documentoId, "fisFacturarCapturados")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' Returns the uso as CambiarUsoCfdi gives it back, not the raw value from the
                 ' request.
@@ -118,8 +118,8 @@ Public Module FacturacionEndpoints
             Dim denegado = PermisosApi.DenegadoFacturarDesdeCaja(documentoId, "fisFacturarCapturados")
             If denegado IsNot Nothing Then Return denegado
             ' With no body the user id checked is 0.
-            Dim against = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' The change is saved before the summary is read, so the response already reflects
                 ' the new forma/metodo de pago.
@@ -148,8 +148,8 @@ Public Module FacturacionEndpoints
                 If den IsNot Nothing Then Return den
             Next
             ' The user match runs only after all tickets pass their permission check.
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' The full list goes in one call, so the grouping into global and per-client
                 ' invoices is decided there, not here.
@@ -212,8 +212,8 @@ Public Module FacturacionEndpoints
             ' 0 when there is no body.
             Dim denegadoR = PermisosApi.DenegadoFacturarDesdeCaja(id, "fisFacturarCapturados")
             If denegadoR IsNot Nothing Then Return denegadoR
-            Dim against = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(If(req Is Nothing, 0, req.UsuarioId))
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 Return Results.Ok(FacturacionElectronicaPos.FacturarTicketEnPartes(id, req.UsuarioId))
             Catch ex As Exception
@@ -263,8 +263,8 @@ Public Module FacturacionEndpoints
             ' the change to other lines is left to the caller.
             Dim denegado = PermisosApi.DenegadoFacturarDesdeCaja(documentoId, "fisFacturarCapturados")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 Return Results.Ok(New CambiarClienteDocumentoResponseDTO With {
                     .Cliente = FacturacionElectronicaPos.CambiarClienteDocumento(documentoId, req.ClienteId, req.UsuarioId)})
@@ -383,8 +383,8 @@ Public Module FacturacionEndpoints
             If denegado IsNot Nothing Then Return denegado
             ' Anticipo CFDIs require the body user to be the session user, like every other
             ' stamping route.
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' The response carries the id of the new CFDI, not the anticipo's DocumentoId that
                 ' was sent.
@@ -401,8 +401,8 @@ Public Module FacturacionEndpoints
         app.MapPost("/api/facturacion/anticipo/egreso", Function(req As TimbrarDocumentoRequestDTO)
             Dim denegado = PermisosApi.Denegado("fisAnticipoCfdi")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' Same shape as anticipo/cfdi; the response carries the id of the egreso CFDI that
                 ' was created.
@@ -482,8 +482,8 @@ Public Module FacturacionEndpoints
         app.MapPost("/api/facturacion/factura-global", Function(req As GenerarFacturaGlobalRequestDTO)
             Dim denegado = PermisosApi.Denegado("fisFacturaGlobal")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' The whole TicketIds list goes to GenerarFacturaGlobal; unlike factura-tickets,
                 ' there is no per-ticket permission check or empty-list check here.
@@ -502,8 +502,8 @@ Public Module FacturacionEndpoints
         app.MapPost("/api/facturacion/cancelar", Function(req As CancelarCfdiRequestDTO)
             Dim denegado = PermisosApi.Denegado("fisCancelarCfdi")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             ' Authorization is either a ficha in the request or a server token already in the
             ' session. With neither, the request stops here before anything is sent to the SAT.
             ' The message is prefixed with the operation and document id, for example
@@ -535,8 +535,8 @@ Public Module FacturacionEndpoints
             ' Cancelling the ticket as well needs both fisCancelarCfdi and posVentaCancelar.
             denegado = PermisosApi.Denegado("posVentaCancelar")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             If String.IsNullOrWhiteSpace(req.Ficha) AndAlso String.IsNullOrEmpty(Sesion.Actual.TokenServidor) Then
                 Return Results.BadRequest(New ErrorResponseDTO With
                 {.Mensaje = OperacionCancelarCfdi & "[" & req.DocumentoId & "]: cancelar la factura y el ticket necesita la autorizacion de un supervisor (el supervisor puede firmar la suya)."})
@@ -561,8 +561,8 @@ Public Module FacturacionEndpoints
         app.MapPost("/api/facturacion/sustituir", Function(req As CancelarCfdiRequestDTO)
             Dim denegado = PermisosApi.Denegado("fisCancelarCfdi")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             ' Substitution uses the same ficha rule and the same CANCELAR_CFDI operation as
             ' cancelling, because it also cancels the previous CFDI.
             If String.IsNullOrWhiteSpace(req.Ficha) AndAlso String.IsNullOrEmpty(Sesion.Actual.TokenServidor) Then
@@ -652,8 +652,8 @@ Public Module FacturacionEndpoints
         app.MapPost("/api/facturacion/timbrar-complemento-pago", Function(req As TimbrarComplementoPagoRequestDTO)
             Dim denegado = PermisosApi.Denegado("fisComplementosPago")
             If denegado IsNot Nothing Then Return denegado
-            Dim against = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-            If against IsNot Nothing Then Return against
+            Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+            If noCoincide IsNot Nothing Then Return noCoincide
             Try
                 ' The cobro document id is the input; the REP is generated and stamped in the same
                 ' call.

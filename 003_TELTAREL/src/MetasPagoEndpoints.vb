@@ -40,8 +40,8 @@ Public Module MetasPagoEndpoints
                 If d IsNot Nothing Then Return d
                 If req Is Nothing Then Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "Falta la meta."})
                 ' The user id in the body must match the session before the goal is saved.
-                Dim dU = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-                If dU IsNot Nothing Then Return dU
+                Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+                If noCoincide IsNot Nothing Then Return noCoincide
                 Try
                     Return Results.Ok(New IdResponseDTO With {.Id = MetasPagoPos.Guardar(req)})
                 Catch ex As Exception
@@ -75,8 +75,8 @@ Public Module MetasPagoEndpoints
                 If d IsNot Nothing Then Return d
 
                 ' This user check runs only after the permission check has passed.
-                Dim dU = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
-                If dU IsNot Nothing Then Return dU
+                Dim noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId)
+                If noCoincide IsNot Nothing Then Return noCoincide
                 Try
                     Return Results.Ok(MetasPagoPos.Abonar(req))
                 Catch ex As Exception

@@ -54,8 +54,8 @@ Namespace TELTAREL
 				Return
 			End If
 
-			Dim due = ReenvioSitioPos.DuenoDeLaSesion()
-			If due Is Nothing Then
+			Dim dueno = ReenvioSitioPos.DuenoDeLaSesion()
+			If dueno Is Nothing Then
 				'Sin sitio dueno no hay a donde reenviar.
 				Await _siguiente(context)
 				Return
@@ -120,7 +120,7 @@ Namespace TELTAREL
 				.Origen = "la matriz"}
 			reenv.Fichas = ReenvioSitioPos.FichasDelCuerpo(cuerpo, Sesion.UsuarioActualID)
 			' Device routes get 170 seconds, other requests 25.
-			Dim resp = Await ReenvioSitioPos.ReenviarAsync(due, reenv, If(esAparato, TimeSpan.FromSeconds(170), TimeSpan.FromSeconds(25)))
+			Dim resp = Await ReenvioSitioPos.ReenviarAsync(dueno, reenv, If(esAparato, TimeSpan.FromSeconds(170), TimeSpan.FromSeconds(25)))
 			'Si el sitio dueno no respondio (503) las fichas no se marcan usadas;
 			'solo se marcan cuando si respondio, exito o rechazo real.
 			If resp.Status <> 503 Then ReenvioSitioPos.MarcarFichasUsadas(reenv.Fichas)
@@ -129,7 +129,7 @@ Namespace TELTAREL
 			context.Response.StatusCode = resp.Status
 			If resp.ContentType <> "" Then context.Response.ContentType = resp.ContentType
 			' Escaped so a site name with spaces or accents stays a valid header value.
-			context.Response.Headers("X-TELTAREL-Reenviada") = Uri.EscapeDataString(due.Nombre)
+			context.Response.Headers("X-TELTAREL-Reenviada") = Uri.EscapeDataString(dueno.Nombre)
 			Dim bytes = If(String.IsNullOrEmpty(resp.Cuerpo), Array.Empty(Of Byte)(), Convert.FromBase64String(resp.Cuerpo))
 			If bytes.Length > 0 Then Await context.Response.Body.WriteAsync(bytes)
 		End Function

@@ -115,7 +115,7 @@ Public Module SoporteRemotoEndpoints
             Dim inicio = DateTime.Now
             Using vnc As New TcpClient
                 Dim vs As NetworkStream = Nothing
-                Dim error1 As String = Nothing
+                Dim fallo As String = Nothing
                 ' conexion y autenticacion VNC
                 Try
                     Using cts As New Threading.CancellationTokenSource(TimeSpan.FromSeconds(6))
@@ -126,11 +126,11 @@ Public Module SoporteRemotoEndpoints
                     End Using
                     Await OfrecerAlVisor(ws)
                 Catch ex As Exception
-                    error1 = "No se pudo abrir la pantalla de " & bo.Equipo & " (" & bo.Host & ":" & bo.Puerto & "): " & If(TypeOf ex Is OperationCanceledException, "no contesto en 6 segundos", ex.Message)
+                    fallo = "No se pudo abrir la pantalla de " & bo.Equipo & " (" & bo.Host & ":" & bo.Puerto & "): " & If(TypeOf ex Is OperationCanceledException, "no contesto en 6 segundos", ex.Message)
                 End Try
-                If error1 IsNot Nothing Then
-                    Try : Bitacora.RegistrarBitacora("SOPORTE_FALLIDO", "sis_soporte_equipos", bo.EquipoId, error1 & " -- desde " & ipCliente) : Catch : End Try
-                    Await Cerrar(ws, WebSocketCloseStatus.InternalServerError, error1)
+                If fallo IsNot Nothing Then
+                    Try : Bitacora.RegistrarBitacora("SOPORTE_FALLIDO", "sis_soporte_equipos", bo.EquipoId, fallo & " -- desde " & ipCliente) : Catch : End Try
+                    Await Cerrar(ws, WebSocketCloseStatus.InternalServerError, fallo)
                     Return
                 End If
                 ' sesion iniciada: se registra la conexion y empieza el reenvio

@@ -21,16 +21,16 @@ Public Module TurnosPublicidadEndpoints
             Function(sucursalId As Integer, soloActivos As Boolean?) As IResult
                 ' Any one of the three permissions allows reading. A non-Nothing result is the
                 ' rejection response and is returned unchanged.
-                Dim pV = PermisosApi.Denegado("turConsultar", "turOperar", "turConfigurar")
-                If pV IsNot Nothing Then Return pV
+                Dim denegado = PermisosApi.Denegado("turConsultar", "turOperar", "turConfigurar")
+                If denegado IsNot Nothing Then Return denegado
                 ' If soloActivos is left out of the query, it counts as False.
                 Return Cuerpo(Function() TurnosPublicidadPos.Listar(sucursalId, soloActivos.GetValueOrDefault(False)))
             End Function)
 
         app.MapGet("/api/turnos/publicidad/archivo",
             Function(nombre As String) As IResult
-                Dim pV = PermisosApi.Denegado("turConsultar", "turOperar", "turConfigurar")
-                If pV IsNot Nothing Then Return pV
+                Dim denegado = PermisosApi.Denegado("turConsultar", "turOperar", "turConfigurar")
+                If denegado IsNot Nothing Then Return denegado
                 Dim ruta = TurnosPublicidadPos.RutaArchivo(nombre)
                 If Not System.IO.File.Exists(ruta) Then Return Results.NotFound()
                 ' Range processing lets players request byte ranges, so they can seek in media
@@ -41,8 +41,8 @@ Public Module TurnosPublicidadEndpoints
         ' Sube un archivo de publicidad (hasta 60 MB) para la sucursal indicada.
         app.MapPost("/api/turnos/publicidad/subir",
             Async Function(ctx As HttpContext) As Task(Of IResult)
-                Dim pV = PermisosApi.Denegado("turConfigurar")
-                If pV IsNot Nothing Then Return pV
+                Dim denegado = PermisosApi.Denegado("turConfigurar")
+                If denegado IsNot Nothing Then Return denegado
                 Dim maxPeso = ctx.Features.Get(Of Features.IHttpMaxRequestBodySizeFeature)()
                 ' The limit must be raised before the body is read. Once reading starts the
                 ' feature becomes read-only, and the server's default limit stays in force. 60 *
@@ -74,8 +74,8 @@ Public Module TurnosPublicidadEndpoints
 
         app.MapPost("/api/turnos/publicidad/guardar",
             Function(req As TurnoPublicidadDTO) As IResult
-                Dim pV = PermisosApi.Denegado("turConfigurar")
-                If pV IsNot Nothing Then Return pV
+                Dim denegado = PermisosApi.Denegado("turConfigurar")
+                If denegado IsNot Nothing Then Return denegado
                 Return Cuerpo(Function() As Object
                                   TurnosPublicidadPos.Cambiar(req)
                                   ' Echoes the id sent in the request, not a value produced by
@@ -86,8 +86,8 @@ Public Module TurnosPublicidadEndpoints
 
         app.MapPost("/api/turnos/publicidad/{id:int}/eliminar",
             Function(id As Integer) As IResult
-                Dim pV = PermisosApi.Denegado("turConfigurar")
-                If pV IsNot Nothing Then Return pV
+                Dim denegado = PermisosApi.Denegado("turConfigurar")
+                If denegado IsNot Nothing Then Return denegado
                 Return Cuerpo(Function() As Object
                                   TurnosPublicidadPos.Eliminar(id)
                                   Return New GuardarCatalogoSimpleResponseDTO With {.Id = id}

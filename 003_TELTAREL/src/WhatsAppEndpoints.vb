@@ -359,9 +359,9 @@ Public Module WhatsAppEndpoints
                        If Not Sesion.TienePermiso("whaConversaciones") Then Return SinPermiso("ver los comprobantes de WhatsApp")
                        If TelefonoFueraDeAlcance(WhatsAppPanelPos.TelefonoDeComprobante(
                                                  EmpresaDeLaSesion(), id)) Then Return FueraDeAlcance()
-                       Dim btes = WhatsAppPanelPos.Imagen(EmpresaDeLaSesion(), id)
-                       If btes Is Nothing OrElse btes.Length = 0 Then Return Results.NotFound()
-                       Return Results.Bytes(btes, "application/octet-stream")
+                       Dim imagen = WhatsAppPanelPos.Imagen(EmpresaDeLaSesion(), id)
+                       If imagen Is Nothing OrElse imagen.Length = 0 Then Return Results.NotFound()
+                       Return Results.Bytes(imagen, "application/octet-stream")
                    End Function)
 
         ' POST: responder una conversación.
