@@ -15,7 +15,7 @@ Public Module ImportacionesEndpoints
     End Function
 
     ' ─── Permisos de importación: todo va bajo el permiso padre `impAccess`
-    ' (Importaciones Access → ver Comentarios/Permisos.md). El checador antiguo
+    ' (Importaciones Access). El checador antiguo
     ' (ZK) y el asistente SQL sueltan conexiones que son contexto de despliegue,
     ' NO permisos adicionales: el guard valida el permiso padre y todo lo demás
     ' es UX de fondo. `impAsistenteAccess` se conserva solo por compatibilidad
