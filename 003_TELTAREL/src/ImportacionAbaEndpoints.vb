@@ -341,9 +341,9 @@ Public Module ImportacionAbaEndpoints
     ''' </summary>
     Private Function PuertoHttpPropio(app As WebApplication) As Integer
         Try
-            Dim level = app.Services.GetRequiredService(Of Microsoft.AspNetCore.Hosting.Server.IServer)().
+            Dim feature = app.Services.GetRequiredService(Of Microsoft.AspNetCore.Hosting.Server.IServer)().
                 Features.Get(Of Microsoft.AspNetCore.Hosting.Server.Features.IServerAddressesFeature)()
-            Dim addrs = level?.Addresses
+            Dim addrs = feature?.Addresses
             If addrs IsNot Nothing Then
                 For Each a In addrs
                     If a.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then
