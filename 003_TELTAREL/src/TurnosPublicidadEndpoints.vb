@@ -45,9 +45,9 @@ Public Module TurnosPublicidadEndpoints
                 If denegado IsNot Nothing Then Return denegado
                 Dim maxPeso = ctx.Features.Get(Of Features.IHttpMaxRequestBodySizeFeature)()
                 ' The limit must be raised before the body is read. Once reading starts the
-                ' feature becomes read-only, and the server's default limit stays in force. 60 *
-                ' 1024 * 1024L = 62,914,560 bytes, computed as Long.
-                If maxPeso IsNot Nothing AndAlso Not maxPeso.IsReadOnly Then maxPeso.MaxRequestBodySize = 60 * 1024 * 1024L
+                ' feature becomes read-only, and the server's default limit stays in force. The
+                ' limit is the file cap that Agregar checks, 62,914,560 bytes.
+                If maxPeso IsNot Nothing AndAlso Not maxPeso.IsReadOnly Then maxPeso.MaxRequestBodySize = TurnosPublicidadPos.TopeBytes
                 Try
                     ' A missing or non-numeric sucursalId throws here and ends as a 400 through
                     ' the Catch below.
