@@ -258,10 +258,10 @@ Public Class CopiaDeployForm
     ''' </summary>
     Private Sub LlenarAlcance(empresas As List(Of CopiasDeploy.Empresa), preferido As String)
         cboAlcance.Items.Clear()
-        For Each EmpresaEsta In empresas
+        For Each empresa In empresas
             cboAlcance.Items.Add(New Opcion() With {
-                .Texto = EmpresaEsta.Nombre & "   (empresa " & EmpresaEsta.Esquema & " + global)",
-                .Esquema = EmpresaEsta.Esquema})
+                .Texto = empresa.Nombre & "   (empresa " & empresa.Esquema & " + global)",
+                .Esquema = empresa.Esquema})
         Next
         ' At least one entry is always added, so SelectedIndex 0 below is always valid.
         If empresas.Count > 0 Then
@@ -481,38 +481,38 @@ Public Class CopiaDeployForm
     End Sub
 
     Private Async Function CambiarDeploy() As Task
-        Dim CambioEstaConexion = TryCast(cboDeploy.SelectedItem, ConexionesGuardadas.ConexionGuardada)
-        If CambioEstaConexion Is Nothing Then Return
+        Dim conexion = TryCast(cboDeploy.SelectedItem, ConexionesGuardadas.ConexionGuardada)
+        If conexion Is Nothing Then Return
 
         ' Emptying the list first leaves the button disabled while reading. If the read fails, the
         ' list stays empty and Traer cannot start.
         cboAlcance.Items.Clear()
-        Ocupado(True, "Leyendo las empresas de " & CambioEstaConexion.Nombre & "...")
+        Ocupado(True, "Leyendo las empresas de " & conexion.Nombre & "...")
         Try
             ' Se leen las empresas y si el usuario puede escribir en el deploy.
-            Dim leido = Await Task.Run(Function() (CopiasDeploy.EmpresasDe(CambioEstaConexion), CopiasDeploy.UsuarioPuedeEscribir(CambioEstaConexion)))
+            Dim leido = Await Task.Run(Function() (CopiasDeploy.EmpresasDe(conexion), CopiasDeploy.UsuarioPuedeEscribir(conexion)))
             Dim puedeEscribir = leido.Item2
-            LlenarAlcance(leido.Item1, CambioEstaConexion.Esquema)
+            LlenarAlcance(leido.Item1, conexion.Esquema)
             ' An empty port is shown as 5432, the PostgreSQL default; this only affects the
             ' displayed text.
-            Dim puerto = If(String.IsNullOrWhiteSpace(CambioEstaConexion.PuertoBd), "5432", CambioEstaConexion.PuertoBd)
+            Dim puerto = If(String.IsNullOrWhiteSpace(conexion.PuertoBd), "5432", conexion.PuertoBd)
             lblOrigen.ForeColor = If(puedeEscribir, Color.DarkOrange, Color.DimGray)
-            lblOrigen.Text = $"{CambioEstaConexion.BaseDatos} en {CambioEstaConexion.Host}:{puerto}, usuario {CambioEstaConexion.Usuario}. " &
+            lblOrigen.Text = $"{conexion.BaseDatos} en {conexion.Host}:{puerto}, usuario {conexion.Usuario}. " &
                              If(puedeEscribir,
                                 "AVISO: ese usuario puede ESCRIBIR en el deploy. Lo recomendado es traer con el de " &
                                 "solo lectura (Panel del deploy > Implementacion > Copias > Usuario de solo lectura).",
                                 "El deploy solo se lee.")
         Catch ex As Exception
             lblOrigen.ForeColor = Color.Firebrick
-            lblOrigen.Text = $"No se pudo leer {CambioEstaConexion.BaseDatos} en {CambioEstaConexion.Host}: " &
+            lblOrigen.Text = $"No se pudo leer {conexion.BaseDatos} en {conexion.Host}: " &
                              ex.GetBaseException().Message
         Finally
             Ocupado(False)
         End Try
         ' This runs even when the read failed. It must be set before PintarDestino, because the
         ' delivery name is built from _baseOrigen.
-        _baseOrigen = CambioEstaConexion.BaseDatos
-        PintarDestino(CambioEstaConexion.Nombre)
+        _baseOrigen = conexion.BaseDatos
+        PintarDestino(conexion.Nombre)
     End Function
 
     Private Async Sub Accion(sender As Object, e As EventArgs)
@@ -529,11 +529,11 @@ Public Class CopiaDeployForm
 
         Select Case _modo
             Case ModoCopia.Traer
-                Dim CambioEstaConexion = TryCast(cboDeploy.SelectedItem, ConexionesGuardadas.ConexionGuardada)
-                If CambioEstaConexion Is Nothing OrElse que Is Nothing Then Return
-                If reemplaza AndAlso Not ConfirmarReemplazo(CambioEstaConexion.Nombre, $"{que.Texto} de {CambioEstaConexion.Nombre}") Then Return
-                Await Correr($"Trayendo {que.Texto} de {CambioEstaConexion.Nombre}",
-                             Function(progreso) CopiasDeploy.Traer(CambioEstaConexion, que.Esquema, progreso, serie, clave, confirmar), CambioEstaConexion.Nombre)
+                Dim conexion = TryCast(cboDeploy.SelectedItem, ConexionesGuardadas.ConexionGuardada)
+                If conexion Is Nothing OrElse que Is Nothing Then Return
+                If reemplaza AndAlso Not ConfirmarReemplazo(conexion.Nombre, $"{que.Texto} de {conexion.Nombre}") Then Return
+                Await Correr($"Trayendo {que.Texto} de {conexion.Nombre}",
+                             Function(progreso) CopiasDeploy.Traer(conexion, que.Esquema, progreso, serie, clave, confirmar), conexion.Nombre)
             Case ModoCopia.Importar
                 If _etiqueta Is Nothing Then Return
                 ' Copied into locals so the lambda, running on another thread, uses the file

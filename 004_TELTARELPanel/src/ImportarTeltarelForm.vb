@@ -207,7 +207,7 @@ Partial Public Class ImportarTeltarelForm
     ''' que toca.</summary>
     Private Sub PintarBotones()
         Dim opcion = TryCast(cboEmpresa.SelectedItem, OpcionEmpresa)
-        Dim estanteSer = CopiasDeploy.ServicioComoConexion()
+        Dim local = CopiasDeploy.ServicioComoConexion()
 
         ' _origen is set before reading, so a failed read leaves it non-null. _leido is what
         ' proves its companies and local status are known.
@@ -228,8 +228,8 @@ Partial Public Class ImportarTeltarelForm
         End If
         btnEmpresa.Text = If(opcion Is Nothing, "Agregar una empresa a esta instalacion",
             If(_estadoEmpresa IsNot Nothing AndAlso _estadoEmpresa.Reemplazable,
-               $"Reemplazar {opcion} en {estanteSer.BaseDatos}",
-               $"Agregar {opcion} a {estanteSer.BaseDatos}"))
+               $"Reemplazar {opcion} en {local.BaseDatos}",
+               $"Agregar {opcion} a {local.BaseDatos}"))
 
         btnCompleta.Enabled = puedoLeer AndAlso Not _ocupado
         ' Adding needs a known local status for the chosen schema. A schema that already exists

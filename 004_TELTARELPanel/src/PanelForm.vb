@@ -630,8 +630,8 @@ Public Class PanelForm
             Using g As Graphics = Graphics.FromImage(mapa)
                 g.SmoothingMode = SmoothingMode.AntiAlias
                 g.Clear(Color.Transparent)
-                Using rdorvevan As New SolidBrush(colorIcono)
-                    g.FillEllipse(rdorvevan, 3, 3, 26, 26)
+                Using relleno As New SolidBrush(colorIcono)
+                    g.FillEllipse(relleno, 3, 3, 26, 26)
                 End Using
                 Using borde As New Pen(Color.FromArgb(200, 20, 20, 20), 2)
                     g.DrawEllipse(borde, 3, 3, 26, 26)
