@@ -179,7 +179,7 @@ Public Class EsquemaDestino
 
 #End Region
 
-#Region "Generación de expresiones (O2) y orden topológico (O1)"
+#Region "Generación de expresiones y orden topológico"
 
     Public Class ColumnaDestino
         Public Property Nombre As String
