@@ -461,17 +461,17 @@ Public Module CopiaChecadorPos
 
         ' Si la llave primaria entra completa en el INSERT, el conflicto se
         ' resuelve sobre ella; si no, sobre cualquier restricción.
-        Dim dnKey As String = ""
+        Dim clausulaConflicto As String = ""
         ' With the full PK in the column list, only PK conflicts are skipped and any other unique
         ' violation raises. Without it, a conflict on any unique constraint skips the row.
         If llavePrimaria.Count > 0 AndAlso llavePrimaria.All(Function(c) cols.Contains(c, StringComparer.OrdinalIgnoreCase)) Then
-            dnKey = $" ON CONFLICT (" & String.Join(", ", llavePrimaria.Select(Function(c) $"""{c}""")) & ") DO NOTHING"
+            clausulaConflicto = $" ON CONFLICT (" & String.Join(", ", llavePrimaria.Select(Function(c) $"""{c}""")) & ") DO NOTHING"
         Else
-            dnKey = " ON CONFLICT DO NOTHING"
+            clausulaConflicto = " ON CONFLICT DO NOTHING"
         End If
 
         Dim insert As String = $"INSERT INTO ""{destino}"" (" & String.Join(", ", cols.Select(Function(c) $"""{c}""")) & ") " &
-            "VALUES (" & String.Join(", ", cols.Select(Function(c, i) esquema.ExpresionValor(destino, c, "@p" & i))) & ")" & dnKey
+            "VALUES (" & String.Join(", ", cols.Select(Function(c, i) esquema.ExpresionValor(destino, c, "@p" & i))) & ")" & clausulaConflicto
 
         Using comando As New NpgsqlCommand(insert, cnPg, tx)
             For i As Integer = 0 To cols.Count - 1

@@ -117,18 +117,18 @@ Public Class EsquemaDestino
 
         Using cmd As New NpgsqlCommand(sql, cn),
             rd As NpgsqlDataReader = cmd.ExecuteReader
-            Dim restricciones_procesadas As String = Nothing
+            Dim restriccionEnCurso As String = Nothing
             Dim restriccion_actual As List(Of String) = Nothing
             Do While rd.Read
                 Dim tabla As String = rd.GetString(0)
                 Dim restriccion As String = rd.GetString(1)
                 ' A new list starts whenever the constraint name changes. This relies on the
                 ' ORDER BY keeping each constraint's rows together and in key order.
-                If restricciones_procesadas <> restriccion Then
+                If restriccionEnCurso <> restriccion Then
                     If Not esq.Unicos.ContainsKey(tabla) Then esq.Unicos(tabla) = New List(Of List(Of String))
                     restriccion_actual = New List(Of String)
                     esq.Unicos(tabla).Add(restriccion_actual)
-                    restricciones_procesadas = restriccion
+                    restriccionEnCurso = restriccion
                 End If
                 restriccion_actual.Add(rd.GetString(2))
             Loop
