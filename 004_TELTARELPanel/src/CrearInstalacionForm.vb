@@ -128,8 +128,8 @@ Partial Public Class CrearInstalacionForm
             .Esquema = txtEsquema.Text.Trim(),
             .Codigo = txtCodigo.Text.Trim(),
             .RazonSocial = txtRazonSocial.Text.Trim(),
-            .Rfc = "XAXX010101000",
-            .RegimenFiscal = "616",
+            .Rfc = Implementacion.RfcGenerico,
+            .RegimenFiscal = Implementacion.RegimenGenerico,
             .CodigoPostal = ""
         }
 

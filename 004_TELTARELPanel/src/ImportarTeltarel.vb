@@ -306,7 +306,7 @@ Public NotInheritable Class ImportarTeltarel
                 End If
                 If avance IsNot Nothing Then avance("Sacando el volcado del archivo...")
                 Using z = IO.Compression.ZipFile.OpenRead(o.Archivo)
-                    IO.Compression.ZipFileExtensions.ExtractToFile(z.GetEntry("datos.backup"), volcado, True)
+                    IO.Compression.ZipFileExtensions.ExtractToFile(z.GetEntry(CopiasDeploy.EntradaDatos), volcado, True)
                 End Using
             End If
 
@@ -540,7 +540,7 @@ Public NotInheritable Class ImportarTeltarel
 
                 Dim marca = New CopiasDeploy.Etiqueta With {
                     .Deploy = deploy, .Host = et.Host, .BaseDatos = et.BaseDatos,
-                    .Alcance = "EMPRESA", .Esquema = esquema}
+                    .Alcance = CopiasDeploy.AlcanceEmpresa, .Esquema = esquema}
                 marca.Esquemas = New List(Of String) From {esquema}
                 marca.Maquina = Environment.MachineName
                 marca.Usuario = Environment.UserDomainName & "\" & Environment.UserName

@@ -214,7 +214,7 @@ Partial Public Class ImportarTeltarelForm
         Dim puedoLeer = (_origen IsNot Nothing AndAlso _leido)
         Dim empresas = If(_empresas.Count = 0, "sin esquemas por empresa", $"{_empresas.Count} empresa(s)")
 
-        If puedoLeer AndAlso _origen.Etiqueta IsNot Nothing AndAlso _origen.Etiqueta.Alcance = "EMPRESA" Then
+        If puedoLeer AndAlso _origen.Etiqueta IsNot Nothing AndAlso _origen.Etiqueta.Alcance = CopiasDeploy.AlcanceEmpresa Then
             ' El archivo ya trae su empresa: traer el archivo es traerla.
             btnCompleta.Text = $"Traer lo que trae el archivo (la empresa {_origen.Etiqueta.Esquema} + global)"
         ElseIf _recibe.Recepcion = CopiasDeploy.Recepcion.Entrega Then
@@ -322,7 +322,7 @@ Partial Public Class ImportarTeltarelForm
         LlenarAgenda("")
         lblOrigen.ForeColor = Color.DimGray
         lblOrigen.Text = "Elige un deploy de la agenda o captura su servidor (la IP de la VPN del cliente) y aprieta Conectar. " &
-                         String.Format("Lo recomendado es el usuario de solo lectura {0} (Panel del deploy > Implementacion > Copias > Usuario de solo lectura).", "teltarel_copias")
+                         String.Format("Lo recomendado es el usuario de solo lectura {0} (Panel del deploy > Implementacion > Copias > Usuario de solo lectura).", CopiasDeploy.RolLectura)
         Await Task.CompletedTask
     End Function
 

@@ -23,7 +23,7 @@ Partial Public Class UsuarioLecturaForm
         ' A blank or whitespace port falls back to 5432, the PostgreSQL default.
         txtPuerto.Text = If(String.IsNullOrWhiteSpace(conexion.PuertoBd), "5432", conexion.PuertoBd)
         txtBase.Text = conexion.BaseDatos
-        txtUsuario.Text = "teltarel_copias"
+        txtUsuario.Text = CopiasDeploy.RolLectura
         UiHelpers.AgregarCampo(group, "Servidor", 15, 28, txtServidor, 220, 24, 90, Nothing)
         UiHelpers.AgregarCampo(group, "Puerto", 400, 28, txtPuerto, 80, 24, 60, Nothing)
         UiHelpers.AgregarCampo(group, "Base de datos", 15, 64, txtBase, 220, 24, 90, Nothing)
