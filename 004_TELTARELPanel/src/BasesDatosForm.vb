@@ -159,8 +159,8 @@ Public Class BasesDatosForm
               End Using
               Using cmd = New NpgsqlCommand(
                   "SELECT COALESCE(string_agg(nombre, ' + ' ORDER BY id), '(sin empresas)') FROM tes_empresas", c2)
-                Dim rv = cmd.ExecuteScalar()
-                If rv IsNot Nothing AndAlso Not IsDBNull(rv) Then empresa = Convert.ToString(rv)
+                Dim nombres = cmd.ExecuteScalar()
+                If nombres IsNot Nothing AndAlso Not IsDBNull(nombres) Then empresa = Convert.ToString(nombres)
               End Using
               ' Its own Try, so a missing articles table blanks only the count and keeps the
               ' company already read.

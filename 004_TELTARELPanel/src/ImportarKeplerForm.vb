@@ -480,9 +480,9 @@ Public Class ImportarKeplerForm
         If total > 0 Then Return (carpeta, total)
         Dim mejor = carpeta, mejorN = 0
         Try
-            For Each sub1 In IO.Directory.GetDirectories(carpeta)
-                Dim n = cuantos(sub1)
-                If n > mejorN Then mejorN = n : mejor = sub1
+            For Each subcarpeta In IO.Directory.GetDirectories(carpeta)
+                Dim n = cuantos(subcarpeta)
+                If n > mejorN Then mejorN = n : mejor = subcarpeta
             Next
         Catch
         End Try
