@@ -94,9 +94,7 @@ Public Module ImportacionChecadorPos
 
         Try
 
-            Dim cadena As String = CadenaMySql(dto)
-
-            Using cn As New MySqlConnection(cadena)
+            Using cn As New MySqlConnection(CadenaMySql(dto))
 
                 cn.Open()
 
