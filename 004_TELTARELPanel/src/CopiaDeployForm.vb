@@ -640,8 +640,8 @@ Public Class CopiaDeployForm
             ' La revision lee el PostgreSQL de esta maquina: si falla, no se
             ' recibe nada, pero la ventana sigue abierta.
             Try
-                Dim pos = Await Task.Run(Function() CopiasDeploy.ComoRecibe())
-                _recepcion = pos.Item1 : _motivoRecepcion = pos.Item2
+                Dim recepcion = Await Task.Run(Function() CopiasDeploy.ComoRecibe())
+                _recepcion = recepcion.Item1 : _motivoRecepcion = recepcion.Item2
             Catch ex As Exception
                 _recepcion = CopiasDeploy.Recepcion.Ninguna
                 _motivoRecepcion = "no se pudo revisar el PostgreSQL de esta maquina (" & ex.GetBaseException().Message & ")"

@@ -736,13 +736,13 @@ Public NotInheritable Class CopiasDeploy
             Then Throw New InvalidOperationException(
                 "Esta maquina ya no esta limpia: no se recibe una entrega.")
         Dim local As ConexionesGuardadas.ConexionGuardada = ServicioComoConexion()
-        Dim bdn As String = NombreEntrega(et)
+        Dim nombreBase As String = NombreEntrega(et)
         ' An existing database with this name is accepted only if it has no movements, and it is
         ' then replaced.
-        If BaseExiste(local, bdn) AndAlso MovimientosEn(local, bdn) > 0 _
+        If BaseExiste(local, nombreBase) AndAlso MovimientosEn(local, nombreBase) > 0 _
             Then Throw New InvalidOperationException(
-                $"La base {bdn} ya existe en este servidor y tiene movimientos: no se toca.")
-        Dim nueva As String = bdn & "__nueva"
+                $"La base {nombreBase} ya existe en este servidor y tiene movimientos: no se toca.")
+        Dim nueva As String = nombreBase & "__nueva"
         Dim st As Stopwatch = Stopwatch.StartNew()
         Dim quitadas As List(Of String)
         Dim errs As Integer
@@ -757,12 +757,12 @@ Public NotInheritable Class CopiasDeploy
                 Ej(cn, $"COMMENT ON DATABASE {QI(nueva)} IS '{comentario.Replace("'", "''")}'")
                 If avance IsNot Nothing Then avance.Invoke("Poniendola en su lugar...")
                 ' se vuelve a revisar justo antes de ocupar el nombre
-                If BaseExiste(local, bdn) AndAlso MovimientosEn(local, bdn) > 0 _
+                If BaseExiste(local, nombreBase) AndAlso MovimientosEn(local, nombreBase) > 0 _
                     Then Throw New InvalidOperationException(
-                        $"La base {bdn} registro movimientos mientras se recibia: no se toca.")
+                        $"La base {nombreBase} registro movimientos mientras se recibia: no se toca.")
                 ' la base que haya ocupando el lugar se suprime, la nueva toma su nombre
-                Ej(cn, $"DROP DATABASE IF EXISTS {QI(bdn)} WITH (FORCE)")
-                Ej(cn, $"ALTER DATABASE {QI(nueva)} RENAME TO {QI(bdn)}")
+                Ej(cn, $"DROP DATABASE IF EXISTS {QI(nombreBase)} WITH (FORCE)")
+                Ej(cn, $"ALTER DATABASE {QI(nueva)} RENAME TO {QI(nombreBase)}")
             End Using
         Catch
             ' no se deja una base a medio llenar
@@ -777,7 +777,7 @@ Public NotInheritable Class CopiasDeploy
         ' la conexion del servicio pasa a la base recibida
         Dim esquema As String = If(et.Esquema <> "", et.Esquema, If(et.Esquemas.Count > 0, et.Esquemas(0), ""))
         Dim c As ServicioRp.DatosConexion = ServicioRp.LeerConexion()
-        c.BaseDatos = bdn : c.Esquema = esquema
+        c.BaseDatos = nombreBase : c.Esquema = esquema
         ' The service connection is switched before the agenda is updated and before the service
         ' starts. If the start fails, the connection still points to the received database.
         ServicioRp.GuardarConexion(c)
@@ -785,7 +785,7 @@ Public NotInheritable Class CopiasDeploy
         Try
             ConexionesGuardadas.GuardarConexion(New ConexionesGuardadas.ConexionGuardada With {
                 .Nombre = et.Deploy, .Host = local.Host, .PuertoBd = local.PuertoBd,
-                .Usuario = local.Usuario, .Password = local.Password, .BaseDatos = bdn,
+                .Usuario = local.Usuario, .Password = local.Password, .BaseDatos = nombreBase,
                 .Esquema = esquema, .Url = local.Url, .PuertoHttp = local.PuertoHttp}, "")
             ' Agenda errors are ignored here. The service connection above is what the server
             ' uses.
@@ -797,11 +797,11 @@ Public NotInheritable Class CopiasDeploy
         Dim antesDeServicio As String
         Try
             Implementacion.PrepararBase(avance)
-            Implementacion.ArrancarServicio(bdn, avance)
+            Implementacion.ArrancarServicio(nombreBase, avance)
             servicioOk = True
-            antesDeServicio = $"  Servicio: trabajando sobre {bdn}" & If(esquema = "", ".", $" (empresa {esquema}).")
+            antesDeServicio = $"  Servicio: trabajando sobre {nombreBase}" & If(esquema = "", ".", $" (empresa {esquema}).")
         Catch ex As Exception
-            antesDeServicio = $"  Servicio: la conexion quedo en {bdn}, pero no contesto ({ex.GetBaseException().Message}). Revisalo en la pantalla principal."
+            antesDeServicio = $"  Servicio: la conexion quedo en {nombreBase}, pero no contesto ({ex.GetBaseException().Message}). Revisalo en la pantalla principal."
         End Try
         ' activar con la serie del contrato, solo si el servicio contesta
         Dim activacion As String
@@ -821,9 +821,9 @@ Public NotInheritable Class CopiasDeploy
                 activacion = $"  Activacion: NO se hizo ({ex.GetBaseException().Message}). Activalo en Implementacion > Activar servidor."
             End Try
         End If
-        Bitacora(operacion, $"{Describir(et)} -> {bdn} (ENTREGA); quitado: " &
+        Bitacora(operacion, $"{Describir(et)} -> {nombreBase} (ENTREGA); quitado: " &
             $"{If(quitadas.Count = 0, "nada", String.Join(", ", quitadas))}")
-        Return $"Entrega lista en {Implementacion.Tiempo(st.Elapsed)}: este servidor trabaja ahora sobre {bdn}." &
+        Return $"Entrega lista en {Implementacion.Tiempo(st.Elapsed)}: este servidor trabaja ahora sobre {nombreBase}." &
             Environment.NewLine & $"  De: {Describir(et)}" & Environment.NewLine &
             "  Llego con sus claves externas; se quitaron las sesiones y la licencia del origen" &
             If(quitadas.Count = 0, ".", $" ({String.Join(", ", quitadas)}).") & Environment.NewLine &
