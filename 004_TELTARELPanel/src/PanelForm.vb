@@ -197,7 +197,7 @@ Public Class PanelForm
     ' fabrica del admin.
     Private Sub ConstruirMenu()
         Dim menu As New MenuStrip With {.Dock = DockStyle.Top}
-        Dim archivo As New ToolStripMenuItem("&Implementacion")
+        Dim menuImplementacion As New ToolStripMenuItem("&Implementacion")
         Dim crear As New ToolStripMenuItem("Crear &instalacion...")
         AddHandler crear.Click, Sub() AbrirAlta(True)
         Dim nuevaEmpresa As New ToolStripMenuItem("Crear &empresa en esta instalacion...")
@@ -294,12 +294,12 @@ Public Class PanelForm
                     f.ShowDialog(Me)
                 End Using
             End Sub
-        archivo.DropDownItems.AddRange(New ToolStripItem() {
+        menuImplementacion.DropDownItems.AddRange(New ToolStripItem() {
             crear, nuevaEmpresa, New ToolStripSeparator(), importar, actaArranque, copias, activar, actualizacion, impresoras,
             certificadoTableta, claveAdmin, New ToolStripSeparator(),
             respaldo, restaurar, New ToolStripSeparator(), inicializar})
 
-        menu.Items.Add(archivo)
+        menu.Items.Add(menuImplementacion)
         MainMenuStrip = menu
         ' The height is read before the menu is added, so the loop below shifts only the older
         ' controls and not the menu itself.
