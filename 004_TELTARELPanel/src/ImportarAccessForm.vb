@@ -226,20 +226,20 @@ Partial Public Class ImportarAccessForm
                 .Text = $"{huerfanas.Count} lista(s) no coinciden con los slots oficiales y ya tienen datos. Elige a que slot vacio va cada una."})
             Dim combos As New List(Of (ListaPrecioExistente, ComboBox))
             Dim y As Integer = 66
-            For Each hue In huerfanas
+            For Each huerfana In huerfanas
                 dlg.Controls.Add(New Label With {.Left = 15, .Top = y + 4, .Width = 360,
-                    .Text = $"{hue.Codigo} - {hue.Nombre} ({hue.FilasPrecios} precios, {hue.FilasClientes} clientes)"})
+                    .Text = $"{huerfana.Codigo} - {huerfana.Nombre} ({huerfana.FilasPrecios} precios, {huerfana.FilasClientes} clientes)"})
                 Dim cb As New ComboBox With {.Left = 380, .Top = y, .Width = 290, .DropDownStyle = ComboBoxStyle.DropDownList}
                 cb.Items.Add("(no fusionar)")
                 For Each v In vacias : cb.Items.Add(v.Codigo & " - " & v.Nombre) : Next
                 ' Casa la del mismo codigo de slot, si existe.
-                Dim sug = ImportacionAba.SlotSugerido(hue.Codigo)
+                Dim sug = ImportacionAba.SlotSugerido(huerfana.Codigo)
                 Dim pos = If(sug IsNot Nothing, vacias.FindIndex(Function(v) v.Codigo = sug), -1)
                 ' The index is shifted by one for the "(no fusionar)" entry. With no suggestion,
                 ' or no empty slot of that code, the combo starts on "(no fusionar)".
                 cb.SelectedIndex = If(pos >= 0, pos + 1, 0)
                 dlg.Controls.Add(cb)
-                combos.Add((hue, cb))
+                combos.Add((huerfana, cb))
                 y += 34
             Next
             Dim btn As New Button With {.Text = "Continuar", .Left = 540, .Top = y + 10, .Width = 130, .Height = 32,
