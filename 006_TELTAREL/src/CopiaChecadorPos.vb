@@ -253,7 +253,7 @@ Public Module CopiaChecadorPos
     ''' en la misma transacción.</summary>
     Private Sub CopiarTabla(cnMy As MySqlConnection, cnPg As NpgsqlConnection, tx As NpgsqlTransaction, mapa As MapaChecador,
                             esquema As EsquemaDestino, origen As String, destino As String, columnas As List(Of String),
-                            idsTraducidos As Dictionary(Of String, Dictionary(Of Long, Long)), fila As TablaImportadaChecadorDTO)
+                            idsTraducidos As Dictionary(Of String, Dictionary(Of Long, Long)), detalle As TablaImportadaChecadorDTO)
 
         Dim mapeo As Dictionary(Of String, String) = MapearColumnas(mapa, esquema, origen, destino, columnas)
 
@@ -272,15 +272,15 @@ Public Module CopiaChecadorPos
             End If
 
             If columnaVinculo Is Nothing Then
-                fila.Estrategia = "OMITIDA"
-                fila.Error = $"'{destino}' es segundo destino de '{origen}' pero no tiene una llave foranea hacia '{tablaPrincipal}'."
+                detalle.Estrategia = "OMITIDA"
+                detalle.Error = $"'{destino}' es segundo destino de '{origen}' pero no tiene una llave foranea hacia '{tablaPrincipal}'."
                 Return
             End If
         End If
 
         ' No mapped columns and no link means there is nothing to write.
         If mapeo.Count = 0 AndAlso columnaVinculo Is Nothing Then
-            fila.Estrategia = "OMITIDA"
+            detalle.Estrategia = "OMITIDA"
             Return
         End If
 
@@ -320,10 +320,10 @@ Public Module CopiaChecadorPos
                 mapeo.Values.Any(Function(v) String.Equals(v, "id", StringComparison.OrdinalIgnoreCase))
 
         ' Precedence is singleton, then merge, then append, then plain copy.
-        fila.Estrategia = If(singleton, "ACTUALIZA", If(conFusion, "FUSION", If(anexa, "ANEXA", "COPIA")))
+        detalle.Estrategia = If(singleton, "ACTUALIZA", If(conFusion, "FUSION", If(anexa, "ANEXA", "COPIA")))
 
         If singleton Then
-            ActualizarSingleton(cnMy, cnPg, tx, mapa, origen, destino, mapeo, esquema, fila)
+            ActualizarSingleton(cnMy, cnPg, tx, mapa, origen, destino, mapeo, esquema, detalle)
             Return
         End If
 
@@ -331,7 +331,7 @@ Public Module CopiaChecadorPos
         Dim traducciones As Dictionary(Of String, Dictionary(Of Long, Long)) = ColumnasATraducir(esquema, destino, idsTraducidos)
 
         If conFusion Then
-            FusionarTabla(cnMy, cnPg, tx, mapa, origen, destino, mapeo, esquema, traducciones, idsTraducidos, llave, fila)
+            FusionarTabla(cnMy, cnPg, tx, mapa, origen, destino, mapeo, esquema, traducciones, idsTraducidos, llave, detalle)
             Return
         End If
 
@@ -345,9 +345,9 @@ Public Module CopiaChecadorPos
         ' into an empty table with id preserved go by COPY, while 5,000 rows, or any table that
         ' already has rows, go by INSERT.
         If conservaIds AndAlso destinoVacio AndAlso totalOrigen > UmbralCopy Then
-            CopiarConCopy(cnMy, cnPg, tx, mapa, origen, destino, mapeo, esquema, traducciones, fila)
+            CopiarConCopy(cnMy, cnPg, tx, mapa, origen, destino, mapeo, esquema, traducciones, detalle)
         Else
-            CopiarConInsert(cnMy, cnPg, tx, origen, destino, mapeo, esquema, traducciones, columnaVinculo, mapa, idsTraducidos, conservaIds, fila)
+            CopiarConInsert(cnMy, cnPg, tx, origen, destino, mapeo, esquema, traducciones, columnaVinculo, mapa, idsTraducidos, conservaIds, detalle)
         End If
     End Sub
 
@@ -422,7 +422,7 @@ Public Module CopiaChecadorPos
                                 traducciones As Dictionary(Of String, Dictionary(Of Long, Long)),
                                 columnaVinculo As String, mapa As MapaChecador,
                                 idsTraducidos As Dictionary(Of String, Dictionary(Of Long, Long)),
-                                conservaIds As Boolean, fila As TablaImportadaChecadorDTO)
+                                conservaIds As Boolean, detalle As TablaImportadaChecadorDTO)
 
         Dim columnas As List(Of String) = mapeo.Keys.ToList()
         Dim cols As List(Of String) = columnas.Select(Function(c) mapeo(c)).ToList()
@@ -452,7 +452,7 @@ Public Module CopiaChecadorPos
             End If
         End If
         If cols.Count = 0 Then
-            fila.Estrategia = "OMITIDA"
+            detalle.Estrategia = "OMITIDA"
             Return
         End If
 
@@ -484,7 +484,7 @@ Public Module CopiaChecadorPos
             Using origenLect As New MySqlCommand("SELECT " & String.Join(", ", columnas.Select(Function(c) $"`{c}`")) & DesdeOrigen(mapa, origen), cnMy)
                 Using lector As MySqlDataReader = origenLect.ExecuteReader()
                     While lector.Read()
-                        fila.Leidas += 1
+                        detalle.Leidas += 1
 
                         ' Valores del origen por columna destino, ya traducidos.
                         Dim valoresOrigen As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -523,9 +523,9 @@ Public Module CopiaChecadorPos
                             ' ON CONFLICT DO NOTHING reports zero affected rows, which is what
                             ' counts the row as Omitidas.
                             If comando.ExecuteNonQuery() > 0 Then
-                                fila.Insertadas += 1
+                                detalle.Insertadas += 1
                             Else
-                                fila.Omitidas += 1
+                                detalle.Omitidas += 1
                             End If
                         Catch ex As PostgresException
                             ' A PostgreSQL error leaves the transaction aborted; the wrapped
@@ -545,7 +545,7 @@ Public Module CopiaChecadorPos
     ''' </summary>
     Private Sub CopiarConCopy(cnMy As MySqlConnection, cnPg As NpgsqlConnection, tx As NpgsqlTransaction, mapa As MapaChecador,
                               origen As String, destino As String, mapeo As Dictionary(Of String, String), esquema As EsquemaDestino,
-                              traducciones As Dictionary(Of String, Dictionary(Of Long, Long)), fila As TablaImportadaChecadorDTO)
+                              traducciones As Dictionary(Of String, Dictionary(Of Long, Long)), detalle As TablaImportadaChecadorDTO)
 
         Dim columnas As List(Of String) = mapeo.Keys.ToList()
         Dim cols As List(Of String) = columnas.Select(Function(c) mapeo(c)).ToList()
@@ -562,7 +562,7 @@ Public Module CopiaChecadorPos
                     $"COPY ""{destino}"" ({String.Join(", ", cols.Select(Function(c) $"""{c}"""))}) FROM STDIN (FORMAT BINARY)")
 
                     While lector.Read()
-                        fila.Leidas += 1
+                        detalle.Leidas += 1
                         importador.StartRow()
 
                         For i As Integer = 0 To cols.Count - 1
@@ -581,7 +581,7 @@ Public Module CopiaChecadorPos
 
                         ' COPY cannot skip rows, so every row read counts as inserted; a duplicate
                         ' makes the whole COPY fail.
-                        fila.Insertadas += 1
+                        detalle.Insertadas += 1
                     End While
 
                     ' Without Complete, disposing the importer cancels the COPY and nothing is
@@ -599,7 +599,7 @@ Public Module CopiaChecadorPos
                               origen As String, destino As String, mapeo As Dictionary(Of String, String), esquema As EsquemaDestino,
                               traducciones As Dictionary(Of String, Dictionary(Of Long, Long)),
                               idsTraducidos As Dictionary(Of String, Dictionary(Of Long, Long)),
-                              llave As String(), fila As TablaImportadaChecadorDTO)
+                              llave As String(), detalle As TablaImportadaChecadorDTO)
 
         Dim columnas As List(Of String) = mapeo.Keys.ToList()
         Dim tieneIdentidad As Boolean = esquema.LlavePrimaria.ContainsKey(destino) _
@@ -616,7 +616,7 @@ Public Module CopiaChecadorPos
         Dim cols As List(Of String) = columnas.Select(Function(c) mapeo(c)).Where(Function(c) Not String.Equals(c, "id", StringComparison.OrdinalIgnoreCase)).Distinct().ToList()
 
         If cols.Count = 0 Then
-            fila.Estrategia = "OMITIDA"
+            detalle.Estrategia = "OMITIDA"
             Return
         End If
 
@@ -629,7 +629,7 @@ Public Module CopiaChecadorPos
         Using origenLect As New MySqlCommand("SELECT " & String.Join(", ", columnas.Select(Function(c) $"`{c}`")) & DesdeOrigen(mapa, origen), cnMy)
             Using lector As MySqlDataReader = origenLect.ExecuteReader()
                 While lector.Read()
-                    fila.Leidas += 1
+                    detalle.Leidas += 1
 
                     Dim valores As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                     For i As Integer = 0 To columnas.Count - 1
@@ -646,7 +646,7 @@ Public Module CopiaChecadorPos
 
                     ' Sin llave identificada no se duplica; se cuenta aparte.
                     If llave.Any(Function(c) Not valores.ContainsKey(c) OrElse valores(c) Is Nothing OrElse IsDBNull(valores(c))) Then
-                        fila.SinLlave += 1
+                        detalle.SinLlave += 1
                         Continue While
                     End If
 
@@ -665,7 +665,7 @@ Public Module CopiaChecadorPos
                     ' Ya existe: se omite y, si la tabla maneja identidad, el id
                     ' viejo se traduce al del registro existente.
                     If existente IsNot Nothing AndAlso Not IsDBNull(existente) Then
-                        fila.Omitidas += 1
+                        detalle.Omitidas += 1
                         If tieneIdentidad AndAlso idOrigen > 0 Then
                             ' Without this entry, child rows pointing at the old id would find no
                             ' translation and get NULL.
@@ -690,7 +690,7 @@ Public Module CopiaChecadorPos
                         Else
                             comando.ExecuteNonQuery()
                         End If
-                        fila.Insertadas += 1
+                        detalle.Insertadas += 1
                     End Using
                 End While
             End Using
@@ -701,12 +701,12 @@ Public Module CopiaChecadorPos
     ''' primera fila del origen. Si el origen no trae filas, no se toca nada.</summary>
     Private Sub ActualizarSingleton(cnMy As MySqlConnection, cnPg As NpgsqlConnection, tx As NpgsqlTransaction, mapa As MapaChecador,
                                     origen As String, destino As String, mapeo As Dictionary(Of String, String), esquema As EsquemaDestino,
-                                    fila As TablaImportadaChecadorDTO)
+                                    detalle As TablaImportadaChecadorDTO)
 
         ' id is never set; only the existing row 1 is updated.
         Dim columnas As List(Of String) = mapeo.Keys.Where(Function(c) Not String.Equals(mapeo(c), "id", StringComparison.OrdinalIgnoreCase)).ToList()
         If columnas.Count = 0 Then
-            fila.Estrategia = "OMITIDA"
+            detalle.Estrategia = "OMITIDA"
             Return
         End If
 
@@ -717,7 +717,7 @@ Public Module CopiaChecadorPos
                 ' An empty source leaves the destination row unchanged and Leidas at 0.
                 If Not lector.Read() Then Return
 
-                fila.Leidas = 1
+                detalle.Leidas = 1
 
                 Dim asignaciones As IEnumerable(Of String) = columnas.Select(Function(c, i) $"""{mapeo(c)}"" = " & esquema.ExpresionValor(destino, mapeo(c), "@p" & i))
 
@@ -728,7 +728,7 @@ Public Module CopiaChecadorPos
 
                     ' This is the number of rows updated. It is 0 if the destination has no row
                     ' with id 1, and that row is never created.
-                    fila.Insertadas = update.ExecuteNonQuery()
+                    detalle.Insertadas = update.ExecuteNonQuery()
                 End Using
             End Using
         End Using
