@@ -63,7 +63,7 @@ Public Class AsistenteImportacionAccessForm
     ' Ruta del archivo que se analizo; preview e importacion leen de aqui.
     Private rutaAnalizada As String
 
-    ' "A todos elijo para todos" (Escala 1.2): con importar todo, las
+    ' "A todos elijo para todos": con importar todo, las
     ' preguntas por decision ambigua se hacen SOLO al principio del
     ' batch. Despues de elegir, se reusa la eleccion sin volver a
     ' preguntar -- UNA pregunta a la vez, nunca 3 dialogos al hilo.
@@ -389,7 +389,7 @@ Public Class AsistenteImportacionAccessForm
         Return MostrarDialogoLargo(texto, $"Confirmar importacion - {codigo}", True) = DialogResult.Yes
     End Function
 
-    ' Escala 1.2 -- si hay listas huerfanas con datos reales Y
+    ' Si hay listas huerfanas con datos reales Y
     ' ADEMAS slots oficiales libres, pregunta (una sola pregunta,
     ' "a todos elijo para todos") a que slot vacio fusionarlas.
     ' Retorna lista de (idHuerfana, idOficial) a fusionar, Nothing si
@@ -675,7 +675,7 @@ Public Class AsistenteImportacionAccessForm
         End Try
     End Sub
 
-    ' Escala 1.2 -- corre las dos preguntas "a todos elijo para todos"
+    ' Corre las dos preguntas "a todos elijo para todos"
     ' UNA vez, justo despues de analizar y ANTES de importar. Asi el
     ' batch solo pregunta al principio, una a la vez, sin duplicados ni
     ' tres dialogos al hilo.
@@ -762,7 +762,7 @@ Public Class AsistenteImportacionAccessForm
         EstablecerOcupado(True, True, seleccionados.Count)
         Dim reporte As New StringBuilder()
         Try
-            ' Escala 1.2: un solo analisis completo de la tanda, todas
+            ' Un solo analisis completo de la tanda, todas
             ' las advertencias juntas, UNA sola vez al principio, y
             ' solo entonces se pregunta. Despues de eso el batch corre
             ' en automatico -- no interrumpe a cada catalogo.
