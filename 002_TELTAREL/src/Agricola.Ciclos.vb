@@ -608,7 +608,7 @@ Partial Public Class EstadisticasAgricolaForm
         ' row link therefore reads the hidden "mes" column instead of an index.
         For Each x In cosecha.AsEnumerable().Reverse()
             t.Rows.Add(MesTxt(x.Etiqueta), CInt(x.Valor), CInt(x.Valor2), CInt(x.Valor + x.Valor2),
-                x.Valor3, Math.Round(x.Valor3 * 0.45359237@, 2), x.Etiqueta)
+                x.Valor3, Math.Round(x.Valor3 * LotesAgricolaPos.KgPorLibra, 2), x.Etiqueta)
         Next
         ligaRenglon = Function(r) ("AGR_LOTES", LigaMes(CStr(r("mes")), "rancho", r0))
         PonerTabla(t, "Cosecha por mes · " & NombreRancho)

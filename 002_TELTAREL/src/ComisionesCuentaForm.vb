@@ -44,7 +44,7 @@ Public Class ComisionesCuentaForm
             "se descuenta cuando una caja deposita aqui, sin capturar nada mas en la caja. " &
             "Las transferencias no aparecen: no generan comision. Los renglones marcados con " &
             "'no' en Capturada todavia usan la tasa de la casa (" &
-            (2.99D).ToString("N2") &
+            BancosTerminalesPos.ComisionPorcentajeDefault.ToString("N2") &
             "%): al guardarlos quedan como propios de esta cuenta." &
             If(puedeEditar, "", " SOLO LECTURA: la comision la determina el banco y solo el " &
             "encargado del sistema la modifica.")
