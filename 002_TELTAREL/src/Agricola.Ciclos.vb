@@ -89,7 +89,7 @@ Partial Public Class EstadisticasAgricolaForm
                                           .AutoSizeMode = AutoSizeMode.GrowAndShrink,
                                           .MinimumSize = New Size(0, 32), .Height = 32,
                                           .Margin = New Padding(0, 0, 6, 0)}
-            AddHandler boton.Click, Sub() IrPestana(CStr(clave))
+            AddHandler boton.Click, Sub() IrPestana(clave)
             pnlTabs.Controls.Add(boton)
         Next
         arriba.Controls.Add(pnlTabs)

@@ -334,7 +334,7 @@ Partial Public Class ConsultaComprasForm
         If grid.Columns.Contains("serie") Then grid.Columns("serie").Visible = False             ' la serie va unida en el folio_texto
         ' En la familia la columna Tipo trae el nombre del documento (Pedido, Aplicacion...); la
         ' consulta fija a un tipo no necesita repetirlo en cada renglon.
-        ConfigurarColumna(grid, "tipo", "Tipo", 170, visible:=CBool(tipoCodigoFijo Is Nothing))
+        ConfigurarColumna(grid, "tipo", "Tipo", 170, visible:=tipoCodigoFijo Is Nothing)
         If grid.Columns.Contains("folio") Then grid.Columns("folio").Visible = False             ' numero interno del bloque: todo en el folio_texto
         ConfigurarColumna(grid, "folio_texto", "Folio", 170)
         ConfigurarColumna(grid, "fecha", "Fecha", 130)
