@@ -281,7 +281,7 @@ Public Module CambiosEnVivo
                 ' match a Long 5 cell.
                 If Not fila.IsNewRow AndAlso Object.Equals(fila.Cells(0).Value, llave) Then
                     Dim columna As DataGridViewColumn =
-                        CType(grid.Columns, Global.System.Collections.IEnumerable).Cast(Of DataGridViewColumn)().
+                        grid.Columns.Cast(Of DataGridViewColumn)().
                         FirstOrDefault(Function(c) c.Visible)
                     If columna Is Nothing Then Return
                     ' This can throw, for example if validation refuses to leave the current
