@@ -363,13 +363,13 @@ Public Class CartaPorteForm
             d.ClientSize = New Size(545, y + 80)
             d.CancelButton = bCancelar
             AddHandler bGuardar.Click, Sub()
-                                           Dim error1 As String
+                                           Dim mensajeError As String
                                            Try
-                                               error1 = guardar(cajas.ToDictionary(Function(k) k.Key, Function(k) k.Value.Text.Trim()))
+                                               mensajeError = guardar(cajas.ToDictionary(Function(k) k.Key, Function(k) k.Value.Text.Trim()))
                                            Catch ex As Exception
-                                               error1 = ex.Message
+                                               mensajeError = ex.Message
                                            End Try
-                                           If String.IsNullOrEmpty(error1) Then d.DialogResult = DialogResult.OK Else aviso.Text = error1
+                                           If String.IsNullOrEmpty(mensajeError) Then d.DialogResult = DialogResult.OK Else aviso.Text = mensajeError
                                        End Sub
             TemaVisual.AplicarTema(d)
             Return d.ShowDialog(dueno) = DialogResult.OK

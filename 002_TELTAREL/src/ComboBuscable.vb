@@ -199,9 +199,9 @@ Public Module ComboBuscable
                     Refrescar(combo)
                     ' Re-picking the current item commits nothing.
                     If cambio Then
-                        Dim meth2 = GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                        If meth2 Is Nothing Then Return
-                        meth2.Invoke(combo, New Object() {EventArgs.Empty})
+                        Dim meth = GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                        If meth Is Nothing Then Return
+                        meth.Invoke(combo, New Object() {EventArgs.Empty})
                     End If
                 End If
             End If
