@@ -37,8 +37,8 @@ Partial Public Class AdelantosEmpleadosForm
         Me.Controls.Add(grupo)
 
         modNominaUi.AgregarCampoEmpleado(Me, grupo, "Empleado", 15, 30, txtEmpleado, lblEmpleado, AddressOf SeleccionarEmpleado, cboSucursal)
-        UiHelpers.AgregarCampo(grupo, "Fecha", 530, 30, dtpFecha, 115, 24, 70)
-        UiHelpers.AgregarCampo(grupo, "Cantidad", 740, 30, txtCantidad, 110, 24, 70)
+        UiHelpers.AgregarCampo(grupo, "Fecha", 530, 30, dtpFecha, 115, 24, UiHelpers.AnchoLabelCompacto)
+        UiHelpers.AgregarCampo(grupo, "Cantidad", 740, 30, txtCantidad, 110, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(grupo, "Observaciones", 15, 68, txtObservaciones, 600, 24, 100)
 
         Dim btnNuevo As New Button() With {.Text = "Nuevo", .Left = 1000, .Top = 28, .Width = 120}

@@ -57,15 +57,15 @@ Partial Public Class EstadisticasAgricolaForm
 
         Dim arriba As New Panel With {.Dock = DockStyle.Top, .Height = 196,
                                       .Padding = New Padding(12, 8, 12, 0)}
-        UiHelpers.AgregarCampo(arriba, "Rancho", 12, 10, txtRancho, 170, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(arriba, "Rancho", 12, 10, txtRancho, 170, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtRancho, "Buscar rancho (F9)",
             Function() New BuscarEnListaAgricolaForm("Rancho", TablaRanchos()),
             AddressOf ElegirRancho, Nothing)
         btnTodos.Location = New Point(txtRancho.Right + 34, 9)
         AddHandler btnTodos.Click, Sub() ElegirRancho(0)
         arriba.Controls.Add(btnTodos)
-        UiHelpers.AgregarCampo(arriba, "Desde", btnTodos.Right + 12, 10, dtpDesde, 110, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(arriba, "Hasta", dtpDesde.Right + 12, 10, dtpHasta, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(arriba, "Desde", btnTodos.Right + 12, 10, dtpDesde, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(arriba, "Hasta", dtpDesde.Right + 12, 10, dtpHasta, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' CloseUp covers a date picked from the calendar, and Leave covers a date typed by hand.
         ' Both go through Consultar's guards.
         AddHandler dtpDesde.CloseUp, Sub() Consultar()

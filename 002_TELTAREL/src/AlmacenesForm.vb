@@ -26,7 +26,7 @@ Public Class AlmacenesForm
         Height = 640
         StartPosition = FormStartPosition.CenterScreen
 
-        UiHelpers.AgregarCampo(Me, "Buscar", 20, 16, txtBuscar, 260, 24, 70)
+        UiHelpers.AgregarCampo(Me, "Buscar", 20, 16, txtBuscar, 260, 24, UiHelpers.AnchoLabelCompacto)
         grid.SetBounds(20, 50, 560, 530)
         grid.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left
         Dim datos As New GroupBox With {.Text = "Datos del almacen", .Left = 600, .Top = 44, .Width = 370, .Height = 220}

@@ -67,7 +67,7 @@ Public Class AnticipoForm
         Dim y As Integer = 30
 
         ' Renglon 1: entidad + importe.
-        UiHelpers.AgregarCampo(grpNuevo, If(esCliente, "Cliente", "Proveedor"), 16, y, cboEntidad, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpNuevo, If(esCliente, "Cliente", "Proveedor"), 16, y, cboEntidad, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboEntidad.DropDownStyle = ComboBoxStyle.DropDownList
         ' This handler is attached before the constructor calls CargarEntidades. Binding the
         ' entity list then selects the first row, which loads its advances and debt right away.
@@ -88,21 +88,21 @@ Public Class AnticipoForm
         modBusquedaRapida.AgregarBotonBusqueda(Me, cboEntidad, If(esCliente, "Buscar cliente (F9)", "Buscar proveedor (F9)"),
             Function() If(esCliente, CType(New BuscarClienteForm("", Sesion.EmpresaActivaId, False), Form), New BuscarProveedorForm("", Sesion.EmpresaActivaId, False, Nothing, False, False)),
             Sub(id) SeleccionarEntidadBuscada(id), botonAltaRapidaEntidad)
-        UiHelpers.AgregarCampo(grpNuevo, "Importe", 530, y, txtImporte, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpNuevo, "Importe", 530, y, txtImporte, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         txtImporte.TextAlign = HorizontalAlignment.Right
 
         ' Renglon 2: concepto + forma de pago.
         y += 38
-        UiHelpers.AgregarCampo(grpNuevo, "Concepto", 16, y, cboConcepto, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpNuevo, "Concepto", 16, y, cboConcepto, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboConcepto.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grpNuevo, "Forma de pago", 530, y, cboFormaPago, 180, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpNuevo, "Forma de pago", 530, y, cboFormaPago, 180, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboFormaPago.DropDownStyle = ComboBoxStyle.DropDownList
 
         ' Renglon 3: cuenta de tesoreria + descripcion. La cuenta apunta al banco o efectivo por donde entro el dinero para que el flujo de caja lo reparta a la cuenta que sea.
         y += 38
-        UiHelpers.AgregarCampo(grpNuevo, "Cuenta", 16, y, cboRepositorio, 330, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpNuevo, "Cuenta", 16, y, cboRepositorio, 330, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboRepositorio.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grpNuevo, "Detalle", 530, y, txtConcepto, 260, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpNuevo, "Detalle", 530, y, txtConcepto, 260, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         ' Renglon abajo al alto del panel: en cajero aparece un mensaje que avisa que el anticipo entra por su caja abierta y no se necesita cuenta.
         lblCaja.SetBounds(16, y + 32, 800, 20)

@@ -37,14 +37,14 @@ Public Class ArmarClaveDocumentoForm
         For Each par In TiposDocumento.LetrasModulo
             cboModulo.Items.Add(par.Item1 & " - " & par.Item2)
         Next
-        UiHelpers.AgregarCampo(grupo, "Modulo dueño", 18, 34, cboModulo, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Modulo dueño", 18, 34, cboModulo, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         ' direccion
         cboDireccion.DropDownStyle = ComboBoxStyle.DropDownList
         For Each par In TiposDocumento.Direcciones
             cboDireccion.Items.Add(par.Item1 & " - " & par.Item2)
         Next
-        UiHelpers.AgregarCampo(grupo, "Direccion", 18, 74, cboDireccion, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Direccion", 18, 74, cboDireccion, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         ' proceso
         cboProceso.DropDownStyle = ComboBoxStyle.DropDown
@@ -55,7 +55,7 @@ Public Class ArmarClaveDocumentoForm
         Next
         ' A null current process starts with an empty field.
         cboProceso.Text = If(procesoActual, "")
-        UiHelpers.AgregarCampo(grupo, "Proceso", 18, 114, cboProceso, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Proceso", 18, 114, cboProceso, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         grupo.Controls.Add(New Label() With {.Text = "Si el proceso ya existe se reusa su numero y solo cambia la variante." & Environment.NewLine &
                                                       "Si es nuevo, estrena numero de proceso dentro del modulo.",

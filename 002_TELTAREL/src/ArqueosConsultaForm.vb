@@ -38,21 +38,21 @@ Public Class ArqueosConsultaForm
     Private Sub ConstruirPestanaCajas(pagina As TabPage)
         Dim gbFiltro As New GroupBox With {.Text = "Filtro", .Left = 12, .Top = 10, .Width = 1420, .Height = 80, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         pagina.Controls.Add(gbFiltro)
-        UiHelpers.AgregarCampo(gbFiltro, "Sucursal", 15, 30, cboSucursalCaja, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Sucursal", 15, 30, cboSucursalCaja, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboSucursalCaja.DropDownStyle = ComboBoxStyle.DropDownList
         ' CargarCombos setting SelectedIndex = 0 also raises this event. On startup the register
         ' and cashier lists can therefore be filled here as well as by the explicit call at the
         ' end of CargarCombos.
         AddHandler cboSucursalCaja.SelectedIndexChanged, Sub() CargarCajasYCajeros()
-        UiHelpers.AgregarCampo(gbFiltro, "Caja", 330, 30, cboCaja, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Caja", 330, 30, cboCaja, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboCaja.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(gbFiltro, "Cajero", 620, 30, cboCajero, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Cajero", 620, 30, cboCajero, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboCajero.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(gbFiltro, "Desde", 930, 30, dtpDesdeCaja, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Desde", 930, 30, dtpDesdeCaja, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' The default range is the last 30 days for registers and 90 days for accounts and
         ' cashiers.
         dtpDesdeCaja.Value = Date.Today.AddDays(-30)
-        UiHelpers.AgregarCampo(gbFiltro, "Hasta", 1130, 30, dtpHastaCaja, 100, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Hasta", 1130, 30, dtpHastaCaja, 100, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHastaCaja.Value = Date.Today
 
         Dim btnBuscar As New Button With {.Text = "Buscar", .Left = 1310, .Top = 27, .Width = 95, .Height = 28, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
@@ -109,11 +109,11 @@ Public Class ArqueosConsultaForm
     Private Sub ConstruirPestanaCuentas(pagina As TabPage)
         Dim gbFiltro As New GroupBox With {.Text = "Filtro", .Left = 12, .Top = 10, .Width = 1420, .Height = 80, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         pagina.Controls.Add(gbFiltro)
-        UiHelpers.AgregarCampo(gbFiltro, "Cuenta", 15, 30, cboRepositorio, 380, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Cuenta", 15, 30, cboRepositorio, 380, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboRepositorio.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(gbFiltro, "Desde", 500, 30, dtpDesdeTes, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Desde", 500, 30, dtpDesdeTes, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpDesdeTes.Value = Date.Today.AddDays(-90)
-        UiHelpers.AgregarCampo(gbFiltro, "Hasta", 700, 30, dtpHastaTes, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Hasta", 700, 30, dtpHastaTes, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHastaTes.Value = Date.Today
 
         Dim btnBuscar As New Button With {.Text = "Buscar", .Left = 1310, .Top = 27, .Width = 95, .Height = 28, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
@@ -174,11 +174,11 @@ Public Class ArqueosConsultaForm
     Private Sub ConstruirPestanaCajeros(pagina As TabPage)
         Dim gbFiltro As New GroupBox With {.Text = "Filtro", .Left = 12, .Top = 10, .Width = 1420, .Height = 80, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         pagina.Controls.Add(gbFiltro)
-        UiHelpers.AgregarCampo(gbFiltro, "Sucursal", 15, 30, cboSucursalCajero, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Sucursal", 15, 30, cboSucursalCajero, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboSucursalCajero.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(gbFiltro, "Desde", 330, 30, dtpDesdeCajero, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Desde", 330, 30, dtpDesdeCajero, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpDesdeCajero.Value = Date.Today.AddDays(-90)
-        UiHelpers.AgregarCampo(gbFiltro, "Hasta", 530, 30, dtpHastaCajero, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltro, "Hasta", 530, 30, dtpHastaCajero, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHastaCajero.Value = Date.Today
 
         Dim btnBuscar As New Button With {.Text = "Buscar", .Left = 1310, .Top = 27, .Width = 95, .Height = 28, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}

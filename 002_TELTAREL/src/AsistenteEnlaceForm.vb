@@ -56,24 +56,24 @@ Public Class AsistenteEnlaceForm
         Dim grpOrigen As New GroupBox() With {.Text = "1. Qué documento dispara el enlace", .Left = 16, .Top = 12, .Width = 1070, .Height = 150, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(grpOrigen)
         selEmpresaOrigen.Colocar(Me, grpOrigen, "Empresa", 16, 32, 350, 95)
-        UiHelpers.AgregarCampo(grpOrigen, "Documento", 16, 68, cboTipoOrigen, 380, 24, 95)
-        UiHelpers.AgregarCampo(grpOrigen, "Al cliente", 520, 32, cboContraparteOrigen, 380, 24, 95)
+        UiHelpers.AgregarCampo(grpOrigen, "Documento", 16, 68, cboTipoOrigen, 380, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(grpOrigen, "Al cliente", 520, 32, cboContraparteOrigen, 380, 24, UiHelpers.AnchoLabelEstandar)
         grpOrigen.Controls.Add(New Label() With {.Text = "Vacío = cualquier cliente dispara la regla. Con un cliente, sólo los documentos que van a él.", .Left = 525, .Top = 70, .Width = 500, .ForeColor = Color.DimGray})
 
         grpGenera = New GroupBox() With {.Text = "2. Qué se genera del otro lado", .Left = 16, .Top = 172, .Width = 1070, .Height = 190, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(grpGenera)
         selEmpresaDestino.Colocar(Me, grpGenera, "Empresa", 16, 32, 350, 95)
-        UiHelpers.AgregarCampo(grpGenera, "Documento", 16, 68, cboTipoDestino, 380, 24, 95)
-        UiHelpers.AgregarCampo(grpGenera, "Almacen", 16, 104, cboAlmacenDestino, 380, 24, 95)
-        UiHelpers.AgregarCampo(grpGenera, "Otra empresa", 16, 140, cboOtraEmpresa, 380, 24, 95)
-        UiHelpers.AgregarCampo(grpGenera, "A nombre de", 520, 32, cboContraparteDestino, 380, 24, 95)
-        UiHelpers.AgregarCampo(grpGenera, "Modo", 520, 68, cboModo, 380, 24, 95)
+        UiHelpers.AgregarCampo(grpGenera, "Documento", 16, 68, cboTipoDestino, 380, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(grpGenera, "Almacen", 16, 104, cboAlmacenDestino, 380, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(grpGenera, "Otra empresa", 16, 140, cboOtraEmpresa, 380, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(grpGenera, "A nombre de", 520, 32, cboContraparteDestino, 380, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(grpGenera, "Modo", 520, 68, cboModo, 380, 24, UiHelpers.AnchoLabelEstandar)
         grpGenera.Controls.Add(New Label() With {.Text = "Almacén vacío = el primero de la empresa destino.", .Left = 520, .Top = 106, .Width = 400, .ForeColor = Color.DimGray})
         grpGenera.Controls.Add(New Label() With {.Name = "lblOtraEmpresaNota", .Text = "Una empresa de OTRO esquema de esta instalación (traspasos entre empresas).", .Left = 520, .Top = 142, .Width = 520, .ForeColor = Color.DimGray})
 
         Dim grpRegla As New GroupBox() With {.Text = "3. La regla, en palabras", .Left = 16, .Top = 372, .Width = 1070, .Height = 190, .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(grpRegla)
-        UiHelpers.AgregarCampo(grpRegla, "Nombre", 16, 30, txtNombre, 380, 24, 95)
+        UiHelpers.AgregarCampo(grpRegla, "Nombre", 16, 30, txtNombre, 380, 24, UiHelpers.AnchoLabelEstandar)
         lblFrase.SetBounds(16, 66, 1030, 60)
         grpRegla.Controls.Add(lblFrase)
         lblAviso.SetBounds(16, 128, 1030, 44)

@@ -24,14 +24,14 @@ Partial Public Class AuditoriaDineroForm
         gbConsulta.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(gbConsulta)
 
-        UiHelpers.AgregarCampo(gbConsulta, "Desde", 20, 32, dtpDesde, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbConsulta, "Desde", 20, 32, dtpDesde, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' The default range runs from one month ago to today.
         dtpDesde.Value = Date.Today.AddMonths(-1)
 
-        UiHelpers.AgregarCampo(gbConsulta, "Hasta", 240, 32, dtpHasta, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbConsulta, "Hasta", 240, 32, dtpHasta, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHasta.Value = Date.Today
 
-        UiHelpers.AgregarCampo(gbConsulta, "Tabla", 460, 32, cboTabla, 225, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(gbConsulta, "Tabla", 460, 32, cboTabla, 225, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboTabla.DropDownStyle = ComboBoxStyle.DropDownList
 
         Dim btnConsultar As New Button With {.Text = "Consultar", .Left = 800, .Top = 30, .Width = 130, .Height = 30}

@@ -35,7 +35,7 @@ Public Class AuditoriaExistenciasForm
         Dim gbFiltros As New GroupBox With {.Text = "Que revisar", .Left = 16, .Top = 12, .Width = 1450, .Height = 96}
         gbFiltros.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(gbFiltros)
-        UiHelpers.AgregarCampo(gbFiltros, "Almacen", 20, 32, cboAlmacen, 320, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(gbFiltros, "Almacen", 20, 32, cboAlmacen, 320, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboAlmacen.DropDownStyle = ComboBoxStyle.DropDownList
         chkSinKardex.Location = New Point(480, 36)
         gbFiltros.Controls.Add(chkSinKardex)
@@ -83,7 +83,7 @@ Public Class AuditoriaExistenciasForm
         Dim gbRec As New GroupBox With {.Text = "Recomponer el saldo dejando el ajuste que lo justifica", .Left = 16, .Top = 774, .Width = 1450, .Height = 74}
         gbRec.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(gbRec)
-        UiHelpers.AgregarCampo(gbRec, "Motivo", 20, 30, txtMotivo, 900, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(gbRec, "Motivo", 20, 30, txtMotivo, 900, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         txtMotivo.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         btnRecomponer.Location = New Point(1240, 26)
         btnRecomponer.Anchor = AnchorStyles.Top Or AnchorStyles.Right

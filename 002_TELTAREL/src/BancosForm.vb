@@ -24,10 +24,10 @@ Partial Public Class BancosForm
         Controls.Add(txtId)
         Dim grp As New GroupBox() With {.Text = "Banco", .Left = 20, .Top = 15, .Width = 940, .Height = 145, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(grp)
-        UiHelpers.AgregarCampo(grp, "Clave SAT", 20, 30, txtClave, 80, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp, "Clave SAT", 20, 30, txtClave, 80, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         txtClave.MaxLength = 5
-        UiHelpers.AgregarCampo(grp, "Nombre", 20, 68, txtNombre, 280, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(grp, "Razon social", 430, 68, txtRazonSocial, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp, "Nombre", 20, 68, txtNombre, 280, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(grp, "Razon social", 430, 68, txtRazonSocial, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         chkActivo.SetBounds(20, 106, 100, 24) : grp.Controls.Add(chkActivo)
         Dim btnNuevo As New Button() With {.Text = "Nuevo", .Left = 700, .Top = 28, .Width = 110}
         Dim btnGuardar As New Button() With {.Text = "Guardar", .Left = 820, .Top = 28, .Width = 110}

@@ -43,7 +43,7 @@ Public Class BasculaServidorForm
         ' Editable so a port not reported by the server can be typed. For that reason
         ' PuertoElegido reads Text, not SelectedItem.
         cboPuerto.DropDownStyle = ComboBoxStyle.DropDown
-        UiHelpers.AgregarCampo(pnlPuerto, "Puerto", 20, 30, cboPuerto, 220, 24, 95)
+        UiHelpers.AgregarCampo(pnlPuerto, "Puerto", 20, 30, cboPuerto, 220, 24, UiHelpers.AnchoLabelEstandar)
         Dim btnRefrescarPuertos As New Button With {.Text = ChrW(&H21BB), .Left = 400, .Top = 27, .Width = 34, .Height = 28}
         pnlPuerto.Controls.Add(btnRefrescarPuertos)
         ' Refresh reloads the ports and settings only. The register list stays as it is because
@@ -54,16 +54,16 @@ Public Class BasculaServidorForm
         ' list leaves the current selection unchanged.
         cboBaudRate.Items.AddRange(New Object() {"1200", "2400", "4800", "9600", "19200"})
         cboBaudRate.SelectedItem = "9600"
-        UiHelpers.AgregarCampo(pnlPuerto, "Velocidad (baud)", 20, 68, cboBaudRate, 220, 24, 95)
+        UiHelpers.AgregarCampo(pnlPuerto, "Velocidad (baud)", 20, 68, cboBaudRate, 220, 24, UiHelpers.AnchoLabelEstandar)
         cboProtocolo.DropDownStyle = ComboBoxStyle.DropDownList
         cboProtocolo.Items.AddRange(New Object() {"Torrey", "Rhino"})
         cboProtocolo.SelectedIndex = 0
-        UiHelpers.AgregarCampo(pnlPuerto, "Marca / protocolo", 20, 106, cboProtocolo, 220, 24, 95)
+        UiHelpers.AgregarCampo(pnlPuerto, "Marca / protocolo", 20, 106, cboProtocolo, 220, 24, UiHelpers.AnchoLabelEstandar)
 
         Dim pnlCaja As New GroupBox With {.Text = "De que caja es", .Left = 20, .Top = 225, .Width = 560, .Height = 80}
         Controls.Add(pnlCaja)
         cboCaja.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(pnlCaja, "Caja", 20, 30, cboCaja, 320, 24, 95)
+        UiHelpers.AgregarCampo(pnlCaja, "Caja", 20, 30, cboCaja, 320, 24, UiHelpers.AnchoLabelEstandar)
 
         Dim btnGuardar As New Button With {.Text = "Guardar y pesar", .Left = 20, .Top = 315, .Width = 180, .Height = 34}
         btnGuardar.BackColor = Color.FromArgb(39, 174, 96)

@@ -73,7 +73,7 @@ Public Class BonificacionForm
 
         Dim y As Integer = 30
 
-        AgregarCampo(grpDatos, If(esCliente, "Cliente", "Proveedor"), 16, y, cboEntidad, 340, 24, 95)
+        AgregarCampo(grpDatos, If(esCliente, "Cliente", "Proveedor"), 16, y, cboEntidad, 340, 24, UiHelpers.AnchoLabelEstandar)
         cboEntidad.DropDownStyle = ComboBoxStyle.DropDownList
         AddHandler cboEntidad.SelectedIndexChanged, Sub() RecargarDeuda()
 
@@ -95,20 +95,20 @@ Public Class BonificacionForm
                              AddressOf SeleccionarEntidadBuscada,
                              btnEntidad)
 
-        AgregarCampo(grpDatos, "Documento", 525, y, txtFolio, 150, 24, 95)
+        AgregarCampo(grpDatos, "Documento", 525, y, txtFolio, 150, 24, UiHelpers.AnchoLabelEstandar)
         AgregarBotonBusquedaDocumento(Me, txtFolio, "Buscar documento a bonificar (F9)",
                                       Function() New BuscarDocumentoForm(If(esCliente, "VENTAS", "COMPRAS"), txtFolio.Text, Nothing),
                                       AddressOf SeleccionarDocumento, Nothing)
 
-        AgregarCampo(grpDatos, "Importe", 815, y, txtImporte, 120, 24, 70)
+        AgregarCampo(grpDatos, "Importe", 815, y, txtImporte, 120, 24, UiHelpers.AnchoLabelCompacto)
         txtImporte.TextAlign = HorizontalAlignment.Right
 
         y += 38
 
         ' Concepto: del catalogo + detalle libre.
-        AgregarCampo(grpDatos, "Concepto", 16, y, cboConcepto, 340, 24, 95)
+        AgregarCampo(grpDatos, "Concepto", 16, y, cboConcepto, 340, 24, UiHelpers.AnchoLabelEstandar)
         cboConcepto.DropDownStyle = ComboBoxStyle.DropDownList
-        AgregarCampo(grpDatos, "Detalle", 500, y, txtConcepto, 400, 24, 70)
+        AgregarCampo(grpDatos, "Detalle", 500, y, txtConcepto, 400, 24, UiHelpers.AnchoLabelCompacto)
 
         Dim btnRegistrar As New Button() With {.Text = "Registrar bonificacion", .Width = 190, .Height = 32}
         btnRegistrar.Location = New Point(grpDatos.Width - 210, 30)

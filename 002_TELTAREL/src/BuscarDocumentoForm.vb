@@ -66,7 +66,7 @@ Public Class BuscarDocumentoForm
         grpFiltro.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(grpFiltro)
 
-        AgregarCampo(grpFiltro, "Texto", 16, 32, txtFiltro, 520, 24, 70, Nothing)
+        AgregarCampo(grpFiltro, "Texto", 16, 32, txtFiltro, 520, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' Enter is an input key of the filter box, so the accept button does not take it first.
         AddHandler txtFiltro.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtFiltro.KeyDown, Sub(s, e)

@@ -28,7 +28,7 @@ Partial Public Class BuscarDocumentoMuestraForm
         Size = New Size(900, 560)
         MinimumSize = New Size(700, 400)
 
-        UiHelpers.AgregarCampo(Me, "Buscar", 12, 14, txtFiltro, 400, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(Me, "Buscar", 12, 14, txtFiltro, 400, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         grid.SetBounds(12, 46, 860, 440)
         grid.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right

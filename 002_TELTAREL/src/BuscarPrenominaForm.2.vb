@@ -39,7 +39,7 @@ Public Class BuscarPrenominaForm
     End Sub
 
     Private Sub Construir()
-        UiHelpers.AgregarCampo(Me, "Sucursal", 20, 17, cboSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(Me, "Sucursal", 20, 17, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboSucursal, True)
 
         UiHelpers.AgregarCampo(Me, "Desde", 360, 17, dtpDesde, 115, 24, 50, Nothing)

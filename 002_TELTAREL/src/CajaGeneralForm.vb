@@ -31,7 +31,7 @@ Public Class CajaGeneralForm
     Private Sub Construir()
         Dim gFiltros As New GroupBox() With {.Text = "Que se esta viendo", .Left = 20, .Top = 15, .Width = 700, .Height = 90, .Anchor = AnchorStyles.Top Or AnchorStyles.Left}
         Controls.Add(gFiltros)
-        UiHelpers.AgregarCampo(gFiltros, "Sucursal", 20, 30, cboSucursal, 250, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gFiltros, "Sucursal", 20, 30, cboSucursal, 250, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
         ' Changing the branch searches right away. Date changes take effect only through the
         ' button.

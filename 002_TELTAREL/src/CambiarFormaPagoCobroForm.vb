@@ -35,10 +35,10 @@ Public Class CambiarFormaPagoCobroForm
         lblCobro.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(lblCobro)
 
-        UiHelpers.AgregarCampo(Me, "Forma de pago", 16, 64, cboForma, 360, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(Me, "A la cuenta", 16, 96, cboDestino, 360, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(Me, "Referencia", 16, 128, txtReferencia, 360, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(Me, "Motivo", 16, 160, txtMotivo, 360, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(Me, "Forma de pago", 16, 64, cboForma, 360, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(Me, "A la cuenta", 16, 96, cboDestino, 360, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(Me, "Referencia", 16, 128, txtReferencia, 360, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(Me, "Motivo", 16, 160, txtMotivo, 360, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         btnCambiar.Text = "Cambiar a esta cuenta"
         btnCambiar.Location = New Point(16, 214)
         btnCambiar.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left

@@ -48,7 +48,7 @@ Public Class CandadosForm
         ' grid when the form is resized afterwards.
         Dim ancho = ClientSize.Width - 40
 
-        UiHelpers.AgregarCampo(Me, "Sucursal", 20, 20, cboSucursal, 280, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(Me, "Sucursal", 20, 20, cboSucursal, 280, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
         AddHandler cboSucursal.SelectedIndexChanged, Sub()
                                                          ' Selection changes made while the branch list is

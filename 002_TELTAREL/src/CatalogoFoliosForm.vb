@@ -18,7 +18,7 @@ Public Class CatalogoFoliosForm
         Dim filtros As New GroupBox() With {.Text = "Filtros", .Left = 15, .Top = 12, .Width = ClientSize.Width - 30, .Height = 96, .Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right}
         Controls.Add(filtros)
         Dim lblBuscar As Label = Nothing
-        UiHelpers.AgregarCampo(filtros, "Buscar", 15, 30, txtFiltro, 460, 24, 95, lblBuscar)
+        UiHelpers.AgregarCampo(filtros, "Buscar", 15, 30, txtFiltro, 460, 24, UiHelpers.AnchoLabelEstandar, lblBuscar)
         modBusquedaDinamica.Vincular(txtFiltro, grid, AddressOf Buscar)
         filtros.Controls.Add(New Label() With {.Text = "Busca por serie, clave o nombre del tipo, sucursal o caja.", .Left = 18, .Top = 66, .Width = 480, .ForeColor = Drawing.Color.Gray, .Font = New Drawing.Font(Font.FontFamily, 8)})
         lblConteo.Left = 520 : lblConteo.Top = 66 : lblConteo.Width = 300

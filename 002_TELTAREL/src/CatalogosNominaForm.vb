@@ -215,7 +215,7 @@ Public Class CatalogosNominaForm
     Private Sub ConstruirFestivos(tab As TabPage)
         Dim pnl As New GroupBox() With {.Text = "Dia festivo", .Left = 15, .Top = 10, .Width = 1180, .Height = 80, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(pnl)
-        UiHelpers.AgregarCampo(pnl, "Fecha", 15, 32, dtpFestivo, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Fecha", 15, 32, dtpFestivo, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(pnl, "Descripcion", 250, 32, txtFestivoDesc, 320, 24, 90, Nothing)
         Dim btnAdd As New Button() With {.Text = "Agregar", .Left = 780, .Top = 30, .Width = 110}
         Dim btnQuitar As New Button() With {.Text = "Quitar", .Left = 900, .Top = 30, .Width = 110}
@@ -282,7 +282,7 @@ Public Class CatalogosNominaForm
         tab.Controls.Add(txtVariableId)
         Dim pnl As New GroupBox() With {.Text = "Variable", .Left = 15, .Top = 10, .Width = 1180, .Height = 80, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(pnl)
-        UiHelpers.AgregarCampo(pnl, "Nombre", 15, 32, txtVariableNombre, 180, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Nombre", 15, 32, txtVariableNombre, 180, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(pnl, "Descripcion", 300, 32, txtVariableDesc, 220, 24, 90, Nothing)
         UiHelpers.AgregarCampo(pnl, "Tipo", 625, 32, cboVariableTipo, 110, 24, 40, Nothing)
         cboVariableTipo.Items.AddRange(New Object() {"NUMERO", "TEXTO", "FECHA"})
@@ -346,7 +346,7 @@ Public Class CatalogosNominaForm
         tab.Controls.Add(pnl)
         modNominaUi.AgregarCampoEmpleado(Me, pnl, "Empleado", 15, 32, txtJefeEmpleado, lblJefeEmpleado,
             AddressOf SeleccionarJefe, Nothing)
-        UiHelpers.AgregarCampo(pnl, "Sucursal", 530, 32, cboJefeSucursal, 240, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Sucursal", 530, 32, cboJefeSucursal, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' False is passed through unchanged; GuardarJefe rejects a selected id of 0 or less.
         modNominaUi.PoblarComboSucursales(cboJefeSucursal, False)
         Dim btnGuardar As New Button() With {.Text = "Marcar jefe", .Left = 850, .Top = 30, .Width = 120}

@@ -36,14 +36,14 @@ Public Class CentrosTrabajoForm
         ' inserts.
         txtId.Visible = False
         Controls.Add(txtId)
-        UiHelpers.AgregarCampo(Me, "Codigo", 25, 25, txtCodigo, 150, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(Me, "Nombre", 300, 25, txtNombre, 300, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(Me, "Tipo", 25, 62, cboTipo, 150, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(Me, "Codigo", 25, 25, txtCodigo, 150, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(Me, "Nombre", 300, 25, txtNombre, 300, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(Me, "Tipo", 25, 62, cboTipo, 150, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboTipo.DropDownStyle = ComboBoxStyle.DropDownList
         cboTipo.Items.AddRange(New Object() {"MAQUINA", "MANO_OBRA"})
-        UiHelpers.AgregarCampo(Me, "Costo x hora", 300, 62, txtCostoHora, 150, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(Me, "Costo x hora", 300, 62, txtCostoHora, 150, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         txtCostoHora.TextAlign = HorizontalAlignment.Right
-        UiHelpers.AgregarCampo(Me, "Descripcion", 25, 99, txtDescripcion, 575, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(Me, "Descripcion", 25, 99, txtDescripcion, 575, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         chkActivo.SetBounds(25, 136, 120, 24)
         Controls.Add(chkActivo)
 

@@ -45,14 +45,14 @@ Partial Public Class ChoferesForm
         Me.txtId.Visible = False
         Me.Controls.Add(Me.txtId)
 
-        UiHelpers.AgregarCampo(Me, "Codigo", 25, 25, Me.txtCodigo, 130, 24, 95)
-        UiHelpers.AgregarCampo(Me, "Nombre", 270, 25, Me.txtNombre, 300, 24, 95)
+        UiHelpers.AgregarCampo(Me, "Codigo", 25, 25, Me.txtCodigo, 130, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(Me, "Nombre", 270, 25, Me.txtNombre, 300, 24, UiHelpers.AnchoLabelEstandar)
 
-        UiHelpers.AgregarCampo(Me, "Telefono", 25, 62, Me.txtTelefono, 140, 24, 95)
+        UiHelpers.AgregarCampo(Me, "Telefono", 25, 62, Me.txtTelefono, 140, 24, UiHelpers.AnchoLabelEstandar)
         UiHelpers.AgregarCampo(Me, "No. licencia", 270, 62, Me.txtLicenciaNumero, 200, 24, 90)
         UiHelpers.AgregarCampo(Me, "Vigencia licencia", 570, 62, Me.dtpLicenciaVigencia, 140, 24, 120)
 
-        UiHelpers.AgregarCampo(Me, "RFC", 25, 99, Me.txtRfc, 140, 24, 95)
+        UiHelpers.AgregarCampo(Me, "RFC", 25, 99, Me.txtRfc, 140, 24, UiHelpers.AnchoLabelEstandar)
         UiHelpers.AgregarCampo(Me, "Tipo de figura", 270, 99, Me.cboTipoFigura, 220, 24, 90)
         ' DropDownList blocks free text, so SelectedValue can only come from the bound figure
         ' table.

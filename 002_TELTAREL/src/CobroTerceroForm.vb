@@ -128,12 +128,12 @@ Public Class CobroTerceroForm
         pie.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         Me.Controls.Add(pie)
 
-        UiHelpers.AgregarCampo(pie, "Importe", 14, 30, txtImporte, 180, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(pie, "Importe", 14, 30, txtImporte, 180, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         ' Cuadro de captura del importe alto y fuerte, para que se vea y se escriba de corrido.
         txtImporte.Height = 34
         Dim x = 330
         If Not esProveedor Then
-            UiHelpers.AgregarCampo(pie, "Forma de pago", x, 28, cboFormaPago, 220, 24, 95, Nothing)
+            UiHelpers.AgregarCampo(pie, "Forma de pago", x, 28, cboFormaPago, 220, 24, UiHelpers.AnchoLabelEstandar, Nothing)
             AddHandler cboFormaPago.SelectedIndexChanged, Sub() AlternarRepositorio()
             Dim btnFormaNueva = modAltaRapidaCombo.CrearBotonAltaRapida("Agregar forma de pago nueva")
             btnFormaNueva.Location = New Point(cboFormaPago.Right + 4, cboFormaPago.Top)
@@ -145,7 +145,7 @@ Public Class CobroTerceroForm
         ' Suppliers have no payment-method row, so the repository takes the top row; customers get
         ' it on the second row.
         Dim y = If(esProveedor, 28, 66)
-        UiHelpers.AgregarCampo(pie, If(esProveedor, "Sale de", "Entra a"), x, y, cboRepositorio, 240, 24, 95, lblRepositorio)
+        UiHelpers.AgregarCampo(pie, If(esProveedor, "Sale de", "Entra a"), x, y, cboRepositorio, 240, 24, UiHelpers.AnchoLabelEstandar, lblRepositorio)
         btnNuevoRepositorio = modAltaRapidaCombo.CrearBotonAltaRapida("Agregar repositorio financiero nuevo")
         btnNuevoRepositorio.Location = New Point(cboRepositorio.Right + 4, cboRepositorio.Top)
         btnNuevoRepositorio.Size = New Size(26, cboRepositorio.Height)
@@ -154,7 +154,7 @@ Public Class CobroTerceroForm
                                               Function() New RepositoriosFinancierosForm(), AddressOf CargarRepositorios)
         AddHandler cboRepositorio.SelectedIndexChanged, Sub() PintarBotones()
 
-        UiHelpers.AgregarCampo(pie, If(esProveedor, "Concepto", "Referencia"), 14, 84, txtReferencia, 200, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(pie, If(esProveedor, "Concepto", "Referencia"), 14, 84, txtReferencia, 200, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         btnRegistrar.Text = If(esProveedor, "Registrar pago", "Registrar cobro")
         btnRegistrar.Width = 240

@@ -18,7 +18,7 @@ Partial Public Class CobrosTerminalForm
     Private Sub Construir()
         Dim grupoRevisar As New GroupBox() With {.Text = "Que revisar", .Left = 20, .Top = 15, .Width = 640, .Height = 100}
         Controls.Add(grupoRevisar)
-        UiHelpers.AgregarCampo(grupoRevisar, "Ultimos", 20, 32, cboDias, 160, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupoRevisar, "Ultimos", 20, 32, cboDias, 160, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboDias.Items.AddRange(New Object() {"1 dia", "7 dias", "30 dias", "90 dias"})
         ' The default is set before the handler is attached, so it does not trigger a load. The
         ' constructor loads once after building.
@@ -30,7 +30,7 @@ Partial Public Class CobrosTerminalForm
 
         Dim grupoAmarrar As New GroupBox() With {.Text = "Amarrar el cobro elegido a su venta", .Left = 680, .Top = 15, .Width = 780, .Height = 100, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(grupoAmarrar)
-        UiHelpers.AgregarCampo(grupoAmarrar, "Venta", 20, 32, txtDocumento, 150, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupoAmarrar, "Venta", 20, 32, txtDocumento, 150, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         modBusquedaRapida.AgregarBotonBusquedaDocumento(Me, txtDocumento, "Buscar la venta que cobro este dinero (F9)", Function() New BuscarDocumentoForm("VENTAS", txtDocumento.Text, Nothing), Sub(id As Long) txtDocumento.Text = id.ToString(), Nothing)
         Dim btnAmarrar As New Button() With {.Text = "Amarrar", .Left = 320, .Top = 29, .Width = 120, .Height = 28}
         grupoAmarrar.Controls.Add(btnAmarrar)

@@ -24,10 +24,10 @@ Public Class ConceptosDeEmpleadoForm
     Private Sub Construir()
         Dim gb As New GroupBox() With {.Text = "Asignar concepto", .Left = 15, .Top = 10, .Width = 950, .Height = 110, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(gb)
-        UiHelpers.AgregarCampo(gb, "Concepto", 15, 30, cboConcepto, 300, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(gb, "Valor propio", 440, 30, txtValor, 110, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(gb, "Desde", 15, 70, dtpInicio, 120, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gb, "Hasta", 230, 70, dtpFin, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gb, "Concepto", 15, 30, cboConcepto, 300, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(gb, "Valor propio", 440, 30, txtValor, 110, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(gb, "Desde", 15, 70, dtpInicio, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gb, "Hasta", 230, 70, dtpFin, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         chkActivo.SetBounds(440, 70, 90, 24) : gb.Controls.Add(chkActivo)
 
         Dim btnAsignar As New Button() With {.Text = "Asignar", .Left = 700, .Top = 28, .Width = 110}

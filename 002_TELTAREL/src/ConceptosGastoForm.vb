@@ -47,7 +47,7 @@ Public Class ConceptosGastoForm
         Height = 620
         StartPosition = FormStartPosition.CenterScreen
 
-        UiHelpers.AgregarCampo(Me, "Buscar", 20, 16, txtBuscar, 260, 24, 70)
+        UiHelpers.AgregarCampo(Me, "Buscar", 20, 16, txtBuscar, 260, 24, UiHelpers.AnchoLabelCompacto)
         grid.SetBounds(20, 50, 600, 520)
         grid.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left
         Dim datos As New GroupBox With {.Text = "Datos del concepto", .Left = 640, .Top = 44, .Width = 380, .Height = 300}

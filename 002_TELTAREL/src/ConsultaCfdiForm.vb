@@ -34,16 +34,16 @@ Partial Public Class ConsultaCfdiForm
         ' El rango arranca en el primer día del mes y llega a hoy.
         dtpDesde.Value = New Date(Date.Today.Year, Date.Today.Month, 1)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(gbTicket, "Desde", 12, 26, dtpDesde, 120, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbTicket, "Hasta", 250, 26, dtpHasta, 120, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbTicket, "Sucursal", 12, 62, cboSucursal, 150, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbTicket, "Caja", 252, 62, cboCaja, 100, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbTicket, "Desde", 12, 26, dtpDesde, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbTicket, "Hasta", 250, 26, dtpHasta, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbTicket, "Sucursal", 12, 62, cboSucursal, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbTicket, "Caja", 252, 62, cboCaja, 100, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboEstado.Items.Add("(todos)")
         For Each est In PanelFacturasPos.Estados
             cboEstado.Items.Add(PanelFacturasPos.EstadoLegible(est))
         Next
         cboEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(gbTicket, "Estado", 472, 62, cboEstado, 140, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbTicket, "Estado", 472, 62, cboEstado, 140, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         AddHandler dtpDesde.ValueChanged, Sub() Cargar()
         AddHandler dtpHasta.ValueChanged, Sub() Cargar()
         AddHandler cboSucursal.SelectedIndexChanged, Sub()
@@ -64,7 +64,7 @@ Partial Public Class ConsultaCfdiForm
         ' Index 0 is "Tickets" and index 1 is "Cobros". Cargar sends SelectedIndex = 1 as the
         ' "cobros" flag, so the item order matters.
         cboVista.SelectedIndex = 0
-        UiHelpers.AgregarCampo(gbTicket, "Ver", 472, 26, cboVista, 140, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbTicket, "Ver", 472, 26, cboVista, 140, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         AddHandler cboVista.SelectedIndexChanged, Sub()
                                                       ' Cobros ignore "sin factura pedida", so the box is
                                                       ' greyed out outside the Tickets view. Its checked

@@ -60,7 +60,7 @@ Public Class ConsultaChecadasForm
         tab.Controls.Add(fil)
         UiHelpers.AgregarCampo(fil, "Del", 15, 30, dtpDesde, 115, 24, 35)
         UiHelpers.AgregarCampo(fil, "Al", 185, 30, dtpHasta, 115, 24, 30)
-        UiHelpers.AgregarCampo(fil, "Sucursal", 350, 30, cboSucursal, 220, 24, 70)
+        UiHelpers.AgregarCampo(fil, "Sucursal", 350, 30, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto)
         ' The range starts seven days back, and dtpHasta keeps the picker's default of today.
         dtpDesde.Value = Date.Today.AddDays(-7)
         modNominaUi.AgregarCampoEmpleado(Me, fil, "Empleado", 15, 68, txtEmpleado, lblEmpleado,
@@ -91,7 +91,7 @@ Public Class ConsultaChecadasForm
         modNominaUi.AgregarCampoEmpleado(Me, manual, "Empleado", 15, 32, txtEmpleadoManual, lblEmpleadoManual,
                                          Sub(id) SeleccionarManual(id), Nothing)
         lblEmpleadoManual.Width = 190
-        UiHelpers.AgregarCampo(manual, "Fecha", 440, 32, dtpFechaManual, 115, 24, 70)
+        UiHelpers.AgregarCampo(manual, "Fecha", 440, 32, dtpFechaManual, 115, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(manual, "Hora", 650, 32, dtpHoraManual, 90, 24, 45)
         UiHelpers.AgregarCampo(manual, "Marca", 795, 32, cboTipoMarca, 110, 24, 50)
         ' The item order is the value sent: CapturarManual passes SelectedIndex as the mark type,
@@ -130,7 +130,7 @@ Public Class ConsultaChecadasForm
         tab.Controls.Add(fil)
         UiHelpers.AgregarCampo(fil, "Del", 15, 28, dtpApDesde, 115, 24, 35)
         UiHelpers.AgregarCampo(fil, "Al", 185, 28, dtpApHasta, 115, 24, 30)
-        UiHelpers.AgregarCampo(fil, "Sucursal", 350, 28, cboSucursalApertura, 220, 24, 70)
+        UiHelpers.AgregarCampo(fil, "Sucursal", 350, 28, cboSucursalApertura, 220, 24, UiHelpers.AnchoLabelCompacto)
         ' The openings view looks fifteen days back by default.
         dtpApDesde.Value = Date.Today.AddDays(-15)
 

@@ -72,7 +72,7 @@ Partial Public Class ConsultaComprasForm
         Controls.Add(grpAcciones)
 
         Dim y = 30
-        UiHelpers.AgregarCampo(grpFiltros, "Folio", 16, y, txtFolio, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Folio", 16, y, txtFolio, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' Enter en el folio busca, como el buscar documento estilo Torvitia: teclear el folio y dar
         ' Enter no tiene por que obligar a usar el boton.
         AddHandler txtFolio.KeyDown, Sub(s, e)
@@ -88,11 +88,11 @@ Partial Public Class ConsultaComprasForm
         ' Y el folio tambien tiene boton: el lupa (F9), como el buscar documento estilo Torvitia,
         ' limitado al tipo de documento al que esta amarrada la consulta.
         WirearBusquedaFolio()
-        UiHelpers.AgregarCampo(grpFiltros, "Tipo", 260, y, cboTipo, 250, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Tipo", 260, y, cboTipo, 250, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboTipo.DropDownStyle = ComboBoxStyle.DropDownList
         ' El proveedor se elige con el lupa (boton de busqueda rapida); una vez elegido se quita
         ' con la X para volver a ver todos.
-        UiHelpers.AgregarCampo(grpFiltros, "Proveedor", 600, y, txtProveedor, 320, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Proveedor", 600, y, txtProveedor, 320, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         txtProveedor.Text = "(todos)"
         ' boton lupa de busqueda rapida (F9) para elegir el proveedor
         Dim btnBuscarProveedor = modBusquedaRapida.CrearBotonBusqueda("Buscar proveedor (F9)")
@@ -134,14 +134,14 @@ Partial Public Class ConsultaComprasForm
                                         End Sub
 
         y += 40
-        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y, dtpDesde, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y, dtpDesde, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' The default start is day 1 of the previous month. In month M the start is day 1 of M-1.
         ' In January, AddMonths(-1) rolls back to December 1 of the year before.
         Dim inicioMes = Date.Today.AddMonths(-1)
         dtpDesde.Value = New Date(inicioMes.Year, inicioMes.Month, 1)
-        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 260, y, dtpHasta, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 260, y, dtpHasta, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(grpFiltros, "Estatus", 600, y, cboEstatus, 170, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Estatus", 600, y, cboEstatus, 170, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboEstatus.DropDownStyle = ComboBoxStyle.DropDownList
         ' These texts go to the server unchanged as the status filter. "CANCELADO" and "SALDADO"
         ' are also the exact values checked when saldar, cancel and cost correction skip closed
@@ -197,7 +197,7 @@ Partial Public Class ConsultaComprasForm
             grpAcciones.Controls.Add(btnCancelar)
             ' txtMotivo is placed on the form only with the cancel permission. Without it the box
             ' stays empty, and SaldarClick sends an empty reason.
-            UiHelpers.AgregarCampo(grpAcciones, "Motivo", 16, 96, txtMotivo, 215, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(grpAcciones, "Motivo", 16, 96, txtMotivo, 215, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             grpAcciones.Height = 134
         End If
 

@@ -31,13 +31,13 @@ Public Class ConsultaMaquilaForm
         cboEstatus.DropDownStyle = ComboBoxStyle.DropDownList
         cboEstatus.Items.AddRange(New Object() {"(todos)", "APLICADA", "CANCELADA"})
         cboEstatus.SelectedIndex = 0
-        UiHelpers.AgregarCampo(grupo, "Estatus", 470, 36, cboEstatus, 160, 24, 70)
+        UiHelpers.AgregarCampo(grupo, "Estatus", 470, 36, cboEstatus, 160, 24, UiHelpers.AnchoLabelCompacto)
         ' By default the filter covers the last month up to today. Only the date part of each
         ' picker is sent.
         dtpDesde.Value = Date.Today.AddMonths(-1)
-        UiHelpers.AgregarCampo(grupo, "Desde", 720, 36, dtpDesde, 100, 24, 70)
+        UiHelpers.AgregarCampo(grupo, "Desde", 720, 36, dtpDesde, 100, 24, UiHelpers.AnchoLabelCompacto)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(grupo, "Hasta", 910, 36, dtpHasta, 100, 24, 70)
+        UiHelpers.AgregarCampo(grupo, "Hasta", 910, 36, dtpHasta, 100, 24, UiHelpers.AnchoLabelCompacto)
         btnBuscar.SetBounds(1100, 32, btnBuscar.Width, btnBuscar.Height)
         grupo.Controls.Add(btnBuscar)
         AddHandler btnBuscar.Click, Sub() Buscar()

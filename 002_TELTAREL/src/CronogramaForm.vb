@@ -39,8 +39,8 @@ Public Class CronogramaForm
         Controls.Add(gbFiltros)
         dtpDesde.Value = Date.Today
         dtpHasta.Value = Date.Today.AddDays(30)
-        UiHelpers.AgregarCampo(gbFiltros, "Desde", 12, 26, dtpDesde, 120, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbFiltros, "Hasta", 220, 26, dtpHasta, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbFiltros, "Desde", 12, 26, dtpDesde, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbFiltros, "Hasta", 220, 26, dtpHasta, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         chkAtrasados.Location = New Point(440, 28)
         gbFiltros.Controls.Add(chkAtrasados)
         AddHandler dtpDesde.ValueChanged, Sub() Cargar()
