@@ -238,8 +238,8 @@ Partial Public Class AuditoriaDineroForm
             " fuera de la aplicacion, " & appendOnly & " sobre un ledger que no deberia modificarse."
         ' A result of 1000 rows or more is taken as cut off, so the user is warned that more
         ' writes exist beyond what is listed.
-        If dt.Rows.Count >= 1000 Then
-            texto &= "  ATENCION: se alcanzo el tope de " & 1000 & " renglones, hay mas. Acorta el rango de fechas o filtra por tabla."
+        If dt.Rows.Count >= AuditoriaDineroPos.LimiteRenglones Then
+            texto &= "  ATENCION: se alcanzo el tope de " & AuditoriaDineroPos.LimiteRenglones & " renglones, hay mas. Acorta el rango de fechas o filtra por tabla."
         End If
         lblResumen.Text = texto
     End Sub

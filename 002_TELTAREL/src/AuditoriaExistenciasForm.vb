@@ -199,8 +199,8 @@ Public Class AuditoriaExistenciasForm
         Dim resumen = dt.Rows.Count & " fila(s); " & manuales & " con escrituras manuales registradas."
         ' Reaching 1000 rows is treated as hitting the cap. Choosing a single warehouse shrinks
         ' the result.
-        If dt.Rows.Count >= 1000 Then
-            resumen &= "  ATENCION: se alcanzo el tope de " & 1000 & " renglones, hay mas. Filtra por almacen para verlos todos."
+        If dt.Rows.Count >= AuditoriaExistenciasPos.LimiteDescuadres Then
+            resumen &= "  ATENCION: se alcanzo el tope de " & AuditoriaExistenciasPos.LimiteDescuadres & " renglones, hay mas. Filtra por almacen para verlos todos."
         End If
         lblResumen.Text = resumen
     End Sub
