@@ -415,18 +415,16 @@ Public Class CobroTerceroForm
                                     repositorios.Columns("id").DataType, GetType(Integer)))
         fuente.Columns.Add("etiqueta", GetType(String))
         If paraEfectivo Then
-            ' The literal 0 must match IdTuCaja. In cash only the user's own box is offered; real
-            ' repositories are left out.
-            fuente.Rows.Add(0, "Tu caja")
+            ' In cash only the user's own box is offered; real repositories are left out.
+            fuente.Rows.Add(IdTuCaja, "Tu caja")
         Else
             For Each row As DataRow In repositorios.Rows
                 fuente.Rows.Add(row("id"), row("etiqueta"))
             Next
         End If
         If puedeFuera Then
-            ' The literal -1 must match IdFueraDelSistema, which EsFueraDelSistema compares
-            ' against.
-            fuente.Rows.Add(-1, If(esProveedor, "Fuera del sistema (ya se pagó)", "Fuera del sistema (ya se cobró)"))
+            ' EsFueraDelSistema compares against this id.
+            fuente.Rows.Add(IdFueraDelSistema, If(esProveedor, "Fuera del sistema (ya se pagó)", "Fuera del sistema (ya se cobró)"))
         End If
         cboRepositorio.DataSource = fuente
         cboRepositorio.DisplayMember = "etiqueta"
