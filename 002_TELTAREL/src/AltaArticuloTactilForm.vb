@@ -275,7 +275,7 @@ Public Class AltaArticuloTactilForm
             panelIeps.Controls.Add(b)
         Next
         ' "Sin IEPS" starts marked, which matches impuesto2Id starting as Nothing.
-        CType(sin, ButtonBase).BackColor = ColorElegido
+        sin.BackColor = ColorElegido
     End Sub
 
     Private Function BotonUnidad(u As DataRow) As Button
