@@ -308,11 +308,11 @@ Partial Public Class ConsultaComprasForm
         Dim tipo As String = If(tipoCodigoFijo, If(cboTipo.SelectedValue Is Nothing OrElse IsDBNull(cboTipo.SelectedValue), Nothing, Convert.ToString(cboTipo.SelectedValue)))
         Dim folio As Long? = Nothing
         If Not String.IsNullOrWhiteSpace(txtFolio.Text) Then
-            Dim lngTmp As Long
+            Dim folioLeido As Long
             ' A non-numeric folio stops the search before any server call, and the current results
             ' stay in the grid.
-            If Long.TryParse(txtFolio.Text.Trim(), lngTmp) Then
-                folio = lngTmp
+            If Long.TryParse(txtFolio.Text.Trim(), folioLeido) Then
+                folio = folioLeido
             Else
                 MessageBox.Show("El folio debe ser un numero.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 txtFolio.Focus() : Return
