@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 Public Module ImportacionesPos
 
     ' === MOTOR DE IMPORTACIONES DESDE ACCESS (PROGRAMA ABA ANTIGUO) - PROBADOR VIVO ===
-    ' Fase 2 vivo: el cliente ejecuta las rutinas importadoras del server de forma
+    ' El cliente ejecuta las rutinas importadoras del server de forma
     ' escalonada. No lee el .mdb directamente ni hace el mapeo de columnas: solo
     ' manda los pares de inserts ya armados por el agente (los .sql de
     ' database/backups/) al endpoint generico del server.

@@ -1,6 +1,6 @@
 Partial Public Module QaRecorrido
 
-    ''' <summary>Prueba de los proveedores de un artículo (Fase U): el catálogo de proveedores en cascada del servidor,
+    ''' <summary>Prueba de los proveedores de un artículo: el catálogo de proveedores en cascada del servidor,
     ''' la pantalla que edita la lista en la misma ventana del artículo sin guardar nada, y el añadido a un
     ''' comprador en cuya bandera confluyen todas las faltas; la lista del servidor queda como estaba.</summary>
     Private Function ProbarProveedoresArticulo(args() As String) As Integer
@@ -70,7 +70,7 @@ Partial Public Module QaRecorrido
         Return fallas
     End Function
 
-    ''' <summary>Prueba de los pendientes del cliente (Fase T, antes «Listo para facturar» / jalar toda la semana de un
+    ''' <summary>Prueba de los pendientes del cliente (antes «Listo para facturar» / jalar toda la semana de un
     ''' cliente): al elegir un cliente en "Una factura del cliente", la ventana ensanchada muestra SUS tickets sin
     ''' facturar de cualquier fecha (no solo el periodo puesto, que se oculta), el botón del cliente delata cuántos y
     ''' cuánto suman, "Marcar los N" marca todos y el botón de facturar queda listo a su lado.</summary>

@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Public Class RhAutorizacionesForm
     Inherits Form
 
-    ' Fase 26d: la bandeja de autorizaciones de incidencias. Reutiliza la cola que alimenta el
+    ' La bandeja de autorizaciones de incidencias. Reutiliza la cola que alimenta el
     ' portal: solicitudes PENDIENTE/APROBADA/RECHAZADA con el empleado, el desglose y lo que
     ' escribio quien la capturo. Aqui A/R resuelve y el comentario se le muestra al empleado.
     Private ReadOnly cboSucursal As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList}

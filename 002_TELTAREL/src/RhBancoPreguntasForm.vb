@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Linq
 Imports System.Windows.Forms
 
-''' <summary>Banco de preguntas de entrevista en el puesto (Fase 26b). Tabla fija: de aqui se eligen y
+''' <summary>Banco de preguntas de entrevista en el puesto. Tabla fija: de aqui se eligen y
 ''' modifican las preguntas que se quieren para cada proceso, sin capturar a diario. Lleva tipo de
 ''' respuesta, competencia relacionada, cuando aplica para cualquier candidato y orden.</summary>
 Public Class RhBancoPreguntasForm
