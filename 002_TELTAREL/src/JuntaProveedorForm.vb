@@ -1421,7 +1421,7 @@ Public Class JuntaProveedorForm
             Mostrar(llaveActual)
         End Sub
 
-        Private Function Sub2() As String
+        Private Function SubtituloDocumento() As String
             Return dueno.Subtitulo() & " · " & tituloDoc
         End Function
 
@@ -1443,7 +1443,7 @@ Public Class JuntaProveedorForm
                 tituloDoc = doc.Documento & " " & doc.Folio & " · " & doc.Familia
                 Text = tituloDoc
 
-                Dim lz As New Lienzo(hoja, Me, AddressOf Sub2)
+                Dim lz As New Lienzo(hoja, Me, AddressOf SubtituloDocumento)
                 Dim titulo As New Label() With {.Text = tituloDoc, .Font = New Font("Segoe UI", 13, FontStyle.Bold),
                                                 .ForeColor = TemaVisual.Primario, .BackColor = Color.Transparent,
                                                 .AutoEllipsis = True}
