@@ -228,14 +228,14 @@ Public Class PreinventarioForm
             ' place then need only a code and a quantity each.
             txtCodigo.Clear() : txtCantidad.Clear()
             CargarDetalle(Nothing, EventArgs.Empty)
-            Cargar2()
+            RecargarConservandoSeleccion()
             txtCodigo.Focus()
         Catch ex As Exception
             MessageBox.Show(Me, ex.Message, "No se pudo anotar", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
-    Private Sub Cargar2()
+    Private Sub RecargarConservandoSeleccion()
         ' Recarga la lista conservando la seleccion (los totales cambiaron).
         Dim id As Long = PreinventarioSeleccionado()
         Cargar()
@@ -260,7 +260,7 @@ Public Class PreinventarioForm
             ' Line ids are read as Integer, while preinventario ids are Long.
             ClienteApi.EliminarRenglonPreinventario(Convert.ToInt32(gridRenglones.CurrentRow.Cells("id").Value))
             CargarDetalle(Nothing, EventArgs.Empty)
-            Cargar2()
+            RecargarConservandoSeleccion()
         Catch ex As Exception
             MessageBox.Show(Me, ex.Message, "No se pudo quitar", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
