@@ -120,10 +120,10 @@ Public Class FacturarTicketForm
         If modoSupervisor Then
             '''lo grande vive arriba: qué caja, qué cliente, qué sucursal.
             Dim ancho = izq - 40
-            Dim hasta130 = 130
+            Dim anchoMonto = 130
             Dim cajaAncho = 150
             Dim acciones = 44
-            Dim cliente = ancho - cajaAncho - hasta130 - acciones - 24 - 70
+            Dim cliente = ancho - cajaAncho - anchoMonto - acciones - 24 - 70
             Controls.Add(New Label() With {.Text = "Caja", .Left = 20, .Top = 74, .Width = 40, .Font = fuente})
             cboCaja.SetBounds(62, 68, cajaAncho - 42, 38)
             cboCaja.Font = fuente
@@ -133,7 +133,7 @@ Public Class FacturarTicketForm
             Controls.Add(btnCliente)
             Controls.Add(btnQuitarCliente)
             Controls.Add(New Label() With {.Text = "Monto ≈", .Left = btnQuitarCliente.Right + 8, .Top = 74, .Width = 70, .Font = fuente})
-            txtMonto.SetBounds(btnQuitarCliente.Right + 8 + 70, 66, hasta130, 42)
+            txtMonto.SetBounds(btnQuitarCliente.Right + 8 + 70, 66, anchoMonto, 42)
             txtMonto.Font = fuenteFolio
             Controls.Add(txtMonto)
             Dim lblDel = New Label() With {.Text = "Del", .Left = 20, .Top = 122, .Width = 40, .Font = fuente}

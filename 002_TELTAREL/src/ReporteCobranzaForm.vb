@@ -260,26 +260,26 @@ Public Class ReporteCobranzaForm
             visor.Width = 900
             visor.Height = 520
             visor.StartPosition = FormStartPosition.CenterParent
-            Dim ldr As New DataGridView() With {
+            Dim gridAplicaciones As New DataGridView() With {
                 .Dock = DockStyle.Fill,
                 .ReadOnly = True,
                 .AllowUserToAddRows = False,
                 .RowHeadersVisible = False,
                 .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
             }
-            ldr.DataSource = detalle
-            visor.Controls.Add(ldr)
+            gridAplicaciones.DataSource = detalle
+            visor.Controls.Add(gridAplicaciones)
             ' The grid creates its columns only when binding completes, which can happen after
             ' this point. Formatting is applied in this handler, which is attached before
             ' ShowDialog.
-            AddHandler ldr.DataBindingComplete, Sub()
-                                                    For Each nombre As String In {"importe", "total_documento", "saldo_documento"}
-                                                        If ldr.Columns.Contains(nombre) Then
-                                                            ldr.Columns(nombre).DefaultCellStyle.Format = FormatoPos.FormatoGrid()
-                                                            ldr.Columns(nombre).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-                                                        End If
-                                                    Next
-                                                End Sub
+            AddHandler gridAplicaciones.DataBindingComplete, Sub()
+                                                                 For Each nombre As String In {"importe", "total_documento", "saldo_documento"}
+                                                                     If gridAplicaciones.Columns.Contains(nombre) Then
+                                                                         gridAplicaciones.Columns(nombre).DefaultCellStyle.Format = FormatoPos.FormatoGrid()
+                                                                         gridAplicaciones.Columns(nombre).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+                                                                     End If
+                                                                 Next
+                                                             End Sub
             TemaVisual.AplicarTema(visor)
             visor.ShowDialog(Me)
         End Using

@@ -29,7 +29,7 @@ Public Class RutaCajaDetalleForm
             End If
         Next
 
-        Dim ltl As New Label With {
+        Dim lblResumen As New Label With {
             .Left = 12, .Top = 10, .Width = 800, .Height = 44,
             .Font = New Font("Segoe UI", 10.5F, FontStyle.Bold),
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
@@ -44,8 +44,8 @@ Public Class RutaCajaDetalleForm
         End If
         ' The summary line is kept in resumenCajon so the filter rewrites only the count line
         ' below it.
-        ltl.Text = resumenCajon & vbCrLf & "Mostrando: " & dtMov.Rows.Count
-        Controls.Add(ltl)
+        lblResumen.Text = resumenCajon & vbCrLf & "Mostrando: " & dtMov.Rows.Count
+        Controls.Add(lblResumen)
 
         ' === Filtros ===
         Dim cbUsuario As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
@@ -117,7 +117,7 @@ Public Class RutaCajaDetalleForm
                                 dtMov.DefaultView.RowFilter = String.Join(" AND ", filtros)
                                 ' For example, 5 of 12 rows visible reads "Mostrando: 5 de 12";
                                 ' with no filter only the total shows.
-                                ltl.Text = resumenCajon & vbCrLf & "Mostrando: " & dtMov.DefaultView.Count &
+                                lblResumen.Text = resumenCajon & vbCrLf & "Mostrando: " & dtMov.DefaultView.Count &
                                     If(dtMov.DefaultView.Count <> dtMov.Rows.Count, " de " & dtMov.Rows.Count, "")
                             End Sub
         AddHandler cbUsuario.SelectedIndexChanged, Sub() aplicarFiltro()

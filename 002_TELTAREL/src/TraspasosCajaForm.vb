@@ -26,10 +26,10 @@ Public Class TraspasosCajaForm
     '--------------------------------------------------------------------------------------------
     Public Shared Function CajaConcede() As Boolean
         Try
-            Dim lpl As Dictionary(Of String, Boolean) = ClienteApi.ObtenerLoQueConcedeElTurno()
+            Dim permisosTurno As Dictionary(Of String, Boolean) = ClienteApi.ObtenerLoQueConcedeElTurno()
             ' A missing TRASPASOS key counts as denied, and any failure reading the turn also
             ' returns False.
-            Return lpl IsNot Nothing AndAlso lpl.ContainsKey("TRASPASOS") AndAlso lpl("TRASPASOS")
+            Return permisosTurno IsNot Nothing AndAlso permisosTurno.ContainsKey("TRASPASOS") AndAlso permisosTurno("TRASPASOS")
         Catch
             Return False
         End Try
