@@ -171,8 +171,7 @@ Public Module ImportacionesPos
 
             ' The whole file is read as UTF-8 and sent as a single text together with the tag, the
             ' code and the company.
-            Dim resultado = ClienteApi.AplicarSqlImportacion(IO.File.ReadAllText(rutaArchivo, System.Text.Encoding.UTF8), "IMPORTAR_ACCESS", codigo, empresaId)
-            Return resultado
+            Return ClienteApi.AplicarSqlImportacion(IO.File.ReadAllText(rutaArchivo, System.Text.Encoding.UTF8), "IMPORTAR_ACCESS", codigo, empresaId)
         Catch ex As Exception
             Return New ImportacionesServerPos.ResultadoImportacionDTO With {.Exitoso = False, .Mensaje = "Error: " & ex.Message}
         End Try
