@@ -252,15 +252,15 @@ Partial Public Class TableroReplicaForm
         If _datos Is Nothing OrElse _datos.Papel <> "CENTRAL" Then Return
         Dim aguja = If(txtBuscar?.Text, "").Trim().ToLowerInvariant()
         ' Las columnas de la rejilla del central: de texto, fechas y numericas.
-        Dim dataTable As New DataTable()
+        Dim tablaSitios As New DataTable()
         For Each nombre In {"estado", "codigo", "nombre", "sucursales", "hace", "verificacion", "direccion", "error"}
-            dataTable.Columns.Add(nombre, GetType(String))
+            tablaSitios.Columns.Add(nombre, GetType(String))
         Next
         For Each nombre In {"ultima_conexion", "ultima_subida", "ultima_bajada"}
-            dataTable.Columns.Add(nombre, GetType(DateTime))
+            tablaSitios.Columns.Add(nombre, GetType(DateTime))
         Next
         For Each nombre In {"push", "push_error", "cuarentena", "bloque", "intervalo"}
-            dataTable.Columns.Add(nombre, GetType(Integer))
+            tablaSitios.Columns.Add(nombre, GetType(Integer))
         Next
         ' Buscador libre: un sitio entra si la palabra toca su codigo, su nombre, sus
         ' sucursales o su estado.
@@ -269,7 +269,7 @@ Partial Public Class TableroReplicaForm
             ' that contains a space can match across the end of one field and the start of the
             ' next.
             If aguja = "" OrElse (s.Codigo & " " & s.Nombre & " " & s.Sucursales & " " & s.Estado).ToLowerInvariant().Contains(aguja) Then
-                Dim fila = dataTable.NewRow()
+                Dim fila = tablaSitios.NewRow()
                 fila("estado") = s.Estado
                 fila("codigo") = s.Codigo
                 fila("nombre") = s.Nombre
@@ -286,10 +286,10 @@ Partial Public Class TableroReplicaForm
                 fila("cuarentena") = s.Cuarentena
                 fila("bloque") = s.BloqueId
                 fila("intervalo") = s.IntervaloSegundos
-                dataTable.Rows.Add(fila)
+                tablaSitios.Rows.Add(fila)
             End If
         Next
-        gridSitios.DataSource = dataTable
+        gridSitios.DataSource = tablaSitios
         For Each nombre In {"push", "push_error", "cuarentena", "bloque", "intervalo"}
             ' Clears whatever format the grid setup applied, so counts and ids show as plain
             ' integers.
@@ -348,18 +348,18 @@ Partial Public Class TableroReplicaForm
             lblVerificacion.ForeColor = If(estado.VerificacionOk.Value, Color.DarkGreen, Color.Firebrick)
         End If
 
-        Dim dataTable As New DataTable()
-        dataTable.Columns.Add("tabla", GetType(String))
-        dataTable.Columns.Add("pendientes", GetType(Integer))
+        Dim tablaPendientes As New DataTable()
+        tablaPendientes.Columns.Add("tabla", GetType(String))
+        tablaPendientes.Columns.Add("pendientes", GetType(Integer))
         ' Ids use Long while the pending count stays Integer.
-        dataTable.Columns.Add("enviado", GetType(Long))
-        dataTable.Columns.Add("local", GetType(Long))
+        tablaPendientes.Columns.Add("enviado", GetType(Long))
+        tablaPendientes.Columns.Add("local", GetType(Long))
         If estado IsNot Nothing Then
             For Each p In estado.Detalle
-                dataTable.Rows.Add(p.Tabla, p.Pendientes, p.UltimoIdEnviado, p.UltimoIdLocal)
+                tablaPendientes.Rows.Add(p.Tabla, p.Pendientes, p.UltimoIdEnviado, p.UltimoIdLocal)
             Next
         End If
-        gridPendientes.DataSource = dataTable
+        gridPendientes.DataSource = tablaPendientes
         gridPendientes.Columns("tabla").HeaderText = "Tabla"
         gridPendientes.Columns("pendientes").HeaderText = "Registros por subir"
         gridPendientes.Columns("enviado").HeaderText = "Ultimo confirmado por el central"
