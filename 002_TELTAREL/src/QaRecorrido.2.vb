@@ -264,11 +264,11 @@ Partial Public Module QaRecorrido
                                            End If
                                            ' A concept is tried on phases 14, 17, ..., 38, which is nine attempts; 40
                                            ' is never reached by the step of 3. Each attempt clicks the concept at
-                                           ' index ga. The capture is accepted only after at least one concept has
+                                           ' index intentoConcepto. The capture is accepted only after at least one concept has
                                            ' been clicked, and only if that concept has a name and does not ask for
                                            ' an employee.
                                            If cuentaFase >= 14 AndAlso cuentaFase <= 40 AndAlso (cuentaFase - 14) Mod 3 = 0 AndAlso Not codigos.ContainsKey(llaveInst & "listo") Then
-                                               Dim ga As Integer = 0 : codigos.TryGetValue(llaveInst & "intento", ga)
+                                               Dim intentoConcepto As Integer = 0 : codigos.TryGetValue(llaveInst & "intento", intentoConcepto)
                                                ' If either private field is renamed, GetField returns Nothing and the
                                                ' call throws. The catch at the bottom logs that as a failure for this
                                                ' form.
@@ -276,7 +276,7 @@ Partial Public Module QaRecorrido
                                                    System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).GetValue(frm))
                                                Dim cn As String = CStr(If(frm.GetType().GetField("conceptoNombre",
                                                    System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).GetValue(frm), ""))
-                                               If ga > 0 AndAlso Not pid AndAlso cn <> "" Then
+                                               If intentoConcepto > 0 AndAlso Not pid AndAlso cn <> "" Then
                                                    codigos(llaveInst & "listo") = cuentaFase
                                                    CampoQa(Of TextBox)(frm, "txtImporte").Text = "150"
                                                    CampoQa(Of TextBox)(frm, "txtRecibe").Text = "Repartidor de garrafones"
@@ -290,16 +290,16 @@ Partial Public Module QaRecorrido
                                                    End If
                                                    Dim bCon = BotonesDentro(CampoQa(Of FlowLayoutPanel)(frm, "flow")).
                                                        Where(Function(b) b.Visible AndAlso TypeOf b.Tag Is Integer).ToList()
-                                                   ' When ga runs past the number of visible concept buttons, nothing
+                                                   ' When intentoConcepto runs past the number of visible concept buttons, nothing
                                                    ' is clicked, but the attempt still counts.
-                                                   If ga < bCon.Count Then bCon(ga).PerformClick()
-                                                   codigos(llaveInst & "intento") = ga + 1
+                                                   If intentoConcepto < bCon.Count Then bCon(intentoConcepto).PerformClick()
+                                                   codigos(llaveInst & "intento") = intentoConcepto + 1
                                                End If
                                            End If
-                                           Dim gL As Integer = 0
+                                           Dim faseListo As Integer = 0
                                            ' The OK is posted seven ticks after the phase stored under "listo". If no
                                            ' concept ever qualified, this form is never accepted here.
-                                           If codigos.TryGetValue(llaveInst & "listo", gL) AndAlso cuentaFase = gL + 7 AndAlso claves.Add(llaveInst) Then
+                                           If codigos.TryGetValue(llaveInst & "listo", faseListo) AndAlso cuentaFase = faseListo + 7 AndAlso claves.Add(llaveInst) Then
                                                ' Registrar (its accept button) saves the movement and closes with
                                                ' OK; one refused is closed and not counted.
                                                aceptarConSuBoton(frm, True)
@@ -322,12 +322,12 @@ Partial Public Module QaRecorrido
                                            ' pendiente antes y después de cada toque.
                                            If cuentaFase = 30 AndAlso claves.Add(llaveInst & "toque") Then
                                                Dim rejT = CampoQa(Of DataGridView)(frm, "grid")
-                                               Dim rej30 = frm.GetType().GetField("rejilla",
+                                               Dim rejilla = frm.GetType().GetField("rejilla",
                                                    System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).GetValue(frm)
                                                ' The pending balance is re-read on every call through reflection, so
                                                ' each check sees the grid state after the preceding touch.
-                                               Dim saldoFn = Function() CDec(rej30.GetType().GetProperties().First(
-                                                       Function(q) q.Name = "SaldoPendiente").GetValue(rej30))
+                                               Dim saldoFn = Function() CDec(rejilla.GetType().GetProperties().First(
+                                                       Function(q) q.Name = "SaldoPendiente").GetValue(rejilla))
                                                ' With fewer than two documents, the toggle test is only logged, not
                                                ' failed.
                                                If rejT.Rows.Count < 2 Then
@@ -564,13 +564,13 @@ Partial Public Module QaRecorrido
                                                    Cast(Of Object)().ToList()
                                                ' A unit with factor 1 is preferred, otherwise the first one. With no
                                                ' units, nothing is accepted.
-                                               Dim uRC As Object = unidadesLinea.FirstOrDefault(
+                                               Dim unidadElegida As Object = unidadesLinea.FirstOrDefault(
                                                    Function(x) CDec(x.GetType().GetField("Factor").GetValue(x)) = 1D)
-                                               If uRC Is Nothing Then uRC = unidadesLinea.FirstOrDefault()
-                                               If uRC IsNot Nothing Then
+                                               If unidadElegida Is Nothing Then unidadElegida = unidadesLinea.FirstOrDefault()
+                                               If unidadElegida IsNot Nothing Then
                                                    ' Tapping the unit's button accepts the line in that unit (Aceptar).
-                                                   Dim botonRC = DirectCast(uRC.GetType().GetField("Boton").GetValue(uRC), Button)
-                                                   frm.BeginInvoke(DirectCast(Sub() botonRC.PerformClick(), System.Action))
+                                                   Dim botonUnidad = DirectCast(unidadElegida.GetType().GetField("Boton").GetValue(unidadElegida), Button)
+                                                   frm.BeginInvoke(DirectCast(Sub() botonUnidad.PerformClick(), System.Action))
                                                End If
                                            End If
                                        ElseIf TypeOf frm Is VariacionesCostoForm Then
@@ -657,10 +657,10 @@ Partial Public Module QaRecorrido
                                                    rejDen.CurrentCell = rejDen.Rows(di).Cells("cantidad")
                                                    ' A denomination of 0 gets 0 pieces, which avoids dividing by
                                                    ' zero.
-                                                   Dim pz As Integer = If(denV > 0, CInt(Math.Floor(meta / denV)), 0)
-                                                   txtDen.Text = pz.ToString()
+                                                   Dim piezas As Integer = If(denV > 0, CInt(Math.Floor(meta / denV)), 0)
+                                                   txtDen.Text = piezas.ToString()
                                                    co.AplicarPendiente()
-                                                   meta -= CDec(pz) * denV
+                                                   meta -= CDec(piezas) * denV
                                                Next
                                                marcar(frm, "cerrar-contado")
                                            End If
