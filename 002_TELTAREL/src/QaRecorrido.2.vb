@@ -165,15 +165,15 @@ Partial Public Module QaRecorrido
                                                marcar(frm, "cobro-cambio")
                                            End If
                                            If cuentaFase = 10 AndAlso proceso = "credito" AndAlso claves.Add(llaveInst & "cred") Then
-                                               Dim cfg = CampoQa(Of DataGridViewComboBoxColumn)(frm, "colForma")
-                                               Dim renglon = DirectCast(cfg.DataSource, DataTable).Rows.Cast(Of DataRow)().
+                                               Dim colForma = CampoQa(Of DataGridViewComboBoxColumn)(frm, "colForma")
+                                               Dim renglon = DirectCast(colForma.DataSource, DataTable).Rows.Cast(Of DataRow)().
                                                    FirstOrDefault(Function(r) Convert.ToBoolean(r("es_credito")))
                                                If renglon IsNot Nothing Then
-                                                   Dim crIdx As Integer = Convert.ToInt32(renglon("id"))
+                                                   Dim formaId As Integer = Convert.ToInt32(renglon("id"))
                                                    ' The first payment form flagged es_credito is used. If there is
                                                    ' none, no credit is recorded, but the accept at phase 20 still
                                                    ' fires.
-                                                   frm.BeginInvoke(DirectCast(Sub() invocar(frm, "GrabarCredito", New Object() {crIdx}), System.Action))
+                                                   frm.BeginInvoke(DirectCast(Sub() invocar(frm, "GrabarCredito", New Object() {formaId}), System.Action))
                                                End If
                                            End If
                                            If cuentaFase = 20 AndAlso proceso = "credito" AndAlso claves.Add(llaveInst) Then
@@ -195,12 +195,12 @@ Partial Public Module QaRecorrido
                                            If cuentaFase = 10 AndAlso (
                                                (proceso = "tarjeta" OrElse proceso = "cxc") AndAlso
                                                claves.Add(llaveInst & "tdc")) Then
-                                               Dim cxc = CampoQa(Of DataGridViewComboBoxColumn)(frm, "colForma")
-                                               Dim renglon = DirectCast(cxc.DataSource, DataTable).Rows.Cast(Of DataRow)().
+                                               Dim colForma = CampoQa(Of DataGridViewComboBoxColumn)(frm, "colForma")
+                                               Dim renglon = DirectCast(colForma.DataSource, DataTable).Rows.Cast(Of DataRow)().
                                                    FirstOrDefault(Function(r) Convert.ToString(r("codigo")) = "TDC")
                                                If renglon IsNot Nothing Then
-                                                   Dim crIdx As Integer = Convert.ToInt32(renglon("id"))
-                                                   frm.BeginInvoke(DirectCast(Sub() invocar(frm, "GrabarTarjeta", New Object() {crIdx}), System.Action))
+                                                   Dim formaId As Integer = Convert.ToInt32(renglon("id"))
+                                                   frm.BeginInvoke(DirectCast(Sub() invocar(frm, "GrabarTarjeta", New Object() {formaId}), System.Action))
                                                Else
                                                    ' Without a TDC payment form, no reference is ever filled, so ocupado
                                                    ' stays false and the phase-38 accept never fires.
