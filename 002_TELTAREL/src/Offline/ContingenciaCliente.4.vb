@@ -105,13 +105,13 @@ Partial Public NotInheritable Class ContingenciaCliente
             Catch
             End Try
 
-            Dim ucli = ConfigCliente.LeerUltimoAcceso()
+            Dim ultimoAcceso = ConfigCliente.LeerUltimoAcceso()
             Dim nodo = New JsonObject From {
                 {"equipo", Environment.MachineName}, {"version", "3.760"},
                 {"horaCaja", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", _inv)},
                 {"usuario", Sesion.NombreUsuarioActual},
                 {"ultimoAcceso", New JsonObject From {
-                    {"modo", ucli.Modo}, {"usuario", ucli.Usuario}, {"esquema", ucli.Esquema}}},
+                    {"modo", ultimoAcceso.Modo}, {"usuario", ultimoAcceso.Usuario}, {"esquema", ultimoAcceso.Esquema}}},
                 {"memorias", arch}, {"kv", kv}, {"usuarios", usuarios},
                 {"cola", cola}, {"errores", errores}}
             ' The snapshot travels as JSON text inside the envelope, not as a nested object.
