@@ -472,10 +472,10 @@ Partial Public Class DocumentoVentaForm : Inherits Form
         dt.Columns.Add("id", GetType(Object))
         dt.Columns.Add("etiqueta", GetType(String))
         For Each r As DataRow In lin
-            Dim dr2 = dt.NewRow()
-            dr2("id") = r("id")
-            dr2("etiqueta") = String.Format("{0} ({1})", r("nombre"), r("codigo"))
-            dt.Rows.Add(dr2)
+            Dim fila = dt.NewRow()
+            fila("id") = r("id")
+            fila("etiqueta") = String.Format("{0} ({1})", r("nombre"), r("codigo"))
+            dt.Rows.Add(fila)
         Next
         ' Filters after the labels are built; the check is on the "id" column.
         dt = Sesion.FiltrarAlmacenesPermitidos(dt, "id")
@@ -491,10 +491,10 @@ Partial Public Class DocumentoVentaForm : Inherits Form
         dt.Columns.Add("id", GetType(Object))
         dt.Columns.Add("etiqueta", GetType(String))
         For Each r As DataRow In lin
-            Dim dr2 = dt.NewRow()
-            dr2("id") = r("id")
-            dr2("etiqueta") = String.Format("{0} - {1}", r("codigo"), r("nombre"))
-            dt.Rows.Add(dr2)
+            Dim fila = dt.NewRow()
+            fila("id") = r("id")
+            fila("etiqueta") = String.Format("{0} - {1}", r("codigo"), r("nombre"))
+            dt.Rows.Add(fila)
         Next
         cboMoneda.DataSource = dt
         cboMoneda.DisplayMember = "etiqueta"

@@ -389,27 +389,27 @@ Public Class RecepcionMaquilaForm
         ' Ventana de escaparate para elegir que tomar
         Dim f As Form = New Form() With {.Text = "Jalar de lo enviado", .Width = 1000, .Height = 520, .StartPosition = FormStartPosition.CenterParent, .MinimumSize = New Size(760, 360), .ShowIcon = False}
         Dim g As DataGridView = New DataGridView()
-        Dim dt2 As DataTable = New DataTable()
-        dt2.Columns.Add("Sel", GetType(Boolean))
-        dt2.Columns.Add("Id", GetType(Integer))
-        dt2.Columns.Add("Fecha", GetType(String))
-        dt2.Columns.Add("Envio", GetType(String))
-        dt2.Columns.Add("Insumo", GetType(String))
-        dt2.Columns.Add("Unidad", GetType(String))
-        dt2.Columns.Add("Enviado", GetType(Decimal))
-        dt2.Columns.Add("Pendiente", GetType(Decimal))
-        dt2.Columns.Add("Para", GetType(String))
+        Dim dtEnvios As DataTable = New DataTable()
+        dtEnvios.Columns.Add("Sel", GetType(Boolean))
+        dtEnvios.Columns.Add("Id", GetType(Integer))
+        dtEnvios.Columns.Add("Fecha", GetType(String))
+        dtEnvios.Columns.Add("Envio", GetType(String))
+        dtEnvios.Columns.Add("Insumo", GetType(String))
+        dtEnvios.Columns.Add("Unidad", GetType(String))
+        dtEnvios.Columns.Add("Enviado", GetType(Decimal))
+        dtEnvios.Columns.Add("Pendiente", GetType(Decimal))
+        dtEnvios.Columns.Add("Para", GetType(String))
         For Each e As EnvioPendienteMaquilaDTO In pendientes
             Dim disp As Decimal = e.Pendiente - (If(usado.ContainsKey(e.EnvioDetalleId), usado(e.EnvioDetalleId), 0D))
-            If disp > 0 Then dt2.Rows.Add(False, e.EnvioDetalleId, FormatoPos.Fecha(e.Fecha), "Envio " & e.EnvioId, e.CodigoInsumo & "  " & e.DescripcionInsumo, e.UnidadCodigo, e.Enviado, disp, e.DestinoDescripcion)
+            If disp > 0 Then dtEnvios.Rows.Add(False, e.EnvioDetalleId, FormatoPos.Fecha(e.Fecha), "Envio " & e.EnvioId, e.CodigoInsumo & "  " & e.DescripcionInsumo, e.UnidadCodigo, e.Enviado, disp, e.DestinoDescripcion)
         Next
-        If dt2.Rows.Count = 0 Then
+        If dtEnvios.Rows.Count = 0 Then
             MessageBox.Show("Todo lo enviado ya esta en la captura.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             f.Dispose()
             Return
         End If
         f.Controls.Add(g)
-        g.DataSource = dt2
+        g.DataSource = dtEnvios
         g.Dock = DockStyle.Fill
         g.AllowUserToAddRows = False
         g.AllowUserToDeleteRows = False
@@ -430,7 +430,7 @@ Public Class RecepcionMaquilaForm
             g.Columns(numCol).DefaultCellStyle.Format = "N2"
             g.Columns(numCol).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
         Next
-        ' Commits the checkbox at once, so dt2 already holds the selection when the accept button
+        ' Commits the checkbox at once, so dtEnvios already holds the selection when the accept button
         ' closes the dialog.
         AddHandler g.CurrentCellDirtyStateChanged, Sub() If g.IsCurrentCellDirty Then g.CommitEdit(DataGridViewDataErrorContexts.Commit)
         Dim pnl As Panel = New Panel() With {.Dock = DockStyle.Bottom, .Height = 52}
@@ -438,7 +438,7 @@ Public Class RecepcionMaquilaForm
         Dim btnAceptar As Button = New Button() With {.Text = "Jalar lo marcado al consumo", .Width = 260, .Height = 36, .Left = 8, .Top = 8, .DialogResult = DialogResult.OK}
         Dim btnTodo As Button = New Button() With {.Text = "Marcar todo", .Width = 140, .Height = 36, .Left = 280, .Top = 8}
         AddHandler btnTodo.Click, Sub()
-                                      For Each dr As DataRow In dt2.Rows
+                                      For Each dr As DataRow In dtEnvios.Rows
                                           dr("Sel") = True
                                       Next
                                   End Sub
@@ -449,7 +449,7 @@ Public Class RecepcionMaquilaForm
             ' Assumes EnvioDetalleId is unique among the pending rows, since ToDictionary throws
             ' on a duplicate key.
             Dim byId As Dictionary(Of Integer, EnvioPendienteMaquilaDTO) = pendientes.ToDictionary(Function(x) x.EnvioDetalleId)
-            For Each dr As DataRow In dt2.Rows
+            For Each dr As DataRow In dtEnvios.Rows
                 If Convert.ToBoolean(dr("Sel")) Then
                     Dim e As EnvioPendienteMaquilaDTO = byId(Convert.ToInt32(dr("Id")))
                     ' This is the remainder after subtracting what the capture already uses, not

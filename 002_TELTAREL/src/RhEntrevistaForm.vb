@@ -117,16 +117,16 @@ Public Class RhEntrevistaForm
         If cargando OrElse grid.CurrentRow Is Nothing OrElse grid.CurrentRow.DataBoundItem Is Nothing Then Return
         Dim item = grid.CurrentRow.DataBoundItem
         Dim id = CInt(item.GetType().GetProperty("Id").GetValue(item))
-        Dim e2 = ClienteApi.RhEntrevistas(_vacanteId, "", True).FirstOrDefault(Function(x) x.Id = id)
-        If e2 Is Nothing Then Return
-        entrevistaActual = e2 : idSeleccionado = e2.Id
-        txtCandidato.Text = e2.Candidato : txtTelefono.Text = e2.Telefono
-        txtResidencia.Text = e2.Residencia : txtEscolaridad.Text = e2.Escolaridad
-        txtExpectativa.Text = If(e2.ExpectativaSalarial.HasValue, e2.ExpectativaSalarial.Value.ToString("N2"), "")
-        dtpFecha.Value = e2.Fecha : cboPuesto.SelectedValue = e2.PuestoId
-        cboEntrevistador.Text = e2.Entrevistador : cboEstado.Text = e2.Estado
-        cboRecomendacion.Text = e2.Recomendacion : txtObservaciones.Text = e2.Observaciones
-        lblArchivo.Text = If(e2.ArchivoBytes > 0, $"Archivo: {e2.ArchivoNombre} ({Math.Round(e2.ArchivoBytes / 1024, 1)} KB)", "(sin archivo)")
+        Dim entrevista = ClienteApi.RhEntrevistas(_vacanteId, "", True).FirstOrDefault(Function(x) x.Id = id)
+        If entrevista Is Nothing Then Return
+        entrevistaActual = entrevista : idSeleccionado = entrevista.Id
+        txtCandidato.Text = entrevista.Candidato : txtTelefono.Text = entrevista.Telefono
+        txtResidencia.Text = entrevista.Residencia : txtEscolaridad.Text = entrevista.Escolaridad
+        txtExpectativa.Text = If(entrevista.ExpectativaSalarial.HasValue, entrevista.ExpectativaSalarial.Value.ToString("N2"), "")
+        dtpFecha.Value = entrevista.Fecha : cboPuesto.SelectedValue = entrevista.PuestoId
+        cboEntrevistador.Text = entrevista.Entrevistador : cboEstado.Text = entrevista.Estado
+        cboRecomendacion.Text = entrevista.Recomendacion : txtObservaciones.Text = entrevista.Observaciones
+        lblArchivo.Text = If(entrevista.ArchivoBytes > 0, $"Archivo: {entrevista.ArchivoNombre} ({Math.Round(entrevista.ArchivoBytes / 1024, 1)} KB)", "(sin archivo)")
     End Sub
 
     Private Sub Limpiar()
