@@ -141,8 +141,7 @@ Public Class ReportesInventarioFisicoForm
     Private Function AlmacenSeleccionado() As Integer?
         If cboAlmacen.SelectedValue Is Nothing OrElse TypeOf cboAlmacen.SelectedValue Is DataRowView Then Return Nothing
         Dim v As Integer = Convert.ToInt32(cboAlmacen.SelectedValue)
-        Dim r As Integer? = If(v <= 0, CType(Nothing, Integer?), v)
-        Return r
+        Return If(v <= 0, CType(Nothing, Integer?), v)
     End Function
 
     Private Function InventarioSeleccionado() As Long
