@@ -427,7 +427,7 @@ Partial Public Class PrincipalForm
         Dim menuInvFisico As New ToolStripMenuItem("Inventario físico")
         Item(menuInvFisico, "Levantamiento completo (marbetes y recuento)", "invInventarioFisico", Sub() InventarioFisico(), "")
         Separador(menuInvFisico)
-        Item(menuInvFisico, "Preinventario (recorrido previo)", "invPreinventario", Sub() InventarioFisicoV2ToolStripButton_Click(Me, EventArgs.Empty), "")
+        Item(menuInvFisico, "Preinventario (recorrido previo)", "invPreinventario", Sub() PreinventarioToolStripButton_Click(Me, EventArgs.Empty), "")
         Separador(menuInvFisico)
         Item(menuInvFisico, "Contadores de inventario", "invContadores", Sub() ContadoresInventario(), "")
         Item(menuInvFisico, "Ciclo de conteos", "invCiclosConteo", Sub() CiclosConteo(), "")

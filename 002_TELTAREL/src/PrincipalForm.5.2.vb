@@ -97,7 +97,7 @@ Partial Public Class PrincipalForm
     ''' <summary>
     ''' The Handles clause, not the method name, ties this handler to MenuItemCfdis.
     ''' </summary>
-    Private Sub MenuItemConsultaCfdi2_Click(sender As Object, e As EventArgs) Handles MenuItemCfdis.Click
+    Private Sub MenuItemCfdis_Click(sender As Object, e As EventArgs) Handles MenuItemCfdis.Click
         SesionUI.AbrirFormularioConPermiso("fisConsultaCfdi", New ConsultaCfdiForm(), Me)
     End Sub
 

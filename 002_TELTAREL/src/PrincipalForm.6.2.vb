@@ -141,10 +141,10 @@ Partial Public Class PrincipalForm
     End Sub
 
     ''' <summary>
-    ''' The Handles clause binds this to PreinventarioToolStripButton, not to the button the method
-    ''' name suggests. It opens the pre-count screen under invPreinventario.
+    ''' The Handles clause binds this to PreinventarioToolStripButton. It opens the pre-count screen
+    ''' under invPreinventario.
     ''' </summary>
-    Private Sub InventarioFisicoV2ToolStripButton_Click(sender As Object, e As EventArgs) Handles PreinventarioToolStripButton.Click
+    Private Sub PreinventarioToolStripButton_Click(sender As Object, e As EventArgs) Handles PreinventarioToolStripButton.Click
         SesionUI.AbrirFormularioConPermiso("invPreinventario", New PreinventarioForm, Me)
     End Sub
 
@@ -156,7 +156,7 @@ Partial Public Class PrincipalForm
         SesionUI.AbrirFormularioConPermiso("invCiclosConteo", New CiclosConteoForm(), Me)
     End Sub
 
-    Private Sub RepFisicoToolStripButton_Click_1(sender As Object, e As EventArgs) Handles RepInvFisicoToolStripButton.Click
+    Private Sub RepInvFisicoToolStripButton_Click(sender As Object, e As EventArgs) Handles RepInvFisicoToolStripButton.Click
         SesionUI.AbrirFormularioConPermiso("invRepFisico", New ReportesInventarioFisicoForm(), Me)
     End Sub
 
