@@ -383,7 +383,7 @@ Public Class VisorReporteForm
         ' Fits as many 330 px cells as the width allows, between 1 and 3, after a 16 px margin and
         ' 150 px kept on the right. Example: a client width of 1100 gives (1100 - 166) \ 330 = 2
         ' columns.
-        Dim columnas = Math.Max(1, Math.Min(3, (grpFiltros.ClientSize.Width - 16 - 150) \ ANCHO_CELDA))
+        Dim columnas = Math.Max(1, Math.Min(3, (grpFiltros.ClientSize.Width - X_INI - 150) \ ANCHO_CELDA))
         ' columnasFiltros starts at 3 to match the layout DibujarFiltros draws, so nothing moves
         ' until the column count really changes. This also stops the Height change below, which
         ' raises Resize again, from reflowing a second time.
