@@ -140,8 +140,8 @@ Public Class RhBancoPreguntasForm
 
     Private Sub PintarSeleccion(sender As Object, e As EventArgs)
         If cargando OrElse grid.CurrentRow Is Nothing OrElse grid.CurrentRow.DataBoundItem Is Nothing Then Return
-        Dim obj = grid.CurrentRow.DataBoundItem
-        Dim id = CInt(obj.GetType().GetProperty("Id").GetValue(obj))
+        Dim item = grid.CurrentRow.DataBoundItem
+        Dim id = CInt(item.GetType().GetProperty("Id").GetValue(item))
         ' The list is fetched again with False, which Cargar uses when inactive questions are
         ' included, so a selected inactive question is still found. The grid rows also lack
         ' SkillId. This costs one call per selection change.
