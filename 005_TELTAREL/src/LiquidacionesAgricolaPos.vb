@@ -4,16 +4,16 @@ Imports NpgsqlTypes
 Public Module LiquidacionesAgricolaPos
 
     ''' <summary>Permiso que el admin concede a un puesto (md_permisos_puesto) para
-    ''' ver y capturar liquidaciones. Sin él, el puesto no las ve (INT20 §13.6).</summary>
+    ''' ver y capturar liquidaciones. Sin él, el puesto no las ve.</summary>
     Public Const PermisoLiquidaciones As String = "agrLiquidaciones"
 
-    ''' <summary>Motivos base de merma (se unen los ya usados; INT20 §2.5). El motivo
+    ''' <summary>Motivos base de merma (se unen los ya usados). El motivo
     ''' de merma lo define el captador.</summary>
     Public ReadOnly MotivosMermaBase As String() =
         {"DAÑADO EN TRANSPORTE", "CALIDAD", "FALTANTE", "MADURO / SOBREMADURO", "TEMPERATURA", "OTRO"}
 
     ''' <summary>Renglón de la liquidación. Precarga del remisionador (lote, artículo,
-    ''' presentación y LO REMITIDO — solo lectura, INT20 §2.5) y se captura lo vendido.</summary>
+    ''' presentación y LO REMITIDO — solo lectura) y se captura lo vendido.</summary>
     Public Class RenglonLiquidacionDTO
         ''' <summary>agr_remisiones_det del que sale.</summary>
         Public Property RemisionDetId As Integer?
@@ -22,7 +22,7 @@ Public Module LiquidacionesAgricolaPos
         Public Property Producto As String = ""
         ''' <summary>Unidad del renglón de la remisión.</summary>
         Public Property Presentacion As String = ""
-        ''' <summary>Lo que salió del packing (§2.5).</summary>
+        ''' <summary>Lo que salió del packing.</summary>
         Public Property CajasRemitidas As Decimal
         ''' <summary>Precio de la remisión (no editable).</summary>
         Public Property PrecioRemision As Decimal
@@ -42,7 +42,7 @@ Public Module LiquidacionesAgricolaPos
         Public Property Neto As Decimal
         ''' <summary>Freight del renglón ÷ las cajas que se venden (informativo; no se resta).</summary>
         Public Property CostoCaja As Decimal
-        ''' <summary>Renglón de merma: no se vende (§2.5).</summary>
+        ''' <summary>Renglón de merma: no se vende.</summary>
         Public Property Merma As Boolean
         Public Property MermaMotivo As String = ""
     End Class
@@ -62,19 +62,19 @@ Public Module LiquidacionesAgricolaPos
         Public Property Moneda As String = ""
         ''' <summary>PENDIENTE (se captura) o LIQUIDADA.</summary>
         Public Property Estatus As String = "PENDIENTE"
-        ''' <summary>Paridad (tipo de cambio) de la liquidación (§2.3).</summary>
+        ''' <summary>Paridad (tipo de cambio) de la liquidación.</summary>
         Public Property TipoCambio As Decimal = 1
-        ''' <summary>Costo de transporte (§2.4).</summary>
+        ''' <summary>Costo de transporte.</summary>
         Public Property Freight As Decimal
-        ''' <summary>Otros gastos que surjan; se capturan con el Freight y no ameritan campo (§2.4).</summary>
+        ''' <summary>Otros gastos que surjan; se capturan con el Freight y no ameritan campo.</summary>
         Public Property Ajuste As Decimal
-        ''' <summary>Flete doméstico: factura/folio del gasto (INT20 §2.4 — segunda fase). Evita
+        ''' <summary>Flete doméstico: factura/folio del gasto. Evita
         ''' duplicados y ubica la factura con el proveedor del flete.</summary>
         Public Property FleteFactura As String = ""
-        ''' <summary>Flete doméstico: monto (§2.4).</summary>
+        ''' <summary>Flete doméstico: monto.</summary>
         Public Property FleteMonto As Decimal
         Public Property FleteMoneda As String = "MXN"
-        ''' <summary>Aduana: factura/folio del gasto aduanal (§2.4).</summary>
+        ''' <summary>Aduana: factura/folio del gasto aduanal.</summary>
         Public Property AduanaFactura As String = ""
         Public Property AduanaMonto As Decimal
         Public Property AduanaMoneda As String = "MXN"
@@ -86,7 +86,7 @@ Public Module LiquidacionesAgricolaPos
         Public Property RenglonesDeRemision As Boolean
         Public Property Renglones As List(Of RenglonLiquidacionDTO) = New List(Of RenglonLiquidacionDTO)()
 
-        ' Cabecera (vive de los renglones; se calcula — Calcular()). §2.5.
+        ' Cabecera (vive de los renglones; se calcula — Calcular()).
         Public Property CajasRemitidas As Decimal
         Public Property TotalRemitido As Decimal
         Public Property TotalTarimas As Decimal
@@ -100,11 +100,11 @@ Public Module LiquidacionesAgricolaPos
         Public Property PorcentajeMerma As Decimal
     End Class
 
-    ''' <summary>Los gastos de la liquidación: freight, flete y aduana (INT20 §2.4).</summary>
+    ''' <summary>Los gastos de la liquidación: freight, flete y aduana.</summary>
     Public Class GastosLiquidacionDTO
         Public Property Freight As Decimal
         Public Property Ajuste As Decimal
-        ''' <summary>Flete doméstico (segunda fase, §2.4): factura/folio del gasto —
+        ''' <summary>Flete doméstico: factura/folio del gasto —
         ''' evita duplicados y ubica la factura con el proveedor del flete.</summary>
         Public Property FleteFactura As String = ""
         Public Property FleteMonto As Decimal
@@ -115,15 +115,15 @@ Public Module LiquidacionesAgricolaPos
         Public Property Comentarios As String = ""
     End Class
 
-    ''' <summary>Lo que se guarda al terminar de capturar: la tasa y lo vendido (§2.5).</summary>
+    ''' <summary>Lo que se guarda al terminar de capturar: la tasa y lo vendido.</summary>
     Public Class CapturaLiquidacionDTO
-        ''' <summary>Paridad (tipo de cambio) de la liquidación (§2.3).</summary>
+        ''' <summary>Paridad (tipo de cambio) de la liquidación.</summary>
         Public Property TipoCambio As Decimal = 1
         Public Property Renglones As List(Of RenglonLiquidacionDTO) = New List(Of RenglonLiquidacionDTO)()
     End Class
 
     ''' <summary>Estatus de la liquidación: la LIQUIDADA se bloquea y la liquidación
-    ''' arranca PENDIENTE — solo ella se captura (INT20 §2.5).</summary>
+    ''' arranca PENDIENTE — solo ella se captura.</summary>
     Public Class EstatusLiquidacionRequest
         Public Property Estatus As String = ""
     End Class
@@ -177,7 +177,7 @@ WHERE li.id = @id AND r.empresa_id = @empresa", cn, tx)
             End Using
         End Using
 
-        ' la remisión: lo que sale y lo que costó (info base del renglón — §2.5)
+        ' la remisión: lo que sale y lo que costó (info base del renglón)
         Dim remision As New Dictionary(Of Integer, RenglonLiquidacionDTO)()
         Using cmd As New NpgsqlCommand(
             "SELECT d.id, COALESCE(d.lote_folio, ''), d.articulo_id, COALESCE(a.nombre_corto, a.descripcion, ''), COALESCE(d.unidad, ''), d.cajas, d.precio, d.tarimas
@@ -248,7 +248,7 @@ FROM agr_liquidaciones_det d LEFT JOIN cat_articulos a ON a.id = d.articulo_id W
         End Using
 
         ' una liquidación sin captura propone los renglones precargados de la
-        ' remisión con sus cajas; nada se guarda hasta que la capture (§2.5)
+        ' remisión con sus cajas; nada se guarda hasta que la capture
         If l.Renglones.Count = 0 Then
             ' These are proposal rows only: boxes sold default to boxes sent and sale price to the
             ' remission price. Nothing is written until GuardarCaptura.
@@ -266,7 +266,7 @@ FROM agr_liquidaciones_det d LEFT JOIN cat_articulos a ON a.id = d.articulo_id W
     End Function
 
     ''' <summary>Los renglones son lo vendido de la remisión: cajas, total y freight
-    ''' son por renglón — la venta total es la suma de los renglones (INT20 §2.5).</summary>
+    ''' son por renglón — la venta total es la suma de los renglones.</summary>
     Public Sub Calcular(l As LiquidacionAgricolaDTO)
         l.TotalTarimas = l.Renglones.Sum(Function(x) x.Tarimas)
         ' This rate drives the freight of every line. For example, freight 1200 over 24 pallets
@@ -311,7 +311,7 @@ FROM agr_liquidaciones_det d LEFT JOIN cat_articulos a ON a.id = d.articulo_id W
     End Function
 
     ''' <summary>El registro se bloquea (FOR UPDATE) para que nadie lo cambie a medias
-    ''' mientras se captura (§2.5).</summary>
+    ''' mientras se captura.</summary>
     Private Function Bloquear(cn As NpgsqlConnection, tx As NpgsqlTransaction, id As Integer) As (Folio As String, Estatus As String, RemisionId As Integer)
         Using cmd As New NpgsqlCommand(
             "SELECT r.folio::text, li.estatus, r.id FROM agr_liquidaciones li JOIN agr_remisiones r ON r.id = li.remision_id
@@ -326,7 +326,7 @@ WHERE li.id = @id AND r.empresa_id = @empresa FOR UPDATE OF li", cn, tx)
     End Function
 
     ''' <summary>Motivos de merma para el catálogo del captador: los ya usados (los más
-    ''' frecuentes primero) más los base (INT20 §2.5).</summary>
+    ''' frecuentes primero) más los base.</summary>
     Public Function MotivosMerma() As List(Of String)
         Dim r As New List(Of String)()
         Using cn = Conexion.ObtenerConexion()
@@ -350,7 +350,7 @@ WHERE li.id = @id AND r.empresa_id = @empresa FOR UPDATE OF li", cn, tx)
 
 #Region "Gastos"
 
-    ''' <summary>Guarda los gastos de la liquidación (freight, flete y aduana — INT20 §2.4).
+    ''' <summary>Guarda los gastos de la liquidación (freight, flete y aduana).
     ''' Solo si la liquidación está PENDIENTE.</summary>
     Public Function GuardarGastos(id As Integer, g As GastosLiquidacionDTO, usuario As String) As LiquidacionAgricolaDTO
         If g Is Nothing Then Throw New ArgumentException("Faltan los gastos.")
@@ -449,7 +449,7 @@ WHERE li.id = @id AND r.empresa_id = @empresa FOR UPDATE OF li", cn, tx)
                     End If
                 Next
 
-                ' se reemplazan los renglones completos: la captura es el estado entero (§2.5)
+                ' se reemplazan los renglones completos: la captura es el estado entero
                 Using cmd As New NpgsqlCommand(
                     "UPDATE agr_liquidaciones SET tipo_cambio = @tc, usuario = @u WHERE id = @id; DELETE FROM agr_liquidaciones_det WHERE liquidacion_id = @id;", cn, tx)
                     cmd.Parameters.AddWithValue("@id", id)
@@ -491,7 +491,7 @@ VALUES (@l, @n, @rd, @a, @u, @c, @p, @t, @tot, @me, @mm)", cn, tx)
                 ' Calcular has already recomputed VentaTotal from them, and that value is stored
                 ' as venta_reportada.
                 Dim l = Obtener(cn, tx, id)
-                ' la venta total de los renglones queda como la venta reportada (§2.5)
+                ' la venta total de los renglones queda como la venta reportada
                 Using cmd As New NpgsqlCommand("UPDATE agr_liquidaciones SET venta_reportada = @v WHERE id = @id", cn, tx)
                     cmd.Parameters.AddWithValue("@v", l.VentaTotal)
                     cmd.Parameters.AddWithValue("@id", id)
@@ -506,7 +506,7 @@ VALUES (@l, @n, @rd, @a, @u, @c, @p, @t, @tot, @me, @mm)", cn, tx)
 #End Region
 
     ''' <summary>Liquida (bloquea la captura) o reabre.
-    ''' PENDIENTE → LIQUIDADA → PENDIENTE (INT20 §2.5). Liquidar exige capturar antes.</summary>
+    ''' PENDIENTE → LIQUIDADA → PENDIENTE. Liquidar exige capturar antes.</summary>
     Public Function CambiarEstatus(id As Integer, estatus As String, usuario As String) As LiquidacionAgricolaDTO
         Dim s As String = If(estatus, "").Trim().ToUpperInvariant()
         If s <> "LIQUIDADA" AndAlso s <> "PENDIENTE" Then
@@ -546,7 +546,7 @@ VALUES (@l, @n, @rd, @a, @u, @c, @p, @t, @tot, @me, @mm)", cn, tx)
     End Function
 
     ''' <summary>Listado: una fila por liquidación con lo que sale de la remisión contra
-    ''' lo que liquiden los renglones (INT20 §2.5). Cajas y tarimas se calculan con las
+    ''' lo que liquiden los renglones. Cajas y tarimas se calculan con las
     ''' remisiones.</summary>
     Public Function Listar(Optional desde As DateTime? = Nothing, Optional hasta As DateTime? = Nothing) As DataTable
         Using cn = Conexion.ObtenerConexion()
