@@ -1,6 +1,5 @@
 ''' <summary>Un renglon por lista de precios que define un articulo, que el buscador
-''' de precios de caja usa para vender off-line (docs/89, seccion &quot;base local&quot;
-''' del buscador de precios de caja).</summary>
+''' de precios de caja usa para vender off-line.</summary>
 Public Class LineaPrecioCajaDTO
     'Lista de precios (1..5)
     Public Property ListaPrecioId As Integer
@@ -18,7 +17,7 @@ Public Class LineaPrecioCajaDTO
 End Class
 
 ''' <summary>Los precios y el costo de un articulo en la sucursal donde esta el
-''' buscador de caja, como los conoce caja para vender off-line (docs/89): las
+''' buscador de caja, como los conoce caja para vender off-line: las
 ''' listas por rangos (vacio = el articulo no trae esa lista o todavia no ha
 ''' sincronizado), si la sucursal hereda lo general o maneja excepciones propias,
 ''' y los costos que usan los candados de venta bajo costo.</summary>

@@ -1,5 +1,5 @@
-''' <summary>Un rango de precio de la pantalla de Precios del catalogo de articulos
-''' (docs/89): por cada lista de precios, lo que cuesta la unidad base en cada tramo
+''' <summary>Un rango de precio de la pantalla de Precios del catalogo de articulos:
+''' por cada lista de precios, lo que cuesta la unidad base en cada tramo
 ''' de cantidades.</summary>
 Public Class LineaPrecioRangoInfo
     'Lista de precios (1..5; la 1 Precio Base no genera rangos)

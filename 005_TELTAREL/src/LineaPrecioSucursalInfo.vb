@@ -1,5 +1,5 @@
 ''' <summary>Un renglon de la excepcion &quot;lista de precios distinta a la general por
-''' sucursal&quot; del catalogo de articulos (Precios x Sucursal, docs/89 seccion 2):
+''' sucursal&quot; del catalogo de articulos (Precios x Sucursal):
 ''' el precio de las listas del articulo para una sucursal concreta. Cada columna trae
 ''' el numero capturado para esa sucursal o el precio base del articulo cuando no
 ''' estaba capturado.</summary>

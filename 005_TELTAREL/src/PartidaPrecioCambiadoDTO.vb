@@ -1,8 +1,8 @@
 Imports System
 
 Public Class PartidaPrecioCambiadoDTO
-    'Articulo del documento cuya tarifa se movio desde su fecha hasta hoy (pasada 48,
-    'docs/90). PrecioHoy es lo que vale HOY para la lista del cliente del documento.
+    'Articulo del documento cuya tarifa se movio desde su fecha hasta hoy.
+    'PrecioHoy es lo que vale HOY para la lista del cliente del documento.
     Public Property ArticuloId As Integer
     Public Property Codigo As String
     Public Property Descripcion As String

@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports Npgsql
 
-''' <summary>Herramientas de impuestos del SAT (docs/91).
+''' <summary>Herramientas de impuestos del SAT.
 ''' El precio de venta siempre es el NETO: el sistema lo guarda sin impuestos
 ''' (sin IVA ni IEPS) y desglosa los impuestos solo. Por eso SOLO existen los
 ''' impuestos del SAT: un impuesto &quot;con tasa negativa&quot; se reemplaza por el

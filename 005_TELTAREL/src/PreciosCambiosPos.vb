@@ -6,20 +6,19 @@ Imports Npgsql
 Imports NpgsqlTypes
 
 ''' <summary>Consulta de los cambios de precios registrados en sis_precios_cambios,
-''' para saber que articulos cambiaron de precio desde una generacion o una fecha
-''' (pasada 48, docs/90).</summary>
+''' para saber que articulos cambiaron de precio desde una generacion o una fecha.</summary>
 Public Module PreciosCambiosPos
 
     Private Const TablaCambios As String = "sis_precios_cambios"
     Private Const RecursoPrecios As String = "precios"
 
-    ''' <summary>Generacion actual de cambios de precios (docs/90 parte 5).</summary>
+    ''' <summary>Generacion actual de cambios de precios.</summary>
     Public Function GeneracionActual(cn As NpgsqlConnection, tx As NpgsqlTransaction) As Long
         Return GeneracionesCambios.LeerDeBase(cn, tx, RecursoPrecios)
     End Function
 
     ''' <summary>Articulos entre los ids dados cuyo precio cambio en una generacion
-    ''' posterior a genDesde (docs/90 parte 5). No incluye los que no cambiaron.</summary>
+    ''' posterior a genDesde. No incluye los que no cambiaron.</summary>
     Public Function ArticulosCambiadosDesde(cn As NpgsqlConnection, tx As NpgsqlTransaction,
                                             genDesde As Long, articuloIds As IEnumerable(Of Integer),
                                             clienteId As Integer?) As List(Of Integer)

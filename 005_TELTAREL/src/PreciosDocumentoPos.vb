@@ -3,8 +3,7 @@ Imports System.Collections.Generic
 Imports Npgsql
 Imports System.Data
 
-''' <summary>Partidas de un documento cuya tarifa cambio desde que se hizo hasta hoy
-''' (pasada 48, docs/90).</summary>
+''' <summary>Partidas de un documento cuya tarifa cambio desde que se hizo hasta hoy.</summary>
 Public Module PreciosDocumentoPos
 
     ''' <summary>Las partidas de un documento cuya tarifa cambio despues de la fecha del

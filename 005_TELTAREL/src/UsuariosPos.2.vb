@@ -25,7 +25,7 @@ Partial Public Module UsuariosPos
     End Function
 
     ''' <summary>Cambia la contraseña del propio usuario (por id de sesión).
-    ''' Verifica la contraseña actual (default-deny §6.3.4), valida la política §6.3.3
+    ''' Verifica la contraseña actual (default-deny), valida la política
     ''' y refleja el nuevo hash en la vista corporativa mediante IdentidadesPos.</summary>
     Public Sub CambiarMiPassword(usuarioId As Integer, actual As String, nueva As String)
         ' Id 0 is treated as no active session, so the change is refused before any database
@@ -45,10 +45,10 @@ Partial Public Module UsuariosPos
                     usuario = dr.GetString(0) : nombre = dr.GetString(1) : hashActual = If(dr.IsDBNull(2), "", dr.GetString(2))
                 End Using
             End Using
-            ' §6.3.4 default-deny: la contrasena actual debe ser correcta
+            ' default-deny: la contrasena actual debe ser correcta
             If Not PasswordPos.Verificar(actual, hashActual) Then Throw New InvalidOperationException("La contrasena actual no es correcta.")
             ' The policy receives the username as well as the new password.
-            PasswordPos.ValidarPolitica(usuario, nueva)                 ' §6.3.3
+            PasswordPos.ValidarPolitica(usuario, nueva)
             ' This check runs only after the current password has been verified, so it compares
             ' against a confirmed value.
             If String.Equals(If(actual, ""), If(nueva, ""), StringComparison.Ordinal) Then Throw New InvalidOperationException("La contrasena nueva debe ser distinta de la actual.")
