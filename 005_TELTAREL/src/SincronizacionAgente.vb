@@ -131,14 +131,14 @@ Public Module SincronizacionAgente
     Public Function Despertar() As Boolean
         Task.Run(Sub()
                      Try
-                         Dim ldp As SitioSyncDTO = Nothing, cntp As SitioSyncDTO = Nothing, tkp As String = ""
-                         If Not PrepararEnlace(ldp, cntp, tkp, Nothing) Then Return
+                         Dim local As SitioSyncDTO = Nothing, central As SitioSyncDTO = Nothing, token As String = ""
+                         If Not PrepararEnlace(local, central, token, Nothing) Then Return
 
                          ' The download runs under _unCiclo, and the drain runs afterwards outside
                          ' it, guarded only by _unDrenado. _enCiclo is False on this pool thread,
                          ' so SubirTrasPeticiones takes _unCiclo itself.
-                         BajarAhora(ldp, cntp, tkp)
-                         DrenarProtegido(ldp, cntp, tkp)
+                         BajarAhora(local, central, token)
+                         DrenarProtegido(local, central, token)
                      Catch
                      End Try
                  End Sub)
@@ -520,12 +520,12 @@ Public Module SincronizacionAgente
         ' queue itself through SubirBinariosYDemas.
         If _unCiclo.Wait(TimeSpan.FromSeconds(20)) Then
             Try
-                Dim ldp As SitioSyncDTO = Nothing, cntp As SitioSyncDTO = Nothing, tkp As String = ""
+                Dim local As SitioSyncDTO = Nothing, central As SitioSyncDTO = Nothing, token As String = ""
                 Dim resDummy As New ResultadoCicloDTO
                 ' resDummy only absorbs PrepararEnlace's message; every error in this method is
                 ' swallowed.
-                If Not PrepararEnlace(ldp, cntp, tkp, resDummy) Then Return
-                SubirSolicitudesAlCentral(ldp, cntp, tkp)
+                If Not PrepararEnlace(local, central, token, resDummy) Then Return
+                SubirSolicitudesAlCentral(local, central, token)
             Catch
             Finally
                 _unCiclo.Release()
