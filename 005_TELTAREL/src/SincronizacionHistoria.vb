@@ -227,22 +227,22 @@ Public Module SincronizacionHistoria
                         seq = If(s Is Nothing OrElse IsDBNull(s), "", CStr(s))
                     End Using
 
-                    Dim qblo As Long
+                    Dim ultimoEnBloque As Long
                     ' This is the highest id already in the block, or Desde-1 when the block is
                     ' empty. An empty block therefore gives nBase = Desde.
                     Using cmd As New NpgsqlCommand("SELECT COALESCE(MAX(id), @d - 1) FROM " & tabla & " WHERE id >= @d AND id < @h", cn, tx)
                         cmd.Parameters.AddWithValue("@d", r.Desde) : cmd.Parameters.AddWithValue("@h", r.Hasta)
-                        qblo = Convert.ToInt64(cmd.ExecuteScalar())
+                        ultimoEnBloque = Convert.ToInt64(cmd.ExecuteScalar())
                     End Using
-                    Dim nBase As Long = qblo + 1
+                    Dim nBase As Long = ultimoEnBloque + 1
 
                     If seq <> "" Then
                         ' When is_called is false, last_value has not been handed out yet, so the
                         ' last used value is one less. A sequence still below the block is ignored
                         ' and the base comes only from the rows already in it.
                         Using cmd As New NpgsqlCommand("SELECT CASE WHEN is_called THEN last_value ELSE last_value - 1 END FROM " & seq, cn, tx)
-                            Dim utp As Long = Convert.ToInt64(cmd.ExecuteScalar())
-                            If utp >= r.Desde AndAlso utp < r.Hasta Then nBase = Math.Max(nBase, utp + 1)
+                            Dim ultimoDeSecuencia As Long = Convert.ToInt64(cmd.ExecuteScalar())
+                            If ultimoDeSecuencia >= r.Desde AndAlso ultimoDeSecuencia < r.Hasta Then nBase = Math.Max(nBase, ultimoDeSecuencia + 1)
                         End Using
                     End If
 

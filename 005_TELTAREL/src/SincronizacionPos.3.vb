@@ -251,9 +251,9 @@ Partial Public Module SincronizacionPos
                         uidsConfirmadosOrden.Add(uidDoc)
                         If EsOrdenDeDocumento(r.GetString(2)) Then
                             Dim pid As Long = r.GetInt64(1)
-                            Dim pyld As String = Nothing
-                            If mensajes IsNot Nothing AndAlso mensajes.TryGetValue(pid, pyld) Then
-                                payloadsDoc(uidDoc) = pyld
+                            Dim payload As String = Nothing
+                            If mensajes IsNot Nothing AndAlso mensajes.TryGetValue(pid, payload) Then
+                                payloadsDoc(uidDoc) = payload
                             Else
                                 ' A document order with no ack payload is still recorded, with
                                 ' Nothing, so it is marked applied too. A repeated uid keeps the

@@ -205,9 +205,9 @@ Partial Public Module SincronizacionPos
         ' read, so both must agree before a version is set.
         Dim tieneVersion As Boolean = TieneColumna(cn, tabla, "sync_version")
         ' 0 si la tabla no tiene control de versiones.
-        Dim mvg As Long = If(tieneVersion, ObtenerMarca(cn, sitioDestinoId, tabla & MarcaVersion, "SUBE"), 0)
+        Dim marcaVer As Long = If(tieneVersion, ObtenerMarca(cn, sitioDestinoId, tabla & MarcaVersion, "SUBE"), 0)
 
-        Dim cuerpoTardias As String = If(tieneVersion, $"(sync_version > {mvg} OR {tardias})", tardias)
+        Dim cuerpoTardias As String = If(tieneVersion, $"(sync_version > {marcaVer} OR {tardias})", tardias)
         ' Ordering by sync_version means a truncated read keeps the lowest versions, which matches
         ' the version chosen as UltimaVersion.
         Dim paqueteTardias As TablaSyncDTO = LeerTabla(cn, tx, tabla, $"id >= {desde} AND id <= {ventanaId} AND {cuerpoTardias}", maxFilasPorTabla, ColumnasLectura.SinBinarios, If(tieneVersion, "sync_version", "id"), 0L)
@@ -216,7 +216,7 @@ Partial Public Module SincronizacionPos
         If tieneVersion AndAlso idxVers >= 0 Then
             Dim maxVersNuevo As Long = MayorLargo(t, idxVers)
             Dim maxVersTardias As Long = MayorLargo(paqueteTardias, idxVers)
-            t.UltimaVersion = If(truncTardias, maxVersTardias, Math.Max(mvg, Math.Max(maxVersNuevo, maxVersTardias)))
+            t.UltimaVersion = If(truncTardias, maxVersTardias, Math.Max(marcaVer, Math.Max(maxVersNuevo, maxVersTardias)))
         End If
         t.Filas.AddRange(paqueteTardias.Filas)
         If paqueteTardias.UltimoId > t.UltimoId Then t.UltimoId = paqueteTardias.UltimoId
