@@ -265,15 +265,15 @@ Public Module JuntaProveedorPos
 
     Private Function Totales(fuente As IFuenteJuntaProveedor, f As FiltroJunta, serie As List(Of SerieMesJuntaDTO), vol As List(Of VolumenMesJuntaDTO)) As TotalesJuntaDTO
         Dim tot As New TotalesJuntaDTO With {.Desde = f.Desde, .Hasta = f.Hasta}
-        Dim F1 = Function(fam As String) New ImporteNDTO With {
+        Dim importeDeFamilia = Function(fam As String) New ImporteNDTO With {
             .Importe = serie.Where(Function(s) s.Familia = fam).Sum(Function(s) s.Total),
             .Documentos = serie.Where(Function(s) s.Familia = fam).Sum(Function(s) s.Documentos)}
-        tot.Compras = F1("Compras")
-        tot.Devoluciones = F1("Devoluciones de compra")
-        tot.Ordenes = F1("Ordenes")
-        tot.Pagos = F1("Pagos")
-        tot.VentasAlProveedor = F1("Ventas al proveedor")
-        tot.CobrosAlProveedor = F1("Cobros al proveedor")
+        tot.Compras = importeDeFamilia("Compras")
+        tot.Devoluciones = importeDeFamilia("Devoluciones de compra")
+        tot.Ordenes = importeDeFamilia("Ordenes")
+        tot.Pagos = importeDeFamilia("Pagos")
+        tot.VentasAlProveedor = importeDeFamilia("Ventas al proveedor")
+        tot.CobrosAlProveedor = importeDeFamilia("Cobros al proveedor")
         ' Saldo = compras − devoluciones − pagos.
         tot.SaldoCalculado = tot.Compras.Importe - tot.Devoluciones.Importe - tot.Pagos.Importe
         tot.Kg = vol.Sum(Function(v) v.Kg)
