@@ -118,7 +118,7 @@ Public Module PreciosPos
             OrderBy(Function(l) l.LimiteInferior).ToList()
         For i = 0 To ordenados.Count - 1
             ordenados(i).LimiteSuperior = If(i < ordenados.Count - 1,
-                    ordenados(i + 1).LimiteInferior - 0.01D, 999999.999D)
+                    ordenados(i + 1).LimiteInferior - 0.01D, EnAdelante)
         Next
         Return res
     End Function
