@@ -2,7 +2,7 @@ Imports Npgsql
 
 Partial Public Module ImportacionesServerPos
 
-#Region "2026.06.23 01 - INTERCAMBIO 2: GENERACION DE POLIZAS (comprobantes de cargas variables)"
+#Region "GENERACION DE POLIZAS (comprobantes de cargas variables)"
     ' Intercambio de polizas con Kepler: el catalogo de cuentas viene de kdc1YY y las polizas de kdc2YY.
     ' Cada poliza se graba con su cabecera (tes_polizas) y sus lineas de cargo/abono (tes_polizas_detalle).
 
@@ -69,7 +69,7 @@ Partial Public Module ImportacionesServerPos
 
 #End Region
 
-#Region "2026.06.23 01 - PASO PREVIO DE IMPORTACION: CUENTAS CONTABLES DE KEPLER (KDC1xx) -> cat.tes_cuentas_contables"
+#Region "PASO PREVIO DE IMPORTACION: CUENTAS CONTABLES DE KEPLER (KDC1xx) -> cat.tes_cuentas_contables"
     ' Mantiene actualizado el catalogo de cuentas contables a partir del catalogo de Kepler (k95.kdc1xx),
     ' recreando el arbol padre-hijo segun la estructura del codigo (111-01 cuelga de 111).
     ' Solo entran las cuentas con movimiento en la sucursal de Kepler ligada a la empresa (y sus ancestros).
@@ -291,7 +291,7 @@ Partial Public Module ImportacionesServerPos
     End Function
 #End Region
 
-#Region "2026.06.23 01 - CATALOGOS OPERATIVOS DE KEPLER: vendedores, zonas y grupos de proveedor"
+#Region "CATALOGOS OPERATIVOS DE KEPLER: vendedores, zonas y grupos de proveedor"
     Private Function ImportarVendedores(cnPg As NpgsqlConnection, cnMy As NpgsqlConnection, empresaId As Integer) As ResultadoImportacionDTO
         Dim n As Integer = 0
         Using cmd As New NpgsqlCommand("
