@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 Imports Npgsql
 
 ''' <summary>
-''' SD-13. La capa de producto de la replica remota: descubrir si la empresa que el
+''' La capa de producto de la replica remota: descubrir si la empresa que el
 ''' usuario tiene abierta la opera otro servidor, y si es asi guardar en el triggers que
 ''' rechacen cualquier intento de escritura local y reenviar peticiones al servidor dueño
 ''' autenticadas con la llave del enlace. Reusa, no reinventa: el canal saliente fiable es

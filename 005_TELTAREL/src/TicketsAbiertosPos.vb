@@ -499,7 +499,7 @@ WHERE t.id = @id", cn)
         ' a desbloquear el importe manual (con el precio de la sucursal un
         ' manual al costo saldria de mas y la cajera podria subirlo hasta
         ' vender abajo de lo cobrado en la Hermana).
-        ' SCO-3.9: tambien cuando TODAS las hermanas estan al costo (no solo
+        ' Tambien cuando TODAS las hermanas estan al costo (no solo
         ' cuando el cliente autoriza ceder), igual que la captura en vivo: este
         ' es el camino por el que un ticket archivado alcanza la ventana y SIN
         ' esto entraba a precio completo y desbloqueado.
@@ -512,7 +512,7 @@ WHERE t.id = @id", cn)
 
         ' A null saved list is treated as empty.
         Dim vivos As List(Of TicketRenglonDTO) = If(guardados, New List(Of TicketRenglonDTO))
-        ' SCO-9.3: dedup por PARENTESCO (kit + grupo), no por identidad del
+        ' Dedup por PARENTESCO (kit + grupo), no por identidad del
         ' articulo: una faja comodín guardada con grupo explícito reconoce a
         ' sus hermanas igual que una fija (mismo parentesco = un kit).
         Dim hijosKit As New Dictionary(Of Integer, List(Of LineaCarritoExistenteDTO))
@@ -525,12 +525,12 @@ WHERE t.id = @id", cn)
 
             ' Kit guardado: vuelve por la explosion de oficio (un solo snapshot
             ' por kit aunque el renglon llegue repetido). Un kit que ya no
-            ' existe o ya no vende SALE del ticket con aviso (Item 2.C): la
+            ' existe o ya no vende SALE del ticket con aviso: la
             ' cajera nunca retoma una linea-hija suelta (sin padre ni precio
             ' real) ni un kit que ya no se solventa.
             If g.KitArticuloId.HasValue AndAlso g.KitArticuloId.Value > 0 AndAlso Not kitsSalida.Add(g.KitArticuloId.Value & "|" & g.KitGrupo.GetValueOrDefault()) Then Continue For
             If g.KitArticuloId.HasValue AndAlso g.KitArticuloId.Value > 0 Then
-                ' SCO-9.3: recoge al primo Y a sus hermanos comodín del MISMO
+                ' Recoge al primo Y a sus hermanos comodín del MISMO
                 ' grupo guardado; se explota una sola vez por (kit + grupo).
                 Dim hermanos As List(Of TicketRenglonDTO) = vivos.Where(
                     Function(x) x IsNot Nothing AndAlso Nullable.Equals(x.KitArticuloId, g.KitArticuloId) AndAlso Nullable.Equals(x.KitGrupo, g.KitGrupo)).ToList()
