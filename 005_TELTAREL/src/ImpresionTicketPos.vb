@@ -383,7 +383,7 @@ Partial Public Module ImpresionTicketPos
 
 
                 ' Renglón desde donde se comienza a imprimir la línea
-                Dim rglni As Single = areaImprimibleTicket.Top
+                Dim yRenglon As Single = areaImprimibleTicket.Top
                 ' Cantidad de renglones en la página
                 Dim renglonesPagina As Int32 = 0
 
@@ -391,16 +391,16 @@ Partial Public Module ImpresionTicketPos
                 Do While indiceLinea < lineas.Length AndAlso renglonesPagina < renglonesMaximosPorPagina
 
                     ' Si la línea ya no cabe en la página actual, pasa a la siguiente
-                    If renglonesPagina > 0 AndAlso rglni + altoLinea > areaImprimibleTicket.Bottom Then Exit Do
+                    If renglonesPagina > 0 AndAlso yRenglon + altoLinea > areaImprimibleTicket.Bottom Then Exit Do
 
 
                     ' Imprime el logo, sólo cuando la directiva incluye [[LOGO]], centrado en la zona útil
                     If imagenLogo IsNot Nothing AndAlso lineas(indiceLinea) = "[[LOGO]]" Then
                         Dim xlogo As Int32 = areaImprimibleTicket.Left + Math.Max(0, (areaImprimibleTicket.Width - anchoLogo) \ 2)
                         grafico.DrawImage(imagenLogo,
-                                    xlogo, CInt(rglni),
+                                    xlogo, CInt(yRenglon),
                                     anchoLogo, altoVisibleLogo)
-                        rglni += separacionLogo
+                        yRenglon += separacionLogo
                         indiceLinea += 1
                         ' The logo's extra rows are counted once, then cleared so
                         ' renglonesPendientes no longer includes them.
@@ -418,16 +418,16 @@ Partial Public Module ImpresionTicketPos
                     ' Línea grande: doble de tamaño y en negritas
                     If lineas(indiceLinea).StartsWith("[[G]]", StringComparison.Ordinal) Then
 
-                        If renglonesPagina > 0 AndAlso rglni + 2 * altoLinea > areaImprimibleTicket.Bottom Then Exit Do
+                        If renglonesPagina > 0 AndAlso yRenglon + 2 * altoLinea > areaImprimibleTicket.Bottom Then Exit Do
 
                         ' [[G]] is always bold at double size, whatever the directive's style.
                         Using fuenteGrande As New Font(fuentePaginar.FontFamily, fuentePaginar.Size * 2, FontStyle.Bold)
 
                             grafico.DrawString(lineas(indiceLinea).Substring("[[G]]".Length),
                                          fuenteGrande, Brushes.Black,
-                                         New PointF(areaImprimibleTicket.Left, rglni), strFormat)
+                                         New PointF(areaImprimibleTicket.Left, yRenglon), strFormat)
                         End Using
-                        rglni += 2 * altoLinea
+                        yRenglon += 2 * altoLinea
                         indiceLinea += 1
                         renglonesPagina += 2
                         Continue Do
@@ -436,12 +436,12 @@ Partial Public Module ImpresionTicketPos
 
                     ' Línea mediana: renglón y medio
                     If lineas(indiceLinea).StartsWith("[[M]]", StringComparison.Ordinal) Then
-                        If renglonesPagina > 0 AndAlso rglni + 1.5F * altoLinea > areaImprimibleTicket.Bottom Then Exit Do
+                        If renglonesPagina > 0 AndAlso yRenglon + 1.5F * altoLinea > areaImprimibleTicket.Bottom Then Exit Do
 
                         Using fondoMedio As New Font(fuentePaginar.FontFamily, fuentePaginar.Size * 1.5F, fuentePaginar.Style)
-                            grafico.DrawString(lineas(indiceLinea).Substring("[[M]]".Length), fondoMedio, Brushes.Black, New PointF(areaImprimibleTicket.Left, rglni), strFormat)
+                            grafico.DrawString(lineas(indiceLinea).Substring("[[M]]".Length), fondoMedio, Brushes.Black, New PointF(areaImprimibleTicket.Left, yRenglon), strFormat)
                         End Using
-                        rglni += 1.5F * altoLinea
+                        yRenglon += 1.5F * altoLinea
                         indiceLinea += 1
                         renglonesPagina += 2
                         Continue Do
@@ -449,16 +449,16 @@ Partial Public Module ImpresionTicketPos
 
                     ' Línea alta: se estira al doble en vertical
                     If lineas(indiceLinea).StartsWith("[[A]]", StringComparison.Ordinal) Then
-                        If renglonesPagina > 0 AndAlso rglni + 2 * altoLinea > areaImprimibleTicket.Bottom Then Exit Do
+                        If renglonesPagina > 0 AndAlso yRenglon + 2 * altoLinea > areaImprimibleTicket.Bottom Then Exit Do
                         ' The transform is restored so the vertical stretch does not affect the
                         ' lines drawn after it.
                         Dim estado As Drawing2D.GraphicsState = grafico.Save()
-                        grafico.TranslateTransform(areaImprimibleTicket.Left, rglni)
+                        grafico.TranslateTransform(areaImprimibleTicket.Left, yRenglon)
                         grafico.ScaleTransform(1.0F, 2.0F)
                         grafico.DrawString(lineas(indiceLinea).Substring("[[A]]".Length), fuentePaginar, Brushes.Black,
                                  New PointF(0, 0), strFormat)
                         grafico.Restore(estado)
-                        rglni += 2 * altoLinea
+                        yRenglon += 2 * altoLinea
                         indiceLinea += 1
                         renglonesPagina += 2
                         Continue Do
@@ -466,8 +466,8 @@ Partial Public Module ImpresionTicketPos
 
 
                     ' Renglón normal. La fuente ya se ajustó a la anchura imprimible de la página.
-                    grafico.DrawString(lineas(indiceLinea), fuentePaginar, Brushes.Black, New PointF(areaImprimibleTicket.Left, rglni), strFormat)
-                    rglni += altoLinea
+                    grafico.DrawString(lineas(indiceLinea), fuentePaginar, Brushes.Black, New PointF(areaImprimibleTicket.Left, yRenglon), strFormat)
+                    yRenglon += altoLinea
                     indiceLinea += 1
                     renglonesPagina += 1
                 Loop
@@ -478,22 +478,22 @@ Partial Public Module ImpresionTicketPos
                     ' reason.
                     If renglonesPagina = 0 OrElse
                        (renglonesPagina + renglonesCie <= renglonesMaximosPorPagina AndAlso
-                        rglni + altoCie <= areaImprimibleTicket.Bottom) Then
+                        yRenglon + altoCie <= areaImprimibleTicket.Bottom) Then
 
                         If imprimirCodigooBarras Then
-                            rglni += 10
+                            yRenglon += 10
                             CodigoBarrasPos.Dibujar(grafico, codigoBarras,
-                                                    New Rectangle(areaImprimibleTicket.Left, CInt(rglni), areaImprimibleTicket.Width, AltoBarras))
-                            rglni += 64
-                            grafico.DrawString(codigoBarras, fuentePaginar, Brushes.Black, New PointF(areaImprimibleTicket.Left, rglni), strFormat)
-                            rglni += altoLinea
+                                                    New Rectangle(areaImprimibleTicket.Left, CInt(yRenglon), areaImprimibleTicket.Width, AltoBarras))
+                            yRenglon += 64
+                            grafico.DrawString(codigoBarras, fuentePaginar, Brushes.Black, New PointF(areaImprimibleTicket.Left, yRenglon), strFormat)
+                            yRenglon += altoLinea
                         End If
 
                         If imprimirQr Then
-                            rglni += 12
+                            yRenglon += 12
                             Dim xqr As Int32 = areaImprimibleTicket.Left + Math.Max(0, (areaImprimibleTicket.Width - LadoQr) \ 2)
-                            DibujarQr(grafico, qrTexto, xqr, CInt(rglni), LadoQr)
-                            rglni += LadoQr
+                            DibujarQr(grafico, qrTexto, xqr, CInt(yRenglon), LadoQr)
+                            yRenglon += LadoQr
                         End If
 
                         ' Cleared so the codes are drawn once and stop counting toward the pending
@@ -507,7 +507,7 @@ Partial Public Module ImpresionTicketPos
                     ' Drawn right after the last printed row, in the row reserved for it by the
                     ' page height.
                     grafico.DrawString(MarcaContinuacion, fuentePaginar, Brushes.Black,
-                                 New PointF(areaImprimibleTicket.Left, rglni), strFormat)
+                                 New PointF(areaImprimibleTicket.Left, yRenglon), strFormat)
                     e.HasMorePages = True
                 Else
                     e.HasMorePages = False
