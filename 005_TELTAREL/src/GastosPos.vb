@@ -527,7 +527,7 @@ SELECT tipo_documento_id, sucursal_id, @folio, @serie, concepto_gasto_id, @usr, 
             'la misma regla de todo en tesoreria: el gasto de tesoreria se jerarquiza
             'con quien lo capturo; los de caja, con la caja a la que corresponden
             'traen la sesion en el registro, dentro de la sucursal de la sesion.
-            Dim whf = TesoreriaPos.AlcanceConsulta(usuarioId, Sesion.SucursalPrincipalID)
+            Dim alcance = TesoreriaPos.AlcanceConsulta(usuarioId, Sesion.SucursalPrincipalID)
             ' Treasury rows require d.total > 0, so negative reversal documents never appear and a
             ' cancelled expense shows only once, as CANCELADO. Caja rows skip movements that
             ' cancel another one (movimiento_cancelado_id set). The end date is inclusive: the
@@ -565,8 +565,8 @@ SELECT tipo_documento_id, sucursal_id, @folio, @serie, concepto_gasto_id, @usr, 
             ' When the caller cannot see everything, rows are limited either to the user's own
             ' treasury expenses plus every caja expense, or to the users on the route, as captor
             ' or as cashier.
-            If Not whf.VeTodo Then
-                sql &= If(whf.TodasLasCajas,
+            If Not alcance.VeTodo Then
+                sql &= If(alcance.TodasLasCajas,
                           " AND (x.usuario_id = @u OR x.caja_sesion_id IS NOT NULL)",
                           " AND (x.usuario_id = ANY(@ruta) OR x.cajero_id = ANY(@ruta))")
             End If
@@ -582,8 +582,8 @@ SELECT tipo_documento_id, sucursal_id, @folio, @serie, concepto_gasto_id, @usr, 
             Using da As New NpgsqlDataAdapter(sql, cn)
                 da.SelectCommand.Parameters.AddWithValue("@desde", desde.Date)
                 da.SelectCommand.Parameters.AddWithValue("@hasta", hasta.Date)
-                If Not whf.VeTodo Then
-                    If whf.TodasLasCajas Then da.SelectCommand.Parameters.AddWithValue("@u", usuarioId) Else da.SelectCommand.Parameters.AddWithValue("@ruta", whf.Ruta)
+                If Not alcance.VeTodo Then
+                    If alcance.TodasLasCajas Then da.SelectCommand.Parameters.AddWithValue("@u", usuarioId) Else da.SelectCommand.Parameters.AddWithValue("@ruta", alcance.Ruta)
                 End If
                 If conceptoId.HasValue Then da.SelectCommand.Parameters.AddWithValue("@conc", conceptoId.Value)
                 If proyectoId.HasValue Then da.SelectCommand.Parameters.AddWithValue("@proy", proyectoId.Value)
