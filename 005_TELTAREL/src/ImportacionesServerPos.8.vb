@@ -327,10 +327,10 @@ Partial Public Module ImportacionesServerPos
     ' Catalogos simples codigo+descripcion que en Kepler son globales (no cuelgan de una sucursal): grupos de
     ' proveedor (kdxj) y zonas (kdxk).
     Private Function ImportarZonasGruposProveedor(cnPg As NpgsqlConnection, cnMy As NpgsqlConnection, empresaId As Integer) As ResultadoImportacionDTO
-        Dim gpt = ImportarTablaCodigoDescripcionGlobal(cnPg, cnMy, "kdxj", "cat_grupos_proveedores")
-        Dim zon = ImportarTablaCodigoDescripcionGlobal(cnPg, cnMy, "kdxk", "cat_zonas")
+        Dim grupos = ImportarTablaCodigoDescripcionGlobal(cnPg, cnMy, "kdxj", "cat_grupos_proveedores")
+        Dim zonas = ImportarTablaCodigoDescripcionGlobal(cnPg, cnMy, "kdxk", "cat_zonas")
         ' FilasProcesadas is the sum of both catalogs.
-        Return New ResultadoImportacionDTO With {.Exitoso = True, .Mensaje = $"{gpt} grupo(s) de proveedor y {zon} zona(s) importados/actualizados.", .FilasProcesadas = gpt + zon}
+        Return New ResultadoImportacionDTO With {.Exitoso = True, .Mensaje = $"{grupos} grupo(s) de proveedor y {zonas} zona(s) importados/actualizados.", .FilasProcesadas = grupos + zonas}
     End Function
 
 #End Region
