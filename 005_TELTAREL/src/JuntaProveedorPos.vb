@@ -436,11 +436,11 @@ Public Module JuntaProveedorPos
         ' date. Only the KPI below limits itself to payments dated inside the range.
         fd.Desde = Nothing : fd.Hasta = Nothing
         Dim aplTodas = fuente.Aplicaciones(fd)
-        Dim aplF1 As List(Of AplicacionJuntaDTO) = aplTodas.Where(Function(a) a.DestinoFamilia = "Compras").ToList()
+        Dim aplCompras As List(Of AplicacionJuntaDTO) = aplTodas.Where(Function(a) a.DestinoFamilia = "Compras").ToList()
         ' A missing range end means no limit on that side. Applications with no payment date are
         ' never counted in the KPI.
         Dim dentro As Func(Of Date?, Boolean) = Function(fe As Date?) fe.HasValue AndAlso (Not f.Desde.HasValue OrElse fe.Value >= f.Desde.Value) AndAlso (Not f.Hasta.HasValue OrElse fe.Value <= f.Hasta.Value)
-        Dim apl As List(Of AplicacionJuntaDTO) = aplF1.Where(Function(a) dentro(a.PagoFecha)).ToList()
+        Dim apl As List(Of AplicacionJuntaDTO) = aplCompras.Where(Function(a) dentro(a.PagoFecha)).ToList()
         Dim k As New PlazosKpiDTO With {.Aplicaciones = apl.Count, .Aplicado = apl.Sum(Function(a) a.Aplicado)}
         If k.Aplicado <> 0 Then
             ' Days are weighted by amount applied. For example, 1000 at 10 days plus 3000 at 30
@@ -489,7 +489,7 @@ Public Module JuntaProveedorPos
         ' (importe − aplicado de cualquier fecha); y aparte, los Pagos.
         Dim compras = fuente.Documentos(f, "Compras", 3000)
         ' El pendiente de la cartera solo suma diferencias mayores a un peso.
-        Dim aplPorDoc = aplF1.GroupBy(Function(a) a.DestinoLlave).ToDictionary(Function(g2) g2.Key, Function(g2) g2.ToList())
+        Dim aplPorDoc = aplCompras.GroupBy(Function(a) a.DestinoLlave).ToDictionary(Function(g2) g2.Key, Function(g2) g2.ToList())
         Dim tD = New Tabla("fecha", GetType(Date), "documento", GetType(String), "folio", GetType(String), "sucursal", GetType(String), "importe", GetType(Decimal), "pagado", GetType(Decimal), "pendiente", GetType(Decimal), "pagos", GetType(Integer), "primer_pago", GetType(Date), "ultimo_pago", GetType(Date), "dias_ponderado", GetType(Decimal), "banda", GetType(String), "llave", GetType(String))
         Dim vivo As Decimal = 0
         For Each dc In compras
