@@ -102,12 +102,12 @@ Public Module OrigenDatosCfdiPos
             ' Errors here are swallowed. "sucursal", "domicilio" and "telefono" are then left
             ' unset, because Armar does not write them.
             Try
-                Dim zp As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                TicketServerPos.LlenarEncabezadoDeSucursal(cn, suc, zp)
+                Dim encabezado As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                TicketServerPos.LlenarEncabezadoDeSucursal(cn, suc, encabezado)
                 For Each k In New String() {"sucursal", "domicilio", "telefono"}
                     Dim v As String = Nothing
                     ' A Nothing value from the branch header is stored as "".
-                    If zp.TryGetValue(k, v) Then d(k) = If(v, "")
+                    If encabezado.TryGetValue(k, v) Then d(k) = If(v, "")
                 Next
             Catch
             End Try
