@@ -523,7 +523,7 @@ Public Module SincronizacionVersiones
                     Dim marcaBinVer As Long = SincronizacionPos.ObtenerMarca(cn, centralId, t & MarcaBinarioVersion, "SUBE")
 
                     ' Margen de 500 ids hacia atras sobre la marca de binarios.
-                    Dim baseFalsa As Long = Math.Max(inicio - 1, marcaBinId - 500)
+                    Dim baseFalsa As Long = Math.Max(inicio - 1, marcaBinId - SincronizacionPos.VentanaReenvio)
                     Dim tablaQ As String = "'" & t & "'"
                     Dim condicionHay As String = "(" & String.Join(" OR ", cols.Select(Function(c) Q(c) & " IS NOT NULL")) & ")"
                     ' Ya se entrego tal cual: binario y version.
@@ -544,7 +544,7 @@ Public Module SincronizacionVersiones
 
                     Dim cambiadas As TablaSyncDTO = Nothing
                     If presupuesto > 0 Then
-                        Dim binVerBase As Long = Math.Max(0, marcaBinVer - 5000)
+                        Dim binVerBase As Long = Math.Max(0, marcaBinVer - SincronizacionPos.VentanaReenvioVersion)
                         ' The two reads cover separate id ranges that meet at baseFalsa: new
                         ' rows are above it, changed older rows are at or below it. A row
                         ' never appears in both. This read is ordered by sync_version, so a
@@ -719,7 +719,7 @@ Public Module SincronizacionVersiones
             cn.Open()
             Dim marcaId As Long = SincronizacionPos.ObtenerMarca(cn, centralId, TablaBorrados, "SUBE")
             ' Margen de 500 ids hacia atras sobre la marca.
-            Dim baseFalsa As Long = Math.Max(0, marcaId - 500)
+            Dim baseFalsa As Long = Math.Max(0, marcaId - SincronizacionPos.VentanaReenvio)
             Using cmd As New NpgsqlCommand("SELECT EXISTS (SELECT 1 FROM sync_borrados WHERE id > @m)", cn)
                 cmd.Parameters.AddWithValue("@m", marcaId)
                 ' With nothing past the mark, no package is sent, margin rows included.
@@ -842,7 +842,7 @@ Public Module SincronizacionVersiones
             Using cmd As New NpgsqlCommand("DELETE FROM sync_borrados WHERE id < @m AND borrado_en < CURRENT_TIMESTAMP - INTERVAL '7 days'", cn)
                 ' Only rows at least 500 ids below the mark and older than 7 days go. The next
                 ' package rereads that margin. For example, mark 10000 removes ids below 9500.
-                cmd.Parameters.AddWithValue("@m", marca - 500)
+                cmd.Parameters.AddWithValue("@m", marca - SincronizacionPos.VentanaReenvio)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
