@@ -208,7 +208,7 @@ Partial Public Module ImpresionTicketPos
         Dim anchoRdorvevan As Int32 = directiva.AnchoCaracteres
         ' CRLF is normalized before splitting on LF. A lone CR stays inside its line.
         Dim lineas As String() = directiva.Rdorvevan.Replace(vbCrLf, vbLf).Split(vbLf)
-        Dim imprimirCodigooBarras As Boolean = Not String.IsNullOrEmpty(codigoBarras)
+        Dim imprimirCodigoBarras As Boolean = Not String.IsNullOrEmpty(codigoBarras)
         Dim imprimirQr As Boolean = Not String.IsNullOrEmpty(qrTexto)
         Dim anchoImpresionTicket As Int32 = doc.DefaultPageSettings.PaperSize.Width
 
@@ -270,7 +270,7 @@ Partial Public Module ImpresionTicketPos
 
         ' This must equal what PrintPage advances: 10 gap + 64 bars + one text row. altoQr is 12
         ' gap + LadoQr 110 = 122.
-        Dim altoCodigoBarras As Int32 = If(imprimirCodigooBarras, 74 + CInt(Math.Ceiling(altoLinea)), 0)
+        Dim altoCodigoBarras As Int32 = If(imprimirCodigoBarras, 74 + CInt(Math.Ceiling(altoLinea)), 0)
         Dim altoQr As Int32 = If(imprimirQr, 122, 0)
 
 
@@ -309,7 +309,7 @@ Partial Public Module ImpresionTicketPos
         Dim indiceLinea As Int32 = 0
 
 
-        Dim pendienteCodigo As Boolean = imprimirCodigooBarras OrElse imprimirQr
+        Dim pendienteCodigo As Boolean = imprimirCodigoBarras OrElse imprimirQr
 
 
         ' Renglones adicionales que ocupan las líneas grandes a partir de la línea indicada
@@ -480,7 +480,7 @@ Partial Public Module ImpresionTicketPos
                        (renglonesPagina + renglonesCie <= renglonesMaximosPorPagina AndAlso
                         yRenglon + altoCie <= areaImprimibleTicket.Bottom) Then
 
-                        If imprimirCodigooBarras Then
+                        If imprimirCodigoBarras Then
                             yRenglon += 10
                             CodigoBarrasPos.Dibujar(grafico, codigoBarras,
                                                     New Rectangle(areaImprimibleTicket.Left, CInt(yRenglon), areaImprimibleTicket.Width, AltoBarras))
