@@ -393,8 +393,8 @@ SELECT tipo_documento_id, sucursal_id, @folio, @serie, concepto_gasto_id, @usr, 
         Dim esNuevo As Boolean = (id = 0)
         ' A blank modality becomes NULL. On insert it defaults to PRESTAMO; on update the stored
         ' value is kept. Any value other than PRESTAMO or ADELANTO is refused.
-        Dim mod0 As String = If(String.IsNullOrWhiteSpace(nomModalidad), Nothing, nomModalidad.Trim().ToUpperInvariant())
-        If mod0 IsNot Nothing AndAlso mod0 <> "PRESTAMO" AndAlso mod0 <> "ADELANTO" Then Throw New ArgumentException("La modalidad de descuento es PRESTAMO o ADELANTO.")
+        Dim modalidad As String = If(String.IsNullOrWhiteSpace(nomModalidad), Nothing, nomModalidad.Trim().ToUpperInvariant())
+        If modalidad IsNot Nothing AndAlso modalidad <> "PRESTAMO" AndAlso modalidad <> "ADELANTO" Then Throw New ArgumentException("La modalidad de descuento es PRESTAMO o ADELANTO.")
         If String.IsNullOrWhiteSpace(nombre) Then Throw New ArgumentException("El nombre del concepto es obligatorio.")
         ' A family id of zero or less counts as none. On update, none keeps the stored family
         ' through the COALESCE.
@@ -446,7 +446,7 @@ SELECT tipo_documento_id, sucursal_id, @folio, @serie, concepto_gasto_id, @usr, 
                     cmd.Parameters.AddWithValue("@monto", If(montoMaximoSinAutorizacion.HasValue, CObj(montoMaximoSinAutorizacion.Value), DBNull.Value))
                     cmd.Parameters.Add(New NpgsqlParameter("@nom", NpgsqlTypes.NpgsqlDbType.Integer) With {.Value = If(nomConceptoId.HasValue AndAlso nomConceptoId.Value > 0, CObj(nomConceptoId.Value), DBNull.Value)})
                     cmd.Parameters.Add(New NpgsqlParameter("@fam", NpgsqlTypes.NpgsqlDbType.Integer) With {.Value = If(fam.HasValue, CType(fam.Value, Object), DBNull.Value)})
-                    cmd.Parameters.Add(New NpgsqlParameter("@mod", NpgsqlTypes.NpgsqlDbType.Varchar) With {.Value = If(mod0 IsNot Nothing, CObj(mod0), DBNull.Value)})
+                    cmd.Parameters.Add(New NpgsqlParameter("@mod", NpgsqlTypes.NpgsqlDbType.Varchar) With {.Value = If(modalidad IsNot Nothing, CObj(modalidad), DBNull.Value)})
                     cmd.Parameters.Add(New NpgsqlParameter("@sinemp", NpgsqlTypes.NpgsqlDbType.Boolean) With {.Value = If(sinEmpleado.HasValue, CObj(sinEmpleado.Value), DBNull.Value)})
                     Dim res = cmd.ExecuteScalar()
                     ' An update on an id that no longer exists returns no row, so it ends here
