@@ -421,14 +421,14 @@ Public Module NominaReportesPos
 
             ' Apertura de la sucursal registrada ese dia.
             Dim aperturaRegistrada = False
-            Dim horaApertura2 As TimeSpan = TimeSpan.Zero
+            Dim horaApertura As TimeSpan = TimeSpan.Zero
             Using cmd As New Npgsql.NpgsqlCommand(
                     "SELECT hora_apertura FROM chk_aperturas_diarias WHERE sucursal_id=@s AND fecha=@f AND hora_apertura IS NOT NULL LIMIT 1", cn)
                 cmd.Parameters.AddWithValue("@s", sucursalId)
                 cmd.Parameters.AddWithValue("@f", fecha.Date)
                 Dim ap = cmd.ExecuteScalar()
                 ' An apertura with a NULL hour is ignored, both in the SQL and here.
-                If ap IsNot Nothing AndAlso Not IsDBNull(ap) Then aperturaRegistrada = True : horaApertura2 = CType(ap, TimeSpan)
+                If ap IsNot Nothing AndAlso Not IsDBNull(ap) Then aperturaRegistrada = True : horaApertura = CType(ap, TimeSpan)
             End Using
 
             ' Empleados de la sucursal que checan.
@@ -460,8 +460,8 @@ Public Module NominaReportesPos
                 ' Excepcion: si la sucursal se abrio despues de ese umbral y el empleado no es
                 ' el encargado de apertura, su umbral se corre a la hora de apertura mas la
                 ' tolerancia.
-                If aperturaRegistrada AndAlso Not CBool(r("es_encargado")) AndAlso horaApertura2 >= limite Then
-                    limite = horaApertura2.Add(TimeSpan.FromMinutes(tolEncargado))
+                If aperturaRegistrada AndAlso Not CBool(r("es_encargado")) AndAlso horaApertura >= limite Then
+                    limite = horaApertura.Add(TimeSpan.FromMinutes(tolEncargado))
                 End If
                 Dim marca As (TimeSpan, TimeSpan) = Nothing
                 Dim checo = marcas.TryGetValue((empId, fecha.Date), marca)
