@@ -175,13 +175,13 @@ Public Class ProveedorTeltarelFuente
     Public Function ClientesDe(proveedores As List(Of String)) As List(Of String) Implements IFuenteJuntaProveedor.ClientesDe
         Dim l As New List(Of String)
         ' Suppliers not found yield empty arrays, and then no client matches.
-        Dim dt0 = Consultar("SELECT nombre, COALESCE(rfc,'') rfc FROM cat_proveedores WHERE codigo = ANY(@prov)", "@prov", Arr(proveedores))
+        Dim dtProveedores = Consultar("SELECT nombre, COALESCE(rfc,'') rfc FROM cat_proveedores WHERE codigo = ANY(@prov)", "@prov", Arr(proveedores))
         ' Coincidencia por RFC directo + primera palabra (5+ letras) de la razón social.
-        Dim rfcs() As String = dt0.Rows.Cast(Of DataRow)().Select(Function(x) T(x, "rfc")).Where(Function(s) s.Length >= 12).Distinct().ToArray()
+        Dim rfcs() As String = dtProveedores.Rows.Cast(Of DataRow)().Select(Function(x) T(x, "rfc")).Where(Function(s) s.Length >= 12).Distinct().ToArray()
         ' For each name this takes the first word with at least 5 characters, not necessarily the
         ' first word. Example: "La Granja Sur" gives "%GRANJA%". Names without such a word
         ' contribute no pattern.
-        Dim pals() As String = dt0.Rows.Cast(Of DataRow)().Select(Function(x) T(x, "nombre").Split(" "c).FirstOrDefault(Function(w) w.Length >= 5)).Where(Function(s) Not String.IsNullOrEmpty(s)).Select(Function(s) "%" & s.ToUpperInvariant() & "%").Distinct().ToArray()
+        Dim pals() As String = dtProveedores.Rows.Cast(Of DataRow)().Select(Function(x) T(x, "nombre").Split(" "c).FirstOrDefault(Function(w) w.Length >= 5)).Where(Function(s) Not String.IsNullOrEmpty(s)).Select(Function(s) "%" & s.ToUpperInvariant() & "%").Distinct().ToArray()
         ' Both sides are uppercased, so RFC and name matching ignore case.
         Dim dt = Consultar("SELECT DISTINCT codigo FROM cat_clientes WHERE (upper(COALESCE(rfc,'')) = ANY(@rfc)) OR (upper(nombre) LIKE ANY(@pal)) ORDER BY 1",
             "@rfc", rfcs.Select(Function(s) s.ToUpperInvariant()).ToArray(), "@pal", pals)
