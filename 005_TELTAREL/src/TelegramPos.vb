@@ -355,11 +355,11 @@ Public Module TelegramPos
 
                 ' Throws if chat.id is missing; the per-update catch handles it.
                 Dim chatId As String = chat.GetProperty("id").GetInt64().ToString()
-                Dim esTipo As String = ""
-                If chat.TryGetProperty("type", tipo) Then esTipo = tipo.GetString()
+                Dim tipoChat As String = ""
+                If chat.TryGetProperty("type", tipo) Then tipoChat = tipo.GetString()
                 Dim texto As String = ""
                 If msg.TryGetProperty("text", txt) Then texto = If(txt.GetString(), "")
-                If ResponderMensaje(cn, empresaId, cfg, chatId, esTipo, texto.Trim()) Then prendidos += 1
+                If ResponderMensaje(cn, empresaId, cfg, chatId, tipoChat, texto.Trim()) Then prendidos += 1
             Catch ex As Exception
                 Log.Warning(ex, "No se pudo procesar una novedad de Telegram")
             End Try
