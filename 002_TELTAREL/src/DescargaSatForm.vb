@@ -40,7 +40,7 @@ Public Class DescargaSatForm
         cboTipo.Items.AddRange({"Recibidos", "Emitidos"})
         cboTipo.SelectedIndex = 0
         UiHelpers.AgregarCampo(sol, "Tipo", 390, 26, cboTipo, 130, 24, 40)
-        UiHelpers.AgregarCampo(sol, "Solicitud", 14, 62, txtSolicitud, 330, 24, 70)
+        UiHelpers.AgregarCampo(sol, "Solicitud", 14, 62, txtSolicitud, 330, 24, UiHelpers.AnchoLabelCompacto)
         Dim btnSolicitar As New Button With {.Text = "Solicitar", .Left = 570, .Top = 22, .Width = 130, .Height = 30}
         Dim btnVerificar As New Button With {.Text = "Verificar", .Left = 710, .Top = 22, .Width = 130, .Height = 30}
         Dim btnDescargar As New Button With {.Text = "Descargar y guardar", .Left = 850, .Top = 22, .Width = 180, .Height = 30}

@@ -19,10 +19,10 @@ Public Class DiagnosticoImpuestosForm
     Private Sub Construir()
         Dim panel As New GroupBox With {.Text = "Que ver", .Left = 15, .Top = 15, .Width = 1450, .Height = 130}
         panel.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
-        UiHelpers.AgregarCampo(panel, "Problema", 15, 32, cboProblema, 380, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(panel, "Problema", 15, 32, cboProblema, 380, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboProblema.DropDownStyle = ComboBoxStyle.DropDownList
         AddHandler cboProblema.SelectedIndexChanged, AddressOf Filtrar
-        UiHelpers.AgregarCampo(panel, "Buscar", 520, 32, txtFiltro, 260, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(panel, "Buscar", 520, 32, txtFiltro, 260, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         AddHandler txtFiltro.TextChanged, AddressOf Filtrar
         chkSoloBloqueantes.SetBounds(880, 34, 250, 20)
         AddHandler chkSoloBloqueantes.CheckedChanged, AddressOf Filtrar

@@ -84,28 +84,28 @@ Partial Public Class DisenadorReportesForm
         Controls.Add(ident)
 
         If Chico Then
-            UiHelpers.AgregarCampo(ident, "Codigo", 16, 26, txtCodigo, 130, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(ident, "Nombre", 236, 26, txtNombre, 240, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(ident, "Codigo", 16, 26, txtCodigo, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(ident, "Nombre", 236, 26, txtNombre, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             UiHelpers.AgregarCampo(ident, "Tope", 556, 26, numTope, 70, 24, 40, Nothing)
-            UiHelpers.AgregarCampo(ident, "Descripcion", 16, 60, txtDescripcion, 330, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(ident, "Descripcion", 16, 60, txtDescripcion, 330, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             UiHelpers.AgregarCampo(ident, "Grupo", 440, 60, txtGrupo, 150, 24, 50, Nothing)
-            UiHelpers.AgregarCampo(ident, "Permiso", 16, 94, txtPermiso, 140, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(ident, "Permiso", 16, 94, txtPermiso, 140, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             UiHelpers.AgregarCampo(ident, "Ambito", 236, 94, cboAmbito, 130, 24, 60, Nothing)
-            UiHelpers.AgregarCampo(ident, "Sustantivo", 440, 94, txtSustantivo, 110, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(ident, "Sustantivo", 440, 94, txtSustantivo, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             ' The default NumericUpDown maximum is 100. It is raised here, before any report is
             ' shown, because MostrarEnPantalla clamps against it.
             numTope.Maximum = 1000000
             chkActivo.SetBounds(16, 126, 80, 22)
         Else
-            UiHelpers.AgregarCampo(ident, "Codigo", 16, 26, txtCodigo, 180, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(ident, "Nombre", 290, 26, txtNombre, 300, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(ident, "Grupo", 690, 26, txtGrupo, 180, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(ident, "Descripcion", 16, 60, txtDescripcion, 454, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(ident, "Permiso", 620, 60, txtPermiso, 180, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(ident, "Tope", 880, 60, numTope, 70, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(ident, "Codigo", 16, 26, txtCodigo, 180, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(ident, "Nombre", 290, 26, txtNombre, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(ident, "Grupo", 690, 26, txtGrupo, 180, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(ident, "Descripcion", 16, 60, txtDescripcion, 454, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(ident, "Permiso", 620, 60, txtPermiso, 180, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(ident, "Tope", 880, 60, numTope, 70, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             numTope.Maximum = 1000000
-            UiHelpers.AgregarCampo(ident, "Ambito", 16, 94, cboAmbito, 300, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(ident, "Sustantivo", 400, 94, txtSustantivo, 130, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(ident, "Ambito", 16, 94, cboAmbito, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(ident, "Sustantivo", 400, 94, txtSustantivo, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             chkActivo.SetBounds(620, 96, 80, 22)
         End If
         ident.Controls.Add(chkActivo)

@@ -48,12 +48,12 @@ Public Class DocumentoCompraForm
         Dim cab As New GroupBox With {.Text = Text, .Left = 16, .Top = 8, .Width = ClientSize.Width - 32, .Height = 132}
         cab.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         UiHelpers.AgregarCampo(cab, "Proveedor", 14, 26, cboProveedor, 360, 24, 90)
-        UiHelpers.AgregarCampo(cab, "Almacen", 500, 26, cboAlmacen, 260, 24, 70)
+        UiHelpers.AgregarCampo(cab, "Almacen", 500, 26, cboAlmacen, 260, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(cab, "Vence", 14, 60, dtpVence, 150, 24, 90)
         chkSinImpuestos.Location = New Point(280, 62)
-        UiHelpers.AgregarCampo(cab, "Notas", 500, 60, txtObservaciones, 400, 24, 70)
+        UiHelpers.AgregarCampo(cab, "Notas", 500, 60, txtObservaciones, 400, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(cab, "Codigo", 14, 96, txtCodigo, 220, 24, 90)
-        UiHelpers.AgregarCampo(cab, "Cantidad", 340, 96, txtCantidad, 80, 24, 70)
+        UiHelpers.AgregarCampo(cab, "Cantidad", 340, 96, txtCantidad, 80, 24, UiHelpers.AnchoLabelCompacto)
         Dim btnAgregar As New Button With {.Text = "Agregar", .Left = 500, .Top = 94, .Width = 90, .Height = 28}
         btnJalar.Text = If(Me.tipoCodigo = "CS0103", "Jalar orden de entrada", "Jalar pedido")
         btnJalar.Location = New Point(cab.Width - btnJalar.Width - 14, 94)

@@ -241,7 +241,7 @@ Partial Public Class DocumentoVentaForm
         Controls.Add(cboFormaPago)
 
         Dim lblMoneda As Label = Nothing
-        UiHelpers.AgregarCampo(Me, "Moneda", 20, 167, cboMoneda, 100, 24, 70, lblMoneda)
+        UiHelpers.AgregarCampo(Me, "Moneda", 20, 167, cboMoneda, 100, 24, UiHelpers.AnchoLabelCompacto, lblMoneda)
         cboMoneda.DropDownStyle = ComboBoxStyle.DropDownList
 
         ' Barra de credito: limite, saldo y disponible del cliente.

@@ -74,7 +74,7 @@ Public Class EmbarqueForm
         ' running it twice is harmless.
         AddHandler rbPropio.CheckedChanged, Sub() AplicarTipoTransportista()
         AddHandler rbTercero.CheckedChanged, Sub() AplicarTipoTransportista()
-        UiHelpers.AgregarCampo(grpTransportista, "Vehiculo", 16, 54, cboVehiculo, 300, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpTransportista, "Vehiculo", 16, 54, cboVehiculo, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboVehiculo.DropDownStyle = ComboBoxStyle.DropDownList
         ' The quick-add button is placed using combo.Right and combo.Top, so it is added after the
         ' combo is placed.
@@ -82,7 +82,7 @@ Public Class EmbarqueForm
         UiHelpers.AgregarCampo(grpTransportista, "Chofer", 430, 54, cboChofer, 205, 24, 60, Nothing)
         cboChofer.DropDownStyle = ComboBoxStyle.DropDownList
         AgregarBotonAltaRapida(grpTransportista, cboChofer, Function() New ChoferesForm(), "Agregar chofer nuevo", AddressOf CargarChoferes, "logChoferes")
-        UiHelpers.AgregarCampo(grpTransportista, "Fletero", 16, 88, txtProveedor, 300, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpTransportista, "Fletero", 16, 88, txtProveedor, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtProveedor, "Buscar transportista / fletero (F9)",
             Function() New BuscarProveedorForm(txtProveedor.Text, 0, False, "TRANSPORTE", False, False),
             AddressOf SeleccionarProveedor, Nothing)

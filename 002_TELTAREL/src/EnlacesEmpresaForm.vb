@@ -25,7 +25,7 @@ Partial Public Class EnlacesEmpresaForm
         ' --- Filtros ---
         Dim panel As New GroupBox() With {.Text = "Filtros", .Left = 16, .Top = 12, .Width = 1450, .Height = 78, .Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right}
         Controls.Add(panel)
-        UiHelpers.AgregarCampo(panel, "Buscar", 16, 32, txtBuscar, 250, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(panel, "Buscar", 16, 32, txtBuscar, 250, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         ' The text search only filters the loaded list locally. The active-only checkbox below
         ' reloads from the server instead.
         AddHandler txtBuscar.TextChanged, Sub() Pintar()

@@ -31,10 +31,10 @@ Partial Public Class EnlacesPendientesForm
         ' Selected before the handler is attached, so construction does not trigger an extra load;
         ' the constructor calls Cargar itself.
         cboEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(panel, "Estado", 16, 32, cboEstado, 175, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(panel, "Estado", 16, 32, cboEstado, 175, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         AddHandler cboEstado.SelectedIndexChanged, Sub() Cargar()
 
-        UiHelpers.AgregarCampo(panel, "Buscar", 300, 32, txtBuscar, 300, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(panel, "Buscar", 300, 32, txtBuscar, 300, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         AddHandler txtBuscar.TextChanged, Sub() Pintar()
 
         lblConteo.SetBounds(720, 34, 500, 20)

@@ -27,14 +27,14 @@ Public Class EnviarCfdiCorreoForm
         Me.Controls.Add(lblDoc)
 
         Dim g As New GroupBox With {.Text = "Correo", .Left = 12, .Top = 42, .Width = 860, .Height = 450, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Bottom}
-        UiHelpers.AgregarCampo(g, "Para", 16, 28, txtPara, 660, 24, 95)
+        UiHelpers.AgregarCampo(g, "Para", 16, 28, txtPara, 660, 24, UiHelpers.AnchoLabelEstandar)
         txtPara.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         chkGuardarEnFicha.Location = New Point(130, 56) : g.Controls.Add(chkGuardarEnFicha)
-        UiHelpers.AgregarCampo(g, "Con copia", 16, 82, txtCc, 660, 24, 95)
+        UiHelpers.AgregarCampo(g, "Con copia", 16, 82, txtCc, 660, 24, UiHelpers.AnchoLabelEstandar)
         txtCc.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
-        UiHelpers.AgregarCampo(g, "Asunto", 16, 114, txtAsunto, 660, 24, 95)
+        UiHelpers.AgregarCampo(g, "Asunto", 16, 114, txtAsunto, 660, 24, UiHelpers.AnchoLabelEstandar)
         txtAsunto.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
-        UiHelpers.AgregarCampo(g, "Mensaje", 16, 146, txtMensaje, 660, 220, 95)
+        UiHelpers.AgregarCampo(g, "Mensaje", 16, 146, txtMensaje, 660, 220, UiHelpers.AnchoLabelEstandar)
         txtMensaje.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         lblAdjuntos.SetBounds(16, 374, 820, 22) : lblAdjuntos.Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Bottom
         g.Controls.Add(lblAdjuntos)

@@ -33,8 +33,8 @@ Public Class EstatusOrdenTallerForm
         Dim grupo As New GroupBox() With {.Text = "Estado", .Left = 14, .Top = 10, .Width = 1160, .Height = 150, .Anchor = DirectCast(AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right, AnchorStyles)}
         Controls.Add(grupo)
 
-        UiHelpers.AgregarCampo(grupo, "Codigo", 14, 28, txtCodigo, 200, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(grupo, "Nombre", 320, 28, txtNombre, 300, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Codigo", 14, 28, txtCodigo, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Nombre", 320, 28, txtNombre, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(grupo, "Orden", 720, 28, txtOrden, 60, 24, 60, Nothing)
         UiHelpers.AgregarCampo(grupo, "Precedente", 14, 66, cboPrecedente, 225, 24, 90, Nothing)
         cboPrecedente.DropDownStyle = ComboBoxStyle.DropDownList

@@ -25,13 +25,13 @@ Partial Public Class FaltantesCajaForm
         ' The default window covers the last 60 days.
         dtpDesde.Value = Date.Today.AddDays(-60)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(panel, "Desde", 12, 26, dtpDesde, 120, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(panel, "Hasta", 250, 26, dtpHasta, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(panel, "Desde", 12, 26, dtpDesde, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(panel, "Hasta", 250, 26, dtpHasta, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         For Each estado As (Clave As String, Texto As String) In Estados
             cboEstado.Items.Add(estado.Texto)
         Next
         cboEstado.SelectedIndex = 1 ' sin asignar primero: es lo que pide una decision
-        UiHelpers.AgregarCampo(panel, "Estado", 490, 26, cboEstado, 150, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(panel, "Estado", 490, 26, cboEstado, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' Date changes fetch from the server again. State and text changes only filter the rows
         ' already loaded.
         AddHandler dtpDesde.ValueChanged, Sub() Cargar()
@@ -262,12 +262,12 @@ Partial Public Class FaltantesCajaForm
             Controls.Add(New Label() With {
                 .Text = $"Faltaron {FormatoPos.MonedaConSigno(faltante)} en el corte de {cajero}.",
                 .Left = 12, .Top = 12, .Width = 610, .Font = New Font("Segoe UI", 10, FontStyle.Bold)})
-            UiHelpers.AgregarCampo(Me, "Empleado", 12, 44, txtBusca, 400, 24, 95, Nothing)
+            UiHelpers.AgregarCampo(Me, "Empleado", 12, 44, txtBusca, 400, 24, UiHelpers.AnchoLabelEstandar, Nothing)
             lst.SetBounds(12, 76, 616, 220)
             Controls.Add(lst)
-            UiHelpers.AgregarCampo(Me, "Concepto", 12, 310, cboConcepto, 300, 24, 95, Nothing)
-            UiHelpers.AgregarCampo(Me, "Periodos", 12, 344, nudPeriodos, 80, 24, 95, Nothing)
-            UiHelpers.AgregarCampo(Me, "Motivo", 12, 378, txtMotivo, 480, 24, 95, Nothing)
+            UiHelpers.AgregarCampo(Me, "Concepto", 12, 310, cboConcepto, 300, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+            UiHelpers.AgregarCampo(Me, "Periodos", 12, 344, nudPeriodos, 80, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+            UiHelpers.AgregarCampo(Me, "Motivo", 12, 378, txtMotivo, 480, 24, UiHelpers.AnchoLabelEstandar, Nothing)
             btnOk.SetBounds(12, 430, 616, 38)
             Controls.Add(btnOk)
             Controls.Add(New Label() With {.Text = "Esc para salir sin cambiar nada.",

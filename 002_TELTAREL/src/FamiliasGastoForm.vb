@@ -29,8 +29,8 @@ Public Class FamiliasGastoForm
         Dim g As New GroupBox() With {.Text = "Familia", .Left = 15, .Top = 10, .Width = 855, .Height = 150, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(g)
 
-        UiHelpers.AgregarCampo(g, "Codigo", 15, 30, txtCodigo, 140, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(g, "Nombre", 15, 64, txtNombre, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(g, "Codigo", 15, 30, txtCodigo, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(g, "Nombre", 15, 64, txtNombre, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         chkCuentaEnUtilidad.SetBounds(475, 26, 360, 24)
         chkRequiereEmpleado.SetBounds(475, 56, 360, 24)

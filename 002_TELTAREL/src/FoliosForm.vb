@@ -33,17 +33,17 @@ Public Class FoliosForm
         Controls.Add(grupo)
 
         cboTipo.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grupo, "Documento", 18, 36, cboTipo, 400, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Documento", 18, 36, cboTipo, 400, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grupo, "Sucursal", 18, 76, cboSucursal, 400, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Sucursal", 18, 76, cboSucursal, 400, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         AddHandler cboSucursal.SelectedIndexChanged, Sub() CargarCajas()
 
         cboCaja.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grupo, "Caja", 560, 76, cboCaja, 340, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Caja", 560, 76, cboCaja, 340, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
-        UiHelpers.AgregarCampo(grupo, "Serie", 18, 116, txtSerie, 260, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(grupo, "Ultimo folio", 560, 116, txtFolio, 140, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Serie", 18, 116, txtSerie, 260, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(grupo, "Ultimo folio", 560, 116, txtFolio, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         txtFolio.TextAlign = HorizontalAlignment.Right
 
         chkActivo.SetBounds(113, 152, 120, 24)

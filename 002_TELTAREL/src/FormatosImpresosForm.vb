@@ -97,8 +97,8 @@ Public Class FormatosImpresosForm
         btnSuave.SetBounds(170, 24, 150, 28)
         AddHandler btnAcento.Click, Sub() ElegirColor("acento", btnAcento)
         AddHandler btnSuave.Click, Sub() ElegirColor("acentoSuave", btnSuave)
-        UiHelpers.AgregarCampo(gbPagina, "Letra (pt)", 340, 28, nudTamano, 70, 24, 95)
-        UiHelpers.AgregarCampo(gbPagina, "Margen (pt)", 540, 28, nudMargen, 70, 24, 95)
+        UiHelpers.AgregarCampo(gbPagina, "Letra (pt)", 340, 28, nudTamano, 70, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(gbPagina, "Margen (pt)", 540, 28, nudMargen, 70, 24, UiHelpers.AnchoLabelEstandar)
         AddHandler nudTamano.ValueChanged, Sub()
                                                If Not pintando Then
                                                    ' Stored as a Double, e.g. 9.5.
@@ -166,7 +166,7 @@ Public Class FormatosImpresosForm
         Dim gbDoc As New GroupBox With {.Text = "Documento de muestra y acciones"}
         gbDoc.SetBounds(354, 736, 1120, 96)
         gbDoc.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
-        UiHelpers.AgregarCampo(gbDoc, "Ver con", 12, 30, txtDocumento, 380, 24, 95)
+        UiHelpers.AgregarCampo(gbDoc, "Ver con", 12, 30, txtDocumento, 380, 24, UiHelpers.AnchoLabelEstandar)
         Dim btnElegir = modBusquedaRapida.CrearBotonBusqueda("Elegir un documento real (F9)")
         btnElegir.SetBounds(txtDocumento.Right + 4, 28, 32, 26)
         AddHandler btnElegir.Click, Sub() ElegirDocumento()

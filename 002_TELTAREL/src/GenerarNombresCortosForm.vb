@@ -37,7 +37,7 @@ Public Class GenerarNombresCortosForm
         lblResumen.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         gb.Controls.Add(lblResumen)
         Dim lblFiltro As Label = Nothing
-        UiHelpers.AgregarCampo(gb, "Mostrar", 1085, 20, cboEstado, 230, 24, 70, lblFiltro)
+        UiHelpers.AgregarCampo(gb, "Mostrar", 1085, 20, cboEstado, 230, 24, UiHelpers.AnchoLabelCompacto, lblFiltro)
         cboEstado.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         lblFiltro.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         ' Every entry after "(todas)" is compared literally with the estado column in Filtrar,

@@ -37,16 +37,16 @@ Public Class HistorialVentasClienteForm
         filtros.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(filtros)
 
-        UiHelpers.AgregarCampo(filtros, "Cliente", 16, 28, txtCliente, 330, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtros, "Cliente", 16, 28, txtCliente, 330, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtCliente,
             "Buscar cliente (F9)",
             Function() New BuscarClienteForm(txtCliente.Text, 0, False), AddressOf FijarCliente, Nothing)
-        UiHelpers.AgregarCampo(filtros, "Desde", 450, 28, dtpDesde, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtros, "Desde", 450, 28, dtpDesde, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' The default range is the last six months up to today.
         dtpDesde.Value = Date.Today.AddMonths(-6)
-        UiHelpers.AgregarCampo(filtros, "Hasta", 660, 28, dtpHasta, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtros, "Hasta", 660, 28, dtpHasta, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(filtros, "Ultimos", 870, 28, numTope, 80, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtros, "Ultimos", 870, 28, numTope, 80, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btnConsultar As New Button() With {.Text = "Consultar", .Width = 120, .Height = 28,
                                          .Location = New Point(filtros.Width - 140, 24),
                                          .Anchor = AnchorStyles.Top Or AnchorStyles.Right}

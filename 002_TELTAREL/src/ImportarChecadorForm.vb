@@ -46,11 +46,11 @@ Public Class ImportarChecadorForm
     Private Sub Construir()
         ' zona conexion
         Dim gbConexion As New GroupBox() With {.Text = "Origen: la base de checador del cliente", .Left = 15, .Top = 12, .Width = 900, .Height = 130, .Anchor = AnchorStyles.Top Or AnchorStyles.Left}
-        UiHelpers.AgregarCampo(gbConexion, "Servidor", 20, 30, txtServidor, 200, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(gbConexion, "Puerto", 350, 30, numPuerto, 90, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(gbConexion, "Base de datos", 550, 30, txtBase, 200, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(gbConexion, "Usuario", 20, 65, txtUsuario, 200, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(gbConexion, "Contrasena", 350, 65, txtPassword, 160, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(gbConexion, "Servidor", 20, 30, txtServidor, 200, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(gbConexion, "Puerto", 350, 30, numPuerto, 90, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(gbConexion, "Base de datos", 550, 30, txtBase, 200, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(gbConexion, "Usuario", 20, 65, txtUsuario, 200, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(gbConexion, "Contrasena", 350, 65, txtPassword, 160, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         btnProbar.SetBounds(620, 62, 130, 28)
         btnGuardar.SetBounds(760, 62, 130, 28)
         AddHandler btnProbar.Click, AddressOf Probar

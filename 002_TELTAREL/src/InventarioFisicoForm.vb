@@ -54,7 +54,7 @@ Public Class InventarioFisicoForm
         AddHandler cboTipo.SelectedIndexChanged, AddressOf AjustarAlcance
 
         Dim labConteos As Label = Nothing
-        UiHelpers.AgregarCampo(gbConteo, "Conteos", 760, 32, numConteos, 60, 24, 70, labConteos)
+        UiHelpers.AgregarCampo(gbConteo, "Conteos", 760, 32, numConteos, 60, 24, UiHelpers.AnchoLabelCompacto, labConteos)
         gbConteo.Controls.Add(New Label With {.Text = "conteos independientes que deben coincidir",
                                               .Left = 900, .Top = 34, .AutoSize = True,
                                               .ForeColor = SystemColors.GrayText})

@@ -63,8 +63,8 @@ Public Class LotesAgricolaForm
         Dim y As Integer = 20
         Dim sep As Integer = 38
 
-        UiHelpers.AgregarCampo(Me, "Folio", x1, y, txtFolio, 150, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(Me, "Estatus", x2, y, txtEstatus, 150, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(Me, "Folio", x1, y, txtFolio, 150, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(Me, "Estatus", x2, y, txtEstatus, 150, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         y += sep
         UiHelpers.AgregarCampo(Me, "Producto comercial", x1, y, txtProducto, 260, 24, 130, Nothing)
         ' La lupa también abre con F9 desde el campo de nombre.

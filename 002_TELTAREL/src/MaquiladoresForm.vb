@@ -68,7 +68,7 @@ Public Class MaquiladoresForm
         txtCostoDefault.TextAlign = HorizontalAlignment.Right
         UiHelpers.AgregarCampo(grupo, "Costo de maquila", 16, 132, txtCostoDefault, 120, 24, 150)
         cboUnidadCobro.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grupo, "por unidad", 330, 132, cboUnidadCobro, 180, 24, 70)
+        UiHelpers.AgregarCampo(grupo, "por unidad", 330, 132, cboUnidadCobro, 180, 24, UiHelpers.AnchoLabelCompacto)
         txtTolerancia.TextAlign = HorizontalAlignment.Right
         UiHelpers.AgregarCampo(grupo, "Tolerancia de variacion %", 16, 170, txtTolerancia, 80, 24, 150)
         chkAplicaIva.SetBounds(172, 202, 320, 22)

@@ -28,7 +28,7 @@ Public Class RhDocumentosPorVencerForm
 
         Dim filtros As New GroupBox() With {.Text = "Filtros", .Left = 15, .Top = 12, .Width = 1450, .Height = 80, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Me.Controls.Add(filtros)
-        UiHelpers.AgregarCampo(filtros, "Sucursal", 15, 32, cboSucursal, 260, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtros, "Sucursal", 15, 32, cboSucursal, 260, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(filtros, "Vencen dentro de", 380, 32, nudDias, 70, 24, 130, Nothing)
         Dim lblDias As New Label() With {.Text = "dias", .AutoSize = True, .Left = 590, .Top = 35}
         filtros.Controls.Add(lblDias)
@@ -181,12 +181,12 @@ Public Class RhDocumentoTiposForm
         Dim detalle As New GroupBox() With {.Text = "Tipo de documento", .Left = 15, .Top = 12, .Width = 1450, .Height = 150, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Me.Controls.Add(detalle)
         UiHelpers.AgregarCampo(detalle, "Clave", 15, 32, txtClave, 160, 24, 60, Nothing)
-        UiHelpers.AgregarCampo(detalle, "Nombre", 260, 32, txtNombre, 360, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(detalle, "Nombre", 260, 32, txtNombre, 360, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         chkObligatorio.SetBounds(20, 70, 280, 22)
         chkVence.SetBounds(320, 70, 90, 22)
         AddHandler chkVence.CheckedChanged, Sub(a, b) nudDias.Enabled = chkVence.Checked
         detalle.Controls.AddRange(New Control() {chkObligatorio, chkVence})
-        UiHelpers.AgregarCampo(detalle, "Avisar con", 420, 68, nudDias, 70, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(detalle, "Avisar con", 420, 68, nudDias, 70, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim lblDias As New Label() With {.Text = "dias de anticipacion", .AutoSize = True, .Left = 580, .Top = 71}
         detalle.Controls.Add(lblDias)
         ' The box starts unchecked and CheckedChanged does not fire for the initial state, so the

@@ -54,7 +54,7 @@ Public Class MovimientosInmediatosForm
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         }
         Controls.Add(arriba)
-        UiHelpers.AgregarCampo(arriba, "Segundos", 16, 30, numIntervalo, 120, 24, 95)
+        UiHelpers.AgregarCampo(arriba, "Segundos", 16, 30, numIntervalo, 120, 24, UiHelpers.AnchoLabelEstandar)
         btnIntervalo.SetBounds(270, 28, 170, 30)
         arriba.Controls.Add(btnIntervalo)
         lblSitios.SetBounds(460, 32, 900, 24)

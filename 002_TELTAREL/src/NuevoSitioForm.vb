@@ -110,8 +110,8 @@ Public Class NuevoSitioForm
         ' Paso 1.
         lbl1.SetBounds(16, 26, 1010, 24)
         grp1.Controls.Add(lbl1)
-        UiHelpers.AgregarCampo(grp1, "Codigo", 16, 60, txtCodigoPrincipal, 140, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(grp1, "Nombre", 330, 60, txtNombrePrincipal, 260, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp1, "Codigo", 16, 60, txtCodigoPrincipal, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(grp1, "Nombre", 330, 60, txtNombrePrincipal, 260, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         btnDeclarar.SetBounds(760, 58, 250, 30)
         grp1.Controls.Add(btnDeclarar)
         AddHandler btnDeclarar.Click, Sub() DeclararPrincipal()
@@ -125,7 +125,7 @@ Public Class NuevoSitioForm
         ' Paso 3.
         lbl3.SetBounds(16, 26, 1010, 40)
         grp3.Controls.Add(lbl3)
-        UiHelpers.AgregarCampo(grp3, "Token", 16, 72, txtToken, 560, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp3, "Token", 16, 72, txtToken, 560, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         btnCopiar.SetBounds(760, 70, 250, 30)
         grp3.Controls.Add(btnCopiar)
         UiHelpers.AgregarCampo(grp3, "Direccion de este principal (como la ve la sucursal)", 16, 112, txtUrlCentral, 400, 24, 320, Nothing)

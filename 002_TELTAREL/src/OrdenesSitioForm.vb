@@ -24,7 +24,7 @@ Partial Public Class OrdenesSitioForm
         }
         Me.Controls.Add(panelNueva)
         txtDoc.Width = 110
-        UiHelpers.AgregarCampo(panelNueva, "Id del ticket", 14, 30, txtDoc, 110, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(panelNueva, "Id del ticket", 14, 30, txtDoc, 110, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         btnCancelar.SetBounds(260, 28, 220, 36)
         btnDevolver.SetBounds(490, 28, 220, 36)
         panelNueva.Controls.AddRange(New Control() {btnCancelar, btnDevolver})
@@ -33,7 +33,7 @@ Partial Public Class OrdenesSitioForm
         ' This is set before the SelectedIndexChanged handler is attached, so building the form
         ' never triggers a load.
         cboEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(Me, "Estado", 12, 100, cboEstado, 140, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(Me, "Estado", 12, 100, cboEstado, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         btnReenviar.SetBounds(Me.ClientSize.Width - 232, 98, 220, 32)
         btnReenviar.Anchor = AnchorStyles.Top Or AnchorStyles.Right

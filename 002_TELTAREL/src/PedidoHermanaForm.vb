@@ -23,10 +23,10 @@ Public Class PedidoHermanaForm
         Width = 1000
         Height = 660
         StartPosition = FormStartPosition.CenterScreen
-        UiHelpers.AgregarCampo(Me, "Hermana", 16, 16, cboHermana, 300, 24, 70)
-        UiHelpers.AgregarCampo(Me, "Recibe en", 420, 16, cboAlmacen, 240, 24, 70)
+        UiHelpers.AgregarCampo(Me, "Hermana", 16, 16, cboHermana, 300, 24, UiHelpers.AnchoLabelCompacto)
+        UiHelpers.AgregarCampo(Me, "Recibe en", 420, 16, cboAlmacen, 240, 24, UiHelpers.AnchoLabelCompacto)
         Dim btnMisPedidos As New Button With {.Text = "Mis pedidos", .Left = 800, .Top = 14, .Width = 160, .Height = 28}
-        UiHelpers.AgregarCampo(Me, "Codigo", 16, 52, txtCodigo, 200, 24, 70)
+        UiHelpers.AgregarCampo(Me, "Codigo", 16, 52, txtCodigo, 200, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(Me, "Cantidad", 310, 52, txtCantidad, 80, 24, 60)
         Dim btnAgregar As New Button With {.Text = "Agregar", .Left = 470, .Top = 50, .Width = 90, .Height = 28}
         tabla.Columns.Add("ArticuloId", GetType(Integer))

@@ -54,7 +54,7 @@ Public Class PedidoHermanaNormalForm
         ' Hermana a la que se le pide (arriba, mas prominente).
         Dim gboxH As New GroupBox() With {.Text = "A que empresa hermana se le pide", .Dock = DockStyle.Fill}
         pnlCab.Controls.Add(gboxH)
-        UiHelpers.AgregarCampo(gboxH, "Hermana", 16, 26, cboHermana, 360, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gboxH, "Hermana", 16, 26, cboHermana, 360, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         AddHandler cboHermana.SelectedIndexChanged, Sub()
                                                         PintarExistencias()
                                                         PintarBotones()
@@ -66,7 +66,7 @@ Public Class PedidoHermanaNormalForm
         ' Armar el articulo: el codigo en tu catalogo, cantidad y unidad.
         Dim gboxA As New GroupBox() With {.Text = "Articulo", .Dock = DockStyle.Fill}
         pnlArmo.Controls.Add(gboxA)
-        UiHelpers.AgregarCampo(gboxA, "Codigo", 16, 28, txtCodigo, 150, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gboxA, "Codigo", 16, 28, txtCodigo, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btnBuscarA = modBusquedaRapida.CrearBotonBusqueda("Buscar articulo (F9)")
         btnBuscarA.SetBounds(txtCodigo.Right + 4, txtCodigo.Top, 26, txtCodigo.Height)
         gboxA.Controls.Add(btnBuscarA)
@@ -84,8 +84,8 @@ Public Class PedidoHermanaNormalForm
         AddHandler gboxA.Resize, Sub()
                                      lblArticulo.Width = Math.Max(100, gboxA.ClientSize.Width - lblArticulo.Left - 16)
                                  End Sub
-        UiHelpers.AgregarCampo(gboxA, "Cantidad", 16, 64, txtCantidad, 110, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gboxA, "Unidad", 270, 64, cboUnidad, 270, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gboxA, "Cantidad", 16, 64, txtCantidad, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gboxA, "Unidad", 270, 64, cboUnidad, 270, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         btnAgregar.SetBounds(660, 60, 260, 32)
         AddHandler btnAgregar.Click, Sub() Agregar()
         gboxA.Controls.Add(btnAgregar)

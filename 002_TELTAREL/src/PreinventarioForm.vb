@@ -69,7 +69,7 @@ Public Class PreinventarioForm
         ' ----- registrar un hallazgo -----
         Dim gbCaptura As New GroupBox() With {.Text = "Anotar un hallazgo", .Left = 14, .Top = 308, .Width = 1460, .Height = 86, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Me.Controls.Add(gbCaptura)
-        UiHelpers.AgregarCampo(gbCaptura, "Codigo", 14, 34, txtCodigo, 220, 28, 70, Nothing)
+        UiHelpers.AgregarCampo(gbCaptura, "Codigo", 14, 34, txtCodigo, 220, 28, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(gbCaptura, "Cantidad", 330, 34, txtCantidad, 85, 28, 80, Nothing)
         UiHelpers.AgregarCampo(gbCaptura, "Ubicacion", 500, 34, txtUbicacion, 145, 28, 80, Nothing)
         AddHandler txtCodigo.KeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then txtCantidad.Focus()

@@ -58,12 +58,12 @@ Public Class PrestamosEmpleadosForm
         modNominaUi.AgregarCampoEmpleado(Me, pnl, "Empleado", 15, 30, txtEmpleado, lblEmpleado,
             AddressOf SeleccionarEmpleado, cboSucursal)
         lblEmpleado.Width = 250
-        UiHelpers.AgregarCampo(pnl, "Fecha", 495, 24, dtpFecha, 115, 24, 70)
-        UiHelpers.AgregarCampo(pnl, "Monto", 700, 24, txtMonto, 100, 24, 70)
+        UiHelpers.AgregarCampo(pnl, "Fecha", 495, 24, dtpFecha, 115, 24, UiHelpers.AnchoLabelCompacto)
+        UiHelpers.AgregarCampo(pnl, "Monto", 700, 24, txtMonto, 100, 24, UiHelpers.AnchoLabelCompacto)
         ' Fila 2: descuento por periodo, periodicidad y donde se entrega;
         ' fila 3: observaciones.
         UiHelpers.AgregarCampo(pnl, "Descuento", 260, 54, txtDescuento, 100, 24, 80)
-        UiHelpers.AgregarCampo(pnl, "Periodo", 15, 54, cboPeriodo, 130, 24, 70)
+        UiHelpers.AgregarCampo(pnl, "Periodo", 15, 54, cboPeriodo, 130, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(pnl, "Observaciones", 15, 84, txtObservaciones, 520, 24, 100)
         UiHelpers.AgregarCampo(pnl, "Se entrega", 495, 54, cboEntrega, 220, 24, 80)
         Dim altaPeriodo = modAltaRapidaCombo.CrearBotonAltaRapida("Agregar periodo nuevo")

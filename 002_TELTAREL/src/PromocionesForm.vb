@@ -129,13 +129,13 @@ Public Class PromocionesForm
         gbCab.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(gbCab)
         ' The AgregarCampo arguments follow the same layout pattern throughout.
-        UiHelpers.AgregarCampo(gbCab, "Codigo", 16, 30, txtCodigo, 140, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbCab, "Nombre", 250, 30, txtNombre, 300, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbCab, "Se cuenta por", 16, 64, cboBase, 130, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Codigo", 16, 30, txtCodigo, 140, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Nombre", 250, 30, txtNombre, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Se cuenta por", 16, 64, cboBase, 130, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboBase.DropDownStyle = ComboBoxStyle.DropDownList
         cboBase.Items.AddRange(New Object() {"CANTIDAD", "IMPORTE"})
         cboBase.SelectedIndex = 0
-        UiHelpers.AgregarCampo(gbCab, "Vigente", 250, 64, dtpDesde, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Vigente", 250, 64, dtpDesde, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(gbCab, "al", 440, 64, dtpHasta, 110, 24, 24, Nothing)
         ' The default end date is one month ahead, and LimpiarCabecera restores the same
         ' value.
@@ -157,13 +157,13 @@ Public Class PromocionesForm
             gbCab.Controls.Add(chk)
         Next
 
-        UiHelpers.AgregarCampo(gbCab, "Sucursal", 16, 166, cboSucursal, 180, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Sucursal", 16, 166, cboSucursal, 180, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(gbCab, "Lista", 290, 166, cboLista, 170, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Lista", 290, 166, cboLista, 170, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboLista.DropDownStyle = ComboBoxStyle.DropDownList
         UiHelpers.AgregarCampo(gbCab, "Prioridad", 540, 166, txtPrioridad, 60, 24, 60, Nothing)
-        UiHelpers.AgregarCampo(gbCab, "Max x ticket", 16, 200, txtMaxTicket, 60, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbCab, "Tope usos", 200, 200, txtTopeUsos, 60, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Max x ticket", 16, 200, txtMaxTicket, 60, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbCab, "Tope usos", 200, 200, txtTopeUsos, 60, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         chkAcumulable.SetBounds(340, 198, 200, 24)
         gbCab.Controls.Add(chkAcumulable)
         chkActivo.SetBounds(546, 198, 80, 24)
@@ -181,7 +181,7 @@ Public Class PromocionesForm
         Dim gbNxM As New GroupBox() With {.Text = "Atajo: lleva N, paga M  (3x2, 2x1)", .Left = 20, .Top = 322, .Width = 700, .Height = 130}
         gbNxM.Anchor = AnchorStyles.Top Or AnchorStyles.Left
         Controls.Add(gbNxM)
-        UiHelpers.AgregarCampo(gbNxM, "Articulo", 16, 30, txtNxMArticulo, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbNxM, "Articulo", 16, 30, txtNxMArticulo, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtNxMArticulo, "Buscar articulo (F9)",
             Function() New BuscarArticuloForm(txtNxMArticulo.Text.Trim(), Nothing, False, False, False),
             AddressOf AplicarArticuloNxM, Nothing)
@@ -203,14 +203,14 @@ Public Class PromocionesForm
         gridCondiciones.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         ConfigurarGridSimple(gridCondiciones)
         gbCond.Controls.Add(gridCondiciones)
-        UiHelpers.AgregarCampo(gbCond, "Aplica a", 16, 190, cboAlcance, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbCond, "Aplica a", 16, 190, cboAlcance, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboAlcance.DropDownStyle = ComboBoxStyle.DropDownList
         ' The order matters: index 0 (ARTICULO) is the default and matches the article text
         ' box shown at start.
         cboAlcance.Items.AddRange(New Object() {"ARTICULO", "LINEA", "MARCA", "TODOS"})
         cboAlcance.SelectedIndex = 0
         AddHandler cboAlcance.SelectedIndexChanged, AddressOf LimpiarClaveCondicion
-        UiHelpers.AgregarCampo(gbCond, "Articulo", 240, 190, txtCondClave, 180, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbCond, "Articulo", 240, 190, txtCondClave, 180, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtCondClave, "Buscar articulo (F9)",
             Function() New BuscarArticuloForm(txtCondClave.Text.Trim(), Nothing, False, False, False),
             AddressOf AplicarArticuloCondicion, Nothing)
@@ -242,13 +242,13 @@ Public Class PromocionesForm
         gridPremios.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         ConfigurarGridSimple(gridPremios)
         gbPremio.Controls.Add(gridPremios)
-        UiHelpers.AgregarCampo(gbPremio, "Tipo", 16, 262, cboTipoPremio, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbPremio, "Tipo", 16, 262, cboTipoPremio, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboTipoPremio.DropDownStyle = ComboBoxStyle.DropDownList
         ' The Valor field is read as a percentage or a fixed price depending on this type, as
         ' the label next to it says.
         cboTipoPremio.Items.AddRange(New Object() {"GRATIS", "PORCENTAJE", "PRECIO_FIJO"})
         cboTipoPremio.SelectedIndex = 0
-        UiHelpers.AgregarCampo(gbPremio, "Articulo", 250, 262, txtPremioArticulo, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbPremio, "Articulo", 250, 262, txtPremioArticulo, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtPremioArticulo, "Buscar articulo (F9)",
             Function() New BuscarArticuloForm(txtPremioArticulo.Text.Trim(), Nothing, False, False, False),
             AddressOf AplicarArticuloPremio, Nothing)
@@ -257,8 +257,8 @@ Public Class PromocionesForm
         ' form.
         lblPremioArticulo.Text = "Vacio = el mismo articulo que disparo la promocion (asi se escribe un 3x2)."
         gbPremio.Controls.Add(lblPremioArticulo)
-        UiHelpers.AgregarCampo(gbPremio, "Cantidad", 16, 326, txtPremioCantidad, 70, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbPremio, "Valor", 240, 326, txtPremioValor, 90, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbPremio, "Cantidad", 16, 326, txtPremioCantidad, 70, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbPremio, "Valor", 240, 326, txtPremioValor, 90, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim lblValorAviso As New Label() With {.Text = "(% o precio fijo, segun el tipo)", .Left = 410, .Top = 330, .Width = 200, .ForeColor = Color.DimGray}
         gbPremio.Controls.Add(lblValorAviso)
         chkSaleDeLoLlevado.SetBounds(16, 360, 320, 24)

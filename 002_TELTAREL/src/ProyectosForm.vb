@@ -68,15 +68,15 @@ Public Class ProyectosForm
         Controls.Add(grp)
 
         Dim y As Integer = 28
-        UiHelpers.AgregarCampo(grp, "Nombre", 12, y, txtNombre, 250, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp, "Nombre", 12, y, txtNombre, 250, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         y += 40
-        UiHelpers.AgregarCampo(grp, "Sucursal", 12, y, cboSucursal, 250, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp, "Sucursal", 12, y, cboSucursal, 250, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         y += 40
-        UiHelpers.AgregarCampo(grp, "Presupuesto", 12, y, txtPresupuesto, 140, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp, "Presupuesto", 12, y, txtPresupuesto, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         y += 40
-        UiHelpers.AgregarCampo(grp, "Inicio", 12, y, dtpInicio, 140, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grp, "Inicio", 12, y, dtpInicio, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         y += 40
-        UiHelpers.AgregarCampo(grp, "Notas", 12, y, txtNotas, 250, 60, 95, Nothing)
+        UiHelpers.AgregarCampo(grp, "Notas", 12, y, txtNotas, 250, 60, UiHelpers.AnchoLabelEstandar, Nothing)
         txtNotas.Multiline = True
         y += 72
 

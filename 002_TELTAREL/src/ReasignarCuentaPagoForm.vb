@@ -31,8 +31,8 @@ Public Class ReasignarCuentaPagoForm
         dtpDesde.Value = Date.Today.AddDays(-7)
         dtpHasta.Value = Date.Today
 
-        UiHelpers.AgregarCampo(grpFiltro, "Desde", 20, 32, dtpDesde, 150, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(grpFiltro, "Hasta", dtpDesde.Right + 12, 32, dtpHasta, 150, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltro, "Desde", 20, 32, dtpDesde, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(grpFiltro, "Hasta", dtpDesde.Right + 12, 32, dtpHasta, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btnBuscar As New Button With {.Text = "Buscar", .Left = dtpHasta.Right + 12, .Top = 30, .Width = 110, .Height = 28}
         grpFiltro.Controls.Add(btnBuscar)
         AddHandler btnBuscar.Click, Sub() Cargar()
@@ -45,8 +45,8 @@ Public Class ReasignarCuentaPagoForm
         lblActual.SetBounds(20, 24, 760, 18)
         lblActual.Text = "Elige un cobro de la lista."
         grpMover.Controls.Add(lblActual)
-        UiHelpers.AgregarCampo(grpMover, "A la cuenta", 20, 46, cboDestino, 320, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(grpMover, "Motivo", 20, 76, txtMotivo, 320, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpMover, "A la cuenta", 20, 46, cboDestino, 320, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(grpMover, "Motivo", 20, 76, txtMotivo, 320, 24, UiHelpers.AnchoLabelCompacto, Nothing)
 
         btnMover = New Button With {.Text = "Mover a esta cuenta", .Left = 470, .Top = 60, .Width = 190, .Height = 34}
         grpMover.Controls.Add(btnMover)

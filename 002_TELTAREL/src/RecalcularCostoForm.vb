@@ -46,8 +46,8 @@ Public Class RecalcularCostoForm
         Dim gb = New GroupBox() With {.Text = "Que se recalcula", .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         gb.SetBounds(16, 10, 1450, 190)
         Controls.Add(gb)
-        UiHelpers.AgregarCampo(gb, "Desde el dia", 16, 28, dtpDesde, 120, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(gb, "Articulo", 16, 64, txtArticulo, 220, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(gb, "Desde el dia", 16, 28, dtpDesde, 120, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(gb, "Articulo", 16, 64, txtArticulo, 220, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtArticulo, "Buscar articulo (F9)", Function() New BuscarArticuloForm(txtArticulo.Text, Nothing, True, False, False), Sub(id) AgregarArticulo(id), Nothing)
         lstArticulos.SetBounds(480, 24, 520, 150)
         gb.Controls.Add(lstArticulos)

@@ -100,7 +100,7 @@ Public Class RecalculoVistaPreviaForm
 
         Dim panelAbajo As New Panel() With {.Height = 70, .Dock = DockStyle.Bottom}
         Controls.Add(panelAbajo)
-        UiHelpers.AgregarCampo(panelAbajo, "Motivo", 16, 20, txtMotivo, 820, 24, 95)
+        UiHelpers.AgregarCampo(panelAbajo, "Motivo", 16, 20, txtMotivo, 820, 24, UiHelpers.AnchoLabelEstandar)
         txtMotivo.Text = motivoSugerido
         btnAplicar.SetBounds(1216, 14, 250, 42)
         btnAplicar.Anchor = AnchorStyles.Right Or AnchorStyles.Top

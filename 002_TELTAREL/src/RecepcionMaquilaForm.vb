@@ -103,7 +103,7 @@ Public Class RecepcionMaquilaForm
         gbInsumo.Width = Me.ClientSize.Width - 32
         Me.Controls.Add(gbInsumo)
         ' Codigo con lupa embebida: busca en el almacen del maquilador
-        UiHelpers.AgregarCampo(gbInsumo, "Codigo", 16, 32, txtCodigoInsumo, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbInsumo, "Codigo", 16, 32, txtCodigoInsumo, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' The lambda reads the maquila warehouse when the search opens, so it follows the
         ' maquilador selected at that moment.
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtCodigoInsumo, "Buscar insumo en el almacen de maquila (F9)",
@@ -111,7 +111,7 @@ Public Class RecepcionMaquilaForm
             Sub(id As Integer) CargarInsumoPorId(id), Nothing)
         AddHandler txtCodigoInsumo.Leave, AddressOf ResolverCodigoInsumo
         txtCantidadInsumo.TextAlign = HorizontalAlignment.Right
-        UiHelpers.AgregarCampo(gbInsumo, "Cantidad", 340, 32, txtCantidadInsumo, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbInsumo, "Cantidad", 340, 32, txtCantidadInsumo, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         btnAgregarInsumo.SetBounds(530, 28, btnAgregarInsumo.Width, btnAgregarInsumo.Height)
         btnQuitarInsumo.SetBounds(680, 28, btnQuitarInsumo.Width, btnQuitarInsumo.Height)
         gbInsumo.Controls.AddRange(New Control() {btnAgregarInsumo, btnQuitarInsumo})

@@ -67,7 +67,7 @@ Partial Public Class ReglasRetencionForm
         Llenar(cboBase, OpcionesBase)
 
         UiHelpers.AgregarCampo(Me, "Código", 20, 20, txtCodigo, 160, 24, 110)
-        UiHelpers.AgregarCampo(Me, "Nombre", 330, 20, txtNombre, 420, 24, 70)
+        UiHelpers.AgregarCampo(Me, "Nombre", 330, 20, txtNombre, 420, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(Me, "Operación", 20, 58, cboOperacion, 330, 24, 110)
         UiHelpers.AgregarCampo(Me, "Contraparte", 500, 58, cboContraparte, 170, 24, 90)
         UiHelpers.AgregarCampo(Me, "Regímenes", 20, 96, txtRegimenes, 160, 24, 110)

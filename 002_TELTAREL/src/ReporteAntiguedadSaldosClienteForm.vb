@@ -33,7 +33,7 @@ Public Class ReporteAntiguedadSaldosClienteForm
         Dim y As Integer = 32
         UiHelpers.AgregarCampo(grpFiltros, "Fecha de corte", 16, y, dtpCorte, 130, 24, 100, Nothing)
         dtpCorte.Value = Date.Today
-        UiHelpers.AgregarCampo(grpFiltros, "Cliente", 280, y, cboCliente, 360, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Cliente", 280, y, cboCliente, 360, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboCliente.DropDownStyle = ComboBoxStyle.DropDownList
 
         Dim btnConsultar As New Button With {.Text = "Consultar", .Width = 120, .Height = 28}

@@ -34,7 +34,7 @@ Public Class ReporteAntiguedadSaldosProveedorForm
         Dim y As Integer = 32
         UiHelpers.AgregarCampo(grpFiltros, "Fecha de corte", 16, y, dtpCorte, 130, 24, 100, Nothing)
         dtpCorte.Value = Date.Today
-        UiHelpers.AgregarCampo(grpFiltros, "Proveedor", 280, y, cboProveedor, 360, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Proveedor", 280, y, cboProveedor, 360, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboProveedor.DropDownStyle = ComboBoxStyle.DropDownList
 
         Dim btnConsultar As New Button With {.Text = "Consultar", .Width = 120, .Height = 28}

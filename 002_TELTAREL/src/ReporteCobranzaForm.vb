@@ -70,14 +70,14 @@ Public Class ReporteCobranzaForm
 
         Dim filtroY As Integer = 32
 
-        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, filtroY, dtpDesde, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, filtroY, dtpDesde, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' The range defaults to the first day of the current month through today.
         dtpDesde.Value = New Date(Date.Today.Year, Date.Today.Month, 1)
 
-        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, filtroY, dtpHasta, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, filtroY, dtpHasta, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHasta.Value = Date.Today
 
-        UiHelpers.AgregarCampo(grpFiltros, If(esCliente, "Cliente", "Proveedor"), 444, filtroY, cboEntidad, 360, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, If(esCliente, "Cliente", "Proveedor"), 444, filtroY, cboEntidad, 360, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboEntidad.DropDownStyle = ComboBoxStyle.DropDownList
 
         Dim btnConsultar As New Button() With {.Text = "Consultar", .Width = 120, .Height = 28}

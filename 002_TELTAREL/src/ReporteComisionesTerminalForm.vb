@@ -40,11 +40,11 @@ Public Class ReporteComisionesTerminalForm
         grpFiltros.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(grpFiltros)
         Dim y0 As Integer = 32
-        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y0, dtpDesde, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y0, dtpDesde, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpDesde.Value = New Date(Date.Today.Year, Date.Today.Month, 1)
-        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, y0, dtpHasta, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, y0, dtpHasta, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(grpFiltros, "Sucursal", 444, y0, cboSucursal, 260, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Sucursal", 444, y0, cboSucursal, 260, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
         ' Each branch change rebuilds the caja list with a new data source, so the previous caja
         ' choice is not kept.
@@ -52,14 +52,14 @@ Public Class ReporteComisionesTerminalForm
         ' Segunda fila del filtro: cajas y medios de pago concretos que cobran con tarjeta.
         ' Los combos se cargan en CargarSucursales, desde el listado generico del servidor.
         Dim y1 As Integer = 72
-        UiHelpers.AgregarCampo(grpFiltros, "Caja", 16, y1, cboCaja, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Caja", 16, y1, cboCaja, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboCaja.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grpFiltros, "Forma de pago", 320, y1, cboFormaPago, 200, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Forma de pago", 320, y1, cboFormaPago, 200, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboFormaPago.DropDownStyle = ComboBoxStyle.DropDownList
         ' Cuenta bancaria a la que deposita la terminal.
-        UiHelpers.AgregarCampo(grpFiltros, "Cuenta", 660, y1, cboCuenta, 240, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Cuenta", 660, y1, cboCuenta, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboCuenta.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grpFiltros, "Ver", 990, y1, cboModo, 260, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Ver", 990, y1, cboModo, 260, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboModo.DropDownStyle = ComboBoxStyle.DropDownList
         ' Consultar sends SelectedIndex (0 to 3) to the server as the view mode, so the order of
         ' these items is part of that contract.

@@ -44,11 +44,11 @@ Public Class ReporteFoliosForm
         Controls.Add(pnlFiltros)
         selEmpresa.Colocar(Me, pnlFiltros, "Empresa", 18, 34, 250, 95)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(pnlFiltros, "Sucursal", 420, 34, cboSucursal, 280, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(pnlFiltros, "Sucursal", 420, 34, cboSucursal, 280, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboModulo.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(pnlFiltros, "Modulo", 540, 74, cboModulo, 170, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnlFiltros, "Modulo", 540, 74, cboModulo, 170, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboTipo.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(pnlFiltros, "Documento", 18, 74, cboTipo, 400, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(pnlFiltros, "Documento", 18, 74, cboTipo, 400, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         chkSoloActivas.SetBounds(400, 106, 180, 24)
         chkSoloActivas.Checked = False
         pnlFiltros.Controls.Add(chkSoloActivas)

@@ -16,7 +16,7 @@ Public Class ReportePendientesVentaForm
         Text = If(Me.modo = "FACTURAR", "Ventas pendientes de facturar", "Ventas pendientes de surtir")
         Size = New Size(1200, 720)
         StartPosition = FormStartPosition.CenterScreen
-        UiHelpers.AgregarCampo(Me, "Cliente", 16, 16, cboCliente, 360, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(Me, "Cliente", 16, 16, cboCliente, 360, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btnConsultar As New Button With {.Text = "Consultar", .Left = 480, .Top = 14, .Width = 120, .Height = 28}
         Dim btnImprimir As New Button With {.Text = "Imprimir", .Left = 608, .Top = 14, .Width = 120, .Height = 28}
         AddHandler btnConsultar.Click, Sub() Consultar()

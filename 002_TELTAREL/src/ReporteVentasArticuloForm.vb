@@ -116,9 +116,9 @@ Public Class ReporteVentasArticuloForm
         Controls.Add(grpFiltros)
 
         Dim y = 28
-        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y, dtpDesde, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y, dtpDesde, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpDesde.Value = Date.Today.AddMonths(-3)
-        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, y, dtpHasta, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, y, dtpHasta, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHasta.Value = Date.Today
         UiHelpers.AgregarCampo(grpFiltros, "Codigo o descripcion", 444, y, txtFiltro, 200, 24, 140, Nothing)
         ' SuppressKeyPress keeps the Enter from reaching the TextBox. Enter then runs the same

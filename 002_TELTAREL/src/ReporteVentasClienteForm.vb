@@ -21,11 +21,11 @@ Partial Public Class ReporteVentasClienteForm
         Controls.Add(grpFiltros)
 
         Dim y As Integer = 32
-        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y, dtpDesde, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Desde", 16, y, dtpDesde, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpDesde.Value = New Date(Date.Today.Year, Date.Today.Month, 1)
-        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, y, dtpHasta, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Hasta", 230, y, dtpHasta, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(grpFiltros, "Cliente", 444, y, cboCliente, 360, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(grpFiltros, "Cliente", 444, y, cboCliente, 360, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboCliente.DropDownStyle = ComboBoxStyle.DropDownList
 
         Dim btnConsultar As New Button() With {.Text = "Consultar", .Width = 120, .Height = 28}

@@ -58,10 +58,10 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 105, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboAsisSucursal, 240, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Empleado", 340, 30, cboAsisEmpleado, 330, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Del", 15, 68, dtpAsisDesde, 115, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Al", 340, 68, dtpAsisHasta, 115, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboAsisSucursal, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Empleado", 340, 30, cboAsisEmpleado, 330, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Del", 15, 68, dtpAsisDesde, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Al", 340, 68, dtpAsisHasta, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(filtro, "Días puntuales", 560, 68, txtAsisPuntuales, 60, 24, 105, Nothing)
         UiHelpers.AgregarCampo(filtro, "Días con retardo", 745, 68, txtAsisRetardos, 60, 24, 115, Nothing)
         UiHelpers.AgregarCampo(filtro, "Días con falta", 940, 68, txtAsisFaltas, 60, 24, 100, Nothing)
@@ -266,9 +266,9 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 70, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboDiaSucursal, 240, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Fecha", 345, 28, dtpDia, 120, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Mostrar", 560, 28, cboDiaMostrar, 150, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboDiaSucursal, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Fecha", 345, 28, dtpDia, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Mostrar", 560, 28, cboDiaMostrar, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboDiaSucursal, False)
         modNominaUi.SeleccionarSucursalDeSesion(cboDiaSucursal)
         ' The item order is the order EstadoDiaClave maps by index. Reordering these items changes
@@ -399,10 +399,10 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 70, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboAperSucursal, 220, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Desde", 330, 28, dtpAperDesde, 115, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Hasta", 520, 28, dtpAperHasta, 115, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Estado", 710, 28, cboAperEstado, 150, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboAperSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Desde", 330, 28, dtpAperDesde, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Hasta", 520, 28, dtpAperHasta, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Estado", 710, 28, cboAperEstado, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboAperSucursal, True)
         ' The last seven days, today included; the "Hasta" picker keeps its default value of
         ' today.
@@ -559,9 +559,9 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 70, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Checador", 15, 28, cboPorChChecador, 260, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Desde", 380, 28, dtpPorChDesde, 115, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Hasta", 570, 28, dtpPorChHasta, 115, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Checador", 15, 28, cboPorChChecador, 260, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Desde", 380, 28, dtpPorChDesde, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Hasta", 570, 28, dtpPorChHasta, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Try
             ' A failure here only warns. The tab is still built, and the combo may stay empty.
             modNominaUi.PoblarComboDe(cboPorChChecador, ClienteApi.ChecadoresRelojes(False), "id", "nombre", "Todos")
@@ -646,9 +646,9 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 70, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboConSucursal, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboConSucursal, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(filtro, "Tipo", 310, 28, cboConTipo, 100, 24, 40, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Resultado", 475, 28, cboConResultado, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Resultado", 475, 28, cboConResultado, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(filtro, "Inicio", 700, 28, dtpConDesde, 110, 24, 50, Nothing)
         UiHelpers.AgregarCampo(filtro, "Fin", 885, 28, dtpConHasta, 110, 24, 30, Nothing)
 
@@ -900,7 +900,7 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 105, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboAdeSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboAdeSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboAdeSucursal, True)
         modNominaUi.AgregarCampoEmpleado(Me, filtro, "Empleado", 350, 30, txtAdeEmpleado, lblAdeEmpleado,
                                          AddressOf SeleccionarAdeEmpleado, cboAdeSucursal)
@@ -908,7 +908,7 @@ Public Class ReportesNominaForm
         UiHelpers.AgregarCampo(filtro, "Ver", 775, 30, cboAdeVer, 130, 24, 30, Nothing)
         cboAdeVer.Items.AddRange({"TODOS", "PENDIENTES", "APLICADOS", "CANCELADOS"})
         cboAdeVer.SelectedIndex = 0
-        UiHelpers.AgregarCampo(filtro, "Inicio", 15, 68, dtpAdeDesde, 115, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Inicio", 15, 68, dtpAdeDesde, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(filtro, "Fin", 245, 68, dtpAdeHasta, 115, 24, 30, Nothing)
         dtpAdeDesde.Value = Date.Today.AddMonths(-1)
         ' Buttons on the second row (top 64) are not anchored to the right edge, because
@@ -1024,7 +1024,7 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 105, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboPreSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboPreSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboPreSucursal, True)
         modNominaUi.AgregarCampoEmpleado(Me, filtro, "Empleado", 350, 30, txtPreEmpleado, lblPreEmpleado,
                                          AddressOf SeleccionarPreEmpleado, cboPreSucursal)
@@ -1032,7 +1032,7 @@ Public Class ReportesNominaForm
         UiHelpers.AgregarCampo(filtro, "Estado", 775, 30, cboPreEstado, 130, 24, 50, Nothing)
         cboPreEstado.Items.AddRange({"TODOS", "ACTIVO", "LIQUIDADO", "CANCELADO"})
         cboPreEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(filtro, "Inicio", 15, 68, dtpPreDesde, 115, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Inicio", 15, 68, dtpPreDesde, 115, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(filtro, "Fin", 245, 68, dtpPreHasta, 115, 24, 30, Nothing)
         dtpPreDesde.Value = Date.Today.AddMonths(-1)
         AgregarBotones(filtro, 420, AddressOf CargarPrestamos, AddressOf ImprimirPrestamos, 64)
@@ -1230,7 +1230,7 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 105, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboPdSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 30, cboPdSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboPdSucursal, True)
         'el empleado es opcional: con el campo vacío entran todos los empleados y la leyenda
         'vuelve a "(todos)"
@@ -1520,7 +1520,7 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 70, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboSaldosSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboSaldosSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboSaldosSucursal, True)
         AgregarBotones(filtro, 1120, AddressOf CargarSaldos, Sub() Imprimir(gridSaldos, "Saldos de empleados"))
         gridSaldos.SetBounds(15, 90, 1385, 645)
@@ -1651,8 +1651,8 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1305,
                                          .Height = 100, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Buscar", 15, 28, txtGenBuscar, 240, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 370, 28, cboGenSucursal, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Buscar", 15, 28, txtGenBuscar, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 370, 28, cboGenSucursal, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboGenSucursal, True)
         chkGenBajas.SetBounds(15, 64, 240, 24)
         filtro.Controls.Add(chkGenBajas)
@@ -1987,7 +1987,7 @@ Public Class ReportesNominaForm
         Dim filtro As New GroupBox With {.Text = "Filtro", .Left = 15, .Top = 10, .Width = 1385,
                                          .Height = 70, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         tab.Controls.Add(filtro)
-        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboPlantillaSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Sucursal", 15, 28, cboPlantillaSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.PoblarComboSucursales(cboPlantillaSucursal, True)
         AgregarBotones(filtro, 1120, AddressOf CargarPlantilla, Sub() Imprimir(gridPlantilla, "Plantilla"))
         gridPlantilla.SetBounds(15, 90, 1385, 645)

@@ -23,7 +23,7 @@ Public Class RhAutorizacionesForm
         Dim gbBuscar As New GroupBox() With {.Text = "Que ver", .Left = 15, .Top = 12, .Width = 1450, .Height = 80,
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(gbBuscar)
-        AgregarCampo(gbBuscar, "Sucursal", 15, 32, cboSucursal, 220, 24, 70)
+        AgregarCampo(gbBuscar, "Sucursal", 15, 32, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto)
         AgregarCampo(gbBuscar, "Estado", 330, 32, cboEstado, 180, 24, 60)
         cboEstado.Items.AddRange(New Object() {"PENDIENTE", "APROBADA", "RECHAZADA", "(todas)"})
         ' Set before the SelectedIndexChanged handler is attached, so this does not trigger a

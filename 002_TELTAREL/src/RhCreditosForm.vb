@@ -50,20 +50,20 @@ Public Class RhCreditosForm
         Dim pnl As New GroupBox With {.Text = "Credito", .Left = 15, .Top = 12, .Width = 1450, .Height = 190, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(pnl)
 
-        UiHelpers.AgregarCampo(pnl, "Sucursal", 15, 30, cboSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Sucursal", 15, 30, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.AgregarCampoEmpleado(Me, pnl, "Empleado", 330, 30, txtEmpleado, lblEmpleado, AddressOf SeleccionarEmpleado, cboSucursal)
 
-        UiHelpers.AgregarCampo(pnl, "Tipo", 15, 66, cboTipo, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Tipo", 15, 66, cboTipo, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboTipo.Items.AddRange(New Object() {"INFONAVIT", "FONACOT", "PENSION_ALIMENTICIA"})
         cboTipo.SelectedIndex = 0
-        UiHelpers.AgregarCampo(pnl, "Numero", 330, 66, txtNumero, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Numero", 330, 66, txtNumero, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(pnl, "Inicia", 620, 66, dtpInicio, 130, 24, 50, Nothing)
         UiHelpers.AgregarCampo(pnl, "Termina", 830, 66, dtpFin, 130, 24, 60, Nothing)
 
-        UiHelpers.AgregarCampo(pnl, "Descuento", 15, 102, cboTipoDescuento, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Descuento", 15, 102, cboTipoDescuento, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboTipoDescuento.Items.AddRange(New Object() {"CUOTA_FIJA", "PORCENTAJE", "VSM"})
         cboTipoDescuento.SelectedIndex = 0
-        UiHelpers.AgregarCampo(pnl, "Valor", 330, 102, nudValor, 120, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(pnl, "Valor", 330, 102, nudValor, 120, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         lblAyudaValor.SetBounds(600, 105, lblAyudaValor.Width, 20)
         pnl.Controls.Add(lblAyudaValor)
         AddHandler cboTipoDescuento.SelectedIndexChanged, Sub() ExplicarValor()
@@ -309,9 +309,9 @@ Public Class RhCreditosForm
             Dim dtpFecha As New DateTimePicker With {.Format = DateTimePickerFormat.Short}
             Dim txtNota As New TextBox With {.MaxLength = 200}
             dlg.Controls.Add(New Label With {.Text = "Saldo del credito: " & FormatoPos.Moneda(saldoActual), .Left = 15, .Top = 15, .Width = 400})
-            UiHelpers.AgregarCampo(dlg, "Retenido", 15, 50, nudImporte, 130, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(dlg, "Fecha", 15, 85, dtpFecha, 130, 24, 70, Nothing)
-            UiHelpers.AgregarCampo(dlg, "Notas", 15, 120, txtNota, 340, 24, 70, Nothing)
+            UiHelpers.AgregarCampo(dlg, "Retenido", 15, 50, nudImporte, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(dlg, "Fecha", 15, 85, dtpFecha, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+            UiHelpers.AgregarCampo(dlg, "Notas", 15, 120, txtNota, 340, 24, UiHelpers.AnchoLabelCompacto, Nothing)
             Dim btnOk As New Button With {.Text = "Registrar", .Left = 215, .Top = 160, .Width = 105, .DialogResult = DialogResult.OK}
             Dim btnNo As New Button With {.Text = "Cancelar", .Left = 330, .Top = 160, .Width = 105, .DialogResult = DialogResult.Cancel}
             dlg.Controls.AddRange(New Control() {btnOk, btnNo})

@@ -25,8 +25,8 @@ Public Class RhEntrevistadoresForm
 
         Dim grp As New GroupBox With {.Text = "Entrevistador", .Left = 15, .Top = 10, .Width = 735, .Height = 120, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Me.Controls.Add(grp)
-        AgregarCampo(grp, "Nombre", 15, 30, txtNombre, 300, 24, 70, Nothing)
-        AgregarCampo(grp, "Cargo", 15, 62, txtCargo, 300, 24, 70, Nothing)
+        AgregarCampo(grp, "Nombre", 15, 30, txtNombre, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        AgregarCampo(grp, "Cargo", 15, 62, txtCargo, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         chkActivo.SetBounds(400, 64, 120, 22) : grp.Controls.Add(chkActivo)
         btnNuevo.SetBounds(605, 28, 110, 28)
         btnGuardar.SetBounds(605, 62, 110, 28)

@@ -50,7 +50,7 @@ Public Class RhExpedienteForm : Inherits Form
         Dim grp As New GroupBox With {.Text = "Empleado", .Left = 15, .Top = 12, .Width = 1450, .Height = 76,
                                       .Anchor = CType(AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right, AnchorStyles)}
         Controls.Add(grp)
-        UiHelpers.AgregarCampo(grp, "Sucursal", 15, 32, cboSucursal, 260, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grp, "Sucursal", 15, 32, cboSucursal, 260, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(grp, "Empleado", 380, 32, txtEmpleado, 380, 24, 80, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtEmpleado, "Buscar empleado (F9)", Function() New BuscarEmpleadoNominaForm(""), AddressOf AsignarEmpleado, Nothing)
         btnElegirEmpleado.SetBounds(900, 29, btnElegirEmpleado.Width, 28)
@@ -77,13 +77,13 @@ Public Class RhExpedienteForm : Inherits Form
                                              .Anchor = CType(AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right, AnchorStyles)}
         Controls.Add(grpCaptura)
         lblDocumento.SetBounds(16, 26, 460, 40) : lblDocumento.Font = New Font("Segoe UI Semibold", 9.5F, FontStyle.Bold) : grpCaptura.Controls.Add(lblDocumento)
-        UiHelpers.AgregarCampo(grpCaptura, "Emision", 16, 76, dtpEmision, 150, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(grpCaptura, "Vence", 16, 110, dtpVence, 150, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpCaptura, "Emision", 16, 76, dtpEmision, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(grpCaptura, "Vence", 16, 110, dtpVence, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboEstado.Items.AddRange(New Object() {"PENDIENTE", "VALIDADO", "RECHAZADO"})
         ' Index 0 is PENDIENTE, the default when a document has no state.
         cboEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(grpCaptura, "Estado", 16, 144, cboEstado, 150, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(grpCaptura, "Notas", 16, 178, txtObservaciones, 330, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpCaptura, "Estado", 16, 144, cboEstado, 150, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(grpCaptura, "Notas", 16, 178, txtObservaciones, 330, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         lblArchivo.SetBounds(16, 216, 460, 40) : grpCaptura.Controls.Add(lblArchivo)
         btnElegirArchivo.SetBounds(16, 262, 140, 30)
         btnGuardar.SetBounds(166, 262, 160, 30)

@@ -39,7 +39,7 @@ Public Class RhHistorialLaboralForm
         Dim g As New GroupBox With {.Text = "Empleado", .Left = 15, .Top = 12, .Width = 1450, .Height = 74,
                                     .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(g)
-        UiHelpers.AgregarCampo(g, "Sucursal", 15, 30, cboSucursal, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g, "Sucursal", 15, 30, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.AgregarCampoEmpleado(Me, g, "Empleado", 330, 30, txtEmpleado, lblEmpleado, Sub(id) SeleccionarEmpleado(id), cboSucursal)
 
         Dim pestanas As New TabControl With {.Left = 12, .Top = 96, .Width = 1462, .Height = 716,
@@ -65,12 +65,12 @@ Public Class RhHistorialLaboralForm
         Dim g As New GroupBox With {.Text = "Registrar un sueldo nuevo (cierra el vigente)", .Left = 10, .Top = 8,
                                     .Width = 1430, .Height = 150, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         pagina.Controls.Add(g)
-        UiHelpers.AgregarCampo(g, "Diario", 15, 30, nudSalarioDiario, 130, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g, "Aguinaldo", 300, 30, nudDiasAguinaldo, 80, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g, "Vacaciones", 500, 30, nudDiasVacaciones, 80, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g, "Prima %", 700, 30, nudPrimaVacacional, 80, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g, "Diario", 15, 30, nudSalarioDiario, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g, "Aguinaldo", 300, 30, nudDiasAguinaldo, 80, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g, "Vacaciones", 500, 30, nudDiasVacaciones, 80, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g, "Prima %", 700, 30, nudPrimaVacacional, 80, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(g, "Desde", 900, 30, dtpDesdeSalario, 130, 24, 50, Nothing)
-        UiHelpers.AgregarCampo(g, "Motivo", 15, 66, cboMotivo, 200, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g, "Motivo", 15, 66, cboMotivo, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboMotivo.Items.AddRange({"ALTA", "AUMENTO", "AJUSTE", "PROMOCION", "REVISION_CONTRATO"})
         ' Index 1 preselects AUMENTO. The chosen text is sent as Motivo.
         cboMotivo.SelectedIndex = 1
@@ -92,12 +92,12 @@ Public Class RhHistorialLaboralForm
         Dim g As New GroupBox With {.Text = "Registrar un cambio (cierra el vigente)", .Left = 10, .Top = 8,
                                     .Width = 1430, .Height = 120, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         pagina.Controls.Add(g)
-        UiHelpers.AgregarCampo(g, "Puesto", 15, 30, cboPuesto, 240, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g, "Sucursal", 350, 30, cboSucursalAdsc, 220, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g, "Puesto", 15, 30, cboPuesto, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g, "Sucursal", 350, 30, cboSucursalAdsc, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modNominaUi.AgregarCampoEmpleado(Me, g, "Jefe", 660, 30, txtJefe, lblJefe, Sub(id) SeleccionarJefe(id), Nothing)
-        UiHelpers.AgregarCampo(g, "Contrato", 15, 70, txtTipoContrato, 200, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g, "Desde", 350, 70, dtpDesdeAdsc, 130, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g, "Motivo", 620, 70, txtMotivoAdsc, 380, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g, "Contrato", 15, 70, txtTipoContrato, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g, "Desde", 350, 70, dtpDesdeAdsc, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g, "Motivo", 620, 70, txtMotivoAdsc, 380, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btn As New Button With {.Text = "Guardar cambio", .Left = 1240, .Top = 66, .Width = 160}
         g.Controls.Add(btn)
         AddHandler btn.Click, AddressOf GuardarAdscripcion

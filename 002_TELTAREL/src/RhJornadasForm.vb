@@ -34,15 +34,15 @@ Public Class RhJornadasForm
         Dim gb As New GroupBox With {.Text = "Periodo", .Left = 15, .Top = 12, .Width = 950, .Height = 110,
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Me.Controls.Add(gb)
-        UiHelpers.AgregarCampo(gb, "Sucursal", 16, 30, cboSucursal, 240, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gb, "Sucursal", 16, 30, cboSucursal, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(gb, "Del", 380, 30, dtpDesde, 120, 24, 40, Nothing)
         UiHelpers.AgregarCampo(gb, "al", 550, 30, dtpHasta, 120, 24, 30, Nothing)
         btnCalcular.SetBounds(720, 27, 160, 30) : gb.Controls.Add(btnCalcular)
         AddHandler btnCalcular.Click, AddressOf Calcular
-        UiHelpers.AgregarCampo(gb, "Empleado", 16, 68, cboEmpleado, 275, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gb, "Empleado", 16, 68, cboEmpleado, 275, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboEstado.Items.AddRange({"(todos)", "OK", "RETARDO", "FALTA", "INCOMPLETA", "DESCANSO", "DESCANSO_LABORADO"})
         cboEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(gb, "Estado", 380, 68, cboEstado, 160, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gb, "Estado", 380, 68, cboEstado, 160, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         btnBuscar.SetBounds(620, 65, 110, 30) : gb.Controls.Add(btnBuscar)
         AddHandler btnBuscar.Click, Sub() Buscar()
         ' This is attached before CargarSucursales runs in the constructor, so binding the branch
@@ -77,12 +77,12 @@ Public Class RhJornadasForm
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Bottom}
         Me.Controls.Add(gbC)
         lblJornada.SetBounds(16, 26, 365, 40) : gbC.Controls.Add(lblJornada)
-        UiHelpers.AgregarCampo(gbC, "Entrada", 16, 74, dtpEntrada, 170, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbC, "Salida", 16, 108, dtpSalida, 170, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbC, "Entrada", 16, 74, dtpEntrada, 170, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbC, "Salida", 16, 108, dtpSalida, 170, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboEstadoCorregir.Items.AddRange({"OK", "RETARDO", "FALTA", "INCOMPLETA", "DESCANSO", "DESCANSO_LABORADO"})
         cboEstadoCorregir.SelectedIndex = 0
-        UiHelpers.AgregarCampo(gbC, "Estado", 16, 142, cboEstadoCorregir, 180, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(gbC, "Motivo", 16, 176, txtMotivo, 290, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbC, "Estado", 16, 142, cboEstadoCorregir, 180, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(gbC, "Motivo", 16, 176, txtMotivo, 290, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btnCor As New Button With {.Text = "Guardar la correccion", .Left = 16, .Top = 214, .Width = 200}
         gbC.Controls.Add(btnCor)
         AddHandler btnCor.Click, AddressOf Corregir

@@ -44,7 +44,7 @@ Partial Public Class RhMinutasForm
         AddHandler chkSoloSinFirmar.CheckedChanged, Sub()
                                                         AplicarFiltroTexto()
                                                     End Sub
-        UiHelpers.AgregarCampo(grpFiltros, "Sucursal", 15, 32, cboSucursal, 220, 24, 70)
+        UiHelpers.AgregarCampo(grpFiltros, "Sucursal", 15, 32, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(grpFiltros, "Buscar", 330, 32, txtBuscar, 300, 24, 60)
         Dim tip As New ToolTip()
         tip.SetToolTip(txtBuscar, "Empleado, asunto, tipo o lugar. Filtra conforme escribes.")

@@ -22,7 +22,7 @@ Public Class RhRequisitosPuestoForm
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         }
         Controls.Add(gbPuesto)
-        UiHelpers.AgregarCampo(gbPuesto, "Puesto", 15, 32, cboPuesto, 380, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbPuesto, "Puesto", 15, 32, cboPuesto, 380, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         AddHandler cboPuesto.SelectedIndexChanged, Sub(s, ev) Cargar()
         lblAyuda.SetBounds(16, 64, 1400, 34)
         lblAyuda.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right

@@ -50,7 +50,7 @@ Public Class RhTiposIncidenciaForm
         }
         Controls.Add(gbForm)
         UiHelpers.AgregarCampo(gbForm, "Clave", 15, 30, txtClave, 140, 24, 60, Nothing)
-        UiHelpers.AgregarCampo(gbForm, "Nombre", 240, 30, txtNombre, 280, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(gbForm, "Nombre", 240, 30, txtNombre, 280, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         UiHelpers.AgregarCampo(gbForm, "Concepto de nomina", 15, 62, cboConcepto, 505, 24, 140, Nothing)
 
         chkAfectaAsistencia.SetBounds(20, 100, 230, 22)

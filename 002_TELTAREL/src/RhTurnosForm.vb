@@ -35,10 +35,10 @@ Partial Public Class RhTurnosForm
         grupoT.Controls.Add(gridTurnos)
 
         Dim g1 = grupoT
-        UiHelpers.AgregarCampo(g1, "Clave", 16, 234, txtClave, 130, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g1, "Nombre", 250, 234, txtNombre, 280, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g1, "Tolerancia", 16, 268, nudTolerancia, 70, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g1, "Falta a los", 250, 268, nudFalta, 70, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g1, "Clave", 16, 234, txtClave, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g1, "Nombre", 250, 234, txtNombre, 280, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g1, "Tolerancia", 16, 268, nudTolerancia, 70, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g1, "Falta a los", 250, 268, nudFalta, 70, 24, UiHelpers.AnchoLabelCompacto, Nothing)
 
         ' With the defaults of 10 and 30, a delay past the 10-minute tolerance but short of 30
         ' minutes counts as a lateness and not as an absence.
@@ -73,8 +73,8 @@ Partial Public Class RhTurnosForm
         AddHandler chkDescanso.CheckedChanged, AddressOf DescansoCambio
         grupoD.Controls.Add(chkDescanso)
         Dim g2 = grupoD
-        UiHelpers.AgregarCampo(g2, "Entrada", 170, 236, dtpEntrada, 100, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g2, "Salida", 400, 236, dtpSalida, 100, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g2, "Entrada", 170, 236, dtpEntrada, 100, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g2, "Salida", 400, 236, dtpSalida, 100, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         chkCruza.SetBounds(20, 270, 250, 22)
         grupoD.Controls.Add(chkCruza)
         UiHelpers.AgregarCampo(g2, "Comida (min)", 290, 268, nudComida, 70, 24, 100, Nothing)
@@ -88,7 +88,7 @@ Partial Public Class RhTurnosForm
         Dim grupoA As New GroupBox With {.Text = "Quien trae puesto cada turno", .Left = 15, .Top = 420, .Width = 1450, .Height = 392, .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(grupoA)
         Dim g3 = grupoA
-        UiHelpers.AgregarCampo(g3, "Sucursal", 16, 28, cboSucursal, 240, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g3, "Sucursal", 16, 28, cboSucursal, 240, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         AddHandler cboSucursal.SelectedIndexChanged, Sub() CargarEmpleados()
         gridEmpleados.SetBounds(16, 62, 700, 300)
         gridEmpleados.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Bottom
@@ -100,8 +100,8 @@ Partial Public Class RhTurnosForm
         gridEmpleados.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         AddHandler gridEmpleados.SelectionChanged, AddressOf AlElegirEmpleado
         grupoA.Controls.Add(gridEmpleados)
-        UiHelpers.AgregarCampo(g3, "Turno", 740, 62, cboTurnoAsignar, 260, 24, 70, Nothing)
-        UiHelpers.AgregarCampo(g3, "A partir de", 740, 96, dtpDesde, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(g3, "Turno", 740, 62, cboTurnoAsignar, 260, 24, UiHelpers.AnchoLabelCompacto, Nothing)
+        UiHelpers.AgregarCampo(g3, "A partir de", 740, 96, dtpDesde, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btnAsignar As New Button With {.Text = "Asignar", .Left = 1010, .Top = 92, .Width = 120}
         Dim btnQuitar As New Button With {.Text = "Quitar", .Left = 1140, .Top = 92, .Width = 110}
         grupoA.Controls.AddRange(New Control() {btnAsignar, btnQuitar})

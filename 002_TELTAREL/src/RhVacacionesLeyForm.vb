@@ -53,7 +53,7 @@ Public Class RhVacacionesLeyForm
         Dim grp As New GroupBox With {.Text = "Que ver", .Left = 10, .Top = 8, .Width = 1430, .Height = 112,
                                      .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         pagina.Controls.Add(grp)
-        UiHelpers.AgregarCampo(grp, "Sucursal", 15, 34, cboSucursal, 220, 24, 70)
+        UiHelpers.AgregarCampo(grp, "Sucursal", 15, 34, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto)
         modNominaUi.AgregarCampoEmpleado(Me, grp, "Empleado", 330, 34, txtEmpleado, lblEmpleado, AddressOf SeleccionarEmpleado, cboSucursal)
         chkSoloConSaldo.SetBounds(830, 32, chkSoloConSaldo.Width, 24) : grp.Controls.Add(chkSoloConSaldo)
         chkBajas.SetBounds(15, 66, chkBajas.Width, 24) : grp.Controls.Add(chkBajas)

@@ -80,7 +80,7 @@ Public Class RutaDineroForm
     End Sub
 
     Private Sub Construir()
-        UiHelpers.AgregarCampo(Me, "Sucursal", 15, 15, cboSucursal, 240, 24, 70)
+        UiHelpers.AgregarCampo(Me, "Sucursal", 15, 15, cboSucursal, 240, 24, UiHelpers.AnchoLabelCompacto)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
         AddHandler cboSucursal.SelectionChangeCommitted, Sub()
                                                              Cargar()

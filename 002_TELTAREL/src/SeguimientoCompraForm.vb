@@ -68,7 +68,7 @@ Public Class SeguimientoCompraForm
         Controls.Add(grpBuscar)
 
         Dim y = 30
-        UiHelpers.AgregarCampo(grpBuscar, "Folio", 16, y, txtFolio, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpBuscar, "Folio", 16, y, txtFolio, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         ' SuppressKeyPress keeps the Enter from being passed on to the text box as a key press.
         AddHandler txtFolio.KeyDown, Sub(s, e)
                                          If e.KeyCode = Keys.Enter Then
@@ -81,7 +81,7 @@ Public Class SeguimientoCompraForm
         AgregarBotonBusquedaDocumento(Me, txtFolio, If(EsVenta, "Buscar documento de venta (F9)", "Buscar documento de compra (F9)"),
                                       Function() New BuscarDocumentoForm(familia, txtFolio.Text, TipoElegido()),
                                       Sub(documentoId) Cargar(documentoId), Nothing)
-        UiHelpers.AgregarCampo(grpBuscar, "Tipo", 290, y, cboTipo, 260, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(grpBuscar, "Tipo", 290, y, cboTipo, 260, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboTipo.DropDownStyle = ComboBoxStyle.DropDownList
 
         Dim btnBuscar = New Button() With {.Text = "Buscar", .Left = 640, .Top = y - 5, .Width = 120, .Height = 28}

@@ -28,17 +28,17 @@ Public Class SitiosSincronizacionForm
         lblIdentidad.SetBounds(16, 24, 680, 22)
         grpIdentidad.Controls.Add(lblIdentidad)
 
-        UiHelpers.AgregarCampo(grpIdentidad, "Codigo", 16, 58, txtCodigo, 140, 24, 95)
-        UiHelpers.AgregarCampo(grpIdentidad, "Nombre", 300, 58, txtNombre, 300, 24, 95)
+        UiHelpers.AgregarCampo(grpIdentidad, "Codigo", 16, 58, txtCodigo, 140, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(grpIdentidad, "Nombre", 300, 58, txtNombre, 300, 24, UiHelpers.AnchoLabelEstandar)
 
         cboRol.Items.AddRange(New Object() {"Central (recibe)", "Sucursal (marca al central)"})
         ' The index is set before the handler is added, so no refresh runs here. Cargar
         ' applies the role state afterwards.
         cboRol.SelectedIndex = 0
-        UiHelpers.AgregarCampo(grpIdentidad, "Papel", 16, 96, cboRol, 200, 24, 95)
+        UiHelpers.AgregarCampo(grpIdentidad, "Papel", 16, 96, cboRol, 200, 24, UiHelpers.AnchoLabelEstandar)
         AddHandler cboRol.SelectedIndexChanged, Sub() RefrescarSegunRol()
 
-        UiHelpers.AgregarCampo(grpIdentidad, "Bloque", 336, 96, numBloque, 60, 24, 70)
+        UiHelpers.AgregarCampo(grpIdentidad, "Bloque", 336, 96, numBloque, 60, 24, UiHelpers.AnchoLabelCompacto)
 
         btnDeclarar.SetBounds(480, 94, 210, 28)
         grpIdentidad.Controls.Add(btnDeclarar)
@@ -49,9 +49,9 @@ Public Class SitiosSincronizacionForm
         grpCentral.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(grpCentral)
 
-        UiHelpers.AgregarCampo(grpCentral, "Direccion", 16, 34, txtUrl, 480, 24, 95)
+        UiHelpers.AgregarCampo(grpCentral, "Direccion", 16, 34, txtUrl, 480, 24, UiHelpers.AnchoLabelEstandar)
         TextoGuia.Poner(txtUrl, "https://central.miempresa.example:5001")
-        UiHelpers.AgregarCampo(grpCentral, "Token", 16, 72, txtToken, 480, 24, 95)
+        UiHelpers.AgregarCampo(grpCentral, "Token", 16, 72, txtToken, 480, 24, UiHelpers.AnchoLabelEstandar)
         txtToken.UseSystemPasswordChar = True
 
         btnGuardarCentral.SetBounds(16, 108, 150, 28)
@@ -65,7 +65,7 @@ Public Class SitiosSincronizacionForm
         ' --- Bloque 3: parque ---
         Dim grpBuscar As New GroupBox With {.Text = "Sitios registrados", .Left = 16, .Top = 174, .Width = 1450, .Height = 70, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Controls.Add(grpBuscar)
-        UiHelpers.AgregarCampo(grpBuscar, "Buscar", 16, 28, txtBuscar, 260, 24, 95)
+        UiHelpers.AgregarCampo(grpBuscar, "Buscar", 16, 28, txtBuscar, 260, 24, UiHelpers.AnchoLabelEstandar)
         AddHandler txtBuscar.TextChanged, Sub() Pintar()
 
         ' The grid's top of 254 is the search group's top of 174, plus its height of 70, plus

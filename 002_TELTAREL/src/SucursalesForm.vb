@@ -25,9 +25,9 @@ Partial Public Class SucursalesForm
         txtId.Visible = False
         Controls.Add(txtId)
         Dim datos As New GroupBox With {.Text = "Datos de la sucursal", .Left = 20, .Top = 12, .Width = 525, .Height = 150}
-        UiHelpers.AgregarCampo(datos, "Nombre", 15, 30, txtNombre, 395, 24, 95)
-        UiHelpers.AgregarCampo(datos, "Domicilio", 15, 64, txtDomicilio, 395, 24, 95)
-        UiHelpers.AgregarCampo(datos, "Telefono", 15, 98, txtTelefono, 150, 24, 95)
+        UiHelpers.AgregarCampo(datos, "Nombre", 15, 30, txtNombre, 395, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(datos, "Domicilio", 15, 64, txtDomicilio, 395, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(datos, "Telefono", 15, 98, txtTelefono, 150, 24, UiHelpers.AnchoLabelEstandar)
         ' codigo postal de la sucursal
         UiHelpers.AgregarCampo(datos, "C.P.", 285, 98, txtCodigoPostal, 90, 24, 40)
         chkActivo.SetBounds(435, 95, 80, 24)
@@ -39,7 +39,7 @@ Partial Public Class SucursalesForm
         Dim corte As New GroupBox With {.Text = "Corte de caja", .Left = 20, .Top = 170, .Width = 525, .Height = 87}
         chkFaltantePermitido.Location = New Point(15, 25) ' el check va arriba de sus datos
         corte.Controls.Add(chkFaltantePermitido)
-        UiHelpers.AgregarCampo(corte, "Monto $", 15, 53, txtFaltantePermitido, 90, 24, 70)
+        UiHelpers.AgregarCampo(corte, "Monto $", 15, 53, txtFaltantePermitido, 90, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(corte, "Vale de cambio vence (dias, 0 = no)", 210, 53, txtValeDias, 60, 24, 230)
         AddHandler chkFaltantePermitido.CheckedChanged, Sub()
                                                             txtFaltantePermitido.Enabled = chkFaltantePermitido.Checked
@@ -66,7 +66,7 @@ Partial Public Class SucursalesForm
         chkRedondear.Location = New Point(15, 180)
         pos.Controls.Add(chkRedondear)
         ' multiplo al que se cierra (1.00 = pesos enteros, 0.50, 5.00)
-        UiHelpers.AgregarCampo(pos, "Multiplo", 15, 208, txtRedondeoPaso, 70, 24, 70)
+        UiHelpers.AgregarCampo(pos, "Multiplo", 15, 208, txtRedondeoPaso, 70, 24, UiHelpers.AnchoLabelCompacto)
         AddHandler chkRedondear.CheckedChanged, Sub()
                                                     txtRedondeoPaso.Enabled = chkRedondear.Checked
                                                 End Sub

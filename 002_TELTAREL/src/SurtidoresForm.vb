@@ -48,10 +48,10 @@ Public Class SurtidoresForm
 
         Dim caja As New GroupBox() With {.Text = "Datos del surtidor", .Left = 700, .Top = 8, .Width = 440, .Height = 190, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
         Controls.Add(caja)
-        UiHelpers.AgregarCampo(caja, "Nombre", 15, 28, txtNombre, 280, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(caja, "Clave", 15, 60, txtCodigo, 140, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(caja, "Nombre", 15, 28, txtNombre, 280, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(caja, "Clave", 15, 60, txtCodigo, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         TextoGuia.Poner(txtCodigo, "(la pone el sistema)")
-        UiHelpers.AgregarCampo(caja, "Sucursal", 15, 92, cboSucursal, 280, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(caja, "Sucursal", 15, 92, cboSucursal, 280, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
 
         chkTodasSucursales.SetBounds(103, 122, 260, 22)

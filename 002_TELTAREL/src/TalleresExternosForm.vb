@@ -22,7 +22,7 @@ Public Class TalleresExternosForm
         Controls.Add(gb)
 
         UiHelpers.AgregarCampo(gb, "Codigo", 14, 28, txtCodigo, 160, 24, 80)
-        UiHelpers.AgregarCampo(gb, "Nombre", 280, 28, txtNombre, 340, 24, 70)
+        UiHelpers.AgregarCampo(gb, "Nombre", 280, 28, txtNombre, 340, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(gb, "Proveedor (CxP)", 14, 66, txtProveedor, 380, 24, 120)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtProveedor, "Buscar proveedor (F9)", Function() New BuscarProveedorForm(txtProveedor.Text, 0, False, Nothing, False, False), AddressOf SeleccionarProveedor, Nothing)
         Dim btnSinProveedor As New Button() With {.Text = "Sin proveedor", .Left = 560, .Top = 65, .Width = 130, .Height = 26}
@@ -36,7 +36,7 @@ Public Class TalleresExternosForm
         UiHelpers.AgregarCampo(gb, "Telefono", 14, 104, txtTelefono, 180, 24, 80)
         UiHelpers.AgregarCampo(gb, "Contacto", 300, 104, txtContacto, 260, 24, 80)
         UiHelpers.AgregarCampo(gb, "Especialidad", 14, 142, txtEspecialidad, 275, 24, 100)
-        UiHelpers.AgregarCampo(gb, "Horario", 400, 142, txtHorario, 220, 24, 70)
+        UiHelpers.AgregarCampo(gb, "Horario", 400, 142, txtHorario, 220, 24, UiHelpers.AnchoLabelCompacto)
         UiHelpers.AgregarCampo(gb, "Observaciones", 14, 180, txtObservaciones, 570, 24, 100)
 
         chkActivo.SetBounds(700, 184, 100, 22) : gb.Controls.Add(chkActivo)

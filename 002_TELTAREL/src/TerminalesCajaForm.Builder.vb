@@ -6,21 +6,21 @@ Partial Public Class TerminalesCajaForm
         ' Común: a qué se le cobra, con estos datos de la terminal.
         Dim grupo As New GroupBox() With {.Text = "Terminal", .Left = 20, .Top = 15, .Width = 640, .Height = 205}
         Me.Controls.Add(grupo)
-        UiHelpers.AgregarCampo(grupo, "Forma de pago", 20, 30, cboFormaPago, 220, 24, 95)
+        UiHelpers.AgregarCampo(grupo, "Forma de pago", 20, 30, cboFormaPago, 220, 24, UiHelpers.AnchoLabelEstandar)
         ' DropDownList allows only catalog items, so SelectedValue is always a catalog id or
         ' Nothing.
         cboFormaPago.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grupo, "Deposita en", 20, 68, cboRepositorio, 220, 24, 95)
+        UiHelpers.AgregarCampo(grupo, "Deposita en", 20, 68, cboRepositorio, 220, 24, UiHelpers.AnchoLabelEstandar)
         cboRepositorio.DropDownStyle = ComboBoxStyle.DropDownList
-        UiHelpers.AgregarCampo(grupo, "Afiliacion", 20, 106, txtAfiliacion, 160, 24, 95)
+        UiHelpers.AgregarCampo(grupo, "Afiliacion", 20, 106, txtAfiliacion, 160, 24, UiHelpers.AnchoLabelEstandar)
         chkActivo.SetBounds(20, 145, 100, 24)
         grupo.Controls.Add(chkActivo)
         chkDefault.SetBounds(125, 145, 230, 24)
         grupo.Controls.Add(chkDefault)
         ' Cobro integrado: con qué red se opera desde el punto y el número de
         ' serie del equipo.
-        UiHelpers.AgregarCampo(grupo, "Cobro integrado", 360, 30, cboProveedor, 150, 24, 95)
-        UiHelpers.AgregarCampo(grupo, "No. de serie", 360, 68, txtSerial, 150, 24, 95)
+        UiHelpers.AgregarCampo(grupo, "Cobro integrado", 360, 30, cboProveedor, 150, 24, UiHelpers.AnchoLabelEstandar)
+        UiHelpers.AgregarCampo(grupo, "No. de serie", 360, 68, txtSerial, 150, 24, UiHelpers.AnchoLabelEstandar)
         Dim btnCred As New Button() With {.Text = "Credenciales del adquirente",
                                           .Left = 455, .Top = 104, .Width = 190, .Height = 28}
         grupo.Controls.Add(btnCred)
@@ -35,11 +35,11 @@ Partial Public Class TerminalesCajaForm
                                              .Width = 455, .Height = 205,
                                              .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         Me.Controls.Add(grupoCom)
-        UiHelpers.AgregarCampo(grupoCom, "Porcentaje", 20, 30, txtComisionPct, 100, 24, 70)
+        UiHelpers.AgregarCampo(grupoCom, "Porcentaje", 20, 30, txtComisionPct, 100, 24, UiHelpers.AnchoLabelCompacto)
         txtComisionPct.TextAlign = HorizontalAlignment.Right
-        UiHelpers.AgregarCampo(grupoCom, "Cuota fija", 20, 68, txtComisionFija, 100, 24, 70)
+        UiHelpers.AgregarCampo(grupoCom, "Cuota fija", 20, 68, txtComisionFija, 100, 24, UiHelpers.AnchoLabelCompacto)
         txtComisionFija.TextAlign = HorizontalAlignment.Right
-        UiHelpers.AgregarCampo(grupoCom, "IVA de la comision %", 20, 106, txtComisionIva, 100, 24, 70)
+        UiHelpers.AgregarCampo(grupoCom, "IVA de la comision %", 20, 106, txtComisionIva, 100, 24, UiHelpers.AnchoLabelCompacto)
         txtComisionIva.TextAlign = HorizontalAlignment.Right
         lblAyudaComision.SetBounds(20, 140, 415, 58)
         ' puedeEditarComision is already set, because the constructor reads it before calling

@@ -72,12 +72,12 @@ Partial Public Class TimbresForm
         PrepararGrid(gridCompras, tCompras, 8)
         PrepararGrid(gridConsumo, tConsumo, 44)
 
-        UiHelpers.AgregarCampo(tConsumo, "Desde", 8, 10, dtpDesde, 110, 24, 70)
-        UiHelpers.AgregarCampo(tConsumo, "Hasta", 230, 10, dtpHasta, 110, 24, 70)
+        UiHelpers.AgregarCampo(tConsumo, "Desde", 8, 10, dtpDesde, 110, 24, UiHelpers.AnchoLabelCompacto)
+        UiHelpers.AgregarCampo(tConsumo, "Hasta", 230, 10, dtpHasta, 110, 24, UiHelpers.AnchoLabelCompacto)
         cmbOperacion.Items.AddRange(New Object() {"Todas", "FACTURA", "NOMINA", "VALIDACION_RFC"})
         ' Also set before its handler is attached, for the same reason.
         cmbOperacion.SelectedIndex = 0
-        UiHelpers.AgregarCampo(tConsumo, "Operación", 452, 10, cmbOperacion, 160, 24, 70)
+        UiHelpers.AgregarCampo(tConsumo, "Operación", 452, 10, cmbOperacion, 160, 24, UiHelpers.AnchoLabelCompacto)
         ' Set before the ValueChanged handlers are attached, so building the form triggers no
         ' query. Consumption is first loaded by Cargar from the constructor.
         dtpDesde.Value = Date.Today.AddDays(-30)

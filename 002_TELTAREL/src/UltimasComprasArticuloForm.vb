@@ -36,10 +36,10 @@ Public Class UltimasComprasArticuloForm
         filtros.SetBounds(16, 12, ClientSize.Width - 32, 72)
         filtros.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         Controls.Add(filtros)
-        UiHelpers.AgregarCampo(filtros, "Articulo", 16, 28, txtArticulo, 300, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtros, "Articulo", 16, 28, txtArticulo, 300, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         modBusquedaRapida.AgregarBotonBusqueda(Me, txtArticulo, "Buscar articulo (F9)",
             Function() New BuscarArticuloForm("", Nothing, False, False, False, False), AddressOf FijarArticulo, Nothing)
-        UiHelpers.AgregarCampo(filtros, "Ultimas", 440, 28, numTope, 80, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtros, "Ultimas", 440, 28, numTope, 80, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         Dim btnConsultar As New Button() With {.Text = "Consultar", .Width = 110, .Height = 28}
         btnConsultar.Location = New Point(numTope.Right + 16, 24)
         btnConsultar.Anchor = AnchorStyles.Top Or AnchorStyles.Right

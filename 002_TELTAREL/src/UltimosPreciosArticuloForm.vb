@@ -38,10 +38,10 @@ Partial Public Class UltimosPreciosArticuloForm
 
         With filtros
             Dim lblArticulo As Label = Nothing
-            UiHelpers.AgregarCampo(filtros, "Articulo", 16, 28, txtArticulo, 330, 24, 70, lblArticulo)
+            UiHelpers.AgregarCampo(filtros, "Articulo", 16, 28, txtArticulo, 330, 24, UiHelpers.AnchoLabelCompacto, lblArticulo)
             AgregarBotonBusqueda(Me, txtArticulo, "Buscar articulo (F9)", Function() New BuscarArticuloForm(txtArticulo.Text, Nothing, False, False, False, False), AddressOf FijarArticulo, Nothing)
             Dim lblTope As Label = Nothing
-            UiHelpers.AgregarCampo(filtros, "Ultimos", 450, 28, numTope, 80, 24, 70, lblTope)
+            UiHelpers.AgregarCampo(filtros, "Ultimos", 450, 28, numTope, 80, 24, UiHelpers.AnchoLabelCompacto, lblTope)
 
             Dim btnConsultar As New Button() With {.Text = "Consultar", .Width = 120, .Height = 28}
             btnConsultar.Location = New Point(filtros.Width - 140, 24)

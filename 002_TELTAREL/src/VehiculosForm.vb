@@ -45,13 +45,13 @@ Public Class VehiculosForm
         txtId.Visible = False
         Controls.Add(txtId)
 
-        AgregarCampo(Me, "Placa", 25, 25, txtPlaca, 110, 24, 95, Nothing)
+        AgregarCampo(Me, "Placa", 25, 25, txtPlaca, 110, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         AgregarCampo(Me, "No. economico", 260, 25, txtNumeroEconomico, 140, 24, 100, Nothing)
         AgregarCampo(Me, "Marca", 540, 25, txtMarca, 150, 24, 60, Nothing)
         AgregarCampo(Me, "Modelo", 25, 62, txtModelo, 150, 24, 60, Nothing)
         AgregarCampo(Me, "Anio", 280, 62, txtAnio, 70, 24, 40, Nothing)
         txtAnio.TextAlign = HorizontalAlignment.Right
-        AgregarCampo(Me, "Sucursal", 440, 62, cboSucursal, 220, 24, 70, Nothing)
+        AgregarCampo(Me, "Sucursal", 440, 62, cboSucursal, 220, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboSucursal.DropDownStyle = ComboBoxStyle.DropDownList
 
         AgregarCampo(Me, "Aseguradora", 25, 99, txtAseguradora, 280, 24, 90, Nothing)

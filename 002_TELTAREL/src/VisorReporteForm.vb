@@ -313,7 +313,7 @@ Public Class VisorReporteForm
             ' Se cuentan los controles de antes para ubicar los nuevos y poderlos mover.
             Dim antes As Integer = grpFiltros.Controls.Count
             UiHelpers.AgregarCampo(grpFiltros, p.Etiqueta, x, y, ctlFiltro,
-                                    AnchoDe(p), 24, 70, Nothing)
+                                    AnchoDe(p), 24, UiHelpers.AnchoLabelCompacto, Nothing)
             CablearBusqueda(p, ctlFiltro)
             ' The list is taken after CablearBusqueda. Every control added to the group box since
             ' antes, including anything CablearBusqueda added, moves together in Mover.
@@ -362,7 +362,7 @@ Public Class VisorReporteForm
         txtBuscar.Enabled = False ' se activa al traer datos
         Dim antesBuscar As Integer = grpFiltros.Controls.Count
         UiHelpers.AgregarCampo(grpFiltros, If(hayArticulo, "Buscar artículo", "Buscar"),
-                               16, y, txtBuscar, 320, 24, 70, Nothing)
+                               16, y, txtBuscar, 320, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         campoBuscar = New CampoFiltro With {
              .Controles = grpFiltros.Controls.Cast(Of Control)().Skip(antesBuscar).ToList,
              .X = 16, .Y = y}

@@ -13,11 +13,11 @@ Partial Public Class WhatsAppBandejaForm
         ' By default the filter covers the last seven days.
         dtpDesde.Value = Date.Today.AddDays(-7)
         dtpHasta.Value = Date.Today
-        UiHelpers.AgregarCampo(filtro, "Desde", 16, 30, dtpDesde, 110, 24, 95, Nothing)
-        UiHelpers.AgregarCampo(filtro, "Hasta", 240, 30, dtpHasta, 110, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Desde", 16, 30, dtpDesde, 110, 24, UiHelpers.AnchoLabelEstandar, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Hasta", 240, 30, dtpHasta, 110, 24, UiHelpers.AnchoLabelCompacto, Nothing)
         cboEstado.Items.AddRange(New Object() {"TODOS", "PENDIENTE", "BLOQUEADO", "ENVIADO", "ENTREGADO", "LEIDO", "FALLIDO", "CANCELADO"})
         cboEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(filtro, "Estado", 430, 30, cboEstado, 130, 24, 70, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Estado", 430, 30, cboEstado, 130, 24, UiHelpers.AnchoLabelCompacto, Nothing)
 
         Dim btnBuscar As New Button With {.Text = "Buscar", .Left = 660, .Top = 26, .Width = 90, .Height = 28}
         AddHandler btnBuscar.Click, Sub() Cargar()

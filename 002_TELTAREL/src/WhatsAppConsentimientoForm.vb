@@ -39,7 +39,7 @@ Public Class WhatsAppConsentimientoForm
         ' spellings for row colors. Keep them in step.
         cboEstado.Items.AddRange(New Object() {"TODOS", "ACEPTADO", "PENDIENTE", "RECHAZADO", "BAJA"})
         cboEstado.SelectedIndex = 0
-        UiHelpers.AgregarCampo(filtro, "Estado", 14, 26, cboEstado, 140, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(filtro, "Estado", 14, 26, cboEstado, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
 
         Dim btnBuscar As New Button() With {.Text = "Buscar", .Left = 250, .Top = 22, .Width = 90, .Height = 28}
         AddHandler btnBuscar.Click, Sub() Cargar()
@@ -81,7 +81,7 @@ Public Class WhatsAppConsentimientoForm
         }
         cboTipo.Items.AddRange(New Object() {"CLIENTE", "PROVEEDOR"})
         cboTipo.SelectedIndex = 0
-        UiHelpers.AgregarCampo(panel, "Tipo", 14, 26, cboTipo, 140, 24, 95, Nothing)
+        UiHelpers.AgregarCampo(panel, "Tipo", 14, 26, cboTipo, 140, 24, UiHelpers.AnchoLabelEstandar, Nothing)
         ' The handler is attached after the initial selection is set, so setting SelectedIndex
         ' does not fire an early load.
         AddHandler cboTipo.SelectedIndexChanged, Sub() CargarCandidatos()

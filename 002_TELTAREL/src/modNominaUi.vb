@@ -108,7 +108,7 @@ Public Module modNominaUi
     ' texto para que el form la conecte a su logica de carga por codigo.
     Public Function AgregarCampoEmpleado(ByVal form As Form, ByVal contenedor As Control, ByVal texto As String, ByVal left As Integer, ByVal top As Integer, ByVal caja As TextBox, ByVal lblNombre As Label, ByVal alSeleccionar As Action(Of Integer), Optional ByVal cboSucursal As ComboBox = Nothing) As Control
         Dim lblTexto As Label = Nothing
-        UiHelpers.AgregarCampo(contenedor, texto, left, top, caja, 90, 24, 95, lblTexto)
+        UiHelpers.AgregarCampo(contenedor, texto, left, top, caja, 90, 24, UiHelpers.AnchoLabelEstandar, lblTexto)
         modBusquedaRapida.AgregarBotonBusqueda(form, caja, "Buscar empleado (F9)",
             Function() New BuscarEmpleadoNominaForm(caja.Text),
             Sub(id)
