@@ -160,13 +160,13 @@ Public Module ActualizacionServidorPos
         If System.IO.Directory.Exists(raiz) Then
             'Se copia primero como "subiendo.tmp" en la misma carpeta y luego se
             'mueve, para que nunca se vea un pendiente.tar.gz a medias.
-            Dim mastique = System.IO.Path.Combine(raiz, "subiendo.tmp")
+            Dim rutaSubiendo = System.IO.Path.Combine(raiz, "subiendo.tmp")
             ' File.Move without overwrite throws if the target exists, hence the deletes. Staging
             ' in the same folder keeps the final step a rename.
-            If System.IO.File.Exists(mastique) Then System.IO.File.Delete(mastique)
-            System.IO.File.Copy(rutaPaquete, mastique, True)
+            If System.IO.File.Exists(rutaSubiendo) Then System.IO.File.Delete(rutaSubiendo)
+            System.IO.File.Copy(rutaPaquete, rutaSubiendo, True)
             If System.IO.File.Exists(entrega) Then System.IO.File.Delete(entrega)
-            System.IO.File.Move(mastique, entrega)
+            System.IO.File.Move(rutaSubiendo, entrega)
             Return
         End If
 
@@ -175,7 +175,7 @@ Public Module ActualizacionServidorPos
         'proceso del servidor muera durante la instalacion.
         Dim tmp = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "teltarel-actualizacion")
         Dim carpeta = System.IO.Path.Combine(tmp, "paquete")
-        Dim tarro = System.IO.Path.Combine(tmp, "aplicar.sh")
+        Dim rutaGuion = System.IO.Path.Combine(tmp, "aplicar.sh")
         ' set -e stops at the first failing step, so instalar.sh never runs after a failed
         ' extraction. The package must contain teltarel-linux/instalar.sh at its top level. The
         ' paquete folder is wiped on every run.
@@ -187,11 +187,11 @@ Public Module ActualizacionServidorPos
             "cd " & ComillasSh(carpeta) & "/teltarel-linux" & vbLf &
             "chmod +x ./instalar.sh" & vbLf &
             "./instalar.sh" & vbLf
-        System.IO.File.WriteAllText(tarro, guion.Replace(vbCrLf, vbLf))
+        System.IO.File.WriteAllText(rutaGuion, guion.Replace(vbCrLf, vbLf))
         ' setsid puts the script in a new session, and the trailing & lets sh -c return at once.
         ' Output goes to /tmp/teltarel-actualizacion.log.
         Dim arranque As New ProcessStartInfo("/bin/sh",
-            "-c ""setsid sh '" & tarro & "' >/tmp/teltarel-actualizacion.log 2>&1 &""") With {
+            "-c ""setsid sh '" & rutaGuion & "' >/tmp/teltarel-actualizacion.log 2>&1 &""") With {
             .UseShellExecute = False, .RedirectStandardOutput = False
         }
         Process.Start(arranque)

@@ -650,12 +650,12 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
                 ' LOS COSTOS SE GUARDAN NETOS, SIN NINGUN IMPUESTO: el formulario los
                 ' entrega con impuestos y aqui se les quita con el factor de los
                 ' impuestos capturados.
-                Dim facsoldaNorAlta As ImpuestosPos.FactorImpuestos =
+                Dim factorNuevo As ImpuestosPos.FactorImpuestos =
                     ImpuestosPos.FactorDe(cn, Nothing, {dto.ImpuestoId, dto.Impuesto2Id, dto.Impuesto3Id, dto.Impuesto4Id, dto.Impuesto5Id})
                 ' The form sends costs with taxes included. They are stored as base values using
                 ' the factor of the taxes being saved.
-                Dim costo As Decimal = facsoldaNorAlta.BaseUnitaria(dto.CostoUltimo)
-                Dim costoPromedio As Decimal = facsoldaNorAlta.BaseUnitaria(dto.CostoPromedio)
+                Dim costo As Decimal = factorNuevo.BaseUnitaria(dto.CostoUltimo)
+                Dim costoPromedio As Decimal = factorNuevo.BaseUnitaria(dto.CostoPromedio)
                 If Not esAlta Then
                     ' Un articulo ya existente conserva el costo guardado si el
                     ' formulario devuelve el mismo neto que se le mostro (calculado con

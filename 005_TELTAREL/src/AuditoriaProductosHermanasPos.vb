@@ -403,17 +403,17 @@ Public Module AuditoriaProductosHermanasPos
         Dim seleccion As HashSet(Of Integer) = If(req.ArticuloIds, New List(Of Integer)()).ToHashSet()
         ' Rows without an article here (SOLO_ALLA) have ArticuloId 0 and are never applied. With
         ' no selection, only Seguro rows run; only DIFIERE and CLAVE_DISTINTA are built as Seguro.
-        Dim equ As List(Of AuditoriaProductoFilaDTO) = r.Filas.Where(Function(f) f.ArticuloId > 0 AndAlso
+        Dim aIgualar As List(Of AuditoriaProductoFilaDTO) = r.Filas.Where(Function(f) f.ArticuloId > 0 AndAlso
             If(seleccion.Count = 0, f.Seguro, seleccion.Contains(f.ArticuloId))).ToList()
 
         Dim res As New IgualarProductosResultadoDTO()
         ' Selected ids without a row are identical there, inactive here, or not found.
-        For Each id As Integer In seleccion.Where(Function(p) Not equ.Any(Function(f) f.ArticuloId = p))
+        For Each id As Integer In seleccion.Where(Function(p) Not aIgualar.Any(Function(f) f.ArticuloId = p))
             res.Omitidos += 1 : res.Mensajes.Add($"Articulo {id}: ya esta igual en {r.EmpresaHermana} (o no esta activo aqui).")
         Next
 
         Dim u As Integer = Sesion.Actual.UsuarioActualID
-        For Each f As AuditoriaProductoFilaDTO In equ
+        For Each f As AuditoriaProductoFilaDTO In aIgualar
             If Not f.SePuedeIgualar Then
                 res.Omitidos += 1 : res.Mensajes.Add($"{f.Clave} {f.Descripcion}: {f.Accion}")
                 Continue For

@@ -243,12 +243,12 @@ ORDER BY t.forma_pago_id IS NULL, t.es_default DESC, t.id", cn)
                 Using dr = cmd.ExecuteReader
                     While dr.Read
                         Dim banco As String = dr.GetString(1)
-                        Dim cuent As String = dr.GetString(2)
+                        Dim nombreCuenta As String = dr.GetString(2)
                         Dim afil As String = dr.GetString(3)
 
                         ' The bank name is preferred as the label, and the account name is used
                         ' when the account has no bank.
-                        Dim etiqueta As String = If(String.IsNullOrWhiteSpace(banco), cuent, banco)
+                        Dim etiqueta As String = If(String.IsNullOrWhiteSpace(banco), nombreCuenta, banco)
                         If Not String.IsNullOrWhiteSpace(afil) Then etiqueta &= "  ·  afil. " & afil
 
                         lista.Add(New TerminalOpcionCobroDTO With {

@@ -252,8 +252,8 @@ Partial Public Module CajaPos
                         ' This check runs after the insert, so throwing here rolls back the
                         ' movement as well.
                         If Not conceptoGastoId.HasValue OrElse naturaleza <> "EGRESO" Then Throw New InvalidOperationException("Solo un gasto se carga a un proyecto.")
-                        Dim aliento = ProyectosPos.ExigirPresupuesto(cn, tx, proyectoId.Value, importe, usuarioId, fichaProyecto, ampliacion)
-                        ProyectosPos.Marcar(cn, tx, "ven_caja_movimientos", movimientoId, proyectoId.Value, aliento)
+                        Dim ampliacionId = ProyectosPos.ExigirPresupuesto(cn, tx, proyectoId.Value, importe, usuarioId, fichaProyecto, ampliacion)
+                        ProyectosPos.Marcar(cn, tx, "ven_caja_movimientos", movimientoId, proyectoId.Value, ampliacionId)
                     End If
 
                     ' Se entrega un vale de prestamo y/o un anticipo o prestamo a empleado: y su movimiento de caja se liga.

@@ -48,9 +48,9 @@ Public Module ConstanciaFiscalServerPos
     Private Function NormalizarParaComparar(texto As String) As String
         ' FormD splits an accented letter into its base letter plus a combining mark, which the
         ' loop then drops. Example: "régimen" becomes "REGIMEN".
-        Dim arribaConCorcho As String = texto.ToUpperInvariant().Normalize(NormalizationForm.FormD)
+        Dim descompuesto As String = texto.ToUpperInvariant().Normalize(NormalizationForm.FormD)
         Dim sb As New StringBuilder()
-        For Each c As Char In arribaConCorcho
+        For Each c As Char In descompuesto
             ' Quita las marcas diacríticas (las tildes) y deja las letras base.
             If CharUnicodeInfo.GetUnicodeCategory(c) <> UnicodeCategory.NonSpacingMark Then sb.Append(c)
         Next

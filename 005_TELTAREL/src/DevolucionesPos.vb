@@ -513,14 +513,14 @@ SELECT dp.forma_pago_id, SUM(dp.importe) -
                     End If
 
                     ' --- 6. Renglones de la devolucion ------------------------------------
-                    Dim dnuevo As Integer = 0
+                    Dim numeroRenglon As Integer = 0
                     ' Return lines are numbered from 1 in the order the lines were received.
                     For Each c In calculadas
-                        dnuevo += 1
+                        numeroRenglon += 1
                         Using cmd As New NpgsqlCommand(
                             "INSERT INTO ven_documentos_detalle (documento_id, renglon, articulo_id, codigo_articulo, descripcion_articulo, almacen_id, unidad_id, factor_conversion, cantidad, precio_unitario, descuento_pct, descuento_importe, impuesto_id, impuesto_importe, impuesto_tasa, impuesto2_id, impuesto2_importe, impuesto2_tasa, impuesto3_id, impuesto3_importe, impuesto3_tasa, impuesto4_id, impuesto4_importe, impuesto4_tasa, impuesto5_id, impuesto5_importe, impuesto5_tasa, importe_neto, total_linea, costo_unitario, detalle_referencia_id)" &
                             "VALUES (@doc,@ren,@art,@cod,@desc,@alm,@unidad,@factor,@cant,@precio,@dpct,0,@imp,@iimp,@itasa,@i2id,@i2imp,@i2tasa,@i3id,@i3imp,@i3tasa,@i4id,@i4imp,@i4tasa,@i5id,@i5imp,@i5tasa,@neto,@total,@costo,@ref)", cn, tx)
-                            cmd.Parameters.AddWithValue("@doc", dev) : cmd.Parameters.AddWithValue("@ren", dnuevo)
+                            cmd.Parameters.AddWithValue("@doc", dev) : cmd.Parameters.AddWithValue("@ren", numeroRenglon)
                             cmd.Parameters.AddWithValue("@ref", c.DetalleOriginalId)
                             cmd.Parameters.AddWithValue("@art", c.ArticuloId) : cmd.Parameters.AddWithValue("@cod", c.CodigoArticulo)
                             cmd.Parameters.AddWithValue("@desc", c.DescripcionArticulo)

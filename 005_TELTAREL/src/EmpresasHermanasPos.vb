@@ -160,7 +160,7 @@ Public Module EmpresasHermanasPos
         If Not EsIdentificador(vendedor.Esquema) OrElse Not EsIdentificador(comprador.Esquema) Then Return 0
         ' search_path points at the seller, so the buyer's catalogues are read through the
         ' explicitly quoted buyer schema.
-        Dim mgl = """" & comprador.Esquema & """"
+        Dim esquemaComprador = """" & comprador.Esquema & """"
         Dim hecho As Integer = 0
         Using tx = cn.BeginTransaction()
             Using cmd As New NpgsqlCommand("SET LOCAL search_path TO """ & vendedor.Esquema & """, global, public", cn, tx)
@@ -168,8 +168,8 @@ Public Module EmpresasHermanasPos
             End Using
             ' This only seeds rules where sis_enlaces_empresa exists and already has
             ' destino_por_confirmar. Otherwise it rolls back and reports 0.
-            Using qMaquinador As New NpgsqlCommand("SELECT to_regclass('sis_enlaces_empresa') IS NOT NULL AND EXISTS (SELECT 1 FROM information_schema.columns WHERE table_schema=current_schema() AND table_name='sis_enlaces_empresa' AND column_name='destino_por_confirmar')", cn, tx)
-                If Not Convert.ToBoolean(qMaquinador.ExecuteScalar()) Then
+            Using cmdHayEnlaces As New NpgsqlCommand("SELECT to_regclass('sis_enlaces_empresa') IS NOT NULL AND EXISTS (SELECT 1 FROM information_schema.columns WHERE table_schema=current_schema() AND table_name='sis_enlaces_empresa' AND column_name='destino_por_confirmar')", cn, tx)
+                If Not Convert.ToBoolean(cmdHayEnlaces.ExecuteScalar()) Then
                     tx.Rollback()
                     Return 0
                 End If
@@ -178,8 +178,8 @@ Public Module EmpresasHermanasPos
             ' for the buyer.
             Dim clienteEnC = IdQueLaRepresenta(cn, tx, "cat_clientes", comprador.Esquema)
             Dim proveedorEnV As Integer? = Nothing, ptVenta As Integer? = Nothing
-            Using cmd As New NpgsqlCommand("SELECT (SELECT id FROM " & mgl & ".cat_proveedores WHERE empresa_hermana_esquema=@v AND activo ORDER BY id LIMIT 1),
-       (SELECT id FROM " & mgl & ".ven_tipos_documento WHERE codigo='CE0104' LIMIT 1)", cn, tx)
+            Using cmd As New NpgsqlCommand("SELECT (SELECT id FROM " & esquemaComprador & ".cat_proveedores WHERE empresa_hermana_esquema=@v AND activo ORDER BY id LIMIT 1),
+       (SELECT id FROM " & esquemaComprador & ".ven_tipos_documento WHERE codigo='CE0104' LIMIT 1)", cn, tx)
                 cmd.Parameters.AddWithValue("@v", vendedor.Esquema)
                 Using rd As NpgsqlDataReader = cmd.ExecuteReader()
                     If rd.Read() Then
@@ -234,8 +234,8 @@ Public Module EmpresasHermanasPos
             Using cmd As New NpgsqlCommand("SET LOCAL search_path TO """ & comprador.Esquema & """, global, public", cn, tx)
                 cmd.ExecuteNonQuery()
             End Using
-            Using qMaquinador As New NpgsqlCommand("SELECT to_regclass('sis_enlaces_empresa') IS NOT NULL AND EXISTS (SELECT 1 FROM information_schema.columns WHERE table_schema=current_schema() AND table_name='sis_enlaces_empresa' AND column_name='destino_por_confirmar')", cn, tx)
-                If Not Convert.ToBoolean(qMaquinador.ExecuteScalar()) Then
+            Using cmdHayEnlaces As New NpgsqlCommand("SELECT to_regclass('sis_enlaces_empresa') IS NOT NULL AND EXISTS (SELECT 1 FROM information_schema.columns WHERE table_schema=current_schema() AND table_name='sis_enlaces_empresa' AND column_name='destino_por_confirmar')", cn, tx)
+                If Not Convert.ToBoolean(cmdHayEnlaces.ExecuteScalar()) Then
                     tx.Rollback()
                     Return 0
                 End If
@@ -258,7 +258,7 @@ Public Module EmpresasHermanasPos
                 tx.Rollback()
                 Return 0
             End If
-            Dim inser As Integer
+            Dim insertadas As Integer
             Using cmd As New NpgsqlCommand("INSERT INTO sis_enlaces_empresa (nombre, empresa_origen_id, tipo_documento_origen_id, contraparte_origen_id,
     empresa_destino_id, tipo_documento_destino_id, contraparte_destino_id, modo, almacen_destino_id, observaciones, activo, esquema_destino, destino_por_confirmar)
  SELECT @nom, @eo, td.id, @co, @ed, @tid, @cd, 'APLICADO', NULL, 'Regla de fabrica entre empresas hermanas', TRUE, @esq, TRUE
@@ -272,10 +272,10 @@ Public Module EmpresasHermanasPos
                 cmd.Parameters.AddWithValue("@tid", orCom.Value)
                 cmd.Parameters.AddWithValue("@cd", clienteEnV.Value)
                 cmd.Parameters.AddWithValue("@esq", vendedor.Esquema)
-                inser = cmd.ExecuteNonQuery()
+                insertadas = cmd.ExecuteNonQuery()
             End Using
             tx.Commit()
-            Return inser
+            Return insertadas
         End Using
     End Function
 

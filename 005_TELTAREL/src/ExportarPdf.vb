@@ -178,14 +178,14 @@ Public Module ExportarPdf
             Dim y As Double = 0
 
             Dim bordeFuerte = New XPen(XColor.FromArgb(160, 160, 160), 0.4)
-            Dim rdorvevanEnc = New XSolidBrush(XColor.FromArgb(226, 232, 240))
+            Dim fondoEncabezado = New XSolidBrush(XColor.FromArgb(226, 232, 240))
             ' banda draws one row at the current y and moves y down. It uses whatever g and y p
             ' left, so it always draws on the latest page.
             Dim banda = New Action(Of String(), XFont, Boolean)(Sub(valores, f, encabezado)
                                                                     Dim x As Double = margen
                                                                     For c = 0 To anchosCol.Length - 1
                                                                         Dim rc As New XRect(x, y, anchosCol(c), altoFila)
-                                                                        If encabezado Then g.DrawRectangle(rdorvevanEnc, rc)
+                                                                        If encabezado Then g.DrawRectangle(fondoEncabezado, rc)
                                                                         g.DrawLine(bordeFuerte, x, y + altoFila, x + anchosCol(c), y + altoFila)
                                                                         Dim valor = If(c < valores.Length, valores(c), "")
                                                                         ' Texto a la izquierda; las columnas marcadas

@@ -76,10 +76,10 @@ Partial Public Module FacturacionElectronicaPos
             resultado.Avisos.Add("La retencion cambio respecto al CFDI anterior (" & retenidoAntes.ToString("N2") & " -> " & retencionTotal.ToString("N2") & "): el saldo del cliente NO se ajusto solo, revisalo en cobranza.")
         ElseIf retenidoAntes = 0 Then
             For Each k In retPorCargo
-                Dim savCRet As Decimal
+                Dim saldoRet As Decimal
                 Dim cliIdRet, sucIdRet As Integer
                 Dim folioRet As String = ""
-                Dim abierRet As Boolean
+                Dim abiertoRet As Boolean
                 Using c As New NpgsqlCommand("SELECT d.saldo, COALESCE(d.cliente_id,0), d.sucursal_id, COALESCE(d.serie,'') || ' ' || d.folio, " &
                      "(d.estatus='ABIERTO' AND t.naturaleza='CARGO' AND t.afecta_cxc_cxp) " &
                      "FROM ven_documentos d JOIN ven_tipos_documento t ON t.id = d.tipo_documento_id WHERE d.id=@id", cn, tx)
@@ -87,17 +87,17 @@ Partial Public Module FacturacionElectronicaPos
                     Using rd = c.ExecuteReader()
                         ' A charge whose document no longer exists is skipped with no warning.
                         If Not rd.Read() Then Continue For
-                        savCRet = rd.GetDecimal(0)
+                        saldoRet = rd.GetDecimal(0)
                         cliIdRet = rd.GetInt32(1)
                         sucIdRet = rd.GetInt32(2)
                         folioRet = rd.GetString(3).Trim()
-                        abierRet = rd.GetBoolean(4)
+                        abiertoRet = rd.GetBoolean(4)
                     End Using
                 End Using
                 ' The credit is capped by the charge balance, and is zero unless the charge is an
                 ' open CARGO that affects receivables. Example: 150.00 retained on a balance of
                 ' 100.00 gives a credit of 100.00 and a warning for 50.00.
-                Dim abonoRet = Math.Min(k.Value, If(abierRet, savCRet, 0D))
+                Dim abonoRet = Math.Min(k.Value, If(abiertoRet, saldoRet, 0D))
                 ' A document without a client (id 0) gets no credit.
                 If abonoRet > 0 AndAlso cliIdRet > 0 Then
                     Dim concepto = "IVA/ISR retenido por el cliente (LIVA 1o.-A / LISR) en el CFDI " & resultado.Uuid & ". Lo entera el cliente al SAT; no es dinero recibido."

@@ -328,11 +328,11 @@ Partial Public Module FacturacionElectronicaPos
                         ' factura sin forma de pago: la del pago aplicado en CxC a
                         ' sus cargos (el global con cliente, a sus documentos consolidados)
                         If formaPagoSat = "99" AndAlso tipoComp = "I" AndAlso (Not esGlobal OrElse clienteId.HasValue) Then
-                            Dim diverCxc = If(esGlobal, "a.documento_cargo_id IN (SELECT documento_id FROM ven_documentos_global_detalle WHERE documento_global_id=@id UNION SELECT ticket_id FROM ven_factura_ticket_partes WHERE factura_id=@id)", "a.documento_cargo_id=@id")
+                            Dim filtroCargos = If(esGlobal, "a.documento_cargo_id IN (SELECT documento_id FROM ven_documentos_global_detalle WHERE documento_global_id=@id UNION SELECT ticket_id FROM ven_factura_ticket_partes WHERE factura_id=@id)", "a.documento_cargo_id=@id")
                             ' This takes the payment with the largest applied amount, never one
                             ' with key 99. Ties go to the larger payment amount and then the
                             ' lowest id.
-                            Using cmd As New NpgsqlCommand("SELECT fp.clave_sat FROM cxc_documentos_aplicaciones a INNER JOIN ven_documentos_pagos dp ON dp.documento_id = a.documento_pago_id INNER JOIN cat_formas_pago fp ON fp.id = dp.forma_pago_id WHERE " & diverCxc & " AND fp.clave_sat <> '99' ORDER BY a.importe_aplicado DESC, dp.importe DESC, dp.id LIMIT 1", conn)
+                            Using cmd As New NpgsqlCommand("SELECT fp.clave_sat FROM cxc_documentos_aplicaciones a INNER JOIN ven_documentos_pagos dp ON dp.documento_id = a.documento_pago_id INNER JOIN cat_formas_pago fp ON fp.id = dp.forma_pago_id WHERE " & filtroCargos & " AND fp.clave_sat <> '99' ORDER BY a.importe_aplicado DESC, dp.importe DESC, dp.id LIMIT 1", conn)
                                 cmd.Transaction = tx
                                 cmd.Parameters.AddWithValue("@id", documentoId)
                                 Dim o = cmd.ExecuteScalar()

@@ -104,11 +104,11 @@ Partial Public Module FacturacionElectronicaPos
             Dim sucursalDoc As Integer
             ' The document's own uso_cfdi wins. An empty value falls back to the client's default.
             ' If the client row is missing, no client reason is added.
-            Using konv As New NpgsqlCommand("SELECT COALESCE(nombre,''), COALESCE(rfc,''), COALESCE(regimen_fiscal::text,''), COALESCE(cp_fiscal,''), COALESCE(NULLIF((SELECT uso_cfdi FROM ven_documentos WHERE id=@d),''), uso_cfdi_default::text, '') FROM cat_clientes WHERE id=@c", cn)
-                konv.Transaction = tx
-                konv.Parameters.AddWithValue("@c", clienteId.Value)
-                konv.Parameters.AddWithValue("@d", documentoId)
-                Using dr = konv.ExecuteReader()
+            Using cmdCliente As New NpgsqlCommand("SELECT COALESCE(nombre,''), COALESCE(rfc,''), COALESCE(regimen_fiscal::text,''), COALESCE(cp_fiscal,''), COALESCE(NULLIF((SELECT uso_cfdi FROM ven_documentos WHERE id=@d),''), uso_cfdi_default::text, '') FROM cat_clientes WHERE id=@c", cn)
+                cmdCliente.Transaction = tx
+                cmdCliente.Parameters.AddWithValue("@c", clienteId.Value)
+                cmdCliente.Parameters.AddWithValue("@d", documentoId)
+                Using dr = cmdCliente.ExecuteReader()
                     If dr.Read() Then
                         Dim faltan As New List(Of String)
                         Dim rfcCli = dr.GetString(1).Trim()

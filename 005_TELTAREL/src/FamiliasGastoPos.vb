@@ -132,7 +132,7 @@ Public Module FamiliasGastoPos
 
     ''' <summary>Familia sugerida para un concepto. Nunca devuelve vacio: lo que no reconoce va a POR_CLASIFICAR.</summary>
     Public Function Clasificar(nombre As String, Optional codigo As String = "") As String
-        Dim hombre = Normalizar(nombre)
+        Dim soloNombre = Normalizar(nombre)
         ' Name plus code lets code hints like PAGO-CAFE match. Both strings are tested because
         ' $-anchored patterns (SAL$, A PAPA$) only reach the end of the name in the name-only
         ' string.
@@ -140,7 +140,7 @@ Public Module FamiliasGastoPos
         For Each r In ReglasClasificacion
             ' No RegexOptions are passed, so matching is case-sensitive. The patterns are
             ' uppercase and rely on Normalizar for uppercase, accent-free input.
-            If Text.RegularExpressions.Regex.IsMatch(hombre, r.Patron) _
+            If Text.RegularExpressions.Regex.IsMatch(soloNombre, r.Patron) _
                 OrElse Text.RegularExpressions.Regex.IsMatch(cola, r.Patron) Then
                 ' The first matching rule wins, so order decides. "Seguro de vehiculos" gives
                 ' SEGUROS because SEGURO comes before VEHICULO, and "Agua de garrafon" gives
