@@ -272,7 +272,7 @@ SELECT a.id, a.codigo, a.descripcion, a.nombre_corto, a.codigo_barras,
        -- El usuario lo reporto como: aparece abajo de costo pero no. No era un falso positivo,
        -- era que los dos numeros no eran comparables.
        --
-       -- docs/91 (2026-09-27): precio y costo se GUARDAN sin impuestos y aqui se MUESTRAN netos, los
+       -- Precio y costo se GUARDAN sin impuestos y aqui se MUESTRAN netos, los
        -- dos con el mismo factor del motor (impuesto_art), asi que siguen siendo comparables; bajo_costo
        -- compara base contra base. Las listas van por su ORDEN en la empresa, no por id (Telteto: 6-10).
        " & ImpuestosPos.SqlNetoConFactor("ia", "COALESCE(pp.pr1, 0)") & " precio1,
@@ -286,7 +286,7 @@ SELECT a.id, a.codigo, a.descripcion, a.nombre_corto, a.codigo_barras,
        -- Valor del inventario (2026-07-26, a peticion del usuario: falta valor
        -- inventario, ya tenemos costo y existencias. Se valua a COSTO PROMEDIO y
        -- solo cae al ultimo de compra si el promedio no existe: el promedio es lo
-       -- que el sistema usa para costear las salidas (docs/13), asi que valuar con
+       -- que el sistema usa para costear las salidas, asi que valuar con
        -- otra cosa daria un total que no cuadra con lo que sale en el kardex.
        -- Se calcula aqui y no en el grid porque el pie tiene que poder sumarlo, y
        -- sumar en el cliente obligaria a recorrer todos los renglones a mano.
@@ -778,7 +778,7 @@ ImpuestosPos.SqlNetoDesdeBase("a", "COALESCE(a.costo_promedio,0)") & " costo_pro
                 ' DESC ordering on the boolean puts a list coded PUBLICO before the others, which
                 ' then follow by orden and id.
                 If exigirPrecioAlta AndAlso dto.Precio1 > 0 Then
-                    ' Se guarda SIN impuestos, como todos los precios (docs/91 §1.2).
+                    ' Se guarda SIN impuestos, como todos los precios.
                     Using cmdR As New NpgsqlCommand(vbLf &
 "INSERT INTO cat_articulo_precios_rango (articulo_id, sucursal_id, lista_precio_id, limite_inferior, limite_superior, precio, activo)" & vbLf &
 "SELECT @a, NULL, l.id, 0, 999999.999999, @p, true" & vbLf &

@@ -1,7 +1,7 @@
 Imports Npgsql
 
 ''' <summary>
-''' Fichas de Autorizacion de Supervisor del POS (doctrina docs/EDICION_CONTROLADA.md).
+''' Fichas de Autorizacion de Supervisor del POS.
 ''' Un supervisor mete su clave y emite la ficha amarrada al solicitante y a la operacion.
 ''' El POS registra la autorizacion PEGADA al evento: sis_fichas_autorizacion (estado;
 ''' la ficha vive 10 minutos y se quema al consumirse) y sis_autorizaciones (historia para el
