@@ -273,16 +273,16 @@ Partial Public Module CajaPos
                     ElseIf conceptoGastoId.HasValue Then
                         ' Concepto de gasto ligado a un prestamo o adelanto a empleado: se otorga aqui mismo,
                         ' contra la caja de ESTA sesion.
-                        Dim otorgaPers = 0, nombreCG As String = "", tipoBase = "PRESTAMO"
-                        ' If the concept row is missing, otorgaPers stays 0 and no loan is
+                        Dim conceptoNominaId = 0, nombreCG As String = "", tipoBase = "PRESTAMO"
+                        ' If the concept row is missing, conceptoNominaId stays 0 and no loan is
                         ' granted.
                         Using cmdCPP As New NpgsqlCommand("SELECT COALESCE(nom_concepto_id,0), nombre, nom_modalidad FROM cat_conceptos_gasto WHERE id=@g", cn, tx)
                             cmdCPP.Parameters.AddWithValue("@g", conceptoGastoId.Value)
                             Using r = cmdCPP.ExecuteReader(CommandBehavior.Default)
-                                If r.Read() Then otorgaPers = r.GetInt32(0) : nombreCG = r.GetString(1) : tipoBase = r.GetString(2)
+                                If r.Read() Then conceptoNominaId = r.GetInt32(0) : nombreCG = r.GetString(1) : tipoBase = r.GetString(2)
                             End Using
                         End Using
-                        If otorgaPers > 0 Then
+                        If conceptoNominaId > 0 Then
                             ' Any modalidad other than ADELANTO is granted as a loan.
                             If tipoBase = "ADELANTO" Then
                                 If naturaleza <> "EGRESO" Then Throw New InvalidOperationException("Un anticipo a empleado es un RETIRO de la caja.")
@@ -290,7 +290,7 @@ Partial Public Module CajaPos
                             Else
                                 If naturaleza <> "EGRESO" Then Throw New InvalidOperationException("Un prestamo a empleado es un RETIRO de la caja.")
                                 ' With no number of discounts given, the loan is granted with 1.
-                                PuenteOperativoPos.OtorgarPrestamoDesdeCaja(cn, tx, cajaSesionId, movimientoId, If(empleadoId, 0), importe, If(descuentos, 1), otorgaPers, nombreCG)
+                                PuenteOperativoPos.OtorgarPrestamoDesdeCaja(cn, tx, cajaSesionId, movimientoId, If(empleadoId, 0), importe, If(descuentos, 1), conceptoNominaId, nombreCG)
                             End If
                             empleadoVale = If(empleadoId, 0)
                         End If
