@@ -498,7 +498,7 @@ ORDER BY t.forma_pago_id IS NULL, t.es_default DESC, t.id", cn)
                     If dr.Read AndAlso Not dr.IsDBNull(0) Then
                         resuelta.ComisionPorcentaje = dr.GetDecimal(0)
                         resuelta.ComisionFija = If(dr.IsDBNull(1), 0D, dr.GetDecimal(1))
-                        resuelta.ComisionIvaTasa = If(dr.IsDBNull(2), 16D, dr.GetDecimal(2))
+                        resuelta.ComisionIvaTasa = If(dr.IsDBNull(2), ComisionIvaTasaDefault, dr.GetDecimal(2))
                         resuelta.OrigenComision = "override de la terminal"
                         Return
                     End If
