@@ -357,20 +357,20 @@ Public Module FormatoVacacionesPos
 
             Gfx.DrawString(Empresa, FNegrita, XBrushes.Black, New XRect(xDatos, Y, 260, 14), XStringFormats.TopLeft)
             If Rfc <> "" Then Gfx.DrawString("RFC: " & Rfc, FChica, XBrushes.Black, New XRect(xDatos, Y + 15, 260, 12), XStringFormats.TopLeft)
-            Gfx.DrawString(Titulo, FTitulo, XBrushes.Black, New XRect(0, Y, 612 - Margen, 18), XStringFormats.TopRight)
-            Gfx.DrawString(Folio, FChica, XBrushes.Black, New XRect(0, Y + 20, 612 - Margen, 12), XStringFormats.TopRight)
+            Gfx.DrawString(Titulo, FTitulo, XBrushes.Black, New XRect(0, Y, AnchoHoja - Margen, 18), XStringFormats.TopRight)
+            Gfx.DrawString(Folio, FChica, XBrushes.Black, New XRect(0, Y + 20, AnchoHoja - Margen, 12), XStringFormats.TopRight)
 
             Y += 50
-            Gfx.DrawString(Identificacion, FChica, XBrushes.Black, New XRect(Margen, Y, 612 - Margen * 2, 12), XStringFormats.TopLeft)
+            Gfx.DrawString(Identificacion, FChica, XBrushes.Black, New XRect(Margen, Y, AnchoHoja - Margen * 2, 12), XStringFormats.TopLeft)
             Y += 13
-            Gfx.DrawLine(New XPen(XColors.Black, 1), Margen, Y, 612 - Margen, Y)
+            Gfx.DrawLine(New XPen(XColors.Black, 1), Margen, Y, AnchoHoja - Margen, Y)
             Y += 10
         End Sub
 
         Public Sub Asegurar(alto As Double)
             ' The usable bottom is 792 - 40 - 36 = 716 points, which leaves the footer band free
             ' for Numerar.
-            If Y + alto > 792 - Margen - PiePagina Then NuevaHoja()
+            If Y + alto > AltoHoja - Margen - PiePagina Then NuevaHoja()
         End Sub
 
         Public Function Partir(texto As String, fuente As XFont, ancho As Double) As List(Of String)
@@ -396,7 +396,7 @@ Public Module FormatoVacacionesPos
         End Function
 
         Public Sub Parrafo(texto As String, fuente As XFont, Optional pincel As XBrush = Nothing)
-            Dim ancho As Double = 612 - Margen * 2
+            Dim ancho As Double = AnchoHoja - Margen * 2
             For Each linea In Partir(texto, fuente, ancho)
                 Asegurar(13)
                 Gfx.DrawString(linea, fuente, If(pincel, XBrushes.Black), New XRect(Margen, Y, ancho, 12), XStringFormats.TopLeft)
@@ -408,8 +408,8 @@ Public Module FormatoVacacionesPos
             ' Reserves 40 points, while the band itself uses 6 + 21 = 27.
             Asegurar(Margen)
             Y += 6
-            Gfx.DrawRectangle(XBrushes.Gainsboro, New XRect(Margen, Y, 612 - Margen * 2, 16))
-            Gfx.DrawString(texto.ToUpperInvariant(), FSeccion, XBrushes.Black, New XRect(Margen + 4, Y + 2, 612 - Margen * 2 - 8, 14), XStringFormats.TopLeft)
+            Gfx.DrawRectangle(XBrushes.Gainsboro, New XRect(Margen, Y, AnchoHoja - Margen * 2, 16))
+            Gfx.DrawString(texto.ToUpperInvariant(), FSeccion, XBrushes.Black, New XRect(Margen + 4, Y + 2, AnchoHoja - Margen * 2 - 8, 14), XStringFormats.TopLeft)
             Y += 21
         End Sub
 
@@ -445,7 +445,7 @@ Public Module FormatoVacacionesPos
         ' Dato suelto etiqueta + valor, con el valor partido en renglones a todo lo ancho.
         Public Sub Campo(etiqueta As String, valor As String)
             Dim etiquetaAncho As Double = 150
-            Dim valorAncho As Double = 612 - Margen * 2 - etiquetaAncho
+            Dim valorAncho As Double = AnchoHoja - Margen * 2 - etiquetaAncho
             Dim lineas As List(Of String) = Partir(valor, FNormal, valorAncho)
             ' Only the first line is kept with the label. Later value lines may continue on the
             ' next page without it.
@@ -493,7 +493,7 @@ Public Module FormatoVacacionesPos
                 Using g As XGraphics = XGraphics.FromPdfPage(Hojas(i))
                     ' Page numbering needs the final page count, so the footer is drawn only here,
                     ' after all content exists. The print time is the moment of generation.
-                    g.DrawString("Hoja " & (i + 1).ToString() & " de " & Hojas.Count.ToString() & "   ·   Impreso " & Date.Now.ToString(FormatoPos.FormatoFechaHora), FChica, XBrushes.Gray, New XRect(Margen, 792 - PiePagina - 4, 612 - Margen * 2, 12), XStringFormats.TopRight)
+                    g.DrawString("Hoja " & (i + 1).ToString() & " de " & Hojas.Count.ToString() & "   ·   Impreso " & Date.Now.ToString(FormatoPos.FormatoFechaHora), FChica, XBrushes.Gray, New XRect(Margen, AltoHoja - PiePagina - 4, AnchoHoja - Margen * 2, 12), XStringFormats.TopRight)
                 End Using
             Next
         End Sub
