@@ -218,12 +218,12 @@ Public Module AuditoriaProductosHermanasPos
                                  Conexion.EsquemaEfectivo)
             ' Only active articles here are loaded, but every article there. An inactive article
             ' there can still match by code and be reactivated by IgualarDatos.
-            Dim p1 As List(Of Art) = Cargar(cn, "", True)
-            Dim p2 As List(Of Art) = Cargar(cn, e, False)
-            r.TotalAqui = p1.Count
+            Dim aqui As List(Of Art) = Cargar(cn, "", True)
+            Dim alla As List(Of Art) = Cargar(cn, e, False)
+            r.TotalAqui = aqui.Count
             ' Counts only active articles there, to match TotalAqui.
-            r.TotalAlla = p2.Where(Function(x) x.Activo).Count()
-            Comparar(p1, p2, r)
+            r.TotalAlla = alla.Where(Function(x) x.Activo).Count()
+            Comparar(aqui, alla, r)
         End Using
         Return r
     End Function

@@ -511,11 +511,11 @@ Public Module CorreccionCostoCompraPos
                         Else
                             ' An unchanged line keeps its stored amounts, so the redistribution of
                             ' charges uses the real current nets.
-                            Dim cc0 As New Calculo() With {.DescuentoImporte = l.DescuentoImporte, .ImporteNeto = l.ImporteNeto, .TotalLinea = l.TotalLinea}
+                            Dim calculoGuardado As New Calculo() With {.DescuentoImporte = l.DescuentoImporte, .ImporteNeto = l.ImporteNeto, .TotalLinea = l.TotalLinea}
                             For i = 0 To 4
-                                cc0.Importes(i) = l.ImpuestoImportes(i)
+                                calculoGuardado.Importes(i) = l.ImpuestoImportes(i)
                             Next
-                            calculos(l.DetalleId) = cc0
+                            calculos(l.DetalleId) = calculoGuardado
                         End If
                     Next
                     ' Shares are redistributed over the corrected nets. So changing one price can
@@ -543,10 +543,10 @@ Public Module CorreccionCostoCompraPos
                     Dim deltaDescuento As Decimal
                     For Each i In porRecalcular
                         Dim l = d.Lineas(i)
-                        Dim cn2 = calculos(l.DetalleId)
-                        deltaTotal += cn2.TotalLinea - l.TotalLinea
-                        deltaImp += cn2.Importes.Sum() - l.Impuestos
-                        deltaDescuento += cn2.DescuentoImporte - l.DescuentoImporte
+                        Dim calculoNuevo = calculos(l.DetalleId)
+                        deltaTotal += calculoNuevo.TotalLinea - l.TotalLinea
+                        deltaImp += calculoNuevo.Importes.Sum() - l.Impuestos
+                        deltaDescuento += calculoNuevo.DescuentoImporte - l.DescuentoImporte
                     Next
                     ' The new total moves by the change in line totals plus the change in charges.
                     ' For example, 1160 with one line up by 116 and freight going from 0 to 50
