@@ -77,20 +77,19 @@ Public Module BuscarRelojesRedPos
 
         Dim partes = If(texto, "").Split(New Char() {","c, ";"c, " "c, ChrW(9), ChrW(13), ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
         For Each parte In partes
-            Dim texto1 = parte
-            Dim red = texto1.Split("/"c)
+            Dim red = parte.Split("/"c)
 
             Dim base As System.Net.IPAddress = Nothing
             Dim prefijo = 24
             ' OrElse stops at the first failure, so base is never read as Nothing. A suffix that
             ' is not a number, or a second "/", rejects the whole input.
             If red.Length > 2 OrElse Not System.Net.IPAddress.TryParse(red(0), base) OrElse base.AddressFamily <> System.Net.Sockets.AddressFamily.InterNetwork OrElse (red.Length = 2 AndAlso Not Integer.TryParse(red(1), prefijo)) Then
-                motivo = "No entiendo la red '" & texto1 & "'. Se escribe como 192.168.1.0/24."
+                motivo = "No entiendo la red '" & parte & "'. Se escribe como 192.168.1.0/24."
                 Return Nothing
             End If
             ' Because the prefix is limited to 16..30, the mask shift stays between 2 and 16.
             If prefijo < 16 OrElse prefijo > 30 Then
-                motivo = "La red '" & texto1 & "' es muy grande o muy chica: usa un prefijo entre /16 y /30 (lo normal es /24)."
+                motivo = "La red '" & parte & "' es muy grande o muy chica: usa un prefijo entre /16 y /30 (lo normal es /24)."
                 Return Nothing
             End If
 

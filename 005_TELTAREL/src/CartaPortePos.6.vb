@@ -119,27 +119,27 @@ Partial Public NotInheritable Class CartaPortePos
     ''' columna de ultimo uso.
     ''' </summary>
     Public Shared Function Catalogo(nombre As String) As DataTable
-        Dim select1 As String
+        Dim sql As String
         ' The name is matched after trimming and lowercasing. Nothing, or an unknown name, ends in
         ' ArgumentException before any connection is opened.
         Select Case (If(nombre, "")).Trim().ToLowerInvariant()
             Case "vehiculos"
-                select1 = "SELECT v.id, v.placa, v.numero_economico AS eco, v.config_vehicular_clave AS config, " &
+                sql = "SELECT v.id, v.placa, v.numero_economico AS eco, v.config_vehicular_clave AS config, " &
                     "v.anio, v.peso_bruto_vehicular AS peso_bruto, v.permiso_sct_tipo AS permiso, " &
                     "v.permiso_sct_numero AS num_permiso, v.aseguradora, v.numero_poliza AS poliza, " &
                     "r.placa AS remolque, v.ultimo_uso_cp AS ultimo_uso FROM log_vehiculos v " &
                     "LEFT JOIN log_remolques r ON r.id=v.remolque_id WHERE v.activo ORDER BY v.ultimo_uso_cp DESC NULLS LAST, v.placa"
             Case "remolques"
-                select1 = "SELECT r.id, r.placa, r.subtipo_clave AS subtipo, s.descripcion AS tipo, r.ultimo_uso " &
+                sql = "SELECT r.id, r.placa, r.subtipo_clave AS subtipo, s.descripcion AS tipo, r.ultimo_uso " &
                     "FROM log_remolques r LEFT JOIN cat_sat_subtipo_remolque s ON s.clave=r.subtipo_clave " &
                     "WHERE r.activo ORDER BY r.ultimo_uso DESC NULLS LAST, r.placa"
             Case "choferes"
-                select1 = "SELECT id, codigo, nombre, rfc, licencia_numero AS licencia, " &
+                sql = "SELECT id, codigo, nombre, rfc, licencia_numero AS licencia, " &
                     "licencia_vigencia_hasta AS vence, ultimo_uso_cp AS ultimo_uso FROM log_choferes " &
                     "WHERE activo ORDER BY ultimo_uso_cp DESC NULLS LAST, nombre"
             Case "ubicaciones"
                 '--- La columna "propia" marca la ubicacion cuyo RFC es de una de las empresas propias.
-                select1 = "SELECT u.id, u.rfc, u.nombre, u.codigo_postal AS cp, e.descripcion AS estado, " &
+                sql = "SELECT u.id, u.rfc, u.nombre, u.codigo_postal AS cp, e.descripcion AS estado, " &
                     "m.descripcion AS municipio, u.calle, u.cliente_origen AS cliente, " &
                     "(u.rfc IN (SELECT upper(rfc) FROM tes_empresas WHERE COALESCE(rfc,'')<>'')) AS propia, " &
                     "u.usos, u.ultimo_uso FROM log_ubicaciones_cp u " &
@@ -149,7 +149,7 @@ Partial Public NotInheritable Class CartaPortePos
             Case "receptores"
                 '--- Los receptores de carta porte y, ademas, los clientes activos con RFC valido
                 '    que aun no son receptores (uno por RFC, el de id mas alto).
-                select1 = "SELECT * FROM (" &
+                sql = "SELECT * FROM (" &
                     "SELECT rfc::text AS rfc, nombre, regimen_fiscal AS regimen, cp_fiscal AS cp, " &
                     "uso_cfdi AS uso, usos, ultimo_uso FROM log_receptores_cp " &
                     "UNION ALL SELECT * FROM (" &
@@ -163,12 +163,12 @@ Partial Public NotInheritable Class CartaPortePos
                     "ORDER BY UPPER(c.rfc::text), c.id DESC) k" &
                     ") t ORDER BY usos DESC, nombre"
             Case "rutas"
-                select1 = "SELECT r.origen_id, r.destino_id, o.nombre AS origen, o.codigo_postal AS cp_origen, " &
+                sql = "SELECT r.origen_id, r.destino_id, o.nombre AS origen, o.codigo_postal AS cp_origen, " &
                     "d.nombre AS destino, d.codigo_postal AS cp_destino, r.km, r.usos, r.ultimo_uso " &
                     "FROM log_rutas_cp r JOIN log_ubicaciones_cp o ON o.id=r.origen_id " &
                     "JOIN log_ubicaciones_cp d ON d.id=r.destino_id ORDER BY r.usos DESC"
             Case "mercancias"
-                select1 = "SELECT m.id, m.clave_sat, m.descripcion, m.clave_unidad AS unidad, " &
+                sql = "SELECT m.id, m.clave_sat, m.descripcion, m.clave_unidad AS unidad, " &
                     "m.material_peligroso AS peligroso, m.clave_material_peligroso AS clave_peligroso, " &
                     "m.embalaje, m.usos, m.ultimo_uso, " &
                     "(SELECT string_agg(a.articulo_clave, ', ') FROM log_articulo_mercancia_cp a " &
@@ -191,7 +191,7 @@ Partial Public NotInheritable Class CartaPortePos
                     Bitacora.RegistrarBitacora("ERROR", "log_ubicaciones_cp", 0, $"Clientes como destino de carta porte: {ex.Message}")
                 End Try
             End If
-            Return Consultar(conn, Nothing, select1)
+            Return Consultar(conn, Nothing, sql)
         End Using
     End Function
 

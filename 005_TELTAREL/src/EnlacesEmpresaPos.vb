@@ -669,9 +669,9 @@ Public Module EnlacesEmpresaPos
                     End If
                     Continue For
                 End If
-                Dim art2 As Integer? = If(cruza, ResolverArticuloPorCodigo(cn, l.Codigo, enlace.EmpresaDestinoId), ResolverArticuloDestino(cn, l.ArticuloId, enlace.EmpresaDestinoId))
+                Dim articuloDestinoId As Integer? = If(cruza, ResolverArticuloPorCodigo(cn, l.Codigo, enlace.EmpresaDestinoId), ResolverArticuloDestino(cn, l.ArticuloId, enlace.EmpresaDestinoId))
                 Dim unidad As Integer? = l.UnidadId
-                If art2.HasValue Then
+                If articuloDestinoId.HasValue Then
                     ' Cruzada "traducir por codigo": la unidad tambien se busca por codigo en la
                     ' empresa destino; si no hay, el renglon cuenta como faltante.
                     If cruza AndAlso l.UnidadId.HasValue Then
@@ -679,10 +679,10 @@ Public Module EnlacesEmpresaPos
                         If Not unidad.HasValue Then faltantes.Add(l.Codigo & " (unidad " & l.UnidadCodigo & ")") : Continue For
                     End If
                 End If
-                If Not art2.HasValue Then
+                If Not articuloDestinoId.HasValue Then
                     faltantes.Add(l.Codigo)
                 Else
-                    linDocVenta.Add((art2.Value, l.Cantidad, l.Precio, l.DescuentoPct, unidad))
+                    linDocVenta.Add((articuloDestinoId.Value, l.Cantidad, l.Precio, l.DescuentoPct, unidad))
                 End If
             Next
         End Using
