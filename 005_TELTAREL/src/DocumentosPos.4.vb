@@ -115,7 +115,7 @@ LEFT JOIN cat_almacenes alm ON alm.id = d.almacen_id"
             sql &= " WHERE td.proceso_negocio=@proc AND td.orden_proceso " & If(ordenProcesoExacto, "=", "<") & " @orden AND d.estatus NOT IN ('CANCELADO', @saldado)
   AND (td.requiere_confirmacion_para_referenciar=false OR d.autorizado=true)"
             If terceroId.HasValue AndAlso columnaValida IsNot Nothing Then sql &= " AND d." & columnaValida & "=@tercero"
-            ' RPN-H01: el filtro por los almacenes del usuario solo se aplica cuando se pide, para que los
+            ' El filtro por los almacenes del usuario solo se aplica cuando se pide, para que los
             ' documentos ya creados en otro almacen puedan referenciarse y cargarse al documento nuevo.
             If filtrarAlmacenPropio Then
                 sql &= Sesion.FragmentoFiltroAlmacenes("d.almacen_id")
@@ -260,17 +260,17 @@ ORDER BY c.fecha DESC"
                         cmdC.Parameters.AddWithValue("@u", usuarioId)
                         Using rd = cmdC.ExecuteReader()
                             If Not rd.Read() Then Throw New InvalidOperationException("El turno de caja #" & cajaSesionId & " no existe.")
-                            ' RPN-H06: no se liquida el ticket sobre un turno ya cerrado, salvo que lo haya
+                            ' No se liquida el ticket sobre un turno ya cerrado, salvo que lo haya
                             ' reabierto el mismo usuario.
                             If Not rd.GetBoolean(1) Then Throw New InvalidOperationException("El turno de caja #" & cajaSesionId & " ya esta cerrado: un turno cerrado ya no mueve dinero.")
                             If rd.GetInt32(0) <> ticketSucursalId Then Throw New InvalidOperationException("El ticket es de otra sucursal: se liquida en una caja de su sucursal.")
-                            ' RPN-13: una caja que no cobra no puede liquidar el ticket.
+                            ' Una caja que no cobra no puede liquidar el ticket.
                             If Not rd.GetBoolean(2) Then Throw New InvalidOperationException("La caja " & rd.GetString(3) & " no cobra: el ticket se liquida en una caja que cobre.")
                         End Using
                     End Using
 
                     ' El ticket de mostrador no captura pagos hasta cobrar, por lo que el "recibido con cual
-                    ' paga" se captura al liquidar (RPN-04): un pago en efectivo puede rebasar el total a
+                    ' paga" se captura al liquidar: un pago en efectivo puede rebasar el total a
                     ' cobrar. En esta venta el cambio se da en efectivo desde la misma caja; el efectivo
                     ' recibido entra a caja por su importe neto abajo, asi la caja queda cuadrada.
                     ValidarYAjustarPagosPorCambio(cn, tx, pagos, ticketTotal, "ticket", cajaSesionId)
@@ -292,13 +292,13 @@ ORDER BY c.fecha DESC"
                         End Using
                     End Using
                     For Each ren In renglones
-                        ' RPN-H11: la unidad capturada se convierte a la unidad base con el factor
+                        ' La unidad capturada se convierte a la unidad base con el factor
                         ' guardado al entrar el ticket (factor_conversion), no con el factor actual.
                         Dim cantidadBase = InventarioPos.ConvertirACantidadBaseHistorico(cn, tx, ren.ArticuloId, ren.Cantidad, ren.UnidadId, ren.Factor)
                         ConversionPos.AsegurarExistenciaConvirtiendo(cn, tx, ren.ArticuloId, ren.AlmacenId, cantidadBase, usuarioId, documentoId)
                         ProduccionPos.AsegurarExistenciaProduciendo(cn, tx, ren.ArticuloId, ren.AlmacenId, cantidadBase, usuarioId, documentoId)
                         Try
-                            ' RPN-16: tambien se pasa la cantidad capturada en la unidad pedida, para que el
+                            ' Tambien se pasa la cantidad capturada en la unidad pedida, para que el
                             ' lote/kardex muestren la cantidad que se leyo en el ticket.
                             InventarioPos.RegistrarSalida(cn, tx, ren.ArticuloId, ren.AlmacenId, cantidadBase, "SALIDA_VENTA", documentoId, Nothing, tpInfo.Nombre & " " & ren.Codigo, usuarioId, ren.UnidadId, ren.Cantidad, False, Nothing, False)
                         Catch exLote As InvalidOperationException
@@ -337,7 +337,7 @@ ORDER BY c.fecha DESC"
                     ' The cash effect and the bank effect are applied inside the same transaction,
                     ' so a failure in either one undoes the stock exits and the payment rows too.
                     MotorDocumentosPos.AplicarEfectoCaja(cn, tx, tpInfo, cajaSesionId, cambiosPorSesionT, documentoId, "VENTA_EFECTIVO", "INGRESO", tpInfo.Nombre & " " & FolioDocumento.Formatear(ticketSerie, ticketFolio), usuarioId, False, Nothing)
-                    'RPN-31, RPN-26: el cargo a cuenta por banco elegido entra tambien al liquidar, ya
+                    ' El cargo a cuenta por banco elegido entra tambien al liquidar, ya
                     ' con el turno abierto.
                     BancosTerminalesPos.AplicarEfectoBanco(cn, tx, documentoId, ticketSucursalId, cajaSesionId, tpInfo.Nombre & " " & FolioDocumento.Formatear(ticketSerie, ticketFolio), usuarioId, 1D, 0L, 0)
 
