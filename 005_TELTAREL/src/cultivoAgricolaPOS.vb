@@ -404,7 +404,7 @@ Public Module CultivoAgricolaPos
     End Function
 
     Private Function SugerirCodigoCiclo(cn As NpgsqlConnection, tx As NpgsqlTransaction, sectorId As Integer, articuloId As Integer, fechaSiembra As Date) As String
-        Dim rancho As String = "", num As Integer = 0, prod As String = ""
+        Dim rancho As String = "", numeroDeSector As Integer = 0, prod As String = ""
         ' If the chosen unit is a rancho rather than a sector, its own code is used and the name
         ' is blanked, so the sector part becomes "00".
         Using cmd As New NpgsqlCommand("SELECT COALESCE(r.codigo, s.codigo), CASE WHEN s.padre_id IS NULL THEN '' ELSE s.nombre END FROM agr_unidades_productivas s LEFT JOIN agr_unidades_productivas r ON r.id = s.padre_id WHERE s.id = @s", cn, tx)
@@ -412,7 +412,7 @@ Public Module CultivoAgricolaPos
             Using rd = cmd.ExecuteReader()
                 If Not rd.Read() Then Throw New ArgumentException("No existe el sector elegido.")
                 rancho = rd.GetString(0)
-                num = NumeroSector(rd.GetString(1))
+                numeroDeSector = NumeroSector(rd.GetString(1))
             End Using
         End Using
         Using cmd As New NpgsqlCommand("SELECT codigo FROM cat_articulos WHERE id = @a", cn, tx)
@@ -425,7 +425,7 @@ Public Module CultivoAgricolaPos
         Dim letrasP = (prod.ToUpperInvariant() & "XX").Substring(0, 2)
         ' Only the last two digits of the sector number are kept, so sector 105 gives "05". A unit
         ' with no number gives "00".
-        Dim puntos = (num Mod 100).ToString("00")
+        Dim digitosSector = (numeroDeSector Mod 100).ToString("00")
         ' consecutivo por rancho y sector, sin importar producto ni año; los códigos capturados
         ' a mano que no siguen el formato no cuentan.
         Dim consecutivo As Integer = 1
@@ -438,10 +438,10 @@ Public Module CultivoAgricolaPos
             "WHERE empresa_id = @empresa AND substring(codigo FROM 1 FOR 2) = @r AND codigo ~ ('^..[^ ]{2}[0-9]{2}' || @s || '[0-9]{2}$')", cn, tx)
             cmd.Parameters.AddWithValue("@empresa", Sesion.EmpresaActivaId)
             cmd.Parameters.AddWithValue("@r", letrasR)
-            cmd.Parameters.AddWithValue("@s", puntos)
+            cmd.Parameters.AddWithValue("@s", digitosSector)
             consecutivo = CInt(cmd.ExecuteScalar())
         End Using
-        Dim raiz = letrasR & letrasP & (fechaSiembra.Year Mod 100).ToString("00") & puntos
+        Dim raiz = letrasR & letrasP & (fechaSiembra.Year Mod 100).ToString("00") & digitosSector
         Dim codigo As String = ""
         Dim cc = consecutivo
         ' The suffix is cc Mod 100, so a consecutive of 100 becomes "00" and 101 becomes "01". The
