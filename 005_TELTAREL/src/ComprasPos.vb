@@ -893,7 +893,7 @@ Public Module ComprasPos
 
                         ' The factor from the captured unit to the base unit, stored on the line
                         ' and used for the inventory entry.
-                        Dim a2cant = InventarioPos.ObtenerFactorConversionParaUnidad(cn, tx, l.ArticuloId, calc.UnidadId)
+                        Dim factorUnidad = InventarioPos.ObtenerFactorConversionParaUnidad(cn, tx, l.ArticuloId, calc.UnidadId)
                         Dim idDet As Long
                         ' cantidad_equivalente_real takes PesoRealEquivalente, which the supplier
                         ' cost analysis later uses as the divisor for the last purchase cost.
@@ -907,7 +907,7 @@ Public Module ComprasPos
                             cmdD.Parameters.AddWithValue("@desc", calc.DescripcionArticulo)
                             cmdD.Parameters.AddWithValue("@alm", almacenId)
                             cmdD.Parameters.AddWithValue("@uni", If(calc.UnidadId.HasValue, CType(calc.UnidadId.Value, Object), DBNull.Value))
-                            cmdD.Parameters.AddWithValue("@factor", a2cant)
+                            cmdD.Parameters.AddWithValue("@factor", factorUnidad)
                             cmdD.Parameters.AddWithValue("@pesoreal", If(l.PesoRealEquivalente.HasValue, CType(l.PesoRealEquivalente.Value, Object), DBNull.Value))
                             cmdD.Parameters.AddWithValue("@cant", l.Cantidad)
                             cmdD.Parameters.AddWithValue("@detref", If(l.DetalleReferenciaId.HasValue, CType(l.DetalleReferenciaId.Value, Object), DBNull.Value))
@@ -942,7 +942,7 @@ Public Module ComprasPos
                             ' Inventory is fed in base units at real cost per base unit, in local
                             ' currency. Example: 10 boxes with factor 12, net 1000 plus 30 of
                             ' charges, rate 17: 120 units at 1030*17/120 = 145.9167.
-                            Dim cantidadFinal As Decimal = l.Cantidad * a2cant
+                            Dim cantidadFinal As Decimal = l.Cantidad * factorUnidad
                             Dim costoFinal As Decimal = If(cantidadFinal <> 0D,
                                                            Math.Round((calc.ImporteNeto + chOverhead) * tcActual / cantidadFinal, 4),
                                                            costoUnit)

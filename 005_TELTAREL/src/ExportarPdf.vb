@@ -108,13 +108,13 @@ Public Module ExportarPdf
         ' The 760 threshold and the 30 pt floor apply only to Anchos; the drawn widths come from
         ' measured content.
         Dim porPdf As Boolean = anchosTabla.Sum() > 760 OrElse t.Columnas.Count > 7
-        ' aC is the page width and aL the page height, in points. 792 x 612 is US Letter turned
+        ' Page width and height, in points. 792 x 612 is US Letter turned
         ' sideways.
-        Dim aC As Double = If(porPdf, 792, 612)
-        Dim aL As Double = If(porPdf, 612, 792)
+        Dim anchoPagina As Double = If(porPdf, 792, 612)
+        Dim altoPagina As Double = If(porPdf, 612, 792)
         Dim margen As Double = 36
         ' This gives 720 pt in landscape and 540 pt in portrait.
-        Dim util As Double = aC - margen * 2
+        Dim util As Double = anchoPagina - margen * 2
         ' Sizes outside 6–12 pt fall back to 8.
         Dim tamano As Double = If(t.Tamano < 6 OrElse t.Tamano > 12, 8, t.Tamano)
         Dim fb As XFont = Fuente(t.Fuente, tamano, XFontStyleEx.Regular)
@@ -125,7 +125,7 @@ Public Module ExportarPdf
         ' percentil 90 en texto y el máximo en las numéricas (MedidaDeColumna). ───
         Dim naturales As New List(Of Double)
         Dim anchosCol As Double() = Nothing
-        Using xGm = XGraphics.CreateMeasureContext(New XSize(aC, aL), XGraphicsUnit.Point, XPageDirection.Downwards)
+        Using xGm = XGraphics.CreateMeasureContext(New XSize(anchoPagina, altoPagina), XGraphicsUnit.Point, XPageDirection.Downwards)
             For i = 0 To t.Columnas.Count - 1
                 Dim j = i
                 Dim muestras As New List(Of Double)
@@ -204,8 +204,8 @@ Public Module ExportarPdf
             Dim p = New Action(Sub()
                                    If g IsNot Nothing Then g.Dispose()
                                    Dim pg As PdfPage = doc.AddPage()
-                                   pg.Width = XUnit.FromPoint(aC)
-                                   pg.Height = XUnit.FromPoint(aL)
+                                   pg.Width = XUnit.FromPoint(anchoPagina)
+                                   pg.Height = XUnit.FromPoint(altoPagina)
                                    paginas.Add(pg)
                                    g = XGraphics.FromPdfPage(pg)
                                    y = margen
@@ -251,12 +251,12 @@ Public Module ExportarPdf
             For Each f In t.Filas
                 ' 16 pt above the bottom margin stays free for the footer. In portrait, a row must
                 ' end by 740 pt.
-                If y + altoFila > aL - margen - 16 Then p.Invoke()
+                If y + altoFila > altoPagina - margen - 16 Then p.Invoke()
                 banda.Invoke(f, fb, False)
             Next
             ' Total rows may spill onto a new page of their own, with headers repeated.
             For Each f In t.FilasTotal
-                If y + altoFila > aL - margen - 16 Then p.Invoke()
+                If y + altoFila > altoPagina - margen - 16 Then p.Invoke()
                 banda.Invoke(f, fn, False)
             Next
             ' The last page's graphics must be closed before the footer pass reopens the pages.
@@ -266,8 +266,8 @@ Public Module ExportarPdf
             ' row is laid out. Append keeps the existing content.
             For i = 0 To paginas.Count - 1
                 Using gp = XGraphics.FromPdfPage(paginas(i), XGraphicsPdfPageOptions.Append)
-                    gp.DrawString($"Hoja {i + 1} de {paginas.Count}", fTitulo, XBrushes.Gray, New XRect(margen, aL - margen, util, 12), XStringFormats.TopLeft)
-                    gp.DrawString($"Impreso {FormatoPos.FechaHora(Date.Now)}", fTitulo, XBrushes.Gray, New XRect(margen, aL - margen, util, 12), XStringFormats.TopRight)
+                    gp.DrawString($"Hoja {i + 1} de {paginas.Count}", fTitulo, XBrushes.Gray, New XRect(margen, altoPagina - margen, util, 12), XStringFormats.TopLeft)
+                    gp.DrawString($"Impreso {FormatoPos.FechaHora(Date.Now)}", fTitulo, XBrushes.Gray, New XRect(margen, altoPagina - margen, util, 12), XStringFormats.TopRight)
                 End Using
             Next
 
