@@ -570,10 +570,10 @@ Public Module CorreccionCostoCompraPos
                             ' queda como saldo a favor del proveedor. Si NO ALCANZA para
                             ' cubrir el exceso, aqui si se detiene: no se borran pagos a
                             ' ciegas.
-                            Dim izq = QuitarExcedenteDeAbonos(cn, tx, d.Id, Math.Round(-nuevoSaldo, 4), res)
-                            If izq > 0.005D Then
+                            Dim sinCubrir = QuitarExcedenteDeAbonos(cn, tx, d.Id, Math.Round(-nuevoSaldo, 4), res)
+                            If sinCubrir > 0.005D Then
                                 Dim pagosAlert = Math.Round(d.Total - d.Saldo, 2)
-                                Throw New InvalidOperationException("Esta compra ya tiene " & FormatoPos.Moneda(pagosAlert) & " pagados o aplicados y el nuevo total seria " & FormatoPos.Moneda(nuevoTotal) & ": cancela primero pagos por " & FormatoPos.Moneda(Math.Round(izq, 2)) & ", o corrige a un total que no sea menor a lo pagado.")
+                                Throw New InvalidOperationException("Esta compra ya tiene " & FormatoPos.Moneda(pagosAlert) & " pagados o aplicados y el nuevo total seria " & FormatoPos.Moneda(nuevoTotal) & ": cancela primero pagos por " & FormatoPos.Moneda(Math.Round(sinCubrir, 2)) & ", o corrige a un total que no sea menor a lo pagado.")
                             End If
                             nuevoSaldo = 0D
                         End If

@@ -380,12 +380,12 @@ WHERE x.aid = a.id
         ' Only flips 01/02 against the filled slots. An empty or NULL object is left for
         ' DesactivarInvalidos to catch.
         CorregirObjetoIncoherente()
-        Dim d = DesactivarInvalidos()
+        Dim desactivados = DesactivarInvalidos()
         ' Order matters. Fixing the object first turns contradictory 01/02 flags into valid ones,
         ' so they are not switched off for that alone. Switching off before reactivating means a
         ' reactivation in this pass only happens for an article that passes every rule.
-        Dim rct = ReactivarCorregidos()
-        Return (d, rct)
+        Dim reactivados = ReactivarCorregidos()
+        Return (desactivados, reactivados)
     End Function
 
     ''' <summary>el SAT dice: 02 si objeto / 01 no objeto. Si el objeto quedo
