@@ -307,13 +307,13 @@ Public Module ChecadasEmpleadoPos
                             If Not porNum.ContainsKey(num) Then Continue While
                             empId = Convert.ToInt32(porNum(num)("id"))
                         End If
-                        Dim qfh As Date = rd.GetDateTime(2)
+                        Dim fechaHora As Date = rd.GetDateTime(2)
                         ' Marks are grouped by the calendar date of the stored timestamp, so a
                         ' mark after midnight belongs to the next day.
-                        Dim k = (empId, qfh.Date)
+                        Dim k = (empId, fechaHora.Date)
                         If Not marcasPorEmpDia.ContainsKey(k) Then marcasPorEmpDia(k) = New List(Of MarcaDia)
                         marcasPorEmpDia(k).Add(New MarcaDia With {
-                            .Hora = qfh.TimeOfDay,
+                            .Hora = fechaHora.TimeOfDay,
                             .TipoMarca = Convert.ToInt32(rd.GetValue(3)),
                             .Reloj = rd.GetString(4),
                             .SucursalReloj = rd.GetString(5),
@@ -409,38 +409,38 @@ Public Module ChecadasEmpleadoPos
                     r("limite_checar") = Hm(limiteCalc)
                     r("tope_entrada") = Hm(topeEntrada)
 
-                    Dim mks As List(Of MarcaDia) = Nothing
-                    If marcasPorEmpDia.TryGetValue((empId, d), mks) Then
-                        mks = mks.OrderBy(Function(m) m.Hora).ToList()
-                        Dim pH As TimeSpan = mks(0).Hora
-                        Dim uH As TimeSpan = mks(mks.Count - 1).Hora
+                    Dim marcasDia As List(Of MarcaDia) = Nothing
+                    If marcasPorEmpDia.TryGetValue((empId, d), marcasDia) Then
+                        marcasDia = marcasDia.OrderBy(Function(m) m.Hora).ToList()
+                        Dim primeraHora As TimeSpan = marcasDia(0).Hora
+                        Dim ultimaHora As TimeSpan = marcasDia(marcasDia.Count - 1).Hora
                         Dim est As String, estLong As String
                         ' This uses the raw earliest mark, not the grouped marks. A first mark
                         ' after the tope gives SIN_ENTRADA even though the day has marks, and hora
                         ' stays empty.
-                        If pH > topeEntrada Then
+                        If primeraHora > topeEntrada Then
                             est = "SIN_ENTRADA" : estLong = "Sin entrada"
-                        ElseIf pH <= llegadaEmp Then
+                        ElseIf primeraHora <= llegadaEmp Then
                             est = "EN_TIEMPO" : estLong = "En tiempo"
-                        ElseIf pH <= limiteCalc Then
+                        ElseIf primeraHora <= limiteCalc Then
                             est = "DENTRO_TOLERANCIA" : estLong = "Dentro tolerancia"
                         Else
                             est = "TARDE" : estLong = "Tarde"
                         End If
-                        r("hora") = If(pH <= topeEntrada, Hms(pH), "")
+                        r("hora") = If(primeraHora <= topeEntrada, Hms(primeraHora), "")
                         ' With a single mark, only one of hora or hora_salida is filled: entry if
                         ' it is at or before the tope, exit otherwise.
-                        r("hora_salida") = If(uH > topeEntrada, Hms(uH), "")
+                        r("hora_salida") = If(ultimaHora > topeEntrada, Hms(ultimaHora), "")
                         r("estado_llegada") = estLong
                         r("estado_filtro") = est
 
                         ' Metadatos de la primera marca (reloj, descarga, origen).
-                        r("reloj") = mks(0).Reloj
-                        r("sucursal_reloj") = mks(0).SucursalReloj
-                        r("tipo_marca") = mks(0).TipoMarca
-                        If mks(0).Descarga IsNot Nothing Then r("fecha_descarga") = mks(0).Descarga
+                        r("reloj") = marcasDia(0).Reloj
+                        r("sucursal_reloj") = marcasDia(0).SucursalReloj
+                        r("tipo_marca") = marcasDia(0).TipoMarca
+                        If marcasDia(0).Descarga IsNot Nothing Then r("fecha_descarga") = marcasDia(0).Descarga
                         ' The comparison ignores case, and any other origin shows as "Reloj".
-                        r("origen") = If(mks(0).Origen.ToUpperInvariant = "MOVIL", "Movil", "Reloj")
+                        r("origen") = If(marcasDia(0).Origen.ToUpperInvariant = "MOVIL", "Movil", "Reloj")
 
                         ' cfg is shared by every day of this employee, so LimiteLlegada must be
                         ' set again before each call. ClasificarDia adds EntradaValidaMin to it,
@@ -448,15 +448,15 @@ Public Module ChecadasEmpleadoPos
                         ' hora_salida columns.
                         If cfg.ValidaComida OrElse cfg.ValidaSalida Then
                             cfg.LimiteLlegada = limiteCalc
-                            Dim job As JornadaDelDia = ClasificarDia(mks.Select(Function(m) m.Hora), cfg)
+                            Dim jornada As JornadaDelDia = ClasificarDia(marcasDia.Select(Function(m) m.Hora), cfg)
                             ' When neither lunch nor departure is validated, these columns stay
                             ' DBNull.
-                            If job.TieneComida OrElse job.ComidaIncompleta Then r("comida_sale") = Hms(job.ComidaSale)
-                            If job.TieneComida Then
-                                r("comida_regresa") = Hms(job.ComidaRegresa)
-                                r("comida_min") = job.ComidaMinutos
+                            If jornada.TieneComida OrElse jornada.ComidaIncompleta Then r("comida_sale") = Hms(jornada.ComidaSale)
+                            If jornada.TieneComida Then
+                                r("comida_regresa") = Hms(jornada.ComidaRegresa)
+                                r("comida_min") = jornada.ComidaMinutos
                             End If
-                            r("estado_jornada") = job.Estado
+                            r("estado_jornada") = jornada.Estado
                         End If
                         dt.Rows.Add(r)
                     ElseIf d <= limiteF AndAlso CInt(d.DayOfWeek) <> descansoDow Then
