@@ -26,7 +26,7 @@ Partial Public Module ClienteApi
 
 #End Region
 
-#Region "Checadores / Reloj (Fase 0)"
+#Region "Checadores / Reloj"
 
     ''' <summary>Carga los relojes registrados. <paramref name="incluirInactivos"/> en False
     ''' solo trae los activos.</summary>
@@ -108,7 +108,7 @@ Partial Public Module ClienteApi
 
 #End Region
 
-#Region "Checadores — Fase 3 (homologación empleados del reloj)"
+#Region "Checadores — homologación empleados del reloj"
 
     ''' <summary>Bitácora de descargas del periodo.</summary>
     Public Function ChecadoresBitacoraDescargas(ByVal desde As Date, ByVal hasta As Date) As DataTable
@@ -153,7 +153,7 @@ Partial Public Module ClienteApi
 
 #End Region
 
-#Region "Checadores — Fase 3 (horas de los empleados)"
+#Region "Checadores — horas de los empleados"
 
     ''' <summary>Checadas del reloj del periodo, filtrables por empleado y sucursal.
     ''' <paramref name="soloSinResolver"/>=True devuelve solo las que están sin resolver.</summary>
@@ -178,7 +178,7 @@ Partial Public Module ClienteApi
 
 #End Region
 
-#Region "Checadores — aperturas (Fase 5)"
+#Region "Checadores — aperturas"
 
     ''' <summary>Encargados de apertura de una sucursal.</summary>
     Public Function ChecadoresEncargadosApertura(ByVal sucursalId As Integer) As DataTable
@@ -202,7 +202,7 @@ Partial Public Module ClienteApi
 
 #End Region
 
-#Region "Checadores — recepciones por API directa del digitalizador (Fase 5)"
+#Region "Checadores — recepciones por API directa del digitalizador"
 
     ''' <summary>Catálogo de dispositivos que conectan por API directa (ADMS).</summary>
     Public Function ChecadoresDispositivosAdms() As DataTable

@@ -1,7 +1,7 @@
 Imports TELTAREL.ReportesPos
 
 ''' <summary>
-''' Visor dinámico de reportes (Fase 3): genera la pantalla de filtros a
+''' Visor dinámico de reportes: genera la pantalla de filtros a
 ''' partir de la definición guardada y muestra el resultado en una
 ''' cuadrícula. Reutiliza la infraestructura de impresión que ya existe
 ''' en el sistema para los grid.
@@ -10,7 +10,7 @@ Public Class VisorReporteForm
     Inherits Form
 
     Private ReadOnly definicion As ReporteDTO
-    Private ReadOnly sqlVistaPrevia As String   ' Fase 4: cuando se prueba un borrador
+    Private ReadOnly sqlVistaPrevia As String   ' Cuando se prueba un borrador
     Private ReadOnly grpFiltros As New GroupBox
     Private ReadOnly grid As New DataGridView
     Private ReadOnly controles As New Dictionary(Of String, Control)(StringComparer.OrdinalIgnoreCase)
@@ -18,13 +18,13 @@ Public Class VisorReporteForm
     Private ReadOnly txtBuscar As New TextBox
     Private tablaBase As DataTable          ' resultado completo de la última consulta
     Private listo As Boolean                ' evita autoconsulta antes de armar la pantalla
-    Private ReadOnly lblResumen As New Label     ' Fase 8: bloque informativo del proyecto
+    Private ReadOnly lblResumen As New Label     ' Bloque informativo del proyecto
     Private textoResumen As String = ""          ' se reutiliza al imprimir
     Private limpiandoOpuesto As Boolean     ' evita recursión al limpiar el otro nivel del gasto
     Private conceptosFiltro As DataTable        ' caché del catálogo para el filtro proyecto→concepto
 
     ''' <summary>Etiqueta y valor de cada opción de un combo: muestra el texto
-    ''' y envía al servidor la clave (Fase 14).</summary>
+    ''' y envía al servidor la clave.</summary>
     Private NotInheritable Class OpcionLista
         Public ReadOnly Clave As String
         Private ReadOnly etiqueta As String
@@ -48,7 +48,7 @@ Public Class VisorReporteForm
 
     ''' <param name="sqlVistaPrevia">SQL a ejecutar; si se especifica se usa el
     ''' endpoint de vista previa (no requiere que el reporte esté guardado).
-    ''' Fase 4.</param>
+    ''' </param>
     Public Sub New(definicion As ReporteDTO, sqlVistaPrevia As String)
         Me.definicion = definicion
         Me.sqlVistaPrevia = sqlVistaPrevia
@@ -91,7 +91,7 @@ Public Class VisorReporteForm
     ''' <summary>Aplica el texto de la caja "Buscar" sobre la última tabla
     ''' consultada y la muestra en la cuadrícula: filtra por cualquier columna
     ''' de texto y pinta las ampliaciones. No vuelve a la base; el total
-    ''' se reescribe con el indicador de consulta directa (Fase 18).</summary>
+    ''' se reescribe con el indicador de consulta directa.</summary>
     Private Sub MostrarTabla()
         If tablaBase Is Nothing Then Exit Sub
         Dim buscar = txtBuscar.Text.Trim()
@@ -155,7 +155,7 @@ Public Class VisorReporteForm
         grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
         Controls.Add(grid)
 
-        ' Fase 8: resumen del proyecto (presupuesto original, ampliaciones, ejercido,
+        ' Resumen del proyecto (presupuesto original, ampliaciones, ejercido,
         ' por ejercer) arriba del grid. Se actualiza tras cada consulta.
         lblResumen.Visible = False
         lblResumen.Font = New Font(Font, FontStyle.Bold)
@@ -172,7 +172,7 @@ Public Class VisorReporteForm
         AddHandler btnImprimir.Click, AddressOf Imprimir
         Controls.Add(btnImprimir)
 
-        ' Fase 10: descripción del reporte a un lado del botón Imprimir.
+        ' Descripción del reporte a un lado del botón Imprimir.
         lblAviso.SetBounds(150, ClientSize.Height - 42, ClientSize.Width - 180, 22)
         lblAviso.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         lblAviso.ForeColor = Color.DimGray
@@ -244,8 +244,8 @@ Public Class VisorReporteForm
             UiHelpers.AgregarCampo(grpFiltros, p.Etiqueta, x, y, control, AnchoDe(p), 24, 70, Nothing)
             CablearBusqueda(p, control)
 
-            ' Fase 11: la limpieza del nivel del gasto que no corresponde se hace al
-            ' cambiar el valor del control. Fase 14: también se auto-consulta.
+            ' La limpieza del nivel del gasto que no corresponde se hace al
+            ' cambiar el valor del control. También se auto-consulta.
             Dim combo = TryCast(control, ComboBox)
             If combo IsNot Nothing Then
                 If p.Tipo = "PROYECTO" OrElse p.Tipo = "FAMILIA_GASTO" OrElse p.Tipo = "CONCEPTO_GASTO" Then
@@ -265,14 +265,14 @@ Public Class VisorReporteForm
                 x += 330
             End If
         Next
-        ' Fase 19: el enlace se fija aquí, cuando ambos combos ya están creados.
+        ' El enlace se fija aquí, cuando ambos combos ya están creados.
         ' No requiere recargas desde el servidor.
         EnlazarFamiliaConConcepto()
         ' A partly filled last row still takes its height, so "Buscar" starts on a fresh row.
         If enFila > 0 Then y += 34
 
         ' La caja "Buscar" filtra la última consulta en pantalla sin volver a la
-        ' base de datos (Fase 15). Si el reporte muestra artículo, la etiqueta lo indica.
+        ' base de datos. Si el reporte muestra artículo, la etiqueta lo indica.
         Dim hayArticulo = definicion.Columnas.Any(Function(c) String.Equals(c.Nombre, "articulo", StringComparison.OrdinalIgnoreCase))
         ' Disabled until the first successful query, because MostrarTabla has nothing to filter
         ' before then.
@@ -284,7 +284,7 @@ Public Class VisorReporteForm
 
     ''' <summary>Si el reporte admite más de un nivel del gasto (PROYECTO /
     ''' FAMILIA_GASTO / CONCEPTO_GASTO), limpiar el otro al cambiar uno: evita
-    ''' que conviva un valor con su padre (Fase 11).</summary>
+    ''' que conviva un valor con su padre.</summary>
     Private Sub LimpiarOpuesto(origen As ComboBox, tipo As String)
         If limpiandoOpuesto OrElse Not listo Then Exit Sub
         Dim opcion = TryCast(origen.SelectedItem, OpcionLista)
@@ -301,7 +301,7 @@ Public Class VisorReporteForm
                 Else
                     limpiar = (p.Tipo = "PROYECTO")
                 End If
-                ' Fase 19: la asignación del concepto limpia sólo el proyecto.
+                ' La asignación del concepto limpia sólo el proyecto.
                 If tipo = "CONCEPTO_GASTO" AndAlso p.Tipo = "FAMILIA_GASTO" Then limpiar = False
 
                 If limpiar AndAlso controles.ContainsKey(p.Nombre) Then
@@ -357,7 +357,7 @@ Public Class VisorReporteForm
                 If p.Tipo = "FAMILIA_GASTO" Then LlenarFamiliasGasto(cbo) Else LlenarConceptosGasto(cbo, "")
                 Return cbo
             Case "PROYECTO"
-                ' Fase 8: selección directa; la descripción del proyecto se
+                ' Selección directa; la descripción del proyecto se
                 ' despliega en el bloque informativo que ActualizarResumen llena
                 ' con la respuesta del servidor.
                 Dim cbo As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
@@ -397,7 +397,7 @@ Public Class VisorReporteForm
     End Sub
 
     ''' <summary>Deja la clave elegida en la caja y vuelve a consultar el
-    ''' reporte: el cambio de filtro lo actualiza al instante (Fase 11.1).</summary>
+    ''' reporte: el cambio de filtro lo actualiza al instante.</summary>
     Private Sub ElegirYConsultar(caja As TextBox, id As Object)
         caja.Text = Convert.ToString(id)
         AutoConsultar()
@@ -450,7 +450,7 @@ Public Class VisorReporteForm
     End Sub
 
     ''' <summary>Llena el filtro de concepto restringiéndolo a los
-    ''' pertenecientes a la familia indicada (vacío = todos). Fase 9.</summary>
+    ''' pertenecientes a la familia indicada (vacío = todos).</summary>
     Private Sub LlenarConceptosGasto(cbo As ComboBox, familiaId As String)
         ' Cleared because this runs again on every family change. The reset to index 0 below also
         ' raises this combo's own SelectedIndexChanged handlers.
@@ -473,7 +473,7 @@ Public Class VisorReporteForm
         cbo.SelectedIndex = 0
     End Sub
 
-    ''' <summary>Fase 19: vincula los filtros "familia de gasto" y "concepto de
+    ''' <summary>Vincula los filtros "familia de gasto" y "concepto de
     ''' gasto" del reporte: el concepto sólo ofrece los pertenecientes a la
     ''' familia elegida. El catálogo de conceptos se consulta una única vez y la
     ''' restricción ocurre en la máquina del usuario, sin volver al servidor.</summary>
@@ -536,16 +536,16 @@ Public Class VisorReporteForm
             ' Set after the filters are read, so a missing required filter shows its message
             ' without a wait cursor.
             Cursor = Cursors.WaitCursor
-            ' Fase 4: con SQL de prueba se usa el endpoint de vista previa, que
+            ' Con SQL de prueba se usa el endpoint de vista previa, que
             ' no requiere que el reporte esté guardado.
             tablaBase = If(String.IsNullOrWhiteSpace(sqlVistaPrevia),
                 ClienteApi.EjecutarReporte(definicion.Id, valores),
                 ClienteApi.ProbarReporte(sqlVistaPrevia, definicion.Tope, valores, definicion.Parametros))
             ' Runs only after the query succeeds. If the query throws, tablaBase, the summary and
             ' the grid keep their previous content.
-            ActualizarResumen(valores)      ' Fase 8: resumen del proyecto sobre el grid
-            txtBuscar.Enabled = True        ' Fase 15: ya hay resultados para buscar
-            MostrarTabla()     ' Fase 15: filtro "Buscar" + totales
+            ActualizarResumen(valores)      ' Resumen del proyecto sobre el grid
+            txtBuscar.Enabled = True        ' Ya hay resultados para buscar
+            MostrarTabla()     ' Filtro "Buscar" + totales
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Reporte", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Finally
@@ -564,7 +564,7 @@ Public Class VisorReporteForm
             col.HeaderText = c.Etiqueta
             col.Visible = c.Visible
             If c.Ancho > 0 Then col.Width = c.Ancho
-            ' Fase 7: las columnas se acomodan en el orden del diseñador.
+            ' Las columnas se acomodan en el orden del diseñador.
             col.DisplayIndex = Math.Min(i, grid.Columns.Count - 1) : i += 1
 
             Select Case c.Formato
@@ -587,7 +587,7 @@ Public Class VisorReporteForm
         Next
     End Sub
 
-    ''' <summary>Fase 18: agrega al final una fila de totales (etiqueta "TOTAL"
+    ''' <summary>Agrega al final una fila de totales (etiqueta "TOTAL"
     ''' en negritas bajo la primera columna de texto) con la suma de las columnas
     ''' que el reporte marcó para totalizar. Se calcula sobre la tabla ya
     ''' filtrada, así refleja siempre el contenido actual.</summary>
