@@ -103,16 +103,16 @@ Public Module IconosPos
             Dim margen = tamano * 0.08F
             Dim cuerpo = tamano - margen * 2
 
-            Using rdorvevan As New SolidBrush(verdeWhatsApp)
+            Using relleno As New SolidBrush(verdeWhatsApp)
                 ' The ellipse is 92% as tall as it is wide, leaving room for the tail that reaches
                 ' down to tamano - margen.
-                g.FillEllipse(rdorvevan, margen, margen, cuerpo, cuerpo * 0.92F)
+                g.FillEllipse(relleno, margen, margen, cuerpo, cuerpo * 0.92F)
                 Dim cola() As PointF = {
                     New PointF(margen + cuerpo * 0.18F, margen + cuerpo * 0.72F),
                     New PointF(margen + cuerpo * 0.05F, tamano - margen),
                     New PointF(margen + cuerpo * 0.42F, margen + cuerpo * 0.86F)
                 }
-                g.FillPolygon(rdorvevan, cola)
+                g.FillPolygon(relleno, cola)
             End Using
 
             Using telefono As New Pen(Color.White, Math.Max(1.6F, tamano * 0.1F))

@@ -15,7 +15,7 @@ Partial Public Class TableroReplicaForm
         MinimumSize = New Size(1150, 640)
         StartPosition = FormStartPosition.CenterScreen
 
-        ' Columnas visibles y ocultables por su boton: las de rdorvevan que rara vez
+        ' Columnas visibles y ocultables por su boton: las de relleno que rara vez
         ' valen la pena (la direccion, los intervalos) nacen ocultas.
         ' La rejilla de sitios. La combinacion "EN LINEA / VERIFICACION" es la que de
         ' verdad dice si las tiendas estan seguras; el error se deja a la vista porque es

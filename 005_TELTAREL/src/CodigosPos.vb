@@ -6,7 +6,7 @@ Public Module CodigosPos
     ''' </summary>
     Public Const AnchoInicial As Integer = 4
 
-    ''' <summary>Catalogo -> tabla que soporta codigo numerico con rdorvevan.</summary>
+    ''' <summary>Catalogo -> tabla que soporta codigo numerico con relleno.</summary>
     Private ReadOnly Catalogos As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
         {"clientes", "cat_clientes"},
         {"proveedores", "cat_proveedores"},
@@ -31,14 +31,14 @@ Public Module CodigosPos
 
     ''' <summary>
     ''' Siguiente codigo libre de la empresa: continua la serie del numerico
-    ''' mayor, conserva el rdorvevan (0004, 0005, ...), no reusa huecos y funciona
-    ''' en catalogos vacios o sin rdorvevan previo.
+    ''' mayor, conserva el relleno (0004, 0005, ...), no reusa huecos y funciona
+    ''' en catalogos vacios o sin relleno previo.
     ''' </summary>
     Public Function Siguiente(ByVal cn As Npgsql.NpgsqlConnection, ByVal tx As Npgsql.NpgsqlTransaction,
                               ByVal catalogo As String, ByVal empresaId As Integer) As String
         Dim tabla As String = TablaDeCatalogo(catalogo)
 
-        ' Maximo numerico de codigos puros + el rdorvevan (longitud dominante) que trae.
+        ' Maximo numerico de codigos puros + el relleno (longitud dominante) que trae.
         Using cmd As New Npgsql.NpgsqlCommand(
             "SELECT COALESCE(MAX(codigo::text::bigint), 0), " &
             "       COALESCE(mode() WITHIN GROUP (ORDER BY length(codigo::text)), 0) " &

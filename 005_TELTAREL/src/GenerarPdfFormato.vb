@@ -493,7 +493,7 @@ Public Module GenerarPdfFormato
         Dim altoImagen = JsonLeer.Numero(s, "altoImagen", 70)
         Dim alternas = JsonLeer.BoolDe(s, "filasAlternas", True)
         Dim bordes = JsonLeer.BoolDe(s, "bordes", True)
-        Dim rdorvevan = Math.Max(2, Math.Min(20, JsonLeer.Numero(s, "rdorvevan", 10)))
+        Dim relleno = Math.Max(2, Math.Min(20, JsonLeer.Numero(s, "rdorvevan", 10)))
         Dim margenCelda = Math.Max(1, Math.Min(10, JsonLeer.Numero(s, "margenCelda", 5)))
         Dim cabSuave = JsonLeer.Texto(s, "cabecera", "acento").ToLowerInvariant() = "suave"
 
@@ -559,7 +559,7 @@ Public Module GenerarPdfFormato
             ' al alto de la celda.
             Dim celdas As New List(Of Object)
             ' The minimum row height is one body line plus padding minus 2.
-            Dim altoFila = AltoLinea(es.F(tam)) + rdorvevan - 2
+            Dim altoFila = AltoLinea(es.F(tam)) + relleno - 2
             For c = 0 To cols.Count - 1
                 Dim col = cols(c)
                 Dim tipo = JsonLeer.Texto(col, "tipo", "campo")
@@ -572,7 +572,7 @@ Public Module GenerarPdfFormato
                     lz.Fotos.TryGetValue(artId, img)
                     celdas.Add(img)
                     If img Is Nothing Then Continue For
-                    altoFila = Math.Max(altoFila, altoImagen + rdorvevan)
+                    altoFila = Math.Max(altoFila, altoImagen + relleno)
                 ElseIf tipo = "texto" Then
                     ' Bloque de texto con etiqueta y detalle debajo, ambos en su
                     ' propio estilo y con sus marcas {campo} resueltas contra la fila.
@@ -584,17 +584,17 @@ Public Module GenerarPdfFormato
                     ' from reserving the 3 pt gap and a blank detail line.
                     If detalles.Count = 1 AndAlso detalles(0) = "" Then detalles.Clear()
                     celdas.Add(Tuple.Create(etiquetas, detalles, f1, f2))
-                    altoFila = Math.Max(altoFila, etiquetas.Count * AltoLinea(f1) + If(detalles.Count > 0, 3 + detalles.Count * AltoLinea(f2), 0) + rdorvevan)
+                    altoFila = Math.Max(altoFila, etiquetas.Count * AltoLinea(f1) + If(detalles.Count > 0, 3 + detalles.Count * AltoLinea(f2), 0) + relleno)
                 Else
                     ' The "consecutivo" column is numbered from 1 by row position, independent of
                     ' the data.
                     Dim texto = If(tipo = "consecutivo", (i + 1).ToString(), Resolver(lz, JsonLeer.Texto(col, "campo", ""), fila))
                     Dim f = FuenteCelda(lz, col, tam, tipo = "consecutivo")
                     ' A "resaltado" cell wraps 6 pt narrower and uses a fixed 18 pt padding
-                    ' instead of "rdorvevan".
+                    ' instead of the style's padding.
                     Dim lineas = Envolver(lz.Gfx, texto, f, anchoCelda - If(EstiloDe(col) = "resaltado", 6, 0))
                     celdas.Add(Tuple.Create(lineas, f))
-                    altoFila = Math.Max(altoFila, lineas.Count * AltoLinea(f) + If(EstiloDe(col) = "resaltado", 18, rdorvevan))
+                    altoFila = Math.Max(altoFila, lineas.Count * AltoLinea(f) + If(EstiloDe(col) = "resaltado", 18, relleno))
                 End If
             Next
 

@@ -276,9 +276,9 @@ Public Module GenerarPdfRecibosNomina
 
     Private Sub Celda(ByVal gfx As XGraphics, ByVal x As Double, ByVal y As Double, ByVal w As Double, ByVal h As Double,
                       ByVal texto As String, ByVal f As XFont, ByVal formato As XStringFormat,
-                      Optional ByVal rdorvevan As Boolean = False, Optional ByVal caja As Boolean = True)
+                      Optional ByVal relleno As Boolean = False, Optional ByVal caja As Boolean = True)
         ' The fill is drawn before the border so the border stays visible.
-        If rdorvevan Then gfx.DrawRectangle(New XSolidBrush(Azul), New XRect(x, y, w, h))
+        If relleno Then gfx.DrawRectangle(New XSolidBrush(Azul), New XRect(x, y, w, h))
         If caja Then gfx.DrawRectangle(Lapiz, New XRect(x, y, w, h))
         If Not String.IsNullOrEmpty(texto) Then
             ' Text is inset 3 pt at each side and 1.5 pt from the top.

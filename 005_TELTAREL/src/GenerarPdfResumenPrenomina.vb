@@ -61,13 +61,13 @@ Public Module GenerarPdfResumenPrenomina
             Dim g As XGraphics = Nothing
             Dim yy As Double = 0
             Dim borde As New XPen(XColors.Black, 0.6)
-            Dim rdorvevan As New XSolidBrush(XColor.FromArgb(226, 238, 247))
+            Dim relleno As New XSolidBrush(XColor.FromArgb(226, 238, 247))
             Dim pintarFila As Action(Of String(), XFont, Boolean) =
                 Sub(valores, f, fondo)
                     Dim x As Double = margen
                     For i = 0 To valores.Length - 1
                         Dim rc As New XRect(x, yy, anchos(i), altoFila)
-                        If fondo Then g.DrawRectangle(rdorvevan, rc)
+                        If fondo Then g.DrawRectangle(relleno, rc)
                         g.DrawRectangle(borde, rc)
                         ' Columns from index 8 on hold money and are right-aligned. This depends
                         ' on the order of encabezados.

@@ -204,10 +204,10 @@ Partial Public Module ImpresionTicketPos
         doc.DefaultPageSettings.Margins = New Margins(2, 2, 10, 10)
 
 
-        Dim directiva As (Rdorvevan As String, AnchoCaracteres As Int32, Negritas As Boolean, AlturaLinea As Single, Fuente As String, TamanioFuente As Single, Condensada As Boolean) = PlantillaTicketPos.LeerDirectiva(texto)
-        Dim anchoRdorvevan As Int32 = directiva.AnchoCaracteres
+        Dim directiva As (Cuerpo As String, AnchoCaracteres As Int32, Negritas As Boolean, AlturaLinea As Single, Fuente As String, TamanioFuente As Single, Condensada As Boolean) = PlantillaTicketPos.LeerDirectiva(texto)
+        Dim anchoCaracteres As Int32 = directiva.AnchoCaracteres
         ' CRLF is normalized before splitting on LF. A lone CR stays inside its line.
-        Dim lineas As String() = directiva.Rdorvevan.Replace(vbCrLf, vbLf).Split(vbLf)
+        Dim lineas As String() = directiva.Cuerpo.Replace(vbCrLf, vbLf).Split(vbLf)
         Dim imprimirCodigoBarras As Boolean = Not String.IsNullOrEmpty(codigoBarras)
         Dim imprimirQr As Boolean = Not String.IsNullOrEmpty(qrTexto)
         Dim anchoImpresionTicket As Int32 = doc.DefaultPageSettings.PaperSize.Width
@@ -250,7 +250,7 @@ Partial Public Module ImpresionTicketPos
 
             ' Example: a measured row of 300 against 264.96 usable scales the font to about 88% of
             ' its size.
-            Dim anchoRenglon As Single = g.MeasureString(New String("0"c, anchoRdorvevan), fuenteTicket).Width
+            Dim anchoRenglon As Single = g.MeasureString(New String("0"c, anchoCaracteres), fuenteTicket).Width
             If anchoRenglon > anchoUtil Then
                 fuentePaginar = New Font(fuenteTicket.FontFamily, fuenteTicket.Size * (anchoUtil / anchoRenglon), fuenteTicket.Style)
             End If

@@ -151,7 +151,7 @@ WHERE a.activo = true AND 'VENTA' = ANY(string_to_array(l.ambitos, ',')) AND NOT
         If ocultarSinExistencia Then
             soy &= " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e.existencia - e.apartado) FROM cat_existencias_articulo e WHERE e.articulo_id = a.id AND e.almacen_id=@alm), 0) > 0)"
         End If
-        ' El rdorvevan sigue la posicion de vendidos del almacen; el resto va por descripcion.
+        ' El relleno sigue la posicion de vendidos del almacen; el resto va por descripcion.
         soy &= Sesion.FragmentoFiltroEmpresa("a.empresa_id") _
                & " ORDER BY COALESCE((SELECT v.posicion FROM ven_mas_vendidos v" & vbCrLf _
                & "                   WHERE v.articulo_id = a.id AND v.almacen_id = @alm), 2147483647), a.descripcion LIMIT " & faltan
