@@ -47,11 +47,11 @@ Public Class BuscarUsoCfdiForm
         For Each r As DataRow In dt.Rows
             ' Without a del_cliente column, or with a null value, the row counts as not the
             ' customer's.
-            Dim honra As Boolean = dt.Columns.Contains("del_cliente") AndAlso Not r.IsNull("del_cliente") AndAlso Convert.ToBoolean(r("del_cliente"))
-            r("marca") = If(honra, "El del cliente", "")
+            Dim esCliente As Boolean = dt.Columns.Contains("del_cliente") AndAlso Not r.IsNull("del_cliente") AndAlso Convert.ToBoolean(r("del_cliente"))
+            r("marca") = If(esCliente, "El del cliente", "")
             ' Only applies when the caller gave no current code. The first flagged row wins and
             ' later ones do not replace it.
-            If usoInicial = "" AndAlso honra Then
+            If usoInicial = "" AndAlso esCliente Then
                 usoInicial = r("clave").ToString()
             End If
         Next

@@ -102,9 +102,9 @@ Public Class CobrarFleteForm
             MessageBox.Show("Captura el importe del flete.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
-        Dim htx As Long
+        Dim documentoId As Long
         Try
-            htx = ClienteApi.FacturarFleteEmbarque(embarqueId, cboTipoDocumento.SelectedValue.ToString(), clienteId, articuloId,
+            documentoId = ClienteApi.FacturarFleteEmbarque(embarqueId, cboTipoDocumento.SelectedValue.ToString(), clienteId, articuloId,
                                                    importe, txtObservaciones.Text.Trim(), Sesion.UsuarioActualID)
         Catch ex As Exception
             ' On a billing error the dialog stays open, so the user can correct the input and
@@ -114,8 +114,8 @@ Public Class CobrarFleteForm
         End Try
         ' Printing runs after the document is created, and its outcome never undoes it. Any
         ' non-empty text is appended to the message and shown as a warning.
-        Dim ticket As String = TicketPos.IntentarImprimir(Function() ClienteApi.ConstruirTextoTicket(htx, Nothing, False))
-        MessageBox.Show("Documento generado (#" & htx & ")." & ticket, Text, MessageBoxButtons.OK, If(ticket = "", MessageBoxIcon.Information, MessageBoxIcon.Warning))
+        Dim ticket As String = TicketPos.IntentarImprimir(Function() ClienteApi.ConstruirTextoTicket(documentoId, Nothing, False))
+        MessageBox.Show("Documento generado (#" & documentoId & ")." & ticket, Text, MessageBoxButtons.OK, If(ticket = "", MessageBoxIcon.Information, MessageBoxIcon.Warning))
         DialogResult = DialogResult.OK
         Close()
     End Sub

@@ -1315,22 +1315,22 @@ Partial Public Class DocumentoVentaForm
     Private Sub DeshacerPromociones(dt As DataTable)
         ' The ToList snapshot lets rows be removed inside the loop without breaking the
         ' enumeration.
-        For Each fpTomo In dt.Rows.Cast(Of DataRow)().Where(Function(f) EsFilaDePromocion(f)).ToList()
-            Dim tomado = If(IsDBNull(fpTomo("PromocionTomado")), 0D, ConvertirDecimal(fpTomo("PromocionTomado")))
+        For Each promo In dt.Rows.Cast(Of DataRow)().Where(Function(f) EsFilaDePromocion(f)).ToList()
+            Dim tomado = If(IsDBNull(promo("PromocionTomado")), 0D, ConvertirDecimal(promo("PromocionTomado")))
             If tomado > 0 Then
                 ' Taken units go back to the first non-promotion row of the same article. Example:
                 ' a promotion took 2 and that row now shows 1, so it returns to 3.
                 Dim pago = dt.Rows.Cast(Of DataRow)().FirstOrDefault(
                     Function(f) Not EsFilaDePromocion(f) AndAlso Not IsDBNull(f("ArticuloId")) AndAlso
-                                CInt(f("ArticuloId")) = CInt(fpTomo("ArticuloId")))
+                                CInt(f("ArticuloId")) = CInt(promo("ArticuloId")))
                 If pago IsNot Nothing Then
                     pago("Cantidad") = ConvertirDecimal(pago("Cantidad")) + tomado
                 Else
                     ' Sin renglon de pago, las unidades tomadas vuelven como renglon propio.
                     Dim nuevo = dt.NewRow()
-                    nuevo.ItemArray = fpTomo.ItemArray
-                    Dim precioHoy = ClienteApi.ObtenerPrecioVenta(CInt(fpTomo("ArticuloId")), Sesion.SucursalPrincipalID, ObtenerListaPrecioActual(), tomado)
-                    Dim artPago = ClienteApi.ObtenerInfoParaRenglonVenta(CInt(fpTomo("ArticuloId")))
+                    nuevo.ItemArray = promo.ItemArray
+                    Dim precioHoy = ClienteApi.ObtenerPrecioVenta(CInt(promo("ArticuloId")), Sesion.SucursalPrincipalID, ObtenerListaPrecioActual(), tomado)
+                    Dim artPago = ClienteApi.ObtenerInfoParaRenglonVenta(CInt(promo("ArticuloId")))
                     If artPago IsNot Nothing Then nuevo("Descripcion") = artPago.Descripcion
                     nuevo("Cantidad") = tomado
                     nuevo("Precio") = precioHoy
@@ -1341,7 +1341,7 @@ Partial Public Class DocumentoVentaForm
                     dt.Rows.Add(nuevo)
                 End If
             End If
-            dt.Rows.Remove(fpTomo)
+            dt.Rows.Remove(promo)
         Next
     End Sub
 

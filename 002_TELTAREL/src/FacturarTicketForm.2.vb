@@ -596,9 +596,9 @@ Public Class FacturarTicketForm
         Dim estado = Convert.ToString(fila("estado_fiscal"))
         ' Reprint, photos and cancellation apply only in the to-invoice view; in the
         ' stamped-invoices view they stay off.
-        Dim aterrizado = Not verFacturadas
-        btnReimprimir.Enabled = aterrizado
-        btnFotos.Enabled = aterrizado
+        Dim ahora = Not verFacturadas
+        btnReimprimir.Enabled = ahora
+        btnFotos.Enabled = ahora
         ' Con la factura timbrada y los dos permisos se cancelan juntos
         ' la factura y el ticket.
         Dim timbrado = estado = "TIMBRADO"
@@ -612,7 +612,7 @@ Public Class FacturarTicketForm
         ' The permission checked follows the state: a stamped ticket needs fisCancelarCfdi, and
         ' anything else needs posVentaCancelar. The button is visible with either permission, so
         ' it can show yet stay disabled. CANCELADO and CANCELACION PENDIENTE never enable it.
-        btnCancelarTicket.Enabled = aterrizado AndAlso
+        btnCancelarTicket.Enabled = ahora AndAlso
             estado <> "CANCELADO" AndAlso estado <> "CANCELACION PENDIENTE" AndAlso
             Sesion.TienePermiso(If(timbrado, "fisCancelarCfdi", "posVentaCancelar"))
         Dim mostrador As Boolean = Convert.ToBoolean(fila("es_mostrador"))

@@ -412,12 +412,12 @@ Partial Public NotInheritable Class ContingenciaCliente
                     End If
 
                     Dim res As (Integer, String) = ClienteApi.OffCrudoPost(ruta, cuerpo, intento)
-                    Dim rene As Boolean = False
-                    ' Only one relogin and one retry are made. rene remembers that, so a second
+                    Dim reintentado As Boolean = False
+                    ' Only one relogin and one retry are made. reintentado remembers that, so a second
                     ' 401/403 rejects the row instead of leaving it to wait forever.
                     If res.Item1 = 401 OrElse res.Item1 = 403 Then
                         If ClienteApi.OffRelogin() Then
-                            rene = True
+                            reintentado = True
                             res = ClienteApi.OffCrudoPost(ruta, cuerpo, intento)
                         End If
                     End If
@@ -443,7 +443,7 @@ Partial Public NotInheritable Class ContingenciaCliente
                         ModoOffline.EntrarPorFalla()
                         salirPorFalla = True
                         Exit For
-                    ElseIf rene AndAlso (res.Item1 = 401 OrElse res.Item1 = 403) Then
+                    ElseIf reintentado AndAlso (res.Item1 = 401 OrElse res.Item1 = 403) Then
                         ' Ya con sesion nueva y sigue sin permiso: se rechaza.
                         rechazar(Mensaje(res.Item2, res.Item1))
                     ElseIf res.Item1 = 401 OrElse res.Item1 = 403 OrElse res.Item1 = 409 _
