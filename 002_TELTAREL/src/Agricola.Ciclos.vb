@@ -329,8 +329,8 @@ Partial Public Class EstadisticasAgricolaForm
         pnlKpis.Controls.Clear()
         Dim ha = sup.Sum(Function(x) x.Valor)
         Dim cod = sup.Sum(Function(x) x.Valor2)
-        Dim capro = cosecha.Sum(Function(x) x.Valor)
-        Dim cpro = cosecha.Sum(Function(x) x.Valor2)
+        Dim cajasPropias = cosecha.Sum(Function(x) x.Valor)
+        Dim cajasCompradas = cosecha.Sum(Function(x) x.Valor2)
         ' Only codes with boxes and area count, the same set VistaRendimiento charts. For example,
         ' 3,000 boxes in 12.5 ha give 240 cajas/ha.
         Dim activos = cods.Where(Function(c) c.Cajas > 0 AndAlso c.Hectareas > 0).ToList()
@@ -349,8 +349,8 @@ Partial Public Class EstadisticasAgricolaForm
         Kpi("Hectáreas en producción", N(ha, 2) & " ha",
             sup.Count & " cultivos · " & N(cod, 0) & " códigos activos",
             Sub() AbrirReporte("AGR_CICLOS", V("activos", "true", "rancho", r0)))
-        Kpi("Cajas de cosecha propia", N(capro, 0),
-            If(cpro > 0, "más " & N(cpro, 0) & " compradas a productores", "en el periodo"),
+        Kpi("Cajas de cosecha propia", N(cajasPropias, 0),
+            If(cajasCompradas > 0, "más " & N(cajasCompradas, 0) & " compradas a productores", "en el periodo"),
             Sub() AbrirReporte("AGR_LOTES", V("desde", Desde, "hasta", Hasta, "tipo", "COSECHA", "rancho", r0)))
         Kpi("Rendimiento", If(haAct > 0, N(cajasAct / haAct, 0) & " cajas/ha", "—"),
             If(haAct > 0, N(cajasAct, 0) & " cajas en " & N(haAct, 2) & " ha", "sin superficie cosechada"),
@@ -558,8 +558,8 @@ Partial Public Class EstadisticasAgricolaForm
         Dim avisos As New List(Of String)
         If costo.GastosConImporte = 0 Then _
             avisos.Add("AgrOnline no tiene importes en los gastos por código (" & N(costo.GastosRenglones, 0) & " renglones en cero): el costo es solo mano de obra.")
-        Dim sinSuelo = ranchosPeriodo.Where(Function(x) x.Cajas = 0 AndAlso total(x) > 0).ToList()
-        If sinSuelo.Count > 0 Then avisos.Add("Con mano de obra y sin cosecha propia: " & String.Join(", ", sinSuelo.Select(Function(x) x.Rancho)) & ".")
+        Dim ranchosSinCosecha = ranchosPeriodo.Where(Function(x) x.Cajas = 0 AndAlso total(x) > 0).ToList()
+        If ranchosSinCosecha.Count > 0 Then avisos.Add("Con mano de obra y sin cosecha propia: " & String.Join(", ", ranchosSinCosecha.Select(Function(x) x.Rancho)) & ".")
         lblAviso.Text = String.Join("  ", avisos)
         Dim g0 = CostoGlobal()
         Encabezado("Costo por caja, por rancho", "(Jornales + destajos + gastos capturados) / cajas de cosecha propia · " & Periodo &
@@ -591,14 +591,14 @@ Partial Public Class EstadisticasAgricolaForm
     ' La columna oculta "mes" (AAAA-MM) sirve para abrir los lotes de ese mes.
     Private Sub VistaCosecha()
         Dim total = cosecha.Sum(Function(x) x.Valor)
-        Dim compLib = cosecha.Sum(Function(x) x.Valor2)
+        Dim compradas = cosecha.Sum(Function(x) x.Valor2)
         Dim r0 = If(ranchoId Is Nothing, "", ranchoNombre)
-        Encabezado("Cajas que entraron por mes", Periodo & " · " & NombreRancho & " · " & N(total + compLib, 0) & " cajas: " & N(total, 0) & " de cosecha propia" & If(compLib > 0, " y " & N(compLib, 0) & " compradas a productores", ""),
+        Encabezado("Cajas que entraron por mes", Periodo & " · " & NombreRancho & " · " & N(total + compradas, 0) & " cajas: " & N(total, 0) & " de cosecha propia" & If(compradas > 0, " y " & N(compradas, 0) & " compradas a productores", ""),
                    "Clic en un mes para ver sus lotes.")
         Dim etiquetas = cosecha.Select(Function(x) x.Etiqueta).ToList()
         Dim series As New List(Of (String, Decimal()))
         series.Add(("Cosecha propia", cosecha.Select(Function(x) x.Valor).ToArray()))
-        If compLib > 0 Then series.Add(("Comprada a productores", cosecha.Select(Function(x) x.Valor2).ToArray()))
+        If compradas > 0 Then series.Add(("Comprada a productores", cosecha.Select(Function(x) x.Valor2).ToArray()))
         grafica.Columnas(etiquetas.Select(AddressOf MesTxt).ToList(), series, True,
             Function(valor) N(valor, 0) & " cajas")
         ligaGrafica = Function(i) ("AGR_LOTES", LigaMes(etiquetas(i), "rancho", r0))
