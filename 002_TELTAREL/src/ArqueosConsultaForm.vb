@@ -242,8 +242,8 @@ Public Class ArqueosConsultaForm
         ' return 0 for them, so BuscarTesoreria works from the index instead.
         cboRepositorio.Items.Clear() : cboRepositorio.Items.Add("(todas)")
         For Each r In repositorios
-            Dim casa = If(String.IsNullOrWhiteSpace(r.SucursalNombre), "", " (" & r.SucursalNombre & ")")
-            cboRepositorio.Items.Add(r.Codigo & " - " & r.Nombre & casa)
+            Dim sufijoSucursal = If(String.IsNullOrWhiteSpace(r.SucursalNombre), "", " (" & r.SucursalNombre & ")")
+            cboRepositorio.Items.Add(r.Codigo & " - " & r.Nombre & sufijoSucursal)
         Next
         cboRepositorio.SelectedIndex = 0
 
