@@ -250,8 +250,8 @@ Partial Public Class ArticuloPresentacionesForm
             ClienteApi.RegistrarBitacora("ACTUALIZAR", "articulos", articuloId.ToString(), "Nombre corto (etiqueta touch) = " & txtNombreCorto.Text.Trim())
             ' The preview follows the same rule as the touch button: blank means the
             ' description is used.
-            Dim queta = If(txtNombreCorto.Text.Trim().Length > 0, txtNombreCorto.Text.Trim(), articuloDescripcion)
-            Avisar("Etiqueta del touch: " & queta)
+            Dim etiqueta = If(txtNombreCorto.Text.Trim().Length > 0, txtNombreCorto.Text.Trim(), articuloDescripcion)
+            Avisar("Etiqueta del touch: " & etiqueta)
         Catch ex As Exception
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
