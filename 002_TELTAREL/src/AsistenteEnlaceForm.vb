@@ -193,17 +193,17 @@ Public Class AsistenteEnlaceForm
     End Sub
 
     Private Sub RecargarDestino()
-        Dim esy = EsquemaDestino()
+        Dim esquema = EsquemaDestino()
         ' Each catalog has its own Try so one failing request still lets the others load.
-        Try : Poblar(cboTipoDestino, ClienteApi.ObtenerTiposDocumentoParaEnlace(esy), False) : Catch ex As Exception : MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : End Try
+        Try : Poblar(cboTipoDestino, ClienteApi.ObtenerTiposDocumentoParaEnlace(esquema), False) : Catch ex As Exception : MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : End Try
         Dim emp = EmpresaDestinoId()
         If emp > 0 Then
             ' Destination counterparts are requested as non-clients and with no empty row, because
             ' Guardar requires one.
-            RecargarContraparte(emp, esy, cboContraparteDestino, False, False)
+            RecargarContraparte(emp, esquema, cboContraparteDestino, False, False)
             ' The empty row is allowed here; saved as Nothing, meaning the destination company's
             ' first warehouse.
-            Try : Poblar(cboAlmacenDestino, ClienteApi.ObtenerAlmacenesParaEnlace(emp, esy), True) : Catch ex As Exception : MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : End Try
+            Try : Poblar(cboAlmacenDestino, ClienteApi.ObtenerAlmacenesParaEnlace(emp, esquema), True) : Catch ex As Exception : MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning) : End Try
         End If
     End Sub
 
