@@ -73,16 +73,16 @@ Public NotInheritable Class CatalogoPanel
         ' --- drenar los controles existentes — la grilla, menús y barras de estado quedan fuera — ---
         Dim otros = frm.Controls.Cast(Of Control)().Where(
             Function(c) c IsNot grid AndAlso Not TypeOf c Is MenuStrip AndAlso Not TypeOf c Is StatusStrip).ToList()
-        Dim padreVel As Control = grid.Parent   ' padre original de la grilla
+        Dim padreOriginal As Control = grid.Parent   ' padre original de la grilla
         For Each c In otros
-            Dim afirmadoAncho = (c.Anchor And AnchorStyles.Bottom) = AnchorStyles.Bottom
+            Dim anclaAbajo = (c.Anchor And AnchorStyles.Bottom) = AnchorStyles.Bottom
             frm.Controls.Remove(c)
             ' The 48 px shift leaves room for the Regresar button (top 8, height 32) and the title
             ' above the moved controls.
             c.Top += 48
             ' El Dock del control se respeta (un Label con Dock=Top debe quedarse arriba
             ' de la grilla); un anclaje inferior sobrante se suelta.
-            If c.Dock = DockStyle.None AndAlso afirmadoAncho Then c.Anchor = c.Anchor And Not AnchorStyles.Bottom
+            If c.Dock = DockStyle.None AndAlso anclaAbajo Then c.Anchor = c.Anchor And Not AnchorStyles.Bottom
             pnlFicha.Controls.Add(c)
         Next
 
@@ -105,7 +105,7 @@ Public NotInheritable Class CatalogoPanel
 
         ' The grid is detached from its original parent, which may be one of the moved containers,
         ' before it goes into pnlLista.
-        If padreVel IsNot Nothing Then padreVel.Controls.Remove(grid)
+        If padreOriginal IsNot Nothing Then padreOriginal.Controls.Remove(grid)
 
         ' ======================================================================================
         '  Barra del buscador
