@@ -32,9 +32,9 @@ Partial Public Class CatalogoProveedorPedidoForm
         panelFiltros.Controls.AddRange(New Control() {chkSoloFaltantes, lblResumen})
         lblResumen.Margin = New Padding(24, 3, 0, 0)
 
-        Dim panelAcu As New FlowLayoutPanel() With {
+        Dim panelAcciones As New FlowLayoutPanel() With {
             .Dock = DockStyle.Bottom, .Height = 48, .Padding = New Padding(8), .FlowDirection = FlowDirection.RightToLeft}
-        panelAcu.Controls.AddRange(New Control() {btnAgregar, btnLimites})
+        panelAcciones.Controls.AddRange(New Control() {btnAgregar, btnLimites})
         btnAgregar.AutoSize = True
         btnLimites.AutoSize = True
 
@@ -44,7 +44,7 @@ Partial Public Class CatalogoProveedorPedidoForm
         grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
         Controls.Add(grid)
-        Controls.Add(panelAcu)
+        Controls.Add(panelAcciones)
         Controls.Add(panelFiltros)
 
         AddHandler chkSoloFaltantes.CheckedChanged, Sub() Pintar()
