@@ -55,8 +55,8 @@ Public Class InventariosCajaForm
                 fis.ShowDialog(duenio)
             End Using
         ElseIf eleccion = "TRASPASO" Then
-            Using travis As New TraspasoAlmacenForm(True)
-                travis.ShowDialog(duenio)
+            Using traspaso As New TraspasoAlmacenForm(True)
+                traspaso.ShowDialog(duenio)
             End Using
         Else
             ' Only MERMA or INVERSA reach here. The third argument is True only for INVERSA.
