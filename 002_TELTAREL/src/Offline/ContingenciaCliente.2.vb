@@ -197,7 +197,7 @@ Partial Public NotInheritable Class ContingenciaCliente
             ' credito; el nombre de la forma lo sacamos del catalogo del
             ' servidor y, si no, de las conocidas por defecto de la base.
             Dim contadoPagado As Decimal = 0
-            Dim tendido As Decimal = 0
+            Dim recibido As Decimal = 0
             Dim deuda As Decimal = 0
             Dim listaPagos As New List(Of Dictionary(Of String, String))
             Dim nombresFormas As Dictionary(Of Integer, String) = If(Credito()?.NombresFormas, New Dictionary(Of Integer, String))
@@ -213,9 +213,9 @@ Partial Public NotInheritable Class ContingenciaCliente
                 End If
                 contadoPagado += p.Importe
                 ' A payment with no amount received counts as exact. For cash of 80 with 100
-                ' received plus a card of 20 with 0 received, tendido is 120, cobrado is 100 and
+                ' received plus a card of 20 with 0 received, recibido is 120, cobrado is 100 and
                 ' cambio is 20.
-                tendido += Math.Max(p.Recibido, p.Importe)
+                recibido += Math.Max(p.Recibido, p.Importe)
                 listaPagos.Add(New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
                     {"formapago", nombreForma},
                     {"referencia", If(p.Referencia, "")},
@@ -302,8 +302,8 @@ Partial Public NotInheritable Class ContingenciaCliente
             campos("descuento") = If(desc <> 0, f(desc), "")
             campos("impuestos") = f(impuestos)
             campos("cobrado") = If(hayPagos, f(contadoPagado), "")
-            campos("recibido") = If(hayPagos, f(tendido), "")
-            campos("cambio") = If(hayPagos, f(Math.Max(0D, tendido - contadoPagado)), "")
+            campos("recibido") = If(hayPagos, f(recibido), "")
+            campos("cambio") = If(hayPagos, f(Math.Max(0D, recibido - contadoPagado)), "")
 
             ' Counts lines, not quantities.
             campos("piezas") = detalle.Count.ToString("N0", _inv)
