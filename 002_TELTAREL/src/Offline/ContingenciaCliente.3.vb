@@ -103,10 +103,10 @@ Partial Public NotInheritable Class ContingenciaCliente
     Public Shared Function RechazadasRecientes() As Integer
         Try
             If Not OfflineStore.Abierto Then Return 0
-            Dim planta As String =
+            Dim desde As String =
                 DateTime.UtcNow.AddDays(-2).ToString("yyyy-MM-ddTHH:mm:ss.fffZ", _inv)
             Return OfflineStore.Escalar(Of Integer)(
-                "SELECT COUNT(*) FROM cola WHERE estado='RECHAZADA' AND creado>@d", ("@d", planta))
+                "SELECT COUNT(*) FROM cola WHERE estado='RECHAZADA' AND creado>@d", ("@d", desde))
         Catch
             Return 0
         End Try
@@ -201,11 +201,11 @@ Partial Public NotInheritable Class ContingenciaCliente
         Try
             If Not OfflineStore.Abierto OrElse _llave Is Nothing Then Return
             'Como mucho 18 horas hacia atras.
-            Dim planta As String =
+            Dim desde As String =
                 DateTime.UtcNow.AddHours(-18).ToString("yyyy-MM-ddTHH:mm:ss.fffZ", _inv)
             For Each f In OfflineStore.Filas(
                 "SELECT seq FROM cola WHERE tipo='ABRIR' AND estado='RECHAZADA' " &
-                "AND nota LIKE 'Ya existe una caja abierta%' AND creado>@d ORDER BY seq", ("@d", planta))
+                "AND nota LIKE 'Ya existe una caja abierta%' AND creado>@d ORDER BY seq", ("@d", desde))
                 Dim seq As Long = Convert.ToInt64(f(0))
                 Dim marca As String = "autoReintento:" & seq.ToString(_inv)
                 If OfflineStore.LeerValor(marca) = "1" Then Continue For
