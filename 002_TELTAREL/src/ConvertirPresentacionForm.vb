@@ -72,21 +72,21 @@ Partial Public Class ConvertirPresentacionForm
 
     Private Sub CargarAlmacenes()
         Dim dt = ClienteApi.ObtenerCatalogoGenerico("cat_almacenes", True)
-        Dim dac As New DataTable()
-        dac.Columns.Add("id", GetType(Integer))
-        dac.Columns.Add("etiqueta", GetType(String))
+        Dim almacenes As New DataTable()
+        almacenes.Columns.Add("id", GetType(Integer))
+        almacenes.Columns.Add("etiqueta", GetType(String))
         For Each r As DataRow In dt.Rows
-            dac.Rows.Add(Convert.ToInt32(r("id")), r("nombre").ToString() & " (" & r("codigo").ToString() & ")")
+            almacenes.Rows.Add(Convert.ToInt32(r("id")), r("nombre").ToString() & " (" & r("codigo").ToString() & ")")
         Next
         ' Filtering runs on the built table, so the "id" column name must match the one added
         ' above.
-        dac = Sesion.FiltrarAlmacenesPermitidos(dac, "id")
-        cboAlmacen.DataSource = dac
+        almacenes = Sesion.FiltrarAlmacenesPermitidos(almacenes, "id")
+        cboAlmacen.DataSource = almacenes
         cboAlmacen.DisplayMember = "etiqueta"
         cboAlmacen.ValueMember = "id"
         ' If the permission filter leaves no warehouses, nothing is selected and conversions are
         ' blocked.
-        cboAlmacen.SelectedIndex = If(dac.Rows.Count > 0, 0, -1)
+        cboAlmacen.SelectedIndex = If(almacenes.Rows.Count > 0, 0, -1)
     End Sub
 
     Private Sub ConsumidorKeyDown(sender As Object, e As KeyEventArgs)
