@@ -19,11 +19,11 @@ Partial Public Class DocumentoVentaForm
 
         Dim importe = suma("Importe")
         Dim iva = suma("Impuesto")
-        Dim iesp = suma("Impuesto2")
+        Dim ieps = suma("Impuesto2")
         Dim otros = suma("Impuesto3") + suma("Impuesto4") + suma("Impuesto5")
         ' Importe already includes every tax, so the subtotal is what remains after taking them
         ' out. For example, importe 116 with IVA 16 and no other tax gives a subtotal of 100.
-        Dim subtotal = importe - iva - iesp - otros
+        Dim subtotal = importe - iva - ieps - otros
         Dim retencion As FacturacionElectronicaPos.RetencionCapturaDTO = Nothing
         Dim detalleRet As String = ""
         Try
@@ -165,7 +165,7 @@ Partial Public Class DocumentoVentaForm
                 ("Subtotal", subtotal),
                 ("IVA", iva)
             }
-            If iesp <> 0D Then totales.Add(("IEPS", iesp))
+            If ieps <> 0D Then totales.Add(("IEPS", ieps))
             If otros <> 0D Then totales.Add(("Otros impuestos", otros))
             If retencion IsNot Nothing Then totales.Add(("Retenciones", -retencion.Total))
             ' Withholding is subtracted from the full amount. For example, importe 116 with
