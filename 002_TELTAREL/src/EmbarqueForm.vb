@@ -367,10 +367,10 @@ Public Class EmbarqueForm
     End Sub
 
     Private Sub Guardar(sender As Object, e As EventArgs)
-        ' ida is True when the trip goes to an outside carrier (rbTercero). Every later If(ida,
-        ' ...) depends on this meaning.
-        Dim ida As Boolean = rbTercero.Checked
-        If ida Then
+        ' esTercero is True when the trip goes to an outside carrier (rbTercero). Every later
+        ' If(esTercero, ...) depends on this meaning.
+        Dim esTercero As Boolean = rbTercero.Checked
+        If esTercero Then
             If proveedorId = 0 Then
                 MessageBox.Show("Elige el fletero (proveedor) al que se le deriva el viaje.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
@@ -426,12 +426,12 @@ Public Class EmbarqueForm
         End If
         Try
             Dim folio As Integer = ClienteApi.RegistrarEmbarque(
-                Sesion.SucursalPrincipalID, If(ida, 0, CInt(cboVehiculo.SelectedValue)),
-                If(ida, 0, CInt(cboChofer.SelectedValue)), dtpFecha.Value.Date, documentoIds,
+                Sesion.SucursalPrincipalID, If(esTercero, 0, CInt(cboVehiculo.SelectedValue)),
+                If(esTercero, 0, CInt(cboChofer.SelectedValue)), dtpFecha.Value.Date, documentoIds,
                 txtObservaciones.Text.Trim(), Sesion.UsuarioActualID, ubicaciones,
                 If(rbIdaVuelta.Checked, "IDA_VUELTA", "SOLO_IDA"),
-                If(ida, "TERCERO", "PROPIO"), If(ida, CType(proveedorId, Integer?), Nothing),
-                If(ida, ConvertirDecimal(txtCostoFlete.Text), 0D), gastos)
+                If(esTercero, "TERCERO", "PROPIO"), If(esTercero, CType(proveedorId, Integer?), Nothing),
+                If(esTercero, ConvertirDecimal(txtCostoFlete.Text), 0D), gastos)
             MessageBox.Show("Embarque creado (#" & folio & ").", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' The Inicializar calls replace each grid's DataTable with a new empty one, which
             ' clears the lists. ubicaciones is cleared in the same step so that it stays aligned
