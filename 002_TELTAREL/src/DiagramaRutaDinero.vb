@@ -267,19 +267,19 @@ Public Class DiagramaRutaDinero
         Dim porFila = Function(f As Integer) nodos.Where(Function(z) Esp(z) AndAlso filaDe(z.Llave) = f).ToList()
         For f = 0 To repoFila
             Dim fila = porFila(f)
-            Dim suelta As New Dictionary(Of String, Double)()
+            Dim xPromedio As New Dictionary(Of String, Double)()
             For Each n In fila
                 Dim centros = n.Entra.Where(Function(a) xLibre.ContainsKey(a.De)) _
                     .Select(Function(a) CDbl(xLibre(a.De))).ToList()
-                suelta(n.Llave) = If(centros.Count > 0, centros.Average(), 0)
+                xPromedio(n.Llave) = If(centros.Count > 0, centros.Average(), 0)
             Next
             fila = If(f = 0, fila.OrderBy(Function(n) If(n.Destino, "")).ThenBy(Function(n) n.Titulo).ToList(),
-                             fila.OrderBy(Function(n) suelta(n.Llave)).ToList())
+                             fila.OrderBy(Function(n) xPromedio(n.Llave)).ToList())
             Dim x As Integer = M
             For Each n In fila
                 ' Max keeps at least NW + GX (270) between neighbours even when two nodes want the
                 ' same spot.
-                Dim xc As Integer = If(f = 0, x, Math.Max(x, CInt(suelta(n.Llave))))
+                Dim xc As Integer = If(f = 0, x, Math.Max(x, CInt(xPromedio(n.Llave))))
                 xLibre(n.Llave) = xc
                 x = xc + NW + GX
             Next
