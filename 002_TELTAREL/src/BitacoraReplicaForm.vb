@@ -67,19 +67,19 @@ Public Class BitacoraReplicaForm
         ' Case-insensitive substring match over site, operation, status and detail. An empty query
         ' keeps every row.
         Dim q = (If(txtBuscar?.Text, "")).Trim().ToLowerInvariant()
-        Dim basta As New DataTable()
-        basta.Columns.Add("id", GetType(Long))
-        basta.Columns.Add("fecha", GetType(Date))
+        Dim tabla As New DataTable()
+        tabla.Columns.Add("id", GetType(Long))
+        tabla.Columns.Add("fecha", GetType(Date))
         For Each c In New String() {"sitio", "operacion", "estado", "detalle"}
-            basta.Columns.Add(c, GetType(String))
+            tabla.Columns.Add(c, GetType(String))
         Next
-        basta.Columns.Add("registros", GetType(Integer))
+        tabla.Columns.Add("registros", GetType(Integer))
         For Each b In _todos
             If q = "" OrElse (b.SitioCodigo & " " & b.Operacion & " " & b.Estado & " " & b.Detalle).ToLowerInvariant().Contains(q) Then
-                basta.Rows.Add(b.Id, b.Fecha, b.SitioCodigo, b.Operacion, b.Estado, b.Detalle, b.Registros)
+                tabla.Rows.Add(b.Id, b.Fecha, b.SitioCodigo, b.Operacion, b.Estado, b.Detalle, b.Registros)
             End If
         Next
-        grid.DataSource = basta
+        grid.DataSource = tabla
         For Each c In New String() {"id", "registros"}
             ' An empty format shows id and registros with default number formatting.
             If grid.Columns.Contains(c) Then grid.Columns(c).DefaultCellStyle.Format = ""
