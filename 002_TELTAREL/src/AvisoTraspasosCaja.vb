@@ -100,12 +100,12 @@ Public Module AvisoTraspasosCaja
     Private Sub Acomodar()
         If franja Is Nothing OrElse franja.IsDisposed OrElse anfitrion Is Nothing OrElse anfitrion.IsDisposed Then Return
         Dim caja = Duena(anfitrion)
-        Dim monitor = caja.RectangleToScreen(caja.ClientRectangle)
+        Dim area = caja.RectangleToScreen(caja.ClientRectangle)
         ' 70% of the owner's client width, kept between 480 and 1100: 1000 gives 700, 2000 gives
         ' 1100, 600 gives 480.
-        Dim ancho = Math.Max(480, Math.Min(1100, CInt(monitor.Width * 0.7)))
+        Dim ancho = Math.Max(480, Math.Min(1100, CInt(area.Width * 0.7)))
         ' Centered horizontally and 64 pixels below the top of the owner's client area.
-        franja.Bounds = New Rectangle(monitor.Left + (monitor.Width - ancho) \ 2, monitor.Top + 64, ancho, 56)
+        franja.Bounds = New Rectangle(area.Left + (area.Width - ancho) \ 2, area.Top + 64, ancho, 56)
     End Sub
 
     '''Deja solo los avisos que le tocan al usuario.
