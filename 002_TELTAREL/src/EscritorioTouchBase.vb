@@ -120,14 +120,14 @@ Public MustInherit Class EscritorioTouchBase
             Dim fallo As Boolean = False
             Try
                 Dim desde = generacion
-                Dim puedoAhora = Await Task.Run(Function() ClienteApi.EsperarSolicitudesAutorizacion(desde))
+                Dim respuesta = Await Task.Run(Function() ClienteApi.EsperarSolicitudesAutorizacion(desde))
                 ' The await can resume after the form has closed. Touching the controls then would
                 ' fail.
                 If IsDisposed Then Return
-                generacion = puedoAhora.Generacion
+                generacion = respuesta.Generacion
                 ' A Nothing list is treated as empty, which hides the band and clears the seen
                 ' set.
-                PintarAutorizaciones(If(puedoAhora.Pendientes, New List(Of SolicitudPendienteDTO)()))
+                PintarAutorizaciones(If(respuesta.Pendientes, New List(Of SolicitudPendienteDTO)()))
             Catch
                 fallo = True
             End Try
@@ -187,23 +187,23 @@ Public MustInherit Class EscritorioTouchBase
         If consultandoDepositos OrElse IsDisposed Then Return
         consultandoDepositos = True
         Try
-            Dim deponer = Await Task.Run(Function() ClienteApi.ObtenerDepositosPorRecibir())
+            Dim porRecibir = Await Task.Run(Function() ClienteApi.ObtenerDepositosPorRecibir())
             If IsDisposed Then Return
             ' A green notice stays up across ticks, with its old text, until it is tapped or
             ' deposits arrive. Otherwise the next minute's check would hide it before anyone saw
             ' it.
             Dim eraInformativo = avisoEsInformativo AndAlso avisoDeposito.Visible
             avisoEsInformativo = False
-            avisoDeposito.Visible = deponer.Count > 0
+            avisoDeposito.Visible = porRecibir.Count > 0
             avisoDeposito.BackColor = Color.FromArgb(230, 126, 34)
-            If deponer.Count = 0 AndAlso eraInformativo Then
+            If porRecibir.Count = 0 AndAlso eraInformativo Then
                 avisoEsInformativo = True
                 avisoDeposito.Visible = True
                 avisoDeposito.BackColor = Color.FromArgb(39, 174, 96)
             End If
             ' Received deposits are only looked at when nothing is pending, so an orange banner
             ' always wins over a green one.
-            If deponer.Count = 0 Then
+            If porRecibir.Count = 0 Then
                 Dim recibidos = Await Task.Run(Function() ClienteApi.ObtenerDepositosRecibidosHoy())
                 If IsDisposed Then Return
                 Dim nuevos = recibidos.Where(Function(d) Not recibidosVistos.Contains(d.Id)).ToList()
@@ -220,13 +220,13 @@ Public MustInherit Class EscritorioTouchBase
                     avisoDeposito.Text = "Entró solo: " & String.Join(" · ", nuevos.Select(Function(d) d.Empresa & " " & FormatoPos.MonedaConSigno(d.Total) & " a " & d.Repositorio)) & "   —   tocar para ocultar"
                 End If
             End If
-            If deponer.Count > 0 Then
-                Dim empresas = String.Join(", ", deponer.Select(Function(d) d.Empresa).Distinct())
-                avisoDeposito.Text = (If(deponer.Count = 1, "Tienes un depósito por recibir", "Tienes " & deponer.Count & " depósitos por recibir")) & " de " & empresas & ": " & FormatoPos.MonedaConSigno(deponer.Sum(Function(d) d.Total)) & "   —   tocar para recibir"
+            If porRecibir.Count > 0 Then
+                Dim empresas = String.Join(", ", porRecibir.Select(Function(d) d.Empresa).Distinct())
+                avisoDeposito.Text = (If(porRecibir.Count = 1, "Tienes un depósito por recibir", "Tienes " & porRecibir.Count & " depósitos por recibir")) & " de " & empresas & ": " & FormatoPos.MonedaConSigno(porRecibir.Sum(Function(d) d.Total)) & "   —   tocar para recibir"
             End If
             ' Stays Nothing when the tile was not added, so only the band is updated.
             If mosaicoDepositos IsNot Nothing Then
-                mosaicoDepositos.Text = If(deponer.Count > 0, "Por recibir (" & deponer.Count & ")" & ControlChars.Lf & FormatoPos.MonedaConSigno(deponer.Sum(Function(d) d.Total)), "Pendientes de recibir")
+                mosaicoDepositos.Text = If(porRecibir.Count > 0, "Por recibir (" & porRecibir.Count & ")" & ControlChars.Lf & FormatoPos.MonedaConSigno(porRecibir.Sum(Function(d) d.Total)), "Pendientes de recibir")
                 mosaicoDepositos.Invalidate()
             End If
         Catch
