@@ -36,13 +36,13 @@ Public Class BuscarUsoCfdiForm
         Me.StartPosition = FormStartPosition.CenterScreen
         usoInicial = If(usoActual, "").Trim
 
-        Dim seguro = ClienteApi.ObtenerUsosCfdi(clienteId)
+        Dim usos = ClienteApi.ObtenerUsosCfdi(clienteId)
         ' The grid binds a "marca" column by name and does not generate columns, so the column
         ' must exist even when the query does not return it.
-        If Not seguro.Columns.Contains("marca") Then seguro.Columns.Add("marca", GetType(String))
-        For Each r As DataRow In seguro.Rows
+        If Not usos.Columns.Contains("marca") Then usos.Columns.Add("marca", GetType(String))
+        For Each r As DataRow In usos.Rows
             ' A missing del_cliente column or a null value counts as not the customer's.
-            Dim esCliente = seguro.Columns.Contains("del_cliente") AndAlso Not r.IsNull("del_cliente") AndAlso Convert.ToBoolean(r("del_cliente"))
+            Dim esCliente = usos.Columns.Contains("del_cliente") AndAlso Not r.IsNull("del_cliente") AndAlso Convert.ToBoolean(r("del_cliente"))
             r("marca") = If(esCliente, "El del cliente", "")
 
             ' si no viene indicado el uso final entonces usaremos el del cliente
@@ -52,7 +52,7 @@ Public Class BuscarUsoCfdiForm
                 If esCliente Then usoInicial = r("clave").ToString
             End If
         Next
-        vista = New DataView(seguro)
+        vista = New DataView(usos)
         Construir()
         If Not String.IsNullOrWhiteSpace(filtroInicial) Then
             txtFiltro.Text = filtroInicial.Trim
