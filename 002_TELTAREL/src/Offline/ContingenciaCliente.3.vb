@@ -30,7 +30,7 @@ Partial Public NotInheritable Class ContingenciaCliente
         'Sin plantilla aun, generico.
         Dim ancho As Integer = Math.Max(24, Math.Min(64, (CatalogoLocal.Paquete?.Impresora?.Ancho).GetValueOrDefault(42)))
         Dim t As New StringBuilder()
-        Dim centrado = Sub(s As String) t.AppendLine(s)
+        Dim linea = Sub(s As String) t.AppendLine(s)
         Dim fila = Sub(izq As String, der As String)
                        ' There is always at least one space between the two columns. For example,
                        ' width 42 with 30 and 15 characters still gives 1 space.
@@ -39,8 +39,8 @@ Partial Public NotInheritable Class ContingenciaCliente
                    End Sub
         Dim monto = Function(d As Decimal) "$" & d.ToString("#,##0.00", _inv)
         Dim guiones As String = New String("-"c, ancho)
-        centrado("VENTA SIN SERVIDOR")
-        centrado("(comprobante provisional)")
+        linea("VENTA SIN SERVIDOR")
+        linea("(comprobante provisional)")
         t.AppendLine(guiones)
         t.AppendLine("Folio: " & Campo(caja, "Serie").ToString() & "-" & Campo(caja, "Folio").ToString())
         t.AppendLine("Fecha: " & Campo(caja, "FechaOriginal").ToString().Replace("T", " "))
@@ -76,8 +76,8 @@ Partial Public NotInheritable Class ContingenciaCliente
             fila("CAMBIO", monto(recibido - (totalVenta - fiado)))
         End If
         t.AppendLine()
-        centrado("El ticket fiscal se entrega al")
-        centrado("regresar la conexion.")
+        linea("El ticket fiscal se entrega al")
+        linea("regresar la conexion.")
         Return t.ToString()
     End Function
 
