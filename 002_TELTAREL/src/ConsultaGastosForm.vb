@@ -272,10 +272,10 @@ Public Class ConsultaGastosForm
             Return
         End If
         Dim id = Convert.ToInt64(grid.CurrentRow.Cells("id").Value)
-        Dim delaCAja = EsDeCaja(grid.CurrentRow)
+        Dim deLaCaja = EsDeCaja(grid.CurrentRow)
         ' An empty result means it was sent. Any other text is shown as a warning.
         Dim resultado = TicketPos.IntentarImprimir(
-            Function() If(delaCAja, ClienteApi.ConstruirTextoMovimientoCaja(id),
+            Function() If(deLaCaja, ClienteApi.ConstruirTextoMovimientoCaja(id),
                           ClienteApi.ConstruirTextoGasto(id)))
         MessageBox.Show(If(resultado = "", "Enviado a la impresora.", resultado.Trim()), Text,
             MessageBoxButtons.OK, If(resultado = "", MessageBoxIcon.Information, MessageBoxIcon.Warning))
