@@ -98,9 +98,9 @@ Public Class LotesAgricolaForm
 
         y += 70
         ' Pesadas del lote: bruto y tara por renglón. El neto del lote es la suma.
-        Dim ptit As New Label With {.Text = "Pesadas (peso bruto y tara; el neto se calcula)", .AutoSize = True,
+        Dim tituloPesadas As New Label With {.Text = "Pesadas (peso bruto y tara; el neto se calcula)", .AutoSize = True,
             .Left = x1, .Top = y, .Font = New Font("Segoe UI", 9.5F, FontStyle.Bold)}
-        Controls.Add(ptit)
+        Controls.Add(tituloPesadas)
         y += 24
         gridPesadas.SetBounds(x1, y, 700, 200)
         gridPesadas.AllowUserToAddRows = True
