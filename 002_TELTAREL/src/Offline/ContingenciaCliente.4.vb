@@ -94,9 +94,9 @@ Partial Public NotInheritable Class ContingenciaCliente
                 Next
                 ' Bitacora de errores ignorados del lado local, para verlos
                 ' sin pedirle el archivo al cliente.
-                Dim eruta = IO.Path.Combine(carpeta, "errores_offline.txt")
-                If IO.File.Exists(eruta) Then
-                    Dim renglones = IO.File.ReadAllLines(eruta)
+                Dim rutaErrores = IO.Path.Combine(carpeta, "errores_offline.txt")
+                If IO.File.Exists(rutaErrores) Then
+                    Dim renglones = IO.File.ReadAllLines(rutaErrores)
                     ' Keeps the last 150 lines. Max avoids a negative skip when the file is
                     ' shorter.
                     errores = String.Join(vbLf,

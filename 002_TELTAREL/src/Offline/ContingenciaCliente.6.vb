@@ -312,7 +312,7 @@ Partial Public NotInheritable Class ContingenciaCliente
             ' Reading and rewriting the saved shift happen under one lock so two replies cannot
             ' interleave.
             SyncLock _candadoTurno
-                Dim mioValor As JsonObject = LeerTurno()
+                Dim turnoGuardado As JsonObject = LeerTurno()
                 ' Non-empty content means the server has an open shift, and it replaces the saved
                 ' one. Otherwise the saved shift is closed only when it is open, a user came in
                 ' the query, and it belongs to that user. In every other case it is left
@@ -334,10 +334,10 @@ Partial Public NotInheritable Class ContingenciaCliente
                     })
                     ' y la sucursal de la consulta
                     If sucursal > 0 Then OfflineStore.GuardarValor("sucursalId", sucursal.ToString(_inv))
-                ElseIf Not mioValor Is Nothing AndAlso TAbierta(mioValor) AndAlso usuario > 0 AndAlso TLong(mioValor, "usuarioId") = usuario Then
+                ElseIf Not turnoGuardado Is Nothing AndAlso TAbierta(turnoGuardado) AndAlso usuario > 0 AndAlso TLong(turnoGuardado, "usuarioId") = usuario Then
                     ' el servidor ya no tiene turno abierto de este usuario: lo marco cerrado
-                    mioValor("abierta") = False
-                    GuardarTurno(mioValor)
+                    turnoGuardado("abierta") = False
+                    GuardarTurno(turnoGuardado)
                 End If
             End SyncLock
         Catch
