@@ -147,16 +147,16 @@ Partial Module QaRecorrido
             Dim btnVale As Button = CType(tipo.GetField("btnVale", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(gestor), Button)
             Dim btnSaldo As Button = CType(tipo.GetField("btnSaldo", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(gestor), Button)
             Dim btnMedio As Button = CType(tipo.GetField("btnMedio", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(gestor), Button)
-            Dim rub As String = If(esTactil, "tactil", "oficina")
+            Dim modo As String = If(esTactil, "tactil", "oficina")
             ok(btnRegistrar.Visible AndAlso btnRegistrar.Enabled AndAlso
                btnVale.Visible AndAlso btnVale.Enabled,
-               $"[{rub}] Efectivo y Vale a la vista y habilitados ('{btnRegistrar.Text}', '{btnVale.Text}')")
+               $"[{modo}] Efectivo y Vale a la vista y habilitados ('{btnRegistrar.Text}', '{btnVale.Text}')")
             ' Visibility must equal the expectation, so a button that shows up unexpectedly also
             ' fails.
             ok(btnSaldo.Visible = esperarSaldo,
-               $"[{rub}] A su saldo {If(esperarSaldo, "aparece", "no aparece")} ('{btnSaldo.Text}', visible={btnSaldo.Visible})")
+               $"[{modo}] A su saldo {If(esperarSaldo, "aparece", "no aparece")} ('{btnSaldo.Text}', visible={btnSaldo.Visible})")
             ok(btnMedio.Visible = esperarMedio,
-               $"[{rub}] Al mismo medio {If(esperarMedio, "aparece", "no aparece")} ('{btnMedio.Text}', visible={btnMedio.Visible})")
+               $"[{modo}] Al mismo medio {If(esperarMedio, "aparece", "no aparece")} ('{btnMedio.Text}', visible={btnMedio.Visible})")
 
             ' Cada boton visible tiene que caber dentro de la ventana.
             For Each eBoton In {btnRegistrar, btnVale, btnSaldo, btnMedio}.Where(
@@ -165,9 +165,9 @@ Partial Module QaRecorrido
                 ' coordinates; a button only partly clipped fails.
                 Dim ceBoton As Boolean = gestor.ClientRectangle.Contains(
                     gestor.RectangleToClient(eBoton.RectangleToScreen(eBoton.ClientRectangle)))
-                ok(ceBoton, $"[{rub}] el boton '{eBoton.Text}' cabe en la ventana")
+                ok(ceBoton, $"[{modo}] el boton '{eBoton.Text}' cabe en la ventana")
             Next
-            GuardarImagen(gestor, $"devoluciones-{rub}-botones")
+            GuardarImagen(gestor, $"devoluciones-{modo}-botones")
 
             If Not esTactil Then
                 ' En oficina solo se revisan los botones.

@@ -978,17 +978,17 @@ Partial Public Module QaRecorrido
             Try
                 Dim evento = args.Any(Function(a) a.Equals("--proveedor", StringComparison.OrdinalIgnoreCase))
                 Dim entidadId As Integer = CInt(Val(Argumento(args, "--entidad-id", "1")))
-                Dim kilometro As New EstadoCuentaTerceroForm(evento, entidadId)
-                conocidas.Add(kilometro)
-                kilometro.Show()
+                Dim estadoCuenta As New EstadoCuentaTerceroForm(evento, entidadId)
+                conocidas.Add(estadoCuenta)
+                estadoCuenta.Show()
                 Bombear(3000)
                 ' Only the first visible grid is taken as the Historial.
-                Dim historial = TodosLosControles(kilometro).OfType(Of DataGridView)().FirstOrDefault(Function(g) g.Visible)
+                Dim historial = TodosLosControles(estadoCuenta).OfType(Of DataGridView)().FirstOrDefault(Function(g) g.Visible)
                 Dim hayRenglones As Integer = If(historial Is Nothing, 0, historial.Rows.Count)
                 Escribir($"  {If(hayRenglones > 0, "OK   ", "FALLA")} el Historial trae {hayRenglones} renglones")
                 If hayRenglones = 0 Then evaluaciones += 1
-                GuardarPantalla(kilometro, "historial")
-                Dim soloConSaldo = TodosLosControles(kilometro).OfType(Of CheckBox)().FirstOrDefault(Function(c) c.Text.StartsWith("Solo con saldo", StringComparison.OrdinalIgnoreCase))
+                GuardarPantalla(estadoCuenta, "historial")
+                Dim soloConSaldo = TodosLosControles(estadoCuenta).OfType(Of CheckBox)().FirstOrDefault(Function(c) c.Text.StartsWith("Solo con saldo", StringComparison.OrdinalIgnoreCase))
                 If soloConSaldo Is Nothing Then
                     Escribir("  FALLA no hay casilla Solo con saldo")
                     evaluaciones += 1
@@ -999,14 +999,14 @@ Partial Public Module QaRecorrido
                     ' filter.
                     Dim todas As Integer = If(historial Is Nothing, 0, historial.Rows.Count)
                     Escribir($"  OK    con 'Solo con saldo' quedan {todas} renglones (antes {hayRenglones})")
-                    GuardarPantalla(kilometro, "historial-solo-saldo")
+                    GuardarPantalla(estadoCuenta, "historial-solo-saldo")
                 End If
                 ' Reimprimir: sin renglon elegido los botones estan apagados;
                 ' al elegir uno, Imprimir carta se prende y el ticket solo se
                 ' ve si el renglon no es un DOCUMENTO.
                 If historial IsNot Nothing AndAlso historial.Rows.Count > 0 Then
-                    Dim reimprimir = TodosLosControles(kilometro).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "Imprimir carta")
-                    Dim reimprimirTicket = TodosLosControles(kilometro).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "Reimprimir ticket")
+                    Dim reimprimir = TodosLosControles(estadoCuenta).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "Imprimir carta")
+                    Dim reimprimirTicket = TodosLosControles(estadoCuenta).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "Reimprimir ticket")
                     ' Before any row is selected, both print buttons must exist and Imprimir carta
                     ' must be disabled.
                     Dim nombraPapel = reimprimir IsNot Nothing AndAlso reimprimirTicket IsNot Nothing AndAlso Not reimprimir.Enabled
@@ -1021,7 +1021,7 @@ Partial Public Module QaRecorrido
                     Dim eligeBien = reimprimir IsNot Nothing AndAlso reimprimir.Enabled AndAlso reimprimirTicket IsNot Nothing AndAlso reimprimirTicket.Visible = (elegido <> "DOCUMENTO")
                     Escribir($"  {If(eligeBien, "OK   ", "FALLA")} con el renglon {historial.Rows(0).Cells("folio").Value} ({elegido}) Imprimir carta prendido, ticket visible={reimprimirTicket?.Visible}")
                     If Not eligeBien Then evaluaciones += 1
-                    GuardarPantalla(kilometro, "historial-reimprimir")
+                    GuardarPantalla(estadoCuenta, "historial-reimprimir")
                 End If
                 ' El cargo y el cobro (o el pago al proveedor): el boton
                 ' "← Regresar" debe verse sin encimarse con otro control y
@@ -1385,14 +1385,14 @@ Partial Public Module QaRecorrido
             ' The log is flushed for the same reason: the version watch can end the program before
             ' the writer is disposed.
             escritor.Flush()
-            Dim venadito As New Form With {.Text = "QA vigilancia de version", .Width = 400, .Height = 200}
-            venadito.Show()
-            ActualizacionDisponibleForm.VigilarVersion(venadito, 5000)
+            Dim ventanaPrueba As New Form With {.Text = "QA vigilancia de version", .Width = 400, .Height = 200}
+            ventanaPrueba.Show()
+            ActualizacionDisponibleForm.VigilarVersion(ventanaPrueba, 5000)
             Dim cronometro As Stopwatch = Stopwatch.StartNew()
             ' Messages are pumped by hand every 50 ms until six minutes pass or the test window is
             ' disposed. The branch returns 1 whenever it gets past this loop, because it got here
             ' without an update taking over.
-            While cronometro.Elapsed.TotalMinutes < 6 AndAlso Not venadito.IsDisposed
+            While cronometro.Elapsed.TotalMinutes < 6 AndAlso Not ventanaPrueba.IsDisposed
                 Application.DoEvents()
                 Threading.Thread.Sleep(50)
             End While
@@ -1423,16 +1423,16 @@ Partial Public Module QaRecorrido
                 ' the next call throws. The Catch below then logs that exception as an interrupted
                 ' test, not as a failed check.
                 Using qaFormulario As New LoginForm()
-                    Dim horma As Type = GetType(LoginForm)
-                    horma.GetField("_ultimo", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(qaFormulario, New ConfigCliente.UltimoAccesoTerminal With {.Modo = "CAJA", .Usuario = usuario, .Esquema = esquemaQa})
-                    horma.GetField("_servidorNoRespondio", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(qaFormulario, True)
+                    Dim tipoLogin As Type = GetType(LoginForm)
+                    tipoLogin.GetField("_ultimo", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(qaFormulario, New ConfigCliente.UltimoAccesoTerminal With {.Modo = "CAJA", .Usuario = usuario, .Esquema = esquemaQa})
+                    tipoLogin.GetField("_servidorNoRespondio", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(qaFormulario, True)
                     ' Intentar returns an error text, and an empty string means the sign-in
                     ' passed. This first attempt marks the server as not answering and passes no
                     ' company. It therefore has to fall back to the company stored in _ultimo,
                     ' which is esquemaQa.
-                    Dim error1 As String = CStr(horma.GetMethod("Intentar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
+                    Dim error1 As String = CStr(tipoLogin.GetMethod("Intentar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
                         .Invoke(qaFormulario, New Object() {usuario, clave, ""}))
-                    Dim esquema1 As String = CStr(horma.GetField("_esquemaAutenticado", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
+                    Dim esquema1 As String = CStr(tipoLogin.GetField("_esquemaAutenticado", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
                         .GetValue(qaFormulario))
                     Dim pasoSinServidor As Boolean = error1 = "" AndAlso String.Equals(esquema1, esquemaQa, StringComparison.OrdinalIgnoreCase)
                     Escribir($"  {If(pasoSinServidor, "OK    ", "FALLA ")}sin combo de empresas (servidor sin contestar) se entra a la empresa del ultimo acceso ('{esquema1}'{If(error1 = "", "", "; " & error1)})")
@@ -1440,10 +1440,10 @@ Partial Public Module QaRecorrido
                     ' The flag is set back to False before the second attempt. With the flag on,
                     ' that attempt would test the fallback again instead of the company chosen in
                     ' the combo.
-                    horma.GetField("_servidorNoRespondio", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(qaFormulario, False)
-                    Dim error2 As String = CStr(horma.GetMethod("Intentar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
+                    tipoLogin.GetField("_servidorNoRespondio", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(qaFormulario, False)
+                    Dim error2 As String = CStr(tipoLogin.GetMethod("Intentar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
                         .Invoke(qaFormulario, New Object() {usuario, clave, esquemaQa}))
-                    Dim esquema2 As String = CStr(horma.GetField("_esquemaAutenticado", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
+                    Dim esquema2 As String = CStr(tipoLogin.GetField("_esquemaAutenticado", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
                         .GetValue(qaFormulario))
                     Dim pasoConCombo As Boolean = error2 = "" AndAlso String.Equals(esquema2, esquemaQa, StringComparison.OrdinalIgnoreCase)
                     Escribir($"  {If(pasoConCombo, "OK    ", "FALLA ")}con el combo, la empresa elegida se respeta ('{esquema2}')")
