@@ -461,9 +461,9 @@ Public Class SurtirTraspasoForm
         Try
             ' The code passed to the service depends only on the mode: "MS" when sending to any
             ' branch, "EA" for normal filling.
-            Dim dabateoOMS As String = If(permitirOtraSucursal, "MS", "EA")
+            Dim rama As String = If(permitirOtraSucursal, "MS", "EA")
             idMov = ClienteApi.RegistrarSurtidoTraspaso(CInt(cboAlmacen.SelectedValue), CInt(cboSucursal.SelectedValue),
-                Sesion.UsuarioActualID, solicitudSeleccionadaId.Value, lineas, txtObservaciones.Text.Trim(), dabateoOMS)
+                Sesion.UsuarioActualID, solicitudSeleccionadaId.Value, lineas, txtObservaciones.Text.Trim(), rama)
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
