@@ -222,9 +222,9 @@ Public Class RenglonCompraTactilForm
         For Each u In unidades
             ' A typed cost overrides the suggested one on every button, and it is read as the
             ' cost of the unit that gets tapped.
-            Dim eficiente = If(cos.HasValue, cos.Value, u.Sugerido)
-            Dim costoTxt = If(eficiente > 0,
-                              FormatoPos.MonedaConSigno(eficiente) &
+            Dim costoUnidad = If(cos.HasValue, cos.Value, u.Sugerido)
+            Dim costoTxt = If(costoUnidad > 0,
+                              FormatoPos.MonedaConSigno(costoUnidad) &
                                   If(u.Factor = 1D, " / " & baseLbl, " c/u"),
                               "sin costo")
             ' With quantity 2 and factor 12 the caption shows "2 = 24" base units plus the
