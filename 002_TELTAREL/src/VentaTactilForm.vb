@@ -1278,10 +1278,10 @@ Public Class VentaTactilForm
     ''' presentación se estiran por lo que sobre, con un ancho mínimo.
     ''' </summary>
     Private Sub ColocarRenglon(fila As Panel)
-        Dim trio = TryCast(fila.Tag, Control())
+        Dim controles = TryCast(fila.Tag, Control())
         ' Panels without this array in their Tag are left as they are.
-        If trio Is Nothing Then Return
-        Dim lblNombre = trio(0), lblPresentacion = trio(1), lblTotal = trio(2), btnBorrar = trio(3)
+        If controles Is Nothing Then Return
+        Dim lblNombre = controles(0), lblPresentacion = controles(1), lblTotal = controles(2), btnBorrar = controles(3)
         If modoCompactoCaja Then
             ' Quitar a la derecha en la fila de abajo; el total a la derecha en la
             ' de arriba. Nombre y presentación llegan hasta ellos.
