@@ -143,9 +143,9 @@ Public Module SesionUI
         Dim normalizado As String = texto.Normalize(Text.NormalizationForm.FormD)
 
         Dim sb As New Text.StringBuilder()
-        For Each normalas As Char In normalizado
-            If Globalization.CharUnicodeInfo.GetUnicodeCategory(normalas) <> Globalization.UnicodeCategory.NonSpacingMark Then
-                sb.Append(normalas)
+        For Each letra As Char In normalizado
+            If Globalization.CharUnicodeInfo.GetUnicodeCategory(letra) <> Globalization.UnicodeCategory.NonSpacingMark Then
+                sb.Append(letra)
             End If
         Next
 

@@ -116,12 +116,12 @@ Public Class TraspasosCajaForm
         Dim tit As String = "Traspasos"
         Try
             Dim pend As PendientesTraspasoCajaDTO = ClienteApi.ObtenerPendientesTraspasoCaja()
-            Dim pedientes As New List(Of String)
+            Dim pendientes As New List(Of String)
             ' Counts appear in the title only for actions this user can perform. Any failure
             ' fetching counts leaves the plain "Traspasos".
-            If pend.PorEnviar > 0 AndAlso ops.Contains("ENVIAR") Then pedientes.Add(pend.PorEnviar & " por enviar")
-            If pend.PorRecibir > 0 AndAlso ops.Contains("RECIBIR") Then pedientes.Add(pend.PorRecibir & " por recibir")
-            If pedientes.Count > 0 Then tit &= " · " & String.Join(" · ", pedientes)
+            If pend.PorEnviar > 0 AndAlso ops.Contains("ENVIAR") Then pendientes.Add(pend.PorEnviar & " por enviar")
+            If pend.PorRecibir > 0 AndAlso ops.Contains("RECIBIR") Then pendientes.Add(pend.PorRecibir & " por recibir")
+            If pendientes.Count > 0 Then tit &= " · " & String.Join(" · ", pendientes)
         Catch
         End Try
         Return tit
