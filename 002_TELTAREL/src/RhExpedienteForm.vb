@@ -98,13 +98,13 @@ Public Class RhExpedienteForm : Inherits Form
         AddHandler btnBaja.Click, AddressOf DarDeBaja
 
         ' Criterio de archivo, a la vista de quien captura.
-        Dim lblMuto As New Label With {.AutoSize = False, .Left = 16, .Top = 380, .Width = 460, .Height = 76,
+        Dim lblNota As New Label With {.AutoSize = False, .Left = 16, .Top = 380, .Width = 460, .Height = 76,
                                        .ForeColor = Color.DimGray,
                                        .Text = "El archivo se guarda DENTRO de la base, no en una carpeta compartida: una " &
                                                "carpeta la puede borrar justamente la persona de la que uno se protege, y el " &
                                                "respaldo de la base no la cubre." & Environment.NewLine & Environment.NewLine &
                                                "Un documento no se borra: se da de baja con motivo, y la fila se queda con quien lo hizo."}
-        grpCaptura.Controls.Add(lblMuto)
+        grpCaptura.Controls.Add(lblNota)
 
         ' ===== Minutas y actas del MISMO empleado =====
         ' Vive aquí para ver el expediente completo, faltas + minutas. Al elegir
