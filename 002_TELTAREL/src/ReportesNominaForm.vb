@@ -1855,11 +1855,11 @@ Public Class ReportesNominaForm
 
     Private Sub ActualizarConteoGeneral()
         Dim dt As DataTable = TryCast(gridGeneral.DataSource, DataTable)
-        Dim sirven As Integer = If(dt Is Nothing, 0, dt.Rows.Count)
-        Dim texto As String = "Mostrando: " & sirven
+        Dim mostrados As Integer = If(dt Is Nothing, 0, dt.Rows.Count)
+        Dim texto As String = "Mostrando: " & mostrados
         ' "De un total de" appears only when the counts differ. Example: 40 shown out of 55 reads
         ' "Mostrando: 40   De un total de: 55".
-        If totalGeneral <> sirven Then texto &= "   De un total de: " & totalGeneral
+        If totalGeneral <> mostrados Then texto &= "   De un total de: " & totalGeneral
         texto &= If(chkGenBajas.Checked, "   (activos y dados de baja)", "   (sólo activos)")
         texto &= "   ·   Columnas a imprimir: " & lstGenCampos.CheckedItems.Count
         lblGenConteo.Text = texto
