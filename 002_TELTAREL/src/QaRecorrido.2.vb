@@ -29,7 +29,7 @@ Partial Public Module QaRecorrido
         Dim proceso As String = Argumento(args, "--proceso", "vender").ToLowerInvariant()
         ' Val reads only the leading number and yields 0 for text that does not start with
         ' one; CInt then rounds, so "12.7" becomes 13.
-        Dim nPresent As Integer = CInt(Val(Argumento(args, "--articulo", "0")))
+        Dim articuloId As Integer = CInt(Val(Argumento(args, "--articulo", "0")))
         Dim supUsuario As String = Argumento(args, "--sup-usuario", "gerente")
         Dim supClave As String = Argumento(args, "--sup-clave", "gerente")
         Dim montoContado As Decimal = CDec(Val(Argumento(args, "--contado", "0")))
@@ -484,7 +484,7 @@ Partial Public Module QaRecorrido
                                                ' Its Seleccionar button takes the current row (SelectedArticuloId) and
                                                ' closes with OK; with no row the search is closed. The purchase takes --articulo's row.
                                                Dim rejA = CampoQa(Of DataGridView)(frm, "grid")
-                                               Dim filaA = rejA.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) proceso = "compra" AndAlso CInt(r.Cells("id").Value) = nPresent)
+                                               Dim filaA = rejA.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) proceso = "compra" AndAlso CInt(r.Cells("id").Value) = articuloId)
                                                If filaA IsNot Nothing Then rejA.CurrentCell = filaA.Cells("codigo")
                                                aceptarConSuBoton(frm, False)
                                            End If
@@ -743,7 +743,7 @@ Partial Public Module QaRecorrido
                         CampoQa(Of DataTable)(venta, "detalle").Rows.Clear()
                         dormir(800)
                         invocar(venta, "AgregarArticuloConUnidad",
-                                New Object() {nPresent, If(proceso = "kit", Decimal.One, 40D), Nothing, Decimal.One})
+                                New Object() {articuloId, If(proceso = "kit", Decimal.One, 40D), Nothing, Decimal.One})
                         dormir(2500)
                         marcar(Caja, If(proceso = "kit", "kit-carrito", "venta-40"))
                         ' Success is judged by today's ticket count growing, so a run that
@@ -803,17 +803,17 @@ Partial Public Module QaRecorrido
                 pasoCaja("con la caja lista")
                 ' Selecting the item shows its unit row for the screenshot; the selection is
                 ' cleared before adding so the add starts from a clean state.
-                invocar(venta, "SeleccionarArticulo", New Object() {nPresent})
+                invocar(venta, "SeleccionarArticulo", New Object() {articuloId})
                 dormir(1500)
                 marcar(Caja, "venta-captura")
                 pasoCaja("con el articulo elegido (fila de unidades a la vista)")
                 invocar(venta, "LimpiarSeleccionArticulo", Array.Empty(Of Object)())
                 dormir(600)
                 ' Two single-unit adds leave two units in the cart before charging.
-                invocar(venta, "AgregarArticuloConUnidad", New Object() {nPresent, Decimal.One, Nothing, Decimal.One})
+                invocar(venta, "AgregarArticuloConUnidad", New Object() {articuloId, Decimal.One, Nothing, Decimal.One})
                 dormir(1500)
                 marcar(Caja, "venta-uno")
-                invocar(venta, "AgregarArticuloConUnidad", New Object() {nPresent, Decimal.One, Nothing, Decimal.One})
+                invocar(venta, "AgregarArticuloConUnidad", New Object() {articuloId, Decimal.One, Nothing, Decimal.One})
                 dormir(1500)
                 marcar(Caja, "venta-carrito")
                 pasoCaja("con el carrito lleno")
@@ -1002,7 +1002,7 @@ Partial Public Module QaRecorrido
                 Next
                 dormir(1500)
                 marcar(Caja, "credito-cliente")
-                invocar(venta, "AgregarArticuloConUnidad", New Object() {nPresent, 2D, Nothing, Decimal.One})
+                invocar(venta, "AgregarArticuloConUnidad", New Object() {articuloId, 2D, Nothing, Decimal.One})
                 dormir(1500)
                 marcar(Caja, "venta-carrito")
                 Dim ticketsAntesCredito = ClienteApi.BuscarTicketsPorFecha(0, Date.Today, Date.Today, "").Rows.Count
@@ -1027,9 +1027,9 @@ Partial Public Module QaRecorrido
                 Dim franja As FranjaTickets = CampoQa(Of FranjaTickets)(venta, "franjaTickets")
                 CampoQa(Of DataTable)(venta, "detalle").Rows.Clear()
                 dormir(800)
-                invocar(venta, "AgregarArticuloConUnidad", New Object() {nPresent, 1D, Nothing, Decimal.One})
+                invocar(venta, "AgregarArticuloConUnidad", New Object() {articuloId, 1D, Nothing, Decimal.One})
                 dormir(1200)
-                invocar(venta, "AgregarArticuloConUnidad", New Object() {nPresent, 1D, Nothing, Decimal.One})
+                invocar(venta, "AgregarArticuloConUnidad", New Object() {articuloId, 1D, Nothing, Decimal.One})
                 dormir(1500)
                 marcar(Caja, "espera-cliente1")
                 ' The saved ticket must add a button to the strip, so the button count is
@@ -1042,7 +1042,7 @@ Partial Public Module QaRecorrido
                 marcar(Caja, "espera-guardado")
                 ' Three units make the second customer's cart differ from the saved ticket of
                 ' two.
-                invocar(venta, "AgregarArticuloConUnidad", New Object() {nPresent, 3D, Nothing, Decimal.One})
+                invocar(venta, "AgregarArticuloConUnidad", New Object() {articuloId, 3D, Nothing, Decimal.One})
                 dormir(1500)
                 marcar(Caja, "espera-cliente2")
                 nCaja(BotonesDentro(franja).Count > botonesAntes,
