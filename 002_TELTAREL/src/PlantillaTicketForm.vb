@@ -237,7 +237,7 @@ Public Class PlantillaTicketForm
     End Sub
 
     Private Sub Cargar()
-        Dim planes = ClienteApi.ObtenerPlantillasTicket()
+        Dim plantillas = ClienteApi.ObtenerPlantillasTicket()
         Dim tabla As New DataTable
         tabla.Columns.Add("id", GetType(Integer))
         tabla.Columns.Add("codigo", GetType(String))
@@ -253,7 +253,7 @@ Public Class PlantillaTicketForm
         tabla.Columns.Add("cursiva", GetType(Boolean))
         tabla.Columns.Add("modulo", GetType(String))
         tabla.Columns.Add("ordenmod", GetType(Integer))
-        For Each p In planes
+        For Each p In plantillas
             ' Defaults for missing data: a blank font becomes Consolas, a size of zero or less
             ' becomes 9 pt, and a blank module becomes "Otros".
             tabla.Rows.Add(p.Id, p.Codigo, p.Nombre, p.Ancho, p.Negrita, p.EscalaLetra, p.Cuerpo,
