@@ -86,14 +86,14 @@ Partial Public Module QaRecorrido
             End Sub
 
         ' 1. LA CONSULTA DE COTIZACIONES: se abre como vendedor.
-        Dim cerrada As New ConsultaVentasForm("VN0101")
-        conocidas.Add(cerrada)
-        cerrada.Show()
+        Dim cotizaciones As New ConsultaVentasForm("VN0101")
+        conocidas.Add(cotizaciones)
+        cotizaciones.Show()
         Bombear(2500)
-        revisar(BotonesDentro(cerrada).Any(Function(b) b.Text = "Modificar" AndAlso b.Visible),
+        revisar(BotonesDentro(cotizaciones).Any(Function(b) b.Text = "Modificar" AndAlso b.Visible),
                 "Consulta de cotizaciones: boton Modificar")
-        capturar(cerrada, "01_consulta_cotizaciones")
-        cerrar(cerrada)
+        capturar(cotizaciones, "01_consulta_cotizaciones")
+        cerrar(cotizaciones)
 
         ' 2. EL PEDIDO: la consulta se abre como el comprador.
         Dim compras As New ConsultaComprasForm("CN0101")
