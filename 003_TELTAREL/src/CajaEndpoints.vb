@@ -514,8 +514,8 @@ Public Module CajaEndpoints
         'Recordatorio de retiro de efectivo segun el tope de la caja. Excede = supera el monto; Restrictivo = ademas bloquea.
         app.MapGet("/api/caja/evaluar-recordatorio-retiro",
             Function(cajaId As Integer?, cajaSesionId As Long) As IResult
-                Dim invocacion = CajaPos.EvaluarRecordatorioRetiro(cajaId, cajaSesionId)
-                Return Results.Ok(New RecordatorioRetiroDTO With {.Excede = invocacion.Item1, .Restrictivo = invocacion.Item2, .Mensaje = invocacion.Item3})
+                Dim recordatorio = CajaPos.EvaluarRecordatorioRetiro(cajaId, cajaSesionId)
+                Return Results.Ok(New RecordatorioRetiroDTO With {.Excede = recordatorio.Item1, .Restrictivo = recordatorio.Item2, .Mensaje = recordatorio.Item3})
             End Function)
 
         'Cajas de la sucursal con sus banderas.
