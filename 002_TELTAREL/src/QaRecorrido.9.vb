@@ -100,7 +100,7 @@ Partial Public Module QaRecorrido
                                    End Try
                                    ventana.Close()
                                End Sub
-        CorrridaConResumen(fallas)
+        CorridaConResumen(fallas)
         Return fallas
     End Function
 
@@ -155,7 +155,7 @@ Partial Public Module QaRecorrido
                                    End Try
                                    ventana.Close()
                                End Sub
-        CorrridaConResumen(fallas)
+        CorridaConResumen(fallas)
         Return fallas
     End Function
 
@@ -191,7 +191,7 @@ Partial Public Module QaRecorrido
                    New String() {"Este corte CORTA"})
         avisoCorte(New ResumenDeCorteForm(), "aviso-vuelto-en-caja",
                    New String() {"El corte DEJA", "El corte CORTA"})
-        CorrridaConResumen(fallas)
+        CorridaConResumen(fallas)
         Return fallas
     End Function
 

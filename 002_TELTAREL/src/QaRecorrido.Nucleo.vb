@@ -346,7 +346,7 @@ Partial Public Module QaRecorrido
 
     ''' <summary>El ultimo articulo que se cobro en la caja (CajearSi): los dialogos de precios son los suyos.</summary>
     Private articuloEnCaja As Integer
-    ''' <summary>La ventana de prueba que NuevoFormularioPruebas prepara y CorrridaConResumen corre.</summary>
+    ''' <summary>La ventana de prueba que NuevoFormularioPruebas prepara y CorridaConResumen corre.</summary>
     Private ventanaDePrueba As Form
 
     Private Function VentaAbiertaEnCaja() As Form
@@ -468,7 +468,7 @@ Partial Public Module QaRecorrido
         Return $"{nombre} ({Sesion.Actual?.NombreUsuarioActual})"
     End Function
 
-    ''' <summary>Una ventana vacia a nombre de quien prueba; CorrridaConResumen la abre.</summary>
+    ''' <summary>Una ventana vacia a nombre de quien prueba; CorridaConResumen la abre.</summary>
     Private Function NuevoFormularioPruebas(titulo As String, usuario As String) As Form
         ventanaDePrueba = New Form With {.Text = $"{titulo} - {usuario}", .Width = 1300, .Height = 700, .StartPosition = FormStartPosition.CenterScreen}
         conocidas.Add(ventanaDePrueba)
@@ -476,7 +476,7 @@ Partial Public Module QaRecorrido
     End Function
 
     ''' <summary>Corre la ventana de prueba preparada (hasta que la prueba la cierra) y escribe el resumen.</summary>
-    Private Sub CorrridaConResumen(ByRef fallas As Integer)
+    Private Sub CorridaConResumen(ByRef fallas As Integer)
         If ventanaDePrueba IsNot Nothing Then
             Dim ventana = ventanaDePrueba
             ventanaDePrueba = Nothing
