@@ -513,7 +513,7 @@ Partial Public Class PrincipalForm
         Item(menuLogistica, "Puntos de revisión", "logPuntosRevision", AddressOf PuntosDeRevision, "")
         Item(menuLogistica, "Check-in de vehículo", "logCheckIn", AddressOf CheckInDeVehiculo, "")
         Item(menuLogistica, "Orden de taller", "logOrdenTaller", Sub() OrdenTallerToolStripButton_Click(Me, EventArgs.Empty), "")
-        Item(menuLogistica, "Consulta de órdenes de taller", "logOrdenTaller", Sub() ConsultaOrdeneTaller(), "")
+        Item(menuLogistica, "Consulta de órdenes de taller", "logOrdenTaller", Sub() ConsultaOrdenesTaller(), "")
         Item(menuLogistica, "Pedir refacciones a proveedor", "logTallerPedido", Sub() PedirRefaccionesToolStripButton_Click(Me, EventArgs.Empty), "")
         Item(menuLogistica, "Talleres externos", "logTalleresExternos", Sub() AbrirTalleresExternos(), "")
         Item(menuLogistica, "Estados de orden de taller", "logEstatusOrdenTaller", Sub() AbrirEstatusOrdenTaller(), "")

@@ -463,7 +463,7 @@ Partial Public Class PrincipalForm
     Private Sub AbrirControlCancelacionesPOS()
         SesionUI.AbrirFormularioConPermiso("posHistorialCancelaciones", New HistorialCancelacionesForm(), Me)
     End Sub
-    Private Sub CapturarAccesoPrecioSugeridoesClick(sender As Object, e As EventArgs)
+    Private Sub CapturarAccesoPreciosSugeridosClick(sender As Object, e As EventArgs)
         AbrirPreciosSugeridos()
     End Sub
     End Class

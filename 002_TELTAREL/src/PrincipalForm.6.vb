@@ -614,15 +614,15 @@ Partial Public Class PrincipalForm
 
     Private Sub OrdenTallerAlta()
         ' logOrdenTaller gates both creating work orders here and consulting them in
-        ' ConsultaOrdeneTaller, so one key controls both screens.
+        ' ConsultaOrdenesTaller, so one key controls both screens.
         SesionUI.AbrirFormularioConPermiso("logOrdenTaller", New OrdenTallerForm(), Me)
     End Sub
 
     Private Sub ToolStripMenuItemLogOT3_Click(sender As Object, e As EventArgs)
-        ConsultaOrdeneTaller()
+        ConsultaOrdenesTaller()
     End Sub
 
-    Private Sub ConsultaOrdeneTaller()
+    Private Sub ConsultaOrdenesTaller()
         ' This uses the same key as OrdenTallerAlta, so anyone allowed to consult orders is also
         ' allowed to create them.
         SesionUI.AbrirFormularioConPermiso("logOrdenTaller", New ConsultaOrdenesTallerForm(), Me)

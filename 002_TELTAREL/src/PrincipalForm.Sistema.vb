@@ -76,7 +76,7 @@ Partial Public Class PrincipalForm
         If IsDisposed OrElse ordenes Is Nothing OrElse ordenes.Rows.Count = 0 Then Return
         Dim aviso As New ToolStripStatusLabel(ordenes.Rows.Count & " visita(s) a taller esta semana") With {
             .IsLink = True, .ToolTipText = "Abrir la consulta de ordenes de taller"}
-        AddHandler aviso.Click, Sub() ConsultaOrdeneTaller()
+        AddHandler aviso.Click, Sub() ConsultaOrdenesTaller()
         barraEstado.Items.Insert(0, aviso)
     End Sub
 
