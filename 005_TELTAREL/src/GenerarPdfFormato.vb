@@ -1422,15 +1422,15 @@ Public Module GenerarPdfFormato
                 If img.Width <= maximo AndAlso img.Height <= maximo Then Return bytes
                 ' For example, 2400×1600 with maximo 600 scales by 0.25 to 600×400.
                 Dim escala = Math.Min(maximo / img.Width, maximo / img.Height)
-                Using acha As New System.Drawing.Bitmap(Math.Max(1, CInt(img.Width * escala)), Math.Max(1, CInt(img.Height * escala)))
-                    Using gf = System.Drawing.Graphics.FromImage(acha)
+                Using reducida As New System.Drawing.Bitmap(Math.Max(1, CInt(img.Width * escala)), Math.Max(1, CInt(img.Height * escala)))
+                    Using gf = System.Drawing.Graphics.FromImage(reducida)
                         ' The white fill flattens transparency before the JPEG encode.
                         gf.Clear(System.Drawing.Color.White)
                         gf.InterpolationMode = InterpolationMode.HighQualityBicubic
-                        gf.DrawImage(img, 0, 0, acha.Width, acha.Height)
+                        gf.DrawImage(img, 0, 0, reducida.Width, reducida.Height)
                     End Using
                     Using out As New MemoryStream()
-                        acha.Save(out, ImageFormat.Jpeg)
+                        reducida.Save(out, ImageFormat.Jpeg)
                         Return out.ToArray()
                     End Using
                 End Using
