@@ -46,7 +46,7 @@ Partial Public NotInheritable Class CartaPortePos
             ' overwrites with its non-null values, while an older one only fills nulls. For
             ' example, with stored anio 2019 and last use on the 10th, a carta from the 5th
             ' carrying 2020 keeps 2019. If anio were null, 2020 would be stored.
-            Dim etfAnioVeh = Function(col As String) col & " = CASE WHEN " & condPeso &
+            Dim asignarVeh = Function(col As String) col & " = CASE WHEN " & condPeso &
                 " THEN COALESCE(EXCLUDED." & col & ", log_vehiculos." & col & ")" &
                 " ELSE COALESCE(log_vehiculos." & col & ", EXCLUDED." & col & ") END"
             ' numero_economico is only filled when empty and never replaced. peso_bruto_vehicular
@@ -60,12 +60,12 @@ Partial Public NotInheritable Class CartaPortePos
                 "ON CONFLICT (placa) DO UPDATE SET " &
                 "numero_economico = COALESCE(log_vehiculos.numero_economico," &
                 " EXCLUDED.numero_economico), " &
-                etfAnioVeh("anio") & ", " & etfAnioVeh("aseguradora") & ", " &
-                etfAnioVeh("numero_poliza") & ", " &
-                etfAnioVeh("config_vehicular_clave") & ", " &
-                etfAnioVeh("permiso_sct_tipo") & ", " &
-                etfAnioVeh("permiso_sct_numero") & ", " &
-                etfAnioVeh("remolque_id") & ", " &
+                asignarVeh("anio") & ", " & asignarVeh("aseguradora") & ", " &
+                asignarVeh("numero_poliza") & ", " &
+                asignarVeh("config_vehicular_clave") & ", " &
+                asignarVeh("permiso_sct_tipo") & ", " &
+                asignarVeh("permiso_sct_numero") & ", " &
+                asignarVeh("remolque_id") & ", " &
                 "peso_bruto_vehicular = CASE WHEN " & condPeso &
                 " AND EXCLUDED.peso_bruto_vehicular > 0 THEN " &
                 "EXCLUDED.peso_bruto_vehicular ELSE log_vehiculos.peso_bruto_vehicular END," &
@@ -126,7 +126,7 @@ Partial Public NotInheritable Class CartaPortePos
         ' (rfc, codigo_postal).
         For Each ub In cp.Ubicaciones.Where(Function(x) x.Rfc <> "" AndAlso x.CodigoPostal <> "")
             Dim condUb = "(log_ubicaciones_cp.ultimo_uso IS NULL OR log_ubicaciones_cp.ultimo_uso <= EXCLUDED.ultimo_uso)"
-            Dim etfAnioUb = Function(col As String) col & " = CASE WHEN " & condUb &
+            Dim asignarUb = Function(col As String) col & " = CASE WHEN " & condUb &
                 " THEN COALESCE(EXCLUDED." & col & ", log_ubicaciones_cp." & col & ")" &
                 " ELSE COALESCE(log_ubicaciones_cp." & col & ", EXCLUDED." & col & ") END"
             ' On conflict, nombre is replaced outright by a newer carta, not coalesced. usos grows
@@ -136,9 +136,9 @@ Partial Public NotInheritable Class CartaPortePos
                 "numero_exterior, usos, ultimo_uso, updated_at) VALUES " &
                 "(@r, @n, @cp, @e, @m, @l, @co, @ca, @ne, 1, @f, CURRENT_TIMESTAMP) " &
                 "ON CONFLICT (rfc, codigo_postal) DO UPDATE SET " &
-                etfAnioUb("estado") & ", " & etfAnioUb("municipio") & ", " &
-                etfAnioUb("localidad") & ", " & etfAnioUb("colonia") & ", " &
-                etfAnioUb("calle") & ", " & etfAnioUb("numero_exterior") & ", " &
+                asignarUb("estado") & ", " & asignarUb("municipio") & ", " &
+                asignarUb("localidad") & ", " & asignarUb("colonia") & ", " &
+                asignarUb("calle") & ", " & asignarUb("numero_exterior") & ", " &
                 "nombre = CASE WHEN " & condUb & " THEN EXCLUDED.nombre " &
                 "ELSE log_ubicaciones_cp.nombre END, " &
                 "usos = log_ubicaciones_cp.usos + 1, " &
