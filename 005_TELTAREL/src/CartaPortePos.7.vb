@@ -202,10 +202,10 @@ Partial Public NotInheritable Class CartaPortePos
         Dim foto = CartaPorteOrigen.Actual.FotoRemisiones(nuevas)
         ' Any requested pair missing from the snapshot is rejected, and all of them are named in
         ' the message.
-        Dim rotas = nuevas.Where(Function(p) Not foto.Any(Function(f) f.Item1 = p.Item1 AndAlso f.Item2 = p.Item2)).ToList()
-        If rotas.Count > 0 _
+        Dim rechazadas = nuevas.Where(Function(p) Not foto.Any(Function(f) f.Item1 = p.Item1 AndAlso f.Item2 = p.Item2)).ToList()
+        If rechazadas.Count > 0 _
             Then Throw New InvalidOperationException($"Estas remisiones no existen en {CartaPorteOrigen.Actual.Nombre} o estan canceladas: " &
-                                                     String.Join(", ", rotas.Select(Function(p) p.Item1 & "-" & p.Item2)) & ".")
+                                                     String.Join(", ", rechazadas.Select(Function(p) p.Item1 & "-" & p.Item2)) & ".")
         Dim embarque = 0
         ' A non-numeric suffix leaves embarque at 0, so the delivery notes are not linked to any
         ' shipment.
