@@ -334,11 +334,11 @@ If(actualizar,
         Dim vigentes = RenglonesAlla(cn, tx, con.Value.Esquema, con.Value.DocumentoId)
 
         ' Renglon original (en el documento propio) de cada articulo.
-        Dim propioACasa As New Dictionary(Of Integer, Integer)
+        Dim renglonPropio As New Dictionary(Of Integer, Integer)
         Using cmd As New NpgsqlCommand("SELECT articulo_id, MIN(renglon) FROM ven_documentos_detalle WHERE documento_id=@o GROUP BY articulo_id", cn, tx)
             cmd.Parameters.AddWithValue("@o", originalId)
             Using dr = cmd.ExecuteReader()
-                While dr.Read() : propioACasa(dr.GetInt32(0)) = dr.GetInt32(1) : End While
+                While dr.Read() : renglonPropio(dr.GetInt32(0)) = dr.GetInt32(1) : End While
             End Using
         End Using
 
@@ -357,8 +357,8 @@ If(actualizar,
                     If idx < 0 Then idx = vigentes.FindIndex(Function(x) x.Codigo = codigo)
                     ' The positional try assumes renglon numbering starts at 1. Indexes past the
                     ' end are refused.
-                    If idx < 0 AndAlso propioACasa.ContainsKey(dr.GetInt32(3)) AndAlso propioACasa(dr.GetInt32(3)) - 1 < vigentes.Count Then
-                        idx = propioACasa(dr.GetInt32(3)) - 1
+                    If idx < 0 AndAlso renglonPropio.ContainsKey(dr.GetInt32(3)) AndAlso renglonPropio(dr.GetInt32(3)) - 1 < vigentes.Count Then
+                        idx = renglonPropio(dr.GetInt32(3)) - 1
                     End If
                     If idx < 0 Then
                         Throw New InvalidOperationException("No se puede devolver a la otra empresa: '" & dr.GetString(1) & "' (" & codigo & ") no esta en su documento.")
