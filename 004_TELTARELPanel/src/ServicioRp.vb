@@ -212,9 +212,9 @@ Public Module ServicioRp
 
         ' 3) Primera vez, sin servicio y sin eleccion guardada: la convencion de
         '    escritorio, donde la version actual vive como Server\TELTAREL.Server.exe.
-        Dim plegado = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "Server", "TELTAREL.Server.exe"))
+        Dim rutaEscritorio = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "Server", "TELTAREL.Server.exe"))
         ' With the Panel in C:\App\Panel\, this looks for C:\App\Server\TELTAREL.Server.exe.
-        If File.Exists(plegado) Then Return plegado
+        If File.Exists(rutaEscritorio) Then Return rutaEscritorio
 
         ' 4) Sin nada: la ruta del instalador.
         Return "C:\TELTAREL-Agricola\Server\TELTAREL.Server.exe"
