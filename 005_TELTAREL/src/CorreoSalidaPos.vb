@@ -1026,15 +1026,15 @@ ALTER TABLE sis_correo_salida ADD COLUMN IF NOT EXISTS enviar_al_timbrar boolean
             Catch
             End Try
             ' Both values travel together joined by "|" and are split back here.
-            Dim sustitoFolio As String = If(sustituye = "", "", sustituye.Split("|"c)(0))
-            Dim sustitoUuid As String = If(sustituye = "", "", sustituye.Split("|"c)(1))
+            Dim folioSustituida As String = If(sustituye = "", "", sustituye.Split("|"c)(0))
+            Dim uuidSustituida As String = If(sustituye = "", "", sustituye.Split("|"c)(1))
             Dim asunto = If(String.IsNullOrWhiteSpace(req.Asunto),
-                "Carta porte " & folio & " de " & emisor & If(sustituye <> "", " (sustituye a la " & sustitoFolio & ")", ""),
+                "Carta porte " & folio & " de " & emisor & If(sustituye <> "", " (sustituye a la " & folioSustituida & ")", ""),
                 req.Asunto.Trim())
             Dim mensaje = If(String.IsNullOrWhiteSpace(req.Mensaje),
                 "Adjuntamos la carta porte " & folio & " (UUID " & uuid & ")." &
                 If(sustituye <> "",
-                   vbLf & vbLf & "Esta carta porte SUSTITUYE a la " & sustitoFolio & " (UUID " & sustitoUuid &
+                   vbLf & vbLf & "Esta carta porte SUSTITUYE a la " & folioSustituida & " (UUID " & uuidSustituida &
                    "), que se cancelo ante el SAT por un error en sus impuestos. Por favor descarten la anterior y " &
                    "conserven esta.", "") &
                 vbLf & vbLf & emisor, req.Mensaje)
