@@ -510,8 +510,8 @@ Partial Public Module FacturacionElectronicaPos
                         Dim impuestosRenglones As Decimal = Math.Abs(renglones.Where(Function(x) x.ObjetoImpuesto = "02").Sum(Function(x) x.Impuestos.Where(Function(i) Not String.Equals(i.Item5, "Exento", StringComparison.OrdinalIgnoreCase)).Sum(Function(i) Math.Round(i.Item3, 2, MidpointRounding.AwayFromZero))))
                         ' For example, 3 lines give max(0.10, 0.03) = 0.10, and 25 lines give
                         ' 0.25.
-                        Dim toleraciaPorRenglon As Decimal = Math.Max(0.1D, 0.01D * renglones.Count)
-                        If Math.Abs(impuestoTotalDoc - impuestosRenglones) > toleraciaPorRenglon Then
+                        Dim toleranciaPorRenglon As Decimal = Math.Max(0.1D, 0.01D * renglones.Count)
+                        If Math.Abs(impuestoTotalDoc - impuestosRenglones) > toleranciaPorRenglon Then
                             Throw New InvalidOperationException($"No se timbra: el documento dice {impuestoTotalDoc:N2} de impuestos y sus renglones suman {impuestosRenglones:N2}. La factura saldria con impuestos distintos a lo cobrado" & If(impuestosRenglones = 0, " (los renglones no traen su IVA/IEPS; si vino de Kepler, el importador se los pone en su siguiente vuelta)", "") & ".")
                         End If
                     End If
