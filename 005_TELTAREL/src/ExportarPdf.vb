@@ -59,24 +59,24 @@ Public Module ExportarPdf
         ' A column counts as short when it is at most 25% above an even share. For example, util
         ' 720 over 8 columns gives 112.5.
         Dim umbral = util / n * 1.25
-        Dim cadenas = Enumerable.Range(0, n).Where(Function(i) sanos(i) <= umbral).ToList()
+        Dim cortas = Enumerable.Range(0, n).Where(Function(i) sanos(i) <= umbral).ToList()
         ' Si las columnas cortas ocupan la mayor parte del ancho útil, no se
         ' reservan: todas las columnas se reparten proporcionalmente.
-        If cadenas.Sum(Function(i) sanos(i)) > util * 0.7 Then cadenas.Clear()
-        Dim fijas = Enumerable.Range(0, n).Where(Function(i) Not cadenas.Contains(i)).ToList()
+        If cortas.Sum(Function(i) sanos(i)) > util * 0.7 Then cortas.Clear()
+        Dim largas = Enumerable.Range(0, n).Where(Function(i) Not cortas.Contains(i)).ToList()
 
         ' Las cortas conservan su ancho natural y las demás reparten lo que sobra.
         Dim restante = util
-        For Each i In cadenas
+        For Each i In cortas
             resultado(i) = sanos(i)
             restante -= sanos(i)
         Next
 
-        Dim sumFijas = fijas.Sum(Function(i) sanos(i))
-        For Each i In fijas
+        Dim sumaLargas = largas.Sum(Function(i) sanos(i))
+        For Each i In largas
             ' Long columns split what is left in proportion. For example, 400 pt left over widths
             ' 300 and 500 gives 150 and 250.
-            resultado(i) = restante * sanos(i) / sumFijas
+            resultado(i) = restante * sanos(i) / sumaLargas
         Next
         Return resultado
     End Function
