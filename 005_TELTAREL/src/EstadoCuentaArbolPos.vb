@@ -194,15 +194,15 @@ Public Module EstadoCuentaArbolPos
         ' True if the document or any descendant matches, which keeps the ancestors of a match.
         ' camino holds only the current path, not every visited node, so a document shared by
         ' several parents is checked under each of them.
-        Dim caesEnArbol As Func(Of Doc, Hijo, HashSet(Of Long), Boolean) = Nothing
-        caesEnArbol = Function(d, h, camino)
+        Dim hayEnLaRama As Func(Of Doc, Hijo, HashSet(Of Long), Boolean) = Nothing
+        hayEnLaRama = Function(d, h, camino)
                           If coincideConsulta(d, h) Then Return True
                           ' A document already on the path means a cycle, and that branch stops
                           ' there.
                           If Not camino.Add(d.Id) Then Return False
                           Try
                               For Each hh In d.Hijos
-                                  If caesEnArbol(hh.Doc, hh, camino) Then Return True
+                                  If hayEnLaRama(hh.Doc, hh, camino) Then Return True
                               Next
                           Finally
                               camino.Remove(d.Id)
@@ -252,7 +252,7 @@ Public Module EstadoCuentaArbolPos
                                  ' During a search, only children whose subtree matches are shown.
                                  ' Otherwise every child is shown, because the date and balance
                                  ' filters apply to roots only.
-                                 If Not filtrarTexto OrElse caesEnArbol(hh.Doc, hh, New HashSet(Of Long)(camino)) Then
+                                 If Not filtrarTexto OrElse hayEnLaRama(hh.Doc, hh, New HashSet(Of Long)(camino)) Then
                                      pintar(hh.Doc, hh, d.Id, nodo, nivel + 1, camino)
                                  End If
                              Next
@@ -271,7 +271,7 @@ Public Module EstadoCuentaArbolPos
             ' Only the dates are compared, so hasta includes the whole day.
             If desde.HasValue AndAlso d.Fecha.Date < desde.Value.Date Then Continue For
             If hasta.HasValue AndAlso d.Fecha.Date > hasta.Value.Date Then Continue For
-            If filtrarTexto AndAlso Not caesEnArbol(d, Nothing, New HashSet(Of Long)) Then Continue For
+            If filtrarTexto AndAlso Not hayEnLaRama(d, Nothing, New HashSet(Of Long)) Then Continue For
             ' The cap is checked after the filters, so it counts only roots that are actually
             ' shown.
             If totalRaices >= TopeRaices Then Exit For
