@@ -150,10 +150,10 @@ Public Module CuadreExistenciasAbaPos
                 For Each ex In actual
                     ' Stock rows whose article is not in this company's catalog have no code here
                     ' and are skipped. Articles the photo carries were already handled above.
-                    Dim codPerenne = If(porIdActual.ContainsKey(ex.Key), porIdActual(ex.Key), Nothing)
-                    If codPerenne Is Nothing OrElse fotoAlm.ContainsKey(codPerenne) Then Continue For
+                    Dim codActual = If(porIdActual.ContainsKey(ex.Key), porIdActual(ex.Key), Nothing)
+                    If codActual Is Nothing OrElse fotoAlm.ContainsKey(codActual) Then Continue For
                     If Math.Abs(ex.Value) < Tolerancia Then Continue For
-                    Dim art = arts(codPerenne)
+                    Dim art = arts(codActual)
                     r.AusentesDeLaFoto += 1
                     r.AusentesConExistencia += 1
                     ' The absent value is totalled even when ceroAusentes is off, so the preview
@@ -161,7 +161,7 @@ Public Module CuadreExistenciasAbaPos
                     r.ValorAusentes += Math.Round(ex.Value * art.Costo, 2)
                     ' With ceroAusentes the target is 0, so positive stock becomes an exit and
                     ' negative stock an entry.
-                    If ceroAusentes Then Acumular(alm.Codigo, codPerenne, art, ex.Value, 0D, concepto, entradas, salidas, mayores, r)
+                    If ceroAusentes Then Acumular(alm.Codigo, codActual, art, ex.Value, 0D, concepto, entradas, salidas, mayores, r)
                 Next
 
                 ' Only warehouses with at least one line produce documents.
