@@ -258,8 +258,8 @@ Partial Public NotInheritable Class CartaPortePos
         ' Si esta carta sustituye a otra, sugiere el ultimo correo al que se envio la carta sustituida.
         ' El envio registra "UUID <uuid> a <mail>: enviada"; se toma el destinatario de ese sufijo.
         If cp.CorreoSugerido = "" AndAlso cp.SustituyeId > 0 Then
-            Dim aSusti = Escalar(cn, Nothing, "SELECT substring(detalle from ' UUID \S* a (.+): enviada$') FROM sis_bitacora_sistema WHERE entidad='log_cartas_porte' AND entidad_id=@id AND accion='" & AccionCorreo & "' AND detalle LIKE '%: enviada' ORDER BY fecha DESC, id DESC LIMIT 1", "@id", cp.SustituyeId.ToString)
-            cp.CorreoSugerido = If(aSusti Is Nothing, "", CStr(aSusti))
+            Dim correoSustituida = Escalar(cn, Nothing, "SELECT substring(detalle from ' UUID \S* a (.+): enviada$') FROM sis_bitacora_sistema WHERE entidad='log_cartas_porte' AND entidad_id=@id AND accion='" & AccionCorreo & "' AND detalle LIKE '%: enviada' ORDER BY fecha DESC, id DESC LIMIT 1", "@id", cp.SustituyeId.ToString)
+            cp.CorreoSugerido = If(correoSustituida Is Nothing, "", CStr(correoSustituida))
         End If
     End Sub
 
