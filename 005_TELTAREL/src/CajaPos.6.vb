@@ -341,14 +341,14 @@ Partial Public Module CajaPos
                         If empresaNotif > 0 Then
                             ' With no difference the label is empty and only the amount 0 is
                             ' shown.
-                            Dim sestado = If(diferenciaEfectivo < 0D, "FALTAN ", If(diferenciaEfectivo > 0D, "SOBRAN ", ""))
+                            Dim faltanOSobran = If(diferenciaEfectivo < 0D, "FALTAN ", If(diferenciaEfectivo > 0D, "SOBRAN ", ""))
                             Dim msgCorte = "<b>Corte de caja</b>" & vbLf &
                                 "Caja: " & TelegramPos.Escapar(NombreDeCaja(conn, cajaId)) & vbLf &
                                 "Cerro: " & TelegramPos.Escapar(NombreDeUsuario(conn, usuarioId)) & vbLf &
                                 DateTime.Now.ToString(FormatoPos.FormatoFechaHora) & vbLf & vbLf &
                                 "Esperado: " & FormatoPos.Moneda(efectivoEsperado) & vbLf &
                                 "Contado:  " & FormatoPos.Moneda(efectivoContado) & vbLf &
-                                "<b>Diferencia: " & sestado & FormatoPos.Moneda(Math.Abs(diferenciaEfectivo)) & "</b>" &
+                                "<b>Diferencia: " & faltanOSobran & FormatoPos.Moneda(Math.Abs(diferenciaEfectivo)) & "</b>" &
                                 If(automatica, vbLf & vbLf & "<i>Cierre automatico de kiosco: NADIE CONTO el efectivo. El 0.00 no es un cuadre, es lo que se esperaba.</i>", "")
                             TelegramPos.EncolarEn(conn, empresaNotif, "TES_CORTE_CAJA", msgCorte, Math.Abs(diferenciaEfectivo))
                             ' Cualquier diferencia en un cierre no automatico manda
@@ -357,7 +357,7 @@ Partial Public Module CajaPos
                                 Dim msgArqueo = "<b>Diferencia en el corte</b>" & vbLf &
                                     "Caja: " & TelegramPos.Escapar(NombreDeCaja(conn, cajaId)) & vbLf &
                                     "Cerro: " & TelegramPos.Escapar(NombreDeUsuario(conn, usuarioId)) & vbLf & vbLf &
-                                    "<b>" & sestado & FormatoPos.Moneda(Math.Abs(diferenciaEfectivo)) & "</b>" & vbLf &
+                                    "<b>" & faltanOSobran & FormatoPos.Moneda(Math.Abs(diferenciaEfectivo)) & "</b>" & vbLf &
                                     "Esperado " & FormatoPos.Moneda(efectivoEsperado) & ", contado " & FormatoPos.Moneda(efectivoContado) & "."
                                 TelegramPos.EncolarEn(conn, empresaNotif, "TES_ARQUEO_DIFERENCIA", msgArqueo, Math.Abs(diferenciaEfectivo))
                             End If
