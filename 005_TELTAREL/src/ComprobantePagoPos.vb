@@ -560,8 +560,8 @@ Public Module ComprobantePagoPos
             Dim numerosCuenta As New List(Of String)
             Dim clabeSoloNumeros = SoloDigitos(cta.Clabe)
             If clabeSoloNumeros.Length >= 6 Then numerosCuenta.Add(clabeSoloNumeros)
-            Dim noEncontrado = SoloDigitos(cta.NumeroCuenta)
-            If noEncontrado.Length >= 6 Then numerosCuenta.Add(noEncontrado)
+            Dim cuentaSoloNumeros = SoloDigitos(cta.NumeroCuenta)
+            If cuentaSoloNumeros.Length >= 6 Then numerosCuenta.Add(cuentaSoloNumeros)
             numerosCuenta = numerosCuenta.Distinct.ToList
             If numerosCuenta.Count = 0 Then Continue For
 
