@@ -90,7 +90,7 @@ Public Module MasVendidosPos
                 RecalcularAparte(almacenId.Value)
             End If
 
-            Dim soy As String =
+            Dim sql As String =
                 "SELECT a.id, a.codigo, a.descripcion, COALESCE(a.nombre_corto,'') nombre_corto, " _
                       & PreciosPos.SqlPrecioPublicoTile("a", "@alm") & " precio_venta1, COALESCE(a.imagen_hash,'') imagen_hash,
                    COALESCE((SELECT SUM(e2.existencia - e2.apartado) FROM cat_existencias_articulo e2
@@ -106,13 +106,13 @@ WHERE v.almacen_id = @alm AND a.activo = true AND 'VENTA' = ANY(string_to_array(
                 ' Services, non-inventory products, kits and manufactured products always show.
                 ' Only stocked products need available stock (existencia minus apartado) above
                 ' zero.
-                soy &= " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e.existencia - e.apartado) FROM cat_existencias_articulo e WHERE e.articulo_id = a.id AND e.almacen_id=@alm), 0) > 0)"
+                sql &= " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e.existencia - e.apartado) FROM cat_existencias_articulo e WHERE e.articulo_id = a.id AND e.almacen_id=@alm), 0) > 0)"
             End If
             ' Only the first five columns are declared. Fill adds the rest (nombre_corto,
             ' existencia, punto_reorden, tipo_producto) to the table.
-            soy &= Sesion.FragmentoFiltroEmpresa("a.empresa_id") _
+            sql &= Sesion.FragmentoFiltroEmpresa("a.empresa_id") _
                    & " ORDER BY v.posicion LIMIT " & config.tope
-            Using da As New NpgsqlDataAdapter(soy, cn)
+            Using da As New NpgsqlDataAdapter(sql, cn)
                 da.SelectCommand.Parameters.AddWithValue("@alm", almacenId.Value)
                 da.Fill(dt)
             End Using
@@ -137,7 +137,7 @@ WHERE v.almacen_id = @alm AND a.activo = true AND 'VENTA' = ANY(string_to_array(
             .Select(Function(r) Convert.ToInt32(r("id"))) _
             .ToArray()
 
-        Dim soy As String =
+        Dim sql As String =
             "SELECT a.id, a.codigo, a.descripcion, COALESCE(a.nombre_corto,'') nombre_corto, " _
                   & PreciosPos.SqlPrecioPublicoTile("a", "@alm") & " precio_venta1, COALESCE(a.imagen_hash,'') imagen_hash,
                COALESCE((SELECT SUM(e2.existencia - e2.apartado) FROM cat_existencias_articulo e2
@@ -149,14 +149,14 @@ FROM cat_articulos a
 LEFT JOIN cat_lineas_articulo l ON l.id = a.linea_id
 WHERE a.activo = true AND 'VENTA' = ANY(string_to_array(l.ambitos, ',')) AND NOT (a.id = ANY(@ya))"
         If ocultarSinExistencia Then
-            soy &= " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e.existencia - e.apartado) FROM cat_existencias_articulo e WHERE e.articulo_id = a.id AND e.almacen_id=@alm), 0) > 0)"
+            sql &= " AND (a.tipo_producto IN ('SERVICIO','NO_INVENTARIABLE','KIT','FABRICACION') OR COALESCE((SELECT SUM(e.existencia - e.apartado) FROM cat_existencias_articulo e WHERE e.articulo_id = a.id AND e.almacen_id=@alm), 0) > 0)"
         End If
         ' El relleno sigue la posicion de vendidos del almacen; el resto va por descripcion.
-        soy &= Sesion.FragmentoFiltroEmpresa("a.empresa_id") _
+        sql &= Sesion.FragmentoFiltroEmpresa("a.empresa_id") _
                & " ORDER BY COALESCE((SELECT v.posicion FROM ven_mas_vendidos v" & vbCrLf _
                & "                   WHERE v.articulo_id = a.id AND v.almacen_id = @alm), 2147483647), a.descripcion LIMIT " & faltan
 
-        Using da As New NpgsqlDataAdapter(soy, cn)
+        Using da As New NpgsqlDataAdapter(sql, cn)
             da.SelectCommand.Parameters.AddWithValue("@alm", almacenId)
             da.SelectCommand.Parameters.AddWithValue("@ya", yaIds)
             da.Fill(dt)
