@@ -129,22 +129,22 @@ Public Module InvitacionesEmpresaPos
         While reader.Read
 
             ' La duracion indica en que columna viene el plazo (dias, meses o anyos).
-            Dim idaddobject As Object = reader.GetString(4)
-            Dim dtoffset As DateTime = DateTime.Now()
+            Dim duracion As Object = reader.GetString(4)
+            Dim fechaPlazo As DateTime = DateTime.Now()
 
-            If idaddobject IsNot Nothing Then
-                Select Case idaddobject
+            If duracion IsNot Nothing Then
+                Select Case duracion
                     Case "_dias"
-                        dtoffset = dtoffset.AddDays(Convert.ToInt32(reader.GetInt32(1)) * offsetMeses)
+                        fechaPlazo = fechaPlazo.AddDays(Convert.ToInt32(reader.GetInt32(1)) * offsetMeses)
 
                     Case "_meses"
-                        dtoffset = dtoffset.AddMonths(Convert.ToInt32(reader.GetInt32(2)) * offsetMeses)
+                        fechaPlazo = fechaPlazo.AddMonths(Convert.ToInt32(reader.GetInt32(2)) * offsetMeses)
 
                     Case "_anios"
-                        dtoffset = dtoffset.AddYears(Convert.ToInt32(reader.GetInt32(3)) * offsetMeses)
+                        fechaPlazo = fechaPlazo.AddYears(Convert.ToInt32(reader.GetInt32(3)) * offsetMeses)
                 End Select
             End If
-            plazoValido = dtoffset
+            plazoValido = fechaPlazo
 
             multiplicadorInsumo = Convert.ToInt32(reader.GetValue(5))
             precioSuscripcionDolares = Convert.ToDouble(reader.GetValue(6))
