@@ -156,10 +156,10 @@ Public Module MetasPagoPos
         ' Amount paid is measured as how far each invoice's balance has dropped since it was
         ' linked, never negative per invoice. A cancelled invoice reads as balance 0, so its whole
         ' linked balance counts here.
-        Dim damasa = meta.Documentos.Sum(Function(x) Math.Max(0D, x.SaldoAlLigar - x.Saldo))
+        Dim pagado = meta.Documentos.Sum(Function(x) Math.Max(0D, x.SaldoAlLigar - x.Saldo))
         ' Capped at Objetivo, so payments beyond the planned instalments never show as more than
         ' the target.
-        meta.Pagado = Math.Min(meta.Objetivo, Math.Round(damasa, 2))
+        meta.Pagado = Math.Min(meta.Objetivo, Math.Round(pagado, 2))
         ' What is still to pay can't exceed what the invoices owe now. Example: Objetivo 1000,
         ' Pagado 200, SaldoFacturas 500 gives Falta 500, not 800.
         meta.Falta = Math.Max(0D, Math.Min(meta.Objetivo - meta.Pagado, meta.SaldoFacturas))
