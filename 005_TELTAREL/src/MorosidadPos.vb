@@ -124,7 +124,7 @@ Public Module MorosidadPos
 
         ' This only checks the paid document's dates, not its status or balance. A document
         ' settled by this very payment still counts if it was past grace and not forgiven.
-        Dim venciaAlNacer As Integer = 0
+        Dim pagadosTarde As Integer = 0
         For Each ap As Tuple(Of Long, Decimal) In aplicaciones
             Using cmd As New NpgsqlCommand(
                 "SELECT 1 FROM ven_documentos WHERE id=@d" &
@@ -135,7 +135,7 @@ Public Module MorosidadPos
                 cmd.Parameters.Add(New NpgsqlParameter("@p", NpgsqlDbType.Date) With {.Value = perdonHasta})
                 ' ExecuteScalar gives Nothing when no row matched, meaning that document was not
                 ' late.
-                If cmd.ExecuteScalar() IsNot Nothing Then venciaAlNacer += 1
+                If cmd.ExecuteScalar() IsNot Nothing Then pagadosTarde += 1
             End Using
         Next
 
@@ -144,11 +144,11 @@ Public Module MorosidadPos
         ' algo vencido.
         Dim vence = Vencidos(cn, tx, clienteId, cfg.GraciaDias)
         ' Block only if a late payment happened or something overdue remains.
-        If venciaAlNacer = 0 AndAlso vence.DocumentosVencidos = 0 Then Return Nothing
+        If pagadosTarde = 0 AndAlso vence.DocumentosVencidos = 0 Then Return Nothing
 
         Dim motivo As String = ""
-        If venciaAlNacer > 0 Then
-            motivo = "Pago " & CStr(venciaAlNacer) & If(venciaAlNacer = 1, " documento", " documentos") &
+        If pagadosTarde > 0 Then
+            motivo = "Pago " & CStr(pagadosTarde) & If(pagadosTarde = 1, " documento", " documentos") &
                      " despues de su vencimiento. "
         End If
         If vence.DocumentosVencidos > 0 Then
