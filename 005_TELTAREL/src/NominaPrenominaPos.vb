@@ -389,9 +389,9 @@ Partial Public Module NominaPrenominaPos
             Dim montoFest = AjustarImporte(DiasFestivosPos.PagoFestivoTrabajado(CalcularSueldoDiario(sueldo, tipoPago, empleado, asistencia, inicio, fin), asistencia.FestivosTrabajados, True), modoRedondeo, decimalesNomina)
             If montoFest > 0D Then
                 bonos += montoFest
-                Dim fentRen = Detalle(0, "Festivo trabajado", "BONO", "ASISTENCIA", "Calc. auto", montoFest, asistencia.FestivosTrabajados & " festivo(s) trabajado(s) — salario doble (LFT art. 75)")
-                fentRen.Aprobado = "Si"
-                e.Conceptos.Add(fentRen)
+                Dim festivoRen = Detalle(0, "Festivo trabajado", "BONO", "ASISTENCIA", "Calc. auto", montoFest, asistencia.FestivosTrabajados & " festivo(s) trabajado(s) — salario doble (LFT art. 75)")
+                festivoRen.Aprobado = "Si"
+                e.Conceptos.Add(festivoRen)
             End If
         End If
 
