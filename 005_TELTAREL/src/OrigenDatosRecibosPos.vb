@@ -235,8 +235,8 @@ Public Module OrigenDatosRecibosPos
         As OrigenDatosDocumentoPos.OrigenDatosDocumento
         '1) Las vacaciones "gozadas" no se pagan; las demas son pagadas. Cada constancia trae el
         '   saldo de dias que le queda al trabajador, para que firme de conformidad.
-        Dim antio = FormatoVacacionesPos.AniosCumplidosAl(v.FechaIngreso, v.Inicio)
-        Dim dias = FormatoVacacionesPos.DiasQueCorresponden(cn, antio)
+        Dim aniosServicio = FormatoVacacionesPos.AniosCumplidosAl(v.FechaIngreso, v.Inicio)
+        Dim dias = FormatoVacacionesPos.DiasQueCorresponden(cn, aniosServicio)
         Dim saldo = FormatoVacacionesPos.SaldoDeVacaciones(cn, v.EmpleadoId)
         ' Any type not starting with "GOZ", an empty one included, is treated as paid, which
         ' changes the title, the period legend and the conformity paragraph.
@@ -257,7 +257,7 @@ Public Module OrigenDatosRecibosPos
         d("fecha_ingreso") = If(v.FechaIngreso Is Nothing, "", v.FechaIngreso.Value.ToString(FormatoPos.FormatoFecha))
         d("antiguedad") = FormatoVacacionesPos.AntiguedadAl(v.FechaIngreso, v.Inicio)
         ' Zero completed years leaves the field empty. Three years print as "3º".
-        d("anio_servicio") = If(antio > 0, antio.ToString() & "º", "")
+        d("anio_servicio") = If(aniosServicio > 0, aniosServicio.ToString() & "º", "")
         d("dias_corresponden") = If(dias > 0, dias.ToString() & " días", "")
         d("empleado_rfc") = v.Rfc
         d("nss") = v.Nss
