@@ -86,7 +86,7 @@ ORDER BY cambiarian_iva DESC, articulos DESC", cn)
             Dim nIva As Integer
             ' IS DISTINCT FROM treats a NULL article tax as different, so empty articles are
             ' filled too. Families coded FISCAL and taxes with negative rate are never assigned.
-            Using dss As New NpgsqlCommand("
+            Using cmdIva As New NpgsqlCommand("
 UPDATE cat_articulos a
 SET impuesto_id = l.impuesto_id
 FROM cat_lineas_articulo l
@@ -97,10 +97,10 @@ WHERE l.id = a.linea_id
   AND NOT EXISTS (SELECT 1 FROM cat_impuestos fi WHERE fi.id = l.impuesto_id AND fi.tasa < 0)" & fa &
                     If(soloSinImpuesto, " AND a.impuesto_id IS NULL", ""), cn)
                 ' nIva is whatever ConservandoNeto returns for this update.
-                nIva = PreciosPos.ConservandoNeto(cn, Nothing, Function() dss.ExecuteNonQuery())
+                nIva = PreciosPos.ConservandoNeto(cn, Nothing, Function() cmdIva.ExecuteNonQuery())
             End Using
             Dim nIeps As Integer
-            Using dsu As New NpgsqlCommand("
+            Using cmdIeps As New NpgsqlCommand("
 UPDATE cat_articulos a
 SET impuesto2_id = l.impuesto2_id
 FROM cat_lineas_articulo l
@@ -110,13 +110,13 @@ WHERE l.id = a.linea_id
   AND COALESCE(l.codigo,'') <> 'FISCAL'
   AND NOT EXISTS (SELECT 1 FROM cat_impuestos fi WHERE fi.id = l.impuesto2_id AND fi.tasa < 0)" & fa &
                     If(soloSinImpuesto, " AND a.impuesto2_id IS NULL", ""), cn)
-                nIeps = PreciosPos.ConservandoNeto(cn, Nothing, Function() dsu.ExecuteNonQuery())
+                nIeps = PreciosPos.ConservandoNeto(cn, Nothing, Function() cmdIeps.ExecuteNonQuery())
             End Using
             ' Objeto de impuesto: solo los que no tienen uno. No se reasigna a toda la familia.
             Dim nOb As Integer
             ' Runs after the IVA and IEPS updates so newly assigned taxes yield '02'. Any of the
             ' five tax slots set gives '02', none gives '01'.
-            Using dso As New NpgsqlCommand("
+            Using cmdObjeto As New NpgsqlCommand("
 UPDATE cat_articulos a
 SET objeto_impuesto = CASE
         WHEN a.impuesto_id IS NOT NULL OR a.impuesto2_id IS NOT NULL OR a.impuesto3_id IS NOT NULL
@@ -124,7 +124,7 @@ SET objeto_impuesto = CASE
         ELSE '01'
     END
 WHERE COALESCE(a.objeto_impuesto, '') = ''" & fa, cn)
-                nOb = dso.ExecuteNonQuery()
+                nOb = cmdObjeto.ExecuteNonQuery()
             End Using
 
             ' The log is written only when something changed. nOb is logged but not returned.
