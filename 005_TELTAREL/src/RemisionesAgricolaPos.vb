@@ -451,8 +451,8 @@ VALUES (@r, @n, @l, @lf, @lc, @a, @u, @c, @p, @t, @tot)", cn, tx)
                         renglones = rd.GetInt32(2)
                     End Using
                 End Using
-                Dim lizId As Integer? = Nothing
-                Dim lizEstatus = ""
+                Dim liqId As Integer? = Nothing
+                Dim liqEstatus = ""
                 Dim movida = False
                 ' Locks the settlement row. The third column becomes true once any amount is
                 ' non-zero or any settlement line exists.
@@ -461,8 +461,8 @@ VALUES (@r, @n, @l, @lf, @lc, @a, @u, @c, @p, @t, @tot)", cn, tx)
                     cmd.Parameters.AddWithValue("@id", id)
                     Using rd = cmd.ExecuteReader
                         If rd.Read Then
-                            lizId = rd.GetInt32(0)
-                            lizEstatus = rd.GetString(1)
+                            liqId = rd.GetInt32(0)
+                            liqEstatus = rd.GetString(1)
                             movida = rd.GetBoolean(2)
                         End If
                     End Using
@@ -472,7 +472,7 @@ VALUES (@r, @n, @l, @lf, @lc, @a, @u, @c, @p, @t, @tot)", cn, tx)
                         If estatusActual <> "ACTIVA" Then Throw New InvalidOperationException("La remisión " & folio & " está " & estatusActual & ": solo una activa se finaliza.")
                         If renglones = 0 Then Throw New InvalidOperationException("La remisión " & folio & " no tiene cosechas.")
                         ' Al finalizar nace la cabecera de su liquidación.
-                        If lizId Is Nothing Then
+                        If liqId Is Nothing Then
                             Using cmd As New NpgsqlCommand("INSERT INTO agr_liquidaciones (remision_id, estatus, venta_reportada, freight, ajuste, flete_nacional, flete_nacional_moneda, aduana_nacional, aduana_nacional_moneda, origen)
 VALUES (@id, 'PENDIENTE', 0, 0, 0, 0, 'MXN', 0, 'MXN', 'captura')", cn, tx)
                                 cmd.Parameters.AddWithValue("@id", id)
@@ -483,22 +483,22 @@ VALUES (@id, 'PENDIENTE', 0, 0, 0, 0, 'MXN', 0, 'MXN', 'captura')", cn, tx)
                         If estatusActual <> "FINALIZADA" Then Throw New InvalidOperationException("Solo una remisión finalizada se reactiva (" & folio & " está " & estatusActual & ").")
                         ' Reactivating deletes the settlement. This is only allowed while it is
                         ' PENDIENTE with nothing captured.
-                        If lizId IsNot Nothing Then
-                            If lizEstatus <> "PENDIENTE" OrElse movida Then Throw New InvalidOperationException("La liquidación de " & folio & " ya tiene gastos o venta capturados (" & lizEstatus & "): no se reactiva.")
+                        If liqId IsNot Nothing Then
+                            If liqEstatus <> "PENDIENTE" OrElse movida Then Throw New InvalidOperationException("La liquidación de " & folio & " ya tiene gastos o venta capturados (" & liqEstatus & "): no se reactiva.")
                         End If
-                        If lizId IsNot Nothing Then
+                        If liqId IsNot Nothing Then
                             Using cmd As New NpgsqlCommand("DELETE FROM agr_liquidaciones WHERE id = @l", cn, tx)
-                                cmd.Parameters.AddWithValue("@l", lizId.Value)
+                                cmd.Parameters.AddWithValue("@l", liqId.Value)
                                 cmd.ExecuteNonQuery()
                             End Using
                         End If
                     Case "CANCELADA"
                         If estatusActual = "CANCELADA" Then Throw New InvalidOperationException("La remisión " & folio & " ya está cancelada.")
-                        ' With no settlement lizEstatus is empty, so cancelling goes ahead.
-                        If lizEstatus = "LIQUIDADA" Then Throw New InvalidOperationException("La remisión " & folio & " ya está LIQUIDADA: reabre primero su liquidación.")
-                        If lizId IsNot Nothing Then
+                        ' With no settlement liqEstatus is empty, so cancelling goes ahead.
+                        If liqEstatus = "LIQUIDADA" Then Throw New InvalidOperationException("La remisión " & folio & " ya está LIQUIDADA: reabre primero su liquidación.")
+                        If liqId IsNot Nothing Then
                             Using cmd As New NpgsqlCommand("UPDATE agr_liquidaciones SET estatus = 'CANCELADA' WHERE id = @l", cn, tx)
-                                cmd.Parameters.AddWithValue("@l", lizId.Value)
+                                cmd.Parameters.AddWithValue("@l", liqId.Value)
                                 cmd.ExecuteNonQuery()
                             End Using
                         End If
