@@ -308,11 +308,11 @@ END $$;".Replace("@e", empresaCentral.ToString(System.Globalization.CultureInfo.
         ' Todo el adoptar va en UNA transaccion: si falla a la mitad, cae ENTERO y la
         ' base queda intacta. Las FKs se difieren hasta el COMMIT.
         Dim total As Integer = 0
-        Using eff = Conexion.ObtenerConexion()
-            eff.Open()
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
             ' La empresa del sitio, si la tiene, acota lo que se aplica.
             Dim efEmpresaId As Integer? = Nothing
-            Dim identidad = SitioLocal(eff)
+            Dim identidad = SitioLocal(cn)
             If identidad IsNot Nothing AndAlso
                 identidad.EmpresaId.HasValue AndAlso identidad.EmpresaId.Value > 0 Then
                 efEmpresaId = identidad.EmpresaId.Value
@@ -329,15 +329,15 @@ END $$;".Replace("@e", empresaCentral.ToString(System.Globalization.CultureInfo.
                    TablasCatalogo.Select(Function(x) x.Item1).Where(
                        Function(x) Not TablasSemillaSistema.Contains(x) AndAlso
                            Not x.Equals("sis_empresa_configuracion", StringComparison.OrdinalIgnoreCase)).ToList())
-            If soloCatalogoProducto Then ampliarHijasEn(eff, aLimpiar)
-            Using tx = eff.BeginTransaction()
+            If soloCatalogoProducto Then ampliarHijasEn(cn, aLimpiar)
+            Using tx = cn.BeginTransaction()
                 ' This only defers constraints declared DEFERRABLE. A non-deferrable foreign key
                 ' still fails on the DELETE itself, which is why the emptying below retries table
                 ' by table.
-                Using cmd As New NpgsqlCommand("SET CONSTRAINTS ALL DEFERRED", eff, tx)
+                Using cmd As New NpgsqlCommand("SET CONSTRAINTS ALL DEFERRED", cn, tx)
                     cmd.ExecuteNonQuery()
                 End Using
-                MarcarAterrizaje(eff, tx)
+                MarcarAterrizaje(cn, tx)
                 ' Vaciado ordenado: cada DELETE va en su savepoint propio; un fallo
                 ' revierte SOLO ese borrado y la tabla espera su turno. Pasada tras
                 ' pasada hasta vaciar; si no avanza nada, la base tiene datos propios encima.
@@ -351,15 +351,15 @@ END $$;".Replace("@e", empresaCentral.ToString(System.Globalization.CultureInfo.
                         ' back to this savepoint undoes only the failed DELETE and keeps the
                         ' transaction usable for the next table. The same name is reused and
                         ' released after each success.
-                        Using sp As New NpgsqlCommand("SAVEPOINT limpieza", eff, tx) : sp.ExecuteNonQuery() : End Using
+                        Using sp As New NpgsqlCommand("SAVEPOINT limpieza", cn, tx) : sp.ExecuteNonQuery() : End Using
                         Try
-                            Using c As New NpgsqlCommand("DELETE FROM " & tb, eff, tx)
+                            Using c As New NpgsqlCommand("DELETE FROM " & tb, cn, tx)
                                 c.CommandTimeout = 300
                                 c.ExecuteNonQuery()
                             End Using
-                            Using sp As New NpgsqlCommand("RELEASE SAVEPOINT limpieza", eff, tx) : sp.ExecuteNonQuery() : End Using
+                            Using sp As New NpgsqlCommand("RELEASE SAVEPOINT limpieza", cn, tx) : sp.ExecuteNonQuery() : End Using
                         Catch ex As Exception
-                            Using rb As New NpgsqlCommand("ROLLBACK TO SAVEPOINT limpieza", eff, tx) : rb.ExecuteNonQuery() : End Using
+                            Using rb As New NpgsqlCommand("ROLLBACK TO SAVEPOINT limpieza", cn, tx) : rb.ExecuteNonQuery() : End Using
                             trabada.Add(tb)
                         End Try
                     Next
@@ -376,16 +376,16 @@ END $$;".Replace("@e", empresaCentral.ToString(System.Globalization.CultureInfo.
                     ' With soloCatalogoProducto, tables outside TablasFundacion are skipped even
                     ' if the package carries them.
                     If soloCatalogoProducto AndAlso Not TablasFundacion.Contains(tab.Tabla) Then Continue For
-                    total += AplicarTabla(eff, tx, tab, ModoAplicacion.Catalogo, Nothing, efEmpresaId, Nothing, False)
+                    total += AplicarTabla(cn, tx, tab, ModoAplicacion.Catalogo, Nothing, efEmpresaId, Nothing, False)
                 Next
                 ' Nothing is kept until this commit. An exception from AplicarTabla disposes tx
                 ' uncommitted, which rolls back the emptying as well.
                 tx.Commit()
             End Using
             ' Las secuencias se corren al bloque del sitio.
-            Dim identidadCln = SitioLocal(eff)
+            Dim identidadCln = SitioLocal(cn)
             If identidadCln IsNot Nothing AndAlso identidadCln.BloqueId > 0 Then
-                CorrerSecuenciasAlBloque(eff, identidadCln.BloqueId)
+                CorrerSecuenciasAlBloque(cn, identidadCln.BloqueId)
             End If
         End Using
         mensaje = "Catalogo adoptado: " & total & " filas."
