@@ -315,10 +315,10 @@ END $$;"
     Private Function ClaseDeError(detalle As String) As String
         ' Quoted names and values are replaced with X, so 'column «a» does not exist' and 'column
         ' «b» does not exist' fall into the same group.
-        Dim esgrima = System.Text.RegularExpressions.Regex.Replace(detalle, "«[^»]*»", "X")
-        esgrima = System.Text.RegularExpressions.Regex.Replace(esgrima, """[^""]*""", "X")
+        Dim forma = System.Text.RegularExpressions.Regex.Replace(detalle, "«[^»]*»", "X")
+        forma = System.Text.RegularExpressions.Regex.Replace(forma, """[^""]*""", "X")
         ' Messages that differ only after 110 characters are grouped together.
-        Return If(esgrima.Length <= 110, esgrima, Left(esgrima, 110))
+        Return If(forma.Length <= 110, forma, Left(forma, 110))
     End Function
 
     ' Siembra los reportes que vienen de fabrica (carpeta reportes). TOLERANTE:
