@@ -135,11 +135,11 @@ Public Module TelegramPos
     End Function
 
     ''' <summary>
-    ''' Pide novedades por long-polling (getUpdates). Cada juego lleva
+    ''' Pide novedades por long-polling (getUpdates). Cada actualizacion lleva
     ''' update_id y el mensaje con su chat.
     ''' </summary>
     Public Function Novedades(token As String, offset As Long, esperaSegundos As Integer) As List(Of JsonElement)
-        Dim juegos As New List(Of JsonElement)()
+        Dim actualizaciones As New List(Of JsonElement)()
         Try
             ' The offset confirms every update below it, so Telegram stops resending them. With
             ' allowed_updates, only plain messages arrive.
@@ -149,21 +149,21 @@ Public Module TelegramPos
             Dim cuerpo As String = resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
             ' An HTTP error gives the same empty list as "nothing new", so callers cannot tell
             ' them apart.
-            If Not resp.IsSuccessStatusCode Then Return juegos
+            If Not resp.IsSuccessStatusCode Then Return actualizaciones
             ' Los elementos viven dentro del JSON; hay que clonarlos antes de
             ' soltar el documento.
             Using doc As JsonDocument = JsonDocument.Parse(cuerpo)
                 Dim arr As JsonElement
                 If doc.RootElement.TryGetProperty("result", arr) Then
                     For Each el As JsonElement In arr.EnumerateArray()
-                        juegos.Add(el.Clone())
+                        actualizaciones.Add(el.Clone())
                     Next
                 End If
             End Using
         Catch
             ' que no se muera por un tiron roto a medio camino
         End Try
-        Return juegos
+        Return actualizaciones
     End Function
 
     Private Function DescripcionDelError(cuerpo As String, codigo As Integer) As String
