@@ -260,16 +260,16 @@ Public Module CultivoAgricolaPos
         ' and the area unchanged.
         If sectores.Count = n AndAlso superficie = superficieAnterior Then Return
         ' The list is ordered by the number taken from each sector's name.
-        Dim cuadrado = sectores.OrderBy(Function(s) s.Numero).ToList()
-        If n < cuadrado.Count Then                           ' bajó la cantidad: se quitan los más altos
-            Dim quitar = cuadrado.Count - n
+        Dim actuales = sectores.OrderBy(Function(s) s.Numero).ToList()
+        If n < actuales.Count Then                           ' bajó la cantidad: se quitan los más altos
+            Dim quitar = actuales.Count - n
             ' A sector counts as empty only when it has no cycles at all, including closed or
             ' inactive ones. The highest-numbered empty sectors are removed first.
-            Dim vacios = cuadrado.Where(Function(s) s.Cultivos = 0).OrderByDescending(Function(s) s.Numero).Take(quitar).ToList()
+            Dim vacios = actuales.Where(Function(s) s.Cultivos = 0).OrderByDescending(Function(s) s.Numero).Take(quitar).ToList()
             ' The check runs before any DELETE, so a rejected request leaves every sector in place
             ' and the transaction is never committed.
             If vacios.Count < quitar Then                    ' no se borran sectores con cultivos: mejor avisa
-                Dim conCultivo = cuadrado.Where(Function(s) s.Cultivos > 0).Count()
+                Dim conCultivo = actuales.Where(Function(s) s.Cultivos > 0).Count()
                 Throw New InvalidOperationException("No se pueden quitar " & quitar & " sector(es): solo " & vacios.Count &
                     " no tienen códigos de cultivo. Deja al menos " & conCultivo & " sectores.")
             End If
@@ -280,12 +280,12 @@ Public Module CultivoAgricolaPos
                 End Using
                 ' The deleted sector is removed from the list, so the area split and the next
                 ' number ignore it.
-                cuadrado.Remove(v)
+                actuales.Remove(v)
             Next
         End If
         ' cada sector queda con la superficie del rancho repartida en partes iguales.
         Dim supParte As Decimal = If(n > 0, Math.Round(superficie / n, 2), 0D)
-        For Each s In cuadrado
+        For Each s In actuales
             Using cmd As New NpgsqlCommand("UPDATE agr_unidades_productivas SET superficie_ha = @s WHERE id = @id", cn, tx)
                 cmd.Parameters.AddWithValue("@s", supParte)
                 cmd.Parameters.AddWithValue("@id", s.Id)
@@ -294,8 +294,8 @@ Public Module CultivoAgricolaPos
         Next
         ' New numbers continue after the highest existing number, so gaps are never refilled. With
         ' sectors 1 and 3 and n = 4, this adds Sector 4 and Sector 5.
-        Dim nuevo = If(cuadrado.Count > 0, cuadrado.Max(Function(s) s.Numero), 0)
-        For i = cuadrado.Count + 1 To n
+        Dim nuevo = If(actuales.Count > 0, actuales.Max(Function(s) s.Numero), 0)
+        For i = actuales.Count + 1 To n
             nuevo += 1
             Using cmd As New NpgsqlCommand("INSERT INTO agr_unidades_productivas (empresa_id, padre_id, codigo, nombre, tipo, superficie_ha, superficie_disponible_ha, activo, origen)" & vbCrLf &
                 "VALUES (@empresa, @r, @c, @n, 'SECTOR', @s, @s, true, 'captura')", cn, tx)
