@@ -714,7 +714,7 @@ Public Module VideoPos
         Dim fin As String = ahoraGrabador.AddMinutes(5).ToString("yyyy-MM-ddTHH:mm:ss") & "Z"
 
         Dim res As Date? = Nothing
-        Dim pase As Integer = 0
+        Dim posicion As Integer = 0
         ' At most 10 pages of 50 results, so the latest end time is taken from at most 500
         ' recordings.
         For pagina As Integer = 1 To 10
@@ -725,7 +725,7 @@ Public Module VideoPos
                 "<timeSpanList><timeSpan><startTime>" & inicio & "</startTime>" &
                 "<endTime>" & fin & "</endTime></timeSpan></timeSpanList>" &
                 "<maxResults>50</maxResults>" &
-                "<searchResultPostion>" & pase & "</searchResultPostion>" &
+                "<searchResultPostion>" & posicion & "</searchResultPostion>" &
                 "<metadataList><metadataDescriptor>//recordType.meta.std-cgi.com</metadataDescriptor></metadataList></CMSearchDescription>"
             Dim xml As String
             Using c As HttpClient = Cliente(a, 15)
@@ -749,7 +749,7 @@ Public Module VideoPos
             ' Paging stops when the recorder no longer answers "MORE" or a page comes back
             ' empty; otherwise the next page starts after the results already read.
             If Not ValorXml(xml, "responseStatusStrg").Equals("MORE", StringComparison.OrdinalIgnoreCase) OrElse finales.Count = 0 Then Exit For
-            pase += finales.Count
+            posicion += finales.Count
         Next
         Return res
     End Function
