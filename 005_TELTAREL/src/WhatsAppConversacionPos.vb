@@ -421,10 +421,10 @@ Public Module WhatsAppConversacionPos
                 MarcarParaAtencionHumana(cn, empresaId, telefono)
             ElseIf saldoPendiente > 0 Then
                 ' Aplicado, pero todavia queda saldo.
-                Dim enQueDebeCorrigarsaldo = "Listo, ya lo tomamos en cuenta." & vbLf & _
+                Dim respuestaSaldoRestante = "Listo, ya lo tomamos en cuenta." & vbLf & _
                                              "Tu saldo queda en " & FormatoPos.Moneda(saldoPendiente) & "." & vbLf & vbLf & _
                                              "Queda pendiente de validacion con el banco. Si hubiera alguna diferencia te avisamos."
-                WhatsAppPos.ResponderTexto(cn, empresaId, telefono, enQueDebeCorrigarsaldo)
+                WhatsAppPos.ResponderTexto(cn, empresaId, telefono, respuestaSaldoRestante)
             Else
                 ' Aplicado y sin saldo: queda al corriente.
                 WhatsAppPos.ResponderTexto(cn, empresaId, telefono, "Listo, ya lo tomamos en cuenta. Con esto quedas al corriente." & vbLf & vbLf & _
