@@ -309,10 +309,10 @@ ON CONFLICT (id) DO UPDATE SET estatus = EXCLUDED.estatus, observaciones = EXCLU
                         Dim articuloId As Integer
                         ' If the central id is not in the local catalog, the article is looked up
                         ' by code.
-                        Using man As New NpgsqlCommand("SELECT id FROM cat_articulos WHERE id=@i UNION ALL SELECT id FROM cat_articulos WHERE codigo=@c LIMIT 1", cn, tx)
-                            man.Parameters.AddWithValue("@i", ln.ArticuloId)
-                            man.Parameters.AddWithValue("@c", If(ln.Codigo, ""))
-                            Dim v = man.ExecuteScalar()
+                        Using cmdArticulo As New NpgsqlCommand("SELECT id FROM cat_articulos WHERE id=@i UNION ALL SELECT id FROM cat_articulos WHERE codigo=@c LIMIT 1", cn, tx)
+                            cmdArticulo.Parameters.AddWithValue("@i", ln.ArticuloId)
+                            cmdArticulo.Parameters.AddWithValue("@c", If(ln.Codigo, ""))
+                            Dim v = cmdArticulo.ExecuteScalar()
                             ' A missing article aborts the whole request through the rollback
                             ' below.
                             If v Is Nothing OrElse IsDBNull(v) Then Throw New InvalidOperationException("El articulo " & ln.Codigo & " no ha bajado a esta caja (catalogo).")
