@@ -171,8 +171,8 @@ Public Module SincronizacionHistoria
                 For Each par As KeyValuePair(Of String, List(Of String)) In candidatos
                     ' A table missing from yaEnCentral means none of its rows exist in central, so
                     ' every candidate moves.
-                    Dim ybase As New HashSet(Of String)(If(yaEnCentral IsNot Nothing AndAlso yaEnCentral.ContainsKey(par.Key), yaEnCentral(par.Key), New List(Of String)), StringComparer.OrdinalIgnoreCase)
-                    Dim nuevos = par.Value.Where(Function(u) Not ybase.Contains(u)).ToArray()
+                    Dim enCentral As New HashSet(Of String)(If(yaEnCentral IsNot Nothing AndAlso yaEnCentral.ContainsKey(par.Key), yaEnCentral(par.Key), New List(Of String)), StringComparer.OrdinalIgnoreCase)
+                    Dim nuevos = par.Value.Where(Function(u) Not enCentral.Contains(u)).ToArray()
                     If nuevos.Length = 0 Then Continue For
                     Using cmd As New NpgsqlCommand("INSERT INTO _sync_mover SELECT @t, unnest(@u::uuid[])", cn, tx)
                         cmd.Parameters.AddWithValue("@t", par.Key)
