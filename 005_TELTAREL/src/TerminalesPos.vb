@@ -84,8 +84,8 @@ Public Module TerminalesPos
                          ' whichever write finished last.
                          UltimoError = ""
                      Catch ex As Exception
-                         Dim over As (PosNativo As String, Cuando As DateTime) = Nothing
-                         _ultimo.TryRemove(clave, over)
+                         Dim quitado As (PosNativo As String, Cuando As DateTime) = Nothing
+                         _ultimo.TryRemove(clave, quitado)
                          UltimoError = DateTime.Now.ToString(FormatoPos.FormatoFechaHora) & " " & ex.Message
                      End Try
                  End Sub)
