@@ -47,9 +47,9 @@ Partial Public Module TicketServerPos
             '---- Arqueo: efectivo contado a mano por un auditor, su diferencia,
             '     quien lo conto y cuando.
             Dim contadoManual As Decimal? = Nothing
-            Dim difaud2 As Decimal = 0
-            Dim auditoQu2 As String = ""
-            Dim auditoEn2 As DateTime? = Nothing
+            Dim diferenciaAuditada As Decimal = 0
+            Dim auditadoPor As String = ""
+            Dim fechaAuditoria As DateTime? = Nothing
 
             '---- Usuario y numero de empleado de quien abrio ------------
             Dim cajaUsuario As String = ""
@@ -87,9 +87,9 @@ Partial Public Module TicketServerPos
                     ' A null efectivo_auditado means there was no arqueo. contadoManual then stays
                     ' Nothing, and the closing difference drives the faltante.
                     If Not r.IsDBNull(13) Then contadoManual = r.GetDecimal(13)
-                    difaud2 = r.GetDecimal(14)
-                    auditoQu2 = r.GetString(15)
-                    If Not r.IsDBNull(16) Then auditoEn2 = r.GetDateTime(16)
+                    diferenciaAuditada = r.GetDecimal(14)
+                    auditadoPor = r.GetString(15)
+                    If Not r.IsDBNull(16) Then fechaAuditoria = r.GetDateTime(16)
                     cajaUsuario = r.GetString(17)
                     cajaEmpleado = r.GetString(18)
                 End Using
@@ -145,12 +145,12 @@ Partial Public Module TicketServerPos
 
             If contadoManual.HasValue Then
                 sb.AppendLine(Separador("-"c))
-                sb.AppendLine("CONTADO POR " & auditoQu2.ToUpperInvariant())
-                If auditoEn2.HasValue Then sb.AppendLine("el " & auditoEn2.Value.ToString("dd/MM/yyyy HH:mm"))
+                sb.AppendLine("CONTADO POR " & auditadoPor.ToUpperInvariant())
+                If fechaAuditoria.HasValue Then sb.AppendLine("el " & fechaAuditoria.Value.ToString("dd/MM/yyyy HH:mm"))
                 sb.AppendLine(ColumnaDobleAlineada("Efectivo contado:", contadoManual.Value.ToString("N2")))
-                sb.AppendLine(ColumnaDobleAlineada("Diferencia real:", difaud2.ToString("N2")))
-                If difaud2 < 0 Then sb.AppendLine("** FALTANTE **")
-                If difaud2 > 0 Then sb.AppendLine("** SOBRANTE **")
+                sb.AppendLine(ColumnaDobleAlineada("Diferencia real:", diferenciaAuditada.ToString("N2")))
+                If diferenciaAuditada < 0 Then sb.AppendLine("** FALTANTE **")
+                If diferenciaAuditada > 0 Then sb.AppendLine("** SOBRANTE **")
             End If
 
             '---- Movimientos de caja (ingresos y retiros) ------------
@@ -461,7 +461,7 @@ Partial Public Module TicketServerPos
             End If
 
             '---- Faltante y pagare ---------------------------------
-            Dim faltanteR As Decimal = -If(contadoManual.HasValue, difaud2, diferencia)
+            Dim faltanteR As Decimal = -If(contadoManual.HasValue, diferenciaAuditada, diferencia)
             sec.Add(("faltante", sb.Length))
             If faltanteR > 0 Then
                 sb.AppendLine(Separador("-"c))
