@@ -640,7 +640,7 @@ Public Module JuntaProveedorPos
         ' The summary covers articles that have stock or that sold in the window, even if they
         ' have no stock.
         Dim art = existencias.Select(Function(x) x.Articulo).Union(tasas.Keys).Distinct()
-        Dim enx As New List(Of Object())
+        Dim filasArt As New List(Of Object())
         For Each la In art
             Dim pa = la
             Dim exs As List(Of ExistenciaJuntaDTO) = existencias.Where(Function(x) x.Articulo = pa).ToList()
@@ -667,10 +667,10 @@ Public Module JuntaProveedorPos
                 If Not dias.HasValue OrElse dias.Value < DiasPorAgotarse Then resumen.PorAgotarse.Add(des)
             End If
             If dias.HasValue AndAlso dias.Value > DiasSobreInventario Then resumen.SobreInventario.Add(des)
-            enx.Add(New Object() {la, des, ktot, btot, ktot * pcos, vbK, vbB, dias, donde})
+            filasArt.Add(New Object() {la, des, ktot, btot, ktot * pcos, vbK, vbB, dias, donde})
         Next
         ' Por artículo: de más a menos pesado en kg.
-        For Each d In enx.OrderByDescending(Function(x) CDec(x(2)))
+        For Each d In filasArt.OrderByDescending(Function(x) CDec(x(2)))
             ' The Object() array is passed as the ParamArray itself, so its element order must
             ' match tArt's columns.
             tArt.Fila(d)
