@@ -545,11 +545,11 @@ FROM (
     Ejecutar(cn, "UPDATE sis_empresa_configuracion SET estado_licencia='SIN_LICENCIA', fecha_vencimiento_licencia=NULL, duracion_dias_licencia=0, updated_at=CURRENT_TIMESTAMP WHERE id=1 AND estado_licencia='EVALUACION' AND COALESCE(licencia_firma,'')='' AND COALESCE(licencia_formato,1) < 3")
 
     ' Admin de fabrica: clave inicial del sistema.
-    Using cnAdm As New NpgsqlCommand("INSERT INTO sis_usuarios (id,nombre,usuario,password_hash,activo,sucursal_id,acceso_todas_sucursales) VALUES (1, 'Administrador', 'admin', @pwd, true, 1, true) ON CONFLICT DO NOTHING", cn)
+    Using cmdAdm As New NpgsqlCommand("INSERT INTO sis_usuarios (id,nombre,usuario,password_hash,activo,sucursal_id,acceso_todas_sucursales) VALUES (1, 'Administrador', 'admin', @pwd, true, 1, true) ON CONFLICT DO NOTHING", cn)
       ' The hash is computed at every startup, but it is used only when no row conflicts. An
       ' existing admin, or any row clashing on the inserted keys, keeps its current password.
-      cnAdm.Parameters.AddWithValue("@pwd", PasswordPos.Hashear("TeltaRel2026"))
-      cnAdm.ExecuteNonQuery()
+      cmdAdm.Parameters.AddWithValue("@pwd", PasswordPos.Hashear("TeltaRel2026"))
+      cmdAdm.ExecuteNonQuery()
     End Using
 
     ' Claves de autorizacion del admin y del supervisor.
