@@ -471,15 +471,15 @@ ORDER BY c.fecha, c.id", cn)
         o.Listas("pagos") = pagos
         ' Left empty when there are no payment rows at all.
         d("cobrado") = If(pagos.Count > 0, FormatoPos.Moneda(cobrado), "")
-        Dim regularesId As Integer? = If(esPagoAProveedor, proveedorId, clienteId)
+        Dim contraparteId As Integer? = If(esPagoAProveedor, proveedorId, clienteId)
         d("saldo_actual") = ""
         ' The account balance sums open, non-cancelled charges whose type affects cxc/cxp.
         ' With no counterparty it stays empty.
-        If regularesId.HasValue Then
+        If contraparteId.HasValue Then
             Using cmd As New NpgsqlCommand(
                 "SELECT COALESCE(SUM(d.saldo),0) FROM ven_documentos d INNER JOIN ven_tipos_documento t ON t.id = d.tipo_documento_id
 WHERE d." & If(esPagoAProveedor, "proveedor_id", "cliente_id") & "=@e AND t.afecta_cxc_cxp AND t.naturaleza='CARGO' AND d.estatus <> 'CANCELADO' AND d.saldo > 0", cn)
-                cmd.Parameters.AddWithValue("@e", regularesId.Value)
+                cmd.Parameters.AddWithValue("@e", contraparteId.Value)
                 d("saldo_actual") = FormatoPos.Moneda(Convert.ToDecimal(cmd.ExecuteScalar()))
             End Using
         End If
