@@ -177,16 +177,16 @@ Partial Public Module SistemaBootstrap
         ' There are 32 random bytes and each becomes one character, so the password is 32
         ' characters long.
         Dim bytes(31) As Byte
-        Dim fuerza As StringBuilder
+        Dim clave As StringBuilder
         Using gen = RandomNumberGenerator.Create()
             gen.GetBytes(bytes)
         End Using
         Const chars = "abcdefghijkmnopqrstuvwxyzABCDEFGHJKLMNPQRSTUVWXYZ23456789"
-        fuerza = New StringBuilder()
+        clave = New StringBuilder()
         For Each b In bytes
-            fuerza.Append(chars(b Mod chars.Length))
+            clave.Append(chars(b Mod chars.Length))
         Next
-        Return fuerza.ToString()
+        Return clave.ToString()
     End Function
 
     Private Function CitarLiteral(valor As String) As String
