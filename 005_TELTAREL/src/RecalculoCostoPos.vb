@@ -366,7 +366,7 @@ Public Module RecalculoCostoPos
         Dim exPrev As New Dictionary(Of Integer, Decimal)()               ' cambio de existencia por almacen
         Dim consignadoPrev As New Dictionary(Of Integer, Decimal)()       ' existencia de compras canceladas (recalculado)
         Dim consignadoRec As New Dictionary(Of Integer, Decimal)()        ' existencia de compras canceladas (grabado)
-        Dim cancelGuard As New Dictionary(Of Long, Decimal)()             ' salida -> su costo nuevo
+        Dim costoSalida As New Dictionary(Of Long, Decimal)()             ' salida -> su costo nuevo
         Dim ajustesIn = If(ajustes, New Dictionary(Of Long, AjusteMovimientoRecalculo)())
 
         For Each m In movs
@@ -406,7 +406,7 @@ Public Module RecalculoCostoPos
                 ' Keeps the new cost of every exit so a later return can inherit it. Only exits
                 ' earlier in this list are found here; otherwise the return uses the recorded cost
                 ' of its origin exit.
-                cancelGuard(m.Id) = m.NCosto
+                costoSalida(m.Id) = m.NCosto
 
                 Dim gc As Decimal = 0D
                 ' Stock from cancelled purchases shrinks as their cancelling exits go out, never
@@ -458,7 +458,7 @@ Public Module RecalculoCostoPos
                         If fijoOrigen.TryGetValue(m.Id, origen) Then
                             Dim corr As Decimal
                             ' El costo nuevo de la salida de origen, si se recalculo; si no, el grabado.
-                            costoHeredado = If(cancelGuard.TryGetValue(origen.Id, corr), corr, origen.Costo)
+                            costoHeredado = If(costoSalida.TryGetValue(origen.Id, corr), corr, origen.Costo)
                         Else
                             costoHeredado = m.Costo
                         End If
