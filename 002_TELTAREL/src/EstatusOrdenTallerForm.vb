@@ -30,7 +30,7 @@ Public Class EstatusOrdenTallerForm
     End Sub
 
     Private Sub Construir()
-        Dim grupo As New GroupBox() With {.Text = "Estado", .Left = 14, .Top = 10, .Width = 1160, .Height = 150, .Anchor = DirectCast(AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right, AnchorStyles)}
+        Dim grupo As New GroupBox() With {.Text = "Estado", .Left = 14, .Top = 10, .Width = 1160, .Height = 150, .Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right}
         Controls.Add(grupo)
 
         UiHelpers.AgregarCampo(grupo, "Codigo", 14, 28, txtCodigo, 200, 24, UiHelpers.AnchoLabelCompacto, Nothing)
@@ -58,7 +58,7 @@ Public Class EstatusOrdenTallerForm
         grupo.Controls.Add(btnEliminar)
 
         grid.SetBounds(14, 172, 1160, 460)
-        grid.Anchor = DirectCast(AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right Or AnchorStyles.Bottom, AnchorStyles)
+        grid.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right Or AnchorStyles.Bottom
         grid.ReadOnly = True
         grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         grid.AllowUserToAddRows = False
