@@ -41,8 +41,8 @@ Public Class SupervisorShellForm
 
         Dim sOperar = NuevaSeccion("Operación de caja", TemaVisual.Acento)
         sOperar.Columnas = 3
-        Dim sConsultas = NuevaSeccion("Consultas de caja", TemaVisual.Secundario)
-        sConsultas.Columnas = 3
+        Dim sRecord = NuevaSeccion("Consultas de caja", TemaVisual.Secundario)
+        sRecord.Columnas = 3
 
         Agregar(sOperar, "Abrir caja", puedeInventarios("posCaja"), AddressOf AbrirCaja,
             "Abre tu turno; el fondo sale de tu repositorio")
@@ -50,48 +50,48 @@ Public Class SupervisorShellForm
             "Pago a proveedores desde tu caja")
         Agregar(sOperar, "Cobros CxC", puedeInventarios("posCajaCobros"), AddressOf AbrirCobros,
             "Cobrar cuentas por cobrar")
-        Agregar(sConsultas, "Cobros de clientes", puedeInventarios("cxcEstadoCuenta"), Sub()
-                                                                                           Using f As New EstadoCuentaClienteForm(Nothing)
-                                                                                               f.ShowDialog(Me)
-                                                                                           End Using
-                                                                                       End Sub,
+        Agregar(sRecord, "Cobros de clientes", puedeInventarios("cxcEstadoCuenta"), Sub()
+                                                                                        Using f As New EstadoCuentaClienteForm(Nothing)
+                                                                                            f.ShowDialog(Me)
+                                                                                        End Using
+                                                                                    End Sub,
                             "Estado de cuenta del cliente: ver, reimprimir y cancelar cobros y cargos de cualquier caja")
-        Agregar(sConsultas, "Pagos a proveedores", puedeInventarios("cxpEstadoCuenta"), Sub()
-                                                                                            Using f As New EstadoCuentaProveedorForm(Nothing)
-                                                                                                f.ShowDialog(Me)
-                                                                                            End Using
-                                                                                        End Sub,
+        Agregar(sRecord, "Pagos a proveedores", puedeInventarios("cxpEstadoCuenta"), Sub()
+                                                                                         Using f As New EstadoCuentaProveedorForm(Nothing)
+                                                                                             f.ShowDialog(Me)
+                                                                                         End Using
+                                                                                     End Sub,
                             "Estado de cuenta del proveedor: ver y cancelar pagos y cargos")
-        Agregar(sConsultas, "Gastos", puedeInventarios("gtoConsulta"), Sub()
-                                                                           Using f As New ConsultaGastosForm()
-                                                                               f.ShowDialog(Me)
-                                                                           End Using
-                                                                       End Sub,
+        Agregar(sRecord, "Gastos", puedeInventarios("gtoConsulta"), Sub()
+                                                                        Using f As New ConsultaGastosForm()
+                                                                            f.ShowDialog(Me)
+                                                                        End Using
+                                                                    End Sub,
                             "Gastos de cualquier caja: ver y cancelar")
         ' Rights to register returns or to cancel them are each enough to open the consultation.
-        Agregar(sConsultas, "Devoluciones de cajas", puedeInventarios("posDevoluciones") OrElse puedeInventarios("posCancelarDevolucion"),
+        Agregar(sRecord, "Devoluciones de cajas", puedeInventarios("posDevoluciones") OrElse puedeInventarios("posCancelarDevolucion"),
                             Sub()
                                 Using f As New ConsultaDevolucionesVentaForm()
                                     f.ShowDialog(Me)
                                 End Using
                             End Sub,
                             "Devoluciones de tickets de todas las cajas: caja, motivo, cantidad; ver y cancelar")
-        Agregar(sConsultas, "Devol. a proveedor", puedeInventarios("cxpDevoluciones"), Sub()
-                                                                                           Using f As New GestorDevolucionesCompraForm()
-                                                                                               f.ShowDialog(Me)
-                                                                                           End Using
-                                                                                       End Sub,
+        Agregar(sRecord, "Devol. a proveedor", puedeInventarios("cxpDevoluciones"), Sub()
+                                                                                        Using f As New GestorDevolucionesCompraForm()
+                                                                                            f.ShowDialog(Me)
+                                                                                        End Using
+                                                                                    End Sub,
                             "Devoluciones a proveedor: ver y cancelar")
         ' Same three-permission gate as "Mi libro diario". Either movement permission or
         ' collections rights makes this tile available.
         AgregarPendientesDeRecibir(sOperar, puedeInventarios("posCajaMovimiento") OrElse puedeInventarios("posCajaMovimientosConsulta") OrElse puedeInventarios("cxcCobranza"))
-        Agregar(sConsultas, "Mi libro diario", puedeInventarios("posCajaMovimiento") OrElse puedeInventarios("posCajaMovimientosConsulta") OrElse puedeInventarios("cxcCobranza"), AddressOf MiLibro,
+        Agregar(sRecord, "Mi libro diario", puedeInventarios("posCajaMovimiento") OrElse puedeInventarios("posCajaMovimientosConsulta") OrElse puedeInventarios("cxcCobranza"), AddressOf MiLibro,
             "Cada movimiento que llegó a mi repositorio, con su saldo; filtros por fecha, tipo, importe y texto")
         Agregar(sOperar, "Retirar y gastar", puedeInventarios("posCajaMovimiento"), AddressOf DepositoRetiro,
             "Retirar y gastar de mi repositorio")
-        Agregar(sConsultas, "Movimientos de las cajas", puedeInventarios("posCajaMovimientosConsulta"), AddressOf DepositoRetiro,
+        Agregar(sRecord, "Movimientos de las cajas", puedeInventarios("posCajaMovimientosConsulta"), AddressOf DepositoRetiro,
             "Lo que han movido las cajas y mi repositorio")
-        Agregar(sConsultas, "Cortes", puedeInventarios("posCortesCaja"),
+        Agregar(sRecord, "Cortes", puedeInventarios("posCortesCaja"),
             Sub()
                 Using f As New CortesTouchForm()
                     f.ShowDialog(Me)
@@ -106,11 +106,11 @@ Public Class SupervisorShellForm
             "Corte y cierre de tu turno; sin turno propio, el de cualquier caja abierta")
         Agregar(sOperar, "Arqueo de caja", puedeInventarios("posArqueoCaja"), Sub() ArqueoCajaForm.Abrir(Me),
             "Contar el efectivo de una caja abierta (conteo sorpresa)")
-        Agregar(sConsultas, "Arqueos y diferencias", puedeInventarios("posArqueosConsulta"), Sub()
-                                                                                                 Using f As New ArqueosConsultaForm()
-                                                                                                     f.ShowDialog(Me)
-                                                                                                 End Using
-                                                                                             End Sub,
+        Agregar(sRecord, "Arqueos y diferencias", puedeInventarios("posArqueosConsulta"), Sub()
+                                                                                              Using f As New ArqueosConsultaForm()
+                                                                                                  f.ShowDialog(Me)
+                                                                                              End Using
+                                                                                          End Sub,
             "Los arqueos hechos y sus diferencias")
         ' Tareas de tesorería de quienes la supervisan.
         Agregar(sOperar, "Calendario de pagos", puedeInventarios("tesPagosDelDia"), Sub()
