@@ -47,8 +47,7 @@ Public Class VisorReporteForm
     End Sub
 
     ''' <param name="sqlVistaPrevia">SQL a ejecutar; si se especifica se usa el
-    ''' endpoint de vista previa (no requiere que el reporte esté guardado).
-    ''' </param>
+    ''' endpoint de vista previa (no requiere que el reporte esté guardado).</param>
     Public Sub New(definicion As ReporteDTO, sqlVistaPrevia As String)
         Me.definicion = definicion
         Me.sqlVistaPrevia = sqlVistaPrevia
