@@ -35,8 +35,12 @@ public static class DevolucionesEndpoints
 
         app.MapPost("/api/devoluciones", (RegistrarDevolucionRequestDTO req) =>
         {
+            if (req.UsuarioId != Sesion.UsuarioActualID)
+                return Results.Json(new ErrorResponseDTO { Mensaje = "El usuario de la operacion no coincide con el de la sesion." }, statusCode: 403);
             try
             {
+                var guard = PermisosApi.DenegadoSalvoCaja(DevolucionesPos.SucursalDelTicket(req.DocumentoOriginalId), req.CajaSesionId, "DEVOLUCIONES", "posDevoluciones", "posDevoluciones");
+                if (guard != null) return guard;
                 var resultado = DevolucionesPos.RegistrarDevolucion(
                     req.DocumentoOriginalId, req.Lineas, req.UsuarioId, req.CajaSesionId, req.Motivo);
                 return Results.Ok(resultado);
@@ -56,6 +60,10 @@ public static class DevolucionesEndpoints
 
         app.MapPost("/api/devoluciones-compras", (RegistrarDevolucionCompraRequestDTO req) =>
         {
+            var perm = PermisosApi.Denegado("cxpDevoluciones");
+            if (perm != null) return perm;
+            if (req.UsuarioId != Sesion.UsuarioActualID)
+                return Results.Json(new ErrorResponseDTO { Mensaje = "El usuario de la operacion no coincide con el de la sesion." }, statusCode: 403);
             try
             {
                 var resultado = DevolucionesComprasPos.RegistrarDevolucionCompra(
