@@ -25,14 +25,21 @@ public static class FoliosEndpoints
             Results.Ok(FoliosPos.BuscarSerieExistente(sucursalId, tipoDocumentoId, serie)));
 
         // GUARDAR: alta y edición comparten endpoint. Las excepciones no se capturan aquí.
-        app.MapPost("/api/folios/guardar", (SerieFolioGuardarDTO dto) => Results.Ok(new GuardarCatalogoSimpleResponseDTO
+        app.MapPost("/api/folios/guardar", (SerieFolioGuardarDTO dto) =>
         {
-            Id = FoliosPos.GuardarSerieFolio(dto)
-        }));
+            var denegado = PermisosApi.Denegado("posFolios");
+            if (denegado != null) return denegado;
+            return Results.Ok(new GuardarCatalogoSimpleResponseDTO
+            {
+                Id = FoliosPos.GuardarSerieFolio(dto)
+            });
+        });
 
-        // MARCAR-ACTIVA: cualquier error se responde como 400 con su mensaje.
+        // MARCAR-ACTIVA: sin posFolios responde 403; cualquier error se responde como 400 con su mensaje.
         app.MapPost("/api/folios/{id}/marcar-activa", (int id) =>
         {
+            var denegado = PermisosApi.Denegado("posFolios");
+            if (denegado != null) return denegado;
             try
             {
                 FoliosPos.MarcarSerieActiva(id);
