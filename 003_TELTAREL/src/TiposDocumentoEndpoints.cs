@@ -42,10 +42,16 @@ public static class TiposDocumentoEndpoints
             Results.Ok(DataTableJson.AJson(TiposDocumentoPos.ObtenerPlantillaPoliza(tipoDocumentoId))));
 
         app.MapPost("/api/tipos-documento-admin/plantilla-poliza/agregar", (LineaPolizaGuardarDTO dto) =>
-            Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = TiposDocumentoPos.AgregarLineaPoliza(dto) }));
+        {
+            var denegado = PermisosApi.Denegado("posTiposDocumento");
+            if (denegado != null) return denegado;
+            return Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = TiposDocumentoPos.AgregarLineaPoliza(dto) });
+        });
 
         app.MapPost("/api/tipos-documento-admin/plantilla-poliza/{id}/quitar", (int id) =>
         {
+            var denegado = PermisosApi.Denegado("posTiposDocumento");
+            if (denegado != null) return denegado;
             TiposDocumentoPos.DesactivarLineaPoliza(id);
             return Results.Ok();
         });
@@ -54,10 +60,16 @@ public static class TiposDocumentoEndpoints
             Results.Ok(DataTableJson.AJson(TiposDocumentoPos.ObtenerFoliosPorTipo(tipoDocumentoId))));
 
         app.MapPost("/api/tipos-documento-admin/guardar", (TipoDocumentoGuardarDTO dto) =>
-            Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = TiposDocumentoPos.GuardarTipoDocumento(dto) }));
+        {
+            var denegado = PermisosApi.Denegado("posTiposDocumento");
+            if (denegado != null) return denegado;
+            return Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = TiposDocumentoPos.GuardarTipoDocumento(dto) });
+        });
 
         app.MapPost("/api/tipos-documento-admin/{id}/desactivar", (int id) =>
         {
+            var denegado = PermisosApi.Denegado("posTiposDocumento");
+            if (denegado != null) return denegado;
             TiposDocumentoPos.DesactivarTipoDocumento(id);
             return Results.Ok();
         });
