@@ -20,7 +20,7 @@ namespace TELTAREL
         public static void Mapear(WebApplication app)
         {
             app.MapGet("/api/clientes/{clienteId}/detalle",
-                (int clienteId) => Results.Ok(DataTableJson.AJson(ClientesPos.ObtenerClienteDetalle(clienteId))));
+                (int clienteId) => PermisosApi.Denegado(PermisosAltaCliente) ?? Results.Ok(DataTableJson.AJson(ClientesPos.ObtenerClienteDetalle(clienteId))));
 
             app.MapPost("/api/clientes/validar-rfc-duplicado",
                 (ValidarRfcClienteRequestDTO req) => Results.Ok(ClientesPos.ValidarRfcDuplicado(req.Rfc, req.IdExcluir, req.EmpresaId)));
