@@ -42,7 +42,7 @@ namespace TELTAREL
                 });
 
             app.MapGet("/api/clientes/para-venta",
-                () => Results.Ok(DataTableJson.AJson(ClientesPos.ObtenerClientesParaVenta())));
+                () => PermisosApi.Denegado(PermisosAltaCliente) ?? Results.Ok(DataTableJson.AJson(ClientesPos.ObtenerClientesParaVenta())));
         }
     }
 }
