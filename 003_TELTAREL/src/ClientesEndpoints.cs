@@ -23,7 +23,7 @@ namespace TELTAREL
                 (int clienteId) => PermisosApi.Denegado(PermisosAltaCliente) ?? Results.Ok(DataTableJson.AJson(ClientesPos.ObtenerClienteDetalle(clienteId))));
 
             app.MapPost("/api/clientes/validar-rfc-duplicado",
-                (ValidarRfcClienteRequestDTO req) => Results.Ok(ClientesPos.ValidarRfcDuplicado(req.Rfc, req.IdExcluir, req.EmpresaId)));
+                (ValidarRfcClienteRequestDTO req) => PermisosApi.Denegado(PermisosAltaCliente) ?? Results.Ok(ClientesPos.ValidarRfcDuplicado(req.Rfc, req.IdExcluir, req.EmpresaId)));
 
             app.MapPost("/api/clientes/guardar",
                 (ClienteGuardarDTO dto) =>
