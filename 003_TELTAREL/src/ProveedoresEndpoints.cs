@@ -47,6 +47,9 @@ namespace TELTAREL
             // Edición: devuelve el Id guardado y si hubo duplicado de RFC.
             app.MapPost("/api/proveedores/guardar", (ProveedorGuardarDTO dto) =>
             {
+                // A new supplier (Id 0) is also allowed to a till whose open turn has COMPRAS assigned.
+                var denegado = dto?.Id == 0 ? PermisosApi.DenegadoSalvoTurno("COMPRAS", "posProveedores", "posCatalogoProveedores") : PermisosApi.Denegado("posProveedores", "posCatalogoProveedores");
+                if (denegado != null) return denegado;
                 (int id, bool duplicado) = ProveedoresPos.GuardarProveedor(dto);
                 return Results.Ok(new GuardarProveedorResponseDTO { Id = id, Duplicado = duplicado });
             });
