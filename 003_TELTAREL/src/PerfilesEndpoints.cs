@@ -92,6 +92,9 @@ namespace TELTAREL
             {
                 if (!Sesion.TienePermiso("sisPerfiles"))
                     return SinPermisoPerfiles();
+                string motivo = NivelSistemaPos.MotivoParaNoGuardarPerfil(req.Id, req.EsAdministrador, req.Permisos);
+                if (motivo != null)
+                    return Results.Json(new ErrorResponseDTO { Mensaje = motivo }, statusCode: 403);
                 try
                 {
                     var resultado = PerfilesPos.GuardarPerfil(req.Id, req.Codigo, req.Descripcion,
@@ -115,6 +118,9 @@ namespace TELTAREL
             {
                 if (!Sesion.TienePermiso("permisos"))
                     return SinPermisoPermisos();
+                string motivo = NivelSistemaPos.MotivoParaNoGuardarPermisosUsuario(req.UsuarioId, req.Permisos);
+                if (motivo != null)
+                    return Results.Json(new ErrorResponseDTO { Mensaje = motivo }, statusCode: 403);
                 try
                 {
                     PerfilesPos.GuardarPermisosUsuario(req.UsuarioId, req.Permisos);
