@@ -59,6 +59,8 @@ public static class SolicitudesAutorizacionEndpoints
         {
             if (Sesion.UsuarioActualID == 0)
                 return Results.BadRequest(new ErrorResponseDTO { Mensaje = "Sesion invalida." });
+            var deny = PermisosApi.Denegado("autorizaSupervisor");
+            if (deny != null) return deny;
 
             try
             {
@@ -76,6 +78,8 @@ public static class SolicitudesAutorizacionEndpoints
         {
             if (Sesion.UsuarioActualID == 0)
                 return Results.BadRequest(new ErrorResponseDTO { Mensaje = "Sesion invalida." });
+            var deny = PermisosApi.Denegado("autorizaSupervisor");
+            if (deny != null) return deny;
 
             try
             {
@@ -93,9 +97,22 @@ public static class SolicitudesAutorizacionEndpoints
         {
             if (Sesion.UsuarioActualID == 0)
                 return Results.BadRequest(new ErrorResponseDTO { Mensaje = "Sesion invalida." });
+            // Solo el solicitante puede consumir la resolución
+            if (SolicitanteDe(id) != Sesion.UsuarioActualID)
+                return Results.Ok(new ConsumoSolicitudDTO { Valor = false });
 
             var resultado = SolicitudesAutorizacionPos.ConsumirSolicitud(id);
             return Results.Ok(resultado);
         }).RequireRateLimiting("auth");
+    }
+
+    private static int SolicitanteDe(long id)
+    {
+        using var cn = Conexion.ObtenerConexion();
+        cn.Open();
+        using var cmd = new Npgsql.NpgsqlCommand("SELECT usuario_solicito_id FROM sis_solicitudes_autorizacion WHERE id=@id", cn);
+        cmd.Parameters.AddWithValue("@id", id);
+        var r = cmd.ExecuteScalar();
+        return r is null || r is DBNull ? 0 : Convert.ToInt32(r);
     }
 }
