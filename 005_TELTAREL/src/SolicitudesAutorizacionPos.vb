@@ -273,10 +273,12 @@ WHERE s.id=@id AND s.estado='PENDIENTE' AND s.fecha_solicitud > NOW() - (INTERVA
 
     ''' <summary>Quien puede resolver: requiere el permiso autorizaSupervisor; con
     ''' autorizaGerencial (gerente/socio) siempre, si no solo el supervisor de caja de
-    ''' esa sucursal. El que solicita no se bloquea: sigue trabajando en el POS.</summary>
+    ''' esa sucursal y si la operacion no pide nivel GERENTE. El que solicita no se
+    ''' bloquea: sigue trabajando en el POS.</summary>
     Private Function PuedeResolver(usuarioId As Integer, sucursalId As Integer, nivelMinimo As String) As Boolean
         If Not Sesion.TienePermiso("autorizaSupervisor") Then Return False
         If Sesion.TienePermiso("autorizaGerencial") Then Return True
+        If nivelMinimo = "GERENTE" Then Return False
         Return CajaPos.EsSupervisorCaja(usuarioId, sucursalId)
     End Function
 

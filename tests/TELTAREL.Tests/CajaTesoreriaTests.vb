@@ -78,6 +78,31 @@ Public Class CajaTesoreriaTests
         Assert.True(b200 > 0 AndAlso b200 < b50 AndAlso b50 < b20, texto)
     End Sub
 
+    <Fact>
+    Public Sub SolicitudRemota_ElSupervisorDeCajaNoApruebaLaQuePideGerente()
+        If Not Dispositivos.Preparar() Then Return
+        Dim supervisor, gerente As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            supervisor = CInt(Dispositivos.Escalar(cn, "INSERT INTO sis_usuarios (nombre, usuario, activo) VALUES ('Supervisor', 'sup_solicitud', true) RETURNING id"))
+            Dispositivos.Escalar(cn, "INSERT INTO sis_usuario_sucursales (usuario_id, sucursal_id, es_supervisor_caja) VALUES (" & supervisor & ", 1, true)")
+            gerente = CInt(Dispositivos.Escalar(cn, "INSERT INTO sis_usuarios (nombre, usuario, activo) VALUES ('Gerente', 'ger_solicitud', true) RETURNING id"))
+        End Using
+        ' El arranque siembra AJUSTE_COSTO con nivel GERENTE y CAMBIO_PRECIO_VENTA con nivel CAJA.
+        Dim deGerente = SolicitudesAutorizacionPos.CrearSolicitud(Dispositivos.UsuarioId, 1, "AJUSTE_COSTO", "Corregir el costo")
+        Dim deCaja = SolicitudesAutorizacionPos.CrearSolicitud(Dispositivos.UsuarioId, 1, "CAMBIO_PRECIO_VENTA", "Precio de mostrador")
+        Sesion.Permisos("autorizaSupervisor") = True
+        Try
+            Assert.Throws(Of InvalidOperationException)(Function() SolicitudesAutorizacionPos.AprobarSolicitud(deGerente, supervisor))
+            Assert.Matches("^\d{4}$", SolicitudesAutorizacionPos.AprobarSolicitud(deCaja, supervisor))
+            Sesion.Permisos("autorizaGerencial") = True
+            Assert.Matches("^\d{4}$", SolicitudesAutorizacionPos.AprobarSolicitud(deGerente, gerente))
+        Finally
+            Sesion.Permisos.Remove("autorizaSupervisor")
+            Sesion.Permisos.Remove("autorizaGerencial")
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>Una base PostgreSQL propia de estas pruebas (TELTAREL_TEST_PG), creada una vez con el
