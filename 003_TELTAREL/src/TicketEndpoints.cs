@@ -173,7 +173,15 @@ namespace TELTAREL
                 (long documentoId, string copiaLeyenda, bool? esReimpresion) => Microsoft.AspNetCore.Http.Results.Ok(new TextoTicketResponseDTO { Texto = TicketTraspasosServerPos.ConstruirTextoDocumentoTraspaso(documentoId, copiaLeyenda, esReimpresion == true) }));
 
             app.MapPost("/api/tickets/traspaso/{documentoId}/marcar-impreso", Microsoft.AspNetCore.Http.IResult
-                (long documentoId) => Microsoft.AspNetCore.Http.Results.Ok(new BooleanResponseDTO { Valor = TicketTraspasosServerPos.MarcarImpresoYObtenerSiEsReimpresion(documentoId) }));
+                (long documentoId) =>
+            {
+                // Quien imprime el traspaso desde el cliente (consulta, panel o surtido) lo marca impreso.
+                var denegado = PermisosApi.DenegadoSalvoTurno("TRASPASOS", "traMsConsulta", "traEaConsulta", "traMsSolicitud", "traMsSurtir", "traMsRecepcion", "traEaSurtir");
+                if (denegado is not null)
+                    return denegado;
+
+                return Microsoft.AspNetCore.Http.Results.Ok(new BooleanResponseDTO { Valor = TicketTraspasosServerPos.MarcarImpresoYObtenerSiEsReimpresion(documentoId) });
+            });
         }
     }
 #endif

@@ -535,6 +535,9 @@ Public Module TicketEndpoints
                                                           End Function)
 
         app.MapPost("/api/tickets/traspaso/{documentoId}/marcar-impreso", Function(documentoId As Long) As IResult
+                                                                              ' Quien imprime el traspaso desde el cliente (consulta, panel o surtido) lo marca impreso.
+                                                                              Dim denegado = PermisosApi.DenegadoSalvoTurno("TRASPASOS", "traMsConsulta", "traEaConsulta", "traMsSolicitud", "traMsSurtir", "traMsRecepcion", "traEaSurtir")
+                                                                              If denegado IsNot Nothing Then Return denegado
                                                                               Dim esReimpresion = TicketTraspasosServerPos.MarcarImpresoYObtenerSiEsReimpresion(documentoId)
                                                                               Return Results.Ok(New BooleanResponseDTO With {.Valor = esReimpresion})
                                                                           End Function)

@@ -226,4 +226,10 @@ Public Class ServidorTests
         Assert.Contains("REVOCADO", s.Correr("--listar-tokens"))
         Assert.Contains("No se encontro", s.Correr("--revocar-token", "noexiste"))
     End Sub
+
+    <Fact>
+    Public Sub TraspasoMarcarImpreso_ElCajeroSinPermisoDeTraspasosNo_YElAdminSi()
+        Assert.Equal(403, s.Enviar(HttpMethod.Post, "/api/tickets/traspaso/1/marcar-impreso", Nothing, s.Sesion("caja", "caja")).Codigo)
+        Assert.Equal(200, s.Enviar(HttpMethod.Post, "/api/tickets/traspaso/1/marcar-impreso", Nothing, s.Sesion("admin", "TeltaRel2026")).Codigo)
+    End Sub
 End Class
