@@ -57,6 +57,8 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/terminales", (GuardarTerminalRequestDTO req) =>
         {
+            var denegado = PermisosApi.Denegado("tesBancos", "tesComisionesTerminalEditar"); if (denegado != null) return denegado;
+            if (BancosTerminalesPos.CambiaLaComision(req.Id, req.ComisionPorcentaje, req.ComisionFija, req.ComisionIvaTasa)) { var comision = PermisosApi.Denegado("tesComisionesTerminalEditar"); if (comision != null) return comision; }
             try { var id = BancosTerminalesPos.GuardarTerminal(req.Id, req.CajaId, req.FormaPagoId, req.RepositorioId, req.Afiliacion, req.ComisionPorcentaje, req.ComisionFija, req.ComisionIvaTasa, req.Activo, req.UsuarioId); return Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = id }); }
             catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
         });
@@ -130,6 +132,8 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/conciliacion/{id}/deshacer", (int id, int usuarioId) =>
         {
+            var denegado = PermisosApi.Denegado("tesConciliacion"); if (denegado != null) return denegado;
+            var noCoincide = PermisosApi.UsuarioNoCoincide(usuarioId); if (noCoincide != null) return noCoincide;
             try { ConciliacionBancariaPos.Deshacer(id, usuarioId); return Results.Ok(new BooleanResponseDTO { Valor = true }); }
             catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
         });
