@@ -59,7 +59,7 @@ public static class BancosTerminalesEndpoints
         {
             var denegado = PermisosApi.Denegado("tesBancos", "tesComisionesTerminalEditar"); if (denegado != null) return denegado;
             if (BancosTerminalesPos.CambiaLaComision(req.Id, req.ComisionPorcentaje, req.ComisionFija, req.ComisionIvaTasa)) { var comision = PermisosApi.Denegado("tesComisionesTerminalEditar"); if (comision != null) return comision; }
-            try { var id = BancosTerminalesPos.GuardarTerminal(req.Id, req.CajaId, req.FormaPagoId, req.RepositorioId, req.Afiliacion, req.ComisionPorcentaje, req.ComisionFija, req.ComisionIvaTasa, req.Activo, req.UsuarioId); return Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = id }); }
+            try { var id = BancosTerminalesPos.GuardarTerminal(req.Id, req.CajaId, req.FormaPagoId, req.RepositorioId, req.Afiliacion, req.ComisionPorcentaje, req.ComisionFija, req.ComisionIvaTasa, req.Activo, req.UsuarioId, req.EsDefault); return Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = id }); }
             catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
         });
 
