@@ -26,6 +26,7 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/bancos", (GuardarBancoRequestDTO req) =>
         {
+            var denegado = PermisosApi.Denegado("tesBancos"); if (denegado != null) return denegado;
             try { return Results.Ok(new GuardarCatalogoSimpleResponseDTO { Id = BancosTerminalesPos.GuardarBanco(req.Id, req.ClaveSat, req.Nombre, req.RazonSocial, req.Activo) }); }
             catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
         });
@@ -39,6 +40,7 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/tesoreria/repositorios/comisiones", (GuardarComisionCuentaRequestDTO req) =>
         {
+            var denegado = PermisosApi.Denegado("tesComisionesTerminalEditar"); if (denegado != null) return denegado;
             try { BancosTerminalesPos.GuardarComisionDeCuenta(req.RepositorioId, req.FormaPagoId, req.ComisionPorcentaje, req.ComisionFija, req.ComisionIvaTasa, req.UsuarioId); return Results.Ok(new BooleanResponseDTO { Valor = true }); }
             catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
         });
@@ -79,6 +81,7 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/sucursales/{id}/banco", (int id, int? repositorioBancoId) =>
         {
+            var denegado = PermisosApi.Denegado("crudSucursales"); if (denegado != null) return denegado;
             try { CatalogosPos.AsignarBancoDeSucursal(id, repositorioBancoId is > 0 ? repositorioBancoId : null); return Results.Ok(new BooleanResponseDTO { Valor = true }); }
             catch (Exception ex) { return Results.BadRequest(new ErrorResponseDTO { Mensaje = ex.Message }); }
         });
@@ -106,6 +109,7 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/conciliacion/emparejar", (EmparejarConciliacionRequestDTO req) =>
         {
+            var denegado = PermisosApi.Denegado("tesConciliacion"); if (denegado != null) return denegado;
             try
             {
                 var diasDesfase = req.DiasDesfase > 0 ? req.DiasDesfase : 3;
@@ -116,6 +120,7 @@ public static class BancosTerminalesEndpoints
 
         app.MapPost("/api/conciliacion/conciliar", (EmparejarConciliacionRequestDTO req) =>
         {
+            var denegado = PermisosApi.Denegado("tesConciliacion"); if (denegado != null) return denegado;
             try
             {
                 var diasDesfase = req.DiasDesfase > 0 ? req.DiasDesfase : 3;
