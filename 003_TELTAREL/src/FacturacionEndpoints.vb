@@ -103,9 +103,13 @@ Public Module FacturacionEndpoints
         ' elemento detallistas) ya genera el XML; aqui solo se procesa y se
         ' imprime: construir, sellar, guardar e imprimir el CFDI de retencion.
         app.MapPost("/api/facturacion/retencion-captura", Function(req As FacturacionElectronicaPos.RetencionCapturaRequestDTO)
+            ' Same permissions as the capture screen's other routes (usos-cfdi, faltantes-fiscales).
+            ' The request carries no user id, so there is no UsuarioNoCoincide step.
+            Dim errorAlcance As IResult = PermisosApi.Denegado("fisFacturarCapturados", "fisFacturaDirecta", _
+                "fisFacturaReferenciada", "posDocRemision", "posDocPedido", "posDocCotizacion", "posVenta")
+            If errorAlcance IsNot Nothing Then Return errorAlcance
             Try
-                ' Takes the whole capture request as is and runs no permission or user check
-                ' before it.
+                ' Takes the whole capture request as is.
                 Return Results.Ok(FacturacionElectronicaPos.RetencionDeCaptura(req))
             Catch ex As Exception
                 Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = ex.Message})
