@@ -262,8 +262,8 @@ Public Module SincronizacionEndpoints
             If denegado IsNot Nothing Then Return denegado
 
             Try
-                SincronizacionPos.ConfirmarPush(dto.Ids, dto.Mensajes)
-                SincronizacionPos.RechazarPush(dto.Errores)
+                SincronizacionPos.ConfirmarPush(sitio.Id, dto.Ids, dto.Mensajes)
+                SincronizacionPos.RechazarPush(sitio.Id, dto.Errores)
                 Return Results.Ok()
             Catch ex As Exception
                 Return Results.Json(New ErrorResponseDTO With {.Mensaje = SincronizacionPos.ExplicarFalloAlAplicar(ex, Nothing)}, statusCode:=500)

@@ -185,8 +185,9 @@ Partial Public Module SincronizacionPos
         Return ids.Count
     End Function
 
-    ''marca uno o varios pushes como fallidos (estado=ERROR)
-    Public Sub RechazarPush(errores As Dictionary(Of Long, String))
+    ''marca uno o varios pushes como fallidos (estado=ERROR); solo los del sitio
+    ''que los rechaza (su destino)
+    Public Sub RechazarPush(sitioId As Integer, errores As Dictionary(Of Long, String))
         If errores Is Nothing OrElse errores.Count = 0 Then Exit Sub
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
@@ -197,9 +198,11 @@ Partial Public Module SincronizacionPos
                 Dim uidDoc As String = Nothing
                 Dim tipo As String = Nothing
                 ' A CONFIRMADO row is never downgraded. RETURNING yields no row for that case or
-                ' for an unknown id, which leaves uidDoc empty and skips the follow-up.
-                Using cmd As New NpgsqlCommand("UPDATE sync_push_pendientes SET estado='ERROR', ultimo_error=@e WHERE id=@i AND estado<>'CONFIRMADO' RETURNING uid_doc, tipo", cn)
+                ' for an unknown id or another site's, which leaves uidDoc empty and skips the
+                ' follow-up.
+                Using cmd As New NpgsqlCommand("UPDATE sync_push_pendientes SET estado='ERROR', ultimo_error=@e WHERE id=@i AND destino_sitio_id=@s AND estado<>'CONFIRMADO' RETURNING uid_doc, tipo", cn)
                     cmd.Parameters.AddWithValue("@i", kv.Key)
+                    cmd.Parameters.AddWithValue("@s", sitioId)
                     ' A null message is stored as empty text and cut to LargoMaximoUltimoError
                     ' characters. The calls below receive the original value.
                     cmd.Parameters.AddWithValue("@e", Left(If(kv.Value, ""), LargoMaximoUltimoError))
@@ -221,11 +224,21 @@ Partial Public Module SincronizacionPos
     End Sub
 
     ''marca pushes como confirmados y guarda las respuestas que trajeron.
-    ''mensajes: id del push -> JSON de respuesta
-    Public Sub ConfirmarPush(ids As List(Of Long), Optional mensajes As Dictionary(Of Long, String) = Nothing)
+    ''mensajes: id del push -> JSON de respuesta. Solo cuentan los ids del
+    ''sitio que confirma (su destino)
+    Public Sub ConfirmarPush(sitioId As Integer, ids As List(Of Long), Optional mensajes As Dictionary(Of Long, String) = Nothing)
         If ids Is Nothing OrElse ids.Count = 0 Then Exit Sub
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
+            ''los ids de otro sitio se descartan: ni se confirman ni se guarda su respuesta
+            Using cmd As New NpgsqlCommand("SELECT id FROM sync_push_pendientes WHERE id = ANY(@ids) AND destino_sitio_id = @s", cn)
+                cmd.Parameters.AddWithValue("@ids", ids.ToArray())
+                cmd.Parameters.AddWithValue("@s", sitioId)
+                ids = New List(Of Long)
+                Using r = cmd.ExecuteReader()
+                    While r.Read() : ids.Add(r.GetInt64(0)) : End While
+                End Using
+            End Using
             ''guardamos las respuestas de los ids que se confirman
             If mensajes IsNot Nothing AndAlso mensajes.Count > 0 Then
                 Try

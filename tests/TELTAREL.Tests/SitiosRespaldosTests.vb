@@ -185,4 +185,20 @@ Public Class SitiosRespaldosTests
             End If
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Sitios_ElSitioConfirmaYRechazaSoloSusPushes()
+        If Not Dispositivos.Preparar() Then Return
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim encolar = Function(sitio As Integer, tipo As String) CLng(Dispositivos.Escalar(cn, "INSERT INTO sync_push_pendientes (destino_sitio_id, tipo, uid_doc, estado) VALUES (" & sitio & ", '" & tipo & "', '" & Guid.NewGuid().ToString("N") & "', 'PENDIENTE') RETURNING id"))
+            Dim propio = encolar(901, "PRECIO"), ajeno = encolar(902, "PETICION"), rechazo = encolar(902, "PRECIO")
+            ' Site 901 sends its own id and two of site 902's: only its own is touched.
+            SincronizacionPos.ConfirmarPush(901, New List(Of Long) From {propio, ajeno}, New Dictionary(Of Long, String) From {{ajeno, "{}"}})
+            SincronizacionPos.RechazarPush(901, New Dictionary(Of Long, String) From {{rechazo, "no"}})
+            Assert.Equal("CONFIRMADO", CStr(Dispositivos.Escalar(cn, "SELECT estado FROM sync_push_pendientes WHERE id=" & propio)))
+            Assert.Equal(1L, CLng(Dispositivos.Escalar(cn, "SELECT COUNT(*) FROM sync_push_pendientes WHERE id=" & ajeno & " AND estado='PENDIENTE' AND respuesta IS NULL")))
+            Assert.Equal(1L, CLng(Dispositivos.Escalar(cn, "SELECT COUNT(*) FROM sync_push_pendientes WHERE id=" & rechazo & " AND estado='PENDIENTE'")))
+        End Using
+    End Sub
 End Class
