@@ -3499,7 +3499,7 @@ creado_en TIMESTAMP DEFAULT CURRENT_TIMESTAMP,
 destino_sitio_id INTEGER,
 estado TEXT,
 intentos INTEGER DEFAULT 0,
-payload JSONB,
+payload TEXT,
 proximo_intento TIMESTAMP,
 respuesta text,
 tipo TEXT,
@@ -4358,13 +4358,14 @@ END $$;
 -- una variable (v_art, del disparador de ProveedoresDeArticuloPos) o una vista (v_autorizaciones_pos),
 -- los defaults que leen GastosPos y la facturacion, los tipos que escribe y lee IntentoMiddleware, y
 -- las columnas y tipos con que el codigo escribe y lee ordenes de maquila, tramos y ubicaciones de
--- embarque, estado de canales de video, cache de timbres, grupos de sync, mapa y factores de
+-- embarque, estado de canales de video, cache de timbres, grupos y cola de envios de sync, mapa y factores de
 -- impuestos, el uid de los movimientos de tesoreria y de los documentos y sus renglones, las
 -- denominaciones contadas, quien captura un prestamo, las incidencias de RH y los turnos.
 ALTER TABLE cat_articulos DROP COLUMN IF EXISTS v_art;
 ALTER TABLE sis_usuarios DROP COLUMN IF EXISTS v_autorizaciones_pos;
 ALTER TABLE cat_conceptos_gasto ALTER COLUMN nom_modalidad SET DEFAULT 'PRESTAMO';
 UPDATE cat_conceptos_gasto SET nom_modalidad = 'PRESTAMO' WHERE nom_modalidad IS NULL;
+ALTER TABLE sync_push_pendientes ALTER COLUMN payload TYPE TEXT;
 ALTER TABLE sis_empresa_configuracion ALTER COLUMN limite_efectivo_factura SET DEFAULT 2000;
 DO $$ BEGIN
   IF EXISTS (SELECT 1 FROM information_schema.columns WHERE table_schema = current_schema() AND table_name = 'sis_intentos_operacion' AND column_name = 'status' AND data_type = 'text') THEN

@@ -191,7 +191,12 @@ Public Class SitiosRespaldosTests
         If Not Dispositivos.Preparar() Then Return
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
-            Dim encolar = Function(sitio As Integer, tipo As String) CLng(Dispositivos.Escalar(cn, "INSERT INTO sync_push_pendientes (destino_sitio_id, tipo, uid_doc, estado) VALUES (" & sitio & ", '" & tipo & "', '" & Guid.NewGuid().ToString("N") & "', 'PENDIENTE') RETURNING id"))
+            ' Queued as the sites' outbox queues them, with a JSON payload.
+            Dim encolar = Function(sitio As Integer, tipo As String)
+                              Dim uid = Guid.NewGuid().ToString("N")
+                              SincronizacionPos.EncolarPush(cn, Nothing, sitio, tipo, uid, "{}")
+                              Return CLng(Dispositivos.Escalar(cn, "SELECT id FROM sync_push_pendientes WHERE uid_doc='" & uid & "'"))
+                          End Function
             Dim propio = encolar(901, "PRECIO"), ajeno = encolar(902, "PETICION"), rechazo = encolar(902, "PRECIO")
             ' Site 901 sends its own id and two of site 902's: only its own is touched.
             SincronizacionPos.ConfirmarPush(901, New List(Of Long) From {propio, ajeno}, New Dictionary(Of Long, String) From {{ajeno, "{}"}})
