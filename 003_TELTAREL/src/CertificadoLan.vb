@@ -51,8 +51,7 @@ Public Module CertificadoLan
         ' Si ya existe pero caduca pronto, no merece la pena reutilizarlo.
         If IO.File.Exists(rutaPfx) Then
             Try
-                Dim existente As New X509Certificate2(
-                    rutaPfx, "teltarel", X509KeyStorageFlags.Exportable)
+                Dim existente = AbrirPfx(rutaPfx, rutaCarpeta)
                 ' Reutilizar solo si esta valido y cubre todas las
                 ' direcciones con las que se sirve (un IP nuevo en la LAN
                 ' obliga a reemitirlo, o la tableta falla).
@@ -75,7 +74,7 @@ Public Module CertificadoLan
         Dim nuevo = Emitir(raiz)
         Try
             IO.Directory.CreateDirectory(rutaCarpeta)
-            IO.File.WriteAllBytes(rutaPfx, nuevo.Export(X509ContentType.Pfx, "teltarel"))
+            IO.File.WriteAllBytes(rutaPfx, nuevo.Export(X509ContentType.Pfx, ClavePfx(rutaCarpeta)))
         Catch ex As Exception
             Log.Warning(ex, "No se pudo guardar el certificado LAN en {Ruta}", rutaPfx)
         End Try
@@ -94,7 +93,7 @@ Public Module CertificadoLan
 
         If IO.File.Exists(rutaPfx) Then
             Try
-                Return New X509Certificate2(rutaPfx, "teltarel", X509KeyStorageFlags.Exportable)
+                Return AbrirPfx(rutaPfx, rutaCarpeta)
             Catch ex As Exception
                 Log.Warning(ex, "No se pudo leer la raiz TELTAREL guardada; se emite otra (las tabletas tendran que instalarla de nuevo).")
             End Try
@@ -126,11 +125,41 @@ Public Module CertificadoLan
 
         Try
             IO.Directory.CreateDirectory(rutaCarpeta)
-            IO.File.WriteAllBytes(rutaPfx, nueva.Export(X509ContentType.Pfx, "teltarel"))
+            IO.File.WriteAllBytes(rutaPfx, nueva.Export(X509ContentType.Pfx, ClavePfx(rutaCarpeta)))
         Catch ex As Exception
             Log.Warning(ex, "No se pudo guardar la raiz TELTAREL en {Ruta}", rutaPfx)
         End Try
         Return nueva
+    End Function
+
+    ''' <summary>
+    ''' Clave de los .pfx de <paramref name="rutaCarpeta"/>: una al azar por instalacion,
+    ''' guardada junto a ellos (<c>teltarel-pfx.clave</c>) cifrada con la llave maestra
+    ''' del servidor (<see cref="SecretosServidor"/>), como la clave de la e.firma.
+    ''' </summary>
+    Private Function ClavePfx(rutaCarpeta As String) As String
+        Dim ruta = IO.Path.Combine(rutaCarpeta, "teltarel-pfx.clave")
+        If IO.File.Exists(ruta) Then Return Text.Encoding.UTF8.GetString(SecretosServidor.Descifrar(IO.File.ReadAllBytes(ruta), "teltarel-pfx"))
+        Dim clave = Convert.ToBase64String(RandomNumberGenerator.GetBytes(32))
+        IO.Directory.CreateDirectory(rutaCarpeta)
+        IO.File.WriteAllBytes(ruta, SecretosServidor.Cifrar(Text.Encoding.UTF8.GetBytes(clave), "teltarel-pfx"))
+        Return clave
+    End Function
+
+    ''' <summary>
+    ''' Abre un .pfx con <see cref="ClavePfx"/>. Uno guardado antes con la clave fija
+    ''' anterior se abre con ella y se vuelve a guardar con la de la instalacion: es el
+    ''' mismo certificado (la raiz que ya confian las tabletas).
+    ''' </summary>
+    Private Function AbrirPfx(rutaPfx As String, rutaCarpeta As String) As X509Certificate2
+        Dim clave = ClavePfx(rutaCarpeta)
+        Try
+            Return New X509Certificate2(rutaPfx, clave, X509KeyStorageFlags.Exportable)
+        Catch ex As CryptographicException
+            Dim anterior As New X509Certificate2(rutaPfx, "teltarel", X509KeyStorageFlags.Exportable)
+            IO.File.WriteAllBytes(rutaPfx, anterior.Export(X509ContentType.Pfx, clave))
+            Return anterior
+        End Try
     End Function
 
     ''' <summary>Parte publica de la raiz TELTAREL en formato DER (.cer) para servir por REST.</summary>

@@ -232,4 +232,11 @@ Public Class ServidorTests
         Assert.Equal(403, s.Enviar(HttpMethod.Post, "/api/tickets/traspaso/1/marcar-impreso", Nothing, s.Sesion("caja", "caja")).Codigo)
         Assert.Equal(200, s.Enviar(HttpMethod.Post, "/api/tickets/traspaso/1/marcar-impreso", Nothing, s.Sesion("admin", "TeltaRel2026")).Codigo)
     End Sub
+
+    <Fact>
+    Public Sub CertificadoLan_LaRaizGuardadaNoAbreConLaClaveFija()
+        Dim pfx = Path.Combine(s.Carpeta, "certificados", "teltarel-raiz.pfx")
+        Assert.True(File.Exists(pfx))
+        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() Security.Cryptography.X509Certificates.X509CertificateLoader.LoadPkcs12FromFile(pfx, "teltarel"))
+    End Sub
 End Class
