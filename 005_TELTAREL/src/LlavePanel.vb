@@ -32,10 +32,17 @@ Public NotInheritable Class LlavePanel
     Public Shared Sub Asegurar()
         Try
             Directory.CreateDirectory(Path.GetDirectoryName(Archivo))
+            ' A file that a user left there before the service created it is not kept: a new key
+            ' replaces it.
+            If File.Exists(Archivo) AndAlso Not DeConfianza() Then File.Delete(Archivo)
             If Not File.Exists(Archivo) Then
                 ' 32 random bytes are stored as base64, which is 44 characters. An existing key is
-                ' kept.
-                File.WriteAllText(Archivo, Convert.ToBase64String(Net48Compat.GetBytes(32)))
+                ' kept. The file is created with its restricted access already in place, so the key
+                ' is never written where others can read it.
+                Dim texto = Encoding.ASCII.GetBytes(Convert.ToBase64String(Net48Compat.GetBytes(32)))
+                Using nuevo = CrearRestringido()
+                    nuevo.Write(texto, 0, texto.Length)
+                End Using
             End If
 
             ' The ACL calls are Windows-only; elsewhere the key file is readable and writable by its
@@ -64,6 +71,40 @@ Public NotInheritable Class LlavePanel
             Console.Error.WriteLine("LlavePanel: no se pudo asegurar la llave -- " & ex.Message)
         End Try
     End Sub
+
+    ''' <summary>On Windows, whether the key file belongs to SYSTEM, Administrators or this
+    ''' process's user, the only ones whose file the service keeps. Elsewhere the owner is not
+    ''' checked.</summary>
+    Private Shared Function DeConfianza() As Boolean
+        If Not Net48Compat.IsWindows() Then Return True
+        Dim dueno = CType(New FileInfo(Archivo).GetAccessControl().GetOwner(GetType(SecurityIdentifier)), SecurityIdentifier)
+        Return dueno.IsWellKnown(WellKnownSidType.LocalSystemSid) OrElse dueno.IsWellKnown(WellKnownSidType.BuiltinAdministratorsSid) OrElse
+            dueno.Equals(WindowsIdentity.GetCurrent().User)
+    End Function
+
+    ''' <summary>Creates the key file, which must not exist yet, with the access Asegurar gives it:
+    ''' on Windows SYSTEM and Administrators only, elsewhere its owner alone (0600).</summary>
+    Private Shared Function CrearRestringido() As FileStream
+        If Net48Compat.IsWindows() Then
+            Dim seguridad As New FileSecurity()
+            seguridad.SetAccessRuleProtection(True, False)
+            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing),
+                                                             FileSystemRights.FullControl, AccessControlType.Allow))
+            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing),
+                                                             FileSystemRights.FullControl, AccessControlType.Allow))
+#If NETFRAMEWORK Then
+            Return New FileStream(Archivo, FileMode.CreateNew, FileSystemRights.Write, FileShare.None, 4096, FileOptions.None, seguridad)
+#Else
+            Return New FileInfo(Archivo).Create(FileMode.CreateNew, FileSystemRights.Write, FileShare.None, 4096, FileOptions.None, seguridad)
+#End If
+        End If
+#If NETFRAMEWORK Then
+        Return New FileStream(Archivo, FileMode.CreateNew, FileAccess.Write)
+#Else
+        Return New FileStream(Archivo, New FileStreamOptions With {.Mode = FileMode.CreateNew, .Access = FileAccess.Write,
+                                                                   .UnixCreateMode = UnixFileMode.UserRead Or UnixFileMode.UserWrite})
+#End If
+    End Function
 
     Public Shared Function Leer() As String
         Try
