@@ -50,10 +50,7 @@ namespace TELTAREL
             {
                 try
                 {
-                    var guardado = new X509Certificate2(
-                        archivo,
-                        _claveArchivo,
-                        X509KeyStorageFlags.Exportable);
+                    var guardado = AbrirPfx(archivo, rutaCarpeta);
 
                     // Margen de un mes antes del vencimiento: la reemision es invisible
                     // (el usuario solo acepta de nuevo), pero mejor no llegar al corte.
@@ -79,7 +76,7 @@ namespace TELTAREL
             {
                 // CreateDirectory does nothing if the folder already exists.
                 Directory.CreateDirectory(rutaCarpeta);
-                File.WriteAllBytes(archivo, nuevo.Export(X509ContentType.Pfx, _claveArchivo));
+                File.WriteAllBytes(archivo, nuevo.Export(X509ContentType.Pfx, ClaveArchivo(rutaCarpeta)));
             }
             catch (Exception ex)
             {
@@ -93,8 +90,45 @@ namespace TELTAREL
             return nuevo;
         }
 
-        /// <summary>Clave del .pfx.</summary>
+        /// <summary>Clave fija con que se guardaba el .pfx antes.</summary>
         private const string _claveArchivo = "<PFX_PASSWORD>";
+
+        /// <summary>
+        /// Clave del .pfx: una al azar por instalacion, guardada junto a el
+        /// (<c>teltarel-pfx.clave</c>) cifrada con la llave maestra del servidor
+        /// (<see cref="SecretosServidor"/>), como la clave de la e.firma.
+        /// </summary>
+        private static string ClaveArchivo(string rutaCarpeta)
+        {
+            string ruta = Path.Combine(rutaCarpeta, "teltarel-pfx.clave");
+            if (File.Exists(ruta))
+            {
+                return System.Text.Encoding.UTF8.GetString(SecretosServidor.Descifrar(File.ReadAllBytes(ruta), "teltarel-pfx"));
+            }
+            string clave = Convert.ToBase64String(RandomNumberGenerator.GetBytes(32));
+            Directory.CreateDirectory(rutaCarpeta);
+            File.WriteAllBytes(ruta, SecretosServidor.Cifrar(System.Text.Encoding.UTF8.GetBytes(clave), "teltarel-pfx"));
+            return clave;
+        }
+
+        /// <summary>
+        /// Abre el .pfx con <see cref="ClaveArchivo"/>. Uno guardado antes con la clave fija
+        /// anterior se abre con ella y se vuelve a guardar con la de la instalacion.
+        /// </summary>
+        private static X509Certificate2 AbrirPfx(string archivo, string rutaCarpeta)
+        {
+            string clave = ClaveArchivo(rutaCarpeta);
+            try
+            {
+                return new X509Certificate2(archivo, clave, X509KeyStorageFlags.Exportable);
+            }
+            catch (CryptographicException)
+            {
+                var anterior = new X509Certificate2(archivo, _claveArchivo, X509KeyStorageFlags.Exportable);
+                File.WriteAllBytes(archivo, anterior.Export(X509ContentType.Pfx, clave));
+                return anterior;
+            }
+        }
 
         private static X509Certificate2 Emitir()
         {
