@@ -20,7 +20,7 @@ namespace TELTAREL
         public static void Mapear(WebApplication app)
         {
             // ---------- igGenericEliminarOBaja: DELETE o desactivar generico ----------
-            // El endpoint recibe la PK ya armada como string y FiltroEmpresa como filtro completo.
+            // El endpoint recibe la PK como entero; un FiltroEmpresa no vacio pide el filtro de la empresa de la sesion.
             app.MapPost("/api/catalogos/eliminar-o-baja",
                 (EliminarOBajaRequestDTO req) =>
                 {
@@ -33,7 +33,7 @@ namespace TELTAREL
                         using (NpgsqlConnection conn = Conexion.ObtenerConexion())
                         {
                             conn.Open();
-                            bool eliminado = CatalogosPos.EliminarOBaja(conn, req.Tabla, req.Id, req.FiltroEmpresa);
+                            bool eliminado = CatalogosPos.EliminarOBaja(conn, req.Tabla, req.Id, string.IsNullOrEmpty(req.FiltroEmpresa) ? "" : Sesion.FragmentoFiltroEmpresa("empresa_id", false));
                             return Results.Ok(new BooleanResponseDTO { Valor = eliminado });
                         }
                     }
@@ -57,7 +57,7 @@ namespace TELTAREL
                         using (NpgsqlConnection conn = Conexion.ObtenerConexion())
                         {
                             conn.Open();
-                            CatalogosPos.DesactivarLote(conn, req.Tabla, req.Ids, req.FiltroEmpresa);
+                            CatalogosPos.DesactivarLote(conn, req.Tabla, req.Ids, string.IsNullOrEmpty(req.FiltroEmpresa) ? "" : Sesion.FragmentoFiltroEmpresa("empresa_id", false));
                             return Results.Ok();
                         }
                     }

@@ -71,7 +71,7 @@ Public Module CatalogosAutorizacionesEndpoints
                     ' and Using closes it on every path, including the early Return.
                     Using cn = Conexion.ObtenerConexion()
                         cn.Open()
-                        Dim ok = CatalogosPos.EliminarOBaja(cn, req.Tabla, req.Id, req.FiltroEmpresa)
+                        Dim ok = CatalogosPos.EliminarOBaja(cn, req.Tabla, req.Id, If(String.IsNullOrEmpty(req.FiltroEmpresa), "", Sesion.FragmentoFiltroEmpresa("empresa_id", False)))
                         Return Results.Ok(New BooleanResponseDTO With {.Valor = ok})
                     End Using
                 Catch ex As Exception
@@ -89,7 +89,7 @@ Public Module CatalogosAutorizacionesEndpoints
                 Try
                     Using cn = Conexion.ObtenerConexion()
                         cn.Open()
-                        CatalogosPos.DesactivarLote(cn, req.Tabla, req.Ids, req.FiltroEmpresa)
+                        CatalogosPos.DesactivarLote(cn, req.Tabla, req.Ids, If(String.IsNullOrEmpty(req.FiltroEmpresa), "", Sesion.FragmentoFiltroEmpresa("empresa_id", False)))
                         Return Results.Ok()
                     End Using
                 Catch ex As Exception

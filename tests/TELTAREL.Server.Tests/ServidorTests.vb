@@ -239,4 +239,41 @@ Public Class ServidorTests
         Assert.True(File.Exists(pfx))
         Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() Security.Cryptography.X509Certificates.X509CertificateLoader.LoadPkcs12FromFile(pfx, "teltarel"))
     End Sub
+
+    <Fact>
+    Public Sub CatalogoBaja_ElFiltroDeEmpresaEsElDeLaSesion()
+        ' The cashier, given the zones permission, works in company 1: a zone of company 2 stays
+        ' whatever company filter the request names, and a zone of company 1 is removed.
+        Dim caja = s.Sesion("caja", "caja")
+        Dim zonas As New List(Of Integer)
+        ' Each fixture drops the database on start, which kills the pooled connections: none is kept.
+        NpgsqlConnection.ClearAllPools()
+        Using cn = s.Conectar()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("INSERT INTO sis_permisos(usuario_id, formulario_id, puede_abrir) SELECT u.id, f.id, true FROM sis_usuarios u, global.sis_formularios f WHERE u.usuario='caja' AND f.nombre_formulario='posZonas'", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+            For Each empresa In {2, 1}
+                Using cmd As New NpgsqlCommand("INSERT INTO cat_zonas(codigo, descripcion, empresa_id) VALUES ('SRVZ' || @e, 'Zona de pruebas', @e) RETURNING id", cn)
+                    cmd.Parameters.AddWithValue("@e", empresa)
+                    zonas.Add(CInt(cmd.ExecuteScalar()))
+                End Using
+            Next
+        End Using
+        ' The session reloads its permissions once the server hears of the change.
+        For i = 1 To 50
+            If s.Enviar(HttpMethod.Get, "/api/catalogos/simples", Nothing, caja).Json.AsArray().Any(Function(c) c("tabla").ToString() = "cat_zonas") Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(200, s.Enviar(HttpMethod.Post, "/api/catalogos/desactivar-lote", New With {.tabla = "cat_zonas", .ids = {zonas(0)}, .filtroEmpresa = " AND empresa_id=2"}, caja).Codigo)
+        Assert.Equal(200, s.Enviar(HttpMethod.Post, "/api/catalogos/eliminar-o-baja", New With {.tabla = "cat_zonas", .id = zonas(0), .filtroEmpresa = " AND empresa_id=2"}, caja).Codigo)
+        Assert.True(s.Enviar(HttpMethod.Post, "/api/catalogos/eliminar-o-baja", New With {.tabla = "cat_zonas", .id = zonas(1), .filtroEmpresa = " AND empresa_id=1"}, caja).Json("valor").GetValue(Of Boolean)())
+        Using cn = s.Conectar()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("SELECT string_agg(id || ':' || activo, ',') FROM cat_zonas WHERE codigo LIKE 'SRVZ%'", cn)
+                Assert.Equal(zonas(0) & ":true", cmd.ExecuteScalar().ToString())
+            End Using
+        End Using
+        NpgsqlConnection.ClearAllPools()
+    End Sub
 End Class
