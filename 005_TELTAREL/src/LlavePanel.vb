@@ -48,15 +48,8 @@ Public NotInheritable Class LlavePanel
             ' The ACL calls are Windows-only; elsewhere the key file is readable and writable by its
             ' owner alone (0600).
             If Net48Compat.IsWindows() Then
-                Dim seguridad As New FileSecurity()
-                ' Drops inherited entries so only SYSTEM and Administrators keep access. It is
-                ' reapplied on every call.
-                seguridad.SetAccessRuleProtection(True, False)
-                seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing),
-                                                                 FileSystemRights.FullControl, AccessControlType.Allow))
-                seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing),
-                                                                 FileSystemRights.FullControl, AccessControlType.Allow))
-                Call New FileInfo(Archivo).SetAccessControl(seguridad)
+                ' Reapplied on every call.
+                Call New FileInfo(Archivo).SetAccessControl(AccesoRestringido())
 #If Not NETFRAMEWORK Then
             Else
                 File.SetUnixFileMode(Archivo, UnixFileMode.UserRead Or UnixFileMode.UserWrite)
@@ -82,16 +75,23 @@ Public NotInheritable Class LlavePanel
             dueno.Equals(WindowsIdentity.GetCurrent().User)
     End Function
 
+    ''' <summary>The key file's access on Windows: SYSTEM and Administrators only.</summary>
+    Private Shared Function AccesoRestringido() As FileSecurity
+        Dim seguridad As New FileSecurity()
+        ' Drops inherited entries so only SYSTEM and Administrators keep access.
+        seguridad.SetAccessRuleProtection(True, False)
+        seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing),
+                                                         FileSystemRights.FullControl, AccessControlType.Allow))
+        seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing),
+                                                         FileSystemRights.FullControl, AccessControlType.Allow))
+        Return seguridad
+    End Function
+
     ''' <summary>Creates the key file, which must not exist yet, with the access Asegurar gives it:
     ''' on Windows SYSTEM and Administrators only, elsewhere its owner alone (0600).</summary>
     Private Shared Function CrearRestringido() As FileStream
         If Net48Compat.IsWindows() Then
-            Dim seguridad As New FileSecurity()
-            seguridad.SetAccessRuleProtection(True, False)
-            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing),
-                                                             FileSystemRights.FullControl, AccessControlType.Allow))
-            seguridad.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing),
-                                                             FileSystemRights.FullControl, AccessControlType.Allow))
+            Dim seguridad = AccesoRestringido()
 #If NETFRAMEWORK Then
             Return New FileStream(Archivo, FileMode.CreateNew, FileSystemRights.Write, FileShare.None, 4096, FileOptions.None, seguridad)
 #Else
