@@ -32,15 +32,16 @@ Public NotInheritable Class ApiTokenServidor
 
     ''' <summary>
     ''' A missing, unreadable or malformed file yields an empty list, so all tokens then fail
-    ''' validation.
+    ''' validation. For Generar and Revocar (paraGuardar) an unreadable or malformed file throws
+    ''' instead, so Guardar never overwrites the tokens it holds.
     ''' </summary>
-    Private Shared Function Cargar() As List(Of TokenInfo)
+    Private Shared Function Cargar(Optional paraGuardar As Boolean = False) As List(Of TokenInfo)
         Try
             If File.Exists(Archivo) Then
                 Dim lista = JsonSerializer.Deserialize(Of List(Of TokenInfo))(File.ReadAllText(Archivo))
                 If lista IsNot Nothing Then Return lista
             End If
-        Catch
+        Catch When Not paraGuardar
         End Try
         Return New List(Of TokenInfo)()
     End Function
@@ -61,7 +62,7 @@ Public NotInheritable Class ApiTokenServidor
             ' 30 random bytes give 40 Base64 characters with no padding; dropping + and / keeps
             ' the token header-safe, sometimes shorter.
             Dim token As String = Convert.ToBase64String(Net48Compat.GetBytes(30)).Replace("+", "").Replace("/", "").Replace("=", "")
-            Dim lista = Cargar()
+            Dim lista = Cargar(True)
             lista.Add(New TokenInfo With {
                 .Id = Guid.NewGuid().ToString("N").Substring(0, 8),
                 .Etiqueta = If(etiqueta, "").Trim(),
@@ -75,7 +76,7 @@ Public NotInheritable Class ApiTokenServidor
 
     Public Shared Function Revocar(id As String) As Boolean
         SyncLock _candado
-            Dim lista = Cargar()
+            Dim lista = Cargar(True)
             Dim t = lista.FirstOrDefault(Function(x) x.Id = id AndAlso Not x.RevocadoEn.HasValue)
             If t Is Nothing Then Return False
             t.RevocadoEn = DateTime.UtcNow

@@ -97,6 +97,25 @@ Public Class SesionLicenciaTests
         Assert.True(Sesion.TienePermiso("frmOtro"))
     End Function
 
+    <Fact>
+    Public Sub ApiTokens_ArchivoCortadoAMedias_NoSeSobrescribe()
+        Dim antes = Environment.GetEnvironmentVariable("TELTAREL_DATOS")
+        Environment.SetEnvironmentVariable("TELTAREL_DATOS", Dispositivos.CarpetaNueva())
+        Try
+            ApiTokenServidor.Generar("uno")
+            ApiTokenServidor.Generar("dos")
+            ' A write cut off halfway leaves the file with part of its JSON.
+            Dim cortado = IO.File.ReadAllText(ApiTokenServidor.Archivo)
+            cortado = cortado.Substring(0, cortado.Length \ 2)
+            IO.File.WriteAllText(ApiTokenServidor.Archivo, cortado)
+            Assert.ThrowsAny(Of Exception)(Function() ApiTokenServidor.Generar("tres"))
+            Assert.ThrowsAny(Of Exception)(Function() ApiTokenServidor.Revocar("x"))
+            Assert.Equal(cortado, IO.File.ReadAllText(ApiTokenServidor.Archivo))
+        Finally
+            Environment.SetEnvironmentVariable("TELTAREL_DATOS", antes)
+        End Try
+    End Sub
+
     ''' <summary>The server keeps each token's permissions in memory: a profile that loses a screen takes
     ''' it from a user who is already logged in.</summary>
     <Fact>
