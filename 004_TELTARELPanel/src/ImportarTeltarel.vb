@@ -375,7 +375,16 @@ Public NotInheritable Class ImportarTeltarel
             ServicioRp.Detener(90)
         End If
         If avance IsNot Nothing Then avance("Poniendola en su lugar...")
-        conflictos = PonerEnSuLugar(c, esquema, sombra, o.Deploy, et, tr)
+        Try
+            conflictos = PonerEnSuLugar(c, esquema, sombra, o.Deploy, et, tr)
+        Catch When servicioCorrio
+            ' si no quedo en su lugar, el servicio vuelve a arrancar como estaba
+            Try
+                Implementacion.ArrancarServicio(c.BaseDatos, avance)
+            Catch
+            End Try
+            Throw
+        End Try
 
         Implementacion.PrepararEsquema(esquema, avance, Nothing)
 
