@@ -807,7 +807,8 @@ Public Module AuditoriaProductosHermanasPos
         Dim vb As Object = Escalar(cn, tx, "SELECT unidad_base_id FROM cat_articulos WHERE id=@p0", {articuloAllaId})
         Dim va As Object = Escalar(cn, tx, "SELECT unidad_alterna_id FROM cat_articulos WHERE id=@p0", {articuloAllaId})
         Dim fa As Decimal = Convert.ToDecimal(Escalar(cn, tx, "SELECT factor_conversion FROM cat_articulos WHERE id=@p0", {articuloAllaId}))
-        Dim fb As Decimal = Convert.ToDecimal(f("factor_conversion"))
+        ' A null factor here counts as 1, as the audit reads it.
+        Dim fb As Decimal = If(f("factor_conversion") Is DBNull.Value, 1D, Convert.ToDecimal(f("factor_conversion")))
         ' A null unit_base_id there becomes 0 through Convert.ToInt32. GetValueOrDefault also
         ' gives 0, so both sides having no base unit counts as equal.
         Dim unDistinta As Boolean = (Convert.ToInt32(vb) <> ub.GetValueOrDefault() OrElse _

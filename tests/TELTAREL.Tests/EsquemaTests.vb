@@ -90,6 +90,29 @@ Public Class EsquemaTests
         Assert.Empty(deFabrica.Where(Function(r) r.ModificadoLocalmente).Select(Function(r) r.Codigo))
     End Sub
 
+    ''' <summary>A second company built by the bootstrap (--preparar-base --esquema hermana): an article with no
+    ''' conversion factor here, inactive there under the same code, is equalized and active again there.</summary>
+    <Fact>
+    Public Sub Hermanas_ArticuloSinFactorSeIgualaAlla()
+        If Not PrepararBaseVacia("teltarel_hherm_test") Then Return
+        SistemaBootstrap.AsegurarBase()
+        Conexion.EsquemaEmpresa = "hermana" : Conexion.ConfigurarComoServidor()
+        SistemaBootstrap.AsegurarBase()
+        Conexion.EsquemaEmpresa = "emp01" : Conexion.ConfigurarComoServidor()
+        Dim id As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("INSERT INTO hermana.cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'H1', 'Costal de frijol', false)", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+            Using cmd As New NpgsqlCommand("INSERT INTO emp01.cat_articulos (empresa_id, codigo, descripcion, activo, factor_conversion) VALUES (1, 'H1', 'Costal de frijol', true, NULL) RETURNING id", cn)
+                id = CInt(cmd.ExecuteScalar())
+            End Using
+        End Using
+        Dim r = AuditoriaProductosHermanasPos.Igualar(New IgualarProductosRequestDTO With {.Esquema = "hermana", .ArticuloIds = New List(Of Integer) From {id}})
+        Assert.True(r.Igualados = 1, String.Join(" | ", r.Mensajes))
+    End Sub
+
     ''' <summary>Drops the named database and points Conexion at it as the server does; False without
     ''' TELTAREL_TEST_PG.</summary>
     Private Shared Function PrepararBaseVacia(baseDatos As String) As Boolean
