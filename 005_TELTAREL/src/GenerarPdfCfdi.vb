@@ -245,7 +245,7 @@ Public Module GenerarPdfCfdi
             DibujarDetalleConceptos(lz, cn, doc, fEtiqueta, fMiniBold, fMini)
         ElseIf tipo = "P" Then
             ' ---------- Complemento de pago (P) ----------
-            lz.Y = DibujarDetallePago(lz.Gfx, cn, complemento, x, lz.Y, lz.AnchoUtil, fEtiqueta, fValor, fMiniBold, fMini)
+            lz.Y = DibujarDetallePago(lz, cn, complemento, x, lz.Y, lz.AnchoUtil, fEtiqueta, fValor, fMiniBold, fMini)
         Else
             lz.Gfx.DrawString($"(Tipo de comprobante {tipo} sin bloque de detalle.)", fValor, XBrushes.Black, New XPoint(x, lz.Y + 8))
             lz.Y += 12
@@ -525,8 +525,15 @@ Public Module GenerarPdfCfdi
     End Sub
 
     ' Complemento de pago (pagos 2.0, tipo P). Regresa la Y tras el último renglón.
-    Private Function DibujarDetallePago(gfx As XGraphics, cn As NpgsqlConnection, complemento As XElement, x As Double, y As Double, anchoUtil As Double,
+    Private Function DibujarDetallePago(lz As Lienzo, cn As NpgsqlConnection, complemento As XElement, x As Double, y As Double, anchoUtil As Double,
                           fEtiqueta As XFont, fValor As XFont, fEncab As XFont, fFila As XFont) As Double
+
+        Dim gfx = lz.Gfx
+        ' Like the concepts: a block that does not fit above the footer zone goes to a new page,
+        ' whose graphics are fetched again.
+        Dim asegurar = Sub(alto As Double)
+                           lz.Y = y : lz.Asegurar(alto) : gfx = lz.Gfx : y = lz.Y
+                       End Sub
 
         Dim pagos = complemento?.Element(nsPago20 + "Pagos")
         ' Without a Pagos node nothing is drawn and Y comes back unchanged.
@@ -535,6 +542,9 @@ Public Module GenerarPdfCfdi
         Dim totales = pagos.Element(nsPago20 + "Totales")
 
         For Each pago In pagos.Elements(nsPago20 + "Pago")
+            ' The payment's six label rows stay together with the table title, its header and a
+            ' first row.
+            asegurar(6 * 10 + 3 + 10 + 11 + 9)
             y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Fecha de pago:", FechaCfdi(Atrib(pago, "FechaPago")))
             y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Forma de pago:", CatDesc(cn, "cat_sat_forma_pago", Atrib(pago, "FormaDePagoP")))
             y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Moneda del pago:",
@@ -549,21 +559,25 @@ Public Module GenerarPdfCfdi
             y += 3
             y = TituloTabla(gfx, x, y, fEtiqueta, "Documentos relacionados")
             Dim anchos = {0.3, 0.1, 0.08, 0.13, 0.13, 0.13, 0.13}
-            y = EncabezadoTabla(gfx, x, y, anchoUtil, fEncab,
-                                {"UUID", "Serie/folio", "Parc.", "Saldo anterior", "Importe pagado", "Saldo insoluto", "Obj. imp."},
-                                anchos, {False, False, True, True, True, True, False})
+            Dim etiquetas = {"UUID", "Serie/folio", "Parc.", "Saldo anterior", "Importe pagado", "Saldo insoluto", "Obj. imp."}
+            Dim derecha = {False, False, True, True, True, True, False}
+            y = EncabezadoTabla(gfx, x, y, anchoUtil, fEncab, etiquetas, anchos, derecha)
             For Each dr In pago.Elements(nsPago20 + "DoctoRelacionado")
+                asegurar(9)
+                ' After a page break the column header is repeated at the top, as in the concepts.
+                If y < Margen + 20 Then y = EncabezadoTabla(gfx, x, y, anchoUtil, fEncab, etiquetas, anchos, derecha)
                 y = FilaTabla(gfx, x, y, anchoUtil, fFila,
                               {Atrib(dr, "IdDocumento"), $"{Atrib(dr, "Serie")} {Atrib(dr, "Folio")}".Trim(),
                                Atrib(dr, "NumParcialidad"), "$" & MonedaCfdi(Atrib(dr, "ImpSaldoAnt"), 2),
                                "$" & MonedaCfdi(Atrib(dr, "ImpPagado"), 2), "$" & MonedaCfdi(Atrib(dr, "ImpSaldoInsoluto"), 2),
                                Atrib(dr, "ObjetoImpDR")},
-                              anchos, {False, False, True, True, True, True, False})
+                              anchos, derecha)
             Next
             y += 3
         Next
 
         If totales IsNot Nothing Then
+            asegurar(20)
             y = FilaEtiqueta(gfx, x, y, anchoUtil, fEtiqueta, fValor, "Monto total de pagos:", "$" & MonedaCfdi(Atrib(totales, "MontoTotalPagos"), 2))
             ' The IVA 16% row appears only when its base total is present.
             If Atrib(totales, "TotalTrasladosBaseIVA16") <> "" Then

@@ -73,6 +73,22 @@ Public Class FacturacionTests
         Assert.Contains(factura.GetProperty("uuid").GetString(), r.GetProperty("xml").GetString())
     End Sub
 
+    ''' <summary>A payment receipt relating 200 documents: 1800 points of rows, more than two sheets hold, so the
+    ''' PDF takes a third sheet instead of drawing them past the bottom of the first.</summary>
+    <Fact>
+    Public Sub ComplementoDePago_ConMuchosDocumentosPasaDeHoja()
+        If String.IsNullOrWhiteSpace(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")) Then Return
+        Dim docs = String.Concat(Enumerable.Range(1, 200).Select(Function(i) $"<pago20:DoctoRelacionado IdDocumento=""{Guid.NewGuid()}"" Folio=""{i}"" NumParcialidad=""1"" ImpSaldoAnt=""10"" ImpPagado=""10"" ImpSaldoInsoluto=""0"" ObjetoImpDR=""01""/>"))
+        Dim xml = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" xmlns:pago20=""http://www.sat.gob.mx/Pagos20"" TipoDeComprobante=""P"" Total=""0""><cfdi:Complemento><pago20:Pagos>" &
+            "<pago20:Pago FechaPago=""2025-01-01T00:00:00"" FormaDePagoP=""03"" MonedaP=""MXN"" Monto=""2000"">" & docs & "</pago20:Pago></pago20:Pagos></cfdi:Complemento></cfdi:Comprobante>"
+        Using cn As New NpgsqlConnection(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
+            cn.Open()
+            Using ms As New MemoryStream(GenerarPdfCfdi.Generar(cn, xml, 1))
+                Assert.True(PdfSharp.Pdf.IO.PdfReader.Open(ms, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).PageCount >= 3)
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ReciboDeNomina_DeUnaPrenominaCerradaSeTimbra()
         If Not EntornoCfdi.Preparar() Then Return
