@@ -134,6 +134,7 @@ Partial Public Module QaRecorrido
                                 If tdc IsNot Nothing Then
                                     Dim idTdc = Convert.ToInt32(tdc("id"))
                                     CType(ventana, Form).BeginInvoke(Sub()
+                                                                         TELTAREL.QaRecorrido.invocar.Invoke(ventana, "ElegirFormaDePago", New Object() {idTdc})
                                                                          TELTAREL.QaRecorrido.capturar.Invoke(ventana, "seleccionar-tdc")
                                                                      End Sub)
                                 Else
