@@ -746,9 +746,10 @@ Public Class ReportesNominaForm
         If valor Is Nothing OrElse IsDBNull(valor) Then Return 0D
         Dim resultado As Decimal
         ' Invariant culture first, so values with "." as the decimal separator read the same on
-        ' any machine. The current culture is tried next for locally formatted text. Anything else
-        ' counts as 0. Example: "1,250.75" reads as 1250.75.
-        If Decimal.TryParse(valor.ToString,
+        ' any machine; a boxed number is written out invariantly for it. The current culture is
+        ' tried next for locally formatted text. Anything else counts as 0. Example: "1,250.75"
+        ' reads as 1250.75.
+        If Decimal.TryParse(Convert.ToString(valor, CultureInfo.InvariantCulture),
             NumberStyles.Any, CultureInfo.InvariantCulture, resultado) Then Return resultado
         If Decimal.TryParse(valor.ToString,
             NumberStyles.Any, CultureInfo.CurrentCulture, resultado) Then Return resultado

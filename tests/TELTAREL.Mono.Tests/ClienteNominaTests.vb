@@ -113,6 +113,31 @@ Public Class ClienteNominaTests
         End Using
     End Sub
 
+    ' The loans report on a machine whose culture writes decimals with a comma: a loan of 1000.50 sums as 1000.50.
+    <Fact>
+    Public Sub ReportePrestamos_ConComaDecimalSumaLoPrestado()
+        Dim periodoId = TELTAREL.ClienteApi.NominaGuardarPeriodo(0, "SEMANAL", 7, True)
+        Dim empleado As Integer
+        Using f As New TELTAREL.EmpleadosNominaForm(False)
+            f.Show()
+            Application.DoEvents()
+            empleado = Contratar(f, CStr(New Random().Next(10000, 99999)), "Prestamo " & Guid.NewGuid().ToString("N").Substring(0, 5), periodoId)
+        End Using
+        TELTAREL.ClienteApi.NominaCrearPrestamo(New TELTAREL.PrestamoEmpleadoDTO With {.EmpleadoId = empleado, .PeriodoId = periodoId,
+            .FechaPrestamo = Date.Today, .MontoTotal = 1000.5D, .MontoDescuento = 100D, .Periodicidad = "SEMANAL", .Observaciones = "prueba"})
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        Try
+            Using f As New TELTAREL.ReportesNominaForm()
+                f.GetType().GetField("preEmpleadoId", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, empleado)
+                Llamar(f, "CargarPrestamos")
+                Assert.Contains("Monto: " & TELTAREL.FormatoPos.MonedaConSigno(1000.5D) & " ", Campo(Of Label)(f, "lblPreResumen").Text)
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Sub
+
     ' The per-employee report: an employee whose concepts are taller than a sheet prints on one page,
     ' and the document ends.
     <Fact>
