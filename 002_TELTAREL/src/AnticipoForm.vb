@@ -126,9 +126,9 @@ Public Class AnticipoForm
 
         grpDisponibles.Text = "Anticipos con credito sin aplicar"
         grpDisponibles.SetBounds(16, topInferior, mitadAncho, altoBloque)
-        ' The left panel is anchored left and the right one right, and neither stretches sideways.
-        ' Widening the form widens the gap between them.
-        grpDisponibles.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Bottom
+        ' The right panel is anchored right at its width and the left one stretches sideways, so
+        ' narrowing the form narrows the left panel instead of sliding the right one over it.
+        grpDisponibles.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Bottom
         Controls.Add(grpDisponibles)
 
         ' The advances grid takes 55% of the panel height after 120 is set aside. A 600 high panel

@@ -108,4 +108,18 @@ Public Class ClienteCuentasTests
             Assert.True(TELTAREL.ClienteApi.ObtenerDocumentosAbiertosCliente(cliente).Sum(Function(d) d.Saldo) = 300D, String.Join(" | ", avisos))
         End Using
     End Sub
+
+    ' The customers' advances screen shrunk from its 1500 width to its 1180 minimum: the debt panel on the right
+    ' stays beside the advances panel, not over it.
+    <Fact>
+    Public Sub Anticipos_AlAngostarLosPanelesNoSeEnciman()
+        Using f As New TELTAREL.AnticipoForm(TELTAREL.FamiliaCobranza.CuentasPorCobrar)
+            f.Show()
+            Application.DoEvents()
+            f.Width = f.MinimumSize.Width
+            Application.DoEvents()
+            Dim izquierdo = Campo(Of GroupBox)(f, "grpDisponibles"), derecho = Campo(Of GroupBox)(f, "grpAplicar")
+            Assert.True(izquierdo.Right <= derecho.Left, $"{izquierdo.Bounds} {derecho.Bounds}")
+        End Using
+    End Sub
 End Class
