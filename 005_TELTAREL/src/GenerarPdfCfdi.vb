@@ -256,7 +256,7 @@ Public Module GenerarPdfCfdi
         If cartaPorte IsNot Nothing Then
             lz.Asegurar(60)
             lz.Y = LineaSeparadora(lz.Gfx, x, lz.AnchoPag - Margen, lz.Y)
-            lz.Y = DibujarResumenCartaPorte(lz.Gfx, cartaPorte, x, lz.Y, fEtiqueta, fMini)
+            lz.Y = DibujarResumenCartaPorte(lz, cartaPorte, x, lz.Y, fEtiqueta, fMini)
         End If
 
         ' ---------- Totales ----------
@@ -591,8 +591,13 @@ Public Module GenerarPdfCfdi
 
     ' Carta Porte en versión resumida: ubicaciones y mercancías. Regresa la Y tras el
     ' último renglón.
-    Private Function DibujarResumenCartaPorte(gfx As XGraphics, cartaPorte As XElement, x As Double, y As Double,
+    Private Function DibujarResumenCartaPorte(lz As Lienzo, cartaPorte As XElement, x As Double, y As Double,
                               fTitulo As XFont, fFila As XFont) As Double
+        Dim gfx = lz.Gfx
+        ' As in the payments: a row that does not fit above the footer zone goes to a new page.
+        Dim asegurar = Sub(alto As Double)
+                           lz.Y = y : lz.Asegurar(alto) : gfx = lz.Gfx : y = lz.Y
+                       End Sub
         y = TituloTabla(gfx, x, y, fTitulo, "Carta Porte -- Ubicaciones")
         Dim ubicaciones = cartaPorte.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "Ubicaciones")
         If ubicaciones IsNot Nothing Then
@@ -602,16 +607,19 @@ Public Module GenerarPdfCfdi
                 ' Nothing.
                 Dim linea = $"{Atrib(u, "TipoUbicacion")}: {Atrib(u, "RFCRemitenteDestinatario")} -- " &
                     $"{Atrib(dom, "Municipio")}, {Atrib(dom, "Estado")} CP {Atrib(dom, "CodigoPostal")}"
+                asegurar(8)
                 gfx.DrawString(linea, fFila, XBrushes.Black, New XPoint(x, y + 6))
                 y += 8
             Next
         End If
 
         y += 2
+        asegurar(20)
         y = TituloTabla(gfx, x, y, fTitulo, "Carta Porte -- Mercancías")
         Dim mercancias = cartaPorte.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "Mercancias")
         If mercancias IsNot Nothing Then
             For Each m In mercancias.Elements().Where(Function(e) e.Name.LocalName = "Mercancia")
+                asegurar(8)
                 gfx.DrawString($"{Atrib(m, "BienesTransp")} -- {Atrib(m, "Descripcion")} ({Atrib(m, "Cantidad")} {Atrib(m, "ClaveUnidad")})",
                                fFila, XBrushes.Black, New XPoint(x, y + 6))
                 y += 8

@@ -73,19 +73,24 @@ Public Class FacturacionTests
         Assert.Contains(factura.GetProperty("uuid").GetString(), r.GetProperty("xml").GetString())
     End Sub
 
-    ''' <summary>A payment receipt relating 200 documents: 1800 points of rows, more than two sheets hold, so the
-    ''' PDF takes a third sheet instead of drawing them past the bottom of the first.</summary>
+    ''' <summary>A payment receipt relating 200 documents, and a Carta Porte of 200 goods: each needs more than
+    ''' two sheets, so the PDF takes a third sheet instead of drawing its rows past the bottom of the first.</summary>
     <Fact>
-    Public Sub ComplementoDePago_ConMuchosDocumentosPasaDeHoja()
+    Public Sub ComplementosLargos_PasanDeHoja()
         If String.IsNullOrWhiteSpace(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG")) Then Return
         Dim docs = String.Concat(Enumerable.Range(1, 200).Select(Function(i) $"<pago20:DoctoRelacionado IdDocumento=""{Guid.NewGuid()}"" Folio=""{i}"" NumParcialidad=""1"" ImpSaldoAnt=""10"" ImpPagado=""10"" ImpSaldoInsoluto=""0"" ObjetoImpDR=""01""/>"))
-        Dim xml = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" xmlns:pago20=""http://www.sat.gob.mx/Pagos20"" TipoDeComprobante=""P"" Total=""0""><cfdi:Complemento><pago20:Pagos>" &
+        Dim pago = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" xmlns:pago20=""http://www.sat.gob.mx/Pagos20"" TipoDeComprobante=""P"" Total=""0""><cfdi:Complemento><pago20:Pagos>" &
             "<pago20:Pago FechaPago=""2025-01-01T00:00:00"" FormaDePagoP=""03"" MonedaP=""MXN"" Monto=""2000"">" & docs & "</pago20:Pago></pago20:Pagos></cfdi:Complemento></cfdi:Comprobante>"
+        Dim bienes = String.Concat(Enumerable.Range(1, 200).Select(Function(i) $"<cartaporte31:Mercancia BienesTransp=""10101500"" Descripcion=""Bien {i}"" Cantidad=""1"" ClaveUnidad=""H87""/>"))
+        Dim cartaPorte = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" xmlns:cartaporte31=""http://www.sat.gob.mx/CartaPorte31"" TipoDeComprobante=""T"" Total=""0""><cfdi:Complemento><cartaporte31:CartaPorte>" &
+            "<cartaporte31:Mercancias>" & bienes & "</cartaporte31:Mercancias></cartaporte31:CartaPorte></cfdi:Complemento></cfdi:Comprobante>"
         Using cn As New NpgsqlConnection(Environment.GetEnvironmentVariable("TELTAREL_TEST_PG"))
             cn.Open()
-            Using ms As New MemoryStream(GenerarPdfCfdi.Generar(cn, xml, 1))
-                Assert.True(PdfSharp.Pdf.IO.PdfReader.Open(ms, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).PageCount >= 3)
-            End Using
+            For Each comprobante In {pago, cartaPorte}
+                Using ms As New MemoryStream(GenerarPdfCfdi.Generar(cn, comprobante, 1))
+                    Assert.True(PdfSharp.Pdf.IO.PdfReader.Open(ms, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).PageCount >= 3)
+                End Using
+            Next
         End Using
     End Sub
 
