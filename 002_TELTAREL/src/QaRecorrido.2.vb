@@ -200,7 +200,7 @@ Partial Public Module QaRecorrido
                                                    FirstOrDefault(Function(r) Convert.ToString(r("codigo")) = "TDC")
                                                If renglon IsNot Nothing Then
                                                    Dim formaId As Integer = Convert.ToInt32(renglon("id"))
-                                                   frm.BeginInvoke(DirectCast(Sub() invocar(frm, "GrabarTarjeta", New Object() {formaId}), System.Action))
+                                                   frm.BeginInvoke(DirectCast(Sub() invocar(frm, "ElegirFormaDePago", New Object() {formaId}), System.Action))
                                                Else
                                                    ' Without a TDC payment form, no reference is ever filled, so ocupado
                                                    ' stays false and the phase-38 accept never fires.
