@@ -99,7 +99,10 @@ namespace TELTAREL
 
             app.MapGet("/api/traspasos/solicitudes", (
                 string rama, string estatus, DateTime desde, DateTime hasta) =>
-                Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerSolicitudes(rama, estatus, desde, hasta))));
+            {
+                var deny = PermisosApi.DenegadoSalvoTurno("TRASPASOS", PermisosApi.PermisoTraspaso(rama, "Solicitud"), PermisosApi.PermisoTraspaso(rama, "Surtir"), "traMsConsulta", "traEaConsulta"); if (deny is not null) return deny;
+                return Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerSolicitudes(rama, estatus, desde, hasta)));
+            });
 
             app.MapGet("/api/traspasos/solicitud/{solicitudId}/cadena", (long solicitudId) =>
                 Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerCadenaSolicitud(solicitudId))));
