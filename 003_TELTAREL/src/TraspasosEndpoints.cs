@@ -105,21 +105,37 @@ namespace TELTAREL
             });
 
             app.MapGet("/api/traspasos/solicitud/{solicitudId}/cadena", (long solicitudId) =>
-                Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerCadenaSolicitud(solicitudId))));
+            {
+                var deny = PermisosApi.DenegadoSalvoTurno("TRASPASOS", "traMsConsulta", "traEaConsulta", "traRepTrazabilidad"); if (deny is not null) return deny;
+                return Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerCadenaSolicitud(solicitudId)));
+            });
 
             app.MapGet("/api/traspasos/en-transito", () =>
-                Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerMercanciaEnTransito())));
+            {
+                var deny = PermisosApi.DenegadoSalvoTurno("TRASPASOS", "traMsRecepcion", "traTransito", "traEaRecepcion"); if (deny is not null) return deny;
+                return Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerMercanciaEnTransito()));
+            });
 
             app.MapGet("/api/traspasos/reporte-trazabilidad", (
                 DateTime desde, DateTime hasta) =>
-                Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerReporteTrazabilidad(desde, hasta))));
+            {
+                var deny = PermisosApi.Denegado("traRepTrazabilidad"); if (deny is not null) return deny;
+                return Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerReporteTrazabilidad(desde, hasta)));
+            });
 
             app.MapGet("/api/traspasos/reporte-incidencias", (
                 DateTime desde, DateTime hasta, string motivo) =>
-                Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerReporteIncidencias(desde, hasta, motivo))));
+            {
+                var deny = PermisosApi.Denegado("traRepIncidencias"); if (deny is not null) return deny;
+                return Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerReporteIncidencias(desde, hasta, motivo)));
+            });
 
             app.MapGet("/api/traspasos/{documentoId}/lineas-pendientes-surtido", (long documentoId) =>
-                Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerLineasPendientesSurtido(documentoId))));
+            {
+                string rama = TraspasosPos.ObtenerRamaDocumento(documentoId);
+                var deny = PermisosApi.DenegadoSalvoTurno("TRASPASOS", PermisosApi.PermisoTraspaso(rama, "Surtir"), PermisosApi.PermisoTraspaso(rama, "Recepcion"), PermisosApi.PermisoTraspaso(rama, "Devolucion")); if (deny is not null) return deny;
+                return Results.Ok(DataTableJson.AJson(TraspasosPos.ObtenerLineasPendientesSurtido(documentoId)));
+            });
         }
     }
 }
