@@ -44,6 +44,7 @@ namespace TELTAREL
 
             app.MapPost("/api/precios/rango/guardar", (GuardarPreciosRangoRequestDTO req) =>
             {
+                var deny = PermisosApi.Denegado("posArticulos"); if (deny is not null) return deny;
                 try
                 {
                     PreciosPos.GuardarPreciosRango(req.ArticuloId, req.SucursalId, req.Lineas);
@@ -60,6 +61,7 @@ namespace TELTAREL
 
             app.MapPost("/api/precios/por-sucursal/guardar", (GuardarPreciosSucursalRequestDTO req) =>
             {
+                var deny = PermisosApi.Denegado("posArticulos"); if (deny is not null) return deny;
                 try
                 {
                     PreciosPos.GuardarPreciosPorSucursal(req.ArticuloId, req.Lineas);
