@@ -67,7 +67,13 @@ Public Module TicketEndpoints
         '==================== Imprimir un texto arbitrario en la impresora del servidor ====================
         '(por ejemplo, el estado de cuenta de un corte): la PC cliente lo arma y lo manda para que salga
         'por la impresora de tickets conectada al servidor, junto con su código de barras o QR.
+        'Es la impresora de respaldo de los tickets que imprimen las pantallas del cliente: lo imprime quien
+        'trabaja en alguna (caja, ventas, facturas, cobranza, compras, inventarios, traspasos, gastos,
+        'produccion, maquila, taller, embarques o prestamos).
         app.MapPost("/api/tickets/imprimir-texto", Function(req As ImprimirTextoServidorDTO) As IResult
+                                                       Dim denegado = DenegadoReciboCobranza()
+                                                       If denegado IsNot Nothing Then denegado = PermisosApi.Denegado("posCaja", "posCortesCaja", "posCajaMovimiento", "posVentaCancelar", "posDocCotizacion", "posDocPedido", "posDocRemision", "fisFacturaDirecta", "fisFacturaReferenciada", "fisConsultaCfdi", "fisFacturarCapturados", "cxpConsultaCompras", "cxpConsultaPedidos", "cxpConsultaOrdenesEntrada", "cxpConsultaAplicaciones", "cxpConsultaTodosMovimientos", "cxpDevoluciones", "invConsultaMovimientos", "invMovimiento", "invMerma", "invMermaInversa", "invAjusteExistencia", "traMsConsulta", "traEaConsulta", "traMsSolicitud", "traMsSurtir", "traMsRecepcion", "traEaSurtir", "gtoAlta", "gtoConsulta", "proOrdenConsulta", "proProducirTactil", "maqRecepcion", "maqConsulta", "logOrdenTaller", "logEmbarqueConsulta", "nomPrestamos")
+                                                       If denegado IsNot Nothing Then Return denegado
                                                        If req Is Nothing OrElse String.IsNullOrWhiteSpace(req.Texto) Then
                                                            Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "No hay nada que imprimir."})
                                                        End If
@@ -226,7 +232,12 @@ Public Module TicketEndpoints
                                                        End Try
                                                    End Function)
 
+        'Lo imprime quien pudo pedir el PDF que manda el cliente: el de un documento, el de un recibo de
+        'cobranza, el de una recepcion de maquila o el de una minuta.
         app.MapPost("/api/tickets/imprimir-pdf", Function(req As ImprimirPdfServidorDTO) As IResult
+                                                     Dim denegado = DenegadoReciboCobranza()
+                                                     If denegado IsNot Nothing Then denegado = PermisosApi.Denegado(DocumentosEndpoints.PermisosConsultaDocumento.Concat({"maqConsulta", "rhMinutas"}).ToArray())
+                                                     If denegado IsNot Nothing Then Return denegado
                                                      If req Is Nothing OrElse String.IsNullOrEmpty(req.PdfBase64) Then
                                                          Return Results.BadRequest(New ErrorResponseDTO With {.Mensaje = "No hay nada que imprimir."})
                                                      End If

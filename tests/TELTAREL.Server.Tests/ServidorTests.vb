@@ -234,6 +234,39 @@ Public Class ServidorTests
     End Sub
 
     <Fact>
+    Public Sub ImprimirEnElServidor_SinPermisoQueImprimaNo_YConElSi()
+        ' The cashier, left for a while without its profile, holds no permission that prints. The
+        ' empty bodies print nothing: a caller let through gets 400 "No hay nada que imprimir".
+        Dim caja = s.Sesion("caja", "caja")
+        Dim perfil = Function(valor As String) As Object
+                         NpgsqlConnection.ClearAllPools()
+                         Dim anterior As Object
+                         Using cn = s.Conectar()
+                             cn.Open()
+                             Using cmd As New NpgsqlCommand("UPDATE sis_usuarios u SET perfil_id = " & valor & " FROM sis_usuarios o WHERE o.id = u.id AND u.usuario = 'caja' RETURNING o.perfil_id", cn)
+                                 anterior = cmd.ExecuteScalar()
+                             End Using
+                         End Using
+                         ' The session reloads its permissions once the server hears of the change.
+                         For i = 1 To 50
+                             If (s.Enviar(HttpMethod.Get, "/api/tickets/envio/0", Nothing, caja).Codigo = 403) = (valor = "NULL") Then Exit For
+                             Threading.Thread.Sleep(100)
+                         Next
+                         Return anterior
+                     End Function
+        Dim perfilCaja = perfil("NULL")
+        Try
+            Assert.Equal(403, s.Enviar(HttpMethod.Post, "/api/tickets/imprimir-texto", New With {.texto = ""}, caja).Codigo)
+            Assert.Equal(403, s.Enviar(HttpMethod.Post, "/api/tickets/imprimir-pdf", New With {.pdfBase64 = ""}, caja).Codigo)
+        Finally
+            perfil(perfilCaja.ToString())
+        End Try
+        Assert.Equal(400, s.Enviar(HttpMethod.Post, "/api/tickets/imprimir-texto", New With {.texto = ""}, caja).Codigo)
+        Assert.Equal(400, s.Enviar(HttpMethod.Post, "/api/tickets/imprimir-pdf", New With {.pdfBase64 = ""}, caja).Codigo)
+        NpgsqlConnection.ClearAllPools()
+    End Sub
+
+    <Fact>
     Public Sub CertificadoLan_LaRaizGuardadaNoAbreConLaClaveFija()
         Dim pfx = Path.Combine(s.Carpeta, "certificados", "teltarel-raiz.pfx")
         Assert.True(File.Exists(pfx))
