@@ -223,7 +223,7 @@ Partial Public Module DocumentosPos
                     Dim montoCredito As Decimal = 0D
                     Dim cajaIdCambio As Integer? = Nothing
 
-                    ' Lo que no impide la venta se junta aqui.
+                    ' Lo que pide la clave de un supervisor para fiar se junta aqui.
                     Dim avisos As New List(Of String)
                     Dim aplicaCxC = Sub(motivo As String)
                                         If String.IsNullOrEmpty(motivo) Then Return
@@ -321,6 +321,18 @@ Partial Public Module DocumentosPos
                             If CandadosPos.CandadosCreditoDe(cn, tx, sucursalId).Item1 Then
                                 aplicaCxC("Esta sucursal pide la clave de un supervisor en TODA venta a credito.")
                             End If
+                        End If
+                        ' Se fia con la ficha del supervisor o con el permiso de fiar sin clave; sin
+                        ' servidor se asienta como revision.
+                        If avisos.Count > 0 Then
+                            Try
+                                FichasAutorizacionPos.ConsumirOPermiso(cn, tx, fichaCredito, usuarioId, FichasAutorizacionPos.OperacionCreditoFueraLimite,
+                                    FichasAutorizacionPos.PermisoCreditoSinClave, "CLIENTE", clienteId.Value.ToString())
+                            Catch ex As InvalidOperationException When contingencia IsNot Nothing
+                                contingencia.Revisiones.Add((ContingenciaVentaPos.MotivoCreditoExcedido, String.Join(" ", avisos)))
+                            Catch ex As InvalidOperationException
+                                Throw New InvalidOperationException(String.Join(" ", avisos) & " " & ex.Message)
+                            End Try
                         End If
 
                         estatus = "ABIERTO"

@@ -103,6 +103,27 @@ Public Class CajaTesoreriaTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Credito_AlClienteBloqueadoSoloSeLeFiaConClaveOPermiso()
+        If Not Dispositivos.Preparar() Then Return
+        Dim cliente, articulo As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Dim marca = Guid.NewGuid().ToString("N").Substring(0, 8)
+            cliente = CInt(Dispositivos.Escalar(cn, "INSERT INTO cat_clientes (empresa_id, codigo, nombre, limite_credito, bloquear_venta, activo) VALUES (1, 'M" & marca & "', 'Moroso', 1000, true, true) RETURNING id"))
+            articulo = CInt(Dispositivos.Escalar(cn, "INSERT INTO cat_articulos (empresa_id, codigo, descripcion, activo) VALUES (1, 'S" & marca & "', 'Servicio', true) RETURNING id"))
+        End Using
+        Dim fiar As Func(Of Object) = Function() DocumentosPos.RegistrarDocumentoVenta("VS0106", 1, 1, cliente, Dispositivos.UsuarioId, Nothing, 1,
+            New List(Of LineaVentaDTO) From {New LineaVentaDTO With {.ArticuloId = articulo, .AlmacenId = 1, .Cantidad = 1D, .PrecioUnitario = 100D}}, Nothing, "")
+        Assert.Contains("bloqueada la venta a credito", Assert.Throws(Of InvalidOperationException)(fiar).Message)
+        Sesion.Permisos("posCreditoSinClave") = True
+        Try
+            Assert.True(CLng(fiar()) > 0)
+        Finally
+            Sesion.Permisos.Remove("posCreditoSinClave")
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>Una base PostgreSQL propia de estas pruebas (TELTAREL_TEST_PG), creada una vez con el
