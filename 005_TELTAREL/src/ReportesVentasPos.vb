@@ -226,18 +226,20 @@ WHERE(td.proceso_negocio IN ('VENTA_CICLO','VENTA_MOSTRADOR','DEVOLUCION_VENTA')
             cn.Open()
             Dim sql =
                 "SELECT c.nombre cliente, td.nombre tipo, " & FolioDocumento.FragmentoSql("d") & " folio, d.fecha, d.fecha_vencimiento,
-       d.total, d.saldo,
+       d.total, sc.saldo,
        ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) dias,
-       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) <= 0 THEN d.saldo ELSE 0 END por_vencer,
-       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 1 AND 30 THEN d.saldo ELSE 0 END d1_30,
-       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 31 AND 60 THEN d.saldo ELSE 0 END d31_60,
-       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) > 60 THEN d.saldo ELSE 0 END d60_mas
+       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) <= 0 THEN sc.saldo ELSE 0 END por_vencer,
+       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 1 AND 30 THEN sc.saldo ELSE 0 END d1_30,
+       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 31 AND 60 THEN sc.saldo ELSE 0 END d31_60,
+       CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) > 60 THEN sc.saldo ELSE 0 END d60_mas
 FROM ven_documentos d
 INNER JOIN ven_tipos_documento td ON td.id = d.tipo_documento_id
 INNER JOIN cat_clientes c ON c.id = d.cliente_id
 INNER JOIN sis_sucursales s ON s.id = d.sucursal_id
+CROSS JOIN LATERAL (SELECT d.saldo + COALESCE(SUM(ap.importe_aplicado), 0) saldo FROM cxc_documentos_aplicaciones ap
+                    WHERE ap.documento_cargo_id = d.id AND ap.fecha >= (@corte + INTERVAL '1 DAY')) sc
 WHERE d.cliente_id IS NOT NULL AND td.afecta_cxc_cxp = true
-  AND d.estatus <> 'CANCELADO' AND d.saldo > 0
+  AND d.estatus <> 'CANCELADO' AND sc.saldo > 0
   AND d.fecha < (@corte + INTERVAL '1 DAY')"
             If clienteId.HasValue Then sql &= " AND d.cliente_id = @cli"
             sql &= Sesion.FragmentoFiltroEmpresa("s.empresa_id", False) & " ORDER BY c.nombre, dias DESC"

@@ -124,6 +124,22 @@ Public Class CajaTesoreriaTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Antiguedad_AUnCorteAnteriorCuentaLoQueSePagoDespues()
+        If Not Dispositivos.Preparar() Then Return
+        Dim cliente As Integer
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            cliente = CInt(Dispositivos.Escalar(cn, "INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo) VALUES (1, 'P" & Guid.NewGuid().ToString("N").Substring(0, 8) & "', 'Pago tarde', true) RETURNING id"))
+            Dim venta = Dispositivos.Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, cliente_id, usuario_id, moneda_id, tipo_cambio, fecha, fecha_vencimiento, total, saldo, estatus) " &
+                "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), " & cliente & ", 1, 1, 1, now() - interval '20 days', now() - interval '10 days', 300, 0, 'LIQUIDADO' FROM ven_tipos_documento WHERE codigo='VS0106' RETURNING id")
+            ' Liquidated two days ago: five days ago it still owed everything.
+            Dispositivos.Escalar(cn, "INSERT INTO cxc_documentos_aplicaciones (documento_cargo_id, fecha, importe_aplicado) VALUES (" & venta & ", now() - interval '2 days', 300)")
+        End Using
+        Dim dt = ReportesVentasPos.ObtenerAntiguedadSaldosCliente(Date.Today.AddDays(-5), cliente)
+        Assert.Equal(300D, Convert.ToDecimal(dt.Rows.Cast(Of Data.DataRow)().Single()("d1_30")))
+    End Sub
+
 End Class
 
 ''' <summary>Una base PostgreSQL propia de estas pruebas (TELTAREL_TEST_PG), creada una vez con el
