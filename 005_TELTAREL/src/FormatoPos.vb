@@ -116,9 +116,10 @@ Public Module FormatoPos
             Return If(conHora, FechaHora(CType(v, DateTimeOffset).DateTime), Fecha(CType(v, DateTimeOffset).DateTime))
         End If
         Dim d As Date
-        ' The invariant culture reads numeric dates month first, so "03/04/2024" becomes March 4.
-        ' "25/12/2024" fails to parse and is returned unchanged.
-        If Date.TryParse(Convert.ToString(v, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
+        ' Text in the system's own day-first form goes through LeerFecha, so "03/04/2024" is 3 April;
+        ' any other text (ISO, for example) is read with the invariant culture.
+        If LeerFecha(Convert.ToString(v, CultureInfo.InvariantCulture), d) OrElse
+           Date.TryParse(Convert.ToString(v, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
             Return If(conHora, FechaHora(d), Fecha(d))
         End If
         Return Convert.ToString(v)
