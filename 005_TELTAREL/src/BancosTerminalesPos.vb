@@ -1410,7 +1410,12 @@ ORDER BY m.id", cn)
                             f(7).ToString(), f(8).ToString(), f(9).ToString(), f(10).ToString(),
                             bruto, com, iva, bruto - com - iva, "")
                 If modo = ModoMovimientosTarjeta.Consolidado AndAlso renglonesDoc.ContainsKey(dId) Then
-                    For Each r In renglonesDoc(dId)
+                    ' Each payment takes, once, the document's gross movement of its own amount and
+                    ' the commission movement of its own commission plus VAT.
+                    Dim propios = {renglonesDoc(dId).FirstOrDefault(Function(m) m.Concepto = "VENTA_NO_EFECTIVO" AndAlso m.Importe = bruto),
+                                   renglonesDoc(dId).FirstOrDefault(Function(m) m.Concepto = "COMISION_TERMINAL" AndAlso m.Importe = com + iva)}
+                    For Each r In propios.Where(Function(m) m.Concepto IsNot Nothing)
+                        renglonesDoc(dId).Remove(r)
                         Dim det As String = If(r.Concepto = "COMISION_TERMINAL",
                                                "      Cargo de comision + IVA al banco", "      Ingreso del bruto al banco")
                         ' A commission movement carries commission plus VAT as one amount, so its

@@ -100,6 +100,23 @@ Public Class TesoreriaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub MovimientosTarjeta_CadaCobroConsolidadoLlevaSoloSusMovimientos()
+        Using cn = BaseDePrueba.Abrir()
+            ConexionDePrueba.ApuntarConexion()
+            Dim suc = BaseDePrueba.Escalar(cn, "INSERT INTO sis_sucursales (nombre, empresa_id) VALUES ('Sur', 1) RETURNING id")
+            Dim tarjeta = BaseDePrueba.Escalar(cn, "INSERT INTO cat_formas_pago (codigo, nombre, es_credito) VALUES ('TDC', 'Tarjeta', false) RETURNING id")
+            Dim doc = BaseDePrueba.Escalar(cn, "INSERT INTO ven_documentos (sucursal_id, folio, fecha, total, estatus) VALUES (" & suc & ", 7, now(), 800, 'LIQUIDADO') RETURNING id")
+            BaseDePrueba.Ejecutar(cn, "INSERT INTO ven_documentos_pagos (documento_id, forma_pago_id, importe, comision_importe, comision_iva) VALUES (" & doc & ", " & tarjeta & ", 500, 10, 1.6), (" & doc & ", " & tarjeta & ", 300, 6, 0.96)")
+            BaseDePrueba.Ejecutar(cn, "INSERT INTO tes_movimientos_tesoreria (tipo_movimiento, naturaleza, importe, documento_id) VALUES " &
+                "('VENTA_NO_EFECTIVO', 'INGRESO', 500, " & doc & "), ('COMISION_TERMINAL', 'EGRESO', 11.6, " & doc & "), ('VENTA_NO_EFECTIVO', 'INGRESO', 300, " & doc & "), ('COMISION_TERMINAL', 'EGRESO', 6.96, " & doc & ")")
+            Dim dt = BancosTerminalesPos.ReporteMovimientosTarjeta(Date.Today, Date.Today, BancosTerminalesPos.ModoMovimientosTarjeta.Consolidado, CInt(suc))
+            ' Each payment row, then its own gross and commission: 500, 500, 11.6, then 300, 300, 6.96.
+            Assert.Equal({500D, 500D, 0D, 300D, 300D, 0D}, dt.Rows.Cast(Of Data.DataRow)().Select(Function(r) CDec(r("bruto"))).ToArray())
+            Assert.Equal(6.96D, CDec(dt.Rows(5)("comision")))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Los modulos del programa (Conexion) abren sus conexiones contra la base de prueba.</summary>
