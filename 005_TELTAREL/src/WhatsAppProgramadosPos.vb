@@ -73,8 +73,8 @@ Public Module WhatsAppProgramadosPos
         If cfg Is Nothing OrElse Not cfg.Activo Then Return 0
         If Not EsLaHora(cfg.HoraEnvio) Then Return 0
         ' With no offset the default is 3 days, so a run on the 10th picks documents due on the
-        ' 13th. The same number is the repeat cadence. maxAvisos 1 allows one of these per client
-        ' in any 120-day window.
+        ' 13th. The same number is the repeat cadence. maxAvisos 1 allows one of these per
+        ' document: a document is due-soon on that one day only.
         Dim anticipacion = If(cfg.DiasOffset > 0, cfg.DiasOffset, 3)
         Return EncolarCobranza(cn, empresaId, "CXC_PROXIMO_VENCER",
             "d.fecha_vencimiento::date = CURRENT_DATE + @dias",
@@ -88,8 +88,8 @@ Public Module WhatsAppProgramadosPos
         If Not EsLaHora(cfg.HoraEnvio) Then Return 0
         ' Entre repeticiones de vencidos: cada offset días (7 si no hay offset), tope de 3 avisos.
         Dim cada = If(cfg.DiasOffset > 0, cfg.DiasOffset, 7)
-        ' The cap of 3 counts only messages created in the last 120 days. Older ones no longer
-        ' count toward it.
+        ' The cap of 3 is per document: it counts the client's messages sent since the document
+        ' fell overdue, and only those of the last 120 days.
         Return EncolarCobranza(cn, empresaId, "CXC_VENCIDO",
             "d.fecha_vencimiento::date < CURRENT_DATE",
             cadenciaDias:=cada, maxAvisos:=3)
@@ -110,8 +110,10 @@ Public Module WhatsAppProgramadosPos
         ' that use only alias d and @dias. The query returns one row per client: the balance is
         ' summed over the matching documents and the date is the earliest due date. The phone
         ' falls back to telefono2 when telefono is empty, and clients with neither are excluded.
-        ' NOT EXISTS enforces the cadence, and the COUNT subquery enforces the cap. Rows come
-        ' largest balance first.
+        ' NOT EXISTS enforces the cadence, and the COUNT subquery enforces the cap on each
+        ' document: the client's messages since the document entered the event (today for a
+        ' due-soon one, the day after its due date for an overdue one). Rows come largest balance
+        ' first.
         Using cmd As New NpgsqlCommand(
             "SELECT c.id, COALESCE(NULLIF(c.razon_social,''), c.nombre), " &
             "       COALESCE(NULLIF(c.telefono,''), c.telefono2, ''), " &
@@ -128,7 +130,8 @@ Public Module WhatsAppProgramadosPos
             "                AND q.created_at > CURRENT_TIMESTAMP - (@cad || ' days')::interval) " &
             "AND (SELECT COUNT(*) FROM wha_cola q2 WHERE q2.empresa_id=@e AND q2.evento_codigo=@ev " &
             "     AND q2.destinatario_id=c.id AND q2.destinatario_tipo='CLIENTE' " &
-            "     AND q2.created_at > CURRENT_TIMESTAMP - INTERVAL '120 days') < @max " &
+            "     AND q2.created_at > CURRENT_TIMESTAMP - INTERVAL '120 days' " &
+            "     AND q2.created_at >= LEAST(d.fecha_vencimiento::date + 1, CURRENT_DATE)) < @max " &
             "GROUP BY c.id, c.razon_social, c.nombre, c.telefono, c.telefono2 " &
             "ORDER BY SUM(d.saldo) DESC", cn)
             cmd.Parameters.AddWithValue("@e", empresaId)

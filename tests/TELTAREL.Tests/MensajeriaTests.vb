@@ -44,6 +44,20 @@ Public Class MensajeriaTests
     End Sub
 
     <Fact>
+    Public Sub WhatsApp_LaFacturaDelMesSeAvisaAunqueYaSeAvisoLaAnterior()
+        If Not EntornoMensajeria.Preparar() Then Return
+        WhatsAppEventosPos.GuardarConfiguracion(1, New WhatsAppEventosPos.EventoDTO With {.Codigo = "CXC_PROXIMO_VENCER", .Activo = True, .DiasOffset = 3, .HoraEnvio = Date.Now.Hour})
+        Dim cliente = CInt(EntornoMensajeria.Escalar("INSERT INTO cat_clientes (empresa_id, nombre, telefono, activo) VALUES (1, 'Cliente mensual', '5512345679', true) RETURNING id"))
+        ' Last month's invoice was reminded 40 days ago; this month's falls due in three days.
+        EntornoMensajeria.Escalar("INSERT INTO wha_cola (empresa_id, evento_codigo, destinatario_tipo, destinatario_id, telefono, estado, created_at) VALUES (1, 'CXC_PROXIMO_VENCER', 'CLIENTE', " & cliente & ", '525512345679', 'ENVIADO', now() - interval '40 days')")
+        Dim sucursal = EntornoMensajeria.Escalar("INSERT INTO sis_sucursales (nombre, empresa_id) VALUES ('Cobranza', 1) RETURNING id")
+        EntornoMensajeria.Escalar("INSERT INTO ven_documentos (sucursal_id, folio, cliente_id, fecha, fecha_vencimiento, total, saldo, estatus) VALUES (" &
+            sucursal & ", 1, " & cliente & ", now() - interval '27 days', CURRENT_DATE + 3, 500, 500, 'ABIERTO')")
+        WhatsAppProgramadosPos.CorrerBarrido()
+        Assert.Equal(2L, Convert.ToInt64(EntornoMensajeria.Escalar("SELECT count(*) FROM wha_cola WHERE evento_codigo='CXC_PROXIMO_VENCER' AND destinatario_id=" & cliente)))
+    End Sub
+
+    <Fact>
     Public Sub Telegram_UnaEmpresaSinTokenNoDetieneLaColaDeLasDemas()
         If Not EntornoMensajeria.Preparar() Then Return
         Environment.SetEnvironmentVariable("TELTAREL_TELEGRAM_URL", Environment.GetEnvironmentVariable("TELTAREL_GRAPH_URL"))
