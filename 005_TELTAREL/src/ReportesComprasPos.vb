@@ -317,7 +317,7 @@ Public Module ReportesComprasPos
 
 #Region "Antiguedad de saldos cxp"
 
-	'Usa el SALDO real del cargo, no el total; los cargos cancelados se excluyen por
+	'Usa el SALDO del cargo al corte, no el total; los cargos cancelados se excluyen por
 	'estatus y solo entran los que tienen saldo mayor a 0.
 	Public Function ObtenerAntiguedadSaldosProveedor(corte As Date, proveedorId As Integer?) As DataTable
 		Dim tabla As New DataTable
@@ -328,18 +328,20 @@ Public Module ReportesComprasPos
 			' then 1-30, 31-60, and over 60. Due on the 10th with a cutoff on the 25th gives
 			' 15 days, in 1-30.
 			Dim sql As String = "SELECT p.nombre proveedor, td.nombre tipo, " & FolioDocumento.FragmentoSql("d") & " folio, d.fecha, d.fecha_vencimiento, " &
-				"d.total, d.saldo, " &
+				"d.total, sc.saldo, " &
 				"((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) dias, " &
-				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) <= 0 THEN d.saldo ELSE 0 END por_vencer, " &
-				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 1 AND 30 THEN d.saldo ELSE 0 END d1_30, " &
-				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 31 AND 60 THEN d.saldo ELSE 0 END d31_60, " &
-				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) > 60 THEN d.saldo ELSE 0 END d60_mas " &
+				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) <= 0 THEN sc.saldo ELSE 0 END por_vencer, " &
+				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 1 AND 30 THEN sc.saldo ELSE 0 END d1_30, " &
+				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) BETWEEN 31 AND 60 THEN sc.saldo ELSE 0 END d31_60, " &
+				"CASE WHEN ((@corte)::date - (COALESCE(d.fecha_vencimiento, d.fecha)::date)) > 60 THEN sc.saldo ELSE 0 END d60_mas " &
 				"FROM ven_documentos d " &
 				"INNER JOIN ven_tipos_documento td ON td.id = d.tipo_documento_id " &
 				"INNER JOIN cat_proveedores p ON p.id = d.proveedor_id " &
 				"INNER JOIN sis_sucursales s ON s.id = d.sucursal_id " &
+				"CROSS JOIN LATERAL (SELECT d.saldo + COALESCE(SUM(ap.importe_aplicado), 0) saldo FROM cxp_documentos_aplicaciones ap " &
+				"WHERE ap.documento_cargo_id = d.id AND ap.fecha >= (@corte + INTERVAL '1 DAY')) sc " &
 				"WHERE d.proveedor_id IS NOT NULL AND td.afecta_cxc_cxp = true " &
-				"AND d.estatus <> 'CANCELADO' AND d.saldo > 0 " &
+				"AND d.estatus <> 'CANCELADO' AND sc.saldo > 0 " &
 				"AND d.fecha < (@corte + INTERVAL '1 DAY')"
 			If proveedorId IsNot Nothing Then sql &= " AND d.proveedor_id = @prov"
 			' Rows are sorted by supplier, oldest overdue first.

@@ -127,7 +127,7 @@ Public Class CajaTesoreriaTests
     <Fact>
     Public Sub Antiguedad_AUnCorteAnteriorCuentaLoQueSePagoDespues()
         If Not Dispositivos.Preparar() Then Return
-        Dim cliente As Integer
+        Dim cliente, proveedor As Integer
         Using cn = Conexion.ObtenerConexion()
             cn.Open()
             cliente = CInt(Dispositivos.Escalar(cn, "INSERT INTO cat_clientes (empresa_id, codigo, nombre, activo) VALUES (1, 'P" & Guid.NewGuid().ToString("N").Substring(0, 8) & "', 'Pago tarde', true) RETURNING id"))
@@ -135,8 +135,14 @@ Public Class CajaTesoreriaTests
                 "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), " & cliente & ", 1, 1, 1, now() - interval '20 days', now() - interval '10 days', 300, 0, 'LIQUIDADO' FROM ven_tipos_documento WHERE codigo='VS0106' RETURNING id")
             ' Liquidated two days ago: five days ago it still owed everything.
             Dispositivos.Escalar(cn, "INSERT INTO cxc_documentos_aplicaciones (documento_cargo_id, fecha, importe_aplicado) VALUES (" & venta & ", now() - interval '2 days', 300)")
+            proveedor = CInt(Dispositivos.Escalar(cn, "INSERT INTO cat_proveedores (nombre) VALUES ('Pago tarde') RETURNING id"))
+            Dim compra = Dispositivos.Escalar(cn, "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, proveedor_id, usuario_id, moneda_id, tipo_cambio, fecha, fecha_vencimiento, total, saldo, estatus) " &
+                "SELECT id, 1, (SELECT COALESCE(MAX(folio),0)+1 FROM ven_documentos), " & proveedor & ", 1, 1, 1, now() - interval '20 days', now() - interval '10 days', 300, 0, 'LIQUIDADO' FROM ven_tipos_documento WHERE codigo='CE0104' RETURNING id")
+            Dispositivos.Escalar(cn, "INSERT INTO cxp_documentos_aplicaciones (documento_cargo_id, fecha, importe_aplicado) VALUES (" & compra & ", now() - interval '2 days', 300)")
         End Using
         Dim dt = ReportesVentasPos.ObtenerAntiguedadSaldosCliente(Date.Today.AddDays(-5), cliente)
+        Assert.Equal(300D, Convert.ToDecimal(dt.Rows.Cast(Of Data.DataRow)().Single()("d1_30")))
+        dt = ReportesComprasPos.ObtenerAntiguedadSaldosProveedor(Date.Today.AddDays(-5), proveedor)
         Assert.Equal(300D, Convert.ToDecimal(dt.Rows.Cast(Of Data.DataRow)().Single()("d1_30")))
     End Sub
 
