@@ -35,8 +35,8 @@ public static class DevolucionesEndpoints
 
         app.MapPost("/api/devoluciones", (RegistrarDevolucionRequestDTO req) =>
         {
-            if (req.UsuarioId != Sesion.UsuarioActualID)
-                return Results.Json(new ErrorResponseDTO { Mensaje = "El usuario de la operacion no coincide con el de la sesion." }, statusCode: 403);
+            var noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId);
+            if (noCoincide != null) return noCoincide;
             try
             {
                 var guard = PermisosApi.DenegadoSalvoCaja(DevolucionesPos.SucursalDelTicket(req.DocumentoOriginalId), req.CajaSesionId, "DEVOLUCIONES", "posDevoluciones", "posDevoluciones");
@@ -62,8 +62,8 @@ public static class DevolucionesEndpoints
         {
             var perm = PermisosApi.Denegado("cxpDevoluciones");
             if (perm != null) return perm;
-            if (req.UsuarioId != Sesion.UsuarioActualID)
-                return Results.Json(new ErrorResponseDTO { Mensaje = "El usuario de la operacion no coincide con el de la sesion." }, statusCode: 403);
+            var noCoincide = PermisosApi.UsuarioNoCoincide(req.UsuarioId);
+            if (noCoincide != null) return noCoincide;
             try
             {
                 var resultado = DevolucionesComprasPos.RegistrarDevolucionCompra(
