@@ -105,8 +105,8 @@ Partial Public Module SistemaBootstrap
         For Each m In mapeos
             ' On a re-run the old codes are gone, so this updates zero rows and the migration
             ' stays repeatable. An old row that is still referenced keeps its id, so its documents
-            ' follow the rename.
-            Using cmd As New NpgsqlCommand("UPDATE ven_tipos_documento SET codigo=@nuevo::citext WHERE codigo=@viejo::citext", cn)
+            ' follow the rename. When its new code already exists, the old row keeps its code.
+            Using cmd As New NpgsqlCommand("UPDATE ven_tipos_documento SET codigo=@nuevo::citext WHERE codigo=@viejo::citext AND NOT EXISTS (SELECT 1 FROM ven_tipos_documento n WHERE n.codigo=@nuevo::citext)", cn)
                 cmd.Parameters.AddWithValue("@nuevo", m.Item2) : cmd.Parameters.AddWithValue("@viejo", m.Item1)
                 cmd.ExecuteNonQuery()
             End Using

@@ -78,6 +78,21 @@ Public Class EsquemaTests
         End Using
     End Sub
 
+    ''' <summary>A type still under its old code with a document, while its new code is already in the catalog:
+    ''' the next start's Ventas step goes through.</summary>
+    <Fact>
+    Public Sub Reinicio_TipoViejoConDocumentosYaConSuCodigoNuevo()
+        If Not PrepararBaseVacia("teltarel_hboot_tipos") Then Return
+        SistemaBootstrap.AsegurarBase()
+        SistemaBootstrap.AplicarVentasPos()
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            BaseDePrueba.Ejecutar(cn, "WITH t AS (INSERT INTO ven_tipos_documento (codigo, nombre) VALUES ('VTA_VENTA', 'Venta') RETURNING id) " &
+                "INSERT INTO ven_documentos (tipo_documento_id, sucursal_id, folio, fecha, total, saldo, estatus) SELECT t.id, 1, 1, now(), 0, 0, 'LIQUIDADO' FROM t")
+        End Using
+        SistemaBootstrap.AplicarVentasPos()
+    End Sub
+
     ''' <summary>The shipped factory reports (database/reportes, whose columns carry no format), seeded by
     ''' the server's bootstrap on an empty database, read as not modified here.</summary>
     <Fact>
