@@ -248,11 +248,15 @@ Public Partial Module SistemaBootstrap
                 ' and B, global has A and C, so 1 + 1 = 2 and nothing is dropped. EXCEPT drops
                 ' duplicate rows, so copies that differ only in how many times a row repeats count
                 ' as equal.
-                Dim diff As Integer = Convert.ToInt32(EscalarValor(cn,
+                Dim diffValor = EscalarValor(cn,
                     "SELECT (SELECT count(*) FROM (SELECT " & cols & " FROM " & esquema & "." & t &
                         " EXCEPT SELECT " & cols & " FROM global." & t & ") a) + " &
                     "(SELECT count(*) FROM (SELECT " & cols & " FROM global." & t &
-                        " EXCEPT SELECT " & cols & " FROM " & esquema & "." & t & ") b)"))
+                        " EXCEPT SELECT " & cols & " FROM " & esquema & "." & t & ") b)")
+                ' A count that failed (the company copy lacks a column global has) drops nothing;
+                ' the table is left for the next run.
+                If diffValor Is Nothing Then GoTo siguiente
+                Dim diff As Integer = Convert.ToInt32(diffValor)
                 If diff > 0 Then
                     Console.WriteLine("AVISO: " & esquema & "." & t & " tiene " & diff &
                         " fila(s) distintas de global." & t & ". NO se borra -- alguien la configuro aparte; hay que decidir cual vale antes de unificar.")

@@ -93,6 +93,23 @@ Public Class EsquemaTests
         SistemaBootstrap.AplicarVentasPos()
     End Sub
 
+    ''' <summary>A company copy of a permissions catalog that lacks a column of global's, with a row of its own:
+    ''' the next start keeps it.</summary>
+    <Fact>
+    Public Sub Reinicio_NoRetiraCatalogoDePermisosQueNoSePudoComparar()
+        If Not PrepararBaseVacia("teltarel_hboot_perm") Then Return
+        SistemaBootstrap.AsegurarBase()
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            BaseDePrueba.Ejecutar(cn, "CREATE TABLE emp01.sis_perfil_permisos (perfil_id int, formulario_id int, puede_abrir boolean, UNIQUE (perfil_id, formulario_id)); INSERT INTO emp01.sis_perfil_permisos VALUES (1, 99, true)")
+        End Using
+        SistemaBootstrap.AsegurarBase()
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Assert.Equal(1L, BaseDePrueba.Escalar(cn, "SELECT count(*) FROM pg_tables WHERE schemaname='emp01' AND tablename='sis_perfil_permisos'"))
+        End Using
+    End Sub
+
     ''' <summary>The shipped factory reports (database/reportes, whose columns carry no format), seeded by
     ''' the server's bootstrap on an empty database, read as not modified here.</summary>
     <Fact>
