@@ -564,7 +564,7 @@ Partial Public Module SistemaBootstrap
             ("pagina_web", "VARCHAR(150) NULL"),
             ("correo", "VARCHAR(150) NULL"),
             ("representante_legal", "VARCHAR(150) NULL"),
-            ("logo", "LONGBLOB NULL"),
+            ("logo", "BYTEA NULL"),
             ("limite_diferencia_caja", "DECIMAL(12,2) NULL")
         }
         ' Each column is added only if missing. An existing column with a different type is left
