@@ -272,17 +272,6 @@ Partial Public Module ImportacionesServerPos
                 .FilasProcesadas = 0}
         End If
 
-        ' Idempotente: re-importa las polizas de Kepler sin duplicar, limpiandolas antes.
-        ' Solo las de origen KEPLER; las capturadas en el sistema nuevo no se tocan.
-        Using cmdLimD = New NpgsqlCommand(
-            "DELETE FROM tes_polizas_detalle WHERE poliza_id IN (SELECT id FROM tes_polizas WHERE origen_modulo = 'KEPLER')", cnMy)
-            cmdLimD.ExecuteNonQuery()
-        End Using
-        Using cmdLimC = New NpgsqlCommand(
-            "DELETE FROM tes_polizas WHERE origen_modulo = 'KEPLER'", cnMy)
-            cmdLimC.ExecuteNonQuery()
-        End Using
-
         ' Mapa cuenta -> id: por el codigo del catalogo y por la equivalencia de Kepler.
         Dim dicCta As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         Using cmdC = New NpgsqlCommand("SELECT codigo, id FROM tes_cuentas_contables", cnMy)
@@ -326,6 +315,32 @@ Partial Public Module ImportacionesServerPos
         Dim nGrab As Integer = 0, nRen As Integer = 0
         Dim nSinCta As Integer = 0, nDesc As Integer = 0
         For Each tabla As String In tablas
+            ' Idempotente: re-importa las polizas de Kepler sin duplicar, limpiandolas antes.
+            ' Solo las de origen KEPLER; las capturadas en el sistema nuevo no se tocan. Only the
+            ' entries of this table whose number this branch's rows carry are cleaned, so those
+            ' another company imported from its own branch stay.
+            Dim numeros As New List(Of Integer)
+            Using cmdNum = New NpgsqlCommand(
+                "SELECT DISTINCT c1 FROM k95." & tabla & " WHERE trim(c14)=@s AND coalesce(trim(c3),'')<>''", cnPg)
+                cmdNum.Parameters.AddWithValue("@s", skSuc)
+                Using r = cmdNum.ExecuteReader
+                    While r.Read
+                        numeros.Add(Convert.ToInt32(r.GetValue(0)))
+                    End While
+                End Using
+            End Using
+            Using cmdLimD = New NpgsqlCommand(
+                "DELETE FROM tes_polizas_detalle WHERE poliza_id IN (SELECT id FROM tes_polizas WHERE origen_modulo = 'KEPLER' AND origen_tipo = @t AND origen_id = ANY(@n))", cnMy)
+                cmdLimD.Parameters.AddWithValue("@t", tabla)
+                cmdLimD.Parameters.AddWithValue("@n", numeros.ToArray())
+                cmdLimD.ExecuteNonQuery()
+            End Using
+            Using cmdLimC = New NpgsqlCommand(
+                "DELETE FROM tes_polizas WHERE origen_modulo = 'KEPLER' AND origen_tipo = @t AND origen_id = ANY(@n)", cnMy)
+                cmdLimC.Parameters.AddWithValue("@t", tabla)
+                cmdLimC.Parameters.AddWithValue("@n", numeros.ToArray())
+                cmdLimC.ExecuteNonQuery()
+            End Using
             Dim polAct As Integer = -1
             Dim renglones As New List(Of (CuentaId As Integer, Debe As Decimal, Haber As Decimal, Concepto As String))
             ' Defaults only. Every row read overwrites date and type before any save.

@@ -204,6 +204,49 @@ Public Class SesionLicenciaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PolizasKepler_LaImportacionDeUnaEmpresaNoBorraLasDeOtra()
+        BaseNueva("teltarel_test_h005a_pol")
+        SistemaBootstrap.AsegurarBase()
+        AdminSistemaPos.AplicarModulosLicenciados()
+        Dim kepler = BaseNueva("teltarel_test_h005a_k95p", False)
+        Using cn As New NpgsqlConnection(kepler.ConnectionString.Replace("Database=teltarel_test_h005a_k95p", "Database=postgres"))
+            cn.Open()
+            Using cmd As New NpgsqlCommand("CREATE DATABASE teltarel_test_h005a_k95p", cn) : cmd.ExecuteNonQuery() : End Using
+        End Using
+        ' Entry 1 is branch S1's (company 1), entry 2 is branch S2's (company 2).
+        Using cn As New NpgsqlConnection(kepler.ConnectionString)
+            cn.Open()
+            Using cmd As New NpgsqlCommand("CREATE SCHEMA k95; CREATE TABLE k95.kdc101 (c1 text, c2 text); INSERT INTO k95.kdc101 VALUES ('100', 'Caja'), ('200', 'Proveedores');
+                CREATE TABLE k95.kdc22601 (c1 int, c2 date, c3 text, c4 text, c5 numeric, c6 text, c8 text, c9 numeric, c14 text);
+                INSERT INTO k95.kdc22601 VALUES (1, '2026-01-05', '100', 'C', 10, 'a', 'D', 0, 'S1'), (1, '2026-01-05', '200', 'A', 10, 'a', 'D', 0, 'S1'),
+                (2, '2026-01-06', '100', 'C', 20, 'b', 'D', 0, 'S2'), (2, '2026-01-06', '200', 'A', 20, 'b', 'D', 0, 'S2')", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Dim conf = ImportacionesServerPos.ObtenerConexionImportacion("RP_PGADMIN")
+        conf.Server = kepler.Host : conf.Puerto = kepler.Port : conf.Usuario = kepler.Username
+        conf.Password = kepler.Password : conf.BaseDatos = "teltarel_test_h005a_k95p"
+        ImportacionesServerPos.GuardarConexion(conf)
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("INSERT INTO kep_equivalencias (entidad, empresa_id, clave_kepler) VALUES ('EMPRESA', 1, 'S1'), ('EMPRESA', 2, 'S2')", cn) : cmd.ExecuteNonQuery() : End Using
+        End Using
+
+        For Each empresa In {1, 2, 1}
+            For Each rutina In {"CUENTAS_CONTABLES", "POLIZAS_CONTABLES"}
+                Dim r = ImportacionesServerPos.EjecutarRutina(rutina, empresa)
+                Assert.True(r.Exitoso, rutina & ": " & r.Mensaje)
+            Next
+        Next
+        Using cn = Conexion.ObtenerConexion()
+            cn.Open()
+            Using cmd As New NpgsqlCommand("SELECT string_agg(p.origen_id || '=' || (SELECT SUM(cargo) FROM tes_polizas_detalle WHERE poliza_id = p.id)::int, '|' ORDER BY p.origen_id) FROM tes_polizas p WHERE origen_modulo = 'KEPLER'", cn)
+                Assert.Equal("1=10|2=20", Convert.ToString(cmd.ExecuteScalar()))
+            End Using
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>The built server on a database of its own, for the session tests.</summary>
