@@ -119,6 +119,16 @@ WHERE s.estado='PENDIENTE' AND s.fecha_solicitud > NOW() - (INTERVAL '1 minute' 
         Dim filas As Integer
         Using conn As NpgsqlConnection = Conexion.ObtenerConexion()
             conn.Open()
+            ' ConsumirSolicitudPorClave matches the key alone, so a key still held by another
+            ' approved, unused request of this base is drawn again. Copies from other sites are
+            ' consumed there and stay APROBADA here, so they do not hold a key.
+            Using cmdC As New NpgsqlCommand("SELECT EXISTS(SELECT 1 FROM sis_solicitudes_autorizacion WHERE clave=@c::citext AND estado='APROBADA' AND sitio_origen_id IS NULL)", conn)
+                cmdC.Parameters.AddWithValue("@c", clave)
+                While Convert.ToBoolean(cmdC.ExecuteScalar())
+                    clave = Net48Compat.GetInt32(0, 10000).ToString("0000")
+                    cmdC.Parameters("@c").Value = clave
+                End While
+            End Using
             ' Resuelve solo si sigue pendiente y vigente: atomico contra doble resolucion.
             Using cmd As New NpgsqlCommand("UPDATE sis_solicitudes_autorizacion SET estado='APROBADA', clave=@c::citext, usuario_resolvio_id=@ur, fecha_resolucion=NOW(), subida_en = NULL
 WHERE id=@id AND estado='PENDIENTE' AND fecha_solicitud > NOW() - (INTERVAL '1 minute' * " & MinutosVigencia & ")", conn)
