@@ -256,8 +256,8 @@ Partial Public Module ImpresionTicketPos
             End If
 
 
-            ' AlturaLinea scales the font size after the width fit, so line height and glyph width
-            ' grow together.
+            ' AlturaLinea scales the font size after the width fit, so the line height grows with it.
+            ' The glyphs are fitted to anchoUtil again below, so a full row never passes the paper.
             If directiva.AlturaLinea <> 1.0F Then
                 Dim fuenteAjustada As Font = fuentePaginar
                 fuentePaginar = New Font(fuenteAjustada.FontFamily, fuenteAjustada.Size * directiva.AlturaLinea, fuenteAjustada.Style)
@@ -265,6 +265,13 @@ Partial Public Module ImpresionTicketPos
             End If
 
             altoLinea = fuentePaginar.GetHeight(g)
+            ' altoLinea keeps the scaled height, which PrintPage and the page height both use.
+            anchoRenglon = g.MeasureString(New String("0"c, anchoCaracteres), fuentePaginar).Width
+            If anchoRenglon > anchoUtil Then
+                Dim fuenteEscalada As Font = fuentePaginar
+                fuentePaginar = New Font(fuenteEscalada.FontFamily, fuenteEscalada.Size * (anchoUtil / anchoRenglon), fuenteEscalada.Style)
+                If fuenteEscalada IsNot fuenteTicket Then fuenteEscalada.Dispose()
+            End If
 
         End Using
 
