@@ -304,7 +304,7 @@ Public NotInheritable Class CatalogoPanel
         End If
 
         ' Index 1 is "Activos" and 2 is "Inactivos"; 0 adds no condition.
-        If cboActivo.Visible AndAlso cboActivo.SelectedIndex > 0 AndAlso dt.Columns.Contains("activo") Then
+        If cboActivo.SelectedIndex > 0 AndAlso dt.Columns.Contains("activo") Then
             Dim soloActivos = (cboActivo.SelectedIndex = 1)
             If dt.Columns("activo").DataType Is GetType(Boolean) Then
                 condiciones.Add("activo = " & If(soloActivos, "true", "false"))

@@ -58,4 +58,22 @@ Public Class ClienteLogisticaTests
         End Using
         Assert.Equal(1L, CLng(servidor.Consultar("SELECT COUNT(*) FROM log_checkins_vehiculo WHERE vehiculo_id = " & vehiculoId & " AND chofer_id = " & choferId)))
     End Sub
+
+    ' Drivers: with "Activos" chosen, the list reloaded while the ficha is shown still leaves inactive drivers out.
+    <Fact>
+    Public Sub Choferes_RecargaConLaFichaAbiertaConservaSoloActivos()
+        servidor.Consultar("INSERT INTO log_choferes (codigo, nombre, activo) VALUES ('I1', 'Inactivo', false)")
+        Using f As New TELTAREL.ChoferesForm()
+            f.Show()
+            Application.DoEvents()
+            Dim panel = Campo(Of TELTAREL.CatalogoPanel)(f, "catPanel")
+            Campo(Of ComboBox)(panel, "cboActivo").SelectedIndex = 1
+            panel.MostrarFicha()
+            Llamar(f, "Cargar")
+            panel.MostrarLista()
+            ' Gone again before the check: the check-in case above saves into the first driver listed.
+            servidor.Consultar("DELETE FROM log_choferes WHERE nombre = 'Inactivo'")
+            Assert.DoesNotContain("No", Campo(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("activo").Value)))
+        End Using
+    End Sub
 End Class
