@@ -893,7 +893,7 @@ Public Class ReportesNominaForm
     Private ReadOnly lblAdeEmpleado As New Label
     Private ReadOnly lblAdeResumen As New Label
     ''' <summary>
-    ''' 0 means no employee filter. Only SeleccionarAdeEmpleado changes it.
+    ''' 0 means no employee filter. Only SeleccionarAdeEmpleado and clearing the employee box change it.
     ''' </summary>
     Private adeEmpleadoId As Integer = 0
 
@@ -906,6 +906,12 @@ Public Class ReportesNominaForm
         modNominaUi.AgregarCampoEmpleado(Me, filtro, "Empleado", 350, 30, txtAdeEmpleado, lblAdeEmpleado,
                                          AddressOf SeleccionarAdeEmpleado, cboAdeSucursal)
         lblAdeEmpleado.Width = 190
+        ' Clearing the employee box goes back to all employees.
+        AddHandler txtAdeEmpleado.TextChanged, Sub()
+                                                   If txtAdeEmpleado.Text.Trim = "" Then
+                                                       adeEmpleadoId = 0 : lblAdeEmpleado.Text = ""
+                                                   End If
+                                               End Sub
         UiHelpers.AgregarCampo(filtro, "Ver", 775, 30, cboAdeVer, 130, 24, 30, Nothing)
         cboAdeVer.Items.AddRange({"TODOS", "PENDIENTES", "APLICADOS", "CANCELADOS"})
         cboAdeVer.SelectedIndex = 0
@@ -930,12 +936,13 @@ Public Class ReportesNominaForm
     Private Sub SeleccionarAdeEmpleado(id As Integer)
         ' The id is stored even when the employee lookup returns Nothing. In that case the text
         ' box and label keep their previous content.
-        adeEmpleadoId = id
         Dim empleado = ClienteApi.NominaEmpleado(id)
         If empleado IsNot Nothing Then
             txtAdeEmpleado.Text = empleado.NumeroEmpleado
             lblAdeEmpleado.Text = (empleado.Nombre & " " & empleado.Apellido).Trim
         End If
+        ' Stored last: an employee without a number empties the box, which clears the filter.
+        adeEmpleadoId = id
     End Sub
 
     Private Sub CargarAdelantos()
@@ -1017,7 +1024,7 @@ Public Class ReportesNominaForm
     Private ReadOnly lblPreEmpleado As New Label
     Private ReadOnly lblPreResumen As New Label
     ''' <summary>
-    ''' 0 means no employee filter. Only SeleccionarPreEmpleado changes it.
+    ''' 0 means no employee filter. Only SeleccionarPreEmpleado and clearing the employee box change it.
     ''' </summary>
     Private preEmpleadoId As Integer = 0
 
@@ -1030,6 +1037,12 @@ Public Class ReportesNominaForm
         modNominaUi.AgregarCampoEmpleado(Me, filtro, "Empleado", 350, 30, txtPreEmpleado, lblPreEmpleado,
                                          AddressOf SeleccionarPreEmpleado, cboPreSucursal)
         lblPreEmpleado.Width = 190
+        ' Clearing the employee box goes back to all employees.
+        AddHandler txtPreEmpleado.TextChanged, Sub()
+                                                   If txtPreEmpleado.Text.Trim = "" Then
+                                                       preEmpleadoId = 0 : lblPreEmpleado.Text = ""
+                                                   End If
+                                               End Sub
         UiHelpers.AgregarCampo(filtro, "Estado", 775, 30, cboPreEstado, 130, 24, 50, Nothing)
         cboPreEstado.Items.AddRange({"TODOS", "ACTIVO", "LIQUIDADO", "CANCELADO"})
         cboPreEstado.SelectedIndex = 0
@@ -1098,12 +1111,13 @@ Public Class ReportesNominaForm
     End Sub
 
     Private Sub SeleccionarPreEmpleado(id As Integer)
-        preEmpleadoId = id
         Dim empleado = ClienteApi.NominaEmpleado(id)
         If empleado IsNot Nothing Then
             txtPreEmpleado.Text = empleado.NumeroEmpleado
             lblPreEmpleado.Text = (empleado.Nombre & " " & empleado.Apellido).Trim
         End If
+        ' Stored last: an employee without a number empties the box, which clears the filter.
+        preEmpleadoId = id
     End Sub
 
     Private Sub CargarPrestamos()
@@ -1341,12 +1355,13 @@ Public Class ReportesNominaForm
     End Sub
 
     Private Sub SeleccionarPdEmpleado(id As Integer)
-        pdEmpleadoId = id
         Dim empleado = ClienteApi.NominaEmpleado(id)
         If empleado IsNot Nothing Then
             txtPdEmpleado.Text = empleado.NumeroEmpleado
             lblPdEmpleado.Text = (empleado.Nombre & " " & empleado.Apellido).Trim
         End If
+        ' Stored last: an employee without a number empties the box, which clears the filter.
+        pdEmpleadoId = id
     End Sub
 
     Private Sub CargarPrestamosDetallado()

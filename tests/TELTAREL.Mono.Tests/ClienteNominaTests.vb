@@ -138,6 +138,19 @@ Public Class ClienteNominaTests
         End Try
     End Sub
 
+    ' The advances and loans reports: clearing the employee box after picking one goes back to every employee.
+    <Fact>
+    Public Sub Reportes_BorrarElEmpleadoQuitaSuFiltro()
+        Using f As New TELTAREL.ReportesNominaForm()
+            For Each t In {"Ade", "Pre"}
+                Campo(Of TextBox)(f, "txt" & t & "Empleado").Text = "1"
+                Llamar(f, "Seleccionar" & t & "Empleado", 1)
+                Campo(Of TextBox)(f, "txt" & t & "Empleado").Text = ""
+                Assert.Equal(0, Campo(Of Integer)(f, LCase(t) & "EmpleadoId"))
+            Next
+        End Using
+    End Sub
+
     ' The per-employee report: an employee whose concepts are taller than a sheet prints on one page,
     ' and the document ends.
     <Fact>
