@@ -329,17 +329,12 @@ Partial Public Module ImportacionesServerPos
                     End While
                 End Using
             End Using
-            Using cmdLimD = New NpgsqlCommand(
-                "DELETE FROM tes_polizas_detalle WHERE poliza_id IN (SELECT id FROM tes_polizas WHERE origen_modulo = 'KEPLER' AND origen_tipo = @t AND origen_id = ANY(@n))", cnMy)
-                cmdLimD.Parameters.AddWithValue("@t", tabla)
-                cmdLimD.Parameters.AddWithValue("@n", numeros.ToArray())
-                cmdLimD.ExecuteNonQuery()
-            End Using
-            Using cmdLimC = New NpgsqlCommand(
+            Using cmdLim = New NpgsqlCommand(
+                "DELETE FROM tes_polizas_detalle WHERE poliza_id IN (SELECT id FROM tes_polizas WHERE origen_modulo = 'KEPLER' AND origen_tipo = @t AND origen_id = ANY(@n)); " &
                 "DELETE FROM tes_polizas WHERE origen_modulo = 'KEPLER' AND origen_tipo = @t AND origen_id = ANY(@n)", cnMy)
-                cmdLimC.Parameters.AddWithValue("@t", tabla)
-                cmdLimC.Parameters.AddWithValue("@n", numeros.ToArray())
-                cmdLimC.ExecuteNonQuery()
+                cmdLim.Parameters.AddWithValue("@t", tabla)
+                cmdLim.Parameters.AddWithValue("@n", numeros.ToArray())
+                cmdLim.ExecuteNonQuery()
             End Using
             Dim polAct As Integer = -1
             Dim renglones As New List(Of (CuentaId As Integer, Debe As Decimal, Haber As Decimal, Concepto As String))
